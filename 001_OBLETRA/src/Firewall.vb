@@ -1,0 +1,5 @@
+Imports ZalroNex
+Imports System.Management
+
+Public Class Firewall
+End Class

@@ -1,0 +1,7 @@
+namespace ElvaRia.Library.Api.Client.Models.Heartbeat_Service
+{
+  public class CustomerId
+  {
+    public int CrmId { get; set; }
+  }
+}

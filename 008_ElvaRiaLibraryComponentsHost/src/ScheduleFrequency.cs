@@ -1,0 +1,12 @@
+namespace ElvaRia.Library.Components.Host
+{
+    public enum ScheduleFrequency
+    {
+        Daily,
+
+        Weekly,
+
+        Monthly
+
+    }
+}

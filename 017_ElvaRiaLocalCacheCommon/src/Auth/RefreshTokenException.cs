@@ -1,0 +1,11 @@
+using System;
+
+namespace ElvaRia.LocalCache.Common.Auth
+{
+    public class RefreshTokenException : NoLoginException
+    {
+        public RefreshTokenException(Exception innerException) : base("Could not refresh token", innerException)
+        {
+        }
+    }
+}

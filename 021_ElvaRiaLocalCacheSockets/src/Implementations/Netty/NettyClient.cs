@@ -1,0 +1,165 @@
+using ElvaRia.LocalCache.Sockets.Abstractions;
+using System;
+using System.Threading.Tasks;
+using DotNetty.Codecs;
+using DotNetty.Handlers.Timeout;
+using DotNetty.Transport.Bootstrapping;
+using DotNetty.Transport.Channels;
+using DotNetty.Transport.Channels.Sockets;
+using Newtonsoft.Json;
+using ElvaRia.LocalCache.Sockets.Models;
+using ElvaRia.LocalCache.Sockets.Models.EventArguments;
+using ElvaRia.LocalCache.Sockets.Models.Enums;
+
+namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
+{
+    public class NettyClient : ISocketClient
+    {
+        private const int ReadIdleTimeInSeconds = 40;
+
+        private const int WriteIdleTimeInseconds = 50;
+
+        private const int AllIdleTimeInSeconds = 100;
+
+        private readonly string _host;
+
+        private readonly int _port;
+
+        private MultithreadEventLoopGroup _eventGroup;
+
+        private Bootstrap _bootstrap;
+
+        private IChannel _bootstrapChannel;
+
+        protected bool Disposed;
+
+        public event EventHandler<ExceptionEventArgs> ExceptionOccurred;
+
+        public event EventHandler<DataReceivedEventArgs> DataReceived;
+
+        public event EventHandler<IdleStateEventArgs> IdleStateTriggered;
+
+        public NettyClient(string host, int port)
+        {
+            _host = host;
+            _port = port;
+
+            _eventGroup = new MultithreadEventLoopGroup();
+        }
+
+        public void Dispose()
+        {
+            Dispose(true);
+
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing)
+        {
+            if (Disposed)
+            {
+                return;
+            }
+
+            if (disposing)
+            {
+                // Blocks the caller until the group stops.
+                _eventGroup?.ShutdownGracefullyAsync(TimeSpan.FromMilliseconds(100), TimeSpan.FromSeconds(1))
+                    .Wait();
+
+                _eventGroup = null;
+                _bootstrapChannel = null;
+                _bootstrap = null;
+            }
+
+            Disposed = true;
+        }
+
+        public async Task ConnectAsync()
+        {
+            CreateBootstrap();
+
+            _bootstrapChannel = (_bootstrap == null)
+                ? null
+                : await _bootstrap.ConnectAsync(_host, _port)
+                    .ConfigureAwait(false);
+        }
+
+        public async Task ReconnectAsync()
+        {
+            // The old channel is closed before a new bootstrap is built on the same event loop
+            // group.
+            await (_bootstrapChannel?.CloseAsync() ?? Task.CompletedTask)
+                .ConfigureAwait(false);
+
+            await ConnectAsync()
+                .ConfigureAwait(false);
+        }
+
+        public Task DisconnectAsync()
+        {
+            return (_bootstrapChannel?.CloseAsync() ?? Task.CompletedTask);
+        }
+
+        public Task SendData(string data)
+        {
+            // Outgoing messages end with a null character, but incoming frames are split on line
+            // endings, so the two directions use different delimiters.
+            var dataWithDelimeter = data + "\0";
+
+            // With no channel, the data is dropped and a completed task is returned.
+            return (_bootstrapChannel?.WriteAndFlushAsync(dataWithDelimeter)
+                    ?? Task.CompletedTask);
+        }
+
+        public void NotifyExceptionCaught(Exception e)
+        {
+            ExceptionOccurred?.Invoke(this, new ExceptionEventArgs(e));
+        }
+
+        public void NotifyDataReceived(CommandData data)
+        {
+            DataReceived?.Invoke(this, new DataReceivedEventArgs(data));
+        }
+
+        public void NotifyIdleTriggered(SocketIdleState state)
+        {
+            IdleStateTriggered?.Invoke(this, new IdleStateEventArgs(state));
+        }
+
+        private void CreateBootstrap()
+        {
+            // Clearing the channel first means a failed connect leaves it null, so SendData and
+            // DisconnectAsync do nothing.
+            _bootstrap = null;
+            _bootstrapChannel = null;
+
+            _bootstrap = new Bootstrap()
+                .Group(_eventGroup)
+                .Channel<TcpSocketChannel>()
+                .Option(ChannelOption.TcpNodelay, true)
+                .Handler(new ActionChannelInitializer<ISocketChannel>(channel =>
+                    {
+                        // Raises read-idle after 40 s without input, write-idle after 50 s without
+                        // output, and all-idle after 100 s without either.
+                        channel.Pipeline
+                            .AddLast("idleStateHandler", 
+                                new IdleStateHandler(ReadIdleTimeInSeconds, WriteIdleTimeInseconds, AllIdleTimeInSeconds));
+
+                        // Splits the byte stream on \n or \r\n before StringDecoder runs, so each
+                        // decoded string is one whole line; a line over 8192 bytes without a
+                        // delimiter raises a decoder exception.
+                        channel.Pipeline
+                            .AddLast(new DelimiterBasedFrameDecoder(8192, Delimiters.LineDelimiter()));
+
+                        channel.Pipeline
+                            .AddLast(new StringEncoder(), new StringDecoder());
+
+                        channel.Pipeline
+                            .AddLast("channel_handler", new TcpClientHandler(this));
+                    }
+                ));
+
+        }
+    }
+}

@@ -1,0 +1,12 @@
+using Microsoft.AspNetCore.Mvc;
+
+namespace ElvaRia.LocalCache.Web.Controllers.Primitives
+{
+    [ResponseCache(CacheProfileName = "Never")]
+    public abstract class BaseApiController : Controller
+    {
+        protected BaseApiController()
+        {
+        }
+    }
+}

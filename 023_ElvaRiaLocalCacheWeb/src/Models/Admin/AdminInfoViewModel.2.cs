@@ -1,0 +1,21 @@
+using System.Collections.Generic;
+using ElvaRia.LocalCache.Web.Utils;
+
+namespace ElvaRia.LocalCache.Web.Models.Admin
+{
+    /// <summary>
+    /// Information page model whose data is also handed to the page as JSON.
+    /// </summary>
+    public class AdminInfoViewModel : AdminViewModel
+    {
+        public ICollection<LocalCacheInfoGroup> Data { get; set; }
+            
+        /// <summary>
+        /// Uses the shared camel-case settings.
+        /// </summary>
+        public string ToJson()
+        {
+            return JsonHelper.ToJson(Data);
+        }
+    }
+}

@@ -1,0 +1,17 @@
+namespace ElvaRia.LocalCache.Web.Models
+{
+    /// <summary>
+    /// One label and value row inside an info group.
+    /// </summary>
+    public class LocalCacheInfoItem
+    {
+        public LocalCacheInfoItem(string label, string content)
+        {
+            Label = label;
+            Content = content;
+        }
+        
+        public string Label { get; set; }
+        public string Content { get; set; }
+    }
+}

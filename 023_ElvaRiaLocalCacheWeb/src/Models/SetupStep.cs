@@ -1,0 +1,10 @@
+namespace ElvaRia.LocalCache.Web.Models
+{
+    public enum SetupStep
+    {
+        None,
+        Credentials,
+        DeviceName,
+        StorageLocation
+    }
+}

@@ -1,0 +1,9 @@
+using System.Xml.Serialization;
+using System.Web.Services;
+using System.Web.Services.Protocols;
+
+namespace ElvaRia.Upload.Components.au.com.elvaria.home {
+    using System.Xml.Serialization;
+    [System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3761.0")]
+    public delegate void FullReSync_DeleteVideosPriorToDateCompletedEventHandler(object sender, FullReSync_DeleteVideosPriorToDateCompletedEventArgs e);
+}

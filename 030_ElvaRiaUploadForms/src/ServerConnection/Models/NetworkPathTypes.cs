@@ -1,0 +1,13 @@
+namespace ElvaRia.Upload.Forms.ServerConnection.Models
+{
+    /// <summary>
+    /// Unknown is 0, so a default value reads as Unknown.
+    /// </summary>
+    internal enum NetworkPathTypes
+    {
+        Unknown,
+        BinaryDirPath,
+        DatabaseFilePath,
+        LocalCacheDirPath,
+    }
+}

@@ -1,0 +1,153 @@
+namespace ElvaRia.Data.Local {
+    using System.Linq;
+    
+    public partial class DirectLibraryDataSource {
+
+        private void GenerateHomeStatusUpdateQueryForCategories(global::System.Collections.Generic.List<string> sqlList, int categoryId, int homeStatus)
+        {
+            string sql = null;
+            if (homeStatus > 0)
+            {
+                sql = string.Format("UPDATE CV_Categories SET HomeStatus = {0} WHERE ID={1};", homeStatus, categoryId);
+                sqlList.Add(sql);
+
+                var subCategories = from c in dsLib.CV_Categories
+                                    where c.ParentCategoryID == categoryId
+                                    select c;
+                foreach (var item in subCategories) {
+                    int subCategoryId = item.ID;
+                    GeneratePermissionUpdateQueryForCategories(sqlList, subCategoryId, homeStatus);
+                }
+                GenerateHomeStatusUpdateQueryForCategoryRecords(sqlList, categoryId, homeStatus);
+            }
+        }
+
+        private void UpdateCategoryRecordsPermission(int categoryId, int permission)
+        {
+            var videos = from cat in dsLib.CV_Categories
+                    where cat.ParentCategoryID == categoryId
+                    join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                    select v;
+            foreach (var id in videos)
+            {
+                id.PermissionValue = permission;
+                id.AcceptChanges();
+            }
+
+            var audioChapters = from cat in dsLib.CV_Categories
+                                where cat.ParentCategoryID == categoryId
+                                join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                                join c in dsLib.CV_AudioChapters on v.ID equals c.VideoID
+                                select c;
+            foreach (var ac in audioChapters)
+            {
+                ac.PermissionValue = permission;
+                ac.AcceptChanges();
+            }
+
+            var imageFiles = from cat in dsLib.CV_Categories
+                             where cat.ParentCategoryID == categoryId
+                             join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                             join f in dsLib.CV_ImageFiles on v.ID equals f.VideoID
+                             select f;
+            foreach (var f in imageFiles) {
+                f.PermissionValue = permission;
+                f.AcceptChanges();
+            }
+
+            var los = from cat in dsLib.CV_Categories
+                      where cat.ParentCategoryID == categoryId
+                      join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                      join l in dsLib.CV_LearningObjectFiles on v.ID equals l.VideoID
+                      select l;
+            foreach (var lo in los) {
+                lo.PermissionValue = permission;
+                lo.AcceptChanges();
+            }
+
+            var podcastEpisodes = from cat in dsLib.CV_Categories
+                      where cat.ParentCategoryID == categoryId
+                      join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                      join p in dsLib.CV_PodcastEpisodes on v.ID equals p.VideoID
+                      select p;
+            foreach (var episode in podcastEpisodes) {
+                episode.PermissionValue = permission;
+                episode.AcceptChanges();
+            }
+
+            var videoChapters = from cat in dsLib.CV_Categories
+                      where cat.ParentCategoryID == categoryId
+                      join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                      join c in dsLib.CV_VideoChapters on v.ID equals c.VideoID
+                      select c;
+            foreach (var chapter in videoChapters) {
+                chapter.PermissionValue = permission;
+                chapter.AcceptChanges();
+            }
+            var resources = from cat in dsLib.CV_Categories
+                      where cat.ParentCategoryID == categoryId
+                      join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                      join r in dsLib.CV_Resources on v.ID equals r.VideoID
+                      select r;
+            foreach (var resource in resources) {
+                resource.PermissionValue = permission;
+                resource.AcceptChanges();
+            }
+        }
+
+        private void UpdateCategoryRecordsHomeStatus(int categoryId, int homeStatus)
+        {
+            var records = from cat in dsLib.CV_Categories
+                      where cat.ParentCategoryID == categoryId
+                      join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
+                      select v;
+            foreach (var r in records) {
+                if (r.HomeStatus % 2 == 0) {
+                    r.HomeStatus++;
+                    r.AcceptChanges();
+                }
+            }
+        }
+
+        private void UpdateCategoriesPermission(int categoryId, int permission)
+        {
+            var c = dsLib.CV_Categories.FirstOrDefault(cat => cat.ID == categoryId);
+            if (c != null)
+            {
+                c.PermissionValue = permission;
+                c.AcceptChanges();
+                var items = from cat in dsLib.CV_Categories
+                            where
+                                cat.ParentCategoryID == categoryId
+                            select cat;
+                foreach (var item in items)
+                {
+                    int subCategoryId = item.ID;
+                    UpdateCategoriesPermission(subCategoryId, permission);
+                }
+                UpdateCategoryRecordsPermission(categoryId, permission);
+            }
+        }
+
+        private void UpdateCategoriesHomeStatus(int categoryId, int homeStatus)
+        {
+            var c = dsLib.CV_Categories.FirstOrDefault(cat => cat.ID == categoryId);
+            if (c != null)
+            {
+                c.HomeStatus = homeStatus;
+                c.AcceptChanges();
+                var items = from cat in dsLib.CV_Categories
+                            where
+                                cat.ParentCategoryID == categoryId
+                            select cat;
+                foreach (var item in items)
+                {
+                    int subCategoryId = item.ID;
+                    UpdateCategoriesHomeStatus(subCategoryId, homeStatus);
+                }
+                UpdateCategoryRecordsHomeStatus(categoryId, homeStatus);
+            }
+        }
+
+    }
+}

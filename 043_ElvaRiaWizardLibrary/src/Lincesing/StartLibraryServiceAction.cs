@@ -1,0 +1,25 @@
+using System.ServiceProcess;
+
+namespace ElvaRia.Wizard.Library.Lincesing
+{
+    public class StartLibraryServiceAction : ObjectWithSite, IAction
+    {
+        #region IAction Members
+
+        public void Execute(IWizardData data)
+        {
+            var model = (ActivateModel) data;
+            if (model.ElvaRiaLibraryServiceStatus == ServiceControllerStatus.Running)
+                WindowsServiceHelper.StartService(ServiceNames.LibraryServer, Site);
+        }
+
+        public void Rollback(IWizardData data)
+        {
+            var model = (ActivateModel) data;
+            if (model.ElvaRiaLibraryServiceStatus == ServiceControllerStatus.Running)
+                WindowsServiceHelper.StopService(ServiceNames.LibraryServer, Site);
+        }
+
+        #endregion
+    }
+}

@@ -1,0 +1,28 @@
+using System.Xml.Serialization;
+using ElvaRia.XSerialization;
+
+namespace ElvaRia.Components.CommonFolder
+{
+    [XSerializable("chapter", NamespaceUri = "urn:schema-elvaria-com-au:common-folder")]
+    public class CLKChapter : CLKFileItem
+    {
+        private int _duration;
+
+        [XAttribute("duration")]
+        public int Duration
+        {
+            get
+            {
+                return _duration;
+            }
+            set
+            {
+                if (_duration != value)
+                {
+                    _duration = value;
+                    this.OnPropertyChanged("Duration");
+                }
+            }
+        }
+    }
+}

@@ -1,0 +1,15 @@
+namespace ElvaRia.PlayerComponent {
+    /// <summary>
+    /// Values are distinct powers of two: 1, 2, 4.
+    /// </summary>
+    public enum PlayerWrappedState {
+        Stopped = 1,
+        Playing = 2,
+        Paused = 4
+    };
+    public interface IVideoAttributes {
+        PlayerWrappedState PlayerState { get; }
+        double Duration { get; }
+        long Position { get; }
+    }
+}

@@ -1,0 +1,116 @@
+namespace ElvaRia.Library.DownloadService.Client
+{
+    using System;
+    using System.ServiceModel;
+    using System.ServiceModel.Channels;
+    using ElvaRia.Library.DownloadService.Client.General;
+    using ElvaRia.Upload.Components;
+
+    /// <summary>
+    /// WCF client for the general download service. It is configured from the
+    /// "GeneralDownloadService" endpoint, and its address is derived from the host URI. It is also
+    /// a service provider, so failures while closing can be logged through an IWriter found in the
+    /// parent provider.
+    /// </summary>
+    internal class GeneralDownloadServiceClientProxy : DownloadServiceClient, IDisposable, IServiceProvider
+    {
+        private bool disposed;
+        private System.ComponentModel.Design.ServiceContainer services;
+        private const string ENDPOINT_CONFIGURE_NAME = "GeneralDownloadService";
+        private const string ENDPOINT_SERVICE_PATH = "DownloadService/General/";
+
+        #region IDisposable Members
+
+        public void Dispose()
+        {
+            this.Dispose(true);
+            GC.SuppressFinalize(this);
+        }
+
+        protected virtual void Dispose(bool disposing)
+        {
+            if (!this.disposed)
+            {
+                try
+                {
+                    // Close on a faulted channel throws, so a faulted channel is aborted. Close on
+                    // any other state lets pending work finish first.
+                    if (this.State == CommunicationState.Faulted)
+                    {
+                        this.Abort();
+                    }
+                    else
+                    {
+                        this.Close();
+                    }
+                }
+                catch (Exception ex)
+                {
+                    // Logging is wrapped too, because the writer lookup or the write itself may
+                    // fail, and nothing may escape Dispose.
+                    try
+                    {
+                        // quit silently
+                        (this as IServiceProvider).GetService<IWriter>().Write(ex, null, "{A3292452-6EE6-4C38-AE8B-C4504F19C2D2}");
+                    }
+                    catch { }
+                }
+
+                try
+                {
+                    this.services.Dispose();
+                }
+                catch { }
+
+                this.disposed = true;
+            }
+        }
+
+        #endregion
+
+        #region IServiceProvider Members
+
+        object IServiceProvider.GetService(Type serviceType)
+        {
+            if (this.services != null)
+            {
+                return this.services.GetService(serviceType);
+            }
+
+            return null;
+        }
+
+        #endregion
+
+        /// <summary>
+        /// The address is built by static helpers because it has to be ready before the base
+        /// constructor runs, and no instance state exists at that point.
+        /// </summary>
+        public GeneralDownloadServiceClientProxy(IServiceProvider parentProvider, Uri hostUri) :
+            base(ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri))
+        {
+            this.services =
+                   new System.ComponentModel.Design.ServiceContainer(parentProvider);
+
+
+        }
+
+        /// <summary>
+        /// Destructor.
+        /// </summary>
+        ~GeneralDownloadServiceClientProxy()
+        {
+            this.Dispose(false);
+        }
+
+        private static Uri GetServiceUri(Uri hostUri)
+        {
+            return new Uri(hostUri, ENDPOINT_SERVICE_PATH);
+        }
+
+        private static string GetServicePath(Uri hostUri)
+        {
+            return GetServiceUri(hostUri).AbsoluteUri;
+        }
+    }
+}

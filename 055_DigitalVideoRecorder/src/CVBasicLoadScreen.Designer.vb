@@ -1,0 +1,3 @@
+Partial Class CVBasicLoadScreen
+    Dim gl As ElvaRia.CvControls.GradientLabel
+End Class

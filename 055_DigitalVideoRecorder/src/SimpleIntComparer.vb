@@ -1,0 +1,40 @@
+Imports System.Collections
+
+Public Class SimpleIntComparer
+    Implements IComparer
+
+    ''' <summary>
+    ''' Compares the integers between the first "(" and first ")", so "Cam (10)" sorts after
+    ''' "Cam (9)" rather than before it as plain text.
+    ''' </summary>
+    Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
+        Try
+            Dim s1 As String = x
+            Dim s2 As String = y
+
+            'Trim to get number
+            Dim index As Integer = s1.IndexOf("(")
+            Dim last As Integer = s1.IndexOf(")")
+            s1 = s1.Substring(index + 1, last - index - 1)
+
+            index = s2.IndexOf("(")
+            last = s2.IndexOf(")")
+            s2 = s2.Substring(index + 1, last - index - 1)
+            'Then compare
+            Dim i1 As Integer = s1
+            Dim i2 As Integer = s2
+            If i1 > i2 Then
+                Return 1
+            ElseIf i1 = i2 Then
+                Return 0
+            Else
+                Return -1
+            End If
+        Catch
+            ' Any failure, such as Nothing, a missing ")" or non-numeric text, counts as
+            ' equal.
+            Return 0
+        End Try
+
+    End Function
+End Class

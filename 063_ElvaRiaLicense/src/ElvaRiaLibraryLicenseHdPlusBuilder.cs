@@ -1,0 +1,83 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Xml.Linq;
+using System.Data;
+
+namespace ElvaRia.License
+{
+    /// <summary>
+    /// Builds the "LibraryHd+" licence from the current child licence of type 19 that expires last;
+    /// returns an empty array if none is current.
+    /// </summary>
+    internal class ElvaRiaLibraryLicenseHdPlusBuilder : IProductLicenseBuilder
+    {
+        public ProductLicense[] Build(CustomInfo ci)
+        {
+            DbAccess.Factory = new WSDbAcessFactory();
+
+            using (WSDbAccess access = (DbAccess.Factory.Create() as WSDbAccess))
+            {
+                DateTime today = DateTime.Now;
+                // Expiry is compared against today's date, formatted like "2024-3-5".
+                string todayAsString = today.ToString("yyyy-M-d");
+                List<ProductLicense> products = new List<ProductLicense>();
+
+                int lic_type_id = 19;
+
+                // LIMIT 1 with ORDER BY expire_date DESC gives at most one licence, the longest
+                // running one.
+                access.Sql = string.Format(@"SELECT C.customer_id, L.expire_date, L.lic_key, C.office_id, L.type, L.name 
+                    FROM cv_customer C 
+                    JOIN cv_license L ON L.customer_id = C.customer_id 
+                    WHERE C.deleted = '0' 
+                    AND L.deleted = '0' 
+                    AND L.lic_type_id = {0} 
+                    AND L.parent_id <> 0 
+                    AND L.expire_date >= '{1}' 
+                    AND C.customer_id = '{2}' 
+                    ORDER BY L.expire_date DESC 
+                    LIMIT 1", lic_type_id, todayAsString, ci.Id);
+
+                using (IDataReader result = access.Query())
+                {
+                    while (true == result.Read())
+                    {
+                        ProductLicense product = new ProductLicense();
+                        product.CustomerId = result.GetValueOrDefault<int>("customer_id", 0);
+                        product.Product = "LibraryHd+";
+
+                        XElement licence = new XElement("licence",
+                            new XAttribute("licence_name", result.GetValueOrDefault<string>("name", "")),
+                            new XAttribute("licence_key", result.GetValueOrDefault<string>("lic_key", "")));
+
+                        product.License = Encryption.Encrypt(licence.ToString());
+
+                        product.IsLicensed = true;
+
+                        // A missing type is treated as a trial; only the exact text "Trial" marks
+                        // one.
+                        string licenceType = result.GetValueOrDefault<string>("type", "Trial");
+                        if (licenceType == "Trial")
+                        {
+                            product.IsTrial = true;
+                        }
+                        else
+                        {
+                            product.IsTrial = false;
+                        }
+
+                        // A null expiry maps to DateTime.MaxValue, which is read as no expiry.
+                        product.ExpireDate = result.GetValueOrDefault<DateTime>("expire_date", DateTime.MaxValue);
+
+                        products.Add(product);
+                    }
+
+                    result.Close();
+                }
+
+                return products.ToArray();
+            }
+        }
+    }
+}

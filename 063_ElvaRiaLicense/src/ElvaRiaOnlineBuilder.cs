@@ -1,0 +1,37 @@
+using System;
+using System.Data.SqlClient;
+using ElvaRia.License.HomeAdmin;
+
+namespace ElvaRia.License
+{
+    public class ElvaRiaOnlineBuilder
+    {
+        public static ProductLicense GetOnlineLicense(int crmId)
+        {
+            string license = null;
+            try           
+            {
+                var homeAdmin = new wsAdmin();
+                var hoLicense = homeAdmin.GetCustomerLicenceForCentral("CENTRAL_ACCESS_KEY", crmId);
+                if (hoLicense != null && hoLicense.AdminUser != null)
+                {
+                    license = Encryption.Encrypt(hoLicense.AdminUser.Username + "-" + hoLicense.AdminUser.Password);
+                }
+            }
+            catch
+            {
+            }
+
+            return new ProductLicense
+            {
+                CustomerId = crmId,
+                Product = "Online",
+                IsLicensed = true,
+                License = license,
+                IsTrial = false,
+                ExpireDate = DateTime.MaxValue
+            };
+        }
+
+    }
+}

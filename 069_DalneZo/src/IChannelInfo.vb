@@ -1,0 +1,6 @@
+Interface IChannelInfo
+    Inherits IPodcastContent
+
+    Property CopyrightNotice() As String
+    Property Publisher() As String
+End Interface
