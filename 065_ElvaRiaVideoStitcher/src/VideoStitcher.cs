@@ -171,7 +171,7 @@ namespace ElvaRia.VideoStitcher
 			_ffmpegProcess.StartInfo.FileName = FFMPEG_EXE_NAME;
 			if (transport_stream == false)
 			{
-				_ffmpegProcess.StartInfo.Arguments = "-y -f concat -i \"" + EscapeQuotes(inputListFile) + "\" -c copy \"" + EscapeQuotes(outputfile) + "\"";
+				_ffmpegProcess.StartInfo.Arguments = "-y -f concat -safe 0 -i \"" + EscapeQuotes(inputListFile) + "\" -c copy \"" + EscapeQuotes(outputfile) + "\"";
 			}
 			else
 			{
