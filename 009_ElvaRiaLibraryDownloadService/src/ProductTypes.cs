@@ -8,6 +8,21 @@ namespace ElvaRia.Library.DownloadService
         Unknown = 0,
         MediaStore = 1,
         Exchange = 2,
-        Workspace = 3
+        Workspace = 3,
+
+        // Other names of the same three products.
+        HostedCollection = MediaStore,
+        Video = MediaStore,
+        DigitalService = MediaStore,
+        CurriculumLibrary = MediaStore,
+        ArchivedSessions = MediaStore,
+        MasterVideo = Exchange,
+        Presentation = Exchange,
+        LectureApp = Exchange,
+        PublicWorkspace = Workspace,
+        ElvaRiaWorkspace = Workspace,
+        Worksapce = Workspace,
+        UploadedFiles = Workspace,
+        CloudService = Workspace
     }
 }
