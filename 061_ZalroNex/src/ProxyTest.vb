@@ -75,7 +75,7 @@ Public Class ProxyTest
                 resultTextBox.Text += "Auto Proxy setting detected" & Environment.NewLine
 
                 'Auto proxy configured
-                Dim uri As Uri
+                Dim uri As String
                 Dim cvKey As RegistryKey = Nothing
                 Try
                     cvKey = Registry.LocalMachine.OpenSubKey("Software\\ElvaRia\\ElvaRia Library")

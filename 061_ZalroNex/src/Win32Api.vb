@@ -47,6 +47,10 @@ Friend Class Win32Api
         WINHTTP_AUTO_DETECT_TYPE_DNS_A = 2
     End Enum
 
+    Friend Const WINHTTP_AUTOPROXY_CONFIG_URL As Integer = AutodetectFlags.WINHTTP_AUTOPROXY_CONFIG_URL
+    Friend Const WINHTTP_AUTO_DETECT_TYPE_DHCP As Integer = WinHttpAutoProxyFlags.WINHTTP_AUTO_DETECT_TYPE_DHCP
+    Friend Const WINHTTP_AUTO_DETECT_TYPE_DNS_A As Integer = WinHttpAutoProxyFlags.WINHTTP_AUTO_DETECT_TYPE_DNS_A
+
 #End Region
 
 #Region "Structures"

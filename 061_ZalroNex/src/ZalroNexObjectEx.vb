@@ -3,7 +3,6 @@ Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Runtime.InteropServices
 Imports System.Text
-Imports RegistryUtility
 Imports Microsoft.Win32
 
 Public Class ZalroNexObjectEx

@@ -31,7 +31,7 @@ namespace ElvaRia.Tests.DownloadServiceContracts
         };
 
         [Theory]
-        [MemberData(nameof(HostStatuses))]
+        [MemberData(nameof(HostStatuses), DisableDiscoveryEnumeration = true)]
         public void ProgressCrossesWcfWithEveryHostStatus(ProcessStatus status)
         {
             var serializer = new DataContractSerializer(typeof(ProcessProgress));

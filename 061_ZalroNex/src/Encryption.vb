@@ -57,7 +57,7 @@ Public Class Encryption
 
         Return True
     End Function
-    Private Function EncryptData(ByVal data() As Byte) As Byte()
+    Public Function EncryptData(ByVal data() As Byte) As Byte()
 
 
         Dim memoryStream As New MemoryStream
@@ -80,7 +80,7 @@ Public Class Encryption
         Return data
     End Function
 
-    Private Function DecryptData(ByVal data() As Byte) As Byte()
+    Public Function DecryptData(ByVal data() As Byte) As Byte()
 
 
         Dim memoryStream As New MemoryStream(data)
@@ -165,6 +165,41 @@ Public Class Encryption
         Return strDecryptedText
     End Function
 
+
+    ''' <summary>
+    ''' Encrypts the first 64 KB of the file in place; a shorter file is left as it is.
+    ''' </summary>
+    Public Sub EncryptFile(ByVal fileName As String)
+        fileStream = OpenFile(fileName)
+        Try
+            Dim data() As Byte = ReadDataFromFile(fileStream)
+            If Not IsNothing(data) Then WriteDataToFile(fileStream, EncryptData(data))
+        Finally
+            fileStream.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Reverses EncryptFile in place.
+    ''' </summary>
+    Public Sub DecryptFile(ByVal fileName As String)
+        fileStream = OpenFile(fileName)
+        Try
+            Dim data() As Byte = ReadDataFromFile(fileStream)
+            If Not IsNothing(data) Then WriteDataToFile(fileStream, DecryptData(data))
+        Finally
+            fileStream.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Lower-case hex MD5 of the UTF-8 text.
+    ''' </summary>
+    Public Shared Function MD5Encrypt(ByVal text As String) As String
+        Using md5 As MD5 = MD5.Create()
+            Return BitConverter.ToString(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(text))).Replace("-", "").ToLowerInvariant()
+        End Using
+    End Function
 
     Public Shared Function SimpleEncrypt(ByVal str As String) As Byte()
         Dim e As New Encryption
