@@ -1,7 +1,4 @@
 using System;
-using System.IO;
-using System.Net;
-using System.Net.Sockets;
 using System.ServiceModel;
 using ElvaRia.ServiceModel;
 using Xunit;
@@ -23,54 +20,23 @@ namespace ElvaRia.Tests.SharedLibraries
 
     public class ClientFactoryTests
     {
-        /// <summary>Runs in an application domain whose config names the endpoint.</summary>
-        public class Caller : MarshalByRefObject
-        {
-            public string Call(string text)
-            {
-                using (var reference = ClientFactory.Create<IEchoService>())
-                {
-                    return reference.Client.Echo(text);
-                }
-            }
-        }
-
         [Fact]
         public void Create_OpensTheEndpointNamedAfterTheContract()
         {
-            var listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
-            listener.Stop();
-            string address = "net.tcp://127.0.0.1:" + port + "/echo";
-            string config = Path.Combine(Path.GetTempPath(), "clientfactory" + Guid.NewGuid().ToString("N") + ".config");
-            File.WriteAllText(config,
-                "<configuration><system.serviceModel><client>" +
-                "<endpoint name=\"Other\" address=\"net.tcp://127.0.0.1:1/none\" binding=\"netTcpBinding\" bindingConfiguration=\"plain\" contract=\"" + typeof(IEchoService).FullName + "\" />" +
-                "<endpoint name=\"IEchoService\" address=\"" + address + "\" binding=\"netTcpBinding\" bindingConfiguration=\"plain\" contract=\"" + typeof(IEchoService).FullName + "\" />" +
-                "</client><bindings><netTcpBinding><binding name=\"plain\"><security mode=\"None\" /></binding></netTcpBinding></bindings>" +
-                "</system.serviceModel></configuration>");
+            // The test project's App.config names two endpoints for the contract; the one named after it listens here.
             var host = new ServiceHost(new EchoService());
-            host.AddServiceEndpoint(typeof(IEchoService), new NetTcpBinding(SecurityMode.None), address);
+            host.AddServiceEndpoint(typeof(IEchoService), new NetTcpBinding(SecurityMode.None), "net.tcp://127.0.0.1:47811/echo");
             host.Open();
-            AppDomain domain = null;
             try
             {
-                domain = AppDomain.CreateDomain("clientfactory", null, new AppDomainSetup
+                using (var reference = ClientFactory.Create<IEchoService>())
                 {
-                    ApplicationBase = Path.GetDirectoryName(typeof(ClientFactory).Assembly.Location),
-                    ConfigurationFile = config
-                });
-                var caller = (Caller)domain.CreateInstanceFromAndUnwrap(typeof(Caller).Assembly.Location, typeof(Caller).FullName);
-
-                Assert.Equal("echo:hi", caller.Call("hi"));
+                    Assert.Equal("echo:hi", reference.Client.Echo("hi"));
+                }
             }
             finally
             {
-                if (domain != null)
-                    AppDomain.Unload(domain);
                 host.Abort();
-                File.Delete(config);
             }
         }
     }
