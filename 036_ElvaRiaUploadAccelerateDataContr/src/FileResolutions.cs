@@ -9,6 +9,9 @@ namespace ElvaRia.Upload.Accelerate.DataContracts
 	[DataContract]
 	public enum FileResolutions
 	{
+		/// <summary>No resolution yet; below every resolution.</summary>
+		[EnumMember]
+		None = -1,
 		/// <summary>WMV at 300 pixels resolution.</summary>
 		[EnumMember]
 		WMV_300,

@@ -27,7 +27,35 @@ namespace ElvaRia.Upload.Accelerate.DataContracts
 		[EnumMember]
 		Success = 8,
 		[EnumMember]
-		Fail = 16
+		Fail = 16,
+		/// <summary>
+		/// A finished step of a chapter's sync; 027's LocalSyncReportManager counts only reports with
+		/// this bit, as archived (Archive) or synchronised (Sync).
+		/// </summary>
+		[EnumMember]
+		Operation = 32,
+		[EnumMember]
+		Sync = 64,
+		[EnumMember]
+		Available = Success,
+		[EnumMember]
+		Archived = Operation | Archive | Success,
+		[EnumMember]
+		ArchiveSuccess = Operation | Archive | Success,
+		[EnumMember]
+		ConvertSuccessfully = Operation | Conversion | Archive | Success,
+		[EnumMember]
+		UploadSuccessfully = Operation | Sync | Upload | Success,
+		[EnumMember]
+		VsmUploadSuccess = Operation | Sync | Upload | Success,
+		[EnumMember]
+		MediaFileConversionFailed = Conversion | Fail,
+		[EnumMember]
+		MediaFileConversionSucceeded = Conversion | Success,
+		[EnumMember]
+		video_detection__upload__failed = Upload | Fail,
+		[EnumMember]
+		video_detection__upload__completed = Upload | Success
 	};
 
 	/// <summary>
