@@ -1,8 +1,6 @@
 using System;
 using System.Windows.Forms;
-using ElvaRia.Exchange.Client.ConfigManager;
 using ElvaRia.Library.Api.Client;
-using ElvaRiaPackageUtil.Util;
 using ElvaRiaPackageUtil.Log;
 
 namespace ElvaRia.Exchange.Client.Component

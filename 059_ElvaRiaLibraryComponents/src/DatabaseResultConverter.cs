@@ -11,7 +11,7 @@ namespace ElvaRia.Library.Components
     public static class DatabaseResultConverter
     {
         /// <summary>
-        /// Bitwise OR of every defined LibraryFileStatus member, 0x0111111F, used to drop stored
+        /// Bitwise OR of every defined LibraryFileStatus member, used to drop stored
         /// bits that no member defines.
         /// </summary>
         private static int allFileStatusVal;
@@ -131,7 +131,7 @@ namespace ElvaRia.Library.Components
             int parentId = chapterResult.ParentId;
             string title = chapterResult.Title;
 
-            // Undefined status bits are masked off: a stored 0x25 becomes 0x05,
+            // Undefined status bits are masked off: a stored 0x10000005 becomes 0x05,
             // BinaryDeleteRequired | BinaryExists.
             var result = new LibraryChapterData
             {

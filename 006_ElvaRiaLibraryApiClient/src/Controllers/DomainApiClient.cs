@@ -146,7 +146,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         {
             // The braces are RestSharp URL-segment placeholders, not JSON. Page 2 with limit 0
             // becomes "filter={page:2,limit:100}".
-            var request = new RestRequest("v1/ratings?filter={page:{page},limit:{limit}}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v1/ratings?filter={page:{page},limit:{limit}}" };
             // page is sent as given, with no range check.
             request.AddUrlSegment("page", page.ToString());
             request.AddUrlSegment("limit", limit <= 0 ? PAGE_LIMIT.ToString() : limit.ToString());
@@ -176,7 +176,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         private PaginationResult<VideoSeries> GetPaginatedExchangeSeriesByToken(string authToken, int page, int limit)
         {
             // Same paging and status handling as the ratings call.
-            var request = new RestRequest("v1/exchange/series?filter={page:{page},limit:{limit}}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v1/exchange/series?filter={page:{page},limit:{limit}}" };
             request.AddUrlSegment("page", page.ToString());
             request.AddUrlSegment("limit", limit <= 0 ? PAGE_LIMIT.ToString() : limit.ToString());
             request.AddHeader("Authorization", string.Format("Bearer {0}", authToken));
@@ -204,7 +204,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         private PaginationResult<MediaChannel> GetPaginatedMasterChannelsByToken(string authToken, int page, int limit)
         {
             // Same paging and status handling as the ratings call.
-            var request = new RestRequest("v1/channels?filter={page:{page},limit:{limit}}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v1/channels?filter={page:{page},limit:{limit}}" };
             request.AddUrlSegment("page", page.ToString());
             request.AddUrlSegment("limit", limit <= 0 ? PAGE_LIMIT.ToString() : limit.ToString());
             request.AddHeader("Authorization", string.Format("Bearer {0}", authToken));
@@ -256,7 +256,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         {
             // query is placed through the same template mechanism as page and limit. Those two get
             // the same defaulting as the other list calls.
-            var request = new RestRequest("v1/exchange/search/series?q={query}&filter={page:{page},limit:{limit}}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v1/exchange/search/series?q={query}&filter={page:{page},limit:{limit}}" };
             request.AddUrlSegment("query", query);
             request.AddUrlSegment("page", page.ToString());
             request.AddUrlSegment("limit", limit <= 0 ? PAGE_LIMIT.ToString() : limit.ToString());

@@ -132,7 +132,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private IEnumerable<MediaStorePurchaseTransaction> GetPurchaseTransactions(string customerId, string startTime, string endTime)
         {
-            RestRequest request = new RestRequest("Customers/{customerId}/PurchaseTransactionsWithStatus?since={startTime}&till={endTime}", Method.GET);
+            RestRequest request = new RestRequest(Method.GET) { Resource = "Customers/{customerId}/PurchaseTransactionsWithStatus?since={startTime}&till={endTime}" };
 
             request.AddUrlSegment("customerId", customerId);
 
@@ -173,7 +173,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private bool IgnoreDownloadById(string transactionId, string ignoreValue)
         {
-            RestRequest request = new RestRequest("/Transactions/{transactionId}/IgnoreDownload?value={ignoreValue}", Method.PUT);
+            RestRequest request = new RestRequest(Method.PUT) { Resource = "/Transactions/{transactionId}/IgnoreDownload?value={ignoreValue}" };
 
             request.AddUrlSegment("transactionId", transactionId);
             request.AddUrlSegment("ignoreValue", ignoreValue);
@@ -187,7 +187,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private bool CommitDownloadById(string transactionId, string downloadValue)
         {
-            RestRequest request = new RestRequest("/Transactions/{transactionId}/Download?value={downloadValue}", Method.PUT);
+            RestRequest request = new RestRequest(Method.PUT) { Resource = "/Transactions/{transactionId}/Download?value={downloadValue}" };
 
             request.AddUrlSegment("transactionId", transactionId);
             request.AddUrlSegment("downloadValue", downloadValue);
@@ -225,7 +225,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private List<TermUpdatePackage> GetTermUpdatePackagesByCustomerId(string customerId, bool archived, string region, string licenseKey)
         {
-            RestRequest request = new RestRequest("term-updates/customers/{customerId}/packages?archive={archived}&region={region}&licenseKey={licenseKey}", Method.GET);
+            RestRequest request = new RestRequest(Method.GET) { Resource = "term-updates/customers/{customerId}/packages?archive={archived}&region={region}&licenseKey={licenseKey}" };
 
             request.AddUrlSegment("customerId", customerId);
             // bool.ToString() yields "True" or "False", so the query sends capitalised values.
@@ -268,7 +268,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private List<TermUpdateAsset> GetTermUpdateAssetsByPackageId(string customerId, string packageId, bool archived)
         {
-            RestRequest request = new RestRequest("term-updates/customers/{customerId}/packages/{packageId}/assets?archive={archived}", Method.GET);
+            RestRequest request = new RestRequest(Method.GET) { Resource = "term-updates/customers/{customerId}/packages/{packageId}/assets?archive={archived}" };
 
             request.AddUrlSegment("customerId", customerId);
             request.AddUrlSegment("packageId", packageId);

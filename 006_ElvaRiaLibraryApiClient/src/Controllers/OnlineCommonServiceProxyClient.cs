@@ -199,7 +199,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         private IEnumerable<OnlineCommonTransaction> GetPurchaseTransactions(string customerId, string productName, long startTimeTick)
         {
             // AddUrlSegment fills placeholders in the query string as well as the path.
-            var request = new RestRequest("v2/customers/{customerId}/notifications?productName={productName}&ticks={startTimeTick}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v2/customers/{customerId}/notifications?productName={productName}&ticks={startTimeTick}" };
 
             request.AddUrlSegment("customerId", customerId);
             request.AddUrlSegment("productName", productName);
@@ -237,7 +237,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
             // transactionIds is one comma-joined value such as "a1,b2,c3". Only 200 counts as
             // success, so any other 2xx returns false.
-            RestRequest request = new RestRequest("v2/notifications?ids={transactionIds}", Method.DELETE);
+            RestRequest request = new RestRequest(Method.DELETE) { Resource = "v2/notifications?ids={transactionIds}" };
             request.AddUrlSegment("transactionIds", transactionIds);
 
             var response = _client.Execute(request);
@@ -323,7 +323,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         {
             // Same shape as GetPurchaseTransactions but on v3 with a different result type. It
             // keeps the same connection-error bookkeeping.
-            var request = new RestRequest("v3/customers/{customerId}/notifications?productName={productName}&ticks={startTimeTick}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v3/customers/{customerId}/notifications?productName={productName}&ticks={startTimeTick}" };
 
             request.AddUrlSegment("customerId", customerId);
             request.AddUrlSegment("productName", productName);
@@ -355,7 +355,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private MasterObject<MasterVideo> GetMasterVideoById(ulong masterId, string userName)
         {
-            var request = new RestRequest("v3/master/{masterId}?username={userName}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v3/master/{masterId}?username={userName}" };
             request.AddUrlSegment("masterId", masterId.ToString());
             request.AddUrlSegment("userName", userName);
 
@@ -372,7 +372,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private MasterObject<MasterVideo> GetMasterVideoByExchangeId(int legacyExchangeId, string userName, string countryCode)
         {
-            var request = new RestRequest("v3/master/exchange/legacy/{legacyExchangeId}?username={userName}&countrycode={countryCode}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v3/master/exchange/legacy/{legacyExchangeId}?username={userName}&countrycode={countryCode}" };
             request.AddUrlSegment("legacyExchangeId", legacyExchangeId.ToString());
             request.AddUrlSegment("userName", userName);
             request.AddUrlSegment("countryCode", countryCode);
@@ -387,7 +387,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         #region Get subtitles
         private List<Subtitle> GetSubtitlesByMasterId(ulong masterId, string userName)
         {
-            var request = new RestRequest("v3/master/{masterId}/subtitles?username={userName}&language={language}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v3/master/{masterId}/subtitles?username={userName}&language={language}" };
             request.AddUrlSegment("masterId", masterId.ToString());
             request.AddUrlSegment("userName", userName);
             // The language comes from the calling thread's current culture, e.g. "en-US". Results
@@ -410,7 +410,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
         #region Get resources
         private List<Resource> GetResourcesByMasterId(ulong masterId, string userName)
         {
-            var request = new RestRequest("v3/master/{masterId}/resources?username={userName}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v3/master/{masterId}/resources?username={userName}" };
             request.AddUrlSegment("masterId", masterId.ToString());
             request.AddUrlSegment("userName", userName);
 
@@ -429,7 +429,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private MasterObject<MasterVideo> GetMasterExchangeVideoByTrackingCode(string authToken, string trackingCode)
         {
-            var request = new RestRequest("v3/master/exchange/videos?trackingCode={trackingCode}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "v3/master/exchange/videos?trackingCode={trackingCode}" };
             request.AddUrlSegment("trackingCode", trackingCode);
             // authToken is prefixed with "Bearer ", so it must be passed without that prefix.
             string authenToken = string.Format("Bearer {0}", authToken);

@@ -80,7 +80,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private SsoUrlDetails GetSchoolSsoRest(Guid schoolId)
         {
-            var request = new RestRequest("schoolssourl?schoolId={schoolId}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "schoolssourl?schoolId={schoolId}" };
 
             // The id is sent in upper-case hyphenated form, e.g.
             // 6F9619FF-8B86-D011-B42D-00C04FC964FF.

@@ -82,7 +82,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         private string GetByTrackingCode(string trackingCode)
         {
-            var request = new RestRequest("coverImages?trackingCode={trackingCode}", Method.GET);
+            var request = new RestRequest(Method.GET) { Resource = "coverImages?trackingCode={trackingCode}" };
             request.AddUrlSegment("trackingCode", trackingCode);
             string imageUrl = null;
 

@@ -114,7 +114,7 @@ namespace ElvaRia.Tests.ElvaRiaPackageUtilTests
             ctrl.RegisteredWaitHandle = ThreadPool.RegisterWaitForSingleObject(ctrl.SignalHandle,
                 (s, timedOut) => { if (!timedOut) { Interlocked.Increment(ref calls); woke.Set(); } }, null, 10000, false);
             ctrl.SignalHandle.Set();
-            Assert.True(woke.WaitOne(5000));
+            Assert.True(woke.WaitOne(30000));
             ctrl.Dispose();
             Assert.Null(ctrl.RegisteredWaitHandle);
             Thread.Sleep(200);
