@@ -256,7 +256,7 @@ namespace ElvaRia
         /// </summary>
         public enum RangePosition
         {
-            Undefined = 0, Start = 1, End = 2
+            Undefined = 0, Start = 1, End = 2, Lower = Start, Upper = End
         }
 
         internal Level()

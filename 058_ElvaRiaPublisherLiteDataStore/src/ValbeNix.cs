@@ -43,7 +43,7 @@ namespace ElvaRia.Publisher.LiteDataStore
         {
             using (var db = new LiteDatabase(_connectionString, null))
             {
-                LiteCollection<ContentSubject> subjects = db.GetCollection<ContentSubject>(SubjectCollectionName);
+                ILiteCollection<ContentSubject> subjects = db.GetCollection<ContentSubject>(SubjectCollectionName);
                 // Non-unique index, so several documents may share a SubjectId; FindOne returns
                 // whichever matches first, not necessarily the newest.
                 subjects.EnsureIndex(x => x.SubjectId, false);
@@ -55,7 +55,7 @@ namespace ElvaRia.Publisher.LiteDataStore
         {
             using (var db = new LiteDatabase(_connectionString, null))
             {
-                LiteCollection<ContentSubject> subjects = db.GetCollection<ContentSubject>(SubjectCollectionName);
+                ILiteCollection<ContentSubject> subjects = db.GetCollection<ContentSubject>(SubjectCollectionName);
                 subjects.EnsureIndex(x => x.SubjectId, false);
                 return subjects.Exists(x => x.SubjectId == subjectId);
             }
@@ -84,7 +84,7 @@ namespace ElvaRia.Publisher.LiteDataStore
             BsonMapper.Global.Entity<ContentAsset>().DbRef(x => x.Subject, SubjectCollectionName);
             using (var db = new LiteDatabase(_connectionString, null))
             {
-                LiteCollection<ContentAsset> assets = db.GetCollection<ContentAsset>(AssetCollectionName);
+                ILiteCollection<ContentAsset> assets = db.GetCollection<ContentAsset>(AssetCollectionName);
                 assets.EnsureIndex(x => x.AssetId, false);
                 return assets.Include(x => x.Subject).FindOne(a => a.AssetId == assetId);
             }
@@ -94,7 +94,7 @@ namespace ElvaRia.Publisher.LiteDataStore
         {
             using (var db = new LiteDatabase(_connectionString, null))
             {
-                LiteCollection<ContentAsset> assets = db.GetCollection<ContentAsset>(AssetCollectionName);
+                ILiteCollection<ContentAsset> assets = db.GetCollection<ContentAsset>(AssetCollectionName);
                 assets.EnsureIndex(x => x.AssetId, false);
                 return assets.Exists(x => x.AssetId == assetId);
             }
@@ -109,7 +109,7 @@ namespace ElvaRia.Publisher.LiteDataStore
 
             using (var db = new LiteDatabase(_connectionString, null))
             {
-                LiteCollection<ContentSubject> subjects = db.GetCollection<ContentSubject>(SubjectCollectionName);
+                ILiteCollection<ContentSubject> subjects = db.GetCollection<ContentSubject>(SubjectCollectionName);
                 BsonValue id = subjects.Insert(subject);
                 // Reads back the stored document so the caller gets the assigned ObjectId.
                 return subjects.FindById(id);
@@ -142,7 +142,7 @@ namespace ElvaRia.Publisher.LiteDataStore
             BsonMapper.Global.Entity<ContentAsset>().DbRef(x => x.Subject, SubjectCollectionName);
             using (var db = new LiteDatabase(_connectionString, null))
             {
-                LiteCollection<ContentAsset> assets = db.GetCollection<ContentAsset>(AssetCollectionName);
+                ILiteCollection<ContentAsset> assets = db.GetCollection<ContentAsset>(AssetCollectionName);
                 BsonValue id = assets.Insert(asset);
                 return assets.FindById(id);
             }
@@ -159,7 +159,7 @@ namespace ElvaRia.Publisher.LiteDataStore
             using (var db = new LiteDatabase(_connectionString, null))
             {
                 // Removes every document with this AssetId, not only the newest copy.
-                return db.GetCollection<ContentAsset>(AssetCollectionName).Delete(a => a.AssetId == assetId);
+                return db.GetCollection<ContentAsset>(AssetCollectionName).DeleteMany(a => a.AssetId == assetId);
             }
         }
     }

@@ -120,6 +120,15 @@ namespace ElvaRiaPackageUtil
             set { this.SetStatus(CvDbConstants.HomeStatus.CompressError, value); }
         }
 
+        /// <summary>
+        /// Discovery Education content, which is never uploaded: its source URL is the content
+        /// provider's (the records 033 leaves out of the sync lists).
+        /// </summary>
+        public bool IsDiscoveryEducationContent
+        {
+            get { return string.Equals(this.SourceUrl, "http://home.vendor.example/", StringComparison.OrdinalIgnoreCase); }
+        }
+
         private bool HasStatus(CvDbConstants.HomeStatus bit)
         {
             return (this.HomeStatus & (int)bit) > 0;

@@ -241,8 +241,6 @@ namespace ElvaRiaPackageUtil
                 foreach (string name in new[] { "FileStatus", "PermissionValue", "SubtitleAvailable" })
                     this.Column(name, typeof(int));
                 this.Column("Checksum", typeof(string));
-                this.Column("HomeStatus", typeof(int));
-                this.Column("HomeURL", typeof(string));
             }
 
             public DataColumn IDColumn { get { return this.Columns["ID"]; } }
@@ -268,8 +266,6 @@ namespace ElvaRiaPackageUtil
             public int PermissionValue { get { return this.Get<int>("PermissionValue"); } set { this.Set("PermissionValue", value); } }
             public int SubtitleAvailable { get { return this.Get<int>("SubtitleAvailable"); } set { this.Set("SubtitleAvailable", value); } }
             public string Checksum { get { return this.Get<string>("Checksum"); } set { this.Set("Checksum", value); } }
-            public int HomeStatus { get { return this.Get<int>("HomeStatus"); } set { this.Set("HomeStatus", value); } }
-            public string HomeURL { get { return this.Get<string>("HomeURL"); } set { this.Set("HomeURL", value); } }
 
             public CV_VideosRow CV_VideosRow
             {
@@ -342,8 +338,6 @@ namespace ElvaRiaPackageUtil
             public DataColumn IDColumn { get { return this.Columns["ID"]; } }
             public DataColumn ImageIDColumn { get { return this.Columns["ImageID"]; } }
 
-            public CV_ImageFilesRow NewCV_ImageFilesRow() { return (CV_ImageFilesRow)this.NewRow(); }
-            public void AddCV_ImageFilesRow(CV_ImageFilesRow row) { this.Rows.Add(row); }
             protected override DataRow NewRowFromBuilder(DataRowBuilder builder) { return new CV_ImageFilesRow(builder); }
         }
 
@@ -414,16 +408,11 @@ namespace ElvaRiaPackageUtil
             {
                 this.Key("ID");
                 this.Column("LearningObjectID", typeof(int));
-                this.Column("VideoID", typeof(int));
                 this.Column("FileExtension", typeof(string));
                 this.Column("FileSize", typeof(long));
                 this.Column("PermissionValue", typeof(int));
             }
 
-            public DataColumn IDColumn { get { return this.Columns["ID"]; } }
-
-            public CV_LearningObjectFilesRow NewCV_LearningObjectFilesRow() { return (CV_LearningObjectFilesRow)this.NewRow(); }
-            public void AddCV_LearningObjectFilesRow(CV_LearningObjectFilesRow row) { this.Rows.Add(row); }
             protected override DataRow NewRowFromBuilder(DataRowBuilder builder) { return new CV_LearningObjectFilesRow(builder); }
         }
 
@@ -433,7 +422,6 @@ namespace ElvaRiaPackageUtil
 
             public int ID { get { return this.Get<int>("ID"); } set { this.Set("ID", value); } }
             public int LearningObjectID { get { return this.Get<int>("LearningObjectID"); } set { this.Set("LearningObjectID", value); } }
-            public int VideoID { get { return this.Get<int>("VideoID"); } set { this.Set("VideoID", value); } }
             public string FileExtension { get { return this.Get<string>("FileExtension"); } set { this.Set("FileExtension", value); } }
             public long FileSize { get { return this.Get<long>("FileSize"); } set { this.Set("FileSize", value); } }
             public int PermissionValue { get { return this.Get<int>("PermissionValue"); } set { this.Set("PermissionValue", value); } }
@@ -454,8 +442,6 @@ namespace ElvaRiaPackageUtil
                 foreach (string name in new[] { "Enabled", "Status", "PermissionValue" })
                     this.Column(name, typeof(int));
             }
-
-            public DataColumn IDColumn { get { return this.Columns["ID"]; } }
 
             public CV_PodcastEpisodesRow NewCV_PodcastEpisodesRow() { return (CV_PodcastEpisodesRow)this.NewRow(); }
             public void AddCV_PodcastEpisodesRow(CV_PodcastEpisodesRow row) { this.Rows.Add(row); }
@@ -592,8 +578,6 @@ namespace ElvaRiaPackageUtil
                 this.Column("Name", typeof(string));
             }
 
-            public CV_LessonsRow NewCV_LessonsRow() { return (CV_LessonsRow)this.NewRow(); }
-            public void AddCV_LessonsRow(CV_LessonsRow row) { this.Rows.Add(row); }
             protected override DataRow NewRowFromBuilder(DataRowBuilder builder) { return new CV_LessonsRow(builder); }
         }
 

@@ -15,7 +15,8 @@ namespace ElvaRiaPackageUtil
         /// <summary>
         /// CV_Videos.ObjectTypeID. The synonyms share a value: ScreenMedia and ScreenAudio are the
         /// video and audio records that ElvaRia Online syncs (ObjectTypeID 1 and 3), Interactive is
-        /// the learning object (042 reads its learning object files).
+        /// the learning object (042 reads its learning object files), and the MTObject_ names are
+        /// 048's (its interactivity rows are the podcast episodes: Title and VideoID).
         /// </summary>
         public enum ObjectType
         {
@@ -31,12 +32,16 @@ namespace ElvaRiaPackageUtil
             AuidoCollection = 3,
             OT_AUDIO = 3,
             ScreenAudio = 3,
+            MTObject_Audio = 3,
             ImageCollection = 4,
             Images = 4,
             Image = 4,
+            MTObject_Image = 4,
             LearningObject = 5,
             Interactive = 5,
+            MTObject_LearningObject = 5,
             Podcast = 6,
+            MTObject_Interactivity = 6,
             Web_Resource = 7,
             Presentation = 8,
             Background = 9,
@@ -107,6 +112,15 @@ namespace ElvaRiaPackageUtil
         /// Whether the media files inside the package are encrypted (CvCrypto's scheme).
         /// </summary>
         public bool PackageDataEncrypted { get; set; }
+
+        /// <summary>
+        /// Whether the record carries ElvaRia's content licence: its LocationReference is a
+        /// positive multiple of ID x 9138 (the check 030 and 033 make). Read only.
+        /// </summary>
+        public bool LicensedByElvaRia
+        {
+            get { return this.ID > 0 && this.LocationReference > 0 && this.LocationReference % (this.ID * 9138L) == 0; }
+        }
 
         /// <summary>
         /// The signature of the record as ElvaRia Online holds it: the record fields, its

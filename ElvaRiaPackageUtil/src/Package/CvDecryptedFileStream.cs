@@ -65,16 +65,16 @@ namespace ElvaRiaPackageUtil.CvReader
                 return 0;
             if (count > left)
                 count = (int)left;
-            int read;
+            int read = 0;
             if (this.position < this.plainBlock.Length)
             {
                 read = (int)Math.Min(count, this.plainBlock.Length - this.position);
                 Buffer.BlockCopy(this.plainBlock, (int)this.position, buffer, offset, read);
             }
-            else
+            if (read < count)
             {
-                this.inner.Position = this.position;
-                read = this.inner.Read(buffer, offset, count);
+                this.inner.Position = this.position + read;
+                read += this.inner.Read(buffer, offset + read, count - read);
             }
             this.position += read;
             return read;

@@ -57,14 +57,14 @@ namespace ElvaRia.Tests.LibraryApiClient
             var uri = AuthorizationClient.GetAuthRequestUri("eu").ToString();
             Assert.StartsWith(OnlineStandIn.Shared.BaseUri + "connect/authorize?client_id=YOUR_CLIENT_ID&", uri);
             Assert.Contains("acr_values=tenant:eu", uri);
-            Settings.Default["UseStaging"] = true;
+            ElvaRia.Library.Api.Client.Properties.Settings.Default["UseStaging"] = true;
             try
             {
                 Assert.Contains("client_id=YOUR_STAGING_CLIENT_ID&", AuthorizationClient.GetAuthRequestUri("au").ToString());
             }
             finally
             {
-                Settings.Default["UseStaging"] = false;
+                ElvaRia.Library.Api.Client.Properties.Settings.Default["UseStaging"] = false;
             }
         }
 

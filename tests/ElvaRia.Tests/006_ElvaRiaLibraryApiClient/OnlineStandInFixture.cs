@@ -26,8 +26,8 @@ namespace ElvaRia.Tests.LibraryApiClient
             var online = OnlineStandIn.Shared;
             foreach (var name in new[] { "ElvaRiaAuthorizationEndpoint", "ElvaRiaDomainApiEndpoint", "OnlineApiServiceHostUri",
                 "OnlineCommonServiceHostUri", "OnlineServiceHostUri", "ThumbApiServiceHostUri", "WebplayerApiServiceHostUri", "HeartbeatApiEndpoint" })
-                Settings.Default[name] = online.BaseUri;
-            Settings.Default["UseStaging"] = false;
+                ElvaRia.Library.Api.Client.Properties.Settings.Default[name] = online.BaseUri;
+            ElvaRia.Library.Api.Client.Properties.Settings.Default["UseStaging"] = false;
             data = data ?? new OnlineData();
             data.Clients["YOUR_CLIENT_ID"] = new OnlineClient { Secret = "YOUR_CLIENT_SECRET" };
             data.Clients["YOUR_HEARTBEAT_CLIENT_ID"] = new OnlineClient { Secret = "YOUR_HEARTBEAT_CLIENT_SECRET", AllowedScopes = "heartbeatapi.write" };

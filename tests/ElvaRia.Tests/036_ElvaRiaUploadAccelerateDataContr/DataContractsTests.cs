@@ -79,7 +79,7 @@ namespace ElvaRia.Tests.AccelerateDataContracts
         {
             var service = new TestFileDataService();
             var binding = new NetTcpBinding(SecurityMode.None) { TransferMode = TransferMode.Streamed };
-            var address = "net.tcp://127.0.0.1:47812/filedata";
+            var address = "net.tcp://127.0.0.1:28712/filedata";
             var host = new ServiceHost(service);
             host.AddServiceEndpoint(typeof(ITestFileDataService), binding, address);
             host.Open();

@@ -25,7 +25,7 @@ namespace ElvaRia.Tests.SharedLibraries
         {
             // The test project's App.config names two endpoints for the contract; the one named after it listens here.
             var host = new ServiceHost(new EchoService());
-            host.AddServiceEndpoint(typeof(IEchoService), new NetTcpBinding(SecurityMode.None), "net.tcp://127.0.0.1:47811/echo");
+            host.AddServiceEndpoint(typeof(IEchoService), new NetTcpBinding(SecurityMode.None), "net.tcp://127.0.0.1:28711/echo");
             host.Open();
             try
             {
