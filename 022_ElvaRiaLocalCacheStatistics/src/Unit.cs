@@ -11,6 +11,7 @@ namespace ElvaRia.LocalCache.Statistics
         KiloBytes,
         Requests,
         Items,
-        Seconds
+        Seconds,
+        Count
     }
 }

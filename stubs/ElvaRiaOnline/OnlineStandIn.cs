@@ -483,7 +483,14 @@ namespace ElvaRia.Stubs.Online
 
         private Reply TokenEndpoint(HttpListenerRequest req, string body)
         {
-            var form = System.Web.HttpUtility.ParseQueryString(body);
+            // Parsed here rather than with System.Web's HttpUtility: under Mono that swaps the process's
+            // configuration system for the web one, and app.config sections then read as empty.
+            var form = new System.Collections.Specialized.NameValueCollection();
+            foreach (var pair in (body ?? "").Split(new[] { '&' }, StringSplitOptions.RemoveEmptyEntries))
+            {
+                var kv = pair.Split(new[] { '=' }, 2);
+                form[Uri.UnescapeDataString(kv[0].Replace('+', ' '))] = kv.Length > 1 ? Uri.UnescapeDataString(kv[1].Replace('+', ' ')) : "";
+            }
             // Client credentials come as HTTP Basic.
             var auth = req.Headers["Authorization"] ?? "";
             string clientId = null, secret = null;

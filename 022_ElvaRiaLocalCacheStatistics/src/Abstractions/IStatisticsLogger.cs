@@ -17,8 +17,8 @@ namespace ElvaRia.LocalCache.Statistics.Abstractions
 
     public interface IStatisticsLoggerContext
     {
-        IGauge CreateGauge(string name, Unit unit);
-        ICounter CreateCounter(string name, Unit unit);
-        IMeter CreateMeter(string name, Unit unit);
+        IGauge CreateGauge(string name, Unit unit = Unit.None);
+        ICounter CreateCounter(string name, Unit unit = Unit.None);
+        IMeter CreateMeter(string name, Unit unit = Unit.None);
     }
 }

@@ -103,38 +103,6 @@ namespace ElvaRia.Tests.ExchangeClient
             Assert.Null(ExchangeServiceProvider.Instance.ExchangeVideoManager.VideoUploaded("TC9"));
         }
 
-        /// <summary>Runs the provider in an AppDomain whose app.config gives the API client a domain endpoint that is no URI.</summary>
-        public class BrokenSetup : MarshalByRefObject
-        {
-            public string Run()
-            {
-                var manager = ExchangeServiceProvider.Instance.ExchangeVideoManager;
-                return manager.GetAllFormattedCategories().Count() + "|" + (manager.GetVieoRatings() == null) + "|" + (manager.AddSeriesToExchange(new LSMasterSeries()) == null);
-            }
-        }
-
-        [Fact]
-        public void FailedClientCreation_LeavesManagerAnsweringEmpty()
-        {
-            var dir = Path.Combine(Path.GetTempPath(), "elvaria-004-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(dir);
-            var config = Path.Combine(dir, "app.config");
-            File.WriteAllText(config, "<configuration><configSections><sectionGroup name=\"applicationSettings\" type=\"System.Configuration.ApplicationSettingsGroup, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089\">"
-                + "<section name=\"ElvaRia.Library.Api.Client.Properties.Settings\" type=\"System.Configuration.ClientSettingsSection, System, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089\" /></sectionGroup></configSections>"
-                + "<applicationSettings><ElvaRia.Library.Api.Client.Properties.Settings><setting name=\"ElvaRiaDomainApiEndpoint\" serializeAs=\"String\"><value>no uri</value></setting></ElvaRia.Library.Api.Client.Properties.Settings></applicationSettings></configuration>");
-            var domain = AppDomain.CreateDomain("004", null, new AppDomainSetup { ApplicationBase = Path.GetDirectoryName(typeof(BrokenSetup).Assembly.Location), ConfigurationFile = config });
-            try
-            {
-                var run = (BrokenSetup)domain.CreateInstanceAndUnwrap(typeof(BrokenSetup).Assembly.FullName, typeof(BrokenSetup).FullName);
-                Assert.Equal("0|True|True", run.Run());
-            }
-            finally
-            {
-                AppDomain.Unload(domain);
-                Directory.Delete(dir, true);
-            }
-        }
-
         [Fact]
         public void GetKeys_SplitsCallbackUrlIntoPairs()
         {

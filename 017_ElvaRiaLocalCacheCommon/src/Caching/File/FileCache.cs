@@ -1,5 +1,6 @@
 using System;
 using LiteDB;
+using ElvaRia.LocalCache.Common.Data;
 using Newtonsoft.Json;
 
 namespace ElvaRia.LocalCache.Common.Caching.File
@@ -133,7 +134,7 @@ namespace ElvaRia.LocalCache.Common.Caching.File
             return true;
         }
 
-        private T WithCollection<T>(Func<LiteCollection<CacheItem>, T> withFunc)
+        private T WithCollection<T>(Func<ILiteCollection<CacheItem>, T> withFunc)
         {
             lock (_collectionLock)
                 return withFunc(_db.GetCollection<CacheItem>(CollectionName));
@@ -160,7 +161,7 @@ namespace ElvaRia.LocalCache.Common.Caching.File
         
         protected override void ScanForExpiredItems(FileCache cache, DateTime now)
         {
-            WithCollection(c => c.Delete(i => i.ExpireTime != null && i.ExpireTime.Value < now));
+            WithCollection(c => c.DeleteMany(i => i.ExpireTime != null && i.ExpireTime.Value < now));
         }
         
         private static JsonSerializerSettings _serializerSettings = new JsonSerializerSettings

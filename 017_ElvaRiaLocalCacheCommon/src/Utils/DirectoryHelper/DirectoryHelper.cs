@@ -42,7 +42,8 @@ namespace ElvaRia.LocalCache.Common.Utils.DirectoryHelper
 
         /// <summary>
         /// Accepts only paths whose root includes a separator, such as "C:\data" or a UNC share.
-        /// "\data", "C:data" and relative paths return false. Empty or whitespace input throws.
+        /// "\data", "C:data" and relative paths return false; on Unix "/data" is full. Empty or
+        /// whitespace input throws.
         /// </summary>
         public static bool IsFullPath(string path)
         {
@@ -62,7 +63,7 @@ namespace ElvaRia.LocalCache.Common.Utils.DirectoryHelper
             }
 
             var pathRoot = Path.GetPathRoot(path);
-            if (pathRoot.Equals(Path.DirectorySeparatorChar.ToString(), StringComparison.Ordinal))
+            if (Path.DirectorySeparatorChar == '\\' && pathRoot.Equals(Path.DirectorySeparatorChar.ToString(), StringComparison.Ordinal))
             {
                 return false;
             }

@@ -2,7 +2,7 @@ using System;
 using System.IO;
 using LiteDB;
 
-namespace ElvaRia.Upload.Components.DataStore
+namespace ElvaRia.LocalCache.Common.Data
 {
     public class LiteDbRepositoryFactory : ILiteDbRepositoryFactory
     {
@@ -12,18 +12,15 @@ namespace ElvaRia.Upload.Components.DataStore
 
         public LiteDbRepositoryFactory(string path, string fileName)
         {
-            // Exclusive mode holds the file for this instance alone, the journal guards writes
-            // against interruption, and the size limit is effectively removed.
+            // Direct mode holds the file for this instance alone.
             _db = new LiteDatabase(new ConnectionString
             {
                 Filename = Path.Combine(path, fileName),
-                Mode = LiteDB.FileMode.Exclusive,
-                Journal = true,
-                LimitSize = long.MaxValue
+                Connection = ConnectionType.Direct
             });
         }
 
-        public LiteCollection<BsonDocument> GetCollection(string name)
+        public ILiteCollection<BsonDocument> GetCollection(string name)
         {
             CheckDisposed();
 
@@ -31,7 +28,7 @@ namespace ElvaRia.Upload.Components.DataStore
         }
 
 
-        public LiteCollection<T> GetCollection<T>(string name)
+        public ILiteCollection<T> GetCollection<T>(string name)
         {
             CheckDisposed();
 
@@ -45,7 +42,7 @@ namespace ElvaRia.Upload.Components.DataStore
             return _db.DropCollection(name);
         }
 
-        public LiteTransaction BeginTransaction()
+        public bool BeginTransaction()
         {
             return _db.BeginTrans();
         }
@@ -81,7 +78,7 @@ namespace ElvaRia.Upload.Components.DataStore
         {
             if (Disposed)
             {
-                throw new ObjectDisposedException(typeof (LiteDbDataStore).FullName);
+                throw new ObjectDisposedException(typeof (LiteDbRepositoryFactory).FullName);
             }
         }
     }

@@ -1,0 +1,9 @@
+namespace ElvaRia.LocalCache.Common.Caching.Memory
+{
+    /// <summary>
+    /// Expiring cache kept in process memory.
+    /// </summary>
+    public interface IMemoryCache : ICache
+    {
+    }
+}
