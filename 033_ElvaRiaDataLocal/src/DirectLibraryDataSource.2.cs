@@ -579,10 +579,9 @@ namespace ElvaRia.Data.Local
 				r.PermissionValue = permission;
 				if (categoryHomeStatus > 0)
 				{
-					// The cache adds 1 whatever the current value is, while the database only sets
-					// the bit when it is clear. A record already at 5 becomes 6 here but stays 5
-					// in the database until it is loaded again.
-					r.HomeStatus = r.HomeStatus + 1;
+					// As in the database, the lowest bit is set only when it is clear: 4 becomes 5
+					// and 5 stays 5.
+					if (r.HomeStatus % 2 == 0) r.HomeStatus = r.HomeStatus + 1;
 				}
 			}
 

@@ -12,11 +12,11 @@ namespace ElvaRia.Data.Local {
                 sqlList.Add(sql);
 
                 var subCategories = from c in dsLib.CV_Categories
-                                    where c.ParentCategoryID == categoryId
+                                    where c.ParentID == categoryId
                                     select c;
                 foreach (var item in subCategories) {
                     int subCategoryId = item.ID;
-                    GeneratePermissionUpdateQueryForCategories(sqlList, subCategoryId, homeStatus);
+                    GenerateHomeStatusUpdateQueryForCategories(sqlList, subCategoryId, homeStatus);
                 }
                 GenerateHomeStatusUpdateQueryForCategoryRecords(sqlList, categoryId, homeStatus);
             }
@@ -25,7 +25,7 @@ namespace ElvaRia.Data.Local {
         private void UpdateCategoryRecordsPermission(int categoryId, int permission)
         {
             var videos = from cat in dsLib.CV_Categories
-                    where cat.ParentCategoryID == categoryId
+                    where cat.ID == categoryId
                     join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
                     select v;
             foreach (var id in videos)
@@ -35,9 +35,9 @@ namespace ElvaRia.Data.Local {
             }
 
             var audioChapters = from cat in dsLib.CV_Categories
-                                where cat.ParentCategoryID == categoryId
+                                where cat.ID == categoryId
                                 join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
-                                join c in dsLib.CV_AudioChapters on v.ID equals c.VideoID
+                                join c in dsLib.CV_AudioChapters on v.ID equals c.AudioID
                                 select c;
             foreach (var ac in audioChapters)
             {
@@ -46,9 +46,9 @@ namespace ElvaRia.Data.Local {
             }
 
             var imageFiles = from cat in dsLib.CV_Categories
-                             where cat.ParentCategoryID == categoryId
+                             where cat.ID == categoryId
                              join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
-                             join f in dsLib.CV_ImageFiles on v.ID equals f.VideoID
+                             join f in dsLib.CV_ImageFiles on v.ID equals f.ImageID
                              select f;
             foreach (var f in imageFiles) {
                 f.PermissionValue = permission;
@@ -56,9 +56,9 @@ namespace ElvaRia.Data.Local {
             }
 
             var los = from cat in dsLib.CV_Categories
-                      where cat.ParentCategoryID == categoryId
+                      where cat.ID == categoryId
                       join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
-                      join l in dsLib.CV_LearningObjectFiles on v.ID equals l.VideoID
+                      join l in dsLib.CV_LearningObjectFiles on v.ID equals l.LearningObjectID
                       select l;
             foreach (var lo in los) {
                 lo.PermissionValue = permission;
@@ -66,7 +66,7 @@ namespace ElvaRia.Data.Local {
             }
 
             var podcastEpisodes = from cat in dsLib.CV_Categories
-                      where cat.ParentCategoryID == categoryId
+                      where cat.ID == categoryId
                       join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
                       join p in dsLib.CV_PodcastEpisodes on v.ID equals p.VideoID
                       select p;
@@ -76,7 +76,7 @@ namespace ElvaRia.Data.Local {
             }
 
             var videoChapters = from cat in dsLib.CV_Categories
-                      where cat.ParentCategoryID == categoryId
+                      where cat.ID == categoryId
                       join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
                       join c in dsLib.CV_VideoChapters on v.ID equals c.VideoID
                       select c;
@@ -85,7 +85,7 @@ namespace ElvaRia.Data.Local {
                 chapter.AcceptChanges();
             }
             var resources = from cat in dsLib.CV_Categories
-                      where cat.ParentCategoryID == categoryId
+                      where cat.ID == categoryId
                       join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
                       join r in dsLib.CV_Resources on v.ID equals r.VideoID
                       select r;
@@ -98,7 +98,7 @@ namespace ElvaRia.Data.Local {
         private void UpdateCategoryRecordsHomeStatus(int categoryId, int homeStatus)
         {
             var records = from cat in dsLib.CV_Categories
-                      where cat.ParentCategoryID == categoryId
+                      where cat.ID == categoryId
                       join v in dsLib.CV_Videos on cat.ID equals v.CategoryID
                       select v;
             foreach (var r in records) {
@@ -118,7 +118,7 @@ namespace ElvaRia.Data.Local {
                 c.AcceptChanges();
                 var items = from cat in dsLib.CV_Categories
                             where
-                                cat.ParentCategoryID == categoryId
+                                cat.ParentID == categoryId
                             select cat;
                 foreach (var item in items)
                 {
@@ -138,7 +138,7 @@ namespace ElvaRia.Data.Local {
                 c.AcceptChanges();
                 var items = from cat in dsLib.CV_Categories
                             where
-                                cat.ParentCategoryID == categoryId
+                                cat.ParentID == categoryId
                             select cat;
                 foreach (var item in items)
                 {

@@ -222,7 +222,7 @@ namespace ElvaRia.Data.Local
                 message = message.Trim(new char[] { ',', ' ' });
 
                 // Write message.
-                LoggerManager<CvLogger>.RecordMessage(null, message, "{6979D53D-F408-4B6B-B5D6-B78FEBDC7408}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null, message, "{6979D53D-F408-4B6B-B5D6-B78FEBDC7408}");
             }
 
             // Ids are gathered in a first pass and rewired here because assigning into
@@ -370,7 +370,8 @@ namespace ElvaRia.Data.Local
 
                 T parentCategory = default(T);
 
-                if (parentCategoryId > 0)
+                // A parent already read in this chain (a circular link) gets the placeholder below.
+                if (parentCategoryId > 0 && !childParentPair.ContainsKey(parentCategoryId))
                 {
                     parentCategory = this.GetLinkedCategoryInfo<T>(parentCategoryId, childParentPair);
                 }
@@ -456,6 +457,16 @@ namespace ElvaRia.Data.Local
         {
             InitializePaths();
             ElvaRiaVideosExtension.LoadRecordInfo(this.dsLib, this.binaryDirPath, this.localCacheDirPath, id, clkPkg);
+        }
+
+        /// <summary>
+        /// Main fields of one cached record (037 reads them after a merge); a record not in the
+        /// cache leaves the object as it was.
+        /// </summary>
+        public void LoadRecordMainInfo(int id, ICvdbRecord record)
+        {
+            var row = dsLib.CV_Videos.FirstOrDefault(r => r.ID == id);
+            if (row != null) CvdbReader.LoadCvDbRecordMainInfo(row, record);
         }
 
         /// <summary>

@@ -942,7 +942,7 @@ namespace ElvaRia.Data.Local
                     video => video.CategoryID,
                     category => category.ID,
                     (video, category) => video).
-                Where(v => v.ObjectTypeID == (int)ClkPackage.ObjectType.ScreenMedia && !v.SourceURL.Equals("http://home.vendor.example/", StringComparison.OrdinalIgnoreCase));
+                Where(v => v.ObjectTypeID == (int)ClkPackage.ObjectType.ScreenMedia && !string.Equals(v.SourceURL, "http://home.vendor.example/", StringComparison.OrdinalIgnoreCase));
         }
 
         private IEnumerable<ElvaRiaVideo.CV_VideoChaptersRow> GetChapterRecords(long videoId)

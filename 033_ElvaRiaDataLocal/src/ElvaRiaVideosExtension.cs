@@ -26,8 +26,8 @@ namespace ElvaRia.Data.Local
         }
 
         /// <summary>
-        /// Walks up the chain recursively through child-to-parent ids. A cycle in the ids would
-        /// recurse without end.
+        /// Walks up the chain recursively through child-to-parent ids. A parent already read in
+        /// this chain (a cycle in the ids) ends the walk with a placeholder.
         /// </summary>
         private static T GetLinkedCategoryInfo<T>(ElvaRiaVideo dsLib,
             int categoryId, Dictionary<int, int> childParentPair)
@@ -43,7 +43,7 @@ namespace ElvaRia.Data.Local
                 if (childParentPair.ContainsKey(categoryId))
                     parentId = childParentPair[categoryId];
                 ICvCategory parentCategory = default(T);
-                if (parentId > 0)
+                if (parentId > 0 && !childParentPair.ContainsKey(parentId))
                 {
                     parentCategory = GetLinkedCategoryInfo<T>(dsLib, parentId, childParentPair);
                 }

@@ -20,7 +20,8 @@ namespace ElvaRia.Data.Local
             mutexSecurity.AddAccessRule(rule);
             // Changing the security of a mutex opened by name needs rights to change its
             // permissions; if the process lacks them, this throws.
-            waitHandle.SetAccessControl(mutexSecurity);
+            // Mono has no Windows ACLs (PlatformNotSupportedException): the ACL is applied on Windows only.
+            if (System.Environment.OSVersion.Platform == System.PlatformID.Win32NT) waitHandle.SetAccessControl(mutexSecurity);
             return waitHandle;
         }
     }

@@ -5,6 +5,15 @@ Imports System.ComponentModel.Design
 Imports System.Windows.Forms
 
 ''' <summary>
+''' Receives the progress of a job: Value runs from Minimum to Maximum.
+''' </summary>
+Public Interface IProgressMonitor
+    Property Minimum() As Integer
+    Property Maximum() As Integer
+    Property Value() As Integer
+End Interface
+
+''' <summary>
 ''' Shows progress on a WinForms ProgressBar. Setters called from a worker thread are marshalled to
 ''' the bar's UI thread.
 ''' </summary>
@@ -58,7 +67,7 @@ Public Class ProgressBarMonitor
         End Select
     End Sub
     Private Delegate Sub PropertyInvoker(ByVal name As String, ByVal Value As Integer)
-    Public Overloads Property Minimum() As Integer
+    Public Overloads Property Minimum() As Integer Implements IProgressMonitor.Minimum
         Get
             Return _control.Minimum
         End Get
@@ -181,7 +190,7 @@ Public Class MultiTasksProgressMonitor
         End Set
     End Property
 
-    Public Property Minimum() As Integer
+    Public Property Minimum() As Integer Implements IProgressMonitor.Minimum
         Get
             Return _owner.Minimum
         End Get
@@ -260,7 +269,7 @@ Public Class MultiTasksProgressMonitor
         End Property
         Private _maximum As Integer = 100S
 
-        Public Property Minimum() As Integer
+        Public Property Minimum() As Integer Implements IProgressMonitor.Minimum
             Get
                 Return _minimum
             End Get
@@ -301,4 +310,58 @@ Public Class MultiTasksProgressMonitor
 #End Region
 
     End Class
+End Class
+
+''' <summary>
+''' Forwards the progress to every monitor added, in the order they were added. Monitors are
+''' set by name (late bound), so any object with Minimum, Maximum and Value properties can watch
+''' the job, such as CaptureAndConvert's ProgressTimeEvaluator.
+''' </summary>
+Public Class ProgressMonitorContainer
+    Implements IProgressMonitor
+
+    Private _monitors As New ArrayList()
+    Private _minimum As Integer = 0
+    Private _maximum As Integer = 100
+    Private _value As Integer = 0
+
+    Public Sub AddMoniter(ByVal monitor As Object)
+        _monitors.Add(monitor)
+    End Sub
+
+    Public Property Minimum() As Integer Implements IProgressMonitor.Minimum
+        Get
+            Return _minimum
+        End Get
+        Set(ByVal Value As Integer)
+            _minimum = Value
+            For Each monitor As Object In _monitors
+                monitor.Minimum = Value
+            Next
+        End Set
+    End Property
+
+    Public Property Maximum() As Integer Implements IProgressMonitor.Maximum
+        Get
+            Return _maximum
+        End Get
+        Set(ByVal Value As Integer)
+            _maximum = Value
+            For Each monitor As Object In _monitors
+                monitor.Maximum = Value
+            Next
+        End Set
+    End Property
+
+    Public Property Value() As Integer Implements IProgressMonitor.Value
+        Get
+            Return _value
+        End Get
+        Set(ByVal Value As Integer)
+            _value = Value
+            For Each monitor As Object In _monitors
+                monitor.Value = Value
+            Next
+        End Set
+    End Property
 End Class

@@ -3,6 +3,23 @@ Imports System.Collections
 Imports System.ComponentModel.Design
 Imports System.Windows.Forms
 
+''' <summary>
+''' Shows a one-line status of a running job.
+''' </summary>
+Public Interface IStatusBarService
+	Sub SetStatus(ByVal status As String)
+End Interface
+
+''' <summary>
+''' A status bar service that passes each status on to the services added to it.
+''' </summary>
+Public Interface IStatusBarServiceContainer
+	Inherits IStatusBarService
+
+	Sub Add(ByVal service As IStatusBarService)
+	Sub Remove(ByVal service As IStatusBarService)
+End Interface
+
 Public Class StatusBarServiceContainer
 	Implements IStatusBarServiceContainer
 

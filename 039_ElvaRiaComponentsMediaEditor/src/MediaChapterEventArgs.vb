@@ -85,3 +85,8 @@ Public Class MediaChapterEventArgs_VC
 #End Region
 
 End Class
+
+''' <summary>
+''' Handles a chapter's change, or a chapter added to or removed from a collection.
+''' </summary>
+Public Delegate Sub MediaChapterEventHandler(ByVal sender As Object, ByVal e As MediaChapterEventArgs)

@@ -26,6 +26,11 @@ Public Class MediaInfoEventArgs
     End Property
 End Class
 
+''' <summary>
+''' Handles a change of the media's properties, or its load into the editor.
+''' </summary>
+Public Delegate Sub MediaInfoEventHandler(ByVal sender As Object, ByVal e As MediaInfoEventArgs)
+
 <XmlRoot("media")> _
 Public Class MediaInfo
     Inherits MediaObject

@@ -105,7 +105,7 @@ Public Class CVBackup
     Dim rule As New MutexAccessRule(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), MutexRights.FullControl, AccessControlType.Allow)
     Dim mutexSec As New MutexSecurity
     mutexSec.AddAccessRule(rule)
-    globalMutex.SetAccessControl(mutexSec)
+    If Environment.OSVersion.Platform = PlatformID.Win32NT Then globalMutex.SetAccessControl(mutexSec)
     Return globalMutex
   End Function
 

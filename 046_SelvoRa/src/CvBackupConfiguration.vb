@@ -184,7 +184,7 @@ Public Class CvBackupConfiguration
         mutexSecurity.AddAccessRule(allowEveryoneRule)
         ' Granting Everyone full control lets processes running under other accounts open and wait
         ' on the same mutex.
-        newMutex.SetAccessControl(mutexSecurity)
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then newMutex.SetAccessControl(mutexSecurity)
 
         Return newMutex
     End Function

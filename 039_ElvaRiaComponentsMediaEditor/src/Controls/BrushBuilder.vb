@@ -6,6 +6,14 @@ Imports System.Drawing.Drawing2D
 Namespace Controls
 
     ''' <summary>
+    ''' How a brush image fills its rectangle: scaled to it, or repeated.
+    ''' </summary>
+    Public Enum ImageWrapMode
+        Stretch
+        Tile
+    End Enum
+
+    ''' <summary>
     ''' Describes one brush made from an image or a colour; the image wins when both are set.
     ''' </summary>
     <Editor(GetType(BrushBuilderEditor), GetType(UITypeEditor))> _

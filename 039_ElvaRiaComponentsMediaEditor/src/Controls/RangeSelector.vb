@@ -4,6 +4,14 @@ Imports System.Drawing.Design
 
 Namespace Controls
 
+''' <summary>
+''' The thumb of a RangeSelector that the keyboard and wheel move.
+''' </summary>
+Public Enum RangeSelectorFousedThumb
+  Start
+  [End]
+End Enum
+
 #Region " Main control "
 
 ''' <summary>
