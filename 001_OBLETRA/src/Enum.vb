@@ -206,6 +206,8 @@ Public Enum CV247Events As Integer
 	MissingEPGNetworkError
     EPGReportingDuplicate
     DiskIOError
+	'No event; numbered apart so the events above keep their values
+	None = -1
 End Enum
 
 Public Enum ScheduleTimerType

@@ -13,7 +13,7 @@ Public Class ProgressManager
         End SyncLock
     End Sub
 
-    Public Function CreateProvider(ByVal name As String, ByVal kind As String, Optional ByVal minValue As Integer = 0, Optional ByVal maxValue As Integer = 100, Optional ByVal value As Integer = 0) As ITrackProvider
+    Public Function CreateProvider(ByVal name As String, ByVal kind As String, Optional ByVal minValue As Integer = 0, Optional ByVal maxValue As Integer = 100, Optional ByVal value As Integer = 0) As IProgressProvider
         Dim aProgress As New Progress(name, kind, minValue, maxValue, value)
         SyncLock _syncLockObj
             AddHandler aProgress.Disposed, AddressOf ProviderDisposed

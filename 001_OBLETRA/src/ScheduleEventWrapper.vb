@@ -50,6 +50,13 @@ Public Class ScheduleEventWrapper
     End Sub
 
     ''' <summary>
+    ''' A single-event wrapper, the kind the DVR work thread keeps for its start and stop.
+    ''' </summary>
+    Public Sub New()
+        Me.New(ScheduleTimerType.SingleEvent)
+    End Sub
+
+    ''' <summary>
     ''' A Nothing handler changes nothing, so the previous delegate and timer stay. The rebuilt
     ''' timer is not started, so call StartTimer afterwards.
     ''' </summary>

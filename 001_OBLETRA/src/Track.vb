@@ -45,35 +45,35 @@ Class Track
     ''' Fixed per instance; the manager uses it as the table key.
     ''' </summary>
     Private _id As Guid = Guid.NewGuid()
-    Public ReadOnly Property ID As Guid
+    Public ReadOnly Property ID As Guid Implements ITrackListener.ID
         Get
             Return _id
         End Get
     End Property
 
     Private _name As String
-    Public ReadOnly Property Name As String
+    Public ReadOnly Property Name As String Implements ITrackListener.Name
         Get
             Return _name
         End Get
     End Property
 
     Private _category As String
-    Public ReadOnly Property Kind As String
+    Public ReadOnly Property Kind As String Implements ITrackListener.Category
         Get
             Return _category
         End Get
     End Property
 
     Private _minValue As Integer
-    Public ReadOnly Property MinValue As Integer
+    Public ReadOnly Property MinValue As Integer Implements ITrackListener.MinValue
         Get
             Return _minValue
         End Get
     End Property
 
     Private _maxValue As Integer
-    Public ReadOnly Property MaxValue As Integer
+    Public ReadOnly Property MaxValue As Integer Implements ITrackListener.MaxValue
         Get
             Return _maxValue
         End Get

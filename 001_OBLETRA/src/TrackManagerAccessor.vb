@@ -7,7 +7,7 @@ Public Class TrackManagerAccessor
     Public Shared ReadOnly Property Manager(Optional url As String = "") As TrackManager
         Get
             If url Is Nothing OrElse url Is String.Empty Then
-                url = Configuration.ConfigurationManager.AppSettings("trackManagerUri")
+                url = System.Configuration.ConfigurationManager.AppSettings("trackManagerUri")
             End If
             Return Activator.GetObject(GetType(TrackManager), url)
         End Get

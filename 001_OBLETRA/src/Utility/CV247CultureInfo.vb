@@ -455,7 +455,7 @@ Public Class CV247CultureInfo
                         regions = CV247Constants.NZL_Areas_Waikato
                     Case NZLState.Tauranga
                         regions = CV247Constants.NZL_Areas_Tauranga
-                    Case NZLState.HawkesBay
+                    Case NZLState.Hawkes_Bay
                         regions = CV247Constants.NZL_Areas_HawkesBay
                     Case NZLState.Manawatu
                         regions = CV247Constants.NZL_Areas_Manawatu
