@@ -27,6 +27,12 @@ Namespace OBLETRATests
             Assert.False(File.Exists(LicenseFile))
         End Sub
 
+        ''' <summary>The machine code is built from 002's WMI wrappers, whose lookups Mono does not implement.</summary>
+        <Fact>
+        Public Sub MachineCodeComesFromWmiLookups()
+            Assert.Throws(Of NotImplementedException)(Function() Permission.CurrentMachineCode)
+        End Sub
+
     End Class
 
 End Namespace
