@@ -27,6 +27,8 @@ namespace ElvaRia.LocalCache.ApiClient.Models
         Information = 2,
         Warning = 3,
         Error = 4,
-        Fatal = 5
+        Fatal = 5,
+        Trace = Verbose,
+        Critical = Fatal
     }
 }

@@ -25,9 +25,7 @@ namespace ElvaRia.LocalCache.JobProcessing.Storage.LiteDb
             _database = new LiteDatabase(new ConnectionString
             {
                 Filename = Path.Combine(path, fileName),
-                Mode = LiteDB.FileMode.Exclusive,
-                Journal = true,
-                LimitSize = long.MaxValue
+                Connection = ConnectionType.Direct
             });
         }
 
@@ -176,7 +174,7 @@ namespace ElvaRia.LocalCache.JobProcessing.Storage.LiteDb
             }).ToArray();
         }
 
-        private void GetJobCollection(Action<LiteCollection<LiteDbJobData>> func)
+        private void GetJobCollection(Action<ILiteCollection<LiteDbJobData>> func)
         {
             CheckDisposed();
 
@@ -189,7 +187,7 @@ namespace ElvaRia.LocalCache.JobProcessing.Storage.LiteDb
             }
         }
 
-        private T GetJobCollection<T>(Func<LiteCollection<LiteDbJobData>, T> func)
+        private T GetJobCollection<T>(Func<ILiteCollection<LiteDbJobData>, T> func)
         {
             CheckDisposed();
 
@@ -264,7 +262,7 @@ namespace ElvaRia.LocalCache.JobProcessing.Storage.LiteDb
                 });
             }
 
-            private LiteDbJobData GetJobData(LiteCollection<LiteDbJobData> collection)
+            private LiteDbJobData GetJobData(ILiteCollection<LiteDbJobData> collection)
             {
                 // Throws when the record has been deleted since the job was fetched.
                 var jobData = collection.FindById(_jobId);

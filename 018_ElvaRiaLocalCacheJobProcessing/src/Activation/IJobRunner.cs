@@ -1,0 +1,10 @@
+using System.Threading;
+using ElvaRia.LocalCache.JobProcessing.Storage;
+
+namespace ElvaRia.LocalCache.JobProcessing.Activation
+{
+    interface IJobRunner
+    {
+        void Run(IFetchedJob fetchedJob, CancellationToken cancellationToken);
+    }
+}
