@@ -9,6 +9,7 @@ namespace ElvaRia.Upload.Components {
     public enum AccountType {
         Unknown = 0,
         Wireless = 1,
-        Home = 2
+        Home = 2,
+        Library = 4
     }
 }

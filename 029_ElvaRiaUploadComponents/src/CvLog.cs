@@ -1,6 +1,5 @@
 using ElvaRiaPackageUtil.Log;
 using System.Security.Cryptography;
-using ElvaRiaPackageUtil.MSExtensions;
 
 namespace ElvaRia.Upload.Components
 {

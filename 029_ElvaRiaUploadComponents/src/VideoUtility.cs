@@ -1,6 +1,6 @@
 namespace ElvaRia.Upload.Components {
     using ElvaRiaPackageUtil;
-    using ElvaRiaPackageUtil.ClkPackage;
+    using static ElvaRiaPackageUtil.ClkPackage;
     using ElvaRiaPackageUtil.Log;
     using System;
     using System.Drawing;

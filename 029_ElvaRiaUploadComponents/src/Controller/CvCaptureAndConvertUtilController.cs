@@ -98,11 +98,11 @@ namespace ElvaRia.Upload.Components.Controller
         {
             try
             {
-                UnregisterWaitHandle();
+                RegisteredWaitHandle?.Unregister(null);
 
-                // hdlSignal is not set in the code shown. The wait fires once (executeOnlyOnce is
+                // SignalHandle is not set in the code shown. The wait fires once (executeOnlyOnce is
                 // true), and on timeout the callback kills the current process.
-                hdlRegisteredWait = ThreadPool.RegisterWaitForSingleObject(hdlSignal, hdlProc_WaitOrTimerCallback, hdlState, lngMillisecond, true);
+                RegisteredWaitHandle = ThreadPool.RegisterWaitForSingleObject(SignalHandle, hdlProc_WaitOrTimerCallback, hdlState, lngMillisecond, true);
             }
             catch (ThreadAbortException eT)
             {
@@ -369,7 +369,7 @@ namespace ElvaRia.Upload.Components.Controller
                     StopProcess();
                 }
 
-                UnregisterWaitHandle();
+                RegisteredWaitHandle?.Unregister(null);
             }
             catch (ThreadAbortException eT)
             {

@@ -9,6 +9,8 @@ namespace ElvaRia.Upload.Components.Conversion {
         Converting = 8,
         AbortRequested = 16,
         Aborted = 32,
-        Finished = 64
+        Finished = 64,
+        PreProcessing = Analyzing,
+        PostProcessing = Converting
     }
 }

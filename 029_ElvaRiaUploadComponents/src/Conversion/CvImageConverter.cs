@@ -114,6 +114,8 @@ namespace ElvaRia.Upload.Components.Conversion
 
         private ElvaRiaPackageUtil.CvTempFileController ctrlTempFile;
 
+        private ServiceContainer services;
+
         #endregion
 
         #region Methods

@@ -5,9 +5,6 @@ using ElvaRia.Components.MediaEditor.VideoConversion;
 using ElvaRia.Components.ProfileManager;
 using ElvaRiaPackageUtil;
 using CaptureAndConvert;
-using VideoConversion.Diagnostics;
-using VideoConversion.Imaging;
-using VideoConversion.Settings;
 
 namespace ElvaRia.Upload.Components.Conversion
 {
@@ -107,7 +104,7 @@ namespace ElvaRia.Upload.Components.Conversion
             context.EnabledSegments = new bool[] { true };
             context.SourceFileNames = new string[] { filePath };
             context.SplitPoints = new long[] { };
-            context.Strategy = ConversionStrategy.MP4;
+            context.Strategy = ConversionStrategy.Mp4;
             context.UseFrame = false;
 
             context.TargetDirectory = dirPath;

@@ -2,13 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel.Design;
 using System.Linq;
-using ElvaRia.Data;
-using ElvaRia.Upload.Components.Conversion.WindowsMedia;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Properties;
-using ElvaRia.Upload.Components.Controller.Upload;
-using ElvaRia.Library.Api.Client.V1.Model;
 using System.Web.Services;
 
 namespace ElvaRia.Upload.Components.Conversion

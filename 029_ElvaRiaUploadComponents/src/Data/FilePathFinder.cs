@@ -4,7 +4,7 @@ using System.Reflection;
 
 using ElvaRia.Upload.Components.Extensions;
 using ElvaRia.Upload.Components.Controller.Database;
-using ElvaRiaPackageUtil.ClkPackage;
+using static ElvaRiaPackageUtil.ClkPackage;
 using ElvaRiaPackageUtil.Log;
 namespace ElvaRia.Upload.Components.Data
 {

@@ -3,7 +3,7 @@ using System.IO;
 using System.Reflection;
 
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.ClkPackage;
+using static ElvaRiaPackageUtil.ClkPackage;
 using ElvaRiaPackageUtil.Log;
 
 namespace ElvaRia.Upload.Components.Data

@@ -1,5 +1,6 @@
 using System;
 using System.Threading;
+using ElvaRia.Data.Local;
 
 namespace ElvaRia.Upload.Components.Data
 {

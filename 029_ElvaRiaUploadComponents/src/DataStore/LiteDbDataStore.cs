@@ -1,3 +1,4 @@
+using ElvaRia.LocalCache.Common.Data;
 using ElvaRia.Upload.Components.DataStore.Models;
 using LiteDB;
 using System;
@@ -109,12 +110,12 @@ namespace ElvaRia.Upload.Components.DataStore
             return false;
         }
 
-        private LiteCollection<T> GetCollection<T>()
+        private ILiteCollection<T> GetCollection<T>()
         {
             return _factory.GetCollection<T>(_collectionName);
         }
 
-        private LiteCollection<BsonDocument> GetCollection()
+        private ILiteCollection<BsonDocument> GetCollection()
         {
             return _factory.GetCollection(_collectionName);
         }

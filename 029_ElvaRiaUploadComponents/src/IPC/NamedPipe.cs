@@ -86,7 +86,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{0A1F9812-AEBA-4c79-85F5-BBAB4F5A6810}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{0A1F9812-AEBA-4c79-85F5-BBAB4F5A6810}");
             }
             return;
         }
@@ -117,7 +117,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{47F180C0-529F-4933-826E-F0DBB7884B33}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{47F180C0-529F-4933-826E-F0DBB7884B33}");
             }
             return;
         }
@@ -173,7 +173,7 @@ namespace ElvaRia.Upload.Components.IPC {
                     }
                     catch (Exception _ex)
                     {
-                        LoggerManager<CvLogger>.RecordMessage(_ex, null, "{1822718A-46EF-4df7-99BC-1EE68B1718E1}");
+                        LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{1822718A-46EF-4df7-99BC-1EE68B1718E1}");
                     }
                     this.hdlSvrPipe.Dispose();
                 }
@@ -184,7 +184,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{CC744237-9DAF-4bff-B3EF-62A481E86E40}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{CC744237-9DAF-4bff-B3EF-62A481E86E40}");
             }
             return;
         }
@@ -200,7 +200,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{56C84CEB-A953-475c-8FA2-722F37E17739}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{56C84CEB-A953-475c-8FA2-722F37E17739}");
             }
             return;
         }
@@ -228,7 +228,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{2B69228B-46FF-46dc-833E-EA10B26CC6C8}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{2B69228B-46FF-46dc-833E-EA10B26CC6C8}");
                 this.OnReadAborted(new OperationAbortedEventArgs(lpHdlDesStream, _ex, "Cannot start reading."));
             }
             return;
@@ -246,7 +246,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{29EC03C9-A848-4a9f-AEE2-F7955B64DA29}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{29EC03C9-A848-4a9f-AEE2-F7955B64DA29}");
                 return 0;
             }
         }
@@ -266,7 +266,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{5C035889-2603-4a5e-8516-5087C7D52439}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{5C035889-2603-4a5e-8516-5087C7D52439}");
             }
             return;
         }
@@ -286,7 +286,7 @@ namespace ElvaRia.Upload.Components.IPC {
             catch (Exception _ex) {
                 // The exception is only logged here; the event args carry null in its place.
                 this.OnWriteAborted(new OperationAbortedEventArgs(null, null, "Cannot start writing."));
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{72D1B42D-B8E8-4940-B8D9-B6B7AB490036}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{72D1B42D-B8E8-4940-B8D9-B6B7AB490036}");
             }
             return;
         }
@@ -304,7 +304,7 @@ namespace ElvaRia.Upload.Components.IPC {
             }
             catch (Exception _ex) {
                 this.OnWriteAborted(new OperationAbortedEventArgs(null, null, "Cannot start writing."));
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{84ED45AF-F8A1-4536-B8CA-9CAC8E645892}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{84ED45AF-F8A1-4536-B8CA-9CAC8E645892}");
             }
             return;
         }
@@ -317,7 +317,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{EBDF8554-7601-45cf-AFA6-A795FB7F0217}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{EBDF8554-7601-45cf-AFA6-A795FB7F0217}");
             }
             return;
         }
@@ -344,7 +344,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{761A156D-D2FD-4733-A5F0-688C040D30AB}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{761A156D-D2FD-4733-A5F0-688C040D30AB}");
                 this.OnWriteAborted(new OperationAbortedEventArgs(lpHdlSrcStream, _ex, "Cannot start writing."));
             }
             return;
@@ -360,7 +360,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{50B059C9-7E07-4b0f-BF13-69DD463F66B6}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{50B059C9-7E07-4b0f-BF13-69DD463F66B6}");
             }
             return;
         }
@@ -378,7 +378,7 @@ namespace ElvaRia.Upload.Components.IPC {
                 throw _e;
             }
             catch (Exception _ex) {
-                LoggerManager<CvLogger>.RecordMessage(_ex, null, "{58B55DEF-B30C-4915-87C7-7D5CA6C7B739}");
+                LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(_ex, null, "{58B55DEF-B30C-4915-87C7-7D5CA6C7B739}");
             }
             return;
         }

@@ -3,7 +3,6 @@ using System.Threading;
 using System.Runtime.InteropServices;
 using Microsoft.Win32.SafeHandles;
 
-using ElvaRia.Common.Components.Logger;
 using System.Reflection; // For CvLogger users to target the reflection strack trace.
 using ElvaRiaPackageUtil.Log;
 

@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 
-using ElvaRia.Common.Components.Logger;
 using System.Reflection; // For CvLogger users to target the reflection strack trace.
 using ElvaRiaPackageUtil.Log;
 

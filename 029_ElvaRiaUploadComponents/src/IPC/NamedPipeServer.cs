@@ -370,7 +370,7 @@ namespace ElvaRia.Upload.Components.IPC
                         lpHdlConn = new NamedPipeServerAtom(this.strPipeName);
                         // Only an atom that is ready for a connection is kept. Any other atom is
                         // disposed, and the null result makes the listener wait.
-                        if ((lpHdlConn.Status & NamedPipeStatus.ReadyForConnection) > 0)
+                        if ((lpHdlConn.Status & PipeStatus.ReadyForConnection) > 0)
                         {
                             this.hdlLstSvrAtom.Add(lpHdlConn);
                         }

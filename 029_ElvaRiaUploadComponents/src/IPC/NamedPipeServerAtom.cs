@@ -2,7 +2,6 @@ using System;
 using System.Threading;
 using System.Runtime.InteropServices;
 using ElvaRiaPackageUtil.Log;
-using ElvaRiaPackageUtil.Data;
 using Microsoft.Win32.SafeHandles;
 using ElvaRia.Upload.Components;
 

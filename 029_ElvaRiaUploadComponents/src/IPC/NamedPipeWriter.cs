@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.Threading;
 using ElvaRiaPackageUtil.Log;
-using ElvaRiaPackageUtil.Data;
 using Microsoft.Win32.SafeHandles;
 using ElvaRia.Upload.Components;
 

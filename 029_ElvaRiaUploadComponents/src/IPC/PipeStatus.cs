@@ -9,6 +9,17 @@ namespace ElvaRia.Upload.Components.IPC {
         CancelWriting = 8,
         Reading = 16,
         CancelReading = 32,
-        Disconnected = 64
+        Disconnected = 64,
+
+        // Further names of the callers for the same states.
+        Normal = 0,
+        Inactive = Normal,
+        ReadyForConnection = Created,
+        DataReceiveInProgress = Reading,
+        DataTransmitInProgress = Writing,
+        InProgress = Writing,
+        Cancelling = CancelReading,
+        Canceling = CancelWriting,
+        Canceled = CancelWriting
     }
 }

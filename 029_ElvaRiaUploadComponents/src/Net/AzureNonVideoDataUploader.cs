@@ -21,7 +21,7 @@ namespace ElvaRia.Upload.Components.Net
         public AzureNonVideoDataUploader(IServiceProvider parentProvider)
             : base(parentProvider)
         {
-            _maxRetryCount = Settings.Default.MaxNumberOfRequestTry;
+            _maxRetryCount = Properties.Settings.Default.MaxNumberOfRequestTry;
         }
 
         public void Run(string identifier, string filePath, string containerName)

@@ -2,7 +2,6 @@ using System;
 using System.Diagnostics;
 using System.Xml.Serialization;
 using System.IO;
-using ElvaRiaPackageUtil.OPCal;
 using ElvaRiaPackageUtil.Log;
 using ElvaRiaPackageUtil;
 using ElvaRia.Upload.Components.IPC;

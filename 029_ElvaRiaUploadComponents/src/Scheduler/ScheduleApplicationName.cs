@@ -4,6 +4,7 @@ namespace ElvaRia.Upload.Components.Scheduler {
     /// </summary>
     public enum ScheduleApplicationName {
         LocalCacheDownloadManager,
-        PushToDownloadManager
+        PushToDownloadManager,
+        ElvaRiaLC_DownloadManager = LocalCacheDownloadManager
     }
 }

@@ -8,6 +8,8 @@ namespace ElvaRia.Upload.Components.Scheduler {
         [Description ( "All the time" )]
         AllTime,
         [Description ( "Nightly (6pm - 7am)" )]
-        NightlySixPMToSevenAM
+        NightlySixPMToSevenAM,
+        Continuous = AllTime,
+        Nightly = NightlySixPMToSevenAM
     }
 }

@@ -10,7 +10,6 @@ using ElvaRia.Upload.Components.Data;
 using ElvaRia.Upload.Components.Net;
 using ElvaRia.Upload.Components.Controller;
 using ElvaRia.Upload.Components.au.com.elvaria.home;
-using ElvaRia.Upload.Components.Foundation;
 
 using System.Threading;
 using ElvaRia.Upload.Components.Properties;
@@ -53,7 +52,7 @@ namespace ElvaRia.Upload.Components.Controller.Database
 			if (this.GetService<CvHomeAdmin>() == null) {
 				throw new Exception("no home service provider is provided.");
 			}
-			sanitizeContent = Settings.Default.OnlySendAsciiCharacters;
+			sanitizeContent = Properties.Settings.Default.OnlySendAsciiCharacters;
 
 			SetupUser(base.BinaryDirPath);
 		}

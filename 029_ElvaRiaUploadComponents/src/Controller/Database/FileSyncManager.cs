@@ -11,12 +11,8 @@ using System.Xml.Xsl;
 using System.Linq;
 using System.Text.RegularExpressions;
 using ElvaRia.Upload.Components.au.com.elvaria.home;
-using ElvaRia.Upload.Components.Controller.Database.Sqlite;
 using ElvaRia.Upload.Components.Controller.Database.XPath;
-using ElvaRia.Upload.Components.Exception;
 using ElvaRia.Upload.Components.Net;
-using ElvaRia.Upload.Components.ServiceProperty;
-using ElvaRia.Upload.Components.SystemSessionMgmt;
 using ElvaRiaPackageUtil;
 using ElvaRiaPackageUtil.Log;
 

@@ -4,7 +4,6 @@ using System.Linq;
 using System.ComponentModel.Design;
 using System.IO;
 using System.Net;
-using ElvaRia.Upload.Components.Common;
 using ElvaRia.Upload.Components.Data;
 using ElvaRia.Upload.Components.Net;
 

@@ -3,7 +3,6 @@ using System.Net;
 using System.Threading;
 using System.ComponentModel;
 using System.Net.NetworkInformation;
-using ElvaRia.Common.Components.Logger;
 using System.Reflection; // For CvLogger users to target the reflection strack trace.
 using ElvaRiaPackageUtil.Log;
 

@@ -129,7 +129,7 @@ namespace ElvaRia.Upload.Components.Net.Upload
                 {
                     displayer.Message = "Cover image is already uploaded.";
 
-                    Log.LoggerManager<CvLogger>.RecordMessage(null, $"The cover image has already existed in Online. Video ID: {clkPkg.ID}; Cover Image Identifier: {_identifier}", "{C7327F7C-D34A-47F7-BA75-3A510DF115FA}");
+                    ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(null, $"The cover image has already existed in Online. Video ID: {clkPkg.ID}; Cover Image Identifier: {_identifier}", "{C7327F7C-D34A-47F7-BA75-3A510DF115FA}");
 
                     return;
                 }
@@ -140,7 +140,7 @@ namespace ElvaRia.Upload.Components.Net.Upload
             }
             catch (Exception x)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(x, $"Failed to upload cover image. Video ID: {clkPkg.ID}; Cover Image Identifier: {_identifier}", "{1BCD03ED-8133-4433-A453-0D1BEFF09181}");
+                ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(x, $"Failed to upload cover image. Video ID: {clkPkg.ID}; Cover Image Identifier: {_identifier}", "{1BCD03ED-8133-4433-A453-0D1BEFF09181}");
             }
         }
 
@@ -297,7 +297,7 @@ namespace ElvaRia.Upload.Components.Net.Upload
                 }
                 else
                 {
-                    Log.LoggerManager<CvLogger>.RecordMessage(null, $"The video file cannot be located whilst generating the cover image: {chapter.Path}", "{CA3C7BB7-24FD-4574-B791-52A71D9A813E}");
+                    ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(null, $"The video file cannot be located whilst generating the cover image: {chapter.Path}", "{CA3C7BB7-24FD-4574-B791-52A71D9A813E}");
                     return null;
                 }
 
@@ -400,7 +400,7 @@ namespace ElvaRia.Upload.Components.Net.Upload
                 //save the cover image identifier in a xml file (do not save to db)
                 fileSyncManager.SaveDataSyncInfoToXml(_identifier);
 
-                Log.LoggerManager<CvLogger>.RecordMessage(null, $"The cover image identifier is saved. Video ID: {clkPkg.ID}; Cover Image Identifier: {_identifier}", "{210DB28B-5FF2-4250-BD7B-5AC5E3B35CBD}");
+                ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(null, $"The cover image identifier is saved. Video ID: {clkPkg.ID}; Cover Image Identifier: {_identifier}", "{210DB28B-5FF2-4250-BD7B-5AC5E3B35CBD}");
             }
             catch (WebException webex)
             {

@@ -120,14 +120,14 @@ namespace ElvaRia.Upload.Components.Net.Upload.Subtitles
                     }
                     catch (Exception e)
                     {
-                        Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
+                        ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
                             $"Failed to save subtitle sync status to local data store for a chapter (Tracking Code: {trackingCode}; Chapter Id: {chapter.Id}).",
                             "{E1510FA1-322E-428B-BD6F-EA68F97FB842}");
                     }
                 }
                 else
                 {
-                    Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null,
+                    ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null,
                         $"Failed to upload subtitle at {chapter.SubtitleFile.Path} for video '{video.Title}'",
                         "{3D10C495-1BA8-4568-AA45-E2E6632D9933}");
                 }
@@ -165,7 +165,7 @@ namespace ElvaRia.Upload.Components.Net.Upload.Subtitles
             {
                 if (!e.GetType().IsAssignableFrom(typeof(System.Threading.ThreadAbortException)))
                 {
-                    Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
+                    ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
                         $"An error occurred while uploading a subtitle file for a video (Tracking Code: {trackingCode}) at {chapter.SubtitleFile.Path}.",
                         "{19CE3CC8-AE81-45E6-9353-5BC60457977E}");
                 }
@@ -203,7 +203,7 @@ namespace ElvaRia.Upload.Components.Net.Upload.Subtitles
                 {
                     if (fi.Length == 0)
                     {
-                        Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null,
+                        ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null,
                             $"Zero subtitle file size for a video (Id: {chapter.VideoId}) at {chapter.SubtitleFile.Path}",
                             "{66D496EF-3FBE-41DA-8E8E-4230350C7F60}");
                         return null;
@@ -211,7 +211,7 @@ namespace ElvaRia.Upload.Components.Net.Upload.Subtitles
 
                     if (fi.Length > MaxSubtitleFileSize)
                     {
-                        Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null,
+                        ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(null,
                             $"The subtitle file {chapter.SubtitleFile.Path} of a video (Id: {chapter.VideoId}) exceeds {MaxSubtitleFileSize / (1024 * 1024)} MB of size limit.",
                             "{6629A4B5-7050-43DB-A8BE-577075F90FED}");
 
@@ -237,7 +237,7 @@ namespace ElvaRia.Upload.Components.Net.Upload.Subtitles
             }
             catch (Exception e)
             {
-                Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
+                ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
                     $"An error occurred while preparing the subtitle file for upload. Chapter Id: {chapter.Id}.",
                     "{1256BDDE-E3E0-4795-BCDE-632BD43B79C9}");
             }
