@@ -70,6 +70,11 @@ Public Enum ConversionStatus
 	Failure
 	Success
 	Expired
+	' 044's recording queue: a new queue item is Queued (Pending until it is done), then Finished or Failed.
+	Queued = Queuing
+	Pending = Queuing
+	Finished = Success
+	Failed = Failure
 End Enum
 
 ''' <summary>
@@ -108,6 +113,34 @@ Public Enum TunerActions
 
 	''MCE
 	Capture
+
+	' 044's recording service: the commands of its work threads, and the queue actions it acts on
+	DVBT_SCAN = START_SCAN_Channel
+	PREVIEW = START_PREVIEW
+	MANUAL_RECORDING = START_CAPTURE_MANUAL
+	SCHEDULED_RECORDING = START_CAPTURE_SCHEDULE
+	STOP_CURRENT_TUNER_CAPTURE = STOP_CAPTURE
+	CLOSE_GRAPH_ENGINE = DISPOSE_GRAPH
+	RESTART_CAPTURE = 13
+	Delete = 14
+	Restart = 15
+	Remove = 16
+	Wake = 17
+
+	' 055's recorder UI: the requests it writes into the action files
+	TunerWork_Unknown = IDLE
+	TunerWork_PreviewStartRequested = START_PREVIEW
+	TunerWork_PreviewStopRequested = STOP_PREVIEW
+	TunerWork_RenderSBESource = START_RENDER
+	TunerWork_CaptureStartRequested = START_CAPTURE_MANUAL
+	TunerWork_ScheduleCaptureStartRequested = START_CAPTURE_SCHEDULE
+	TunerWork_CaptureStopRequested = STOP_CAPTURE
+	TunerWork_ScanDVBTDeviceRequested = START_SCAN_Channel
+	AddedFromExternal = ADD_EXTERNAL_VIDEO
+	Record = START_CAPTURE_SCHEDULE
+	TunerWork_PreviewExternalStart = 18
+	START_CAPTURE_SCHEDULE_NOW = 19
+	DVRService_Stop = 20
 End Enum
 
 ''' <summary>
@@ -131,6 +164,42 @@ Public Enum TunerWorkStates As Integer
 	GRAPH_DISPOSED = 13
 	GRAPH_DISPOSED_DEL = 14
 	LOW_HD_SPACE = 15
+
+	' 044's work threads (their state in memory) and its controller
+	None = 16
+	StartRecordingRequestReceived = 17
+	TaskScheduled = SCHEDULE_CAPTURE_TIMER_STARTED
+	WaitingForDTTProgram = SCHEDULE_CAPTURE_INIT
+	Recording = SCHEDULE_CAPTURE_STARTED
+	ManualRecording = MANUAL_CAPTURE_STARTED
+	PreviewStarted = PREVIEW_STARTED
+	ScanStarted = DVBT_SCAN_STARTED
+	CaptureStopped = CAPTURE_STOPPED
+	CaptureGraphDisposed = GRAPH_DISPOSED
+	HDDiskSpaceLow = LOW_HD_SPACE
+	STATE_STOPPED = CAPTURE_STOPPED
+	STATE_ERROR = IDLE
+	STATE_PROCESSING = 18
+	STATE_THREAD_ENDED = 19
+	STATE_FINISHED = 20
+
+	' 055's recorder UI and the recorder's reports in the action files
+	TunerIdle = IDLE
+	TuningDVBTStart = DVBT_SCAN_STARTED
+	TUNER_STATUS_NO_WORK_ITEM = IDLE
+	TUNER_STATUS_FAILURE = TUNER_FAILED
+	TUNER_STATUS_START_SCAN_DVBT = DVBT_SCAN_STARTED
+	TUNER_STATUS_FINISH_SCAN_DVBT = DVBT_SCAN_SUCCEEDED
+	TUNER_STATUS_SCAN_DVBT_NO_SIGNAL = DVBT_SCAN_FAILED
+	TUNER_STATUS_START_SCHEDULE_ITEM_CAPTURING = SCHEDULE_CAPTURE_INIT
+	TUNER_STATUS_START_MANUAL_ITEM_CAPTURING = SCHEDULE_CAPTURE_STARTED
+	TUNER_STATUS_NEW_OUTPUTFILE_REJECTED = GRAPH_DISPOSED
+	TUNER_STATUS_NEW_OUTPUTFILE_REJECT_NEED_FILE_DELETION = GRAPH_DISPOSED_DEL
+	TUNER_STATUS_VALID_SBE_PROFILE = 21
+	TUNER_STATUS_VALID_OUTPUT_FILE = 22
+	TUNER_STATUS_INTERRUPTED = 23
+	TUNER_STATUS_READY_TO_CAPTURE = 24
+	Moved = 25
 End Enum
 
 Public Enum AUSState As Integer
@@ -223,6 +292,9 @@ Public Enum DVR_STAKEHOLDER
 	DVR_SERVICE
 	DVR_SUB_PROCESS
 	DVR_CLIENT
+	' the recording service writing a tuner's action file (044), the user in the recorder UI (055)
+	TUNER_STAKEHOLDER = DVR_SERVICE
+	DVR_HUMAN_USER = DVR_CLIENT
 End Enum
 
 Public Enum RecordingEvents

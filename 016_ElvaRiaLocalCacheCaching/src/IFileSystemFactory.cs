@@ -3,7 +3,6 @@ using System.Collections.Concurrent;
 using System.Threading.Tasks;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
-using ElvaRia.LocalCache.Caching.Cache;
 using ElvaRia.LocalCache.Caching.Models;
 using ElvaRia.LocalCache.Caching.Stores;
 using ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs;

@@ -54,11 +54,14 @@ namespace ElvaRia.Upload.Components {
         private static Dictionary<string, string> GetLocalDriveUncMappings() {
             Dictionary<string, string> map = new Dictionary<string, string>();
 
+            // WMI exists on Windows only; elsewhere the network drives below are all there is.
+            if (Environment.OSVersion.Platform == PlatformID.Win32NT) {
             ManagementObjectSearcher searcher = new ManagementObjectSearcher("root\\CIMV2", "SELECT * FROM Win32_MappedLogicalDisk");
             foreach (ManagementObject share in searcher.Get()) {
                 string drive = share["DeviceID"].ToString() + "\\";
                 string unc = share["ProviderName"].ToString();
                 map.Add(drive, unc);
+            }
             }
 
             foreach (var info in DriveInfo.GetDrives()) {

@@ -52,7 +52,7 @@ Public Class DVRActionController
         AddHandler _queue.ItemAdded, New System.EventHandler(AddressOf OnQueueItemAdded)
         AddHandler DVRWorkThread.LowHDSpace, New DVRWorkThread.LowHDSpaceEventHandler(AddressOf OnLowHDSpace)
         ' The first check runs after 60000 ms (one minute), then every 86400000 ms (24 hours).
-        Me.LogFileSizeCheckTimer = New System.Threading.Timer(AddressOf Me.OnCheckLogFileSize, Nothing, 60000, 86400000)
+        Me.LogFileSizeCheckTimer = New System.Threading.Timer(New TimerCallback(AddressOf Me.OnCheckLogFileSize), Nothing, 60000, 86400000)
 
         LogLn("Controller::Initialize DONE.")
     End Sub

@@ -32,11 +32,11 @@ Public Class TunerManager
         Dim watchDir As DirectoryInfo = CV247Utility.Instance.GetCVDVRFileWatchDirectory()
 
         If watchDir.Exists Then
-            Dim tunerActionFileInfoList() As FileInfo = CV247Utility.Instance.GetCVDVRFileWatchDirectory().GetFiles("T*_action.xml")
+            Dim tunerActionFileInfoList() As FileInfo = CV247Utility.Instance.GetCVDVRFileWatchDirectory().GetFiles("T*_action.xml").OrderBy(Function(f) f.Name, StringComparer.OrdinalIgnoreCase).ToArray()
             Log("tunerActionFileInfoList count: " & tunerActionFileInfoList.Count.ToString())
             Log("TunerDevices.Count: " & TunerDevices.Count.ToString)
 
-            ' Surplus files are chosen by their position in the GetFiles result. For example, with
+            ' Surplus files are chosen by their position in the name-sorted file list. For example, with
             ' 2 tuners and 4 files, the files at positions 3 and 4 are deleted and the queued
             ' events for friendly IDs 3 and 4 are dropped.
             If TunerDevices.Count < tunerActionFileInfoList.Count Then
@@ -73,11 +73,11 @@ Public Class TunerManager
                             tunerActionFileInfo.Delete()
                         End If
                     Else
-                        Dim newTunerAction As OBLETRA.Utility.XmlDVRTunerAction = New OBLETRA.Utility.XmlDVRTunerAction
+                        Dim newTunerAction As XmlDVRTunerAction = New XmlDVRTunerAction
                         newTunerAction.TunerFriendlyID = CByte(index)
                         newTunerAction.TunerDisplayName = TunerDevices(index - 1).Name.ToString
                         newTunerAction.PrecedentDiffTunersNumber = GetNumberOfPrecedentDifferentTuners(CByte(index))
-                        CV247Utility.Instance.WriteXmlDVRTunerAction(newTunerAction, OBLETRA.DataModel.DataContext.DVR_STAKEHOLDER.DVRRecordService, CByte(index))
+                        CV247Utility.Instance.WriteXmlDVRTunerAction(newTunerAction, DVR_STAKEHOLDER.DVR_SERVICE, CByte(index))
                     End If
                 Else
                     Log("Could not locate " & tunerActionFileInfo.Name)

@@ -16,6 +16,11 @@ namespace ElvaRia.Components.CommonFolder
     [XSerializable("clk", NamespaceUri = "urn:schema-elvaria-com-au:common-folder")]
     public class CLK: NotifyPropertyChangedObject, System.ComponentModel.IDataErrorInfo
     {
+        public enum CLKObjectType
+        {
+            AudioTrack = ClkPackage.ObjectType.Audio,
+        }
+
         Dictionary<string, string> _errors = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         String System.ComponentModel.IDataErrorInfo.Error
         {

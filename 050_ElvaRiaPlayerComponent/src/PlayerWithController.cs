@@ -6,14 +6,10 @@ using System.Windows.Forms;
 using System.Drawing;
 
 using ElvaRia.CvControls;
-using ElvaRia.PlayerComponent.Applications;
 using ElvaRia.PlayerComponent.Data;
 using ElvaRia.PlayerComponent.Model;
 using ElvaRia.PlayerComponent.Resources;
 
-using CvKit.AppGlobal;
-using CvKit.Playback;
-using CvImagingComponent;
 
 namespace ElvaRia.PlayerComponent
 {    

@@ -2,15 +2,10 @@ using System;
 using System.Windows.Forms;
 
 using ElvaRia.CvControls;
-using ElvaRia.PlayerComponent.Applications;
-using ElvaRia.PlayerComponent.Controllers;
 using ElvaRia.PlayerComponent.Data;
 using ElvaRia.PlayerComponent.Model;
 using ElvaRia.PlayerComponent.Resources;
 
-using CvKit.AppGlobal;
-using CvKit.Playback;
-using CvImagingComponent;
 
 namespace ElvaRia.PlayerComponent
 {

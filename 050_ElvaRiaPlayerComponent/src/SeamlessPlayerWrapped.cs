@@ -976,8 +976,10 @@ namespace ElvaRia.PlayerComponent
                 return;
 
             // clipIndex stays -1 while a switch is in progress or has failed, so Duration and the
-            // Position setter treat the player as having no clip.
+            // Position setter treat the player as having no clip. The monitor reports the new
+            // clip's duration afresh and does not take the switch for a vanished clip.
             clipIndex = -1;
+            blDurationUpdated = false;
             // The selection flag makes a nested SelectedClipChanged, raised by NavigateToClip or
             // by the write-back to e.SelectedClipIndex, return without reloading.
             if (Interlocked.CompareExchange(ref intSelectedClipChangedLock, 1, 0) == 0)
@@ -1043,13 +1045,16 @@ namespace ElvaRia.PlayerComponent
 
                                     videoController.DataModel.IsVideoLoaded = true;
                                 }
-                                // Duration depends on clipIndex only through the IsClipLoaded
-                                // check. clipIndex is still -1 here, so this reports 0, and the
-                                // timer reports the real duration on a later tick.
-                                videoController.ChangeDuration(Duration);
+                                // Duration depends on clipIndex through the IsClipLoaded check,
+                                // so clipIndex is set first and the new clip's length is reported.
                                 clipIndex = e.SelectedClipIndex;
+                                videoController.ChangeDuration(Duration);
+                                // The rebuilt player starts stopped; a model that already plays raises no new Playing.
+                                if (videoController.DataModel.PlayerState == PlayerWrappedState.Playing) Play();
                             }
                         }
+                        // The model clears IsVideoLoaded on every selection, also on the clamped one that reloads nothing.
+                        videoController.DataModel.IsVideoLoaded = clipIndex >= 0 && hdlPlayer.IsClipLoaded(clipIndex);
 
                         // The resolved index is written back to the event arguments so the sender
                         // sees what was actually selected, or -1 when loading did not happen.

@@ -37,11 +37,12 @@ namespace CaptureAndConvert
             Logger.Log("CheckSoundCardInstall: no DirectShow audio device enumeration here; not checked.");
         }
 
-        /// <summary>The TV tuners of the machine: none here.</summary>
+        /// <summary>The TV tuners of the machine: those the DVR registry lists (TunerDevices).</summary>
         public static IList<CaptureDevice> FindTVTuners(ApplicationSource application, int countryCode)
         {
-            Logger.Log("FindTVTuners: no capture devices found.");
-            return new List<CaptureDevice>();
+            IList<CaptureDevice> tuners = TunerDevices.Find();
+            Logger.Log("FindTVTuners: " + tuners.Count + " tuner(s) found.");
+            return tuners;
         }
     }
 }

@@ -442,6 +442,22 @@ namespace ElvaRia.LocalCache.Caching.Stores
             return Task.CompletedTask;
         }
 
+        public Task MarkComplete(CacheObject cacheObject)
+        {
+            if (!_itemStore.MarkComplete(cacheObject.Id))
+            {
+                throw new CachingException("Failed to complete " + cacheObject.Id);
+            }
+
+            cacheObject.CacheStoreItem.Status = CacheStatus.Completed;
+            return Task.CompletedTask;
+        }
+
+        public bool TryGetObjectId(string objectId, out Guid itemId)
+        {
+            return _itemStore.TryGetItemId(objectId, out itemId);
+        }
+
         #region Private Methods
 
         private (Guid repoId, IFileSystem fs, IEvictor<Guid> evictor) GetFreeStore(long? approxSize)

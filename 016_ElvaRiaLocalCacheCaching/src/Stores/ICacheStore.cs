@@ -48,5 +48,15 @@ namespace ElvaRia.LocalCache.Caching.Stores
         /// Sets the object's logical length in bytes.
         /// </summary>
         Task SetLength(CacheObject cacheObject, long length);
+
+        /// <summary>
+        /// Marks the object as complete once all of its bytes are written.
+        /// </summary>
+        Task MarkComplete(CacheObject cacheObject);
+
+        /// <summary>
+        /// Looks up an object's item id only, without opening it.
+        /// </summary>
+        bool TryGetObjectId(string objectId, out Guid itemId);
     }
 }

@@ -34,7 +34,7 @@ namespace ElvaRia.LocalCache.Sockets.Abstractions
         /// <summary>
         /// Connect to server listener
         /// </summary>
-        void Connect(Uri hostUrl, SocketConnectionMethod connectionMethod = SocketConnectionMethod.primaryipv4);
+        void Connect(Uri hostUrl, SocketConnectionMethod connectionMethod = SocketConnectionMethod.Auto);
 
         /// <summary>
         /// Reconnect to primary or reserve parameter

@@ -146,9 +146,9 @@ namespace ElvaRia.Upload.Components.Data
         /// </summary>
         public static string GetEntryDirPath()
         {
-            // GetEntryAssembly returns null when called from unmanaged code, so this would throw
-            // there.
-            var entryAssemblyLocation = Path.GetDirectoryName(Assembly.GetEntryAssembly().Location);
+            // GetEntryAssembly returns null in a host without a managed entry point (unmanaged code,
+            // a test runner); this assembly's folder stands in for it there.
+            var entryAssemblyLocation = Path.GetDirectoryName((Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly()).Location);
 
             // Makes sure there is exactly one trailing separator.
             return entryAssemblyLocation.TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar;

@@ -2,6 +2,7 @@ using System;
 using System.ComponentModel;
 using System.Drawing;
 using System.Windows.Forms;
+using ElvaRia.Library.Components.Controls.utilities;
 
 namespace ElvaRia.Player.Ui.Windows.Views
 {

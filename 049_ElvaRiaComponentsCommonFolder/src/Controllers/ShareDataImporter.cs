@@ -8,9 +8,10 @@ using System.Xml.Linq;
 using ElvaRia.Components.CommonFolder.Models;
 using ElvaRia.IO;
 using ElvaRiaPackageUtil;
-using CLK = ElvaRia.Components.CommonFolder.Models.UltraConverter.CLK;
-using CLKChapter = ElvaRia.Components.CommonFolder.Models.UltraConverter.CLKChapter;
-using CLKFileItem = ElvaRia.Components.CommonFolder.Models.UltraConverter.CLKFileItem;
+using CLK = ElvaRia.Components.CommonFolder.CLK;
+using CLKChapter = ElvaRia.Components.CommonFolder.CLKChapter;
+using CLKFileItem = ElvaRia.Components.CommonFolder.CLKFileItem;
+using static ElvaRia.Upload.Components.IServiceProviderExtension;
 
 namespace ElvaRia.Components.CommonFolder.Controllers
 {

@@ -18,6 +18,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.ItemStore
         bool DeleteItem(Guid id);
         bool SetLength(Guid id, long length);
         bool SetLifestyle(Guid id, CacheItemLifestyle lifestyle);
+        bool MarkComplete(Guid itemId);
         /// <summary>
         /// Resolves an external object id to its internal item id.
         /// </summary>

@@ -239,22 +239,22 @@ namespace ElvaRia.LocalCache.Caching.Stores.ItemStore
             return col.Find(x=>x.RepositoryId.Equals(repositoryId)).ToDictionary(k => k.CacheItemLifestyle, v => v);
         }
 
-        private LiteDB.LiteCollection<Models.Data.CacheStoreItem> GetItemCollection()
+        private LiteDB.ILiteCollection<Models.Data.CacheStoreItem> GetItemCollection()
         {
             return _database.GetCollection<Models.Data.CacheStoreItem>("items");
         }
 
-        private LiteDB.LiteCollection<Models.Data.CacheStoreRepository> GetRepositoryCollection()
+        private LiteDB.ILiteCollection<Models.Data.CacheStoreRepository> GetRepositoryCollection()
         {
             return _database.GetCollection<Models.Data.CacheStoreRepository>("repositories");
         }
 
-        private LiteDB.LiteCollection<ObjectLookup> GetLookupCollection()
+        private LiteDB.ILiteCollection<ObjectLookup> GetLookupCollection()
         {
             return _database.GetCollection<ObjectLookup>("lookups");
         }
 
-        private LiteDB.LiteCollection<Models.ObjectCounts> GetCountsCollection()
+        private LiteDB.ILiteCollection<Models.ObjectCounts> GetCountsCollection()
         {
             return _database.GetCollection<Models.ObjectCounts>("counts");
         }
@@ -262,14 +262,14 @@ namespace ElvaRia.LocalCache.Caching.Stores.ItemStore
 
         private void DeleteObjectIds(Guid itemId)
         {
-            GetLookupCollection().Delete(o => o.ItemId.Equals(itemId));
+            GetLookupCollection().DeleteMany(o => o.ItemId.Equals(itemId));
         }
 
         private void DeleteCounts(Guid repositoryId)
         {
             using (_countsLock.Lock(repositoryId))
             {
-                GetCountsCollection().Delete(x => x.RepositoryId.Equals(repositoryId));
+                GetCountsCollection().DeleteMany(x => x.RepositoryId.Equals(repositoryId));
             }
         }
 

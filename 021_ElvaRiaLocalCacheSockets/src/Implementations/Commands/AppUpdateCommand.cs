@@ -4,6 +4,7 @@ using ElvaRia.LocalCache.Common.ProcessManager;
 using ElvaRia.LocalCache.Common.Updater;
 using ElvaRia.LocalCache.Common.Updater.Enums;
 using ElvaRia.LocalCache.Common.Updater.Models;
+using TaskConfiguration = ElvaRia.LocalCache.Common.Updater.Models.TaskConfiguration;
 using ElvaRia.LocalCache.Common.Utils;
 using ElvaRia.LocalCache.Common.Utils.DirectoryHelper;
 using ElvaRia.LocalCache.JobProcessing;
@@ -115,7 +116,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
 
                 // Cleanup runs before the download so leftovers from an earlier attempt are not
                 // picked up by the search for the updater executable below.
-                await _updaterTaskFactory.CreateTask(UpdaterTaskType.FolderCleanup).Execute(CancellationToken.None);
+                await _updaterTaskFactory.CreateTask(UpdaterTaskType.Cleanup).Execute(CancellationToken.None);
 
                 // The installed build id is needed both to reject downgrades and to pass to the
                 // updater as the build number.
@@ -142,7 +143,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
 
                 // The download task gets the URL and checksum; if it throws, the catch block
                 // reports ERROR.
-                await _updaterTaskFactory.CreateTask(UpdaterTaskType.DownloadUpdate, taskConfiguration).Execute(CancellationToken.None);
+                await _updaterTaskFactory.CreateTask(UpdaterTaskType.GetUpdate, taskConfiguration).Execute(CancellationToken.None);
 
                 // Searches subfolders too; FirstOrDefault gives null when nothing is found, and
                 // File.Exists(null) returns false, so the else branch logs it.
@@ -153,7 +154,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
                     // IN_PROGRESS must be acknowledged with OK before the updater starts;
                     // otherwise the update is dropped without sending ERROR.
                     var result = await _serverMsgSender.SendDeviceUpdateStatus(DeviceUpdateStatus.IN_PROGRESS, DateTimeOffset.MinValue).ConfigureAwait(false);
-                    if (result == null || result.Result != ResultCode.OK)
+                    if (result == null || result.Result != DeviceUpdateStatusResult.Ok)
                     {
                         _logger.LogError("Failed to send device update {Status} status while updating to version {@Version}.", DeviceUpdateStatus.IN_PROGRESS, updateData);
                         return;
@@ -263,7 +264,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
         {
             // The ERROR status is sent with an expiry 30 days from now.
             var result = await _serverMsgSender.SendDeviceUpdateStatus(DeviceUpdateStatus.ERROR, DateTimeOffset.UtcNow + TimeSpan.FromDays(30));
-            if (result == null || result.Result != ResultCode.OK)
+            if (result == null || result.Result != DeviceUpdateStatusResult.Ok)
             {
                 _logger.LogError("Failed to send device update {Status} status.", DeviceUpdateStatus.ERROR);
             }

@@ -49,7 +49,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
             try
             {
                 var deleted = await _cacheService.DeleteFile(fileUri, CancellationToken.None).ConfigureAwait(false);
-                result = deleted ? InvalidateResult.OK: InvalidateResult.FileInUse;
+                result = deleted ? InvalidateResult.Ok: InvalidateResult.FileInUse;
             }
             catch(Exception ex)
             {

@@ -72,7 +72,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
             // Stored before the status change so readers of the status see the matching reason.
             _socketService.AuthError = authResult;
 
-            if (authResult == AuthResult.OK)
+            if (authResult == AuthResult.Ok)
             {
                 _logger.LogDebug("Auth OK");
                 _socketService.SetCurrentStatus(SocketConnectionStatus.Ready);

@@ -26,7 +26,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.MessageQueue
 
         public void Add(Message message)
         {
-            LiteCollection<Message> col = GetCollection();
+            ILiteCollection<Message> col = GetCollection();
 
             // The index on Id serves the delete-by-id lookups; it is ensured on every add.
             col.EnsureIndex(m => m.Id);
@@ -42,10 +42,10 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.MessageQueue
         public void DeleteMessages(IEnumerable<Guid> ids)
         {
             // An empty id list deletes nothing.
-            GetCollection().Delete(m => ids.Contains(m.Id));
+            GetCollection().DeleteMany(m => ids.Contains(m.Id));
         }
 
-        private LiteCollection<Message> GetCollection() => _factory.GetCollection<Message>(CollectionName);
+        private ILiteCollection<Message> GetCollection() => _factory.GetCollection<Message>(CollectionName);
 
         public void Dispose()
         {

@@ -1,5 +1,7 @@
 using ElvaRia.LocalCache.Sockets.Abstractions;
 using System;
+using System.Collections.Concurrent;
+using System.Linq;
 using System.Threading.Tasks;
 using DotNetty.Codecs;
 using DotNetty.Handlers.Timeout;
@@ -10,6 +12,7 @@ using Newtonsoft.Json;
 using ElvaRia.LocalCache.Sockets.Models;
 using ElvaRia.LocalCache.Sockets.Models.EventArguments;
 using ElvaRia.LocalCache.Sockets.Models.Enums;
+using ElvaRia.LocalCache.Sockets.Utils;
 
 namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
 {
@@ -20,6 +23,11 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
         private const int WriteIdleTimeInseconds = 50;
 
         private const int AllIdleTimeInSeconds = 100;
+
+        private static readonly TimeSpan InvokeTimeout = TimeSpan.FromSeconds(30);
+
+        private readonly ConcurrentDictionary<string, TaskCompletionSource<CommandData>> _pendingInvocations =
+            new ConcurrentDictionary<string, TaskCompletionSource<CommandData>>();
 
         private readonly string _host;
 
@@ -88,8 +96,10 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
         public async Task ReconnectAsync()
         {
             // The old channel is closed before a new bootstrap is built on the same event loop
-            // group.
-            await (_bootstrapChannel?.CloseAsync() ?? Task.CompletedTask)
+            // group; it is let go first, so its closing is not taken for a lost connection.
+            var channel = _bootstrapChannel;
+            _bootstrapChannel = null;
+            await (channel?.CloseAsync() ?? Task.CompletedTask)
                 .ConfigureAwait(false);
 
             await ConnectAsync()
@@ -98,7 +108,9 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
 
         public Task DisconnectAsync()
         {
-            return (_bootstrapChannel?.CloseAsync() ?? Task.CompletedTask);
+            var channel = _bootstrapChannel;
+            _bootstrapChannel = null;
+            return (channel?.CloseAsync() ?? Task.CompletedTask);
         }
 
         public Task SendData(string data)
@@ -112,13 +124,62 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
                     ?? Task.CompletedTask);
         }
 
+        /// <summary>
+        /// Sends the command with a new request id after its name and waits for the reply whose
+        /// second line is that id; the reply's data is the result.
+        /// </summary>
+        public async Task<TResult> InvokeAsync<TResult>(string data)
+        {
+            var values = CommandFormatter.Extract(data);
+            if (values is null)
+                throw new ArgumentNullException(nameof(values));
+            if (_bootstrapChannel == null)
+                throw new InvalidOperationException("Not connected");
+
+            var requestId = Guid.NewGuid().ToString();
+            var completion = new TaskCompletionSource<CommandData>(TaskCreationOptions.RunContinuationsAsynchronously);
+            _pendingInvocations[requestId] = completion;
+            try
+            {
+                await SendData(CommandFormatter.Format(values[0], new object[] { requestId }.Concat(values.Skip(1)).ToArray()))
+                    .ConfigureAwait(false);
+                if (await Task.WhenAny(completion.Task, Task.Delay(InvokeTimeout)).ConfigureAwait(false) != completion.Task)
+                    throw new TimeoutException($"No reply to '{values[0]}'");
+
+                var reply = completion.Task.Result.Data;
+                return reply == null ? default : JsonConvert.DeserializeObject<TResult>(reply.ToString());
+            }
+            finally
+            {
+                _pendingInvocations.TryRemove(requestId, out _);
+            }
+        }
+
         public void NotifyExceptionCaught(Exception e)
         {
             ExceptionOccurred?.Invoke(this, new ExceptionEventArgs(e));
         }
 
+        /// <summary>
+        /// The current channel closed without DisconnectAsync or ReconnectAsync: the server went away.
+        /// </summary>
+        public void NotifyChannelClosed(IChannel channel)
+        {
+            if (channel != null && channel == _bootstrapChannel)
+            {
+                NotifyExceptionCaught(new ClosedChannelException());
+            }
+        }
+
         public void NotifyDataReceived(CommandData data)
         {
+            var values = CommandFormatter.Extract(data?.Message);
+            if (values != null && values.Length > 1 && _pendingInvocations.TryRemove(values[1], out var completion))
+            {
+                completion.TrySetResult(data);
+                return;
+            }
+
             DataReceived?.Invoke(this, new DataReceivedEventArgs(data));
         }
 

@@ -36,6 +36,12 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
             _parent?.NotifyDataReceived(serverResponse); ;
         }
 
+        public override void ChannelInactive(IChannelHandlerContext context)
+        {
+            _parent?.NotifyChannelClosed(context.Channel);
+            base.ChannelInactive(context);
+        }
+
         public override void ChannelReadComplete(IChannelHandlerContext context)
         {
             context.Flush();

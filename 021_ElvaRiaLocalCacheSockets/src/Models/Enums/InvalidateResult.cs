@@ -7,6 +7,7 @@ namespace ElvaRia.LocalCache.Sockets.Models.Enums
     {
         Ok = 0,
         Failed,
-        FileNotFound
+        FileNotFound,
+        FileInUse
     }
 }

@@ -10,6 +10,8 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels {
     using ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels;
     using System.Threading;
     using ElvaRia.Library.Components;
+    using ElvaRia.Library.Components.Controls.utilities;
+    using ElvaRia.Upload.Components;
 
     /// <summary>
     /// The panel in the FrontPage for the online portal picture. Its link starts as

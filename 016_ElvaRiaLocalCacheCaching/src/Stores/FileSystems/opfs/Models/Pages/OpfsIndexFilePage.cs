@@ -35,6 +35,11 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
             return file;
         }
         
+        /// <summary>
+        /// True when the file id's slot holds that file (a free slot is null).
+        /// </summary>
+        public bool HasFile(uint fileId) => Files[GetFileIndex(fileId)]?.FileId == fileId;
+
         public void ClearFile(uint fileId)
         {
             // The cleared slot is written back as the Empty sentinel.
