@@ -212,15 +212,15 @@ namespace ElvaRia.Heartbeat
 					DateTime now = System.DateTime.Now;
 					switch (predefinedScheduleOption)
 					{
-						case PredefinedScheduleOptions.Off:
+						case PredefinedScheduleOptions.Never:
 							nextSyncUTC = null;
 							break;
 
-						case PredefinedScheduleOptions.ONContinuously:
+						case PredefinedScheduleOptions.Always:
 							nextSyncUTC = now;
 							return;
 
-						case PredefinedScheduleOptions.ONEveryWeeknight:
+						case PredefinedScheduleOptions.AfterHours:
 							nextSyncUTC = new DateTime(now.Year, now.Month, now.Day, 18, 0, 0);
 							// At 19:30 the next sync is tomorrow at 18:00. Before 18:00 it is
 							// today at 18:00.
@@ -228,7 +228,7 @@ namespace ElvaRia.Heartbeat
 								nextSyncUTC = nextSyncUTC.Value.AddDays(1);
 							break;
 
-						case PredefinedScheduleOptions.ONEveryWeekend:
+						case PredefinedScheduleOptions.AfterHoursExtendedInWeekend:
 							// On Saturday and Sunday the next sync is now. Weekdays use the
 							// weeknight rule.
 							if (now.DayOfWeek == DayOfWeek.Saturday || now.DayOfWeek == DayOfWeek.Sunday)
@@ -242,12 +242,12 @@ namespace ElvaRia.Heartbeat
 
 							break;
 
-						case PredefinedScheduleOptions.ONEveryDay:
+						case PredefinedScheduleOptions.NightTime:
 							nextSyncUTC = new DateTime(now.Year, now.Month, now.Day, 0, 0, 0);
 							nextSyncUTC = nextSyncUTC.Value.AddDays(1);
 							break;
 
-						case PredefinedScheduleOptions.ONAdvanced:
+						case PredefinedScheduleOptions.Customized:
 							nextSyncUTC = null;
 							return;
 					}
@@ -262,14 +262,14 @@ namespace ElvaRia.Heartbeat
 		}
 
         /// <summary>
-        /// Picks the first preset whose every item matches exactly, and ONAdvanced otherwise. With
-        /// no items every check passes, so Daily gives ONContinuously and Weekly gives
-        /// ONEveryWeekend.
+        /// Picks the first preset whose every item matches exactly, and Customized otherwise. With
+        /// no items every check passes, so Daily gives Always and WeekdaysAndWeekends gives
+        /// AfterHoursExtendedInWeekend.
         /// </summary>
         public static PredefinedScheduleOptions SearchSimilarScheduleOption(ScheduleSettings settings)
         {
-            if (settings.Frequency == ScheduleFrequency.Off)
-                return PredefinedScheduleOptions.Off;
+            if (settings.Frequency == ScheduleFrequency.Never)
+                return PredefinedScheduleOptions.Never;
 
             if (settings.Frequency == ScheduleFrequency.Daily)
             {
@@ -280,7 +280,7 @@ namespace ElvaRia.Heartbeat
                         bOption = false;
                 }
                 if (bOption == true)
-                    return PredefinedScheduleOptions.ONContinuously;
+                    return PredefinedScheduleOptions.Always;
 
                 bOption = true;
                 foreach (var dic in settings.ScheduleItems)
@@ -293,7 +293,7 @@ namespace ElvaRia.Heartbeat
                         bOption = false;
                 }
                 if (bOption == true)
-                    return PredefinedScheduleOptions.ONEveryWeeknight;
+                    return PredefinedScheduleOptions.AfterHours;
 
                 bOption = true;
                 foreach (var dic in settings.ScheduleItems)
@@ -304,9 +304,9 @@ namespace ElvaRia.Heartbeat
                         bOption = false;
                 }
                 if (bOption == true)
-                    return PredefinedScheduleOptions.ONEveryDay;
+                    return PredefinedScheduleOptions.NightTime;
             }
-            else if (settings.Frequency == ScheduleFrequency.Weekly)
+            else if (settings.Frequency == ScheduleFrequency.WeekdaysAndWeekends)
             {
                 bool bOption = true;
                 foreach (var dic in settings.ScheduleItems)
@@ -340,10 +340,10 @@ namespace ElvaRia.Heartbeat
                         break;
                 }
                 if (bOption == true)
-                    return PredefinedScheduleOptions.ONEveryWeekend;
+                    return PredefinedScheduleOptions.AfterHoursExtendedInWeekend;
             }
 
-            return PredefinedScheduleOptions.ONAdvanced;
+            return PredefinedScheduleOptions.Customized;
         }
 
 		public static IServiceProvider CreateBasicServices(IServiceProvider parentProvider)

@@ -338,36 +338,46 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
     ''' is 4, and with an empty table it is 1.
     ''' </summary>
     Public Function GetNextAvailableAccessValue() As Integer
-        ' Highest bit handed out (536870912). Once 1 through 2^29 are all taken, doubling passes
-        ' this limit and -1 is returned.
-        Dim maxValue As Integer = 2 ^ 29
-        Dim startValue As Integer = 1
         Dim query As String = "SELECT AccessValue FROM CV_AccessGroup ORDER BY AccessValue"
         Dim connection As OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;" & "Data Source=" & CvLibraryServerInfo.DatabaseFilePath & ";" & "Persist Security Info=False")
         Dim command As OleDbCommand = New OleDbCommand(query, connection)
         Dim reader As OleDbDataReader = Nothing
-        Dim tempAccessValue As Long = startValue
+        Dim tempAccessValue As Long
         Try
             connection.Open()
             ' CloseConnection makes closing the reader close the connection as well.
             reader = command.ExecuteReader(CommandBehavior.CloseConnection)
-            While reader.Read() = True
-                If reader.GetInt32(0) <> tempAccessValue Then
-                    Exit While
-                End If
-                tempAccessValue = tempAccessValue * 2
-
-                If tempAccessValue > maxValue Then
-                    tempAccessValue = -1
-                    Exit While
-                End If
-            End While
+            tempAccessValue = NextAccessValue(reader)
             reader.Close()
             connection.Close()
         Catch ex As Exception
             ' A failed read also returns -1, so callers see the same value as when no bit is free.
             tempAccessValue = -1
         End Try
+        Return tempAccessValue
+    End Function
+
+    ''' <summary>
+    ''' The first power of two missing from the ascending AccessValue column of the reader; -1 once
+    ''' 1 through 2^29 are all taken.
+    ''' </summary>
+    Friend Shared Function NextAccessValue(ByVal reader As IDataReader) As Long
+        ' Highest bit handed out (536870912). Once 1 through 2^29 are all taken, doubling passes
+        ' this limit and -1 is returned.
+        Dim maxValue As Integer = 2 ^ 29
+        Dim startValue As Integer = 1
+        Dim tempAccessValue As Long = startValue
+        While reader.Read() = True
+            If reader.GetInt32(0) <> tempAccessValue Then
+                Exit While
+            End If
+            tempAccessValue = tempAccessValue * 2
+
+            If tempAccessValue > maxValue Then
+                tempAccessValue = -1
+                Exit While
+            End If
+        End While
         Return tempAccessValue
     End Function
 

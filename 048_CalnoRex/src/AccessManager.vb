@@ -109,7 +109,7 @@ Public Class AccessManager
                 defaultProfile = "Active Directory"
             End If
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{41DA36B6-5986-424D-9E0A-25477A6D932E}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{41DA36B6-5986-424D-9E0A-25477A6D932E}")
             Throw ex
         End Try
         Try
@@ -138,7 +138,7 @@ Public Class AccessManager
 
             End Using
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{BA23C340-5250-4246-B55F-8DE980916135}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{BA23C340-5250-4246-B55F-8DE980916135}")
             Throw ex
         End Try
     End Sub
@@ -209,7 +209,7 @@ Public Class AccessManager
             Next
             Return al
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{594B6916-46EE-423F-A0F8-11BE66D01259}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{594B6916-46EE-423F-A0F8-11BE66D01259}")
             ' Returns Nothing rather than the partial list. Each recursive caller assigns that
             ' Nothing to al, so a failure at any depth makes the whole result Nothing.
             Return Nothing
@@ -281,7 +281,7 @@ Public Class AccessManager
             Next
             Return al
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{316AC876-E944-4C19-9A23-3E6FBD476D50}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{316AC876-E944-4C19-9A23-3E6FBD476D50}")
             Return Nothing
         Finally
             If results IsNot Nothing Then
@@ -355,7 +355,7 @@ Public Class AccessManager
                 Return True
             End If
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{1F66BF4D-01E4-4D6B-9E39-FD203691D7F9}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{1F66BF4D-01E4-4D6B-9E39-FD203691D7F9}")
         Finally
             If results IsNot Nothing Then
                 Try
@@ -494,7 +494,7 @@ Public Class AccessManager
             strQuery = "SELECT * From CV_AccessRatings"
             DatabaseUtil.FillData("RatingPermissions", strQuery, ratingPermissionDataset, dbConn)
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{CD2D8A6B-9C58-498C-BA07-692206D430A6}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{CD2D8A6B-9C58-498C-BA07-692206D430A6}")
             Throw ex
         End Try
     End Sub
@@ -571,7 +571,7 @@ Public Class AccessManager
                                      "CV_Categories WHERE CV_Videos.CategoryID=CV_Categories.ID AND CV_Categories.ParentID ={0}", sourceCategoryId)
             DatabaseUtil.FillData("Videos", strQuery, globalDataset, dbConn)
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{7723DCEB-01C5-407C-8E68-1837BC1EE111}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{7723DCEB-01C5-407C-8E68-1837BC1EE111}")
         End Try
     End Sub
 
@@ -841,7 +841,7 @@ Public Class AccessManager
 
             cachedGroupData = unerLyingGroups
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{E501AF96-8960-4BD1-9A28-F8AB593984CC}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{E501AF96-8960-4BD1-9A28-F8AB593984CC}")
             Throw ex
         Finally
             If results IsNot Nothing Then
@@ -934,7 +934,7 @@ Public Class AccessManager
                 Return False
             End If
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{D1FBDD0D-8F2D-42FF-846B-AA1A3BE28378}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{D1FBDD0D-8F2D-42FF-846B-AA1A3BE28378}")
         End Try
     End Function
 
@@ -992,7 +992,7 @@ Public Class AccessManager
             Return Not (Me.DoesUserHavePermission(username, userRating))
 
         Catch ex As Exception
-            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, , "{9CBEACE0-46E2-47A3-90EE-4DBFF8717EC8}")
+            Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9CBEACE0-46E2-47A3-90EE-4DBFF8717EC8}")
             Return False
         End Try
     End Function

@@ -175,11 +175,6 @@ Partial Class AccessManagerForm
         ldapGroupsTreeView.ExpandAll()
     End Sub
 
-    Private Shared Function EscapeLdapFilterValue(value As String) As String
-        If value Is Nothing Then Return Nothing
-        Return value.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(ChrW(0), "\00")
-    End Function
-
     Private Function IsGroup(dn As String, ldapAddress As String, username As String, password As String) As Boolean
         Dim entry As New DirectoryEntry(ldapAddress)
         Dim searcher As New DirectorySearcher(entry)

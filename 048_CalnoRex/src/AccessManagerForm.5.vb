@@ -75,7 +75,7 @@ Partial Public Class AccessManagerForm
             PopulateElvaRiaGroups()
         Catch ex As Exception
             MsgBox("Access Manager was unable to assign an LDAP group" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex,,"{5B6D2428-FC73-41C6-8A63-04FBCDEF736C}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{5B6D2428-FC73-41C6-8A63-04FBCDEF736C}")
         End Try
     End Sub
     ''' <summary>
@@ -137,7 +137,7 @@ Partial Public Class AccessManagerForm
 
         Catch ex As Exception
             MsgBox("Access Manager encountered an error" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex,,"{9BBC5FB8-DE3F-4194-9390-FFBB98F535CB}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9BBC5FB8-DE3F-4194-9390-FFBB98F535CB}")
             Return New ArrayList
         End Try
     End Function
@@ -184,7 +184,7 @@ Partial Public Class AccessManagerForm
 
         Catch ex As Exception
             MsgBox("Access Manager was unable to update the database " & vbNewLine & vbNewLine & ex.Message & ex.StackTrace, MsgBoxStyle.Critical, Me.Text)
-            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex,,"{A4151C14-0236-4BD1-96CB-9089ED374BDE}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{A4151C14-0236-4BD1-96CB-9089ED374BDE}")
             Return New ArrayList
         End Try
     End Function
@@ -262,7 +262,7 @@ Partial Public Class AccessManagerForm
         Catch ex As Exception
             ' Errors are only logged here, since DragOver fires repeatedly while the mouse moves
             ' and a message box would interrupt the drag.
-            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex,,"{EE7162F1-B256-4B01-8B04-2FC243AD5B2B}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{EE7162F1-B256-4B01-8B04-2FC243AD5B2B}")
         End Try
 
     End Sub
@@ -507,7 +507,7 @@ Partial Public Class AccessManagerForm
 
         Catch ex As Exception
             MsgBox("Access Manager encountered an error accessing the database" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex,,"{2B6D2274-37F7-4DCA-A86C-C0BD9D748E5C}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{2B6D2274-37F7-4DCA-A86C-C0BD9D748E5C}")
         End Try
     End Sub
     ''' <summary>

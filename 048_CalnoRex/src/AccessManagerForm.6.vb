@@ -293,19 +293,19 @@ Partial Public Class AccessManagerForm
                 ' so both must use the same text form. Any type not listed keeps the
                 ' CV_VideoChapters table with ID as the key column.
                 Select Case chapterNode.ObjectTypeID
-                    Case CType(elvaria.Enumerations.LibraryObjectType.Video, String)
+                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Video, String)
                         tableName = "CV_VideoChapters"
                         keyName = "VideoID"
-                    Case CType(elvaria.Enumerations.LibraryObjectType.Audio, String)
+                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Audio, String)
                         tableName = "CV_AudioChapters"
                         keyName = "AudioID"
-                    Case CType(elvaria.Enumerations.LibraryObjectType.Image, String)
+                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Image, String)
                         tableName = "CV_ImageFiles"
                         keyName = "ImageID"
-                    Case CType(elvaria.Enumerations.LibraryObjectType.LearningObject, String)
+                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.LearningObject, String)
                         tableName = "CV_LearningObjectFiles"
                         keyName = "LearningObjectID"
-                    Case CType(elvaria.Enumerations.LibraryObjectType.Podcast, String)
+                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Podcast, String)
                         tableName = "CV_PodcastEpisodes"
                         keyName = "VideoID"
 

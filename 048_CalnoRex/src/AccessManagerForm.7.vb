@@ -1,3 +1,4 @@
+Imports ElvaRiaPackageUtil.ClkPackage
 Imports TreeViewMS
 Imports System.DirectoryServices
 Imports ElvaRia.Res

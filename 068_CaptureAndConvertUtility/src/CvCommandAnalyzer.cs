@@ -373,6 +373,7 @@ namespace CaptureAndConvertUtility
             }
         }
 
+#if OBSOLETE_UPLOADER // builds CvUploadProcessor, left out with it.
         /// <summary>
         /// error=true makes any call to this method a compile error. Upload requests go through
         /// GetAuzreUploadProcessor.
@@ -467,6 +468,7 @@ namespace CaptureAndConvertUtility
                 return null;
             }
         }
+#endif
         /// <summary>
         /// Nothing is caught here. An exception from a property setter reaches GetProcessor, which
         /// logs it and returns null.

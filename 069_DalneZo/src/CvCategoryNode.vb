@@ -3,8 +3,8 @@ Friend Class CvCategoryNode
     Implements ICategoryInfo
 
 
-    Public Property ID() As Integer
-    Public Property Title() As String
+    Public Property ID() As Integer Implements ICategoryInfo.ID
+    Public Property Title() As String Implements ICategoryInfo.Title
     Public Property PermissionValue() As Integer Implements ICategoryInfo.PermissionValue
 
     Sub New(ByVal categoryID As Integer, ByVal categoryTitle As String)

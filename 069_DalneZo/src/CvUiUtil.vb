@@ -39,7 +39,7 @@ Class CvUiUtil
     ''' channels filed under parentID. Categories therefore always come before channels on a level.
     ''' Both are sorted by title, and the ID breaks ties between equal titles.
     ''' </summary>
-    Private Shared Sub AddCategoryNodes(ByVal parentID As Integer, ByVal parentNode As TreeNode, ByVal dsLib As ElvaRiaVideo)
+    Friend Shared Sub AddCategoryNodes(ByVal parentID As Integer, ByVal parentNode As TreeNode, ByVal dsLib As ElvaRiaVideo)
         Dim qCat = From categoryRow As CV_CategoriesRow In dsLib.CV_Categories _
                Where categoryRow.ParentID = parentID _
                Order By categoryRow.CategoryTitle, categoryRow.ID _

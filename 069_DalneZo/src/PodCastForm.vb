@@ -1109,7 +1109,7 @@ Partial Public Class PodCastForm
 
         'Load the XMLDocument with the rss nfrom the url
         Try
-            ithChannel.Load(feedRequest.GetResponse().GetResponseStream())
+            Using feedResponse As WebResponse = feedRequest.GetResponse() : ithChannel.Load(feedResponse.GetResponseStream()) : End Using
         Catch wexfeed As WebException
             ' A 404 is recognised only from the text of the exception message.
             If wexfeed.Message.Contains("404") Then
@@ -1341,6 +1341,7 @@ Partial Public Class PodCastForm
                 ' it again after one second. The count shown is the number of earlier failed
                 ' attempts.
                 cacheFileStream.Close()
+                dlWebResponse.Close()
                 queueView.Items(0).SubItems(4).Text = "Content Header is missing, Retrying.. (" + CStr(retryCount) + ")"
                 ' A cancel made while this item waited is handled here the same way as in the read
                 ' loop below. Otherwise it would be lost when the retry starts.
@@ -1729,7 +1730,7 @@ Partial Public Class PodCastForm
                     Return
                 End Try
 
-                refreshEpisodeDoc.Load(refreshEpisodeReq.GetResponse().GetResponseStream())
+                Using feedResponse As WebResponse = refreshEpisodeReq.GetResponse() : refreshEpisodeDoc.Load(feedResponse.GetResponseStream()) : End Using
             Catch ext As ThreadInterruptedException
                 episodeView.Items.Clear()
                 refreshEpisodeReq.Abort()

@@ -167,7 +167,7 @@ Public Class PodcastChannelManager
                         req.AllowAutoRedirect = True
                         req.UserAgent = CvPodcastInfo.HttpUserAgentString
                         'Puts the document as a reply from req
-                        doc.Load(req.GetResponse().GetResponseStream())
+                        Using feedResponse As WebResponse = req.GetResponse() : doc.Load(feedResponse.GetResponseStream()) : End Using
                         'puts into the collection (cn) all the nodes with the given name "item" -> in this case the channelss
                         cn = doc.SelectNodes("//channel/item")
                         ' Title, description and pubDate are declared once for the whole method.
@@ -338,7 +338,7 @@ Public Class PodcastChannelManager
             req.UserAgent = CvPodcastInfo.HttpUserAgentString
             req.Proxy = GetCurrentProxy()
             'sets the XML as req's response
-            doc.Load(req.GetResponse().GetResponseStream())
+            Using feedResponse As WebResponse = req.GetResponse() : doc.Load(feedResponse.GetResponseStream()) : End Using
 
         Catch xmlEx As Xml.XmlException
             MsgBox("There was a problem with reading the podcast. " + _

@@ -89,7 +89,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 	''' <param name="categoryID">ID of the category to check if the channel existed and where the channel will be added to</param>
 	''' <returns>Return the ID of channel if it existed, otherwise, return 0</returns>
 	''' <remarks></remarks>
-	Private Shared Function DoesChannelExist(ByVal dsLib As ElvaRiaVideo, ByVal channelURL As String, ByVal categoryID As Integer) As Integer
+	Friend Shared Function DoesChannelExist(ByVal dsLib As ElvaRiaVideo, ByVal channelURL As String, ByVal categoryID As Integer) As Integer
 		' The URL match ignores case and is limited to one category. A result of 0 means not
 		' found.
 		Dim existedChannelRecord As ElvaRiaVideo.CV_VideosRow = (From r In dsLib.CV_Videos Where r.CategoryID = categoryID AndAlso String.Compare(r.SourceURL, channelURL, True) = 0).FirstOrDefault()
@@ -101,7 +101,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 		End If
 	End Function
 
-	Private Shared Function DoesEpisodeExist(ByVal dsLib As ElvaRiaVideo, ByVal recordID As Integer, ByVal episodeURL As String) As Boolean
+	Friend Shared Function DoesEpisodeExist(ByVal dsLib As ElvaRiaVideo, ByVal recordID As Integer, ByVal episodeURL As String) As Boolean
 		Return (From episodeRow As ElvaRiaVideo.CV_PodcastEpisodesRow In dsLib.CV_PodcastEpisodes.Rows _
 				  Where episodeRow.VideoID = recordID AndAlso String.Compare(episodeRow.SourceURL, episodeURL, True) = 0 _
 				  Select episodeRow).Count > 0
@@ -113,7 +113,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 	''' <param name="strDate">String represent a date/time</param>
 	''' <returns></returns>
 	''' <remarks></remarks>
-	Private Shared Function ParseDataString(ByVal strDate As String) As DateTime
+	Friend Shared Function ParseDataString(ByVal strDate As String) As DateTime
 		' This is returned when neither parse succeeds, so a missing or unreadable date never
 		' throws.
 		Dim retVal As DateTime = DateTime.MinValue
@@ -137,7 +137,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 		Return retVal
 	End Function
 
-	Private Shared Function GetPublishDateString(ByVal pubDate As DateTime) As String
+	Friend Shared Function GetPublishDateString(ByVal pubDate As DateTime) As String
 		' Only the day is kept. A date of 5 Oct 2010 14:30 is stored as "2010-10-05".
 		Return ParseDataString(pubDate).ToString("yyyy-MM-dd")
 	End Function
@@ -259,7 +259,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 
 			dsLib = New ElvaRiaVideo()
 			dsLib.EnforceConstraints = False
-			Dim [result] As Integer = dbConn.Fill(dsLib, "CV_Categories", selectSql)
+			dbConn.Fill(dsLib, "CV_Categories", selectSql)
 
 			' Top-level categories have ParentID 0, and their permissions are ORed together.
 			' For example, 1 Or 4 gives 5.
@@ -357,7 +357,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 			selectSql = String.Format("SELECT * from CV_Videos where CategoryID={0};", categoryInfo.ID)
 			' Only this category's records are loaded. A channel URL that already exists under
 			' another category counts as new here.
-			Dim [result] As Integer = Me.dbConn.Fill(dsLib, "CV_Videos", selectSql)
+			Me.dbConn.Fill(dsLib, "CV_Videos", selectSql)
 			Dim existingChannelID As Integer
 
 			'check for the channel first
@@ -381,7 +381,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 						If Not addedRecordList.Contains(existingChannelID) Then
 							'load the existing episode list
 							selectSql = String.Format("SELECT * FROM CV_PodcastEpisodes WHERE VideoID={0};", existingChannelID)
-							Dim [result2] As Integer = Me.dbConn.Fill(dsLib, "CV_PodcastEpisodes", selectSql)
+							Me.dbConn.Fill(dsLib, "CV_PodcastEpisodes", selectSql)
 							addedRecordList.Add(existingChannelID)
 						End If
 					End If
@@ -408,7 +408,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 						If Not addedRecordList.Contains(existingChannelID) Then
 							'load the existing episode list
 							selectSql = String.Format("SELECT * FROM CV_PodcastEpisodes WHERE VideoID={0};", existingChannelID)
-							Dim [result2] As Integer = Me.dbConn.Fill(dsLib, "CV_PodcastEpisodes", selectSql)
+							Me.dbConn.Fill(dsLib, "CV_PodcastEpisodes", selectSql)
 							addedRecordList.Add(existingChannelID)
 						End If
 					End If
@@ -449,7 +449,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 		dsLib.EnforceConstraints = False
 
 		selectSql = String.Format("SELECT * FROM CV_Videos WHERE ID={0};", recordID)
-		Dim [result] As Integer = Me.dbConn.Fill(dsLib, "CV_Videos", selectSql)
+		Me.dbConn.Fill(dsLib, "CV_Videos", selectSql)
 		Dim recordRow As ElvaRiaVideo.CV_VideosRow = (From row As ElvaRiaVideo.CV_VideosRow In dsLib.CV_Videos).FirstOrDefault()
 
 		' An unknown ID shows a message and changes nothing.
@@ -461,7 +461,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 			' deleted here, and a feed item whose URL matches only a disabled row is added as
 			' new.
 			selectSql = String.Format("SELECT * FROM CV_PodcastEpisodes WHERE VideoID={0} AND Enabled = 1;", recordID)
-			result = Me.dbConn.Fill(dsLib, "CV_PodcastEpisodes", selectSql)
+			Me.dbConn.Fill(dsLib, "CV_PodcastEpisodes", selectSql)
 			permissionValue = recordRow.PermissionValue
 		End If
 
@@ -559,7 +559,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 		Return channelRow.ID
 	End Function
 
-	Private Function GetChannelEpisodeList(Of TEPISODE As {New, IEpisodeInfo})(ByVal dsLib As ElvaRiaVideo, ByVal recordID As Integer, ByVal permissionValue As Integer, ByVal channelInfo As IChannelInfo) As List(Of TEPISODE)
+	Friend Function GetChannelEpisodeList(Of TEPISODE As {New, IEpisodeInfo})(ByVal dsLib As ElvaRiaVideo, ByVal recordID As Integer, ByVal permissionValue As Integer, ByVal channelInfo As IChannelInfo) As List(Of TEPISODE)
 		Dim Request As HttpWebRequest = CType(WebRequest.Create(channelInfo.URL), HttpWebRequest)
 
 		' This is 10 seconds, in milliseconds.
@@ -573,7 +573,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 		xdoc.XmlResolver = Nothing
 		' A timeout, HTTP error or bad XML throws out of UpdateEpisodeList. Nothing has been
 		' written to the database before this point.
-		xdoc.Load(Request.GetResponse().GetResponseStream())
+		Using feedResponse As WebResponse = Request.GetResponse() : xdoc.Load(feedResponse.GetResponseStream()) : End Using
 		Dim returnList As New List(Of TEPISODE)
 
 		' Only RSS-style channel/item elements are read. Items without a title are skipped

@@ -8,17 +8,17 @@ using Xunit.Abstractions;
 namespace ElvaRia.Tests
 {
     /// <summary>
-    /// Under Mono, the first call into System.Web's HttpUtility swaps the process's configuration system for
-    /// the web one, after which app.config sections (WCF endpoints, custom sections) read as empty. The test
-    /// collections whose product code calls it (016's cache keys, 021 through 016, 029's video links) run after the others.
+    /// Under Mono, the first call into System.Web's HttpUtility (016's cache keys, 029's video links and their
+    /// callers) swaps the process's configuration system for the web one, after which app.config sections (WCF
+    /// client endpoints, custom sections) read as empty. The collections whose code reads app.config run first.
     /// </summary>
     public class SystemWebLastOrderer : ITestCollectionOrderer
     {
-        private static readonly string[] Last = { ".LocalCacheCaching.", ".LocalCacheSockets.", ".UploadComponents.", "029 wsAdmin", "ElvaRiaLibraryRegistry" };
+        private static readonly string[] First = { ".ClientFactoryTests", "ElvaRiaOnline", "ElvaRiaWizard", "Licence", ".License.", ".LicenseValidator." };
 
         public IEnumerable<ITestCollection> OrderTestCollections(IEnumerable<ITestCollection> testCollections)
         {
-            return testCollections.OrderBy(c => Last.Any(name => c.DisplayName.Contains(name)) ? 1 : 0).ThenBy(c => c.DisplayName);
+            return testCollections.OrderBy(c => First.Any(name => c.DisplayName.Contains(name)) ? 0 : 1).ThenBy(c => c.DisplayName);
         }
     }
 }

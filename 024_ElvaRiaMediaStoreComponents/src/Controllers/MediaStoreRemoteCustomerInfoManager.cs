@@ -1,5 +1,7 @@
 using System;
 using System.ComponentModel.Design;
+using ElvaRia.MediaStore.Components.StoreService;
+using ElvaRia.Upload.Components;
 
 namespace ElvaRia.MediaStore.Components.Controllers
 {

@@ -24,7 +24,7 @@ namespace ElvaRia.MediaStore.Components.Controllers
 		/// </summary>
 		public static string GenerateJsonString(Dictionary<string, string> properties)
 		{
-			var jsonString = "{{";
+			var jsonString = "{";
 			var pos = 0;
 			foreach (var name in properties.Keys)
 			{
@@ -39,7 +39,7 @@ namespace ElvaRia.MediaStore.Components.Controllers
 				}
 			}
 
-			jsonString += "}}";
+			jsonString += "}";
 			return jsonString;
 		}
 		#endregion

@@ -192,7 +192,7 @@ namespace ElvaRia.Upload.Service.Update.Controller
                     throw ex;
                 }
                 catch
-                { }
+                { xmlDoc = null; }
             }
 
             return false;

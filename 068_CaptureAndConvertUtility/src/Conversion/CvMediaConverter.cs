@@ -4,7 +4,6 @@ using CaptureAndConvert.Graphs;
 using CaptureAndConvert.ManagedDirectShowLight;
 using ElvaRia.Upload.Components.Conversion;
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Integration;
 using ElvaRiaPackageUtil.Log;
 using System.Threading;
 using System.IO;
@@ -12,7 +11,6 @@ using System.Runtime.InteropServices;
 using System.Runtime.CompilerServices;
 using System.Reflection;
 using System.Diagnostics;
-using ElvaRiaPackageUtil.Defination;
 using System.ComponentModel.Design;
 using ElvaRia.Components.MediaEditor;
 using ElvaRia.Components.MediaEditor.VideoConversion;
@@ -58,7 +56,7 @@ namespace CaptureAndConvertUtility.Conversion
                 _value = value;
                 // Every progress write signals SignalHandle so a waiting observer wakes up for
                 // each new value.
-                SignalHandle.Set();
+                hdlSignal.Set();
             }
         }
         int _value;
@@ -105,6 +103,14 @@ namespace CaptureAndConvertUtility.Conversion
                     return this.hdlCntConversionGraph.Progress;
                 }
             }
+        }
+
+        /// <summary>
+        /// Pre-processing is over once the converter has reported progress past Minimum.
+        /// </summary>
+        public bool IsPreProcessCompleted
+        {
+            get { return _value > _minimum; }
         }
 
         // The path of the file that contains the profile information
@@ -297,6 +303,18 @@ namespace CaptureAndConvertUtility.Conversion
         public override void Abort()
         {
             this.Stop();
+        }
+
+        /// <summary>
+        /// Unregisters the wait on SignalHandle, so a timed-out conversion is not waited for again.
+        /// </summary>
+        public void CloseHandles()
+        {
+            if (this.RegisteredWaitHandle != null)
+            {
+                this.RegisteredWaitHandle.Unregister(null);
+                this.RegisteredWaitHandle = null;
+            }
         }
 
         public override void WaitForFinish()

@@ -285,6 +285,7 @@ namespace CaptureAndConvertUtility.Net
 	}
 
 	#region Obsoleted
+#if OBSOLETE_UPLOADER // Uploader and PutInfo are in no library; nothing uses CvUploadProcessor.
 
 	/// <summary>
 	/// Marked as an error, so any use of this type fails to compile.
@@ -808,5 +809,6 @@ namespace CaptureAndConvertUtility.Net
 		}
 	}
 
+#endif
 	#endregion
 }

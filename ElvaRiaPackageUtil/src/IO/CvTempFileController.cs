@@ -35,7 +35,9 @@ namespace ElvaRiaPackageUtil
 
         public CvTempFileController(string baseDir, string subDir)
         {
-            string path = Path.Combine(baseDir ?? Path.GetTempPath(), subDir ?? string.Empty);
+            // Callers give Windows sub-folders ("ElvaRia\\Temp"); the paths are also handed to ffmpeg, which
+            // MONO_IOMAP does not reach, so they use this system's separator.
+            string path = Path.Combine(baseDir ?? Path.GetTempPath(), (subDir ?? string.Empty).Replace('\\', Path.DirectorySeparatorChar));
             if (!path.EndsWith("\\") && !path.EndsWith("/"))
                 path += Path.DirectorySeparatorChar;
             this.strTempPath = path;

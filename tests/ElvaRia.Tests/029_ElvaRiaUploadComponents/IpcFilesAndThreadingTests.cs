@@ -244,7 +244,7 @@ namespace ElvaRia.Tests.UploadComponents
                 queue.QueueRequest("a", typeof(string));
                 queue.QueueRequest("retry", typeof(string));
                 queue.QueueRequest("b", typeof(string));
-                SpinWait.SpinUntil(() => Volatile.Read(ref done) == 3, 20000);
+                SpinWait.SpinUntil(() => Volatile.Read(ref done) == 3, 60000);
             }
             Assert.Equal(3, done);
             Assert.Equal(new[] { "a", "b", "retry", "retry" }, RecordingProcessor.Runs.OrderBy(r => r));

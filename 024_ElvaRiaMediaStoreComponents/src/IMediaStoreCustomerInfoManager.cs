@@ -1,0 +1,7 @@
+namespace ElvaRia.MediaStore.Components
+{
+	public interface IMediaStoreCustomerInfoManager
+	{
+		CustomerInfo GetCustomerInfo();
+	}
+}
