@@ -8,6 +8,7 @@ using System.Windows.Forms.Integration;
 using System.Windows.Threading;
 using ElvaRia.Library.DownloadService.Client;
 using ElvaRia.Library.DownloadService.Ui.Logic;
+using ElvaRia.Upload.Components;
 using ElvaRia.Library.DownloadService.Ui.Classic.Properties;
 
 namespace ElvaRia.Library.DownloadService.Ui.Classic

@@ -2,6 +2,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Classic
 {
     using System.Windows.Controls;
     using ElvaRia.Library.DownloadService.Ui.Logic;
+    using ElvaRia.Upload.Components;
     /// <summary>
     /// Interaction logic for RecordItemCollectionStatusView.xaml
     /// </summary>

@@ -3,6 +3,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Classic
     using System.Windows.Controls;
     using System.Windows.Input;
     using ElvaRia.Library.DownloadService.Ui.Logic;
+    using ElvaRia.Upload.Components;
     /// <summary>
     /// Interaction logic for RecordItemCollectionView.xaml
     /// </summary>

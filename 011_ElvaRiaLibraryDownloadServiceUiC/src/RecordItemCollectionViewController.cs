@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using System.Windows.Forms.Integration;
 using ElvaRia.Library.DownloadService.Client;
 using ElvaRia.Library.DownloadService.Ui.Logic;
+using ElvaRia.Upload.Components;
 
 namespace ElvaRia.Library.DownloadService.Ui.Classic
 {

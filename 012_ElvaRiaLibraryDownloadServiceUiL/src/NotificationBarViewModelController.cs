@@ -6,6 +6,7 @@ using System.Windows.Forms;
 using System.Windows.Threading;
 
 using ElvaRia.Library.DownloadService.Client;
+using ServiceProviderExtension = ElvaRia.Upload.Components.IServiceProviderExtension;
 
 
 namespace ElvaRia.Library.DownloadService.Ui.Logic

@@ -6,6 +6,7 @@ using System.Windows;
 using System.Windows.Input;
 using ElvaRia.ErrorDialogs;
 using ElvaRia.Library.DownloadService.Client;
+using ServiceProviderExtension = ElvaRia.Upload.Components.IServiceProviderExtension;
 
 namespace ElvaRia.Library.DownloadService.Ui.Logic
 {
@@ -227,8 +228,8 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 				{
 					// Location is a flag set. Both flags are tested first, since either
 					// single-flag branch would also match that case.
-					if ((rs.Location & RecordLocations.Working) > 0
-						&& (rs.Location & RecordLocations.Library) > 0)
+					if ((rs.Location & RecordLocation.WorkingFolder) > 0
+						&& (rs.Location & RecordLocation.Library) > 0)
 					{
 						// Yes, it exists in both places!
 						strMsg = string.Format("The video has been downloaded and exists in{0}Working Folder: {1}{2}ElvaRia Library Folder: {3}{4}{5}Do you still want to re-download this video?",
@@ -239,7 +240,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 							Environment.NewLine,
 							Environment.NewLine);
 					}
-					else if ((rs.Location & RecordLocations.Working) > 0)
+					else if ((rs.Location & RecordLocation.WorkingFolder) > 0)
 					{
 						// Yes, it exists in Working Location
 						strMsg = string.Format("The video has been downloaded and exists in{0}Working Folder: {1}{2}{3}Do you still want to re-download this video?",
@@ -248,7 +249,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 							Environment.NewLine,
 							Environment.NewLine);
 					}
-					else if ((rs.Location & RecordLocations.Library) > 0)
+					else if ((rs.Location & RecordLocation.Library) > 0)
 					{
 						// Yes, it exists in Library Location
 						strMsg = string.Format("The video has been downloaded and exists in{0}ElvaRia Library Folder: {1}{2}{3}Do you still want to re-download this video?",

@@ -1,5 +1,3 @@
-using ElvaRia.Base.Ui.UIElement.Wpf;
-
 namespace ElvaRia.Library.DownloadService.Ui.Logic
 {
     public class RecordItemCollectionIndicatorViewDemo : RecordItemCollectionIndicatorViewModel

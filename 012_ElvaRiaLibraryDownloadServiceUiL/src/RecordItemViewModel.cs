@@ -9,7 +9,9 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 	{
 		None,
 		Detail,
-		Progress
+		Progress,
+		ShowInfo = Detail,
+		ShowProgress = Progress
 	};
 
 	/// <summary>

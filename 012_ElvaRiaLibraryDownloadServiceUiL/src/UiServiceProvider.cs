@@ -7,6 +7,7 @@ using System.Windows;
 
 using ElvaRia.ErrorDialogs;
 using ElvaRia.Library.DownloadService.Client;
+using ServiceProviderExtension = ElvaRia.Upload.Components.IServiceProviderExtension;
 
 namespace ElvaRia.Library.DownloadService.Ui.Logic
 {
@@ -280,7 +281,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 		//Check if the error is about network connection 026E0010,026E0020,026E0008,026E0020,026E0040 
 		// 000, errorCode = 027600C4 => offline
 		// 000, errorCode = 00000040 => offline
-		private static bool isCommunicationsError(int errorCode)
+		internal static bool isCommunicationsError(int errorCode)
 		{
 			// -2 and -3 match by value. Other negative codes never match, since the bit tests
 			// require errorCode > 0. Example: 0x0050 has 0x0010 set and matches; 0x0004 does not.
@@ -289,7 +290,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 		}
 
 		//Check if the error is about file IO 00000001,00000002,00000004
-		private static bool isIOError(int errorCode)
+		internal static bool isIOError(int errorCode)
 		{
 			// Positive codes only. Example: 6 (0x0002 | 0x0004) matches; 8 does not.
 			return errorCode > 0 && ((errorCode & 0x0001) > 0 || (errorCode & 0x0002) > 0 || (errorCode & 0x0004) > 0);

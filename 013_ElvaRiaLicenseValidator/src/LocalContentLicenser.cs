@@ -24,7 +24,7 @@ namespace ElvaRia.License.Validator
             foreach (ElvaRiaVideo.CV_VideosRow record in recordList)
             {
                 //Iterate and re-license contents whose licence is invalid
-                if (!IsOldLicenceValid(licenceKey, record.ID, record.LocationRef, record.LicenseKey))
+                if (!IsOldLicenceValid(licenceKey, record.ID, (long)record.LocationRef, record.LicenseKey))
                 {
                     record.LocationRef = CalculateRecordLicenceLocationRef(record.ID);
                     record.LicenseKey = CalculateRecordLicenceKey(licenceKey, record.ID);

@@ -3,8 +3,6 @@ using System.ComponentModel;
 using System.Diagnostics.CodeAnalysis;
 using System.IO;
 using System.Text.RegularExpressions;
-using ElvaRia.Upload.Components.Accelerate;
-using ElvaRia.Upload.Components.Misc;
 using Microsoft.Win32;
 
 namespace ElvaRia.Upload.Accelerate {

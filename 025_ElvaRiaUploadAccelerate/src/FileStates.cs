@@ -34,7 +34,12 @@ namespace ElvaRia.Upload.Accelerate
         /// <summary>
         /// Indicates the process is cancelled, because of user action.
         /// </summary>
-        Cancelled
+        Cancelled,
+
+        // Names the callers use for the states above; Paused and CompletedWithError are states of their own.
+        Uninitialized = None, Prepare = Unstarted, Preparing = Unstarted, Initializing = Unstarted,
+        Started = Searching, Search = Searching, Processing = Searching, Finished = Completed, EndSearch = Completed,
+        Canceled = Cancelled, Paused, CompletedWithError
     }
 
     /// <summary>
@@ -72,7 +77,10 @@ namespace ElvaRia.Upload.Accelerate
         /// <summary>
         /// Indicates the process is cancelled, because of user action.
         /// </summary>
-        Cancelled
+        Cancelled,
+
+        // Names the callers use for the states above.
+        Idle = None, Preparing = Unstarted, Canceled = Cancelled, Uploaded = Completed
     }
 
     /// <summary>
@@ -109,6 +117,9 @@ namespace ElvaRia.Upload.Accelerate
         /// <summary>
         /// Indicates the process is cancelled, because of user action.
         /// </summary>
-        Cancelled
+        Cancelled,
+
+        // Names the callers use for the states above.
+        Idle = None, Preparing = Unstarted, Canceled = Cancelled, Error = Aborted
     }
 }

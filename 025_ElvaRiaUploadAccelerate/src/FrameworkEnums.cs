@@ -14,7 +14,10 @@ namespace ElvaRia.Upload.Accelerate
         File,
         Library,
         Package,
-        Temporary
+        Temporary,
+        CacheFiles,
+        EncryptedPackageFileRepository,
+        cvLocalPackageFile
     }
 }
 
@@ -33,6 +36,10 @@ namespace ElvaRia.Upload.Accelerate.Controllers
         /// <summary>
         /// Indicates the elecard mpeg4 part2.
         /// </summary>
-        Elecard
+        Elecard,
+
+        // Names the callers use for the converters above.
+        CvH264Converter = IntelQuickSync,
+        ElecardH264GpgpuConverter = Elecard
     }
 }

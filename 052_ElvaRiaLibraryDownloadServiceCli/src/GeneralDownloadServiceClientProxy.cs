@@ -7,8 +7,8 @@ namespace ElvaRia.Library.DownloadService.Client
     using ElvaRia.Upload.Components;
 
     /// <summary>
-    /// WCF client for the general download service. It is configured from the
-    /// "GeneralDownloadService" endpoint, and its address is derived from the host URI. It is also
+    /// WCF client for the general download service. It uses a net.tcp binding without security,
+    /// built in code, and its address is derived from the host URI. It is also
     /// a service provider, so failures while closing can be logged through an IWriter found in the
     /// parent provider.
     /// </summary>
@@ -87,12 +87,22 @@ namespace ElvaRia.Library.DownloadService.Client
         /// constructor runs, and no instance state exists at that point.
         /// </summary>
         public GeneralDownloadServiceClientProxy(IServiceProvider parentProvider, Uri hostUri) :
-            base(ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri))
+            base(new NetTcpBinding(SecurityMode.None) { MaxReceivedMessageSize = 4194304, MaxBufferSize = 4194304 }, new EndpointAddress(GetServicePath(hostUri)))
         {
             this.services =
                    new System.ComponentModel.Design.ServiceContainer(parentProvider);
 
 
+        }
+
+        /// <summary>
+        /// Mono reports a refused connection while creating the channel as a SocketException; .NET
+        /// reports it as the EndpointNotFoundException that the callers handle.
+        /// </summary>
+        protected override IDownloadService CreateChannel()
+        {
+            try { return base.CreateChannel(); }
+            catch (System.Net.Sockets.SocketException ex) { throw new EndpointNotFoundException(ex.Message, ex); }
         }
 
         /// <summary>

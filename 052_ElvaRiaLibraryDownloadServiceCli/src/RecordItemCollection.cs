@@ -3,13 +3,6 @@ namespace ElvaRia.Library.DownloadService.Client
     using System.Collections.ObjectModel;
     using System.ComponentModel;
 
-    public enum RecordItemCollectionTypes
-    {
-        ToDo,
-        LocalCached,
-        MediaStore
-    }
-
     public class RecordItemCollection : INotifyPropertyChanged
     {
         #region INotifyPropertyChanged Members

@@ -26,6 +26,6 @@ namespace ElvaRia.Library.DownloadService.Client
         /// <summary>
         /// Gets or sets the record details.
         /// </summary>
-        public ElvaRia.Library.DownloadService.Client.RecordContent RecordDetails { get; set; }
+        public ElvaRia.Library.DownloadService.RecordContent RecordDetails { get; set; }
     }
 }

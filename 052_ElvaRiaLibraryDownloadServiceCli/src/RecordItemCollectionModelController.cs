@@ -152,7 +152,7 @@ namespace ElvaRia.Library.DownloadService.Client
             {
                 this.itemCollection = new RecordItemCollection()
                 {
-                    ItemType = RecordItemCollectionTypes.MediaStore,
+                    ItemType = RecordItemCollectionTypes.GroupedNewRecordCollection,
                 };
 
                 // Nothing here signals this event, so the callback runs on each timeout. Because

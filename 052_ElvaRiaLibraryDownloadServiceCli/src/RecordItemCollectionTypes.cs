@@ -7,6 +7,7 @@ namespace ElvaRia.Library.DownloadService.Client
 	{
 		Unknown = 0,
 		MediaStore = 1,
-		Exchange = 2
+		Exchange = 2,
+		GroupedNewRecordCollection = 3
 	}
 }

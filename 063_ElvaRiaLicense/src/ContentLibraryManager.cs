@@ -53,6 +53,11 @@ namespace ElvaRia.License
             Dispose(false);
         }
 
+        public bool IsLibraryNameValid(CountryOfficeCode country, string libraryName)
+        {
+            return GetContentLibraryNames(country).Contains(libraryName);
+        }
+
         public string[] GetContentLibraryNames(CountryOfficeCode country)
         {
             List<string> libraries = new List<string>();

@@ -67,8 +67,8 @@ namespace ElvaRia.License
                                     ,C.office_id
                                     ,I.name AS institution
                                 FROM cv_customer C 
-                                JOIN cv_country CN ON CN.country_id = S.country_id
                                 JOIN cv_state S ON C.state_id = S.state_id
+                                JOIN cv_country CN ON CN.country_id = S.country_id
                                 LEFT JOIN cv_institution I ON I.institution_id = C.institution_id";
                 
                 // With an empty condition nothing is appended, and the query returns every

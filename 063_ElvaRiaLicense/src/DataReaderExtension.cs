@@ -6,7 +6,7 @@ namespace ElvaRia.License
 {
     public static class DataReaderExtension
     {
-        public static T GetValueOrDefault<T>(this IDataReader reader, string fieldName, T defaultValue)
+        public static T GetValueOrDefault<T>(this IDataReader reader, string fieldName, T defaultValue = default(T))
         {
             var index = reader.GetOrdinal(fieldName);
             object value = reader.GetValue(index);

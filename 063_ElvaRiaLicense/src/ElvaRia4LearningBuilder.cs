@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using ElvaRia.DAL.DbAccess;
 
 
 namespace ElvaRia.License

@@ -1,4 +1,3 @@
-using ElvaRia.DAL.DbAccess;
 using System;
 using System.Collections.Generic;
 using System.Xml.Linq;

@@ -1,11 +1,16 @@
 using System;
 using System.Data.SqlClient;
-using ElvaRia.License.HomeAdmin;
+using ElvaRia.Upload.Components.au.com.elvaria.home;
 
 namespace ElvaRia.License
 {
-    public class ElvaRiaOnlineBuilder
+    public class ElvaRiaOnlineBuilder : IProductLicenseBuilder
     {
+        public ProductLicense[] Build(CustomInfo ci)
+        {
+            return new[] { GetOnlineLicense(ci.Id) };
+        }
+
         public static ProductLicense GetOnlineLicense(int crmId)
         {
             string license = null;

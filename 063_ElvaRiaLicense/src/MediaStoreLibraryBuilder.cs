@@ -1,6 +1,5 @@
 using System;
 using System.Data.SqlClient;
-using ElvaRia.Common;
 using System.Xml;
 
 namespace ElvaRia.License

@@ -2,7 +2,6 @@ using System;
 using MySql.Data;
 using System.Data;
 using System.Collections.Generic;
-using ElvaRia.Common;
 using MySql.Data.MySqlClient;
 
 namespace ElvaRia.License

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Data;
 using MySql.Data;
 using MySql.Data.MySqlClient;
-using ElvaRia.Common;
 using System.Xml.Linq;
 
 namespace ElvaRia.License

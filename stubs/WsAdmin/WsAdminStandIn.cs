@@ -440,7 +440,9 @@ namespace ElvaRia.Stubs.WsAdmin
                 // Uploads.
                 case "IsDataAvailableInAzure":
                     CheckUser(call, "username", "password");
-                    result = Bool(Blobs.ContainsKey(Arg(call, "target") + "/" + Arg(call, "checksum")));
+                    // A chunked upload stores the blob as <container>/CV_<checksum>.<ext>.
+                    string t = Arg(call, "target"), c = Arg(call, "checksum");
+                    result = Bool(Blobs.ContainsKey(t + "/" + c) || Blobs.Keys.Any(k => k.StartsWith(t + "/CV_" + c + ".", StringComparison.OrdinalIgnoreCase)));
                     return true;
                 case "SyncLybraryServerUploadRequestWithChapter":
                     CheckUser(call, "HomeUsername", "HomePassword");

@@ -16,7 +16,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
     /// converter and may post-process its output. This class tracks progress, waits for the
     /// completion events, writes chapter reports and deletes the source file afterwards.
     /// </summary>
-    abstract class AlternativeFileConverter : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.Controllers.IFileConverter
+    abstract class AlternativeFileConverter : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.IFileConverter
     {
         /// <summary>
         /// Period of the thread-pool wait on the converter's signal handle. Each expiry calls the

@@ -11,7 +11,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
     /// Tries each entry in Converters, in order, on the same para. It stops at the first one that
     /// leaves an existing destination file.
     /// </summary>
-    class CompositFileConverter : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.Controllers.IFileConverter
+    class CompositFileConverter : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.IFileConverter
     {
         bool disposed;
         ServiceContainer services;

@@ -22,7 +22,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
             string overrideWorkingDirPath = WorkingDirPath;
             DataLocations destinationDataLocation = GetDestinationDataLocation(para);
             CvMediaConvertAlternative alternativeConverter = CvMediaConvertFactory.CreateMediaConvertAlternative(sourceFilePath, 
-                WorkingDirPath, checksum.ToUpper(), destinationDataLocation);
+                WorkingDirPath, checksum.ToUpper(), destinationDataLocation, -1); // -1: no encoder mode of its own, the factory's default encoder
             return alternativeConverter;
         }
 

@@ -1,7 +1,6 @@
 namespace ElvaRia.Upload.Accelerate.Controllers
 {
     using System;
-    using ElvaRia.Upload.Accelerate.Models;
     using ElvaRia.Upload.Components;
     using ElvaRia.Upload.Components.Conversion;
     using ElvaRia.Upload.Components.Controller;

@@ -9,7 +9,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
     /// Reads whether hardware encoding is enabled from a value under the current user's registry
     /// hive.
     /// </summary>
-    class IntelCodecInfoManager : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.Controllers.ICodecInfoManager
+    class IntelCodecInfoManager : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.ICodecInfoManager
     {
         const string INTEL_MEDIA_SDK_H264_ENCODER_KEY = @"Software\Intel\Media SDK Sample Filters\H264 Encoder";
         const string INTEL_MEDIA_SDK_H264_ENCODER_IsHWMfxLib = "IsHWMfxLib";

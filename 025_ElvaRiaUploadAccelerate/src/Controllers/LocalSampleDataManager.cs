@@ -8,7 +8,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
     /// <summary>
     /// Serves sample videos that are embedded as manifest resources in this assembly.
     /// </summary>
-    class LocalSampleDataManager : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.Controllers.ISampleDataManager
+    class LocalSampleDataManager : IDisposable, IServiceProvider, ElvaRia.Upload.Accelerate.ISampleDataManager
     {
         bool disposed;
         ServiceContainer services;

@@ -226,7 +226,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
             }
         }
 
-        private void WaitForReportMonitorCallbackOrTimeout(Object state, Boolean timeout)
+        private void WaitForReportMonitorCallbackOrTimeout(Object callbackState, Boolean timeout)
         {
             // If another poll holds the token past accessTokenTimeout, this tick is skipped rather
             // than queued. The return sits outside the try, so the token is returned only when it

@@ -73,7 +73,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
                     ReleaseLock();
 
                     ILogWriter logWriter = this.GetService<ILogWriter>();
-                    logWriter.WriteError(ex, String.Format("unable to start hosting: {0}", HostName)
+                    if (logWriter != null) logWriter.WriteError(ex, String.Format("unable to start hosting: {0}", HostName)
                         , "{38871648-F5C6-4DAE-B9F5-364DF058AF8E}");
 
                     return false;

@@ -1,15 +1,8 @@
 using ElvaRia.Upload.Accelerate.DataContracts;
 using ElvaRia.Upload.Components.Controller.Database;
-using ElvaRia.Upload.Components.Utils;
 using ElvaRiaPackageUtil;
 using System;
 using System.ServiceModel;
-using ElvaRia.Upload.Accelerate.Utils;
-using ElvaRia.Upload.Accelerate.Services.Contracts;
-using ElvaRia.Upload.Components.Client;
-using ElvaRia.Upload.Accelerate.Services.Provider;
-using ElvaRia.Upload.Components.Database;
-using ElvaRia.Upload.Components.Controller.Wrapper;
 using System.Web.Services.Protocols;
 
 namespace ElvaRia.Upload.Accelerate.Services.Controllers

@@ -1,36 +1,16 @@
 using System.Collections.Generic;
 using System.IO;
 using ElvaRia.Upload.Accelerate.DataContracts;
-using ElvaRia.Upload.Accelerate.Utils;
 using ElvaRia.Upload.Components.Controller.Database;
-using ElvaRia.Upload.Components.Utils;
 using ElvaRiaPackageUtil;
 using System;
-using ElvaRia.Upload.Accelerate.Services.Contracts;
 using System.Net.Cache;
-using ElvaRia.Upload.Accelerate.Services.Provider;
 
-using ElvaRia.Upload.Components.Controller.Wrapper;
 
 namespace ElvaRia.Upload.Accelerate.Services.Controllers
 {
     public static class FileSearcherFactory
     {
-        /// <summary>
-        /// No path is checked here, unlike CreateLibraryFileSearcher, so a missing directory or
-        /// database file is not caught at creation.
-        /// </summary>
-        public static IFileSearcher CreateLibraryCacheFileSearcher(IServiceProvider parentProvider, string binaryDirPath, string databaseFilePath, List<ElvaRia.Upload.Components.Controller.Database.DataLocations> locations, string loaclCacheDataPath)
-        {
-            return new LibraryCacheFileSearcher(parentProvider)
-            {
-                BinaryDirPath = binaryDirPath,
-                DatabaseFilePath = databaseFilePath,
-                LocalCacheDataPath = loaclCacheDataPath,
-                Locations = locations
-            };
-        }
-
         public static IFileSearcher CreateLibraryFileSearcher(IServiceProvider parentProvider, string binaryDirPath, string databaseFilePath, List<ElvaRia.Upload.Components.Controller.Database.DataLocations> locations, string localCacheDataPath, bool dataArchiverEnabled)
         {
             // Checked before the searcher is built, so a missing or empty path fails here with
@@ -72,18 +52,6 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                 LocalCacheDirPath = localCacheDataPath,
                 Locations = locations
             };
-        }
-
-        public static IFileSearcher CreateLocalFileSearcher(IServiceProvider parentProvider, string sourceDirPath, string[] supportedFileExtensions)
-        {
-            // The source folder must exist when the searcher is created; the extension list is
-            // passed on as given, even if null or empty.
-            if (string.IsNullOrEmpty(sourceDirPath) || !Directory.Exists(sourceDirPath))
-            {
-                throw new DirectoryNotFoundException(string.Format("cannot find source directory. {0}", sourceDirPath));
-            }
-
-            return new LocalFileSearcher(parentProvider) { SourceDirPath = sourceDirPath, SupportedFileExtensions = supportedFileExtensions };
         }
 
         /// <summary>

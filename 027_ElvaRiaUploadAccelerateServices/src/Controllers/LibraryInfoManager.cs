@@ -152,10 +152,6 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
       using (var cv = new Database() { IsReadOnly = true, DataSource = this.DatabaseFilePath })
       {
-        // FileSize is stored in kilobytes, so 2048 becomes 2,097,152 bytes. The long multiplier
-        // makes the product long, which avoids int overflow.
-        var FileSizeMultiplier = 1024L; //kb
-
         string sql = string.Format("SELECT b.ID, b.VideoTitle, c.ID"
             + ", c.ChapterNumber, c.ChapterTitle"
             + ", c.FileSize, c.FileExtension, c.Checksum"
@@ -173,48 +169,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
           {
             using (var reader = cmd.ExecuteReader())
             {
-              while (reader.Read())
-              {
-                var recordId = reader.GetValue<int>(0);
-                var recordTitle = reader.GetValue<string>(1);
-
-                var chapterId = reader.GetValue<int>(2);
-                var chapterNumber = reader.GetValue<int>(3);
-                var chapterTitle = reader.GetValue<string>(4);
-
-                var chapterBinarySize = FileSizeMultiplier * reader.GetValue<int>(5);
-
-                var chapterBinaryExtension = reader.GetValue<string>(6);
-                // Extensions are normalised to lower case, and null or empty values are left as
-                // they are.
-                if (!string.IsNullOrEmpty(chapterBinaryExtension))
-                {
-                  chapterBinaryExtension = chapterBinaryExtension.ToLower();
-                }
-
-                var chapterBinaryChecksum = reader.GetGuidValue(7);
-
-                var recordInfo = new LibraryVideoInfo
-                {
-                  Id = recordId,
-                  Title = recordTitle,
-                };
-
-                var chapterInfo = new LibraryVideoChapterInfo
-                {
-                  Record = recordInfo,
-                  Checksum = chapterBinaryChecksum,
-                  Extension = chapterBinaryExtension,
-                  Id = chapterId,
-                  Number = chapterNumber,
-                  Size = chapterBinarySize,
-                  Title = chapterTitle
-                };
-
-                // Dictionary.Add throws if the query returns the same chapter ID twice, and that
-                // aborts the whole load.
-                chapterList.Add(chapterId, chapterInfo);
-              }
+              ReadChapters(reader, chapterList);
             }
           }
         }
@@ -226,6 +181,60 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
       }
 
       return chapterList;
+    }
+
+    /// <summary>
+    /// Reads the rows of the synced chapter query (record id, record title, chapter id, number,
+    /// title, size in KB, extension, checksum) into the chapter list.
+    /// </summary>
+    internal static void ReadChapters(System.Data.IDataReader reader, Dictionary<int, LibraryVideoChapterInfo> chapterList)
+    {
+      // FileSize is stored in kilobytes, so 2048 becomes 2,097,152 bytes. The long multiplier
+      // makes the product long, which avoids int overflow.
+      var FileSizeMultiplier = 1024L; //kb
+
+      while (reader.Read())
+      {
+        var recordId = reader.GetValue<int>(0);
+        var recordTitle = reader.GetValue<string>(1);
+
+        var chapterId = reader.GetValue<int>(2);
+        var chapterNumber = reader.GetValue<int>(3);
+        var chapterTitle = reader.GetValue<string>(4);
+
+        var chapterBinarySize = FileSizeMultiplier * reader.GetValue<int>(5);
+
+        var chapterBinaryExtension = reader.GetValue<string>(6);
+        // Extensions are normalised to lower case, and null or empty values are left as
+        // they are.
+        if (!string.IsNullOrEmpty(chapterBinaryExtension))
+        {
+          chapterBinaryExtension = chapterBinaryExtension.ToLower();
+        }
+
+        var chapterBinaryChecksum = reader.GetGuidValue(7);
+
+        var recordInfo = new LibraryVideoInfo
+        {
+          Id = recordId,
+          Title = recordTitle,
+        };
+
+        var chapterInfo = new LibraryVideoChapterInfo
+        {
+          Record = recordInfo,
+          Checksum = chapterBinaryChecksum,
+          Extension = chapterBinaryExtension,
+          Id = chapterId,
+          Number = chapterNumber,
+          Size = chapterBinarySize,
+          Title = chapterTitle
+        };
+
+        // Dictionary.Add throws if the query returns the same chapter ID twice, and that
+        // aborts the whole load.
+        chapterList.Add(chapterId, chapterInfo);
+      }
     }
 
     private string GenerateSqlStatement(bool sync, bool uploaded, bool cached)
@@ -275,11 +284,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
           {
             using (var reader = cmd.ExecuteReader())
             {
-              while (reader.Read())
-              {
-                var videoId = reader.GetValue<int>(0);
-                recordIdList.Add(videoId);
-              }
+              ReadRecordIds(reader, recordIdList);
             }
           }
         }
@@ -291,6 +296,15 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
       }
 
       return recordIdList;
+    }
+
+    internal static void ReadRecordIds(System.Data.IDataReader reader, List<int> recordIdList)
+    {
+      while (reader.Read())
+      {
+        var videoId = reader.GetValue<int>(0);
+        recordIdList.Add(videoId);
+      }
     }
 
     private int GetRecordIdByChapterId(int chapterId)

@@ -342,6 +342,21 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             }
         }
 
+        internal static void ReadChecksums(System.Data.IDataReader reader, List<string> checksums)
+        {
+            while (reader.Read())
+            {
+                var checksum = reader.GetGuidValue(0);
+                // A null result is skipped rather than added.
+                if (checksum != null)
+                {
+                    // Stored upper-case so that names from the regex match, upper-cased
+                    // the same way, compare equal.
+                    checksums.Add(checksum.Value.ToUpper());
+                }
+            }
+        }
+
         /// <summary>
         /// Gets the library chapter checksums base on version libraries.xml file path.
         /// </summary>
@@ -362,17 +377,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                     database.DataConnection.Open();
                     using (var command = new System.Data.OleDb.OleDbCommand(sqlCmd, database.DataConnection))
                     using (var reader = command.ExecuteReader())
-                    while (reader.Read())
-                    {
-                        var checksum = reader.GetGuidValue(0);
-                        // A null result is skipped rather than added.
-                        if (checksum != null)
-                        {
-                            // Stored upper-case so that names from the regex match, upper-cased
-                            // the same way, compare equal.
-                            checksums.Add(checksum.Value.ToUpper());
-                        }
-                    }
+                        ReadChecksums(reader, checksums);
                 }
                 finally
                 {

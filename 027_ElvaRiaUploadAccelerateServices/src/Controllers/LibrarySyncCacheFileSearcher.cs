@@ -462,7 +462,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
                 return false;
             }
-            else if (VideoUtility.ValidateVideoFileSize(chapter) != VideoValidationStatus.OK)
+            else if (VideoUtility.ValidateVideoFileSize(chapter) != VideoValidationStatus.NoError)
             {
                 var activity =
                     string.Format(

@@ -117,7 +117,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                 System.IO.FileInfo file = chapter.GetFileInfo(this.BinaryDirPath);
                 if (file.Exists && file.Length > 0)
                 {
-                    return new CvReader.CvDecryptedFileStream(file.FullName);
+                    return new ElvaRiaPackageUtil.CvReader.CvDecryptedFileStream(file.FullName);
                 }
             }
 

@@ -4,11 +4,8 @@ using System.IO;
 using System.Linq;
 using ElvaRia.Upload.Accelerate.DataContracts;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Components.Control;
-using ElvaRia.Upload.Components.Control.Database;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Data;
-using ElvaRia.Upload.Components.Services;
 using ElvaRiaPackageUtil;
 using ElvaRia.Upload.Components.Conversion;
 

@@ -9,7 +9,6 @@ using ElvaRia.Upload.Accelerate.DataContracts;
 using ElvaRia.Upload.Accelerate.Services.Models;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller.Database;
-using ElvaRia.Upload.Components.Controller.RemoteObject.Container;
 
 namespace ElvaRia.Upload.Accelerate.Services.Controllers
 {

@@ -13,7 +13,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Extensions
         /// </summary>
         public static LibraryOnlineFileInfo ConvertToRemoteFileInfoOnline(this RepositoryFileInfo repositoryFile)
         {
-            string checkSum = repositoryFile.Checksum;
+            Guid checkSum = repositoryFile.Checksum;
             FileResolutions resolution = repositoryFile.Location.ConvertToResolution();
             int id = repositoryFile.Id;
             // Ids of 0 or below fall back to a number taken from the file name. For example

@@ -136,13 +136,13 @@ namespace ElvaRia.Upload.Components.Conversion
 
         protected virtual void OnProcedureAborted(EventArgs e)
         {
-            SetSignal();
+            // No signal here: observers of the signal report progress, which would overwrite the final state.
             ProcedureAborted?.Invoke(this, e);
         }
 
         protected virtual void OnProcedureFinished(EventArgs e)
         {
-            SetSignal();
+            // No signal here: observers of the signal report progress, which would overwrite the final state.
             ProcedureFinished?.Invoke(this, e);
         }
 

@@ -5,7 +5,7 @@ using ElvaRia.Utils;
 
 namespace ElvaRia.Wizard.Library.Lincesing
 {
-    public class ActivateModel:WizardData
+    public class ActivateModel:LicensedModel
     {
         private ActivateData _activateData;
         
@@ -35,7 +35,7 @@ namespace ElvaRia.Wizard.Library.Lincesing
 
         public bool TryDownload { get; set; }
 
-        public ActivateData ActivateData
+        public override ActivateData ActivateData
         {
 
             get

@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Threading;
+using CaptureAndConvert.Utilities;
 using ElvaRia.License;
 using ElvaRia.ServiceModel;
 using ElvaRia.Wizard.Library.Proxy;

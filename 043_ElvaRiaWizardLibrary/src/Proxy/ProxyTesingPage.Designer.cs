@@ -30,15 +30,15 @@ namespace ElvaRia.Wizard.Library.Proxy
         {
             System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(ProxyTesingPage));
             this.CancelButton = new System.Windows.Forms.Button();
-            this.cycleProgressBar1 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar2 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar3 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar4 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar5 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar6 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar7 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar8 = new ElvaRia.Components.Controls.CycleProgressBar();
-            this.cycleProgressBar9 = new ElvaRia.Components.Controls.CycleProgressBar();
+            this.cycleProgressBar1 = new CycleProgressBar();
+            this.cycleProgressBar2 = new CycleProgressBar();
+            this.cycleProgressBar3 = new CycleProgressBar();
+            this.cycleProgressBar4 = new CycleProgressBar();
+            this.cycleProgressBar5 = new CycleProgressBar();
+            this.cycleProgressBar6 = new CycleProgressBar();
+            this.cycleProgressBar7 = new CycleProgressBar();
+            this.cycleProgressBar8 = new CycleProgressBar();
+            this.cycleProgressBar9 = new CycleProgressBar();
             this.BackButton = new System.Windows.Forms.Button();
             this.NextButton = new System.Windows.Forms.Button();
             this.ProxyButton = new System.Windows.Forms.Button();
@@ -85,55 +85,55 @@ namespace ElvaRia.Wizard.Library.Proxy
             // 
             // cycleProgressBar1
             // 
-            this.cycleProgressBar1.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar1.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar1, "cycleProgressBar1");
             this.cycleProgressBar1.Name = "cycleProgressBar1";
             // 
             // cycleProgressBar2
             // 
-            this.cycleProgressBar2.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar2.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar2, "cycleProgressBar2");
             this.cycleProgressBar2.Name = "cycleProgressBar2";
             // 
             // cycleProgressBar3
             // 
-            this.cycleProgressBar3.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar3.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar3, "cycleProgressBar3");
             this.cycleProgressBar3.Name = "cycleProgressBar3";
             // 
             // cycleProgressBar4
             // 
-            this.cycleProgressBar4.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar4.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar4, "cycleProgressBar4");
             this.cycleProgressBar4.Name = "cycleProgressBar4";
             // 
             // cycleProgressBar5
             // 
-            this.cycleProgressBar5.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar5.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar5, "cycleProgressBar5");
             this.cycleProgressBar5.Name = "cycleProgressBar5";
             // 
             // cycleProgressBar6
             // 
-            this.cycleProgressBar6.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar6.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar6, "cycleProgressBar6");
             this.cycleProgressBar6.Name = "cycleProgressBar6";
             // 
             // cycleProgressBar7
             // 
-            this.cycleProgressBar7.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar7.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar7, "cycleProgressBar7");
             this.cycleProgressBar7.Name = "cycleProgressBar7";
             // 
             // cycleProgressBar8
             // 
-            this.cycleProgressBar8.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar8.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar8, "cycleProgressBar8");
             this.cycleProgressBar8.Name = "cycleProgressBar8";
             // 
             // cycleProgressBar9
             // 
-            this.cycleProgressBar9.Image = ElvaRia.Components.Controls.CycleProgressBarImage.None;
+            this.cycleProgressBar9.Image = CycleProgressBarImage.Processing;
             resources.ApplyResources(this.cycleProgressBar9, "cycleProgressBar9");
             this.cycleProgressBar9.Name = "cycleProgressBar9";
             // 
@@ -172,15 +172,15 @@ namespace ElvaRia.Wizard.Library.Proxy
         #endregion
 
         private System.Windows.Forms.Button CancelButton;
-        private Components.Controls.CycleProgressBar cycleProgressBar9;
-        private Components.Controls.CycleProgressBar cycleProgressBar8;
-        private Components.Controls.CycleProgressBar cycleProgressBar7;
-        private Components.Controls.CycleProgressBar cycleProgressBar6;
-        private Components.Controls.CycleProgressBar cycleProgressBar5;
-        private Components.Controls.CycleProgressBar cycleProgressBar4;
-        private Components.Controls.CycleProgressBar cycleProgressBar3;
-        private Components.Controls.CycleProgressBar cycleProgressBar2;
-        private Components.Controls.CycleProgressBar cycleProgressBar1;
+        private CycleProgressBar cycleProgressBar9;
+        private CycleProgressBar cycleProgressBar8;
+        private CycleProgressBar cycleProgressBar7;
+        private CycleProgressBar cycleProgressBar6;
+        private CycleProgressBar cycleProgressBar5;
+        private CycleProgressBar cycleProgressBar4;
+        private CycleProgressBar cycleProgressBar3;
+        private CycleProgressBar cycleProgressBar2;
+        private CycleProgressBar cycleProgressBar1;
         private System.Windows.Forms.Button NextButton;
         private System.Windows.Forms.Button BackButton;
         private System.Windows.Forms.Button ProxyButton;

@@ -6,7 +6,7 @@ using System.Linq;
 using System.Xml.Linq;
 using System.Windows.Forms;
 using System.Net.NetworkInformation;
-using ElvaRia.Components.Controls;
+using CaptureAndConvert.Utilities;
 using ElvaRia.ServiceModel;
 
 namespace ElvaRia.Wizard.Library.Proxy
@@ -15,7 +15,7 @@ namespace ElvaRia.Wizard.Library.Proxy
     /// Wizard page that runs the proxy checks on a background thread. Wizard navigation stays
     /// disabled until EndTesting runs on the UI thread.
     /// </summary>
-    public class ProxyTesingPage : WizardPageTemplate
+    public partial class ProxyTesingPage : WizardPageTemplate
     {
         private CycleProgressBar[] _progressBars;
         private ProxySettingsModel _model;
@@ -40,7 +40,7 @@ namespace ElvaRia.Wizard.Library.Proxy
             foreach (var cpBar in _progressBars)
             {
                 cpBar.Visible = false;
-                cpBar.Image = CycleProgressBarImage.None;
+                cpBar.Image = CycleProgressBarImage.Processing;
             }
 
             // The cast throws unless the wizard data is a ProxySettingsModel. Violations are
@@ -123,13 +123,13 @@ namespace ElvaRia.Wizard.Library.Proxy
                         {
                             logger.SafeLogMessage("Proxy", "Network is available.");
 
-                            domainNameCheckingBar.Image = CycleProgressBarImage.Done;
+                            domainNameCheckingBar.Image = CycleProgressBarImage.Success;
                         }
                         else
                         {
                             logger.SafeLogMessage("Proxy", "Network is not available.");
 
-                            domainNameCheckingBar.Image = CycleProgressBarImage.Fail;
+                            domainNameCheckingBar.Image = CycleProgressBarImage.Failure;
                             _model.Violation.HasViolation = true;
                             _model.Violation.Message.Add("Network is not available.");
                         }
@@ -145,7 +145,7 @@ namespace ElvaRia.Wizard.Library.Proxy
                     Invoke(new MethodInvoker(() =>
                     {
                         domainNameCheckingBar.Text = "Failed to check network status.";
-                        domainNameCheckingBar.Image = CycleProgressBarImage.Fail;
+                        domainNameCheckingBar.Image = CycleProgressBarImage.Failure;
                     }));
                     logger.SafeLogError("Proxy", ex, "Failed to check network status.");
                     _model.Violation.HasViolation = true;
@@ -317,7 +317,7 @@ namespace ElvaRia.Wizard.Library.Proxy
                     {
                         Invoke(new MethodInvoker(() =>
                         {
-                            bar.Image = CycleProgressBarImage.Done;
+                            bar.Image = CycleProgressBarImage.Success;
                         }));
                     }
                 }
@@ -325,7 +325,7 @@ namespace ElvaRia.Wizard.Library.Proxy
                 {
                     Invoke(new MethodInvoker(() =>
                     {
-                        bar.Image = CycleProgressBarImage.Fail;
+                        bar.Image = CycleProgressBarImage.Failure;
                     }));
                 }
             }
@@ -336,7 +336,7 @@ namespace ElvaRia.Wizard.Library.Proxy
                 _model.Violation.Message.Add(string.Format("Failed to connect to {0}.", name));
                 Invoke(new MethodInvoker(() =>
                 {
-                    bar.Image = CycleProgressBarImage.Fail;
+                    bar.Image = CycleProgressBarImage.Failure;
                 }));
             }
         }

@@ -24,27 +24,27 @@ namespace ElvaRia.Library.DownloadService.Client.General {
                 base(binding, remoteAddress) {
         }
         
-        public ElvaRia.Library.DownloadService.Client.RecordContent GetRecordDetails(ElvaRia.Library.DownloadService.Client.RecordContent record) {
+        public ElvaRia.Library.DownloadService.RecordContent GetRecordDetails(ElvaRia.Library.DownloadService.RecordContent record) {
             return base.Channel.GetRecordDetails(record);
         }
         
-        public ElvaRia.Library.DownloadService.Client.RecordContent[] GetNewRecords() {
+        public ElvaRia.Library.DownloadService.RecordContent[] GetNewRecords() {
             return base.Channel.GetNewRecords();
         }
         
-        public void DownloadRecord(ElvaRia.Library.DownloadService.Client.RecordContent record) {
+        public void DownloadRecord(ElvaRia.Library.DownloadService.RecordContent record) {
             base.Channel.DownloadRecord(record);
         }
         
-        public bool CancelRecordDownload(ElvaRia.Library.DownloadService.Client.RecordContent record) {
+        public bool CancelRecordDownload(ElvaRia.Library.DownloadService.RecordContent record) {
             return base.Channel.CancelRecordDownload(record);
         }
         
-        public void ExcludeRecord(ElvaRia.Library.DownloadService.Client.RecordContent record) {
+        public void ExcludeRecord(ElvaRia.Library.DownloadService.RecordContent record) {
             base.Channel.ExcludeRecord(record);
         }
         
-        public ElvaRia.Library.DownloadService.Client.ProcessProgress GetRecordProgress(ElvaRia.Library.DownloadService.Client.RecordContent record) {
+        public ElvaRia.Library.DownloadService.ProcessProgress GetRecordProgress(ElvaRia.Library.DownloadService.RecordContent record) {
             return base.Channel.GetRecordProgress(record);
         }
         

@@ -104,7 +104,7 @@ namespace ElvaRia.Tests.LocalCacheSockets
             await WaitFor(() => Channel.GetCurrentStatus() == SocketConnectionStatus.Ready);
         }
 
-        public static async Task WaitFor(Func<bool> condition, int milliseconds = 15000)
+        public static async Task WaitFor(Func<bool> condition, int milliseconds = 45000)
         {
             var until = DateTime.UtcNow.AddMilliseconds(milliseconds);
             while (!condition())

@@ -1,0 +1,134 @@
+using System;
+using System.Collections.Specialized;
+using System.ComponentModel.Design;
+using System.Linq;
+using ElvaRia.Library.DownloadService.Client;
+using ElvaRia.Upload.Components;
+
+namespace ElvaRia.Library.DownloadService.Ui.Logic
+{
+	/// <summary>
+	/// Builds the list view model over the client's record collection: one RecordItemViewModel per
+	/// RecordItem, in the collection's order.
+	/// </summary>
+	public sealed class RecordItemCollectionViewModelController : IDisposable, IServiceProvider
+	{
+		private bool disposed = false;
+		private ServiceContainer services = null;
+		private object accessLock;
+		private RecordItemCollectionViewModel viewModel;
+
+		#region IDisposable Members
+
+		public void Dispose()
+		{
+			Dispose(true);
+			GC.SuppressFinalize(this);
+		}
+
+		private void Dispose(bool disposing)
+		{
+			if (!this.disposed)
+			{
+				try
+				{
+					this.services.Dispose();
+				}
+				catch
+				{
+				}
+
+				this.disposed = true;
+			}
+		}
+
+		#endregion
+
+		#region IServiceProvider Members
+
+		object IServiceProvider.GetService(Type serviceType)
+		{
+			if (services != null)
+			{
+				return services.GetService(serviceType);
+			}
+
+			return null;
+		}
+
+		#endregion
+
+		public RecordItemCollectionViewModelController(IServiceProvider parentProvider)
+		{
+			services = new ServiceContainer(parentProvider);
+			accessLock = new object();
+		}
+
+		~RecordItemCollectionViewModelController()
+		{
+			Dispose(false);
+		}
+
+		/// <summary>
+		/// The first call fills the view model and follows the collection from then on; the list is
+		/// changed through Dispatch, on the UI thread that binds it. Later calls return the same
+		/// instance.
+		/// </summary>
+		public RecordItemCollectionViewModel GetViewModel()
+		{
+			lock (accessLock)
+			{
+				if (viewModel == null)
+				{
+					RecordItemCollectionModelController modelController = this.GetService<RecordItemCollectionModelController>();
+					RecordItemCollection model = modelController.GetModel();
+
+					viewModel = new RecordItemCollectionViewModel()
+					{
+						RecordItemCollection = model
+					};
+					Synchronize();
+
+					model.Items.CollectionChanged += new NotifyCollectionChangedEventHandler(Items_CollectionChanged);
+				}
+			}
+
+			return viewModel;
+		}
+
+		private void Items_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
+		{
+			Action callback = () =>
+			{
+				Synchronize();
+			};
+
+			callback.Dispatch();
+		}
+
+		/// <summary>
+		/// Makes the view model's items the view models of the collection's current items.
+		/// </summary>
+		private void Synchronize()
+		{
+			RecordItemCollectionModelController modelController = this.GetService<RecordItemCollectionModelController>();
+			RecordItemViewModelController itemController = this.GetService<RecordItemViewModelController>();
+
+			RecordItem[] items;
+			lock (modelController.GetAccessLock())
+			{
+				items = viewModel.RecordItemCollection.Items.ToArray();
+			}
+
+			RecordItemViewModel[] current = items.Select(i => itemController.GetViewModel(i)).ToArray();
+			foreach (RecordItemViewModel old in viewModel.Items.Except(current).ToArray())
+			{
+				viewModel.Items.Remove(old);
+			}
+			foreach (RecordItemViewModel added in current.Except(viewModel.Items).ToArray())
+			{
+				viewModel.Items.Add(added);
+			}
+		}
+	}
+}
