@@ -1,8 +1,6 @@
 using System;
 using ElvaRia.Library.Api.Client;
 using ElvaRia.Library.Api.Client.Models;
-using ElvaRia.Library.Components.Web;
-using ElvaRia.Library.Components.Web.Results;
 
 namespace ElvaRia.Library.Components.Host
 {

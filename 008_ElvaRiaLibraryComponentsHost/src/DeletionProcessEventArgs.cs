@@ -1,5 +1,4 @@
 using System;
-using ElvaRia.Library.Components.Win32;
 
 namespace ElvaRia.Library.Components.Host
 {

@@ -8,7 +8,6 @@ using ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion;
 using ElvaRia.Library.Components.Host.Controllers.HttpWebRequests;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Net;
-using ElvaRia.Upload.Components.ThreadControllers;
 
 namespace ElvaRia.Library.Components.Host
 {
@@ -96,7 +95,7 @@ namespace ElvaRia.Library.Components.Host
 
 			// Create library data reader service.
 
-			ILibraryDataReader localDataReader = new LibraryDataReader(container);
+			LibraryDataReader localDataReader = new LibraryDataReader(container);
 			// The reader needs only the database path; the writer below also needs the binary and
 			// cache directories.
 			localDataReader.DatabaseFilePath = localDatabaseFilePath;
@@ -105,7 +104,7 @@ namespace ElvaRia.Library.Components.Host
 
 			// Create library data writer service.
 
-			ILibraryDataWriter localDataWriter = new LibraryDataWriter(container);
+			LibraryDataWriter localDataWriter = new LibraryDataWriter(container);
 			localDataWriter.BinaryDirPath = localBinaryDirPath;
 			localDataWriter.DatabaseFilePath = localDatabaseFilePath;
 			localDataWriter.LocalCacheDirPath = localCacheDirPath;
@@ -114,7 +113,7 @@ namespace ElvaRia.Library.Components.Host
 
 			// Create request socket service.
 
-            IRequestSocketHandler requestSocketService = new HttpMainRequestSocketHandlerContainer(container);
+            HttpMainRequestSocketHandlerContainer requestSocketService = new HttpMainRequestSocketHandlerContainer(container);
 			requestSocketService.BinaryDirPath = localBinaryDirPath;
 			requestSocketService.LocalCacheDirPath = localCacheDirPath;
 
@@ -123,7 +122,7 @@ namespace ElvaRia.Library.Components.Host
 			// Create library content deleter service.
 			// Note that the objects of this kind is concerned with deleting contents of its database.
 
-			ILibraryContentDeleter libraryContentDeleter = new LibraryBinaryContentDeletionController(container);
+			LibraryBinaryContentDeletionController libraryContentDeleter = new LibraryBinaryContentDeletionController(container);
 
 			libraryContentDeleter.BinaryDirPath = localBinaryDirPath;
 			libraryContentDeleter.DatabaseFilePath = localDatabaseFilePath;

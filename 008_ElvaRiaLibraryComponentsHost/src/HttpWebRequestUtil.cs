@@ -124,7 +124,7 @@ namespace ElvaRia.Library.Components.Host {
 				string protocolInfo = requestInfo[2];
 				// The parts are split on '/', so "HTTP/1.1" must have a slash for the type and
 				// version to be read. With no slash, both stay at their defaults.
-				var protocolInfos = requestInfo[2].Split(System.IO.Path.AltDirectorySeparatorChar);
+				var protocolInfos = requestInfo[2].Split('/');
 
 				if (protocolInfos.Length > 1) {
 					// Http
@@ -193,9 +193,9 @@ namespace ElvaRia.Library.Components.Host {
 		/// </summary>
 		/// <returns></returns>
 		internal static string GetServerHeaderContent () {
-			// GetEntryAssembly is null when the process is not started from a managed executable,
-			// and Location is then unavailable.
-			var assembly = System.Reflection.Assembly.GetEntryAssembly();
+			// GetEntryAssembly is null when the process is not started from a managed executable
+			// (a test runner); this assembly stands in for it there.
+			var assembly = System.Reflection.Assembly.GetEntryAssembly() ?? System.Reflection.Assembly.GetExecutingAssembly();
 			string assemblyLocation = assembly.Location;
 
 			// add file version
@@ -220,7 +220,7 @@ namespace ElvaRia.Library.Components.Host {
 			// GetDirectoryName drops the last segment, so "/binary/delete/x.mp4" gives
 			// "binary/delete". That value is compared with the route exactly, after lowercasing.
 			string dirUrl = System.IO.Path.GetDirectoryName(referenceUrl);
-			dirUrl = dirUrl.Replace(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar);
+			dirUrl = dirUrl.Replace('\\', '/');
 			dirUrl = TrimPathSeparator(dirUrl);
 
 			// The routes must already be lowercased and trimmed, for example by FormatRoutes, or
@@ -244,7 +244,7 @@ namespace ElvaRia.Library.Components.Host {
 			string referenceUrl = state.ReferenceUrl;
 
 			string dirUrl = System.IO.Path.GetDirectoryName(referenceUrl);
-			dirUrl = dirUrl.Replace(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar);
+			dirUrl = dirUrl.Replace('\\', '/');
 			dirUrl = TrimPathSeparator(dirUrl);
 
 			foreach (string r in routes) {

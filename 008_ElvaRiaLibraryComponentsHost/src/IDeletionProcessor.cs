@@ -1,19 +1,8 @@
 using System;
 using System.Timers;
-using ElvaRia.Library.Components.Diagnostics;
 using ElvaRia.Library.Components.Host.Controllers;
-using ElvaRia.Library.Components.LibraryServer;
-using ElvaRia.Library.Components.LibraryServer.Interfaces;
-using ElvaRia.Library.Components.LibraryServer.The.Controller;
-using ElvaRia.Library.Components.LibraryServer.The.Element;
-using ElvaRia.Library.Components.Logging;
-using ElvaRia.Library.Components.Logging.The.Contexts;
-using ElvaRia.Library.Components.Logging.The.Formats;
-using ElvaRia.Library.Components.Logging.The.Interfaces;
-using ElvaRia.Library.Components.Logging.The.Loggers.Dispatchers;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Controller.FFProbe;
-using ElvaRia.Upload.Components.Controller.Repository;
 
 namespace ElvaRia.Library.Components.Host
 {

@@ -1,9 +1,5 @@
 using System;
 using System.Net;
-using ElvaRia.Library.Components.Logging;
-using ElvaRia.Library.Components.Logging.The.Contexts;
-using ElvaRia.Library.Components.Logging.The.Formats;
-using ElvaRia.Library.Components.Logging.The.Loggers.Dispatchers;
 
 namespace ElvaRia.Library.Components.Host
 {

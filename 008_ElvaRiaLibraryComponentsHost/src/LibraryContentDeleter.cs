@@ -1,21 +1,7 @@
 using System;
-using ElvaRia.Library.Components.Diagnostics;
-using ElvaRia.Library.Components.Diagnostics.Debuggers;
-using ElvaRia.Library.Components.Diagnostics.Debuggers.Analyzers;
-using ElvaRia.Library.Components.Serialization;
 using ElvaRia.Library.Components.Host.Controllers;
-using ElvaRia.Library.Components.LibraryServer;
-using ElvaRia.Library.Components.LibraryServer.Events;
-using ElvaRia.Library.Components.LibraryServer.Interfaces;
-using ElvaRia.Library.Components.LibraryServer.The.Controller;
-using ElvaRia.Library.Components.LibraryServer.The.Element;
-using ElvaRia.Library.Components.Logging;
-using ElvaRia.Library.Components.Logging.The.Contexts;
-using ElvaRia.Library.Components.Logging.The.Formats;
-using ElvaRia.Library.Components.Logging.The.Loggers.Dispatchers;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Controller.FFProbe;
-using ElvaRia.Upload.Components.Controller.Repository;
 
 namespace ElvaRia.Library.Components.Host
 {
@@ -24,8 +10,6 @@ namespace ElvaRia.Library.Components.Host
     /// </summary>
     internal interface ILibraryContentDeletionReporter
     {
-        LibraryContentDeletionCategoryResult GetCategoryResult(LibraryCategoryData category);
-        void SetCategoryResult(LibraryContentDeletionCategoryResult categoryResult);
         LibraryContentDeletionRecordResult GetRecordResult(LibraryRecordData record);
         void SetRecordResult(LibraryContentDeletionRecordResult recordResult);
         /// <summary>

@@ -1,23 +1,8 @@
 using System;
 using ElvaRia.Library.Api.Client;
-using ElvaRia.Library.Components.Diagnostics;
-using ElvaRia.Library.Components.Diagnostics.Debuggers;
-using ElvaRia.Library.Components.Diagnostics.Debuggers.Analyzers;
 using ElvaRia.Library.Components.Host.Controllers;
-using ElvaRia.Library.Components.LibraryServer;
-using ElvaRia.Library.Components.LibraryServer.Interfaces;
-using ElvaRia.Library.Components.LibraryServer.The.Factories;
-using ElvaRia.Library.Components.LibraryServer.The.Managers;
-using ElvaRia.Library.Components.LibraryServer.The.Controller;
-using ElvaRia.Library.Components.LibraryServer.The.Element;
-using ElvaRia.Library.Components.Logging;
-using ElvaRia.Library.Components.Logging.The.Contexts;
-using ElvaRia.Library.Components.Logging.The.Formats;
-using ElvaRia.Library.Components.Logging.The.Loggers.Dispatchers;
-using ElvaRia.Library.Components.Serialization;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Controller.FFProbe;
-using ElvaRia.Upload.Components.Controller.Repository;
 
 namespace ElvaRia.Library.Components.Host
 {

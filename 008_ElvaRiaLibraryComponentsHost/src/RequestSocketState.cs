@@ -1,6 +1,5 @@
 using System;
 using System.Net.Sockets;
-using ElvaRia.Library.Components.Web;
 
 namespace ElvaRia.Library.Components.Host
 {

@@ -54,7 +54,7 @@ Friend Class CvExportController
     ''' The temporary-file controller is disposed before the base, so the files on its auto-delete
     ''' list are removed before this controller finishes disposing.
     ''' </summary>
-    Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If Not Me.ctrlTmpFile Is Nothing Then
             Me.ctrlTmpFile.Dispose()
         End If

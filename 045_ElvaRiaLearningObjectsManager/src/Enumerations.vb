@@ -59,3 +59,12 @@ Public Enum Status As Integer
     CannotWriteFile
     ErrorUpdatingDatabase
 End Enum
+''' <summary>
+''' The tree icons (treeIconList) of a learning object while it is downloaded.
+''' </summary>
+''' <exclude />
+Public Enum nodeState
+    unttDownloaded = 0
+    unttQueued = 1
+    unttSearch = 4
+End Enum

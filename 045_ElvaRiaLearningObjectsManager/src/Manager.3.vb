@@ -333,7 +333,7 @@ Partial Public Class Manager
     Private Sub tvCVCategories_MouseUp(ByVal sender As System.Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles tvCVCategories.MouseUp
         Try
             If e.Button = MouseButtons.Right Then
-
+                cmnuCVCategories.Show(tvCVCategories, New Point(e.X, e.Y))
             End If
         Catch ex As Exception
 
@@ -426,7 +426,7 @@ Partial Public Class Manager
         End If
 
         If e.Button = MouseButtons.Right And lvDownloads.Items.Count > 0 Then
-
+            cmnuDownloadList.Show(lvDownloads, New Point(e.X, e.Y))
         End If
     End Sub
 
@@ -442,7 +442,7 @@ Partial Public Class Manager
             For i As Integer = 0 To lvDownloads.Items.Count - 1
                 If lvDownloads.Items(i).Selected Then
                     objetFrom = downloadList.GetObject(i)
-                    objetFrom.Status = ObjectStatus.OBJECT_NEW
+                    objetFrom.Status = ObjectItemDownload.statusCode.cvDownloadWaiting
                     objetFrom.DownloadAttempts = 0
                 End If
             Next
@@ -461,7 +461,7 @@ Partial Public Class Manager
                 ' Stopped, downloading and downloaded items stay. Any other selected item is
                 ' removed from the category tree and the queue, and its size is taken off its
                 ' server's BytesToRead total.
-                If objectItemFrom.Status = ObjectStatus.OBJECT_STOPPED Or objectItemFrom.Status = ObjectStatus.OBJECT_DOWNLOADED Or objectItemFrom.Status = ObjectStatus.OBJECT_DOWNLOADING Then
+                If objectItemFrom.Status = ObjectItemDownload.statusCode.cvDownloadStopped Or objectItemFrom.Status = ObjectItemDownload.statusCode.cvDownloadComplete Or objectItemFrom.Status = ObjectItemDownload.statusCode.cvDownloading Then
 
                 Else
                     If tvCVCategories.GetNodeCount(False) > 0 Then
@@ -571,7 +571,7 @@ Partial Public Class Manager
 
 
     Private Sub miCancelDownload_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles miCancel.Click
-
+        miCancel_Click(sender, e)
     End Sub
 
     ''' <summary>

@@ -231,7 +231,7 @@ Partial Public Class Manager
     End Sub
 
     Private Sub tvCVCategories_AfterSelect(ByVal sender As System.Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles tvCVCategories.AfterSelect
-        If DirectCast(e.Node, CVTreeNode).GetNodeType = TreeNodeType.category Then
+        If DirectCast(e.Node, CVTreeNode).GetNodeType = CVNodeType.CVCategory Then
             ' Do nothing, it should already be setup from the treeview build
             Exit Sub
         End If
@@ -239,7 +239,7 @@ Partial Public Class Manager
         For Each dgdItem As ListViewItem In lvDownloads.Items
             Dim ctnTemp As CVTreeNode = DirectCast(e.Node, CVTreeNode)
 
-            If ctnTemp.GetNodeType = TreeNodeType.video Then
+            If ctnTemp.GetNodeType = CVNodeType.CVObject Then
                 Try
                     ' update download grid to always match
                     If dgdItem.SubItems(0).Text = ctnTemp.CVObject.ID And _
@@ -549,7 +549,7 @@ Partial Public Class Manager
         If tbcManager.SelectedTab Is tabOverview Or txtLoraxID.Text = "" Then
             Dim ctnNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
 
-            If ctnNode IsNot Nothing AndAlso ctnNode.GetNodeType = TreeNodeType.video Then
+            If ctnNode IsNot Nothing AndAlso ctnNode.GetNodeType = CVNodeType.CVObject Then
                 loadDetails(DirectCast(ctnNode.CVObject, ObjectItem))
             End If
         End If
@@ -621,7 +621,7 @@ Partial Public Class Manager
         btnOKDownload.Enabled = False
 
         'Check if the category already holds videos
-        If DirectCast(tvDownload.SelectedNode, CVTreeNode).GetNodeType = TreeNodeType.video Then
+        If DirectCast(tvDownload.SelectedNode, CVTreeNode).GetNodeType = CVNodeType.CVObject Then
             ' Changing the selection raises AfterSelect again for the parent category, which then
             ' runs the category checks.
             tvDownload.SelectedNode = tvDownload.SelectedNode.Parent
@@ -630,7 +630,7 @@ Partial Public Class Manager
             ' A category that already holds any video is refused as a target, not only one that
             ' holds this object.
             For Each ctnChild As CVTreeNode In tvDownload.SelectedNode.Nodes
-                If ctnChild.GetNodeType = TreeNodeType.video Then
+                If ctnChild.GetNodeType = CVNodeType.CVObject Then
                     Exit Sub
                 End If
             Next
@@ -723,7 +723,7 @@ Partial Public Class Manager
     Private Sub MenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem1.Click
         Dim cvnCurrentNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
 
-        If cvnCurrentNode.GetNodeType = TreeNodeType.video Then
+        If cvnCurrentNode.GetNodeType = CVNodeType.CVObject Then
             tbcManager.SelectedTab = tabDetails
             loadDetails(DirectCast(cvnCurrentNode.CVObject, ObjectItem))
         End If
@@ -732,7 +732,7 @@ Partial Public Class Manager
     Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
         Dim cvnCurrentNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
 
-        If cvnCurrentNode.GetNodeType = TreeNodeType.video Then
+        If cvnCurrentNode.GetNodeType = CVNodeType.CVObject Then
             ' loadDetails must run before download, because download reads txtLoraxID. If the node
             ' is not a video, the ID already shown is used.
             tbcManager.SelectedTab = tabDetails
@@ -757,7 +757,7 @@ Partial Public Class Manager
         If Not tvCVCategories.SelectedNode Is Nothing And _
         Not tvCVCategories.SelectedNode Is Nothing Then
             ' Only a category node can receive an object.
-            If DirectCast(tvCVCategories.SelectedNode, CVTreeNode).GetNodeType = TreeNodeType.category Then
+            If DirectCast(tvCVCategories.SelectedNode, CVTreeNode).GetNodeType = CVNodeType.CVCategory Then
                 importObject(DirectCast(tvObjects.SelectedNode, CVTreeNode), DirectCast(tvCVCategories.SelectedNode, CVTreeNode))
             End If
         End If

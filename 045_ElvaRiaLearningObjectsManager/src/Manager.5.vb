@@ -131,7 +131,8 @@ Partial Public Class Manager
     ''' end.
     ''' </summary>
     Private Function addSubCategory(ByVal ds As System.Data.DataSet, ByVal nd As System.Windows.Forms.TreeNode, ByVal parentId As Integer, Optional ByVal blShowObjects As Boolean = True) As Boolean
-
+        ' A library that could not be read (loadDataset has shown why) leaves the root without categories.
+        If Not ds.Tables.Contains("LearningObjectsVideos") Then Return False
         For Each row As System.Data.DataRow In ds.Tables(0).Rows
             If row.Item("ParentID") = parentId Then
                 Dim treeNode As CVTreeNode = New CVTreeNode(New CVCategory(CInt(row.Item("ID")), CStr(row.Item("CategoryTitle"))))
@@ -172,7 +173,7 @@ Partial Public Class Manager
         Dim node As CVTreeNode
         For Each node In nd.Nodes
             addObject(ds, node, objectID)
-            If node.GetNodeType() = ElvaRia.LearningObjects.Manager.CVNODETYPE.CATEGORY Then
+            If node.GetNodeType() = ElvaRia.LearningObjects.Manager.CVNodeType.CVCategory Then
                 ' Items (videos)
                 For Each rowLO As System.Data.DataRow In ds.Tables("LearningObjectsVideos").Rows
                     If (rowLO.Item("CategoryID") = node.CVCategory().CategoryID) And (rowLO.Item("LoraxID") = objectID) Then
@@ -667,7 +668,7 @@ Partial Public Class Manager
         End If
 
         For Each parentCatNode2 In parentCatNode.Nodes
-            If (parentCatNode2.GetNodeType() = CVNODETYPE.CATEGORY) Then
+            If (parentCatNode2.GetNodeType() = CVNodeType.CVCategory) Then
                 ' Names are compared case-insensitively, so "Maths" and "maths" end up in one
                 ' category.
                 If parentCatNode2.CVCategory.CategoryName.ToLower = fromCatNode.CVCategory.CategoryName.ToLower Then
@@ -687,7 +688,7 @@ Partial Public Class Manager
 
         Dim objNode As CVTreeNode
         For Each catNode As CVTreeNode In ParentNode.Nodes
-            If (catNode.GetNodeType() = CVNODETYPE.CATEGORY) Then
+            If (catNode.GetNodeType() = CVNodeType.CVCategory) Then
                 objNode = findNode(catNode, obj)
                 If objNode IsNot Nothing Then
                     Return objNode
@@ -715,7 +716,7 @@ Partial Public Class Manager
         Dim objNode As CVTreeNode
         For Each catNode As CVTreeNode In ParentNode.Nodes
             ' When blRecursive is False, child categories are not searched.
-            If (catNode.GetNodeType = CVNODETYPE.CATEGORY) And blRecursive = True Then
+            If (catNode.GetNodeType = CVNodeType.CVCategory) And blRecursive = True Then
                 objNode = findNode2(catNode, obj, True)
                 If (objNode IsNot Nothing) Then
                     Return objNode
@@ -741,7 +742,7 @@ Partial Public Class Manager
 
         Dim objNode As CVTreeNode
         For Each catNode As CVTreeNode In ParentNode.Nodes
-            If (catNode.GetNodeType() = CVNODETYPE.CATEGORY) Then
+            If (catNode.GetNodeType() = CVNodeType.CVCategory) Then
                 objNode = findNode3(catNode, obj)
                 If objNode IsNot Nothing Then
                     Return objNode

@@ -74,9 +74,9 @@ Partial Public Class Manager
 
         'code
         For Each currentNode In ParentNode.Nodes
-            If currentNode.GetNodeType = nodeType.cvCategory Then
+            If currentNode.GetNodeType = CVNodeType.CVCategory Then
                 For Each rtnNode In currentNode.Nodes
-                    If rtnNode.GetNodeType = nodeType.cvVideo Then
+                    If rtnNode.GetNodeType = CVNodeType.CVObject Then
                         If categoryID = currentNode.CVCategory.CategoryID And loraxid = rtnNode.CVObject.id Then
                             Return rtnNode
 
@@ -580,8 +580,6 @@ Partial Public Class Manager
     Private Function updateDatabase(ByVal objItem As ObjectItemDownload) As Integer
         Dim dtrNewObject As DataRow
 
-        dtrNewObject = globalDataset.Tables("Videos").NewRow
-
         Dim strObjectId As String = String.Empty
         Dim strIndexPageName As String = String.Empty
         Dim strSqlQuery As String = String.Empty
@@ -624,6 +622,7 @@ Partial Public Class Manager
             Next
 
             'update the database
+            dtrNewObject = globalDataset.Tables("Videos").NewRow
             slDb = New Database(LibraryDatabasePath)
 
             Try
@@ -631,7 +630,7 @@ Partial Public Class Manager
                 ' with permission value 0.
                 intPermissionValue = GetCategoryPermission(objItem.DestinationCategory.CategoryID)
             Catch ex As Exception
-                LoggerManager(Of CvLogger).RecordMessage(ex, "Error occurs while retrieving the category's permission value", "{7A2A310C-CEA3-4C45-85CB-BCDAD379E66A}")
+                LoggerManager(Of ElvaRiaPackageUtil.CvLogger).RecordMessage(ex, "Error occurs while retrieving the category's permission value", "{7A2A310C-CEA3-4C45-85CB-BCDAD379E66A}")
             End Try
 
             'Update information into Videos table
@@ -931,7 +930,7 @@ Partial Public Class Manager
         Catch ex As ThreadAbortException
             Throw ex
         Catch ex As Exception
-            LoggerManager(Of CvLogger).RecordMessage(ex, "Error occurs while retrieving the category's permission value", "{6836C39F-3DB1-4FD1-B6CD-51F5D4C4C568}")
+            LoggerManager(Of ElvaRiaPackageUtil.CvLogger).RecordMessage(ex, "Error occurs while retrieving the category's permission value", "{6836C39F-3DB1-4FD1-B6CD-51F5D4C4C568}")
         Finally
             If slDb IsNot Nothing Then
                 slDb.Dispose()

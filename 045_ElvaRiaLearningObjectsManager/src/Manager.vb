@@ -10,8 +10,6 @@ Imports ElvaRia.LearningObject
 Partial Public Class Manager
     Inherits System.Windows.Forms.Form
 
-    Private Const DEFAULT_LORAX_SERVER_ADDRESS As String = "loraxproxy.example"
-
     ''' <summary>
     ''' Holds the single form instance. In this code it is assigned only in Main.
     ''' </summary>

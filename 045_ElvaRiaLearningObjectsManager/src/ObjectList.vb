@@ -21,6 +21,7 @@ Friend Class ObjectList
     Private iFound As Integer ' # number of objects found after an local index search
     Private iNotFound As Integer ' # number of objects that couldnt load after a local index search
     Private objindexWriter As Lucene.Net.Index.IndexWriter
+    Private Const LUCENE_VERSION As Lucene.Net.Util.LuceneVersion = Lucene.Net.Util.LuceneVersion.LUCENE_48
 #End Region
 
 
@@ -143,18 +144,18 @@ Friend Class ObjectList
     Friend Sub AddDocument(ByVal obj As ObjectItem)
         Dim objDocument As New Lucene.Net.Documents.Document
         Try
-            objDocument.Add(Lucene.Net.Documents.Field.Text("objectId", obj.ID))
-            objDocument.Add(Lucene.Net.Documents.Field.Keyword("objName", obj.Name))
-            objDocument.Add(Lucene.Net.Documents.Field.Keyword("objCatalogue", obj.Catalogue))
-            objDocument.Add(Lucene.Net.Documents.Field.Keyword("objCategory", obj.Category))
-            objDocument.Add(Lucene.Net.Documents.Field.Text("objCategories", obj.SubCategories))
-            objDocument.Add(Lucene.Net.Documents.Field.Text("objtags", obj.Tags))
-            objDocument.Add(Lucene.Net.Documents.Field.Keyword("objVersion", obj.VersionID))
-            objDocument.Add(Lucene.Net.Documents.Field.Text("objdesc", obj.Description))
-            objDocument.Add(Lucene.Net.Documents.Field.Keyword("objflSize", CStr(obj.FileSize)))
+            objDocument.Add(New Lucene.Net.Documents.TextField("objectId", obj.ID, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.StringField("objName", obj.Name, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.StringField("objCatalogue", obj.Catalogue, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.StringField("objCategory", obj.Category, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.TextField("objCategories", obj.SubCategories, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.TextField("objtags", obj.Tags, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.StringField("objVersion", obj.VersionID, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.TextField("objdesc", obj.Description, Lucene.Net.Documents.Field.Store.YES))
+            objDocument.Add(New Lucene.Net.Documents.StringField("objflSize", CStr(obj.FileSize), Lucene.Net.Documents.Field.Store.YES))
 
             'Adding server name into this metadata field for multi-index searching support.
-            objDocument.Add(Lucene.Net.Documents.Field.Text("source", Me.srvName))
+            objDocument.Add(New Lucene.Net.Documents.TextField("source", Me.srvName, Lucene.Net.Documents.Field.Store.YES))
             objindexWriter.AddDocument(objDocument)
         Catch objEx As Exception
             System.Console.WriteLine(objEx.ToString)
@@ -264,17 +265,15 @@ Friend Class ObjectList
                 Dim aryFi2 As IO.FileInfo() = di2.GetFiles()
                 Dim icount As Integer = aryFi2.Length
                 If icount > 0 Then
-                    objindexWriter = New Lucene.Net.Index.IndexWriter(dirStringPath, New Lucene.Net.Analysis.StopAnalyzer, False)
+                    objindexWriter = New Lucene.Net.Index.IndexWriter(Lucene.Net.Store.FSDirectory.Open(dirStringPath), New Lucene.Net.Index.IndexWriterConfig(LUCENE_VERSION, New Lucene.Net.Analysis.Core.StopAnalyzer(LUCENE_VERSION)) With {.OpenMode = Lucene.Net.Index.OpenMode.APPEND, .UseCompoundFile = True})
                 Else
-                    objindexWriter = New Lucene.Net.Index.IndexWriter(dirStringPath, New Lucene.Net.Analysis.Standard.StandardAnalyzer, True)
+                    objindexWriter = New Lucene.Net.Index.IndexWriter(Lucene.Net.Store.FSDirectory.Open(dirStringPath), New Lucene.Net.Index.IndexWriterConfig(LUCENE_VERSION, New Lucene.Net.Analysis.Standard.StandardAnalyzer(LUCENE_VERSION)) With {.OpenMode = Lucene.Net.Index.OpenMode.CREATE, .UseCompoundFile = True})
                 End If
-                objindexWriter.SetUseCompoundFile(True)
                 Exit Do
 
             Catch ex As Exception
                 Try
-                    Dim Reader As Lucene.Net.Index.IndexReader = Lucene.Net.Index.IndexReader.Open(dirStringPath)
-                    Lucene.Net.Index.IndexReader.Unlock(Reader.Directory())
+                    Lucene.Net.Index.IndexWriter.Unlock(Lucene.Net.Store.FSDirectory.Open(dirStringPath))
                 Catch ex2 As Exception
                 End Try
 
@@ -292,11 +291,11 @@ Friend Class ObjectList
         Dim objDocument As Lucene.Net.Documents.Document
         Dim obj As ObjectItem
 
-        Dim analyzer As New Lucene.Net.Analysis.Standard.StandardAnalyzer
-        Dim queryP As New Lucene.Net.QueryParsers.QueryParser("source", analyzer)
+        Dim analyzer As New Lucene.Net.Analysis.Standard.StandardAnalyzer(LUCENE_VERSION)
+        Dim queryP As New Lucene.Net.QueryParsers.Classic.QueryParser(LUCENE_VERSION, "source", analyzer)
 
-        ' Check the list of index files exist
-        If Not IO.File.Exists(dirPath & "\cache\segments") Then
+        ' Check the source's index exists
+        If Not Lucene.Net.Index.DirectoryReader.IndexExists(Lucene.Net.Store.FSDirectory.Open(dirPath & "\" & srvName)) Then
             Me.isDownloading = False
             Return
         End If
@@ -306,20 +305,20 @@ Friend Class ObjectList
         Dim objSearcher As Lucene.Net.Search.IndexSearcher
 
         Try
-            objSearcher = New Lucene.Net.Search.IndexSearcher(dirPath & "\" & srvName)
+            objSearcher = New Lucene.Net.Search.IndexSearcher(Lucene.Net.Index.DirectoryReader.Open(Lucene.Net.Store.FSDirectory.Open(dirPath & "\" & srvName)))
         Catch ex As Exception
             Me.isDownloading = False
             Return
         End Try
         ' Load the object list from the cache
-        mySearchQuery = queryP.Parse(srvName)
+        mySearchQuery = queryP.Parse(Lucene.Net.QueryParsers.Classic.QueryParserBase.Escape(srvName))
 
-        Dim objHits As Lucene.Net.Search.Hits = objSearcher.Search(mySearchQuery)
-        Dim iLength As Integer = objHits.Length()
+        Dim objHits As Lucene.Net.Search.TopDocs = objSearcher.Search(mySearchQuery, Math.Max(1, objSearcher.IndexReader.MaxDoc))
+        Dim iLength As Integer = objHits.ScoreDocs.Length
 
         For i As Integer = 0 To iLength - 1
             If Not Me.isDownloading Then Exit For
-            objDocument = objHits.Doc(i)
+            objDocument = objSearcher.Doc(objHits.ScoreDocs(i).Doc)
             obj = New ObjectItem
 
             ' Set the default settings for the ObjectItem, including the server name
@@ -345,7 +344,7 @@ Friend Class ObjectList
             Me.strStatus = Me.loadedIndex & "|" & iLength
         Next
 
-        objSearcher.Close()
+        objSearcher.IndexReader.Dispose()
 
         Me.isDownloading = False
     End Sub
@@ -402,8 +401,8 @@ Friend Class ObjectList
             Me.strStatus = Me.loadedIndex & "|" & xmlNodes.Count
         Next
 
-        objindexWriter.Optimize()
-        objindexWriter.Close()
+        objindexWriter.ForceMerge(1)
+        objindexWriter.Dispose()
 
         'merge the files into the orginal directory so the next time the program starts it has an up to date list.
 

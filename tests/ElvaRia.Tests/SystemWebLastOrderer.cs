@@ -9,12 +9,12 @@ namespace ElvaRia.Tests
 {
     /// <summary>
     /// Under Mono, the first call into System.Web's HttpUtility (016's cache keys, 029's video links and their
-    /// callers) swaps the process's configuration system for the web one, after which app.config sections (WCF
+    /// callers), or the first System.Web.Services SOAP client (029's wsAdmin), swaps the process's configuration system for the web one, after which app.config sections (WCF
     /// client endpoints, custom sections) read as empty. The collections whose code reads app.config run first.
     /// </summary>
     public class SystemWebLastOrderer : ITestCollectionOrderer
     {
-        private static readonly string[] First = { ".ClientFactoryTests", "ElvaRiaOnline", "ElvaRiaWizard", "Licence", ".License.", ".LicenseValidator." };
+        private static readonly string[] First = { ".ClientFactoryTests", "ElvaRiaOnline", "ElvaRiaWizard", "Licence", ".License.", ".LicenseValidator.", "Library server client" };
 
         public IEnumerable<ITestCollection> OrderTestCollections(IEnumerable<ITestCollection> testCollections)
         {

@@ -193,14 +193,14 @@ namespace ElvaRia.Library.Components.Host.Controllers
 		{
 			#region 格式化参数。
 			
-			dirPath = this.FormatDirPath( dirPath );
+			string formattedDirPath = this.FormatDirPath( dirPath );
 			
 			#endregion
 			
 			#region 获取包装器的缓存。
 			
 			var repositories	= this.repositories;
-			var key				= dirPath;
+			var key				= formattedDirPath;
 			Repository repository		= default( Repository );		// 当前包装器。
 			
 			if( repositories.ContainsKey( key ) )

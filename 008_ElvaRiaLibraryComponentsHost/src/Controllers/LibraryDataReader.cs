@@ -5,7 +5,6 @@ using System.Data;
 using System.Data.OleDb;
 using System.Linq;
 using System.IO;
-using ElvaRia.Library.Api.Service;
 using ElvaRiaPackageUtil;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Data;

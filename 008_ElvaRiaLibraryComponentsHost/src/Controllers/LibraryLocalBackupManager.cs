@@ -13,7 +13,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
     /// Reads the backup settings from backupconfig.ini in the library server's executable directory
     /// and turns them into a BackupConfiguration.
     /// </summary>
-    internal class LibraryLocalBackupManager : IDisposable, IServiceProvider, ElvaRia.Library.Components.Host.Controllers.IBackupManager
+    internal class LibraryLocalBackupManager : IDisposable, IServiceProvider, ElvaRia.Library.Components.Host.IBackupManager
     {
         #region Constants
 
@@ -70,7 +70,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         /// Throws DirectoryNotFoundException when the server directory can't be found, and
         /// FileNotFoundException when the settings file is missing.
         /// </summary>
-        BackupConfiguration ElvaRia.Library.Components.Host.Controllers.IBackupManager.GetConfiguration()
+        BackupConfiguration ElvaRia.Library.Components.Host.IBackupManager.GetConfiguration()
         {
             String defaultBackupConfigurationPath = GetDefaultConfigurationFilePath();
             if (!System.IO.File.Exists(defaultBackupConfigurationPath))

@@ -109,7 +109,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         {
             this.services = new ServiceContainer(parentProvider);
             this.dataAccessToken = 0;
-            this.cacheExpiryPeriodInHours = Settings.Default.OnlineLinkExpiryPeriodInHours;
+            this.cacheExpiryPeriodInHours = Properties.Settings.Default.OnlineLinkExpiryPeriodInHours;
         }
 
         ~OnlineLinkCachingManager()

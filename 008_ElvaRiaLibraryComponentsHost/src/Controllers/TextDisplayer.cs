@@ -143,7 +143,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
 
         private string GetFileName()
         {
-            Assembly assembly = Assembly.GetEntryAssembly();
+            Assembly assembly = Assembly.GetEntryAssembly() ?? Assembly.GetExecutingAssembly();
             string path = assembly.Location;
             string fileNameWithoutExtension = Path.GetFileNameWithoutExtension(path);
 

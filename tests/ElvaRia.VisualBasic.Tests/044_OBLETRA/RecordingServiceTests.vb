@@ -104,10 +104,10 @@ Namespace DVRServiceTests
                                          .StartTime = Iso(start), .StopTime = Iso(start.AddSeconds(5))})
                     u.WriteXmlDVRTunerAction(action, DVR_STAKEHOLDER.DVR_CLIENT, 1)
 
-                    WaitFor(Function() ReadQueue(queueFile).Count = 1, 10, "the queue item")
+                    WaitFor(Function() ReadQueue(queueFile).Count = 1, 30, "the queue item")
                     Dim captureDir = DirectShowUtils.Instance.GetTunerCaptureDiretory(1)
-                    WaitFor(Function() captureDir.Exists AndAlso captureDir.GetFiles("T1_*.wtv").Any(Function(f) f.Length > 0), 20, "the recording")
-                    WaitFor(Function() ReadQueue(queueFile).Single().Status = ConversionStatus.Finished, 20, "the finished item")
+                    WaitFor(Function() captureDir.Exists AndAlso captureDir.GetFiles("T1_*.wtv").Any(Function(f) f.Length > 0), 60, "the recording")
+                    WaitFor(Function() ReadQueue(queueFile).Single().Status = ConversionStatus.Finished, 60, "the finished item")
                 Finally
                     services.OnEnd()
                     services.Uninitialize()

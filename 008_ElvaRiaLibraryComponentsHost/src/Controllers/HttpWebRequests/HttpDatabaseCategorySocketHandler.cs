@@ -3,7 +3,6 @@ using System.ComponentModel.Design;
 using System.Linq;
 using ElvaRia.Library.Components.Models.HttpWebRequests;
 using ElvaRia.Upload.Components;
-using ElvaRia.Data.Local.LibraryDatabase;
 
 namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 {

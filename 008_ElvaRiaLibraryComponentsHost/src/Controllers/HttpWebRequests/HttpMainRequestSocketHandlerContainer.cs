@@ -29,6 +29,10 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                 },
                 new HttpBinaryDeletionRequestSocketHandler(this),
                 new HttpDatabaseRequestSocketHandlerContainer(this),
+                new HttpPackageBinaryRequestSocketHandler(this)
+                {
+                    PackageDirPath = binaryDirPath
+                },
                 new HttpBinaryRequestSocketHandler(this)
                 {
                     BinaryDirPath = binaryDirPath

@@ -2,7 +2,6 @@ using System;
 using System.Text.RegularExpressions;
 using System.IO;
 using ElvaRia.Upload.Components;
-using ElvaRia.Data.Local.Streaming;
 
 namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 {
@@ -111,19 +110,19 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             switch (resolution)
             {
                 case "240":
-                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.Res240;
+                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.MP4_240;
                     break;
                 case "360":
-                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.Res360;
+                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.MP4_360;
                     break;
                 case "480":
-                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.Res480;
+                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.MP4_480;
                     break;
                 case "720":
-                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.Res720;
+                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.MP4_720;
                     break;
                 case "1080":
-                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.Res1080;
+                    dataLocation = ElvaRia.Upload.Components.Controller.Database.DataLocations.MP4_1080;
                     break;
             }
 

@@ -9,7 +9,6 @@ using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller.Files;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Net;
-using ElvaRia.Upload.Components.Controller.Misc;
 using ElvaRia.Upload.Components.Conversion;
 using ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator;
 using ElvaRia.Upload.Components.Controller.FFProbe;
@@ -613,8 +612,8 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
                 proxy = netEx.GetCurrentProxy();
             }
             // The proxy is resolved once per container and shared with CvHomeAdmin, which gets the
-            // same instance.
-            processServices.AddService(typeof(IWebProxy), proxy);
+            // same instance. ServiceContainer refuses null, and no proxy is null.
+            if (proxy != null) processServices.AddService(typeof(IWebProxy), proxy);
 
             CvHomeUser cvUser = new CvHomeUser();
             processServices.AddService(typeof(CvHomeUser), cvUser);

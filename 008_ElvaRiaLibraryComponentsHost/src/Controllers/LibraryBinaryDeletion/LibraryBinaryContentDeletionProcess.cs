@@ -2,8 +2,6 @@ using System;
 using System.ComponentModel.Design;
 using System.Data;
 using System.Linq;
-using ElvaRia.Core.Data.Local;
-using ElvaRia.Core.Data.Local.Library;
 using ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator;
 using ElvaRia.Upload.Components;
 

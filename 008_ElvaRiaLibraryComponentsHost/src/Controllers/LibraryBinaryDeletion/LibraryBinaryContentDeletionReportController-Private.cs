@@ -3,7 +3,6 @@ using System.IO;
 using System.Linq;
 using System.Runtime.Serialization.Json;
 
-using ElvaRia.Res;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller.Database;
 

@@ -6,7 +6,6 @@ using System.ComponentModel.Design;
 using ElvaRia.Library.Components;
 using ElvaRia.Library.Components.Host;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Components.Common.Helpers;
 using ElvaRia.Upload.Components.Controller.Database;
 
 namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion

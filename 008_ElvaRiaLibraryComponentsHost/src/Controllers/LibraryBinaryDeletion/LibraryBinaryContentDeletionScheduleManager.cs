@@ -5,7 +5,6 @@ using System.ComponentModel.Design;
 using ElvaRia.Library.Components;
 using ElvaRia.Library.Components.Host;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Components.Common.Helpers;
 
 namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
 {

@@ -5,11 +5,8 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator {
     using ElvaRia.Library.Api.Client;
     using ElvaRia.Library.Components;
     using ElvaRia.Library.Components.Host;
-    using ElvaRia.Library.Components.Storage;
-    using ElvaRia.Res;
     using ElvaRia.Upload.Components;
     using ElvaRia.Upload.Components.Conversion;
-    using ElvaRia.Upload.Components.Controller.Conversion;
     using ElvaRia.Upload.Components.Controller.Database;
     using ElvaRia.Upload.Components.Controller.FFProbe;
     using ElvaRia.Upload.Components.Net;

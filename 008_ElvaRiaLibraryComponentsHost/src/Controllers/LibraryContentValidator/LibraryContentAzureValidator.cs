@@ -7,10 +7,8 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator {
     using ElvaRia.Library.Api.Client;
     using ElvaRia.Library.Components;
     using ElvaRia.Library.Components.Host;
-    using ElvaRia.Res;
     using ElvaRia.Upload.Components;
     using ElvaRia.Upload.Components.Conversion;
-    using ElvaRia.Upload.Components.Controller.Conversion;
     using ElvaRia.Upload.Components.Controller.Database;
     using ElvaRia.Upload.Components.Net;
 
@@ -186,6 +184,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator {
                 if(currentUri != null) {
                     allRequestedUris.Add(currentUri);
                     uriData = WebRequestUtil.GetUriData(proxy, currentUri);
+                    if (uriData != null && uriData.Stream != null) uriData.Stream.Close();
                     // A file that exists with length 0 counts as missing. The break leaves the
                     // whole location loop, not just this source.
                     if(uriData != null && uriData.Exists && uriData.Length > 0) {
@@ -198,6 +197,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator {
                 if(currentUri != null) {
                     allRequestedUris.Add(currentUri);
                     uriData = WebRequestUtil.GetUriData(proxy, currentUri);
+                    if (uriData != null && uriData.Stream != null) uriData.Stream.Close();
                     if(uriData != null && uriData.Exists && uriData.Length > 0) {
                         firstExistsUri = uriData.Uri;
                         break;

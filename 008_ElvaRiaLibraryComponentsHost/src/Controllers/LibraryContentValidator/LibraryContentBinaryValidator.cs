@@ -283,6 +283,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 				Uri serverBinaryUri = LibraryContentValidatorUtil.GetBinaryUri(
 					serverAddress, chapterId, extension);
 				UriData binaryData = WebRequestUtil.GetUriData(webProxy, serverBinaryUri, null, null);
+				if (binaryData != null && binaryData.Stream != null) binaryData.Stream.Close();
 				if (binaryData == null || !binaryData.Exists || binaryData.Length <= 0)
 					return;
 

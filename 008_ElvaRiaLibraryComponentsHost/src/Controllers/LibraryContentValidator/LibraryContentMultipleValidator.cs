@@ -409,7 +409,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             {
                 // The backup validator has only the binary directory path; it is not given the
                 // local cache server address.
-                LibraryContentBinaryBackupValidator binaryBackupValidator = new LibraryContentBinaryBackupValidator(this)
+                ILibraryContentValidator binaryBackupValidator = new LibraryContentBinaryBackupValidator(this)
                 {
                     BinaryDirPath = binaryDirPath
                 };

@@ -41,18 +41,18 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         /// Order matters: the lowest quality comes first and the highest last. The location
         /// enumerators walk this list by index.
         /// </summary>
-        static List<DataLocations> locations = new List<DataLocations>() { DataLocations.Location1, DataLocations.Location2, DataLocations.Location3, DataLocations.Location4, DataLocations.Location5 };
+        static List<DataLocations> locations = new List<DataLocations>() { DataLocations.MP4_240, DataLocations.MP4_360, DataLocations.MP4_480, DataLocations.MP4_720, DataLocations.MP4_1080 };
         /// <summary>
         /// These resolution labels become part of the cache media file name, for example
         /// CV_&lt;checksum&gt;_mp4_720.mp4.
         /// </summary>
         static Dictionary<DataLocations, string> locationNames = new Dictionary<DataLocations, string>()
         {
-            { DataLocations.Location1, "240" },
-            { DataLocations.Location2, "360" },
-            { DataLocations.Location3, "480" },
-            { DataLocations.Location4, "720" },
-            { DataLocations.Location5, "1080" },
+            { DataLocations.MP4_240, "240" },
+            { DataLocations.MP4_360, "360" },
+            { DataLocations.MP4_480, "480" },
+            { DataLocations.MP4_720, "720" },
+            { DataLocations.MP4_1080, "1080" },
         };
         /// <summary>
         /// Read once when the type is initialised, so a settings change takes effect only after a
@@ -187,31 +187,31 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             Uri uri = null;
             switch(location)
             {
-                case DataLocations.Location1:
+                case DataLocations.MP4_240:
                     if (chapter.Has240p)
                     {
                         Uri.TryCreate(chapter.Url240p, UriKind.Absolute, out uri);
                     }
                     break;
-                case DataLocations.Location2:
+                case DataLocations.MP4_360:
                     if (chapter.Has360p)
                     {
                         Uri.TryCreate(chapter.Url360p, UriKind.Absolute, out uri);
                     }
                     break;
-                case DataLocations.Location3:
+                case DataLocations.MP4_480:
                     if (chapter.Has480p)
                     {
                         Uri.TryCreate(chapter.Url480p, UriKind.Absolute, out uri);
                     }
                     break;
-                case DataLocations.Location4:
+                case DataLocations.MP4_720:
                     if (chapter.Has720p)
                     {
                         Uri.TryCreate(chapter.Url720p, UriKind.Absolute, out uri);
                     }
                     break;
-                case DataLocations.Location5:
+                case DataLocations.MP4_1080:
                     if (chapter.Has1080p)
                     {
                         Uri.TryCreate(chapter.Url1080p, UriKind.Absolute, out uri);
@@ -277,7 +277,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         /// </summary>
         static Uri GetSampleUri(string address)
         {
-            Uri mediaUri = GetLocalCacheUri(address, Guid.Empty.ToUpper(), DataLocations.Location1);
+            Uri mediaUri = GetLocalCacheUri(address, Guid.Empty.ToUpper(), DataLocations.MP4_240);
             return mediaUri;
         }
 
@@ -413,6 +413,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             if (webplayerApiUri != null)
             {
                 UriData webplayerApiUriData = WebRequestUtil.GetUriData(proxy, webplayerApiUri, null, null);
+                if (webplayerApiUriData != null && webplayerApiUriData.Stream != null) webplayerApiUriData.Stream.Close();
                 if (webplayerApiUriData != null && webplayerApiUriData.Exists && webplayerApiUriData.Length > 0)
                 {
                     return true;
@@ -425,6 +426,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             if (webplayerApiUri != null)
             {
                 UriData homeApiUriData = WebRequestUtil.GetUriData(proxy, webplayerApiUri, null, null);
+                if (homeApiUriData != null && homeApiUriData.Stream != null) homeApiUriData.Stream.Close();
                 if (homeApiUriData != null && homeApiUriData.Exists && homeApiUriData.Length > 0)
                 {
                     return true;
@@ -560,6 +562,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             {
                 Uri mediaUri = LibraryContentValidatorUtil.GetLocalCacheUri(address, checksum, location);
                 UriData uriData = WebRequestUtil.GetUriData(webProxy, mediaUri, null, null);
+                if (uriData != null && uriData.Stream != null) uriData.Stream.Close();
                 if (uriData != null && uriData.Exists && uriData.Length > 0)
                 {
                     return true;
@@ -583,6 +586,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             {
                 Uri mediaUri = LibraryContentValidatorUtil.GetLocalCacheUri(address, checksum, location);
                 UriData uriData = WebRequestUtil.GetUriData(webProxy, mediaUri, null, null);
+                if (uriData != null && uriData.Stream != null) uriData.Stream.Close();
                 if (uriData != null && uriData.Exists && uriData.Length > 0)
                 {
                     return true;
@@ -634,6 +638,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             Uri binaryUri = LibraryContentValidatorUtil.GetBinaryUri(address, chapterId, extension);
 
             UriData uriData = WebRequestUtil.GetUriData(proxy, binaryUri, null, null);
+            if (uriData != null && uriData.Stream != null) uriData.Stream.Close();
             if (uriData != null && uriData.Exists && uriData.Length > 0)
             {
                 return true;
@@ -668,7 +673,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             }
 
             Uri binaryUri = LibraryContentValidatorUtil.GetBinaryUri(address, chapterId, extension);
-            var content = FfProbeResultContents.Stream;
+            var content = FfProbeResultContents.Streams;
             FfProbeResult ffprobeResult = GetFfProbeResult(proxy, ffprobeReader, binaryUri, content);
             return ffprobeResult;
         }
@@ -680,6 +685,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         static FfProbeResult GetFfProbeResult(IWebProxy proxy, IFfProbeMediaReader ffprobeReader, Uri mediaUri, FfProbeResultContents content)
         {
             UriData localUriData = WebRequestUtil.GetUriData(proxy, mediaUri, null, null);
+            if (localUriData != null && localUriData.Stream != null) localUriData.Stream.Close();
             if (localUriData != null && localUriData.Exists && localUriData.Length > 0)
             {
                 if (ffprobeReader.CanRead(mediaUri))

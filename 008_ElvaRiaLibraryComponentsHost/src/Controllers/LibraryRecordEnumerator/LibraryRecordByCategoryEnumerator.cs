@@ -270,7 +270,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
             return sortedCategoryIds;
         }
 
-        private List<Int32> GetLibraryRecordIds(String databaseFilePath, Int32 categoryId)
+        protected virtual List<Int32> GetLibraryRecordIds(String databaseFilePath, Int32 categoryId)
         {
             List<Int32> recordIds = new List<Int32>();
 
@@ -315,7 +315,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
             return recordIds;
         }
 
-        private Int32 GetCurrentRecordId()
+        protected Int32 GetCurrentRecordId()
         {
             Int32 currentcIndex = this.currentRecordIdIndex;
             List<Int32> currentIds = this.currentRecordIds;
@@ -334,7 +334,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
         /// whose query fails or returns nothing are skipped. Once the last category is passed,
         /// every later call returns false.
         /// </summary>
-        private Boolean MoveToNextRecordId()
+        protected Boolean MoveToNextRecordId()
         {
             String databaseFilePath = this.databaseFilePath;
             List<Int32> recordIds = null;
@@ -382,7 +382,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
         /// Clears both lists so the next MoveNext queries the database again from the first
         /// category.
         /// </summary>
-        private void ResetEnumeration()
+        protected void ResetEnumeration()
         {
             this.currentCategoryIdIndex = -1;
             this.currentCategoryIds = new List<Int32>();

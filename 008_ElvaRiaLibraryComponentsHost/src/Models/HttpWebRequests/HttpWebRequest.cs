@@ -9,10 +9,6 @@ using ElvaRia.Upload.Components.Controller.Database;
 using System;
 using System.Web.Services.Description;
 using ElvaRia.Library.Api.Client.Models;
-using ElvaRia.Library.Components.Web.Exceptions;
-using ElvaRia.Library.Components.Web.Results;
-using ElvaRia.Library.Components.Web.ServiceClients;
-using ElvaRia.Library.Components.Web.Tokens;
 #endregion << Imports In ElvaRia.Library.Api.Client >>
 
 namespace ElvaRia.Library.Components.Host.Models.HttpWebRequests

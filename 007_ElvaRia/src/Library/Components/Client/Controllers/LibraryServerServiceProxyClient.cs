@@ -1,5 +1,3 @@
-using ElvaRia.Library.Components.DatabaseAccess;
-using ElvaRia.Library.Components.Settings;
 using System;
 using System.ComponentModel.Design;
 using System.ServiceModel;

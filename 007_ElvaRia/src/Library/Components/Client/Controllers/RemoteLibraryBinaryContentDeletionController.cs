@@ -1,4 +1,4 @@
-using ElvaRia.Library.Components.Controllers.DatabaseAccess;
+using ElvaRia.Upload.Components;
 using System;
 using System.ComponentModel.Design;
 using System.Text;

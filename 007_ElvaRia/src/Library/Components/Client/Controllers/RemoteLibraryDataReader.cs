@@ -1,8 +1,7 @@
-using ElvaRia.Library.Components.Settings;
 using System;
 using System.ComponentModel.Design;
 using System.Linq;
-using ElvaRia.Library.Components.Controllers.DatabaseAccess;
+using ElvaRia.Upload.Components;
 
 namespace ElvaRia.Library.Components.Client.Controllers
 {

@@ -5,7 +5,6 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using ElvaRia.Library.Components.Controllers;
-using ElvaRia.Library.Components.Settings;
 using ElvaRia.Upload.Components;
 
 namespace ElvaRia.Library.Components.Client.Controllers

@@ -1,0 +1,110 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Security.Cryptography;
+using System.Text;
+using ElvaRia.Library.Components;
+using ElvaRia.Library.Components.Host;
+using ElvaRiaPackageUtil;
+using Xunit;
+
+namespace ElvaRia.Tests.LibraryHost
+{
+    /// <summary>The host's HTTP routes, over a real socket: binaries, package chapters, cached media.</summary>
+    [Collection(HostCollection.Name)]
+    public class HttpServeTests
+    {
+        private readonly HostFixture host;
+
+        public HttpServeTests(HostFixture host)
+        {
+            this.host = host;
+        }
+
+        private static byte[] Data(int length, int seed)
+        {
+            var data = new byte[length];
+            new Random(seed).NextBytes(data);
+            return data;
+        }
+
+        private static string Md5(byte[] data)
+        {
+            using (var md5 = MD5.Create())
+                return BitConverter.ToString(md5.ComputeHash(data)).Replace("-", "");
+        }
+
+        [Fact]
+        public void Binary_is_served_decrypted_whole_or_by_range_and_a_missing_one_is_404()
+        {
+            byte[] plain = Data(70000, 1);
+            string path = Path.Combine(host.FilesDir, "5.mp4");
+            File.WriteAllBytes(path, plain);
+            new CvCrypto().EncryptFile(path);
+            Assert.NotEqual(plain.Take(16), File.ReadAllBytes(path).Take(16));
+
+            Response whole = host.Request("GET /binary/5.mp4 HTTP/1.1");
+            Assert.Equal("200 OK", whole.Status);
+            Assert.Equal("video/mp4", whole.Headers["Content-Type"]);
+            Assert.Equal(plain, whole.Body);
+
+            Response part = host.Request("GET /binary/5.mp4 HTTP/1.1", "Range: bytes=65530-65545");
+            Assert.Equal("206 Partial Content", part.Status);
+            Assert.Equal("bytes 65530-65545/70000", part.Headers["Content-Range"]);
+            Assert.Equal(plain.Skip(65530).Take(16), part.Body);
+
+            Assert.Equal("404 Not Found", host.Request("GET /binary/6.mp4 HTTP/1.1").Status);
+        }
+
+        [Fact]
+        public void Package_chapter_is_found_by_header_checksum_or_by_hashing_its_bytes()
+        {
+            byte[] one = Data(3000, 2), two = Data(2000, 3);
+            Func<long, long, string> xml = (a, b) => string.Format(
+                "<ClkPackage Title=\"Pack\"><Chapter Number=\"1\" Extension=\".mp4\" Checksum=\"ABC123\" Location=\"{0:D10}\" Size=\"{2}\"/>" +
+                "<Chapter Number=\"2\" Extension=\".mp4\" Location=\"{1:D10}\" Size=\"{3}\"/></ClkPackage>", a, b, one.Length, two.Length);
+            long start = 8 + Encoding.UTF8.GetByteCount(xml(0, 0));
+            byte[] header = Encoding.UTF8.GetBytes(xml(start, start + one.Length));
+            using (var writer = new BinaryWriter(File.Create(Path.Combine(host.Dir, "Data", "pack.clk"))))
+            {
+                writer.Write(Encoding.ASCII.GetBytes("CLK1"));
+                writer.Write(header.Length);
+                writer.Write(header);
+                writer.Write(one);
+                writer.Write(two);
+            }
+
+            Response byHeader = host.Request("GET /binary/package/a.mp4?fileName=pack.clk&checksum=abc123 HTTP/1.1", "Range: bytes=100-");
+            Assert.Equal("206 Partial Content", byHeader.Status);
+            Assert.Equal(one.Skip(100), byHeader.Body);
+
+            Response byHash = host.Request("GET /binary/package/b.mp4?fileName=pack.clk&checksum=" + Md5(two) + " HTTP/1.1");
+            Assert.Equal("200 OK", byHash.Status);
+            Assert.Equal(two, byHash.Body);
+
+            Assert.Equal("404 Not Found", host.Request("GET /binary/package/c.mp4?fileName=pack.clk&checksum=" + Md5(one) + "00 HTTP/1.1").Status);
+            Assert.Equal("404 Not Found", host.Request("GET /binary/package/c.mp4?fileName=other.clk&checksum=abc123 HTTP/1.1").Status);
+        }
+
+        [Fact]
+        public void Cached_media_answers_GET_and_HEAD_with_ranges()
+        {
+            Guid checksum = Guid.NewGuid();
+            byte[] media = Data(4000, 4);
+            File.WriteAllBytes(Path.Combine(host.MediaDir, "CV_" + checksum.ToString("N").ToUpper() + "_MP4_720.cache"), media);
+            string url = "/media/CV_" + checksum.ToString("N") + "_mp4_720.mp4?route=A46F45F47B37415F9D321F2D34D85642";
+
+            Response get = host.Request("GET " + url + " HTTP/1.1", "Range: bytes=0-99");
+            Assert.Equal("206 Partial Content", get.Status);
+            Assert.Equal(media.Take(100), get.Body);
+
+            Response head = host.Request("HEAD " + url + " HTTP/1.1");
+            Assert.Equal("200 OK", head.Status);
+            Assert.Equal("4000", head.Headers["Content-Length"]);
+            Assert.Empty(head.Body);
+
+            Assert.Equal("404 Not Found", host.Request("GET " + url.Replace("_720", "_480") + " HTTP/1.1").Status);
+            Assert.Equal("", host.Request("GET " + url.Split('?')[0] + " HTTP/1.1").Status);    // no route key: no handler
+        }
+    }
+}
