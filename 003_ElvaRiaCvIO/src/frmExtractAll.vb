@@ -474,7 +474,7 @@ Public Class frmExtractAll
         Try
             Me.StopThreadProcess()
 
-            Me.tvVideoList.Nodes.Clear()
+            CvUiUtil.UpdateControlContent(Me.tvVideoList, New UiEventArgs("Nodes", "Clear", Nothing))
 
             ' start new thread
             Me.thdProc = New Threading.Thread(New Threading.ThreadStart(AddressOf Me.BuildTree))
@@ -549,11 +549,11 @@ Public Class frmExtractAll
             ' add all children to root node
             Call Me.AddChildNode(trNode)
 
+            ' expand root node (before it joins the tree view, which this thread does not own)
+            trNode.Expand()
+
             ' add root node to tree view
             CvUiUtil.AddChildNode(Me.tvVideoList, trNode)
-
-            ' expand root node
-            trNode.Expand()
 
             ' update title to show how many videos
             Call Me.UpdateTitle()

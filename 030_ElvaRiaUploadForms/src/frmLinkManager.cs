@@ -412,7 +412,7 @@ namespace ElvaRia.Upload.Forms
                             {
                                 writer.AcceptConcurrencyIssue = true;
                                 writer.BinaryDataPath = CvState.BinaryDataDirPath;
-                                writer.UpdateChapterFileStatus(recordInfo.ID, (int)FileStatus.Removed);
+                                writer.UpdateChapterFileStatus(recordInfo.ID, (int)ElvaRia.Library.Components.LibraryFileStatus.BinaryDeleted);
                             }
                         }
 
@@ -490,7 +490,7 @@ namespace ElvaRia.Upload.Forms
 
             CvHomeUser homeUser = ((IServiceProvider)this).GetService<CvHomeUser>();
 
-            if ((homeUser.CurrentUserType & ElvaRia.Upload.Components.Data.AccountType.Library) != (ElvaRia.Upload.Components.Data.AccountType.Library)
+            if ((homeUser.CurrentUserType & ElvaRia.Upload.Components.AccountType.Library) != (ElvaRia.Upload.Components.AccountType.Library)
                     && (context.MainLinkType & LinkType.ElvaRiaOnline) == LinkType.ElvaRiaOnline)
             {
                 string strMessage = null;

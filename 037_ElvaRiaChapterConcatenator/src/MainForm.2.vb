@@ -205,7 +205,7 @@ Partial Public Class MainForm
                               End Sub)
 
         ActionExtension.TryToDo(Sub()
-                                    PopulateVideoRecords()
+                                    RefreshVideos(ds)
                                 End Sub)
 
         CV247SpashForm.Instance().HideSplash()
@@ -361,7 +361,7 @@ Partial Public Class MainForm
         End Try
 
         Try
-            CvTempFileController.CreateDirectoryIfNotExists(IO.Path.GetTempPath() & "ElvaRia\")
+            CvTempFileController.CreateDirectoryIfNotExists(System.IO.Path.GetTempPath() & "ElvaRia\")
         Catch x As Exception
             MessageBox.Show(Me, String.Format("Error initialising {0} temporary data system. Error: -1050{0}{0}Please contact your system administrator.{1}{1}For more information please visit: http://{2}/support/", "ElvaRia Chapter Concatenator", vbCrLf, Resources.LocalWebSite), Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
@@ -384,7 +384,7 @@ Partial Public Class MainForm
                 ' A row qualifies when it is bound, ticked, and either not yet merged or failed
                 ' with zero recorded failures, so a failed video is retried once and then skipped.
                 ' Only the first qualifying row is taken on each wake.
-                Dim targetItem As DataGridViewRow = dgvVideos.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(p) Not IsNothing(p.DataBoundItem) AndAlso IsRowSelected(p) AndAlso (CType(p.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.NotStarted OrElse (CType(p.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.MergeFailure AndAlso CType(p.DataBoundItem, CVVideoBinding).NumbreOfFailures < 1)))
+                Dim targetItem As DataGridViewRow = dgvVideos.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(p) Not IsNothing(p.DataBoundItem) AndAlso IsRowSelected(p) AndAlso (CType(p.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.ReadyForMerge OrElse (CType(p.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.MergeFailure AndAlso CType(p.DataBoundItem, CVVideoBinding).NumbreOfFailures < 1)))
                 If Not IsNothing(targetItem) Then
                     validVideo = CType(targetItem.DataBoundItem, CVVideoBinding)
                     counter += 1
@@ -510,7 +510,7 @@ Partial Public Class MainForm
 
                 ' Cached and downloaded chapter files are kept under the common application data
                 ' folder, in ElvaRia\VideoEditor.
-                videoMergerFolder = IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "ElvaRia\VideoEditor")
+                videoMergerFolder = System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), "ElvaRia\VideoEditor")
 
                 localCacheFiles = GetChapterLocalCacheFiles(adjacentChapterIds)
 

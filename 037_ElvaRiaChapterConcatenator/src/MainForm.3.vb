@@ -58,7 +58,7 @@ Partial Public Class MainForm
                         Dim currentChecksum = chapterChecksum
 
                         ' Attempt to find a safe zip file with a given chapter checksum
-                        Dim chapterFileToDownload As Chapter = onlineVideo.Chapters.Where(Function(cp) cp.MediumFile.MD5Checksum = currentChecksum).FirstOrDefault()
+                        Dim chapterFileToDownload As Chapter = onlineVideo.Chapters.Where(Function(cp) cp.CheckSum = currentChecksum).FirstOrDefault()
 
                         If (chapterFileToDownload IsNot Nothing) Then
                             ' Download a file with the lowest resolution
@@ -145,7 +145,7 @@ Partial Public Class MainForm
             selectedChaptersDetailList = GetSelectedChapterDetails(clkPkg, chapterIdList)
 
             ' Only run this block if there is selected chapter subset
-            If ((clkPkg.Chapters.Count <> loadedFilePaths.Count) AndAlso (loadedFilePaths.Where(Function(cFile) String.Compare(IO.Path.GetExtension(cFile), ".mp4", True) <> 0).Select(Function(cFile) cFile).Count > 0)) Then
+            If ((clkPkg.Chapters.Count <> loadedFilePaths.Count) AndAlso (loadedFilePaths.Where(Function(cFile) String.Compare(System.IO.Path.GetExtension(cFile), ".mp4", True) <> 0).Select(Function(cFile) cFile).Count > 0)) Then
                 transcodedFileList = New List(Of String)()
 
                 Dim videoTranscoder As New VideoTranscoder(Me)
@@ -163,7 +163,7 @@ Partial Public Class MainForm
                     ' title. For example, "Maths: Part 1/2" gives "transcode_log_Maths Part
                     ' 12.txt". Every chapter of one video writes to the same log path.
                     Dim illegalChar As New Regex("[\\\/\:\*\?\""\<\>\|]")
-                    Dim transcodeLogFilePathName As String = IO.Path.Combine(ElvaRiaPackageUtil.Log.LoggerManager(Of ElvaRiaPackageUtil.Log.GeneralLogger).Logger.DirectoryPath, "transcode_log_" & illegalChar.Replace(clkPkg.Title.Trim(), String.Empty) & ".txt")
+                    Dim transcodeLogFilePathName As String = System.IO.Path.Combine(ElvaRiaPackageUtil.Log.LoggerManager(Of ElvaRiaPackageUtil.Log.GeneralLogger).Logger.DirectoryPath, "transcode_log_" & illegalChar.Replace(clkPkg.Title.Trim(), String.Empty) & ".txt")
                     LnLog("transcodeLog:" & transcodeLogFilePathName) ' Do not localize
                     ' Do transcoding here
 
@@ -399,16 +399,16 @@ Partial Public Class MainForm
                             ' Only an existing, non-empty file marks the chapter as subtitled. It
                             ' is copied to DataPath\Subtitles\<chapter ID>.srt, overwriting any
                             ' earlier file.
-                            If (IO.File.Exists(subtitleTempFiles(chapter.Number - 1)) AndAlso (New System.IO.FileInfo(subtitleTempFiles(chapter.Number - 1))).Length > 0) Then
+                            If (System.IO.File.Exists(subtitleTempFiles(chapter.Number - 1)) AndAlso (New System.IO.FileInfo(subtitleTempFiles(chapter.Number - 1))).Length > 0) Then
                                 mediumFileId = chapter.ID
 
                                 directDS.UpdateVideoChapterSubtitle(mediumFileId, True)
 
-                                Dim subtitleFolder As String = IO.Path.Combine(MainForm.DataPath, "Subtitles\")
+                                Dim subtitleFolder As String = System.IO.Path.Combine(MainForm.DataPath, "Subtitles\")
                                 Dim fileName As String = String.Format("{0}.srt", mediumFileId.ToString())
-                                Dim targetFullPathName As String = IO.Path.Combine(subtitleFolder, fileName)
+                                Dim targetFullPathName As String = System.IO.Path.Combine(subtitleFolder, fileName)
 
-                                IO.File.Copy(subtitleTempFiles(chapter.Number - 1), targetFullPathName, True)
+                                System.IO.File.Copy(subtitleTempFiles(chapter.Number - 1), targetFullPathName, True)
                             End If
                         End If
                     End If
@@ -505,7 +505,7 @@ Partial Public Class MainForm
 
             If (oldVideoClkPkg.CoverImage IsNot Nothing AndAlso Not String.IsNullOrEmpty(oldVideoClkPkg.CoverImage.Path)) Then
                 Try
-                    If (IO.File.Exists(oldVideoClkPkg.CoverImage.Path)) Then
+                    If (System.IO.File.Exists(oldVideoClkPkg.CoverImage.Path)) Then
                         ' File.Exists here
                         If (newVideoClkPkg.CoverImage Is Nothing) Then
                             newVideoClkPkg.CoverImage = New ElvaRiaPackageUtil.ClkPackage.AttachedFile()

@@ -10,6 +10,7 @@ Imports ElvaRia.VideoStitcher
 Imports ElvaRiaPackageUtil
 Imports ElvaRiaPackageUtil.ClkPackage
 Imports ElvaRiaPackageUtil.Log
+Imports Chapter = ElvaRiaPackageUtil.ClkPackage.Chapter
 
 #End Region
 

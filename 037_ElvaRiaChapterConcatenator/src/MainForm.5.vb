@@ -148,12 +148,12 @@ Partial Public Class MainForm
             Catch ex As IOException
                 MsgBox2("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
                         String.Format("{0}{0}Please try again.{0}{0}For more information please visit http://{1}/support/", _
-                        vbCr, ElvaRia.Res.LocalWebSite), _
+                        vbCr, ElvaRia.Resources.LocalWebSite), _
                         MsgBoxStyle.Critical, Me.Text)
             Catch ex As Exception
                 MsgBox2("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
                         String.Format("{0}{0}Please restart {1} and try again.{0}{0}For more information please visit http://{2}",
-                                      vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Res.LocalWebSite), _
+                                      vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Resources.LocalWebSite), _
                         MsgBoxStyle.Critical, Me.Text)
             Finally
                 ' Pending window messages are pumped after each copy attempt so the form keeps
@@ -242,13 +242,13 @@ Partial Public Class MainForm
                             Catch ex As IOException
                                 MsgBox2("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
                                         String.Format("{0}{0}Please try again.{0}{0}For more information please visit http://{1}/support/", _
-                                        vbCr, ElvaRia.Res.LocalWebSite), _
+                                        vbCr, ElvaRia.Resources.LocalWebSite), _
                                         MsgBoxStyle.Critical, Me.Text)
                                 Exit For
                             Catch ex As Exception
                                 MsgBox2("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
                                         String.Format("{0}{0}Please restart {1} and try again.{0}{0}For more information please visit http://{2}",
-                                                      vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Res.LocalWebSite), _
+                                                      vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Resources.LocalWebSite), _
                                         MsgBoxStyle.Critical, Me.Text)
                                 Exit For
                             Finally
@@ -267,7 +267,7 @@ Partial Public Class MainForm
             ' Nothing, reading DataBoundItem throws, and the outer handler logs it, so the
             ' counters and grid are not updated.
             Dim vidbinding As CVVideoBinding = Me.dgvVideos.Rows.Cast(Of DataGridViewRow).
-                                                FirstOrDefault(Function(r) CType(r.DataBoundItem, CVVideoBinding).ID = recordId).DataBoundItem()
+                                                FirstOrDefault(Function(r) CType(r.DataBoundItem, CVVideoBinding).VideoObj.ID = recordId).DataBoundItem()
             vidbinding.MergeStatus = MergeStates.MergeSuccess
 
             'Reload record
@@ -491,14 +491,14 @@ Partial Public Class MainForm
                         abortBatchCopy = True
                         MsgBox2("An I/O error has occurred whilst transferring the compressed video from ElvaRia cache data file system." + vbCr + vbCr + _
                                 "Please try again." + vbCr + vbCr + _
-                                "For more information please visit http://" & ElvaRia.Res.LocalWebSite & "/support/", _
+                                "For more information please visit http://" & ElvaRia.Resources.LocalWebSite & "/support/", _
                            MsgBoxStyle.Critical, Me.Text)
                     Catch ex As Exception
                         abortBatchCopy = True
                         MsgBox2("An error has occurred whilst copying the video cache file to your file system." & vbCr & vbCr & _
                                 String.Format("Please restart {0} and try again.", "ElvaRia Chapter Concatenator") & _
                                 vbCr & vbCr & _
-                                "For more information please visit http://" & ElvaRia.Res.LocalWebSite,
+                                "For more information please visit http://" & ElvaRia.Resources.LocalWebSite,
                            MsgBoxStyle.Critical, Me.Text)
                     End Try
                     If abortBatchCopy Then
@@ -528,7 +528,7 @@ Partial Public Class MainForm
                             abortBatchCopy = True
                             MsgBox2("Unable to copy the file from " + sourceDirPath + " to " + destVideoFilePath + vbCr + vbCr + _
                                     "Chapters merging/editing operation is aborted. Please ensure sufficient file access permission is granted for the current user and then try again later." + vbCr + vbCr + _
-                               "For more information please visit http://" & ElvaRia.Res.LocalWebSite, _
+                               "For more information please visit http://" & ElvaRia.Resources.LocalWebSite, _
                                MsgBoxStyle.Critical, Me.Text)
                             Exit For
                         End If
@@ -588,7 +588,7 @@ Partial Public Class MainForm
         Dim FileExtension As String
         Dim result As Boolean = False
         Try
-            FileExtension = IO.Path.GetExtension(videoFilePath)
+            FileExtension = System.IO.Path.GetExtension(videoFilePath)
 
             ' The comparison ignores case, so ".MP4" also counts. A null path gives a null
             ' extension and returns False. An exception from GetExtension is logged, and the

@@ -59,7 +59,7 @@ Partial Public Class MainForm
         Dim db As New Database
 
         Dim dbConnection As System.Data.OleDb.OleDbConnection = db.GetConnection()
-        Dim dataSource = ServiceProviderExtension.GetService(Of DirectLibraryDataSource)(Me)
+        Dim dataSource = IServiceProviderExtension.GetService(Of DirectLibraryDataSource)(Me)
 
         ' In silent mode this stays 0, which is never MsgBoxResult.Cancel, so the deletion runs
         ' with no prompt and no selection check.
@@ -293,7 +293,7 @@ Partial Public Class MainForm
     Private Function GetNumberOfVideosToConvert() As Integer
         ' Rows with no bound item, such as the grid's new row, are excluded. Both Unstarted and
         ' MergeFailure rows count as still to merge.
-        Return (From r As DataGridViewRow In dgvVideos.Rows Where Not IsNothing(r.DataBoundItem) AndAlso (CType(r.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.Unstarted OrElse CType(r.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.MergeFailure)).Count
+        Return (From r As DataGridViewRow In dgvVideos.Rows Where Not IsNothing(r.DataBoundItem) AndAlso (CType(r.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.ReadyForMerge OrElse CType(r.DataBoundItem, CVVideoBinding).MergeStatus = MergeStates.MergeFailure)).Count
     End Function
 
 #Region "Thread-safe UI Calls (Show MessageBox)"
@@ -446,7 +446,7 @@ Partial Public Class MainForm
     ''' </summary>
     ''' <param name="toEnable"></param>
     ''' <remarks></remarks>
-    Public Sub EnableStartMergeControl(ByVal toEnable As Boolean) Implements IProgressMonitor.EnableStartMergeControl
+    Public Sub EnableStartMergeControl(ByVal toEnable As Boolean)
         EnableControl(btnStartMerge, toEnable)
     End Sub
 
@@ -455,11 +455,11 @@ Partial Public Class MainForm
     ''' </summary>
     ''' <param name="toEnable"></param>
     ''' <remarks></remarks>
-    Public Sub EnableStopMergeControl(ByVal toEnable As Boolean) Implements IProgressMonitor.EnableStopMergeControl
+    Public Sub EnableStopMergeControl(ByVal toEnable As Boolean)
         EnableControl(btnStopMerge, toEnable)
     End Sub
 
-    Public Sub ShowStartMergeControl() Implements IProgressMonitor.ShowStartMergeControl
+    Public Sub ShowStartMergeControl()
         ' Stop is hidden before Start is shown, so the two buttons are never visible together.
         CvUiUtil.UpdateControlVisiableStatus(btnStopMerge, False)
         EnableControl(btnStartMerge, True)
@@ -469,7 +469,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' This mirrors ShowStartMergeControl, hiding Start first.
     ''' </summary>
-    Public Sub ShowStopMergeControl() Implements IProgressMonitor.ShowStopMergeControl
+    Public Sub ShowStopMergeControl()
         CvUiUtil.UpdateControlVisiableStatus(btnStartMerge, False)
         EnableControl(btnStopMerge, True)
         CvUiUtil.UpdateControlVisiableStatus(btnStopMerge, True)
@@ -494,7 +494,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Every status message is also written to the log. ex is Nothing for plain status text.
     ''' </summary>
-    Public Sub UpdateMessage(ByVal msg As String, Optional ByVal ex As Exception = Nothing) Implements IProgressMonitor.UpdateMessage
+    Public Sub UpdateMessage(ByVal msg As String, Optional ByVal ex As Exception = Nothing)
         CvUiUtil.UpdateControlText(lblMessageValue, msg)
         'Update the display of messages
         Application.DoEvents()

@@ -20,7 +20,7 @@ Partial Public Class MainForm
     ''' Reuses an owned form of type T, or creates, tags and owns a new one. ctrPara is passed to a
     ''' matching constructor. Nothing is returned if lookup or creation throws.
     ''' </summary>
-    Private Function GetLibraryChildForm(Of T As {New, Form})(ByVal lpObjFrmTag As Object, ByVal ctrPara() As Object) As T
+    Private Function GetLibraryChildForm(Of T As {New, Form})(ByVal lpObjFrmTag As Object, ByVal ParamArray ctrPara() As Object) As T
         Dim frm As T = Nothing
 
         Try
@@ -59,7 +59,7 @@ Partial Public Class MainForm
                         ' Thread aborts are passed on instead of being logged like other errors.
                         Throw exTI
                     Catch ex As Exception
-                        Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{45296E7F-A5AB-4df2-89F7-D78C37435B66}")
+                        ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{45296E7F-A5AB-4df2-89F7-D78C37435B66}")
                     End Try
                 Next
             End If
@@ -88,7 +88,7 @@ Partial Public Class MainForm
         Catch exTI As ThreadAbortException
             Throw exTI
         Catch ex As Exception
-            Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{9CEDEBBD-CACF-4986-AEAB-3598789D876D}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{9CEDEBBD-CACF-4986-AEAB-3598789D876D}")
 
             Return Nothing
         End Try
@@ -123,7 +123,7 @@ Partial Public Class MainForm
         Catch exTI As ThreadAbortException
             Throw exTI
         Catch ex As Exception
-            Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{587E6F3F-630C-4ae7-8DAC-54BF05501318}")
+            ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{587E6F3F-630C-4ae7-8DAC-54BF05501318}")
         End Try
     End Sub
 

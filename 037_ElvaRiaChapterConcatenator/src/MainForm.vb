@@ -349,7 +349,7 @@ Partial Public Class MainForm
             AddHandler validator.ProcessAborted, AddressOf ProxyValidator_ProcessAborted
 
             'start a thread to handle the proxy validation
-            Threading.ThreadPool.QueueUserWorkItem(AddressOf validator.Start)
+            Threading.ThreadPool.QueueUserWorkItem(AddressOf validator.Run)
         Catch ex As Exception
             'Do nothing for proxy validation
             Console.WriteLine(ex.ToString())

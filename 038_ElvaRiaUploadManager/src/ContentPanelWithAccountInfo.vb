@@ -21,7 +21,7 @@ Partial Class ContentPanelWithAccountInfo
     Public Sub New()
         InitializeComponent()
 
-        accessMutex = CvMutexCreator.CreateMutex(GLOBAL_MUTEX_ID)
+        accessMutex = ElvaRia.Data.Local.WaitHandleCreator.CreateMutex(GLOBAL_MUTEX_ID)
     End Sub
 
 #Region "Account Data Update Functions"

@@ -60,7 +60,7 @@ Class CvCate(Of T As ICvdbRecord)
                                 On record.CategoryID Equals category.ID Where category.ID = targetCategory.ID
                                 Select chapter
             For Each chapter In queryChapters
-                Dim filePath = ServiceIPC.ProcessErrorStateSerializer.GetStateFilePath(chapter.ID)
+                Dim filePath = Components.IPC.ServiceIPC.ProcessErrorStateSerializer.GetStateFilePath(chapter.ID)
                 ' Each delete has its own Try, so one locked or failing file does not stop the
                 ' remaining chapters from being cleared.
                 Try
@@ -102,7 +102,7 @@ Class CvCate(Of T As ICvdbRecord)
 
 
             For Each Chapter In queryChapters
-                Dim filePath = ServiceIPC.ProcessErrorStateSerializer.GetStateFilePath(Chapter.ID)
+                Dim filePath = Components.IPC.ServiceIPC.ProcessErrorStateSerializer.GetStateFilePath(Chapter.ID)
                 Try
                     If Not String.IsNullOrEmpty(filePath) AndAlso IO.File.Exists(filePath) Then
                         IO.File.Delete(filePath)

@@ -189,7 +189,7 @@ Friend Class CvIncompatibleDataManager
                     ' State files about anything other than a file are skipped. A file that
                     ' deserializes to Nothing is still reported below, so the chapter is not
                     ' lost.
-                    If chapterError IsNot Nothing AndAlso chapterError.Object <> ProcessError.ErrorObject.File Then
+                    If chapterError IsNot Nothing AndAlso chapterError.Object <> ProcessError.ErrorObject.Chapter Then
                         Continue For
                     End If
 
@@ -198,7 +198,7 @@ Friend Class CvIncompatibleDataManager
                         chapterError = New ProcessError() With _
                             {.ID = chapter.ID, _
                             .Message = "ElvaRia Online file upload service could not process this file. Unable to parse the error state file.", _
-                             .Object = ProcessError.ErrorObject.File, _
+                             .Object = ProcessError.ErrorObject.Chapter, _
                              .UpdateTime = DateTime.Now}
                     Else
                         ' Only a null or empty message is replaced. A message of spaces is

@@ -5,6 +5,7 @@ Imports ElvaRiaPackageUtil.ElvaRiaVideo
 
 Friend Class CvLibraryDataSource
    Inherits DirectLibraryOnlineManagerDataSource
+   Implements ILibraryDataSource
 
    Private Const DEFAULT_HOME_STATUS_DB As Integer = 0
    'the two object types we are interested in
@@ -15,6 +16,13 @@ Friend Class CvLibraryDataSource
    End Sub
    Public Sub New(ByVal parentProvider As System.IServiceProvider)
       MyBase.New(parentProvider)
+   End Sub
+
+   ''' <summary>
+   ''' The library data provider loads each new source through this: all library videos.
+   ''' </summary>
+   Public Sub LoadLibraryContent() Implements ILibraryDataSource.LoadLibraryContent
+      Me.LoadAllLibraryVideos()
    End Sub
 
    ''' <summary>

@@ -63,7 +63,7 @@ Friend Class CvQueueItemFilter
     ''' <param name="parentProvider">The parent service provider.</param>
     Sub New(ByVal parentProvider As IServiceProvider)
         services = New System.ComponentModel.Design.ServiceContainer(parentProvider)
-        filterOptions = QueueDisplayOptions.None
+        filterOptions = CType(0, QueueDisplayOptions)
         ' The library info held by CvState at construction is used for the whole life of this
         ' filter.
         libInfo = CvState.LibraryInfo
@@ -128,8 +128,8 @@ Friend Class CvQueueItemFilter
         End If
 
         'Determine whether it is Upload queue or Cache queue
-        If filterOptions > QueueDisplayOptions.None Then
-            If (filterOptions And QueueDisplayOptions.UploadQueue) > 0 Then
+        If filterOptions > CType(0, QueueDisplayOptions) Then
+            If (filterOptions And QueueDisplayOptions.Upload) > 0 Then
                 'Check whether the record needs to be uploaded
                 If record.Synchronized AndAlso Not record.Uploaded Then
                     Return True
@@ -139,7 +139,7 @@ Friend Class CvQueueItemFilter
                 End If
             End If
 
-            If (filterOptions And QueueDisplayOptions.CachingQueue) > 0 Then
+            If (filterOptions And QueueDisplayOptions.Caching) > 0 Then
                 'Check whether the record needs to be cached
                 If record.Synchronized AndAlso record.Uploaded AndAlso Not record.CacheCreated Then
                     Return True
@@ -162,11 +162,11 @@ Friend Class CvQueueItemFilter
         ElseIf Not scheduleEnabledFlag Then
             EmptyQueueMessage = "There is no schedule set up."
         Else
-            If (filterOptions And QueueDisplayOptions.UploadQueue) > 0 AndAlso (filterOptions And QueueDisplayOptions.CachingQueue) > 0 Then
+            If (filterOptions And QueueDisplayOptions.Upload) > 0 AndAlso (filterOptions And QueueDisplayOptions.Caching) > 0 Then
                 EmptyQueueMessage = "There are no videos in the queue."
-            ElseIf (filterOptions And QueueDisplayOptions.UploadQueue) > 0 Then
+            ElseIf (filterOptions And QueueDisplayOptions.Upload) > 0 Then
                 EmptyQueueMessage = "There are no videos in the upload queue."
-            ElseIf (filterOptions And QueueDisplayOptions.CachingQueue) > 0 Then
+            ElseIf (filterOptions And QueueDisplayOptions.Caching) > 0 Then
                 EmptyQueueMessage = "There are no videos in the caching queue."
             Else
                 ' With neither queue flag set, the caller receives an empty message rather than
@@ -195,7 +195,7 @@ Friend Class CvQueueItemFilter
         ' container or its parent, because it is used without a null check.
         Dim cacheManager As CacheDataManager = Me.GetService(Of CacheDataManager)()
 
-        If (filterOptions And QueueDisplayOptions.CachingQueue) > 0 Then
+        If (filterOptions And QueueDisplayOptions.Caching) > 0 Then
             Dim defaultLocation As DataLocations = CvState.GetCurrentState.DefaultOnlineLocation()
             Dim cachingQueueRecordIdList As New List(Of Integer)
             For Each record As CvdbRecordWithChapter In dataCollection.RecordList.Values
@@ -211,7 +211,7 @@ Friend Class CvQueueItemFilter
         End If
 
         ' Get the uploading queue
-        If (filterOptions And QueueDisplayOptions.UploadQueue) > 0 Then
+        If (filterOptions And QueueDisplayOptions.Upload) > 0 Then
             ' Get the uploading data list from the uploading queue
             Dim uploadingRecordList As List(Of Integer) = Nothing
             ' Unlike ShouldDisplayRecord, this does not add unsynchronized records that have a
@@ -231,7 +231,7 @@ Friend Class CvQueueItemFilter
     ''' </summary>
     ''' <param name="recordIdList">The record id list.</param>
     ''' <param name="dataCollection">The data collection.</param>
-    Public Function GetRecordStateList(ByVal recordIdList As List(Of Integer), ByVal dataCollection As CvLibraryDataCollection) As List(Of ServiceIPC.RecordState)
+    Public Function GetRecordStateList(ByVal recordIdList As List(Of Integer), ByVal dataCollection As CvLibraryDataCollection) As List(Of Components.IPC.ServiceIPC.RecordState)
         'Get the current time, this means the display time is the time loop first detecting this record state
         Dim currentTime As Date = Date.Now
         Dim recordList As IEnumerable(Of CvdbRecordWithChapter) = Nothing
@@ -244,7 +244,7 @@ Friend Class CvQueueItemFilter
         ' Materialized once so both queue branches filter the same snapshot. The two filters
         ' differ on Uploaded, so a record gets at most one queued state.
         Dim records As List(Of CvdbRecordWithChapter) = recordList.ToList
-        If (filterOptions And QueueDisplayOptions.CachingQueue) > 0 Then
+        If (filterOptions And QueueDisplayOptions.Caching) > 0 Then
 
             ' The caching state uses the record flags, not the cache manager's result. Ids queued
             ' by GetQueuedRecordList that fail this flag test get no caching state.
@@ -271,7 +271,7 @@ Friend Class CvQueueItemFilter
             Next
         End If
         'Get the uploading queue
-        If (filterOptions And QueueDisplayOptions.UploadQueue) > 0 Then
+        If (filterOptions And QueueDisplayOptions.Upload) > 0 Then
             'Get the display uploading status
             recordList = (From filterRecord As CvdbRecordWithChapter In records Where filterRecord.Synchronized AndAlso Not filterRecord.Uploaded Select filterRecord Order By filterRecord.ID Descending Select filterRecord)
             Dim uploadingRecordList As List(Of CvdbRecordWithChapter) = Me.OrderRecordList(recordList.ToList(), dataCollection)
@@ -309,7 +309,7 @@ Friend Class CvQueueItemFilter
         If My.Settings.ShowConversionError Then
             For Each errorState As ProcessError In errorStateList
                 'Get the chapter of this error and display the corresponding record information
-                If errorState.Object = ProcessError.ErrorObject.Video Then
+                If errorState.Object = ProcessError.ErrorObject.Chapter Then
                     ' Error ids are chapter ids. Errors whose chapter is not in the collection are
                     ' skipped.
                     If dataCollection.ChapterList.ContainsKey(errorState.ID) Then
@@ -338,7 +338,7 @@ Friend Class CvQueueItemFilter
         Else
             For Each errorState As ProcessError In errorStateList
                 'Get the chapter of this error and display the corresponding record information
-                If errorState.Object = ProcessError.ErrorObject.Video Then
+                If errorState.Object = ProcessError.ErrorObject.Chapter Then
                     If dataCollection.ChapterList.ContainsKey(errorState.ID) Then
                         Dim parentChapter As ElvaRiaPackageUtil.ICvdbChapter = dataCollection.ChapterList(errorState.ID)
                         If recordIdList.Contains(parentChapter.RecordID) AndAlso dataCollection.RecordList.ContainsKey(parentChapter.RecordID) Then
@@ -368,7 +368,7 @@ Friend Class CvQueueItemFilter
     ''' </summary>
     ''' <param name="fileState">State of the file.</param>
     ''' <param name="dataCollection">The library data collection.</param>
-    Public Function GetDynamicRecordState(ByVal fileState As ServiceIPC.ProcessState, ByVal dataCollection As CvLibraryDataCollection) As RecordState
+    Public Function GetDynamicRecordState(ByVal fileState As Components.IPC.ServiceIPC.ProcessState, ByVal dataCollection As CvLibraryDataCollection) As RecordState
         ' fileState.ID is a chapter id, not a record id. It is mapped to its record through the
         ' chapter.
         If fileState Is Nothing OrElse Not dataCollection.ChapterList.ContainsKey(fileState.ID) Then

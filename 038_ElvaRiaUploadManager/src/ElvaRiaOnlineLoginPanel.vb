@@ -122,7 +122,7 @@ Friend Class ElvaRiaOnlineLoginPanel
 
         RootForm = GetServiceInType(Of IRootForm)()
         If RootForm IsNot Nothing Then
-            Dim QueuedNotCompatibleForm As Forms.QueuedNotCompatibleRecordDetailsForm
+            Dim QueuedNotCompatibleForm As QueuedNotCompatibleRecordDetailsForm
 
             ' The child form is looked up by this panel's type name. If there is no root form or
             ' no form, the click does nothing.
@@ -373,7 +373,7 @@ Friend Class ElvaRiaOnlineLoginPanel
         OptionSwitch = GetServiceInType(Of IOptionPanelSwither)()
         If OptionSwitch IsNot Nothing Then
             ' Query data only the current panel is panel of video synchronization
-            If (OptionSwitch.SelectedOption And Forms.PanelSelectMode.VideoSynchronization) > 0 Then
+            If (OptionSwitch.SelectedOption And PanelSelectionOptions.Summary) > 0 Then
 
                 RefreshLibraryStatus()
 

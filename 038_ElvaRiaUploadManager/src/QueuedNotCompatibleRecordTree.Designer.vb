@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class QueuedNotCompatibleRecordTree
-    Inherits CvUploadMgrTypes.ContentPanel
+    Inherits ContentPanel
 
     'UserControl1 overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _

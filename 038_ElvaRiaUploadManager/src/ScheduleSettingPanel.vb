@@ -77,9 +77,9 @@ Friend Class ScheduleSettingPanel
         Dim selectedValue As PredefinedScheduleOptions = CType(cmbScheduleSelection.SelectedValue, PredefinedScheduleOptions)
         ' AlwaysOn is saved even when it matches the loaded option. Any other option is saved only
         ' when it differs.
-        If selectedValue <> initialSettingInfoPair.Key OrElse selectedValue = PredefinedScheduleOptions.AlwaysOn Then
+        If selectedValue <> initialSettingInfoPair.Key OrElse selectedValue = PredefinedScheduleOptions.Always Then
             'someone changes his schedule
-            If selectedValue = PredefinedScheduleOptions.Custom Then
+            If selectedValue = PredefinedScheduleOptions.Customized Then
                 'using the custom setting schedule
                 'just save it
                 SaveScheduleSettings(initialSettingInfoPair.Value)
@@ -204,40 +204,40 @@ Friend Class ScheduleSettingPanel
 
         container = New ComboBoxData()
         container.Title = "Never"
-        container.ScheduleOption = PredefinedScheduleOptions.Disabled
+        container.ScheduleOption = PredefinedScheduleOptions.Never
         datasource.Add(container)
 
         container = New ComboBoxData()
         container.Title = "All the time"
-        container.ScheduleOption = PredefinedScheduleOptions.AlwaysOn
+        container.ScheduleOption = PredefinedScheduleOptions.Always
         datasource.Add(container)
 
         container = New ComboBoxData()
         container.Title = "Nightly (6 p.m. - 7 a.m.)"
-        container.ScheduleOption = PredefinedScheduleOptions.Nightly
+        container.ScheduleOption = PredefinedScheduleOptions.AfterHours
         datasource.Add(container)
 
         container = New ComboBoxData()
         container.Title = "Nightly (6 p.m. - 7 a.m.) and all weekend"
-        container.ScheduleOption = PredefinedScheduleOptions.NightlyWithWeekend
+        container.ScheduleOption = PredefinedScheduleOptions.AfterHoursExtendedInWeekend
         datasource.Add(container)
 
         container = New ComboBoxData()
         container.Title = "Off-Peak (12 a.m. - 6 a.m.)"
-        container.ScheduleOption = PredefinedScheduleOptions.Offpeak
+        container.ScheduleOption = PredefinedScheduleOptions.NightTime
         datasource.Add(container)
 
         ' The Custom entry is listed only when the current settings are custom, and its title is
         ' their summary.
-        If initialSettingInfoPair.Key = PredefinedScheduleOptions.Custom Then
+        If initialSettingInfoPair.Key = PredefinedScheduleOptions.Customized Then
             Dim settings As ScheduleSettings = initialSettingInfoPair.Value
             container = New ComboBoxData()
             container.Title = GetSettingStatusSummary(settings)
-            container.ScheduleOption = PredefinedScheduleOptions.Custom
+            container.ScheduleOption = PredefinedScheduleOptions.Customized
             datasource.Add(container)
         End If
 
-        CvUiUtil.LoadListControlDataSource(cmbScheduleSelection, datasource, initialSettingInfoPair.Key)
+        CvUiUtil.LoadListControlDataSource(Of ComboBoxData)(cmbScheduleSelection, datasource, initialSettingInfoPair.Key)
     End Sub
 
     ''' <summary>
@@ -250,7 +250,7 @@ Friend Class ScheduleSettingPanel
 
         Dim sameSetting As Boolean
         If settings.Frequency = ScheduleFrequency.Never Then
-            [option] = PredefinedScheduleOptions.Disabled
+            [option] = PredefinedScheduleOptions.Never
         ElseIf settings.Frequency = ScheduleFrequency.Daily Then
             'search 7 days
             sameSetting = True
@@ -262,7 +262,7 @@ Friend Class ScheduleSettingPanel
             Next
             If sameSetting Then
                 'all setting are always on
-                [option] = PredefinedScheduleOptions.AlwaysOn
+                [option] = PredefinedScheduleOptions.Always
             Else
                 'search nightly
                 sameSetting = True
@@ -277,7 +277,7 @@ Friend Class ScheduleSettingPanel
                     End If
                 Next
                 If sameSetting Then
-                    [option] = PredefinedScheduleOptions.Nightly
+                    [option] = PredefinedScheduleOptions.AfterHours
                 Else
                     'search offpeak
                     sameSetting = True
@@ -292,13 +292,13 @@ Friend Class ScheduleSettingPanel
                         End If
                     Next
                     If sameSetting = True Then
-                        [option] = PredefinedScheduleOptions.Offpeak
+                        [option] = PredefinedScheduleOptions.NightTime
                     Else
-                        [option] = PredefinedScheduleOptions.Custom
+                        [option] = PredefinedScheduleOptions.Customized
                     End If
                 End If
             End If
-        ElseIf settings.Frequency = ScheduleFrequency.Weekly Then
+        ElseIf settings.Frequency = ScheduleFrequency.WeekdaysAndWeekends Then
             'nightly and weekend, search correct
             sameSetting = True
             For Each item In settings.ScheduleItems
@@ -331,12 +331,12 @@ Friend Class ScheduleSettingPanel
                 If Not sameSetting Then Exit For
             Next
             If sameSetting Then
-                [option] = PredefinedScheduleOptions.NightlyWithWeekend
+                [option] = PredefinedScheduleOptions.AfterHoursExtendedInWeekend
             Else
-                [option] = PredefinedScheduleOptions.Custom
+                [option] = PredefinedScheduleOptions.Customized
             End If
         Else
-            [option] = PredefinedScheduleOptions.Custom
+            [option] = PredefinedScheduleOptions.Customized
         End If
 
 
@@ -366,7 +366,7 @@ Friend Class ScheduleSettingPanel
                     Dim endingTime As Date = scheduleEntry.StartTime.AddHours(scheduleEntry.Duration)
                     summary = String.Format("Daily ({0} - {1})", GetTimeDisplayText(scheduleEntry.StartTime), GetTimeDisplayText(endingTime))
                 End If
-            Case ScheduleFrequency.Weekly
+            Case ScheduleFrequency.WeekdaysAndWeekends
                 'find Monday schedule
                 Dim scheduleEntry As ScheduleItem = settings.ScheduleItems(DayOfWeek.Monday)
 
@@ -382,7 +382,7 @@ Friend Class ScheduleSettingPanel
     End Function
     Private Sub LoadScheduleSettings(ByVal syncSettings As ScheduleSettings)
         With Me
-            Dim currentOption As PredefinedScheduleOptions = PredefinedScheduleOptions.Disabled
+            Dim currentOption As PredefinedScheduleOptions = PredefinedScheduleOptions.Never
             ' With no stored settings, the default option and its predefined settings are used.
             If syncSettings Is Nothing Then
                 'load default options

@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class ServiceControllerPanel
-    Inherits CvUI.ContentPanel
+    Inherits ContentPanel
 
     'UserControl overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _
@@ -22,16 +22,16 @@ Partial Class ServiceControllerPanel
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.btnStartService = New ElvaRia.CvControls.ImageButton()
-        Me.btnStopService = New ElvaRia.CvControls.ImageButton()
+        Me.btnStartService = New ElvaRia.Upload.Manager.ImageButton()
+        Me.btnStopService = New ElvaRia.Upload.Manager.ImageButton()
         CType(Me.btnStartService, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.btnStopService, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
         'btnStartService
         '
-        Me.btnStartService.AvailableStates = ElvaRia.CvControls.ImageButton.ImageButtonStates.Normal Or ElvaRia.CvControls.ImageButton.ImageButtonStates.Activated Or ElvaRia.CvControls.ImageButton.ImageButtonStates.MouseHover
-        Me.btnStartService.CurrentState = ElvaRia.CvControls.ImageButton.ImageButtonStates.Normal
+        Me.btnStartService.AvailableStates = ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.Normal Or ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.Activated Or ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.MouseHover
+        Me.btnStartService.CurrentState = ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.Normal
         Me.btnStartService.KeepActivatedState = True
         Me.btnStartService.Location = New System.Drawing.Point(0, 0)
         Me.btnStartService.Name = "btnStartService"
@@ -41,8 +41,8 @@ Partial Class ServiceControllerPanel
         '
         'btnStopService
         '
-        Me.btnStopService.AvailableStates = ElvaRia.CvControls.ImageButton.ImageButtonStates.Normal Or ElvaRia.CvControls.ImageButton.ImageButtonStates.Activated Or ElvaRia.CvControls.ImageButton.ImageButtonStates.MouseHover
-        Me.btnStopService.CurrentState = ElvaRia.CvControls.ImageButton.ImageButtonStates.Normal
+        Me.btnStopService.AvailableStates = ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.Normal Or ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.Activated Or ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.MouseHover
+        Me.btnStopService.CurrentState = ElvaRia.Upload.Manager.ImageButton.ImageButtonStates.Normal
         Me.btnStopService.KeepActivatedState = True
         Me.btnStopService.Location = New System.Drawing.Point(0, 0)
         Me.btnStopService.Name = "btnStopService"
@@ -63,6 +63,6 @@ Partial Class ServiceControllerPanel
         Me.ResumeLayout(False)
 
     End Sub
-    Private WithEvents btnStartService As CvControls.ImageButton
-    Private WithEvents btnStopService As CvControls.ImageButton
+    Private WithEvents btnStartService As ImageButton
+    Private WithEvents btnStopService As ImageButton
 End Class

@@ -86,7 +86,7 @@ Partial Class ServiceStatePanel
     Private Sub ShowServiceStatus()
         Dim msg As String = String.Empty
         Try
-            Using sc As New ServiceProcess.ServiceController("ElvaRia Online Upload Service")
+            Using sc As New ServiceControl.ServiceController("ElvaRia Online Upload Service")
                 If sc.Status = ServiceProcess.ServiceControllerStatus.Stopped Then
                     'allow user to start the service and show status.
                     If CvUiUtil.ShowMessageEx(GetServiceInType(Of IRootForm)(),

@@ -134,7 +134,7 @@ Public Class SyncManagerForm
 
         Me.InitializeControls()
 
-        Me.SetBaseForm()
+        SetBaseForm(Me)
     End Sub
 
 

@@ -47,8 +47,8 @@ Friend Class SyncRecordStatePanel
     End Sub
 
     Protected Overrides Function UpdateRecordStateInfo( _
-        ByVal state As ServiceIPC.RecordState, _
-        ByVal dataCollection As CvLibraryDataCollection) As RecordStatePanel.ProcessStateInfoRow
+        ByVal state As Components.IPC.ServiceIPC.RecordState, _
+        ByVal dataCollection As CvLibraryDataCollection) As ProcessStateInfoRow
         ' Records without a direct link get no row, since double-clicking a row opens that link.
         If String.IsNullOrEmpty(state.DirectLink) Then
             Return Nothing
@@ -60,7 +60,7 @@ Friend Class SyncRecordStatePanel
         Return MyBase.UpdateRecordStateInfo(state, dataCollection)
     End Function
 
-    Private Sub DisplayLinkStates(ByVal linkStateList As List(Of ServiceIPC.RecordState), ByVal dataCollection As CvLibraryDataCollection)
+    Private Sub DisplayLinkStates(ByVal linkStateList As List(Of Components.IPC.ServiceIPC.RecordState), ByVal dataCollection As CvLibraryDataCollection)
         ' One failing record stops the remaining ones in this pass; the error is logged and the
         ' rows already filled stay.
         Try
@@ -148,10 +148,10 @@ Friend Class SyncRecordStatePanel
     End Sub
 
     Private Sub DisplayRecordList( _
-        ByVal linkStateList As List(Of ServiceIPC.RecordState), _
+        ByVal linkStateList As List(Of Components.IPC.ServiceIPC.RecordState), _
         ByVal dataCollection As CvLibraryDataCollection)
         If tblVideoInfo.InvokeRequired Then
-            tblVideoInfo.Invoke(New Action(Of List(Of ServiceIPC.RecordState), CvLibraryDataCollection)(AddressOf DisplayRecordList), _
+            tblVideoInfo.Invoke(New Action(Of List(Of Components.IPC.ServiceIPC.RecordState), CvLibraryDataCollection)(AddressOf DisplayRecordList), _
                 linkStateList, dataCollection)
             Exit Sub
         End If
@@ -187,7 +187,7 @@ Friend Class SyncRecordStatePanel
         Dim switcher = Me.GetServiceInType(Of IOptionPanelSwither)
         ' SelectedOption is a flag set; the list refreshes only when the sync history panel is
         ' among the selected options.
-        If switcher IsNot Nothing AndAlso (switcher.SelectedOption And IOptionPanelSwither.SupportedPanelTypes.SyncHistoryPanel) > 0 Then
+        If switcher IsNot Nothing AndAlso (switcher.SelectedOption And PanelSelectionOptions.Summary) > 0 Then
             RefreshRecordListInThread(New UserWorkItemState())
         End If
     End Sub

@@ -108,7 +108,7 @@ Friend Class VideoChapterProgressPanel
     Private Sub ErrorReceiver_OnErrorInfoReceived(ByVal sender As Object, ByVal e As ErrorStateReceivedEventArgs)
         Dim errInfo As ProcessError = e.ErrorInfo
         ' Only errors about files are shown in this panel.
-        If errInfo IsNot Nothing AndAlso errInfo.Object = ProcessError.ErrorObject.File Then
+        If errInfo IsNot Nothing AndAlso errInfo.Object = ProcessError.ErrorObject.Chapter Then
                 UpdateFileErrorInfo(e.ErrorInfo)
         End If
 
@@ -155,7 +155,7 @@ Friend Class VideoChapterProgressPanel
 
             For Each chapter In Record.Chapters
                 Dim chapterId = chapter.Key
-                Dim errInfo = errInfoList.Where(Function(errState) errState.ID = chapterId AndAlso errState.Object = ProcessError.ErrorObject.File).Select(Function(errState) errState).FirstOrDefault
+                Dim errInfo = errInfoList.Where(Function(errState) errState.ID = chapterId AndAlso errState.Object = ProcessError.ErrorObject.Chapter).Select(Function(errState) errState).FirstOrDefault
 
                 If errInfo IsNot Nothing Then
                     UpdateFileErrorInfo(errInfo)

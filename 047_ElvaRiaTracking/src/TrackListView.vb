@@ -86,9 +86,10 @@ Public Class TrackListView
     End Property
 
     Private Sub TracksSourceTrackAdded(ByVal sender As Object, ByVal e As TrackAddedEventArgs)
-        ' Source events arrive off the UI thread. Invoke blocks until the UI thread has run
-        ' the add and needs the control's handle to exist.
-        Me.Invoke(New TrackAddedHandler(AddressOf InvokTrackAdd), New Object() {sender, e})
+        ' Source events arrive on the remoting thread of a one-way call. BeginInvoke lets it return
+        ' at once: the add makes remote calls whose callbacks can come back over the connection that
+        ' thread serves, so waiting here (Invoke) deadlocks under Mono. Needs the control's handle.
+        Me.BeginInvoke(New TrackAddedHandler(AddressOf InvokTrackAdd), New Object() {sender, e})
     End Sub
 
     Private Sub TrackSourceStatusChanged(ByVal sender As Object, ByVal e As EventArgs)
@@ -188,7 +189,7 @@ Public Class TrackListView
     End Function
 
     Private Sub TrackChanged(ByVal sender As Object, ByVal e As TrackChangedEventArgs)
-        Me.Invoke(New TrackChangedHandler(AddressOf InvokeTrackChanged), New Object() {sender, e})
+        Me.BeginInvoke(New TrackChangedHandler(AddressOf InvokeTrackChanged), New Object() {sender, e})
     End Sub
 
     ''' <summary>

@@ -86,7 +86,7 @@ Public Class TrackTraceBox
                 _tracksSource = Value
                 If Value IsNot Nothing Then
                     ' Source events may arrive off the UI thread, so the handlers below marshal
-                    ' the work with Invoke.
+                    ' the work (added and changed tracks without waiting, as in TrackListView).
                     AddHandler _tracksSource.TrackAdded, AddressOf TracksSourceTrackAdded
                     AddHandler _tracksSource.StatusChanged, AddressOf TrackSourceStatusChanged
                 End If
@@ -95,7 +95,7 @@ Public Class TrackTraceBox
         End Set
     End Property
     Private Sub TracksSourceTrackAdded(ByVal sender As Object, ByVal e As TrackAddedEventArgs)
-        Me.Invoke(New TrackAddedHandler(AddressOf InvokTrackAdd), sender, e)
+        Me.BeginInvoke(New TrackAddedHandler(AddressOf InvokTrackAdd), sender, e)
     End Sub
     Private Sub TrackSourceStatusChanged(ByVal sender As Object, ByVal e As EventArgs)
         ' Online adds any tracks not yet held, and Null (disconnected) removes all of them.
@@ -161,7 +161,7 @@ Public Class TrackTraceBox
     End Sub
 
     Private Sub TrackChanged(ByVal sender As Object, ByVal e As TrackChangedEventArgs)
-        Me.Invoke(New TrackChangedHandler(AddressOf InvokeTrackChanged), sender, e)
+        Me.BeginInvoke(New TrackChangedHandler(AddressOf InvokeTrackChanged), sender, e)
     End Sub
 
     ''' <summary>

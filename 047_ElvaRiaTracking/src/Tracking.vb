@@ -45,6 +45,14 @@ Inherits ITrackObject, IDisposable
   Event Changed As TrackChangedHandler
 End Interface
 
+''' <summary>
+''' The publishing side of a track (TracksManager.CreateProvider); its values are set through
+''' TrackProvider's default Item.
+''' </summary>
+Public Interface ITrackProvider
+Inherits ITrackObject
+End Interface
+
 Public Interface IRefreshable
   Sub Refresh()
 End Interface

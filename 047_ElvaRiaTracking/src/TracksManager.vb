@@ -214,7 +214,8 @@ Public Class TrackProvider
       End If
     End If
     If remoteTrack Is Nothing Then
-      remoteTrack = manager.CreateTrack(Me.ID, Me.Name, Me.Category, Me.Properties)
+      ' A plain copy of the values: Mono cannot serialize the synchronized Hashtable itself.
+      remoteTrack = manager.CreateTrack(Me.ID, Me.Name, Me.Category, New Hashtable(Me.Properties))
     End If
     Return remoteTrack
   End Function

@@ -76,7 +76,7 @@ Friend Class TrackListener
         End If
     End Sub
 
-    Default Public Overloads ReadOnly Property Item(ByVal propertyName As String) As Object
+    Default Public Overloads ReadOnly Property Item(ByVal propertyName As String) As Object Implements ITrackListener.Item
         Get
             Return MyBase.Properties(propertyName)
         End Get

@@ -527,7 +527,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
                     UpdateSelectedPlayingbackSection()
                 ElseIf CurrentEditMode = EditMode.Add Then
                     intNxtNewStartTime = txtStartTimeEdit.TimeTicks
-                    lblStartTime.Text = ConvertToTimeString(txtStartTimeEdit.Time)
+                    lblStartTime.Text = CvConverter.ConvertToTimeString(txtStartTimeEdit.Time)
                 End If
             End If
         Catch ex As Threading.ThreadAbortException

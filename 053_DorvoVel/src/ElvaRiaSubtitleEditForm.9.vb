@@ -8,9 +8,6 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 
 	#Region "Private read-write property"
 
-	Private Property CurrentEditMode As EditMode
-
-	Friend Property State As String
 
 	#End Region
 

@@ -894,6 +894,7 @@ Partial Class ElvaRiaSubtitleEditForm
         '
         Me.imgEditMode.ImageStream = CType(resources.GetObject("imgEditMode.ImageStream"), System.Windows.Forms.ImageListStreamer)
         Me.imgEditMode.TransparentColor = System.Drawing.Color.Transparent
+        If Me.imgEditMode.Images.Count = 0 Then Me.imgEditMode.Images.AddRange(New System.Drawing.Image() {New System.Drawing.Bitmap(16, 16), New System.Drawing.Bitmap(16, 16)}) ' blank placeholders: the designer image stream is missing
         Me.imgEditMode.Images.SetKeyName(0, "Symbol - Add.png")
         Me.imgEditMode.Images.SetKeyName(1, "Edit.png")
         '

@@ -926,11 +926,11 @@ Friend Class FileController
                                                 ' EndTimeString being empty until the tick values
                                                 ' are set.
                                                 If drCurSubtileInfo.StartTimeString.Length = 0 Then
-                                                    ctsTime = ElvaRia.CvConverter.ConvertToTimeSpan(lpTempTime)
+                                                    ctsTime = CvConverter.ConvertToTimeSpan(lpTempTime)
                                                     drCurSubtileInfo.StartTime = ctsTime.Ticks
                                                 Else
                                                     If drCurSubtileInfo.EndTimeString.Length = 0 Then
-                                                        ctsTime = ElvaRia.CvConverter.ConvertToTimeSpan(lpTempTime)
+                                                        ctsTime = CvConverter.ConvertToTimeSpan(lpTempTime)
                                                         drCurSubtileInfo.EndTime = ctsTime.Ticks
                                                     End If
                                                 End If

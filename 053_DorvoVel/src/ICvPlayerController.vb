@@ -2,6 +2,7 @@ Option Explicit On
 Option Strict On
 Imports DorvoVel.PlayerControl
 Friend Interface ICvPlayerController
+    Property MainPlayer As PlayerControl.CvPlayer
     Sub ConnectToPlayer(ByVal lpCntPlayer As PlayerControl.CvPlayer)
     ''' <summary>
     ''' Takes no player, so it acts on the one passed to ConnectToPlayer.

@@ -46,7 +46,7 @@ Friend Class SubtitlePreviewController
         End Get
     End Property
 
-    Friend Property MainPlayer() As PlayerControl.CvPlayer
+    Friend Property MainPlayer() As PlayerControl.CvPlayer Implements ICvPlayerController.MainPlayer
         Get
             Return cntPlayer
         End Get
@@ -263,7 +263,7 @@ Friend Class SubtitlePreviewController
                             ' The message is set before the signal so the waiting side reads the
                             ' new text.
                             Me.cntState.Message = drSub.Content
-                            Me.hdlSignal.Set()
+                            Me.SignalHandle.Set()
                             blIsDisplayed = True
                         ElseIf drSub.StartTime > llgCntPosition Then
                             blIsSearchAfter = True
@@ -278,7 +278,7 @@ Friend Class SubtitlePreviewController
                         ' then forward, and the text is cleared.
                         If blIsSearchBefore And blIsSearchAfter Then
                             Me.cntState.Message = String.Empty
-                            Me.hdlSignal.Set()
+                            Me.SignalHandle.Set()
                             blIsDisplayed = True
                         End If
 
@@ -299,7 +299,7 @@ Friend Class SubtitlePreviewController
 
                 If blIsDisplayed = False Then
                     Me.cntState.Message = String.Empty
-                    Me.hdlSignal.Set()
+                    Me.SignalHandle.Set()
                 End If
             Catch theError As System.Threading.ThreadAbortException
                 Throw theError

@@ -34,7 +34,7 @@ Partial Friend Class frmNavigation
     ''' The player whose navigation speed is adjusted
     ''' </summary>
     ''' <remarks></remarks>
-    Friend Property MainPlayer() As PlayerControl.CvPlayer
+    Friend Property MainPlayer() As PlayerControl.CvPlayer Implements ICvPlayerController.MainPlayer
         Get
             Return cntPlayer
         End Get

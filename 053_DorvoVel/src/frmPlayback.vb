@@ -11,7 +11,7 @@ Friend Class frmPlayback
 
     Private blUpdating As Boolean
     Private cntPlayer As CvPlayer
-    Friend Property MainPlayer As CvPlayer
+    Friend Property MainPlayer As CvPlayer Implements ICvPlayerController.MainPlayer
         Get
             Return Me.cntPlayer
         End Get

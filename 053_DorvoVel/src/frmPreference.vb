@@ -20,7 +20,7 @@ Friend Class frmPreference
 
 #Region "Property Implementation"
     '*** Player Controler Property ***
-    Friend Property MainPlayer As PlayerControl.CvPlayer
+    Friend Property MainPlayer As PlayerControl.CvPlayer Implements ICvPlayerController.MainPlayer
         Get
             'Return the value of the variable.
             Return Me.cntPlayer

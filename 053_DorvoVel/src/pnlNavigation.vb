@@ -40,7 +40,7 @@ Friend Class pnlNavigation
 
 #Region "Public property"
     
-    Friend Property MainPlayer() As PlayerControl.CvPlayer
+    Friend Property MainPlayer() As PlayerControl.CvPlayer Implements ICvPlayerController.MainPlayer
         Set(ByVal lpNewPlayer As PlayerControl.CvPlayer)
             ' Nothing or a disposed player is ignored and the current connection stays. A player
             ' is dropped only through DisconnectFromPlayer.

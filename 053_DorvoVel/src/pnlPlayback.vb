@@ -19,7 +19,7 @@ Friend Class pnlPlayback
     ''' <summary>
     ''' Assigning Nothing or a disposed player is ignored; the current player stays connected.
     ''' </summary>
-    Friend Property MainPlayer() As PlayerControl.CvPlayer
+    Friend Property MainPlayer() As PlayerControl.CvPlayer Implements ICvPlayerController.MainPlayer
         Get
             Return cntPlayer
         End Get

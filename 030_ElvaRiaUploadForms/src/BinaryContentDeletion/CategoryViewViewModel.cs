@@ -1,6 +1,5 @@
 using System;
 using System.Collections.ObjectModel;
-using ElvaRia.Upload.Base;
 using ElvaRia.Upload.Forms.ViewModels;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletion

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.ObjectModel;
 using System.Windows;
-using ElvaRia.Upload.Base;
 using ElvaRia.Upload.Forms.ViewModels;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletion

@@ -5,17 +5,8 @@ using System.ComponentModel.Design;
 using System.Linq;
 using System.Windows;
 using ElvaRia.Data.Local;
-using ElvaRia.Upload.Base;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Forms.BinaryContentDeletion;
-using ElvaRia.Upload.Forms.Browser;
-using ElvaRia.Upload.Forms.Common;
-using ElvaRia.Upload.Forms.Encoding;
-using ElvaRia.Upload.Forms.Idle;
-using ElvaRia.Upload.Forms.LatestActivity;
-using ElvaRia.Upload.Forms.RecordViewLibraryData;
-using ElvaRia.Upload.Forms.UploadBin;
-using ElvaRia.Upload.Forms.UploadCategory;
 using ElvaRia.Upload.Forms.ViewModels;
 using XPTable.Models;
 
@@ -165,7 +156,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
         {
             ChapterViewViewModel chapterViewViewModel = GetViewModel(chapterModel);
             FileStatusViewViewModel fileStatusViewViewModel =
-                services.GetService<FileStatusViewViewModelController>().GetViewModel(fileStatusModel) as FileStatusViewViewModel;
+                ((IViewModelController)services.GetService<FileStatusViewViewModelController>()).GetViewModel(fileStatusModel) as FileStatusViewViewModel;
             UpdateChapterViewViewModelFileStatusCollection(fileStatusModel, fileStatusViewViewModel, chapterModel, chapterViewViewModel);
             UpdateChapterViewViewModelFileStatusCollectionVisibility(chapterModel, chapterViewViewModel);
         }
@@ -246,7 +237,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 Id = chapterModel.RecordId
             };
 
-            return services.GetService<RecordModelController>().GetModel(parameter) as RecordModel;
+            return ((IModelController)services.GetService<RecordModelController>()).GetModel(parameter) as RecordModel;
         }
 
         private void AddNewItems(System.Collections.IList newObjects, ChapterModel chapterModel, ChapterViewViewModel chapterViewViewModel)
@@ -299,7 +290,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
         {
             // Status is tested as flags, and either bit counts. For example, Failed with a null or
             // empty ErrorMessage gives false, so that status is not listed.
-            if (((Int32)(fileStatusModel.Status) & (Int32)(FileTaskStatus.Failed | FileTaskStatus.Cancelled)) > 0 &&
+            if (((Int32)(fileStatusModel.TaskStatus) & (Int32)(FileTaskStatus.Failed | FileTaskStatus.Cancelled)) > 0 &&
                 !String.IsNullOrEmpty(fileStatusModel.ErrorMessage))
             {
                 return true;

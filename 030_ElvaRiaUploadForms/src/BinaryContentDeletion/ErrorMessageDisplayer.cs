@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel.Design;
 using System.Linq;
 using System.Runtime.CompilerServices;
-using ElvaRia.Upload.Base;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Forms.ViewModels;
 

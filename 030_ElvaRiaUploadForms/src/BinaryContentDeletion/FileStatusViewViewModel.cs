@@ -1,6 +1,5 @@
 using System;
 using System.Windows;
-using ElvaRia.Upload.Base;
 using ElvaRia.Upload.Forms.ViewModels;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletion

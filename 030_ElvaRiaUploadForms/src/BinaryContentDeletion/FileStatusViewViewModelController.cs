@@ -3,19 +3,10 @@ using System.Collections.Generic;
 using System.ComponentModel.Design;
 using System.Windows;
 using ElvaRia.Upload.Forms.BinaryContentDeletion;
-using ElvaRia.Upload.Forms.UploadBin;
 using ElvaRia.Data.Local;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Base;
-using ElvaRia.Upload.Forms.RecordViewLibraryData;
 using ElvaRia.Upload.Forms.ViewModels;
-using ElvaRia.Upload.Forms.Common;
-using ElvaRia.Upload.Forms.Encoding;
-using ElvaRia.Upload.Forms.LatestActivity;
 using XPTable.Models;
-using ElvaRia.Upload.Forms.Browser;
-using ElvaRia.Upload.Forms.Idle;
-using ElvaRia.Upload.Forms.UploadCategory;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 {
@@ -141,7 +132,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
         private FileStatusViewViewModel CreateViewModel(FileStatusModel fileStatusModel)
         {
             string errorMessage = fileStatusModel.ErrorMessage;
-            FileTaskStatus status = fileStatusModel.Status;
+            FileTaskStatus status = fileStatusModel.TaskStatus;
 
             FileStatusViewViewModel viewViewModel = new FileStatusViewViewModel
             {
@@ -191,7 +182,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 Id = fileStatusModel.ChapterId
             };
 
-            ChapterModel chapterModel = services.GetService<ChapterModelController>().GetModel(parameter) as ChapterModel;
+            ChapterModel chapterModel = ((IModelController)services.GetService<ChapterModelController>()).GetModel(parameter) as ChapterModel;
             services.GetService<ChapterViewViewModelController>().UpdateChapterFileStatusViewViewModel(fileStatusModel, chapterModel);
         }
         #endregion

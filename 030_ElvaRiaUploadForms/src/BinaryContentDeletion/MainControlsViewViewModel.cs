@@ -1,7 +1,6 @@
 using System;
 using System.Windows;
 using System.Windows.Input;
-using ElvaRia.Upload.Base;
 using ElvaRia.Upload.Forms.ViewModels;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletion

@@ -6,20 +6,8 @@ using System.Linq;
 using System.Windows;
 using System.Windows.Controls;
 
-using ElvaRia.Upload.Forms.EventArguments;
 using ElvaRia.Upload.Forms.ViewModels;
-using ElvaRia.Upload.Forms.ViewModels.BinaryContentDeletion;
-using ElvaRia.Upload.Forms.Persistence;
-using ElvaRia.Upload.Forms.PollingThreads;
-using ElvaRia.Upload.Forms.Resources;
-using ElvaRia.Upload.Forms.ServiceFactory;
-using ElvaRia.Upload.Forms.Extensions;
-using ElvaRia.Upload.Forms.EventArguments.Factory;
-using ElvaRia.Upload.Forms.Persistence.DataProvider;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Forms.Container;
-using ElvaRia.Upload.Forms.ViewModels.Content;
-using ElvaRia.Upload.Forms.Tools;
 using ElvaRia.Upload.Forms.BinaryContentDeletion.Resources;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletion

@@ -3,9 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.ComponentModel.Design;
 
-using ElvaRia.Upload.Forms.AccountManagement;
-using ElvaRia.Upload.Forms.Common;
-using ElvaRia.Upload.Forms.ManagementWorkspace;
 using ElvaRia.Upload.Components;
 using ElvaRia.Library.Components;
 using ElvaRia.Library.Components.Client;

@@ -317,7 +317,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion {
       int recordId = record.Id;
       string filePath = GetRecordCacheFilePath(recordId);
 
-      DataManager.Save(record, filePath);
+      DataManager.Save<RecordResultData>(record, filePath);
     }
 
     #endregion

@@ -1,7 +1,6 @@
 using System;
 using ElvaRia.Upload.Components.Data;
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Conversion;
 using ElvaRiaPackageUtil.Log;
 using System.Threading;
 using ElvaRia.Upload.Components;
@@ -99,7 +98,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{59B98CEC-21AF-4d00-963A-FAB7A6F57ED0}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{59B98CEC-21AF-4d00-963A-FAB7A6F57ED0}");
             }
         }
 
@@ -122,7 +121,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{3B700DD3-99B0-493f-A229-29DE7126E64A}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{3B700DD3-99B0-493f-A229-29DE7126E64A}");
             }
         }
 
@@ -157,7 +156,7 @@ namespace ElvaRia.Upload.Forms.Controller
                     catch (ThreadAbortException ex) { throw ex; }
                     catch (Exception ex)
                     {
-                        Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{240F1B13-EA2F-4251-8C9D-05F9C5FEE76D}");
+                        LoggerManager<CvLogger>.RecordMessage(ex, null, "{240F1B13-EA2F-4251-8C9D-05F9C5FEE76D}");
                     }
                 }
             }
@@ -167,7 +166,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{546A943C-8369-4340-AEDE-3A7C0A49C55D}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{546A943C-8369-4340-AEDE-3A7C0A49C55D}");
             }
         }
     }

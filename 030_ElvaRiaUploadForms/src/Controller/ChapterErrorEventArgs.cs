@@ -1,6 +1,5 @@
 using System;
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Conversion;
 
 namespace ElvaRia.Upload.Forms.Controller
 {

@@ -1,5 +1,4 @@
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Conversion;
 
 namespace ElvaRia.Upload.Forms.Controller
 {

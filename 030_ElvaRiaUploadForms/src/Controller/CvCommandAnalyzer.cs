@@ -14,6 +14,10 @@ namespace ElvaRia.Upload.Forms.Controller
         const string CMD_RECORD_ID = "id";
         const string CMD_MAIN_LINK_TYPE = "link";
 
+        public CvCommandAnalyzer() { }
+
+        internal CvCommandAnalyzer(string[] args) : base(args) { }
+
 
 
         /// <summary>

@@ -1,7 +1,6 @@
 using System;
 using System.Threading;
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Parameter;
 using System.IO;
 using System.Windows.Forms;
 
@@ -38,7 +37,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch(Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null ,"{24E162CD-E46B-4200-91FB-1865E7EAA53A}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null ,"{24E162CD-E46B-4200-91FB-1865E7EAA53A}");
             }
         }
 
@@ -65,7 +64,7 @@ namespace ElvaRia.Upload.Forms.Controller
                     }
                     catch (Exception ex)
                     {
-                        Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{4BD866EA-4F0D-4844-A404-B404193CF5FB}");
+                        LoggerManager<CvLogger>.RecordMessage(ex, null, "{4BD866EA-4F0D-4844-A404-B404193CF5FB}");
                     }
 
                     try
@@ -80,7 +79,7 @@ namespace ElvaRia.Upload.Forms.Controller
                     }
                     catch (Exception ex)
                     {
-                        Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{3D6D0B9B-6AAF-4e35-B4ED-B0246087B6C3}");
+                        LoggerManager<CvLogger>.RecordMessage(ex, null, "{3D6D0B9B-6AAF-4e35-B4ED-B0246087B6C3}");
                     }
                 }
             }
@@ -90,7 +89,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{04410E8E-5105-42f4-A845-9B51BBA513B3}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{04410E8E-5105-42f4-A845-9B51BBA513B3}");
             }
         }
     }

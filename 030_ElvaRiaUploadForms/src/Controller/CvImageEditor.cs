@@ -143,7 +143,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{B076A86B-A858-437f-B80A-29BABB8332C8}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{B076A86B-A858-437f-B80A-29BABB8332C8}");
             }
         }
         /// <summary>
@@ -159,7 +159,7 @@ namespace ElvaRia.Upload.Forms.Controller
                 //================================================================//
                 if (System.IO.File.Exists(lpStrSrcVideoFilePath) == false)
                 {
-                    Log.LoggerManager<CvLogger>.RecordMessage(null, string.Format("Cannot find the source file to create thumbnail image. Source: {0}; Destination: {1}", lpStrSrcVideoFilePath, lpStrDesImageFilePath), "{FDC1D959-5EA4-4edf-A038-7FFB316EBD32}");
+                    LoggerManager<CvLogger>.RecordMessage(null, string.Format("Cannot find the source file to create thumbnail image. Source: {0}; Destination: {1}", lpStrSrcVideoFilePath, lpStrDesImageFilePath), "{FDC1D959-5EA4-4edf-A038-7FFB316EBD32}");
                     return;
                 }
 
@@ -191,7 +191,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{8C995267-F3EB-42f1-8C12-AA9572AB1F0F}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{8C995267-F3EB-42f1-8C12-AA9572AB1F0F}");
             }
         }
 
@@ -239,7 +239,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{53F68EA2-EA72-48f8-B86A-8D2021D9D035}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{53F68EA2-EA72-48f8-B86A-8D2021D9D035}");
             }
         }
 
@@ -279,7 +279,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{7FD4F2DD-0A13-4348-8037-16B049D4D9A9}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{7FD4F2DD-0A13-4348-8037-16B049D4D9A9}");
             }
         }
 
@@ -309,7 +309,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{5BE3BFD5-5C72-4091-B88C-E5D6ECE5EDB2}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{5BE3BFD5-5C72-4091-B88C-E5D6ECE5EDB2}");
                 return -1;
             }
         }
@@ -357,7 +357,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{17DFD535-6BB9-4b06-AF9F-CEEC86D56218}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{17DFD535-6BB9-4b06-AF9F-CEEC86D56218}");
                 return -1;
             }
         }
@@ -387,7 +387,7 @@ namespace ElvaRia.Upload.Forms.Controller
             }
             catch (Exception ex)
             {
-                Log.LoggerManager<CvLogger>.RecordMessage(ex, null, "{15FB38BE-59D3-4c20-9081-29865D1B4753}");
+                LoggerManager<CvLogger>.RecordMessage(ex, null, "{15FB38BE-59D3-4c20-9081-29865D1B4753}");
             }
         }
     }

@@ -41,7 +41,7 @@ namespace ElvaRia.Upload.Forms.Controller
                 objClkPkg = new ClkPackage();
                 // The package record is read first because the chapter IDs, checksums and current
                 // file paths come from it, not from RecordInfo.
-                objClkPkg.ReadLibraryRecord(false, RecordInfo.ID, CvState.DatabaseFilePath, CvState.BinaryDataDirPath);
+                ModelInitializer.ReadRecord(this, objClkPkg, RecordInfo.ID);
 
                 objElvaRiaDb = new ElvaRiaPackageUtil.Database(CvState.DatabaseFilePath);
 

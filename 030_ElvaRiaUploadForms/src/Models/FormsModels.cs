@@ -300,6 +300,16 @@ namespace ElvaRia.Upload.Forms.Models
 		}
 		public ElvaRiaPackageUtil.ClkPackage.ObjectType MediaObjectType { get; set; }
 		#endregion
+		/// <summary>
+		/// The record states the panels test Status against: Draft (nothing run yet), Archived
+		/// (stopped) and ProductionCompleted (completed).
+		/// </summary>
+		public static class RecordStatuses
+		{
+			public const ProcessStatus Draft = 0;
+			public const ProcessStatus Archived = ProcessStatus.Stopped;
+			public const ProcessStatus ProductionCompleted = ProcessStatus.Completed;
+		}
 		#region Constructors
 		public RecordDetails()
 		{

@@ -102,14 +102,14 @@ Namespace Controller
     ''' </summary>
     Private Sub RemoveErrorStateFiles(ByVal record As CvdbRecordWithChapter)
       Try
-        Dim errorStorageDir As String = ServiceIPC.ProcessErrorStateSerializer.StorageDirPath
+        Dim errorStorageDir As String = Components.IPC.ServiceIPC.ProcessErrorStateSerializer.StorageDirPath
         If String.IsNullOrWhiteSpace(errorStorageDir) OrElse Not IO.Directory.Exists(errorStorageDir) Then
           Return
         End If
 
         For Each chapter As ICvdbChapter In record.Chapters.Values
           Try
-            Dim errorStateFilePath As String = ServiceIPC.ProcessErrorStateSerializer.GetStateFilePath(chapter.ID)
+            Dim errorStateFilePath As String = Components.IPC.ServiceIPC.ProcessErrorStateSerializer.GetStateFilePath(chapter.ID)
             If (Not String.IsNullOrWhiteSpace(errorStateFilePath)) AndAlso IO.File.Exists(errorStateFilePath) Then
               IO.File.Delete(errorStateFilePath)
             End If

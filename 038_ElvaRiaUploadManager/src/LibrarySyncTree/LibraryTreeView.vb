@@ -278,7 +278,7 @@ Namespace LibrarySyncTree
 
                     Try
                         Dim categoryList As Dictionary(Of Integer, CvCate(Of CvdbRecordWithChapter)) = Nothing
-                        Dim recordList As List(Of CvdbRecordWithChapter)
+                        Dim recordList As Dictionary(Of Integer, CvdbRecordWithChapter)
                         ' The map is emptied first so the Add calls in CreateCategoryNode and
                         ' CreateRecordNode don't collide with keys from the previous load.
                         _contentNodeList.Clear()
@@ -422,7 +422,7 @@ Namespace LibrarySyncTree
                 ElseIf targetCategoryNode.SyncState = ContentSyncStates.None Then
                     miLibraryContentScheduleUpload.Visible = True
                     miLibraryContentRemoveUpload.Visible = False
-                ElseIf targetCategoryNode.SyncState = ContentSyncStates.Unknown Then
+                ElseIf targetCategoryNode.SyncState = ContentSyncStates.Unknow Then
                     If targetCategoryNode.CategoryInfo.Synchronized Then
                         miLibraryContentScheduleUpload.Visible = False
                         miLibraryContentRemoveUpload.Visible = True
@@ -527,7 +527,7 @@ Namespace LibrarySyncTree
                     Return My.Resources.FileUploadStatusLegendImages.none
                 ElseIf targetCategoryNode.SyncState = ContentSyncStates.Some Then
                     Return My.Resources.FileUploadStatusLegendImages.some
-                ElseIf targetCategoryNode.SyncState = ContentSyncStates.Unknown Then
+                ElseIf targetCategoryNode.SyncState = ContentSyncStates.Unknow Then
                     ' With no category attached, Unknown shows the "all" legend.
                     Dim category As CvCate(Of CvdbRecordWithChapter) = targetCategoryNode.CategoryInfo
                     If category Is Nothing OrElse
@@ -681,7 +681,7 @@ Namespace LibrarySyncTree
             If switcher Is Nothing Then Exit Sub
             ' SelectedOption is tested as a flag set, so the tree is rebuilt whenever the Library
             ' bit is among the selected options.
-            If (switcher.SelectedOption And OptionPanel.Library) > 0 Then
+            If (switcher.SelectedOption And PanelSelectionOptions.Scheduling) > 0 Then
                 RefreshCategoriesTreeInThread(New UserWorkItemState)
             End If
         End Sub

@@ -100,3 +100,15 @@ Namespace My
         End Property
     End Class
 End Namespace
+
+Namespace My
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute()> _
+    Friend Module MySettingsProperty
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.ElvaRia.Upload.Manager.My.MySettings
+            Get
+                Return Global.ElvaRia.Upload.Manager.My.MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace

@@ -1,7 +1,6 @@
 using System;
 using System.ComponentModel.Design;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Controls.Interfaces;
 using ElvaRia.LocalCache.Manager.DataAccess;
 using ElvaRia.LocalCache.Manager.ModelControllers;
 using ElvaRia.LocalCache.Manager.Interfaces;

@@ -662,23 +662,23 @@ namespace ElvaRia.LocalCache.Manager.Controllers
                 // resolution is common to all chapters, the result stays None.
                 if (onlineVideo.Chapters.Where(c => c.Has1080p && !string.IsNullOrEmpty(c.Url1080p)).Count() == totalCount)
                 {
-                    resolution = DataLocations.Local1080P;
+                    resolution = DataLocations.MP4_1080;
                 }
                 else if (onlineVideo.Chapters.Where(c => c.Has720p && !string.IsNullOrEmpty(c.Url720p)).Count() == totalCount)
                 {
-                    resolution = DataLocations.Local720P;
+                    resolution = DataLocations.MP4_720;
                 }
                 else if (onlineVideo.Chapters.Where(c => c.Has480p && !string.IsNullOrEmpty(c.Url480p)).Count() == totalCount)
                 {
-                    resolution = DataLocations.Local480P;
+                    resolution = DataLocations.MP4_480;
                 }
                 else if (onlineVideo.Chapters.Where(c => c.Has360p && !string.IsNullOrEmpty(c.Url360p)).Count() == totalCount)
                 {
-                    resolution = DataLocations.Local360P;
+                    resolution = DataLocations.MP4_360;
                 }
                 else if (onlineVideo.Chapters.Where(c => c.Has240p && !string.IsNullOrEmpty(c.Url240p)).Count() == totalCount)
                 {
-                    resolution = DataLocations.Local240P;
+                    resolution = DataLocations.MP4_240;
                 }
             }
             catch(Exception ex)
@@ -739,19 +739,19 @@ namespace ElvaRia.LocalCache.Manager.Controllers
             switch (resolution)
             {
                 case "240":
-                    location = DataLocations.Local240P;
+                    location = DataLocations.MP4_240;
                     break;
                 case "360":
-                    location = DataLocations.Local360P;
+                    location = DataLocations.MP4_360;
                     break;
                 case "480":
-                    location = DataLocations.Local480P;
+                    location = DataLocations.MP4_480;
                     break;
                 case "720":
-                    location = DataLocations.Local720P;
+                    location = DataLocations.MP4_720;
                     break;
                 case "1080":
-                    location = DataLocations.Local1080P;
+                    location = DataLocations.MP4_1080;
                     break;
                 default:
                     Logger.Log(null, string.Format("The given resolution cannot be recognized: {0}", resolution), "{A54ED29D-0767-4269-AA09-C0797504C4BA}");
@@ -770,19 +770,19 @@ namespace ElvaRia.LocalCache.Manager.Controllers
             var res = "";
             switch (location)
             {
-                case DataLocations.Local240P:
+                case DataLocations.MP4_240:
                     res = "240";
                     break;
-                case DataLocations.Local360P:
+                case DataLocations.MP4_360:
                     res = "360";
                     break;
-                case DataLocations.Local480P:
+                case DataLocations.MP4_480:
                     res = "480";
                     break;
-                case DataLocations.Local720P:
+                case DataLocations.MP4_720:
                     res = "720";
                     break;
-                case DataLocations.Local1080P:
+                case DataLocations.MP4_1080:
                     res = "1080";
                     break;
                 default:
@@ -863,27 +863,27 @@ namespace ElvaRia.LocalCache.Manager.Controllers
             {
                 switch (requiredResolution)
                 {
-                    case DataLocations.Local240P:
+                    case DataLocations.MP4_240:
                         link = onlineVideo.Chapters.Where(c => string.Compare(c.CheckSum, checksum, true) == 0)
                                        .Select(c => c.Url240p)
                                        .FirstOrDefault();
                         break;
-                    case DataLocations.Local360P:
+                    case DataLocations.MP4_360:
                         link = onlineVideo.Chapters.Where(c => string.Compare(c.CheckSum, checksum, true) == 0)
                                        .Select(c => c.Url360p)
                                        .FirstOrDefault();
                         break;
-                    case DataLocations.Local480P:
+                    case DataLocations.MP4_480:
                         link = onlineVideo.Chapters.Where(c => string.Compare(c.CheckSum, checksum, true) == 0)
                                        .Select(c => c.Url480p)
                                        .FirstOrDefault();
                         break;
-                    case DataLocations.Local720P:
+                    case DataLocations.MP4_720:
                         link = onlineVideo.Chapters.Where(c => string.Compare(c.CheckSum, checksum, true) == 0)
                                        .Select(c => c.Url720p)
                                        .FirstOrDefault();
                         break;
-                    case DataLocations.Local1080P:
+                    case DataLocations.MP4_1080:
                         link = onlineVideo.Chapters.Where(c => string.Compare(c.CheckSum, checksum, true) == 0)
                                        .Select(c => c.Url1080p)
                                        .FirstOrDefault();

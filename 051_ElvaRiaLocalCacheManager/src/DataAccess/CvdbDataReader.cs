@@ -80,6 +80,15 @@ namespace ElvaRia.LocalCache.Manager.DataAccess
             );
         }
 
+        /// <summary>
+        /// A reader over a data source that is already filled (tests: an in-memory library).
+        /// </summary>
+        internal CvdbDataReader(IServiceProvider parentProvider, DirectLibraryDataSource dataSource)
+        {
+            services = new ServiceContainer(parentProvider);
+            _datasource = new Lazy<DirectLibraryDataSource>(() => dataSource);
+        }
+
         public void Dispose()
         {
             Dispose(true);

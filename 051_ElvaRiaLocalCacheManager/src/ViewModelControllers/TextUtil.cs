@@ -6,7 +6,6 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
     using System.Collections.Generic;
     using ElvaRia.Upload.Components;
     using System.Windows;
-    using ElvaRia.Upload.Components.Util;
     using ElvaRia.LocalCache.Manager.Models;
     using ElvaRia.LocalCache.Manager.Resources;
 

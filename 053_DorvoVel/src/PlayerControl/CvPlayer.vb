@@ -470,7 +470,7 @@ Namespace PlayerControl
                 ' Rewinding timer
                 Me.tmrRewinding = (New Timers.Timer(10))
                 Me.tmrRewinding.AutoReset = (False)
-                AddHandler Me.tmrRewinding.Elapsed, AddressOf Me.RewindStep
+                AddHandler Me.tmrRewinding.Elapsed, Sub(s, e) Me.RewindStep()
 
                 AddHandler Me.ctrlPlayback.PlaySpeed.PlaybackRateChanged, AddressOf Me.OnPlaybackRateChanged
                 AddHandler Me.ctrlPlayback.PlaySpeed.PlaybackPitchChanged, AddressOf Me.OnPlaybackPitchChanged

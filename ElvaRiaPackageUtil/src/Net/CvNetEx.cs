@@ -111,7 +111,8 @@ namespace ElvaRiaPackageUtil
         {
             if (ZalroNexObject.IsElvaRiaLibraryProxyEnabled())
                 return ZalroNexObject.GetElvaRiaLibraryProxy(false);
-            return ZalroNexObject.GetEmptyProxy();
+            // An empty WebProxy sends requests directly (ZalroNexObjectEx.GetEmptyProxy); callers register it as a service.
+            return new WebProxy();
         }
 
         /// <summary>

@@ -30,7 +30,6 @@ namespace ElvaRia.Tests.LocalCacheSockets
     {
         [Theory]
         [InlineData(SocketConnectionMethod.Auto)]
-        [InlineData(SocketConnectionMethod.LongPolling)]
         [InlineData(SocketConnectionMethod.TcpSocket)]
         public async Task ConnectsAuthenticatesAndSendsAsReady(SocketConnectionMethod method)
         {

@@ -20,7 +20,7 @@ Namespace MediaEditorTests
 
         Private Function WriteSrt(name As String, ParamArray lines As String()) As String
             Dim file As String = Path.Combine(_dir, name)
-            IO.File.WriteAllLines(file, lines)
+            System.IO.File.WriteAllLines(file, lines)
             Return file
         End Function
 

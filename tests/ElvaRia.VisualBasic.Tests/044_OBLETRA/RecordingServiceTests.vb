@@ -79,7 +79,7 @@ Namespace DVRServiceTests
             Dim serviceDir = CV247Utility.Instance.GetDVRServiceDirectoryInfo().FullName
             For Each file In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
                 Dim target = Path.Combine(serviceDir, Path.GetFileName(file))
-                If (file.EndsWith(".dll") OrElse file.EndsWith(".exe")) AndAlso Not IO.File.Exists(target) Then IO.File.Copy(file, target)
+                If (file.EndsWith(".dll") OrElse file.EndsWith(".exe")) AndAlso Not System.IO.File.Exists(target) Then System.IO.File.Copy(file, target)
             Next
         End Sub
 
@@ -174,7 +174,7 @@ Namespace DVRServiceTests
         Public Sub CorruptQueueFileIsReplacedByAnEmptyOne()
             Using scope As New OBLETRATests.Scope247()
                 Dim file As New FileInfo(Path.Combine(scope.Root, "DVREventQueue.xml"))
-                IO.File.WriteAllText(file.FullName, "<DVREventQueue><QItem ID=""x""")
+                System.IO.File.WriteAllText(file.FullName, "<DVREventQueue><QItem ID=""x""")
                 Dim queue As New EventQueue() With {.FileName = file}
                 queue.OnStart()
                 Assert.Empty(ReadQueue(file))

@@ -8,7 +8,7 @@ Namespace ZalroNexTests
 
         <Fact>
         Public Sub EncryptFileScramblesFirst64KbInPlaceAndDecryptFileRestoresIt()
-            Dim path = IO.Path.GetTempFileName()
+            Dim path = System.IO.Path.GetTempFileName()
             Try
                 Dim plain(70000) As Byte
                 For i = 0 To plain.Length - 1

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.ComponentModel.Design;
 
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Models;
@@ -157,6 +158,20 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ModelControllers
             // reached through the dictionary.
             this.models[para.Id].PropertyChanged -= this.model_PropertyChanged;
             this.models.Remove(para.Id);
+        }
+
+        /// <summary>
+        /// Keeps the lookup in step with the model: a category whose Id changes is found under its
+        /// new Id.
+        /// </summary>
+        private void model_PropertyChanged(object sender, System.ComponentModel.PropertyChangedEventArgs e)
+        {
+            var model = (LibraryCategoryModel)sender;
+            if (e.PropertyName != "Id" || this.models.ContainsKey(model.Id))
+                return;
+            foreach (var pair in this.models.Where(p => ReferenceEquals(p.Value, model)).ToList())
+                this.models.Remove(pair.Key);
+            this.models.Add(model.Id, model);
         }
 
         private bool disposed;

@@ -8,7 +8,6 @@ using ElvaRia.Library.Components;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Models;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.ModelControllers;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels;
-using ElvaRia.Upload.Forms.Utilities;
 using MahApps.Metro.Controls.Dialogs;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers

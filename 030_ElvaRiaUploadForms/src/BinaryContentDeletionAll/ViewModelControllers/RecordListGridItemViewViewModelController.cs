@@ -1,7 +1,6 @@
 using ElvaRia.Library.Components;
 using ElvaRia.Library.Components.Client;
 using ElvaRia.Library.Components.Host;
-using ElvaRia.Upload.Components.Host;
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

@@ -235,8 +235,6 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
                     break;
                 case RecordListTypes.Pending:
                     break;
-                case RecordListTypes.Complete:
-                    break;
                 case RecordListTypes.Failed:
                     break;
                 default:

@@ -1,6 +1,5 @@
 using System;
 using System.ComponentModel.Design;
-using Resources;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.ModelControllers;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Models;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels;

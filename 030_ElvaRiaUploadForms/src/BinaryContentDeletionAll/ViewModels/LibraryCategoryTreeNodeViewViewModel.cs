@@ -7,7 +7,6 @@ using System.ServiceModel;
 using System.Windows.Data;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Models;
-using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Views;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
 {  

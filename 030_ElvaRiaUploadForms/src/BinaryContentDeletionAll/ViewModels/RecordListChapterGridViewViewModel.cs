@@ -170,11 +170,11 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
 
             // The casts through object force the controller results to the concrete types. A
             // controller that returned any other type would throw here.
-            var recordListGridViewViewModel = (RecordListGridViewViewModel) (object) recordListGridViewViewModelController.GetViewModel(new RecordListGridViewViewModelController.Parameter
+            var recordListGridViewViewModel = (RecordListGridViewViewModel) (object) ((IViewModelController)recordListGridViewViewModelController).GetViewModel(new RecordListGridViewViewModelController.Parameter
                                                                                                                                              {
                                                                                                                                                  RecordListType = recordListType
                                                                                                                                              });
-            var recordListGridItemViewViewModel = (RecordListGridItemViewViewModel) (object) recordListGridItemViewViewModelController.GetViewModel(new RecordListGridItemViewViewModelController.Parameter
+            var recordListGridItemViewViewModel = (RecordListGridItemViewViewModel) (object) ((IViewModelController)recordListGridItemViewViewModelController).GetViewModel(new RecordListGridItemViewViewModelController.Parameter
                                                                                                                                                        {
                                                                                                                                                            LibraryRecordModel = libraryRecordModel,
                                                                                                                                                            RecordListType = recordListType
@@ -221,11 +221,11 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
             var recordListGridViewViewModelController = BasicServiceProvider.Services.GetService<RecordListGridViewViewModelController>();
             var recordListGridItemViewViewModelController = BasicServiceProvider.Services.GetService<RecordListGridItemViewViewModelController>();
 
-            var recordListGridViewViewModel = (RecordListGridViewViewModel) (object) recordListGridViewViewModelController.GetViewModel(new RecordListGridViewViewModelController.Parameter
+            var recordListGridViewViewModel = (RecordListGridViewViewModel) (object) ((IViewModelController)recordListGridViewViewModelController).GetViewModel(new RecordListGridViewViewModelController.Parameter
                                                                                                                                              {
                                                                                                                                                  RecordListType = recordListType
                                                                                                                                              });
-            var recordListGridItemViewViewModel = (RecordListGridItemViewViewModel) (object) recordListGridItemViewViewModelController.GetViewModel(new RecordListGridItemViewViewModelController.Parameter
+            var recordListGridItemViewViewModel = (RecordListGridItemViewViewModel) (object) ((IViewModelController)recordListGridItemViewViewModelController).GetViewModel(new RecordListGridItemViewViewModelController.Parameter
                                                                                                                                                        {
                                                                                                                                                            LibraryRecordModel = libraryRecordModel,
                                                                                                                                                            RecordListType = recordListType

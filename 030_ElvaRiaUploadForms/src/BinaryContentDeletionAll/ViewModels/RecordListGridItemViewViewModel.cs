@@ -2,24 +2,13 @@ using System;
 using ElvaRia.Upload.Forms.ViewModels;
 using xp = XPTable.Models;
 using ElvaRia.Upload.Forms.Models;
-using ElvaRia.Upload.Forms.CommandRelays;
-using ElvaRia.Upload.Forms.EventObjects;
-using ElvaRia.Upload.Forms.WorkerRunners;
 using System.Windows;
 using ElvaRia.Upload.Forms.Views;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Forms.BinaryContentDeletionAll.Models;
-using ElvaRia.ElvaRiaPackageUtil;
-using ElvaRia.ElvaRiaPackageUtil.PackageExecutor;
-using UD = ElvaRia.Upload.Forms.Delegates;
-using ElvaRia.Upload.Forms.Models.Path;
 using XPTable;
 using System.Web.Services.Protocols;
-using ElvaRia.Upload.Forms.ServiceClients;
-using ElvaRia.Res;
 using System.Linq.Expressions;
-using ElvaRia.Upload.Forms.Commands;
-using ElvaRia.Upload.Forms.CustomControls;
 
 namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
 {

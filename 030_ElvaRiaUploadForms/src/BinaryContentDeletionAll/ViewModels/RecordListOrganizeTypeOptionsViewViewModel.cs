@@ -1,5 +1,4 @@
 using System.Collections.ObjectModel;
-using ElvaRia.Base;
 using System.Windows;
 using ElvaRia.Upload.Forms.Views;
 

@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using ElvaRia.Upload.Core;
 using ElvaRia.Upload.Components.Data;
 using ElvaRiaPackageUtil;
 using ElvaRiaPackageUtil.Log;

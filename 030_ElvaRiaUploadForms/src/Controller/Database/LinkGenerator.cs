@@ -1,4 +1,3 @@
-using ElvaRia.Upload.Core;
 using ElvaRia.Upload.Components.Data;
 using System;
 using System.ComponentModel.Design;

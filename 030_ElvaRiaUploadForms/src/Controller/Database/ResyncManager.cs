@@ -2,7 +2,6 @@ using ElvaRia.Upload.Components.Conversion;
 using ElvaRia.Upload.Components.Controller.Files;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Data;
-using ElvaRia.Upload.Model;
 using ElvaRia.Upload.Forms.Models;
 using ElvaRiaPackageUtil;
 using System;

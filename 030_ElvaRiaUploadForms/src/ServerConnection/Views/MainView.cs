@@ -3,23 +3,11 @@ using System.ComponentModel;
 using System.ComponentModel.Design;
 using System.Drawing;
 using System.Windows.Forms;
-using ElvaRia.CvControls.ProgressUpload;
-using ElvaRia.CvControls.ProgressUpload.Preview;
-using ElvaRia.Data.Host.AdminSql;
-using ElvaRia.Data.Library;
-using ElvaRia.Ipc;
-using ElvaRia.Library.Cache;
-using ElvaRia.Library.Db;
-using ElvaRia.Library.Tools;
-using ElvaRia.Library.Web;
-using ElvaRia.Publish;
-using ElvaRia.Surface;
 using ElvaRiaPackageUtil;
 using XPTable.Editors;
 using ElvaRia.Upload.Forms.ServerConnection.Controllers;
 using ElvaRia.Upload.Forms.ViewModels;
 using ElvaRia.Upload.Forms.ServerConnection.Views;
-using WF.ElementHost.Utilities;
 
 namespace ElvaRia.Upload.Forms.ServerConnection.Views
 {

@@ -72,7 +72,7 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
             try
             {
-                if (ctx.Task == LinkType.Mobile || ctx.Task == LinkType.Tablet)
+                if (ctx.Task == LinkType.ElvaRiaHome || ctx.Task == LinkType.ElvaRiaTablet)
                 {
                     // The same text is reused to restore the button label when the job stops.
                     _actionText = "Create";
@@ -87,7 +87,7 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
                     btnProceed.Text = _actionText;
                 }
-                else if (ctx.Task == LinkType.Online)
+                else if (ctx.Task == LinkType.ElvaRiaOnline)
                 {
                     _actionText = "Sync";
 
@@ -98,7 +98,7 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
                     btnProceed.Text = _actionText;
                 }
-                else if (ctx.Task == LinkType.Wireless)
+                else if (ctx.Task == LinkType.ElvaRiaWireless)
                 {
                     _actionText = "Sync";
 
@@ -109,7 +109,7 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
                     btnProceed.Text = _actionText;
                 }
-                else if (ctx.Task == LinkType.EncodeVideo)
+                else if (ctx.Task == LinkType.EncodingService)
                 {
                     _actionText = "Encode";
 
@@ -184,7 +184,7 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
                 // DataLocation is set only for Mobile and Tablet. Without saved info, Mobile falls
                 // back to 240p and Tablet to 1080p.
-                if (ctx.Task == LinkType.Mobile)
+                if (ctx.Task == LinkType.ElvaRiaHome)
                 {
                     if (RecordInfo.MobileInfo != null)
                     {
@@ -192,10 +192,10 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
                     }
                     else
                     {
-                        _hdlCtrlProcess.DataLocation = DataLocations.HighQuality240p;
+                        _hdlCtrlProcess.DataLocation = DataLocations.MP4_240;
                     }
                 }
-                else if (ctx.Task == LinkType.Tablet)
+                else if (ctx.Task == LinkType.ElvaRiaTablet)
                 {
                     if (RecordInfo.TabletInfo != null)
                     {
@@ -203,7 +203,7 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
                     }
                     else
                     {
-                        _hdlCtrlProcess.DataLocation = DataLocations.HighQuality1080p;
+                        _hdlCtrlProcess.DataLocation = DataLocations.MP4_1080;
                     }
                 }
             }
@@ -468,20 +468,20 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
             try
             {
-                if (ctx.Task == LinkType.Mobile || ctx.Task == LinkType.Tablet)
+                if (ctx.Task == LinkType.ElvaRiaHome || ctx.Task == LinkType.ElvaRiaTablet)
                 {
                     actionDesc = string.Format(
                         "Creating ElvaRia Online {0}...", GetDefinitionText());
                 }
-                else if (ctx.Task == LinkType.Online)
+                else if (ctx.Task == LinkType.ElvaRiaOnline)
                 {
                     actionDesc = "Synchronising video with ElvaRia Online...";
                 }
-                else if (ctx.Task == LinkType.Wireless)
+                else if (ctx.Task == LinkType.ElvaRiaWireless)
                 {
                     actionDesc = "Creating ElvaRia Wireless cache...";
                 }
-                else if (ctx.Task == LinkType.EncodeVideo)
+                else if (ctx.Task == LinkType.EncodingService)
                 {
                     actionDesc = "Encoding video into WMV format...";
                 }
@@ -502,21 +502,21 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
             try
             {
-                if (ctx.Task == LinkType.Mobile || ctx.Task == LinkType.Tablet)
+                if (ctx.Task == LinkType.ElvaRiaHome || ctx.Task == LinkType.ElvaRiaTablet)
                 {
                     actionDesc = string.Format(
                         "ElvaRia Online {0} creation process has stopped.", 
                         GetDefinitionText());
                 }
-                else if (ctx.Task == LinkType.Online)
+                else if (ctx.Task == LinkType.ElvaRiaOnline)
                 {
                     actionDesc = "ElvaRia Online video synchronisation process has stopped.";
                 }
-                else if (ctx.Task == LinkType.Wireless)
+                else if (ctx.Task == LinkType.ElvaRiaWireless)
                 {
                     actionDesc = "ElvaRia Wireless cache creation process has stopped.";
                 }
-                else if (ctx.Task == LinkType.EncodeVideo)
+                else if (ctx.Task == LinkType.EncodingService)
                 {
                     actionDesc = "Video encoding process has stopped.";
                 }
@@ -540,14 +540,14 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
             string location = null;
             DataLocations? dataLoc = null;
 
-            if (ctx.Task == LinkType.Mobile)
+            if (ctx.Task == LinkType.ElvaRiaHome)
             {
                 if (RecordInfo.MobileInfo != null)
                 {
                     dataLoc = RecordInfo.MobileInfo.DataDestination;
                 }
             }
-            else if (ctx.Task == LinkType.Tablet)
+            else if (ctx.Task == LinkType.ElvaRiaTablet)
             {
                 if (RecordInfo.TabletInfo != null)
                 {
@@ -579,19 +579,19 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
             switch (location)
             {
-                case DataLocations.HighQuality240p:
+                case DataLocations.MP4_240:
                     definition = "240p";
                     break;
-                case DataLocations.HighQuality360p:
+                case DataLocations.MP4_360:
                     definition = "360p";
                     break;
-                case DataLocations.HighQuality480p:
+                case DataLocations.MP4_480:
                     definition = "480p";
                     break;
-                case DataLocations.HighQuality720p:
+                case DataLocations.MP4_720:
                     definition = "720p";
                     break;
-                case DataLocations.HighQuality1080p:
+                case DataLocations.MP4_1080:
                     definition = "1080p";
                     break;
             }

@@ -78,27 +78,27 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
 
             if (context != null)
             {
-                if (context.Task == LinkType.Recording)
+                if (context.Task == LinkType.ElvaRiaWireless)
                 {
                     this.picBanner.Image = BannerImages.elvaria_wireless_logo_03;
                 }
-                else if (context.Task == LinkType.EncodingVideo)
+                else if (context.Task == LinkType.ElvaRiaOnline)
                 {
                     this.picBanner.Image = BannerImages.elvaria_online_logo;
                 }
-                else if (context.Task == LinkType.PublishingVideo)
+                else if (context.Task == LinkType.EncodingService)
                 {
                     this.picBanner.Image = BannerImages.elvaria_encoding_baner;
                 }
-                else if (context.Task == LinkType.RestoreFile)
+                else if (context.Task == LinkType.StructSync)
                 {
                     this.picBanner.Image = BannerImages.elvaria_online_logo;
                 }
-                else if (context.Task == LinkType.Export)
+                else if (context.Task == LinkType.ElvaRiaHome)
                 {
                     this.picBanner.Image = Images.BannerImages.elvaria_online_logo;
                 }
-                else if (context.Task == LinkType.Import)
+                else if (context.Task == LinkType.ElvaRiaTablet)
                 {
                     this.picBanner.Image = Images.BannerImages.elvaria_online_logo;
                 }

@@ -1,0 +1,2 @@
+' Lets the VB test project reach the editor's Friend types (FileController, CvSubtitleSet).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ElvaRia.VisualBasic.Tests")>

@@ -1,0 +1,98 @@
+using System;
+using System.ComponentModel.Design;
+using System.IO;
+using System.Linq;
+using ElvaRia.Tests.UploadComponents;
+using ElvaRia.Upload.Components;
+using ElvaRia.Upload.Components.Controller.Database;
+using ElvaRia.Upload.Components.Data;
+using ElvaRia.Upload.Forms;
+using ElvaRia.Upload.Forms.Controller;
+using ElvaRia.Upload.Forms.Models;
+using Xunit;
+using FormsStatus = ElvaRia.Upload.Forms.Models.ProcessStatus;
+
+namespace ElvaRia.Tests.UploadForms
+{
+    /// <summary>
+    /// The link panel's runs (ProcessController) on a record with one two-second chapter: conversion by
+    /// CaptureAndConvertUtility.exe on ffmpeg, the upload to the wsAdmin stand-in.
+    /// </summary>
+    [Collection(WsAdminCollection.Name)]
+    public class ProcessJobTests : IDisposable
+    {
+        private const string Checksum = "AB00000000000000000000000000C030";
+        private readonly WsAdminFixture fx;
+        private readonly LinkManagerLibrary library = new LinkManagerLibrary();
+
+        public ProcessJobTests(WsAdminFixture fx) { this.fx = fx; }
+
+        public void Dispose() { library.Dispose(); }
+
+        private ServiceContainer Services(LinkType task)
+        {
+            var services = new ServiceContainer(ServiceInitializer.GetRootService(library.Services));
+            services.AddService(typeof(ProcessorContext), new ProcessorContext { Task = task, MainLinkType = task });
+            services.AddService(typeof(CvHomeUser), new CvHomeUser { UserName = WsAdminFixture.User, Password = WsAdminFixture.Password });
+            return services;
+        }
+
+        private static void Run(ProcessController controller, RecordDetails record, int id)
+        {
+            controller.BeginProcess(id);
+            Wait.Until(() => (record.Status & FormsStatus.Stopped) != 0, 180000);
+        }
+
+        [Fact]
+        public void The_mobile_version_is_converted_uploaded_and_recorded_as_made()
+        {
+            library.AddRecord(20, "Clip", "http://online/v/20", "<iframe src=20>");
+            library.AddChapter(20, 200, 1, Checksum, clip: true);
+            var services = Services(LinkType.ElvaRiaHome);
+            var record = new RecordDetails();
+            new ModelInitializer(services).InitializeRecordInfo(20, record);
+            Assert.Equal((240, DataLocations.MP4_240, false), (record.MobileInfo.MaxResolution, record.MobileInfo.DataDestination, record.MobileInfo.Encoded));
+
+            using (var controller = new ProcessController(services) { RecordInfo = record, DataLocation = record.MobileInfo.DataDestination })
+                Run(controller, record, 20);
+
+            Assert.Equal(FormsStatus.Completed | FormsStatus.Stopped, record.Status);
+            Assert.Equal((ChapterStage.Synchronization, FormsStatus.Completed), (record.Chapters[200].Stage, record.Chapters[200].Status));
+            Assert.Contains(fx.StandIn.Blobs.Keys, key => key.EndsWith("CV_" + Checksum + ".mp4"));
+            var reloaded = new RecordDetails();
+            new ModelInitializer(services).InitializeRecordInfo(20, reloaded);
+            Assert.True(reloaded.MobileInfo.Encoded);
+        }
+
+        [Fact]
+        public void The_encoding_service_backs_up_the_chapter_and_encodes_it_into_wmv()
+        {
+            library.AddRecord(21, "Clip");
+            library.AddChapter(21, 210, 1, Checksum, clip: true);
+            var services = Services(LinkType.EncodingService);
+            RecordDetails record = library.Load(21);
+            Assert.False(record.EncodedInWmv);
+
+            using (var controller = new ProcessController(services) { RecordInfo = record })
+                Run(controller, record, 21);
+
+            Assert.Equal(FormsStatus.Completed | FormsStatus.Stopped, record.Status);
+            Assert.True(File.Exists(record.Chapters[210].BackupFilePath));
+            Assert.True(library.Load(21).EncodedInWmv);
+        }
+
+        [Fact]
+        public void A_chapter_without_its_file_stops_the_run_as_aborted()
+        {
+            library.AddRecord(22, "Gone");
+            library.AddChapter(22, 220, 1, Checksum);
+            RecordDetails record = library.Load(22);
+
+            using (var controller = new ProcessController(Services(LinkType.ElvaRiaHome)) { RecordInfo = record })
+                Run(controller, record, 22);
+
+            Assert.Equal(FormsStatus.Aborted | FormsStatus.Stopped, record.Status);
+            Assert.Equal(FormsStatus.MissingFile, record.Chapters[220].Status);
+        }
+    }
+}

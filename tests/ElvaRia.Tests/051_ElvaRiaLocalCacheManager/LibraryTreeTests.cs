@@ -1,0 +1,88 @@
+using System.ComponentModel.Design;
+using System.Linq;
+using ElvaRia.Data.Local;
+using ElvaRia.LocalCache.Manager.Controllers;
+using ElvaRia.LocalCache.Manager.DataAccess;
+using ElvaRia.LocalCache.Manager.Interfaces;
+using ElvaRia.LocalCache.Manager.ModelControllers;
+using ElvaRia.LocalCache.Manager.Models;
+using ElvaRia.LocalCache.Manager.ViewModelControllers;
+using ElvaRiaPackageUtil;
+using Xunit;
+
+namespace ElvaRia.Tests.LocalCacheManager
+{
+    /// <summary>
+    /// The local-cache manager's library tree (CvdbDataReader + LibraryDataManager + model controllers) on an
+    /// in-memory library: Jet does not run here.
+    /// </summary>
+    public class LibraryTreeTests
+    {
+        private static ElvaRiaVideo.CV_VideosRow Video(ElvaRiaVideo ds, int id, int category, int type, string title)
+        {
+            var row = ds.CV_Videos.NewCV_VideosRow();
+            row.ID = id; row.CategoryID = category; row.ObjectTypeID = type; row.VideoTitle = title;
+            ds.CV_Videos.AddCV_VideosRow(row);
+            return row;
+        }
+
+        private static LibraryCategory LoadTree()
+        {
+            var source = new DirectLibraryDataSource(null);
+            var ds = source.RawData;
+            var cat = ds.CV_Categories.NewCV_CategoriesRow();
+            cat.ID = 2; cat.ParentID = 0; cat.CategoryTitle = "Music";
+            ds.CV_Categories.AddCV_CategoriesRow(cat);
+            Video(ds, 10, 2, 1, "Zulu concert");
+            Video(ds, 11, 2, 3, "Anthem");
+            Video(ds, 12, 2, 4, "Pictures");
+            foreach (var n in new[] { 2, 1 })
+            {
+                var ch = ds.CV_VideoChapters.NewCV_VideoChaptersRow();
+                ch.ID = 100 + n; ch.VideoID = 10; ch.ChapterNumber = n; ch.ChapterTitle = "Part " + n;
+                ch.FileSize = 2048; ch.Checksum = "c" + n; ch.FileExtension = ".mp4";
+                ds.CV_VideoChapters.AddCV_VideoChaptersRow(ch);
+            }
+            var au = ds.CV_AudioChapters.NewCV_AudioChaptersRow();
+            au.ID = 200; au.AudioID = 11; au.ChapterNumber = 1; au.ChapterTitle = "Verse"; au.FileSize = 1; au.Checksum = "a"; au.FileExtension = ".mp3";
+            ds.CV_AudioChapters.AddCV_AudioChaptersRow(au);
+            ds.AcceptChanges();
+
+            var services = new ServiceContainer();
+            services.AddService(typeof(ICvdbDataReader), new CvdbDataReader(services, source));
+            services.AddService(typeof(LibraryCategoryController), new LibraryCategoryController(services));
+            services.AddService(typeof(LibraryVideoController), new LibraryVideoController(services));
+            services.AddService(typeof(LibraryChapterController), new LibraryChapterController(services));
+            var root = (LibraryCategory)((IModelController)services.GetService(typeof(LibraryCategoryController))).CreateModel(
+                new LibraryCategoryController.Parameter { Id = Constants.ROOT_CATEGORY_ID, ParentId = -1, Title = "Library" });
+            ILibraryDataManager manager = new LibraryDataManager(services);
+            manager.LoadLibraryData(new LibraryDataManagerParameter { RootLibraryCategoryModel = root });
+            return root;
+        }
+
+        [Fact]
+        public void LoadsCategoriesVideosAndChaptersIntoTheModelTree()
+        {
+            var music = Assert.Single(LoadTree().LibraryCategories);
+            Assert.Equal("Music", music.Title);
+            // Only object types 1 (video) and 3 (audio) are listed, sorted by title.
+            Assert.Equal(new[] { "Anthem", "Zulu concert" }, music.LibraryVideos.Select(v => v.Title));
+            var video = music.LibraryVideos[1];
+            Assert.True(video.IsVideoObject);
+            Assert.Equal(new[] { 101, 102 }, video.LibraryChapters.Select(c => c.Id));
+            Assert.Equal(2048L * 1024, video.LibraryChapters[0].ApproximateSize);
+            // An audio record takes its chapters from CV_AudioChapters.
+            Assert.Equal(200, Assert.Single(music.LibraryVideos[0].LibraryChapters).Id);
+        }
+
+        [Fact]
+        public void SizeTextUsesTheLargestUnitBelow1024()
+        {
+            TextUtil.ConvertSizeToUnit(1500000, out double size, out string unit);
+            Assert.Equal(1.43, size);
+            Assert.Equal("MB", unit);
+            TextUtil.ConvertSizeToUnit(1, out size, out unit);
+            Assert.Equal("byte", unit);
+        }
+    }
+}
