@@ -1,11 +1,9 @@
 using System;
 using System.Threading.Tasks;
 using ElvaRia.LocalCache.ApiClient.Contracts;
-using ElvaRia.LocalCache.ApiClient.Contracts.Models;
 using ElvaRia.LocalCache.Common.Application;
 using ElvaRia.LocalCache.Common.Config.Application;
 using ElvaRia.LocalCache.Common.Config.Internal;
-using ElvaRia.LocalCache.Common.Diagnostics.Contracts;
 using ElvaRia.LocalCache.Common.Networking;
 using ElvaRia.LocalCache.Common.Updater;
 using ElvaRia.LocalCache.Sockets.Abstractions;
@@ -55,7 +53,7 @@ namespace ElvaRia.LocalCache
         }
 
         /// <summary>
-        /// A Tcp connection method always targets the Netty host and port; every other method uses
+        /// A TcpSocket connection method always targets the Netty host and port; every other method uses
         /// the SignalR hub URL and passes the method through.
         /// </summary>
         public static void OnEnable(IServiceProvider services, ApplicationStateEventArgs e)
@@ -64,9 +62,9 @@ namespace ElvaRia.LocalCache
             var config = services.GetRequiredService<InternalConfiguration>();
             var appConfig = services.GetRequiredService<IApplicationConfiguration>();
 
-            if (appConfig.ConnectionMethod == SocketConnectionMethod.Tcp)
+            if (appConfig.ConnectionMethod == SocketConnectionMethod.TcpSocket)
             {
-                communication.Connect(new Uri($"net.tcp://{config.Netty.Host}:{config.Netty.Port}"), SocketConnectionMethod.Tcp);
+                communication.Connect(new Uri($"net.tcp://{config.Netty.Host}:{config.Netty.Port}"), SocketConnectionMethod.TcpSocket);
             }
             else
             {
@@ -191,10 +189,10 @@ namespace ElvaRia.LocalCache
                     return;
                 }
 
-                var result = DeviceUpdateStatus.Success;
+                var result = DeviceUpdateStatus.COMPLETED;
                 if (!UpdaterTaskFactory.AutoUpdateSucceed.Value)
                 {
-                    result = DeviceUpdateStatus.Failed;
+                    result = DeviceUpdateStatus.ERROR;
                 }
 
                 // The status is sent with an expiry 30 days from now in UTC.
@@ -203,7 +201,7 @@ namespace ElvaRia.LocalCache
                         result, DateTimeOffset.UtcNow + TimeSpan.FromDays(30)).ConfigureAwait(false);
 
                 // A null response is treated as a failure, the same as a non-success result.
-                if (response == null || response.Result != Sockets.Models.Enums.DeviceUpdateStatusResult.Success)
+                if (response == null || response.Result != Sockets.Models.Enums.DeviceUpdateStatusResult.Ok)
                 {
                     logger.LogError("Failed to send device update status at startup");
                 }

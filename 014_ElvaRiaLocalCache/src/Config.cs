@@ -43,11 +43,11 @@ namespace ElvaRia.LocalCache
             },
             OAuth =
             {
-                ClientId = SslCertificate.ClientId,
-                ClientSecret = SslCertificate.ClientSecret,
+                ClientId = InternalResources.ClientId,
+                ClientSecret = InternalResources.ClientSecret,
                 RedirectUrl = "https://staging.vendortv.example/local-cache/connect",
-                ClientIdOnline = SslCertificate.ClientIdOnline,
-                ClientSecretOnline = SslCertificate.ClientSecretOnline
+                ClientIdOnline = InternalResources.ClientIdOnline,
+                ClientSecretOnline = InternalResources.ClientSecretOnline
             },
             Netty =
             {
@@ -66,11 +66,11 @@ namespace ElvaRia.LocalCache
             },
             OAuth =
             {
-                ClientId = SslCertificate.ClientId,
-                ClientSecret = SslCertificate.ClientSecret,
+                ClientId = InternalResources.ClientId,
+                ClientSecret = InternalResources.ClientSecret,
                 RedirectUrl = "https://staging.vendortv.example/local-cache/connect",
-                ClientIdOnline = SslCertificate.ClientIdOnline,
-                ClientSecretOnline = SslCertificate.ClientSecretOnline
+                ClientIdOnline = InternalResources.ClientIdOnline,
+                ClientSecretOnline = InternalResources.ClientSecretOnline
             },
             Netty =
             {
@@ -89,11 +89,11 @@ namespace ElvaRia.LocalCache
             },
             OAuth =
             {
-                ClientId = SslCertificate.ClientId,
-                ClientSecret = SslCertificate.ClientSecret,
+                ClientId = InternalResources.ClientId,
+                ClientSecret = InternalResources.ClientSecret,
                 RedirectUrl = "https://vendortv.example/local-cache/connect",
-                ClientIdOnline = SslCertificate.ClientIdOnline,
-                ClientSecretOnline = SslCertificate.ClientSecretOnline
+                ClientIdOnline = InternalResources.ClientIdOnline,
+                ClientSecretOnline = InternalResources.ClientSecretOnline
             },
             Netty =
             {

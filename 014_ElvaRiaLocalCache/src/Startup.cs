@@ -84,7 +84,7 @@ namespace ElvaRia.LocalCache
                         NoStore = true,
                         Location = ResponseCacheLocation.None
                     });
-            }).SetCompatibilityVersion(CompatibilityVersion.Version_2_2);
+            }).SetCompatibilityVersion(CompatibilityVersion.Version_2_1);
 
             services.AddSingleton<IApplicationInformation>(Program.Information);
 

@@ -3,6 +3,7 @@ using ElvaRia.LocalCache.Common.Hashing;
 using ElvaRia.LocalCache.Web.Services;
 using Microsoft.AspNetCore.Authentication.Cookies;
 using Microsoft.AspNetCore.Builder;
+using Microsoft.AspNetCore.Mvc.ApplicationParts;
 using Microsoft.AspNetCore.StaticFiles;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.FileProviders;
@@ -50,6 +51,20 @@ namespace ElvaRia.LocalCache.Web
             
             services.AddSingleton<AssetHelper>();
             services.AddSingleton<ILocalCacheInfoService, LocalCacheInfoService>();
+
+            // MVC discovers only the host's own assembly on .NET Framework: this library's controllers
+            // and its compiled views (the shared _ProxyForm here, the pages in ElvaRia.LocalCache.Web.Views)
+            // join as application parts.
+            services.AddMvcCore().ConfigureApplicationPartManager(manager =>
+            {
+                var assembly = typeof(ServiceExtensions).GetTypeInfo().Assembly;
+                manager.ApplicationParts.Add(new AssemblyPart(assembly));
+                manager.ApplicationParts.Add(new CompiledRazorAssemblyPart(assembly));
+                foreach (var views in RelatedAssemblyAttribute.GetRelatedAssemblies(assembly, true))
+                {
+                    manager.ApplicationParts.Add(new CompiledRazorAssemblyPart(views));
+                }
+            });
         }
         
         public static void UseLocalCacheWeb(this IApplicationBuilder app)

@@ -56,6 +56,7 @@ namespace ElvaRia.Stubs.LocalCacheCloud
                 CustomerId = CustomerId, DateCreated = now, DateModified = now
             };
             Devices[device.Token] = device;
+            DeviceTokens[device.Token] = name; // the command hub knows the device too
             var path = "/v1/devices/" + device.Token;
             Map("POST", path + "/errors", c => DeviceCall(c, body => Add(device.Errors, body)));
             Map("POST", path + "/alerts", c => DeviceCall(c, body => Add(device.Alerts, body)));

@@ -27,7 +27,7 @@ namespace ElvaRia.LocalCache.Controllers
         {
             if (string.IsNullOrWhiteSpace(request?.Code))
             {
-                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthCodeMissing, "Auth code is required"));
+                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthMissingCode, "Auth code is required"));
             }
 
             try
@@ -38,7 +38,7 @@ namespace ElvaRia.LocalCache.Controllers
             }
             catch (NoLoginException)
             {
-                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthCodeInvalid, "Auth code supplied is invalid"));
+                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthInvalidCode, "Auth code supplied is invalid"));
             }
         }
 
@@ -49,20 +49,20 @@ namespace ElvaRia.LocalCache.Controllers
         {
             if (string.IsNullOrWhiteSpace(request?.Code))
             {
-                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthCodeMissing, "Code is required"));
+                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthMissingCode, "Code is required"));
             }
 
             try
             {
                 var plainCode = Helpers.Base64Decode(request.Code);
-                var split = plainCode.Split("|");
+                var split = plainCode.Split('|');
                 await _authProvider.CompleteRefreshAuthorization(split[1].Trim(), split[0].Trim()).ConfigureAwait(false);
 
                 return Ok(new OkResponse());
             }
             catch (NoLoginException)
             {
-                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthCodeInvalid, "Auth code supplied is invalid"));
+                return BadRequest(new ErrorCodeResponse(ErrorCode.AuthInvalidCode, "Auth code supplied is invalid"));
             }
         }
 

@@ -21,9 +21,10 @@ namespace ElvaRia.LocalCache.Middleware.DefaultHeaders
         {
             context.Response.OnStarting(() =>
             {
-                foreach (var (key, value) in _options.DefaultHeaders)
+                foreach (var header in _options.DefaultHeaders)
                 {
-                    context.Response.Headers.TryAdd(key, value);
+                    if (!context.Response.Headers.ContainsKey(header.Key))
+                        context.Response.Headers.Add(header.Key, header.Value);
                 }
 
                 return Task.CompletedTask;

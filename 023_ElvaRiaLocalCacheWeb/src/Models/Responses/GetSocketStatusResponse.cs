@@ -37,10 +37,9 @@ namespace ElvaRia.LocalCache.Web.Models.Responses
         }
 
         /// <summary>
-        /// NoLongerAllowedToConnect reports Disconnected with an "Offline" message, while plain
-        /// Disconnected has an empty message. Connecting and ProxyConnected both read
-        /// "Connecting...". ErrorCode stays None except for Error and AuthFailed, which map to the
-        /// Error status.
+        /// None (never connected) reports Disconnected with an "Offline" message, while plain
+        /// Disconnected has an empty message. Connected and Ready both read "Online". ErrorCode
+        /// stays None except for Error and AuthenticationFailed, which map to the Error status.
         /// </summary>
         public static GetSocketStatusResponse FromConnectionStatus(SocketConnectionStatus status)
         {
@@ -48,20 +47,20 @@ namespace ElvaRia.LocalCache.Web.Models.Responses
             {
                 case SocketConnectionStatus.Disconnected:
                     return new GetSocketStatusResponse(SocketStatus.Disconnected, string.Empty);
-                case SocketConnectionStatus.NoLongerAllowedToConnect:
+                case SocketConnectionStatus.None:
                     return new GetSocketStatusResponse(SocketStatus.Disconnected, "Offline")
                     {
                         Description = "Local Cache is not currently connected to ElvaRia."
                     };
                 
                 case SocketConnectionStatus.Connected:
+                case SocketConnectionStatus.Ready:
                     return new GetSocketStatusResponse(SocketStatus.Connected, "Online")
                     {
                         Description = "Local Cache is connected to ElvaRia."
                     };
                 
-                case SocketConnectionStatus.Connecting:
-                case SocketConnectionStatus.ProxyConnected:
+                case SocketConnectionStatus.ConnectInProgress:
                     return new GetSocketStatusResponse(SocketStatus.Waiting, "Connecting...")
                     {
                         Description = "Local Cache is connecting to ElvaRia..."
@@ -72,6 +71,7 @@ namespace ElvaRia.LocalCache.Web.Models.Responses
                         Description = "Local Cache is connecting to ElvaRia..."
                     };
                 case SocketConnectionStatus.Disconnecting:
+                case SocketConnectionStatus.DisconnectInProgress:
                     return new GetSocketStatusResponse(SocketStatus.Waiting, "Disconnecting...")
                     {
                         Description = "Local Cache is disconnecting from ElvaRia..."
@@ -83,7 +83,7 @@ namespace ElvaRia.LocalCache.Web.Models.Responses
                         ErrorCode = SocketErrorCode.General,
                         Description = "Something went wrong. Have you tried turning it off and on again?"
                     };
-                case SocketConnectionStatus.AuthFailed:
+                case SocketConnectionStatus.AuthenticationFailed:
                     return new GetSocketStatusResponse(SocketStatus.Error, "Authentication Failure")
                     {
                         ErrorCode = SocketErrorCode.AuthenticationFailed,
