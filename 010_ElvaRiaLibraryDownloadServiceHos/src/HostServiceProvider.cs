@@ -98,7 +98,8 @@ namespace ElvaRia.Library.DownloadService.Host
 
             // Loads synchronously, so this method blocks until all library content is read. Its
             // exceptions propagate to the caller.
-            libraryDataSource.LoadAllLibraryContent();
+            // Mono has no OLE DB (NotImplementedException): the library tables are loaded on Windows only.
+            if (Environment.OSVersion.Platform == PlatformID.Win32NT) libraryDataSource.LoadAllLibraryContent();
             return services;
         }
 

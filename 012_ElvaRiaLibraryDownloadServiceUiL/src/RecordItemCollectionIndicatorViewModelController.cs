@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
-using System.ComponentModel.Design;
 using ElvaRia.Library.DownloadService.Client;
 
 namespace ElvaRia.Library.DownloadService.Ui.Logic
@@ -10,63 +9,16 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 	/// Builds the badge of a record collection: one indicator per collection type, whose Number
 	/// follows the collection's item count.
 	/// </summary>
-	public sealed class RecordItemCollectionIndicatorViewModelController : IDisposable, IServiceProvider
+	public sealed class RecordItemCollectionIndicatorViewModelController : ServiceViewModelController
 	{
-		private bool disposed = false;
-		private ServiceContainer services = null;
 		private object accessLock;
 		private Dictionary<RecordItemCollectionTypes, RecordItemCollectionIndicatorViewModel> viewModels;
 
-		#region IDisposable Members
-
-		public void Dispose()
-		{
-			Dispose(true);
-			GC.SuppressFinalize(this);
-		}
-
-		private void Dispose(bool disposing)
-		{
-			if (!this.disposed)
-			{
-				try
-				{
-					this.services.Dispose();
-				}
-				catch
-				{
-				}
-
-				this.disposed = true;
-			}
-		}
-
-		#endregion
-
-		#region IServiceProvider Members
-
-		object IServiceProvider.GetService(Type serviceType)
-		{
-			if (services != null)
-			{
-				return services.GetService(serviceType);
-			}
-
-			return null;
-		}
-
-		#endregion
-
 		public RecordItemCollectionIndicatorViewModelController(IServiceProvider parentProvider)
+			: base(parentProvider)
 		{
-			services = new ServiceContainer(parentProvider);
 			accessLock = new object();
 			viewModels = new Dictionary<RecordItemCollectionTypes, RecordItemCollectionIndicatorViewModel>();
-		}
-
-		~RecordItemCollectionIndicatorViewModelController()
-		{
-			Dispose(false);
 		}
 
 		/// <summary>

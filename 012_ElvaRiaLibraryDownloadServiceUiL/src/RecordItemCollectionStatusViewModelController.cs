@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Specialized;
-using System.ComponentModel.Design;
 using ElvaRia.Library.DownloadService.Client;
 using ElvaRia.Upload.Components;
 
@@ -9,63 +8,16 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 	/// <summary>
 	/// Builds the status line under the list: how many videos the client's collection offers.
 	/// </summary>
-	public sealed class RecordItemCollectionStatusViewModelController : IDisposable, IServiceProvider
+	public sealed class RecordItemCollectionStatusViewModelController : ServiceViewModelController
 	{
-		private bool disposed = false;
-		private ServiceContainer services = null;
 		private object accessLock;
 		private RecordItemCollection model;
 		private ProgressMessageViewModel viewModel;
 
-		#region IDisposable Members
-
-		public void Dispose()
-		{
-			Dispose(true);
-			GC.SuppressFinalize(this);
-		}
-
-		private void Dispose(bool disposing)
-		{
-			if (!this.disposed)
-			{
-				try
-				{
-					this.services.Dispose();
-				}
-				catch
-				{
-				}
-
-				this.disposed = true;
-			}
-		}
-
-		#endregion
-
-		#region IServiceProvider Members
-
-		object IServiceProvider.GetService(Type serviceType)
-		{
-			if (services != null)
-			{
-				return services.GetService(serviceType);
-			}
-
-			return null;
-		}
-
-		#endregion
-
 		public RecordItemCollectionStatusViewModelController(IServiceProvider parentProvider)
+			: base(parentProvider)
 		{
-			services = new ServiceContainer(parentProvider);
 			accessLock = new object();
-		}
-
-		~RecordItemCollectionStatusViewModelController()
-		{
-			Dispose(false);
 		}
 
 		/// <summary>

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Specialized;
-using System.ComponentModel.Design;
 using System.Linq;
 using ElvaRia.Library.DownloadService.Client;
 using ElvaRia.Upload.Components;
@@ -11,62 +10,15 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 	/// Builds the list view model over the client's record collection: one RecordItemViewModel per
 	/// RecordItem, in the collection's order.
 	/// </summary>
-	public sealed class RecordItemCollectionViewModelController : IDisposable, IServiceProvider
+	public sealed class RecordItemCollectionViewModelController : ServiceViewModelController
 	{
-		private bool disposed = false;
-		private ServiceContainer services = null;
 		private object accessLock;
 		private RecordItemCollectionViewModel viewModel;
 
-		#region IDisposable Members
-
-		public void Dispose()
-		{
-			Dispose(true);
-			GC.SuppressFinalize(this);
-		}
-
-		private void Dispose(bool disposing)
-		{
-			if (!this.disposed)
-			{
-				try
-				{
-					this.services.Dispose();
-				}
-				catch
-				{
-				}
-
-				this.disposed = true;
-			}
-		}
-
-		#endregion
-
-		#region IServiceProvider Members
-
-		object IServiceProvider.GetService(Type serviceType)
-		{
-			if (services != null)
-			{
-				return services.GetService(serviceType);
-			}
-
-			return null;
-		}
-
-		#endregion
-
 		public RecordItemCollectionViewModelController(IServiceProvider parentProvider)
+			: base(parentProvider)
 		{
-			services = new ServiceContainer(parentProvider);
 			accessLock = new object();
-		}
-
-		~RecordItemCollectionViewModelController()
-		{
-			Dispose(false);
 		}
 
 		/// <summary>

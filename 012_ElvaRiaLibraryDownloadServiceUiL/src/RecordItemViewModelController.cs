@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
-using System.ComponentModel.Design;
 using System.IO;
 using System.Linq;
 using System.Windows.Media.Imaging;
@@ -14,63 +13,16 @@ namespace ElvaRia.Library.DownloadService.Ui.Logic
 	/// Keeps one RecordItemViewModel per record key for the life of the controller, filled from the
 	/// client's RecordItem and kept in step with its download progress.
 	/// </summary>
-	public sealed class RecordItemViewModelController : IDisposable, IServiceProvider
+	public sealed class RecordItemViewModelController : ServiceViewModelController
 	{
-		private bool disposed = false;
-		private ServiceContainer services = null;
 		private object accessLock;
 		private Dictionary<string, RecordItemViewModel> viewModels;
 
-		#region IDisposable Members
-
-		public void Dispose()
-		{
-			Dispose(true);
-			GC.SuppressFinalize(this);
-		}
-
-		private void Dispose(bool disposing)
-		{
-			if (!this.disposed)
-			{
-				try
-				{
-					this.services.Dispose();
-				}
-				catch
-				{
-				}
-
-				this.disposed = true;
-			}
-		}
-
-		#endregion
-
-		#region IServiceProvider Members
-
-		object IServiceProvider.GetService(Type serviceType)
-		{
-			if (services != null)
-			{
-				return services.GetService(serviceType);
-			}
-
-			return null;
-		}
-
-		#endregion
-
 		public RecordItemViewModelController(IServiceProvider parentProvider)
+			: base(parentProvider)
 		{
-			services = new ServiceContainer(parentProvider);
 			accessLock = new object();
 			viewModels = new Dictionary<string, RecordItemViewModel>();
-		}
-
-		~RecordItemViewModelController()
-		{
-			Dispose(false);
 		}
 
 		/// <summary>

@@ -231,7 +231,7 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
         private IEnumerable<RepositoryFileInfo> GetRepositoryFiles()
         {
             FileSearchProgress fileSearchProgress = this.GetService<FileSearchProgress>();
-            Accelerate.UiLogic.Controllers.IFileSearcher fileSearcher = this.GetService<Accelerate.UiLogic.Controllers.IFileSearcher>();
+            IFileSearcher fileSearcher = this.GetService<IFileSearcher>();
             FileSearchPara pathFindingPara = new FileSearchPara
                                                  {
                                                      ProgressInfo = fileSearchProgress
@@ -495,30 +495,30 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
                 {
                     Size size = VideoUtility.GetVideoFrameSize(videoFilePath);
                     // Only exact heights map; for example 1088 or 544 give None. Both 576 and 720
-                    // map to LocalHigh.
+                    // map to MP4_720.
                     switch (size.Height)
                     {
                         case 240:
-                            dataLocation = DataLocations.LocalLow;
+                            dataLocation = DataLocations.MP4_240;
                             break;
 
                         case 360:
-                            dataLocation = DataLocations.LocalMid;
+                            dataLocation = DataLocations.MP4_360;
                             break;
 
                         case 480:
-                            dataLocation = DataLocations.LocalStandard;
+                            dataLocation = DataLocations.MP4_480;
                             break;
 
                         case 576:
-                            dataLocation = DataLocations.LocalHigh;
+                            dataLocation = DataLocations.MP4_720;
                             break;
 
                         case 720:
-                            dataLocation = DataLocations.LocalHigh;
+                            dataLocation = DataLocations.MP4_720;
                             break;
                         case 1080:
-                            dataLocation = DataLocations.LocalHD;
+                            dataLocation = DataLocations.MP4_1080;
                             break;
 
                         default:

@@ -7,8 +7,6 @@ using System.ComponentModel.Design;
 
 using System.ServiceModel;
 
-using ElvaRia.Res;
-using ElvaRia.Res.File;
 using ElvaRia.Upload.Accelerate;
 using ElvaRia.Upload.Accelerate.Clients.Controllers;
 using ElvaRia.Upload.Accelerate.Controllers;
@@ -22,12 +20,7 @@ using ElvaRia.Upload.Components.Controller.Files;
 using ElvaRia.Upload.Components.Conversion;
 using ElvaRia.Upload.Components.Net;
 using ElvaRiaPackageUtil;
-using ElvaRiaPackageUtil.Crypto;
-using ElvaRiaPackageUtil.Io;
 using ElvaRiaPackageUtil.Log;
-using ElvaRiaPackageUtil.Network;
-using ElvaRiaPackageUtil.Platform;
-using ElvaRiaPackageUtil.Platform.Video;
 using ElvaRia.Upload.Accelerate.UiLogic.Controllers;
 using ElvaRia.Data.Local;
 
@@ -185,8 +178,8 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
         private static void InitializeParameters(ServiceContainer services)
         {
             #region Get parameters from setting
-            string serverIp = Settings.Default.IFileRepositoryServiceIp;
-            var serverPort = Settings.Default.IFileRepositoryServicePort;
+            string serverIp = Properties.Settings.Default.IFileRepositoryServiceIp;
+            var serverPort = Properties.Settings.Default.IFileRepositoryServicePort;
 
             using (var net = new CvNetEx())
             {
@@ -205,10 +198,10 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
 
             hostUri = GetHostUri(serverIp, serverPort);
 
-            reconnectionIntervalInMillisecond = Settings.Default.ReconnectionIntervalInMillisecond;
+            reconnectionIntervalInMillisecond = Properties.Settings.Default.ReconnectionIntervalInMillisecond;
 
             fileSearcherType = FileSearcherTypes.FileSearcher;
-            string saearcherType = Settings.Default.IFileSearcherType;
+            string saearcherType = Properties.Settings.Default.IFileSearcherType;
             // An unknown or misspelled name leaves the default FileSearcher. IsDefined matches
             // exact, case-sensitive names only, and throws if the setting is null.
             if (Enum.IsDefined(typeof(FileSearcherTypes), saearcherType))
@@ -217,7 +210,7 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
             }
 
             fileConverterTypes = new List<ConverterTypes>();
-            string converterTypes = Settings.Default.IFileConverterTypes;
+            string converterTypes = Properties.Settings.Default.IFileConverterTypes;
             if (!String.IsNullOrEmpty(converterTypes))
             {
                 Type enumType = typeof(ConverterTypes);
@@ -236,9 +229,9 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
                 }
             }
 
-            enableDataArchiver = Settings.Default.EnableArchiver;
+            enableDataArchiver = Properties.Settings.Default.EnableArchiver;
 
-            workingDirPath = Settings.Default.WorkingDirectoryPath;
+            workingDirPath = Properties.Settings.Default.WorkingDirectoryPath;
             if (!string.IsNullOrEmpty(workingDirPath))
             {
                 // A relative path is resolved against the current directory at startup.
@@ -477,6 +470,9 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
         /// <returns></returns>
         private static Uri GetHostUri(string serverIp, int hostPort)
         {
+            // No server IP: no host URI, which the host communication inspector reports.
+            if (string.IsNullOrEmpty(serverIp))
+                return null;
             string uriText = string.Format("{0}://{1}:{2}", Uri.UriSchemeNetTcp, serverIp, hostPort);
             var hostUri = new Uri(uriText);
             return hostUri;

@@ -360,6 +360,7 @@ namespace ElvaRia.Upload.Components {
         private void LoadRegistrySettings() {
             this.LoadRegistryWirelessSettings();
             this.LoadRegistryHomeSettings();
+            this.LoadCacheServerAddressFromRegistry();
             this.AnalyzeUserType();
         }
 

@@ -115,6 +115,9 @@ Partial Public Class MainForm
         ' This call is required by the Windows Form Designer.
         InitializeComponent()
 
+        ' The licence check's handlers and messages find the window through RootForm.
+        RootForm = Me
+
         ' Log any general exception
         ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).InitializeLogger()
 

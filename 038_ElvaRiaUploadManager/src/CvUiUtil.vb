@@ -151,7 +151,7 @@ Friend Class CvUiUtil
         ' Only a found form gets the record id and the sync link type.
         If (Not syncForm Is Nothing) Then
             syncForm.RecordId = recordId
-            syncForm.MainLinkType = LinkType.Sync
+            syncForm.MainLinkType = LinkType.ElvaRiaOnline
         End If
         Return rootForm.ShowChildForm(syncForm, False)
     End Function

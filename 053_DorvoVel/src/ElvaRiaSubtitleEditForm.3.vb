@@ -150,6 +150,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
         Try
             If ctrlFile.RecordFromLibrary Then
                 ' Check if there is any conflict data on any item within the subtitle data.
+                UpdateConflictStatus()
                 intNumOfConflicts = GetNumberOfConflicts()
                 ' A negative count means the conflict check itself failed rather than finding
                 ' conflicts. Export is refused in both that case and the next.

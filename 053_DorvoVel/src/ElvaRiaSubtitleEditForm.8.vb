@@ -426,7 +426,8 @@ Friend Partial Class ElvaRiaSubtitleEditForm
             blCancelled = False
 
 
-            ' Counts states already set by UpdateConflictStatus; -1 means the count failed.
+            ' The states are set by UpdateConflictStatus, then counted; -1 means the count failed.
+            UpdateConflictStatus()
             intNumConflict = GetNumberOfConflicts()
 
             If Me.ctrlFile.RecordFromLibrary Then

@@ -638,7 +638,7 @@ Friend Class FileController
             ' "D:\Folders\dvr\Show1" gives "dvr", which maps to "Digital Video Recorder". Other
             ' names, and a null URL, give "Unknown".
             lpParsing = Path.GetDirectoryName(clkBaseUrl)
-            Dim iIndex As Integer = lpParsing.LastIndexOf("\")
+            Dim iIndex As Integer = lpParsing.LastIndexOf(Path.DirectorySeparatorChar)
             If iIndex >= 0 Then
                 lpFolderName = lpParsing.Substring(iIndex + 1)
             End If

@@ -631,7 +631,7 @@ Public Class ActionQueue
         End If
         Dim success As Boolean = False
 
-        For Each item In itemsToRemove
+        For Each item As OBLETRA.TunerConfig.Tuner In itemsToRemove
             ' Or is used instead of OrElse so that Remove runs for every item even after one
             ' succeeds. The file is written once, at the end.
             success = success Or Remove(item)

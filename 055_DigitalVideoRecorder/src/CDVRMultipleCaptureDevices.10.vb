@@ -75,6 +75,18 @@ Partial Public Class CDVRMultipleCaptureDevices
                  ("ElvaRia Digital Video Recorder does not support Windows 2000.")
         End If
     End Sub
+
+    ''' <summary>
+    ''' Logs what the processor and video adapter detectors find short of the DVR's needs.
+    ''' </summary>
+    Private Sub CheckDVRSystemRequirements()
+        For Each detector As DVRSystemDetector In New DVRSystemDetector() {New ProcessorDetectorFactory().CreateDVRSystemDetector(), New VideoAdapterDetectorFactory().CreateDVRSystemDetector()}
+            detector.QueryForProperties()
+            For Each problem As String In CType(detector.CheckDVRSystemRequirements(), ArrayList)
+                Log(problem)
+            Next
+        Next
+    End Sub
 #End Region
 
 #Region "Log Helper"

@@ -29,10 +29,15 @@ Partial Public Class CDVRMultipleCaptureDevices
     End Enum
 
     ''' <summary>
-    ''' This threshold is the amount quoted in the low-space message.
+    ''' Status icons of the step-3 list: their indexes in its image list, which AddStep3Item fills
+    ''' with the error, information and plain icons in that order.
     ''' </summary>
-    Private Property LowHDSpaceLowBound As UInt64
-    Private Property AbortAllConversion As Boolean
+    Private Enum states As Integer
+        Failed = 0
+        Completed = 1
+        Ready = 2
+    End Enum
+
 #End Region
 
 #Region "Control Declaration"

@@ -404,7 +404,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             SetFunctionWhenLowHDSpace()
 
             ' The timer is started only when disk space is not fully functional.
-            If GetHDSpaceStatus() <> LowHDSpaceStatusEnum.FullyFunctional Then
+            If GetHDSpaceStatus() <> HDSpaceStatus.HIGH_HD Then
                 lowHDSpaceDetectTimer.Enabled = True
             End If
 
@@ -490,9 +490,9 @@ Partial Public Class CDVRMultipleCaptureDevices
     End Sub
 
     Private Sub SetFunctionWhenLowHDSpace()
-        ' Only the DisableBecauseOfLowHDSpace state hides editing; other low-space states keep it
+        ' Only the LOW_HD state hides editing; other low-space states keep it
         ' available.
-        Dim isEnable As Boolean = GetHDSpaceStatus() <> LowHDSpaceStatusEnum.DisableBecauseOfLowHDSpace
+        Dim isEnable As Boolean = GetHDSpaceStatus() <> HDSpaceStatus.LOW_HD
         EditRecordingToolStripMenuItem.Visible = isEnable
         startEditButton.Enabled = isEnable
     End Sub

@@ -437,11 +437,11 @@ Partial Public Class CDVRMultipleCaptureDevices
             Dim oiToAbort As TunerOptimiseItem
 
             For Each item As ListViewItem In Me.step3ListView.SelectedItems
-                ' Items are matched by inputFile equal to the list item's Tag. A row with no match
+                ' Items are matched by Equals with the list item's Tag. A row with no match
                 ' is skipped silently.
                 oiToAbort = TranscodingList.ToList().Find(
                     Function(oi)
-                        Return oi.inputFile = item.Tag
+                        Return oi.Equals(item.Tag)
                     End Function
                 )
                 If Not IsNothing(oiToAbort) Then

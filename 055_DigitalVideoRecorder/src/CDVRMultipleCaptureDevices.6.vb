@@ -388,6 +388,23 @@ Partial Public Class CDVRMultipleCaptureDevices
         End With
     End Sub
 
+    ''' <summary>
+    ''' Builds the MPEG index next to the file on the index thread; an error's text goes to
+    ''' _indexBuildStatus, and EndBuildIndex runs on the UI thread.
+    ''' </summary>
+    Private Sub BuildIndexCore(ByVal filename As Object)
+        _indexBuildStatus = Nothing
+        Try
+            Dim sc As New System.ComponentModel.Design.ServiceContainer()
+            sc.AddService(GetType(IProgressMonitor), New ProgressBarMonitor(Me.optimiseProgressBar))
+            sc.AddService(GetType(IStatusBarService), New LabelStatusBarService(Me.optimisationStatusLabel))
+            Call New ElvaRia.Components.MediaEditor.VideoConversion.MpegIndexBuilder(CStr(filename), Path.GetDirectoryName(CStr(filename))).Run(sc)
+        Catch ex As Exception
+            _indexBuildStatus = ex.Message
+        End Try
+        Me.Invoke(New MethodInvoker(AddressOf EndBuildIndex))
+    End Sub
+
     Private Sub EndBuildIndex()
         SetBuildControlEnable(True)
         CV247Utility.Instance.UpdateFormProgressBarValue(Me.optimiseProgressBar, 0)

@@ -14,7 +14,7 @@ Imports System.Runtime.CompilerServices
 Public Class CDVRRecordControl
 
     'Status: dvb-t channel scan
-    Dim _dvbServiceList As List(Of ICVTunerInput) = Nothing
+    Dim _dvbServiceList As List(Of DvbService) = Nothing
     ''' <summary>
     ''' Kept as strings because they are only drawn into the scan progress text.
     ''' </summary>
@@ -1036,7 +1036,7 @@ Public Class CDVRRecordControl
         If Not IsNothing(_dvbServiceList) Then
             _dvbServiceList.Clear()
         Else
-            _dvbServiceList = New List(Of ICVTunerInput)
+            _dvbServiceList = New List(Of DvbService)
         End If
         Dim xmlFile As IO.FileInfo = DirectShowUtils.Instance().GetFreeViewXMLFileInfo(CaptureAndConvert.ApplicationSource.DVR, TunerFriendlyID)
         If Not xmlFile.Exists Then

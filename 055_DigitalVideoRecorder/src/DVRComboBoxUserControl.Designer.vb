@@ -63,7 +63,7 @@ Partial Class DVRComboBoxUserControl
         Me.tunerInputComboBox.TabIndex = 0
         Me.tunerInputComboBox.TabStop = False
         Me.tunerInputComboBox.TunerFriendlyID = CType(0, Byte)
-        Me.tunerInputComboBox.TunerSwitchState = OBLETRA.Utility.TunerInputStates.Idle
+        Me.tunerInputComboBox.TunerSwitchState = TunerInputStates.Idle
         '
         'DVRComboBoxUserControl
         '

@@ -344,9 +344,6 @@ Public Class DVRVideoTranscoder
                 ' The source package's type decides audio or video here, not the mediaObjectType
                 ' passed to the public methods.
                 If (Me._sourceClkPkg.Package_Type = ElvaRiaPackageUtil.ClkPackage.ObjectType.Audio) Then
-                    If (vci.Audios Is Nothing) Then
-                        vci.Audios = New System.Collections.Generic.List(Of ElvaRiaPackageUtil.ClkPackage.Audio)
-                    End If
 
                     Dim mediaDuration As Double = ElvaRia.Upload.Components.VideoUtility.GetAudioDuration(Me._sourceVideoFilePath, False)
                     Dim newAudio As ElvaRiaPackageUtil.ClkPackage.Audio = New ElvaRiaPackageUtil.ClkPackage.Audio()
@@ -361,9 +358,6 @@ Public Class DVRVideoTranscoder
 
                     vci.Duration = ElvaRia.Components.MediaEditor.DurationUtils.ToReadableDuration(newAudio.Time)
                 Else
-                    If (vci.Chapters Is Nothing) Then
-                        vci.Chapters = New System.Collections.Generic.List(Of ElvaRiaPackageUtil.ClkPackage.Chapter)
-                    End If
 
                     Dim mediaDuration As Double = ElvaRia.Upload.Components.VideoUtility.GetVideoDuration(Me._sourceVideoFilePath, False)
                     Dim newChapter As ElvaRiaPackageUtil.ClkPackage.Chapter = New ElvaRiaPackageUtil.ClkPackage.Chapter()
@@ -542,9 +536,6 @@ Public Class DVRVideoTranscoder
                 vci = New ElvaRiaPackageUtil.ClkPackage
                 vci.Title = Me._newVideoTitle
 
-                If vci.Chapters Is Nothing Then
-                    vci.Chapters = New System.Collections.Generic.List(Of ElvaRiaPackageUtil.ClkPackage.Chapter)
-                End If
 
                 Dim vciDuration As TimeSpan = New TimeSpan()
 

@@ -68,10 +68,10 @@ Partial Public Class VideoEditFormForDirectShow
     Private advancedMode As Boolean
     'Holds the times that are selected by the user in advanced editing
     'mode for encoding segments from the recorded video file
-    Private chapterRefTimes As List(Of Long)
+    Private chapterRefTimes As New List(Of Long)
 
     'Holds the mark labels for splitting.
-    Private splitMarkers As ArrayList
+    Private splitMarkers As New ArrayList
     'The file location where
 
     Private outputLocation As String

@@ -1500,11 +1500,10 @@ namespace ElvaRia.Cache.Manager
                 }
 
                 // Stopping failed for NeverRun, so the service process is killed directly.
-                // GetProcessesByName expects a name without the .exe extension.
                 if (!bMakeServiceChange && currentSettings.Schedule == ConversionSchedule.NeverRun)
                 {
                     // the service could not be stopped, so the process needs manual termination
-                    KillProcess("ElvaRiaOnlineUploadService.exe");
+                    KillProcess("ElvaRiaOnlineUploadService");
                 }
                 else if (!bMakeServiceChange && currentSettings.Schedule != ConversionSchedule.NeverRun)
                 {

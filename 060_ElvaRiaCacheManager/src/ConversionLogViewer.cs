@@ -12,10 +12,8 @@ using System.Security.Cryptography;
 using ElvaRia.Upload.Manager;
 using ElvaRia.Upload.Components;
 using System.Security.Permissions;
-using ElvaRiaPackageUtil.Serialization;
 using ElvaRia.Components.MediaEditor;
 using ElvaRiaPackageUtil.Log;
-using ElvaRiaPackageUtil.Error;
 
 namespace ElvaRia.Cache.Manager
 {

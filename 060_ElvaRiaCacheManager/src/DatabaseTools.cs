@@ -284,33 +284,7 @@ namespace ElvaRia.Cache.Manager
                 // Fill may leave no table at all; the count then stays 0.
                 if (dsCacheItems.Tables.Contains(CHAPTER_TABLE_NAME))
                 {
-                    foreach (DataRow dr in dsCacheItems.Tables[CHAPTER_TABLE_NAME].Rows)
-                    {
-                        strFileName = null;
-
-                        // A failing row is logged and skipped, and the rest are still counted.
-                        try
-                        {
-                            if (!(dr["Checksum"] is DBNull))
-                            {
-                                // A checksum "abc" gives "D:\Cache\CV_abc.cache".
-                                strFileName = string.Format("{0}CV_{1}.cache", lpStrBiCacheDataDirPath, dr["Checksum"].ToString());
-
-                                if (File.Exists(strFileName))
-                                {
-                                    intResult++;
-                                }
-                            }
-                        }
-                        catch (System.Threading.ThreadAbortException eThreadAbort)
-                        {
-                            throw eThreadAbort;
-                        }
-                        catch (Exception ex)
-                        {
-                            LoggerManager<CvLogger>.RecordMessage(ex, null, "{3D76BF88-F0B9-47a3-9254-DF151F92C4DF}");
-                        }
-                    }
+                    intResult = CountCachedFiles(dsCacheItems.Tables[CHAPTER_TABLE_NAME], lpStrBiCacheDataDirPath);
                 }
 
                 return intResult;
@@ -332,6 +306,46 @@ namespace ElvaRia.Cache.Manager
                     dsCacheItems.Dispose();
                 }
             }
+        }
+
+        /// <summary>
+        /// Counts the rows whose CV_&lt;Checksum&gt;.cache file is in the cache directory.
+        /// </summary>
+        internal static int CountCachedFiles(DataTable table, string lpStrBiCacheDataDirPath)
+        {
+            int intResult = 0;
+
+            string strFileName = null;
+
+            foreach (DataRow dr in table.Rows)
+            {
+                strFileName = null;
+
+                // A failing row is logged and skipped, and the rest are still counted.
+                try
+                {
+                    if (!(dr["Checksum"] is DBNull))
+                    {
+                        // A checksum "abc" gives "D:\Cache\CV_abc.cache".
+                        strFileName = string.Format("{0}CV_{1}.cache", lpStrBiCacheDataDirPath, dr["Checksum"].ToString());
+
+                        if (File.Exists(strFileName))
+                        {
+                            intResult++;
+                        }
+                    }
+                }
+                catch (System.Threading.ThreadAbortException eThreadAbort)
+                {
+                    throw eThreadAbort;
+                }
+                catch (Exception ex)
+                {
+                    LoggerManager<CvLogger>.RecordMessage(ex, null, "{3D76BF88-F0B9-47a3-9254-DF151F92C4DF}");
+                }
+            }
+
+            return intResult;
         }
 
         /// <summary>
@@ -373,35 +387,7 @@ namespace ElvaRia.Cache.Manager
 
                 if (dsFiles.Tables.Contains(CHAPTER_TABLE_NAME))
                 {
-                    foreach (DataRow dr in dsFiles.Tables[CHAPTER_TABLE_NAME].Rows)
-                    {
-                        strFileName = null;
-
-                        try
-                        {
-                            // Rows that lack an ID or an extension are skipped and never counted
-                            // as missing.
-                            if (!(dr["ID"] is DBNull) && !(dr["FileExtension"] is DBNull))
-                            {
-                                // No dot is inserted, so the extension has to carry its own. For
-                                // example, ID 42 with ".wmv" gives "...\42.wmv".
-                                strFileName = string.Format("{0}{1}{2}", lpStrBiChapterDataDirPath, dr["ID"].ToString(), dr["FileExtension"].ToString());
-
-                                if (!File.Exists(strFileName))
-                                {
-                                    intResult++;
-                                }
-                            }
-                        }
-                        catch (System.Threading.ThreadAbortException eThreadAbort)
-                        {
-                            throw eThreadAbort;
-                        }
-                        catch (Exception ex)
-                        {
-                            LoggerManager<CvLogger>.RecordMessage(ex, null, "{EC3527B8-30DC-422c-8FB0-B47B74837350}");
-                        }
-                    }
+                    intResult = CountMissingChapters(dsFiles.Tables[CHAPTER_TABLE_NAME], lpStrBiChapterDataDirPath);
                 }
 
                 return intResult;
@@ -423,6 +409,48 @@ namespace ElvaRia.Cache.Manager
                     dsFiles.Dispose();
                 }
             }
+        }
+
+        /// <summary>
+        /// Counts the chapter rows whose &lt;ID&gt;&lt;FileExtension&gt; file is not in the chapter directory.
+        /// </summary>
+        internal static int CountMissingChapters(DataTable table, string lpStrBiChapterDataDirPath)
+        {
+            int intResult = 0;
+
+            string strFileName = null;
+
+            foreach (DataRow dr in table.Rows)
+            {
+                strFileName = null;
+
+                try
+                {
+                    // Rows that lack an ID or an extension are skipped and never counted
+                    // as missing.
+                    if (!(dr["ID"] is DBNull) && !(dr["FileExtension"] is DBNull))
+                    {
+                        // No dot is inserted, so the extension has to carry its own. For
+                        // example, ID 42 with ".wmv" gives "...\42.wmv".
+                        strFileName = string.Format("{0}{1}{2}", lpStrBiChapterDataDirPath, dr["ID"].ToString(), dr["FileExtension"].ToString());
+
+                        if (!File.Exists(strFileName))
+                        {
+                            intResult++;
+                        }
+                    }
+                }
+                catch (System.Threading.ThreadAbortException eThreadAbort)
+                {
+                    throw eThreadAbort;
+                }
+                catch (Exception ex)
+                {
+                    LoggerManager<CvLogger>.RecordMessage(ex, null, "{EC3527B8-30DC-422c-8FB0-B47B74837350}");
+                }
+            }
+
+            return intResult;
         }
 
         /// <summary>

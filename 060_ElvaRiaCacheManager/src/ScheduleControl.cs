@@ -11,6 +11,7 @@ using ElvaRiaPackageUtil;
 using ElvaRiaPackageUtil.Log;
 using ElvaRia.Cache.Manager.Classes;
 using ElvaRia.Upload.Components;
+using CvHomeUser = ElvaRia.Upload.Components.CvHomeUser;
 
 namespace ElvaRia.Cache.Manager
 {

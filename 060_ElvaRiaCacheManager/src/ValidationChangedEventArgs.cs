@@ -1,5 +1,4 @@
 using System.Windows.Forms;
-using ElvaRiaPackageUtil.Security;
 using ElvaRiaPackageUtil.Log;
 using System.Web;
 using ElvaRia.Upload.Components;

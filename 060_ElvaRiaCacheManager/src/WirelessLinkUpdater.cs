@@ -99,31 +99,7 @@ namespace ElvaRia.Cache.Manager
                 ds = dupTable;
                 hdlDbConn.Fill(ref ds, dupTable.CV_Videos.TableName, strSQL);
 
-                foreach (Duplicator.CV_VideosRow currentRow in dupTable.CV_Videos.Rows)
-                {
-                    string strWirelessLink = null;
-                    string strWirelessLinkEmbeded = null;
-                    // A failing row is logged and skipped, and the remaining rows are still
-                    // rewritten.
-                    try
-                    {
-                        strWirelessLink = CACHE_URL;
-                        strWirelessLink = strWirelessLink.Replace(CACHE_URL_PARA_HOST, m_strServerAddress);
-                        strWirelessLink = strWirelessLink.Replace(CACHE_URL_PARA_RECORD_ID, currentRow.ID.ToString());
-                        strWirelessLinkEmbeded = EMBEDDED_CACHE_URL;
-                        strWirelessLinkEmbeded = strWirelessLinkEmbeded.Replace(CACHE_URL_PARA_HOST, m_strServerAddress);
-                        strWirelessLinkEmbeded = strWirelessLinkEmbeded.Replace(CACHE_URL_PARA_RECORD_ID, currentRow.ID.ToString());
-                        currentRow.HomeURL = strWirelessLink;
-                        currentRow.HomeEmbeddedLink = strWirelessLinkEmbeded;
-                    }
-                    catch (ThreadAbortException e) {
-                        throw e;
-                    }
-                    catch (Exception e) {
-                        ManagerLog.RecordMessage(e, null, "{58A553AA-CA18-45f0-94E0-408021D42AC3}");
-                        continue;
-                    }
-                }
+                UpdateWirelessLinks(dupTable.CV_Videos);
 
                 // Edits reach the database only here, in one call after every row has been
                 // changed.
@@ -134,6 +110,38 @@ namespace ElvaRia.Cache.Manager
             catch (Exception e) {
                 ManagerLog.RecordMessage(e, null, "{7BAC10C2-6127-42d5-AA50-4957C238A049}");
                 return false;
+            }
+        }
+
+        /// <summary>
+        /// Points each row's links at the cache server address.
+        /// </summary>
+        internal void UpdateWirelessLinks(Duplicator.CV_VideosDataTable table)
+        {
+            foreach (Duplicator.CV_VideosRow currentRow in table.Rows)
+            {
+                string strWirelessLink = null;
+                string strWirelessLinkEmbeded = null;
+                // A failing row is logged and skipped, and the remaining rows are still
+                // rewritten.
+                try
+                {
+                    strWirelessLink = CACHE_URL;
+                    strWirelessLink = strWirelessLink.Replace(CACHE_URL_PARA_HOST, m_strServerAddress);
+                    strWirelessLink = strWirelessLink.Replace(CACHE_URL_PARA_RECORD_ID, currentRow.ID.ToString());
+                    strWirelessLinkEmbeded = EMBEDDED_CACHE_URL;
+                    strWirelessLinkEmbeded = strWirelessLinkEmbeded.Replace(CACHE_URL_PARA_HOST, m_strServerAddress);
+                    strWirelessLinkEmbeded = strWirelessLinkEmbeded.Replace(CACHE_URL_PARA_RECORD_ID, currentRow.ID.ToString());
+                    currentRow.HomeURL = strWirelessLink;
+                    currentRow.HomeEmbeddedLink = strWirelessLinkEmbeded;
+                }
+                catch (ThreadAbortException e) {
+                    throw e;
+                }
+                catch (Exception e) {
+                    ManagerLog.RecordMessage(e, null, "{58A553AA-CA18-45f0-94E0-408021D42AC3}");
+                    continue;
+                }
             }
         }
 

@@ -242,11 +242,12 @@ namespace ElvaRia.VideoStitcher
 		}
 
 		/// <summary>
-		/// Escapes double quotes so that a value stays a single quoted command line argument.
+		/// Escapes double quotes so that a value stays a single quoted command line argument. Backslash
+		/// separators become the platform's, since ffmpeg opens the path itself.
 		/// </summary>
 		private static string EscapeQuotes(string value)
 		{
-			return (value ?? string.Empty).Replace("\"", "\\\"");
+			return (value ?? string.Empty).Replace('\\', Path.DirectorySeparatorChar).Replace("\"", "\\\"");
 		}
 
 		/// <summary>

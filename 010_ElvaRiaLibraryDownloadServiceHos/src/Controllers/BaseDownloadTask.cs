@@ -3,17 +3,15 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
-using ElvaRia.Components.Common;
 using ElvaRia.Components.CommonFolder;
 using ElvaRia.Library.Api.Client;
 using ElvaRia.Library.Api.Client.Models;
 using ElvaRia.Library.DownloadService.Host.Properties;
-using ElvaRia.ManagedServices.PackageUtils;
-using ElvaRia.MediaStore.Components.IngestWorkflow.Actions;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Net.Download;
+using IDisplayer = ElvaRia.Components.CommonFolder.IDisplayer;
 
 namespace ElvaRia.Library.DownloadService.Host.Controllers
 {
@@ -39,7 +37,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
         /// read once, when the type is first used.
         /// </summary>
         static readonly TimeSpan BUFFER_READ_TIME_OUT = new TimeSpan(TimeSpan.TicksPerMillisecond *
-            Settings.Default.StreamReadTimeout);
+            Properties.Settings.Default.StreamReadTimeout);
 
         protected bool _stopping;
 
@@ -67,6 +65,11 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
         ~BaseDownloadTask()
         {
             Dispose(false);
+        }
+
+        protected T GetService<T>()
+        {
+            return IServiceProviderExtension.GetService<T>(this);
         }
 
         #region Abstract Methods
@@ -324,19 +327,19 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 // Get the download link for the requested resolution
                 switch (requiredResolution)
                 {
-                    case DataLocations._240p:
+                    case DataLocations.MP4_240:
                         requestedDownloadLink = chapter.Resolutions._240p.Url;
                         break;
-                    case DataLocations._360p:
+                    case DataLocations.MP4_360:
                         requestedDownloadLink = chapter.Resolutions._360p.Url;
                         break;
-                    case DataLocations._480p:
+                    case DataLocations.MP4_480:
                         requestedDownloadLink = chapter.Resolutions._480p.Url;
                         break;
-                    case DataLocations._720p:
+                    case DataLocations.MP4_720:
                         requestedDownloadLink = chapter.Resolutions._720p.Url;
                         break;
-                    case DataLocations._1080p:
+                    case DataLocations.MP4_1080:
                         requestedDownloadLink = chapter.Resolutions._1080p.Url;
                         break;
                     default:
@@ -376,35 +379,35 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     c => c.Resolutions._1080p.Available &&
                         !string.IsNullOrWhiteSpace(c.Resolutions._1080p.Url)) == totalChapterCount)
                 {
-                    highestResolution = DataLocations._1080p;
+                    highestResolution = DataLocations.MP4_1080;
                 }
                 // 720p
                 else if (video.Chapters.Count(
                     c => c.Resolutions._720p.Available &&
                         !string.IsNullOrWhiteSpace(c.Resolutions._720p.Url)) == totalChapterCount)
                 {
-                    highestResolution = DataLocations._720p;
+                    highestResolution = DataLocations.MP4_720;
                 }
                 // 480p
                 else if (video.Chapters.Count(
                     c => c.Resolutions._480p.Available &&
                         !string.IsNullOrWhiteSpace(c.Resolutions._480p.Url)) == totalChapterCount)
                 {
-                    highestResolution = DataLocations._480p;
+                    highestResolution = DataLocations.MP4_480;
                 }
                 // 360p
                 else if (video.Chapters.Count(
                     c => c.Resolutions._360p.Available &&
                         !string.IsNullOrWhiteSpace(c.Resolutions._360p.Url)) == totalChapterCount)
                 {
-                    highestResolution = DataLocations._360p;
+                    highestResolution = DataLocations.MP4_360;
                 }
                 // 240p
                 else if (video.Chapters.Count(
                     c => c.Resolutions._240p.Available &&
                         !string.IsNullOrWhiteSpace(c.Resolutions._240p.Url)) == totalChapterCount)
                 {
-                    highestResolution = DataLocations._240p;
+                    highestResolution = DataLocations.MP4_240;
                 }
             }
             catch (Exception ex)

@@ -35,6 +35,11 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             return null;
         }
 
+        protected T GetService<T>()
+        {
+            return IServiceProviderExtension.GetService<T>(this);
+        }
+
         /*-------------------------------
          * Properties / Fields
          *-------------------------------*/

@@ -2,12 +2,11 @@ using System;
 using System.IO;
 using System.Net;
 using ElvaRia.Components.CommonFolder;
-using ElvaRia.Exchange.Components.PackageParser;
-using ElvaRia.Library.PackageUtil;
 using ElvaRia.Publisher.LiteDataStore;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller;
 using ElvaRia.Exchange.Components;
+using IDisplayer = ElvaRia.Components.CommonFolder.IDisplayer;
 
 namespace ElvaRia.Library.DownloadService.Host.Controllers
 {

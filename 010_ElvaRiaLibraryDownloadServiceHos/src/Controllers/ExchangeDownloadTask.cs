@@ -40,7 +40,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             var name = RecordDetail.RemoteId;
             var newName = name;
             var iIndex = 0;
-            var shareFolder = LongPath.Combine(BinaryDirPath, "Shared", CommonFolder.ExchangeFolder.Instance.Path);
+            var shareFolder = LongPath.Combine(BinaryDirPath, "Shared", Components.CommonFolder.ExchangeFolder.Instance.Path);
             if (!Directory.Exists(shareFolder))
             {
                 Directory.CreateDirectory(shareFolder);
@@ -59,7 +59,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
         protected override string GetDownloadFolder()
         {
-            var downloadDir = LongPath.Combine(BinaryDirPath, "Shared", CommonFolder.ExchangeFolder.Instance.Path, _xmlBaseUrlName);
+            var downloadDir = LongPath.Combine(BinaryDirPath, "Shared", Components.CommonFolder.ExchangeFolder.Instance.Path, _xmlBaseUrlName);
             if (!Directory.Exists(downloadDir))
             {
                 Directory.CreateDirectory(downloadDir);
@@ -191,7 +191,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                             Proxy = _currentProxy,
                             ConnectionTimeout = 60,
                             FileExtension = VideoUtility.GetVideoFileExtension(downloadLink),
-                            DownloadFileType = FileType.Video,
+                            DownloadFileType = FileType.Chapter,
                             TotalTasks = totalOperationCount,
                             CurrentTaskSequenceId = chapterSequenceIndex
                         };
@@ -632,7 +632,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 var currentDownloader = (VideoDownloader)sender;
                 switch (currentDownloader.DownloadFileType)
                 {
-                    case FileType.Video:
+                    case FileType.Chapter:
                         (CurrentProgress).Message = string.Format("Downloading chapter ({0}/{1})", currentDownloader.CurrentTaskSequenceId, currentDownloader.TotalTasks);
                         break;
                     case FileType.Subtitle:
@@ -671,7 +671,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 }
                 File.Move(tempDownloadFilePath, targetFilePath);
 
-                if (currentDownloader.DownloadFileType == FileType.Video)
+                if (currentDownloader.DownloadFileType == FileType.Chapter)
                 {
                     if (!File.Exists(targetFilePath))
                     {

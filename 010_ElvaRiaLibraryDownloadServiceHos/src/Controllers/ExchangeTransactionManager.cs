@@ -9,7 +9,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Net;
 using System.Threading;
-using Resolution = ElvaRia.Library.Api.Client.Models.WebPlayerApi.Resolution;
+using Resolution = ElvaRia.Library.Api.Client.Models.WebPlayerApi.WPResolutions.Resolution;
 
 namespace ElvaRia.Library.DownloadService.Host.Controllers
 {

@@ -114,7 +114,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
         /// The product type is not used. Flagging the id makes the next status check for this asset
         /// reload its info from storage instead of the cache.
         /// </summary>
-        void IRecordManager.UpdateRecord(string assetId, Library.Api.Client.ProductTypes productType)
+        void IRecordManager.UpdateRecord(string assetId, ProductTypes productType)
         {
             lock (this._importedAssetIds)
             {
@@ -150,7 +150,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 var exchangeManager = this.GetService<IExchangeContentManager>();
                 if (exchangeManager != null && exchangeManager.AssetExists(record.RemoteId))
                 {
-                    rstatus.Location = RecordLocation.Exchange;
+                    rstatus.Location = RecordLocation.WorkingFolder;
                     rstatus.WorkingFolderName = ExchangeFolder.Instance.Name;
                 }
 
@@ -360,7 +360,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                               Requester = record.Requester,
                               WorkingId = record.WorkingId,
                               RequestTime = record.RequestTime,
-                              ProductType = ProductTypes.MasterVideo,
+                              ProductType = (int)ProductTypes.MasterVideo,
                               OnlineVideoUri = record.OnlineVideoUri,
                               CoverImageUri = thumbUri,
                               Transactions = transactions,
@@ -551,7 +551,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                                      Requester = orderedTransactions.FirstOrDefault().TransactionRequester,
                                      RequestTime = orderedTransactions.FirstOrDefault().TransactionTime,
                                      Message = orderedTransactions.FirstOrDefault().Message,
-                                     ProductType = ProductTypes.MasterVideo,
+                                     ProductType = (int)ProductTypes.MasterVideo,
                                      OnlineVideoUri = videoUri,
                                      TrackingCode = transaction.TrackingCode,
                                      IsDownloading = isDownloading,

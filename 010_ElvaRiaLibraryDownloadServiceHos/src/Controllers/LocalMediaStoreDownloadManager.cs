@@ -7,7 +7,6 @@ using System.Threading;
 using System.Xml.Serialization;
 using ElvaRia.Library.Api.Client.Models;
 using ElvaRia.Upload.Components;
-using ElvaRia.Upload.Components.Utils;
 using WeApi = ElvaRia.Library.Api.Client;
 
 namespace ElvaRia.Library.DownloadService.Host.Controllers

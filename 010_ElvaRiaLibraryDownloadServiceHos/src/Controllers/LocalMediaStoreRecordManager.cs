@@ -130,7 +130,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 var mediaStoreMgr = (this as IServiceProvider).GetService<ElvaRia.MediaStore.Components.IMediaStoreAssetManager>();
                 if (mediaStoreMgr != null && mediaStoreMgr.HasAssetExisted(record.RemoteId))
                 {
-                    recordStatus.Location = RecordLocation.MediaStore;
+                    recordStatus.Location = RecordLocation.WorkingFolder;
                     recordStatus.WorkingFolderName = ElvaRia.Components.CommonFolder.MediaStoreFolder.Instance.Name;
                 }
 
@@ -319,7 +319,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                            WorkingId = record.WorkingId,
                            Requester = record.Requester,
                            RequestTime = record.RequestTime,
-                           ProductType = ProductTypes.Video,
+                           ProductType = (int)ProductTypes.Video,
                            OnlineVideoUri = record.OnlineVideoUri,
                            SeriesName = record.SeriesName,
                            TrackingCode = record.TrackingCode,
@@ -373,7 +373,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                                      Requester = sortedTxns.FirstOrDefault().TransactionRequester,
                                      RequestTime = sortedTxns.FirstOrDefault().TransactionTime,
                                      Message = sortedTxns.FirstOrDefault().Message,
-                                     ProductType = ProductTypes.Video,
+                                     ProductType = (int)ProductTypes.Video,
                                      OnlineVideoUri = onlineVideoUri,
                                      TrackingCode = transaction.TrackingCode,
                                      Transactions = transaction.Transactions,

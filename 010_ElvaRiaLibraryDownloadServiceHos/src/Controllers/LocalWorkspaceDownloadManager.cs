@@ -328,7 +328,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     return null;
             }
 
-            result = new WorkspaceDownloadTask((IDownloadManager)this)
+            result = new WorkspaceDownloadTask((IServiceProvider)this)
             {
                 BinaryDirPath = this.BinaryDirPath,
                 RecordDetail = record,

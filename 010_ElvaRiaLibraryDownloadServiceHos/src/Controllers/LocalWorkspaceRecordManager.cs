@@ -1,9 +1,3 @@
-using ElvaRia.Async;
-using ElvaRia.Data.Model;
-using ElvaRia.LibraryExtension;
-using ElvaRia.Publisher.Utils;
-using ElvaRia.Publisher.Utils.Data;
-
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.Design;
@@ -177,11 +171,11 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
         RecordStatus IRecordManager.GetRecordStatus(RecordContent record)
         {
-            // Starts as remote with library id 0, and these values are returned unchanged if the
+            // Starts as not local (None) with library id 0, and these values are returned unchanged if the
             // lookups below throw.
             var stat = new RecordStatus()
                 {
-                    Location = RecordLocation.Remote,
+                    Location = RecordLocation.None,
                     LibraryRecordId = 0
                 };
 
@@ -190,7 +184,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 var workspaceManager = this.GetService<Workspace.Components.IWorkspaceContentManager>();
                 if (workspaceManager != null && workspaceManager.AssetExists(record.RemoteId))
                 {
-                    stat.Location = RecordLocation.CurrentLocal;
+                    stat.Location = RecordLocation.WorkingFolder;
                     //We will use built-in function to ensure to load correct path name.
                     stat.WorkingFolderName = ElvaRia.Components.CommonFolder.WorkspaceFolder.Instance.Name;
                 }
@@ -200,8 +194,8 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 if (!string.IsNullOrWhiteSpace(categoryPath))
                 {
                     // Location is a flag set, so Library is added to whatever is already set. An
-                    // imported item that is also on disk reports CurrentLocal|Library, and one
-                    // that is not on disk reports Remote|Library.
+                    // imported item that is also on disk reports WorkingFolder|Library, and one
+                    // that is not on disk reports Library.
                     stat.Location |= RecordLocation.Library;
                     stat.CategoryPath = categoryPath;
                     stat.LibraryRecordId = id;
@@ -405,7 +399,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     Title = title,
                     WorkingId = record.WorkingId,
                     RequestTime = record.RequestTime,
-                    ProductType = ProductTypes.PublicWorkspace,
+                    ProductType = (int)ProductTypes.PublicWorkspace,
                     OnlineVideoUri = record.OnlineVideoUri,
                     TrackingCode = record.TrackingCode,
                     CoverImageUri = tmbUri,
@@ -532,7 +526,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     Requester = transactionsDesc.FirstOrDefault().TransactionRequester,
                     RequestTime = transactionsDesc.FirstOrDefault().TransactionTime,
                     Message = transactionsDesc.FirstOrDefault().Message,
-                    ProductType = ProductTypes.PublicWorkspace,
+                    ProductType = (int)ProductTypes.PublicWorkspace,
                     OnlineVideoUri = uri,
                     TrackingCode = transaction.TrackingCode,
                     Size = transaction.FileSize,

@@ -2,15 +2,10 @@ using System;
 using System.Linq;
 using ElvaRia.Data.Local;
 using System.IO;
-using ElvaRia.Library.Api.Client.ServiceResources;
-using ElvaRia.Data.Local.Workspace;
-using ElvaRia.Data.Local.Workspace.ResultResources;
 using ElvaRia.Upload.Components.Net.Download;
 using ElvaRia.Upload.Components;
 using System.ComponentModel;
 using ElvaRiaPackageUtil;
-using ElvaRia.Library.MediaStoreService.Contracts;
-using ElvaRia.Library.DownloadService.Components;
 using ElvaRia.Library.Api.Client.Models.WebPlayerApi;
 using System.Net;
 using ElvaRia.Upload.Components.Controller.Database;
@@ -149,7 +144,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             DataLocations videoResolution = GetHighestOnlineResolution(assetInfo);
             // All chapters are downloaded at one resolution. NONE means no resolution is shared by
             // every chapter, so nothing is downloaded.
-            if (videoResolution == DataLocations.NONE)
+            if (videoResolution == DataLocations.None)
                 throw new Exception(string.Format("No common resolution is applied for all chapters (Asset ID: {0}).", contentInfo.RemoteId));
 
             IWriter logWriter = base.GetService<IWriter>();
@@ -180,7 +175,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     // The extension is taken from the play URL and applied to the file when it
                     // finishes downloading.
                     base._currentDownloader.FileExtension = VideoUtility.GetVideoFileExtension(playUrl);
-                    base._currentDownloader.DownloadFileType = FileType.Video;
+                    base._currentDownloader.DownloadFileType = FileType.Chapter;
                     base._currentDownloader.TotalTasks = totalStep;
                     base._currentDownloader.CurrentTaskSequenceId = step;
 
@@ -672,7 +667,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 VideoDownloader downloader = (VideoDownloader)sender;
                 switch (downloader.DownloadFileType)
                 {
-                    case FileType.Video:
+                    case FileType.Chapter:
                         base.CurrentProgress.Message = string.Format("Downloading chapter ({0}/{1})",
                                                                       downloader.CurrentTaskSequenceId,
                                                                       downloader.TotalTasks);
@@ -719,7 +714,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 // extension, e.g. "ABC.cvms" to "ABC.mp4".
                 File.Move(orginalPath, newPath); // Rename the extension
 
-                if (downloader.DownloadFileType == FileType.Video)
+                if (downloader.DownloadFileType == FileType.Chapter)
                 {
                     // Only a missing video after the rename sets _currentException, which stops
                     // the chapter loop. Any exception thrown in this handler is only logged.

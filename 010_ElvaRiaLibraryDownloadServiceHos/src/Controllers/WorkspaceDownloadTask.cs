@@ -1,6 +1,5 @@
 using ElvaRia.Components.CommonFolder;
 using ElvaRia.Exchange.Components;
-using ElvaRia.Infrastructure;
 using ElvaRia.IO;
 using ElvaRia.Library.Api.Client.Models;
 using ElvaRia.Library.Api.Client.Models.WebPlayerApi;
@@ -113,10 +112,10 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers {
                 throw new Exception(string.Format("No chapter is found for the given Workspace asset (Asset ID: {0}).", content.RemoteId));
             }
 
-            // One resolution is used for every chapter. NoLocation means no resolution is shared
+            // One resolution is used for every chapter. None means no resolution is shared
             // by all chapters.
             DataLocations maxResolution = GetHighestOnlineResolution(assetDetails);
-            if (maxResolution == DataLocations.NoLocation) {
+            if (maxResolution == DataLocations.None) {
                 throw new Exception(string.Format("No common resolution is applied for all chapters (Asset ID: {0}).", content.RemoteId));
             }
             IWriter writer = this.GetService<IWriter>();
@@ -142,7 +141,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers {
                     this._currentDownloader.Proxy = this._currentProxy;
                     this._currentDownloader.ConnectionTimeout = 60;
                     this._currentDownloader.FileExtension = VideoUtility.GetVideoFileExtension(chapterDownloadLink);
-                    this._currentDownloader.DownloadFileType = FileType.Video;
+                    this._currentDownloader.DownloadFileType = FileType.Chapter;
                     // Shown in the DownloadStarted message, for example "Downloading chapter
                     // (2/5)".
                     this._currentDownloader.TotalTasks = assetDetails.Chapters.Count;
@@ -265,7 +264,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers {
                         this._currentDownloader.Proxy = this._currentProxy;
                         this._currentDownloader.ConnectionTimeout = 60;
                         this._currentDownloader.FileExtension = currentResource.Ext;
-                        this._currentDownloader.DownloadFileType = FileType.Attachment;
+                        this._currentDownloader.DownloadFileType = FileType.Resource;
                         this._currentDownloader.TotalTasks = assetDetails.Resources.Count;
                         this._currentDownloader.CurrentTaskSequenceId = resourceSequenceId;
 
@@ -495,13 +494,13 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers {
 
                 VideoDownloader downloader = (VideoDownloader)sender;
                 switch (downloader.DownloadFileType) {
-                    case FileType.Video:
+                    case FileType.Chapter:
                         this.CurrentProgress.Message = string.Format("Downloading chapter ({0}/{1})", downloader.CurrentTaskSequenceId, downloader.TotalTasks);
                         break;
                     case FileType.Subtitle:
                         this.CurrentProgress.Message = string.Format("Downloading subtitle ({0}/{1})", downloader.CurrentTaskSequenceId, downloader.TotalTasks);
                         break;
-                    case FileType.Attachment:
+                    case FileType.Resource:
                         this.CurrentProgress.Message = string.Format("Downloading resource ({0}/{1})", downloader.CurrentTaskSequenceId, downloader.TotalTasks);
                         break;
                     default:
@@ -531,7 +530,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers {
 
                 // Only chapter videos are encrypted, in place at their final path. Subtitles and
                 // resources stay as downloaded.
-                if (downloader.DownloadFileType == FileType.Video) {
+                if (downloader.DownloadFileType == FileType.Chapter) {
                     if (!System.IO.File.Exists(cvFilePath)) {
                         this._currentException = new Exception("The downloaded video cannot be found.");
                     }

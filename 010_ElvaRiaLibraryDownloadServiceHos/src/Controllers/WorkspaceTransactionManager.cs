@@ -527,7 +527,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
                                 // Location is a flag set, so an asset can be both Local and
                                 // Library, and both updates then run.
-                                if ((rdStatus.Location & RecordLocation.Local) > 0)
+                                if ((rdStatus.Location & RecordLocation.WorkingFolder) > 0)
                                 {
                                     workspaceContentManager.UpdateWorkingFolderItem(recordContent.RemoteId);
                                 }

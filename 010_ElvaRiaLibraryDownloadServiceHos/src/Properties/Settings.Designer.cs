@@ -89,5 +89,27 @@ namespace ElvaRia.Library.DownloadService.Host.Properties
                 return (string)this["VideoOnlineLinks"];
             }
         }
+
+        [System.Configuration.ApplicationScopedSetting]
+        [System.Diagnostics.DebuggerNonUserCode]
+        [System.Configuration.DefaultSettingValue("00000000-0000-0000-0000-000000000000")]
+        public string CustomerGuid
+        {
+            get
+            {
+                return (string)this["CustomerGuid"];
+            }
+        }
+
+        [System.Configuration.ApplicationScopedSetting]
+        [System.Diagnostics.DebuggerNonUserCode]
+        [System.Configuration.DefaultSettingValue("AUS")]
+        public string CountryCode
+        {
+            get
+            {
+                return (string)this["CountryCode"];
+            }
+        }
     }
 }

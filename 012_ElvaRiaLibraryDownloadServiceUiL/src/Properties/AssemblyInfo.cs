@@ -1,1 +1,1 @@
-[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ElvaRia.Tests")]
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("ElvaRia.Wpf.Tests")]

@@ -139,7 +139,7 @@ namespace ElvaRia.Upload.Accelerate.UiLogic.Controllers
         private IEnumerable<RepositoryFileInfo> GetRepositoryFiles()
         {
             FileSearchProgress fileSearchProgress = this.GetService<FileSearchProgress>();
-            Accelerate.UiLogic.Controllers.IFileSearcher fileSearcher = this.GetService<Accelerate.UiLogic.Controllers.IFileSearcher>();
+            IFileSearcher fileSearcher = this.GetService<IFileSearcher>();
             FileSearchPara pathFindingPara = new FileSearchPara()
                 {
                     ProgressInfo = fileSearchProgress

@@ -49,8 +49,8 @@ namespace ElvaRia.Upload.Forms.Controller
 
         /// <summary>
         /// The value is parsed as an integer bit mask. When several flags are set, WebLink wins
-        /// over FilePath, which wins over CvLink. A non-numeric value, or one with none of these
-        /// bits, gives None.
+        /// over FilePath, which wins over CvLink; they open the Online, Wireless and Encoding panels.
+        /// A non-numeric value, or one with none of these bits, gives None.
         /// </summary>
         public LinkType MainLinkType
         {
@@ -75,15 +75,15 @@ namespace ElvaRia.Upload.Forms.Controller
 
                 if ((intLinkTypes & (int)LinkType.WebLink) > 0)
                 {
-                    drdLinkType = LinkType.WebLink;
+                    drdLinkType = LinkType.ElvaRiaOnline;
                 }
                 else if ((intLinkTypes & (int)LinkType.FilePath) > 0)
                 {
-                    drdLinkType = LinkType.FilePath;
+                    drdLinkType = LinkType.ElvaRiaWireless;
                 }
                 else if ((intLinkTypes & (int)LinkType.CvLink) > 0)
                 {
-                    drdLinkType = LinkType.CvLink;
+                    drdLinkType = LinkType.EncodingService;
                 }
 
                 return drdLinkType;

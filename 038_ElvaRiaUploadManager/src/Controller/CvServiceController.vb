@@ -1,5 +1,6 @@
 Imports ElvaRia.Components.MediaEditor
 Imports System.ServiceProcess
+Imports ServiceController = ServiceControl.ServiceController
 Imports ElvaRiaPackageUtil
 
 Namespace Controller

@@ -3,7 +3,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.AcceleratorService {
 
     [GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")]
     [System.Diagnostics.DebuggerStepThroughAttribute()]
-    internal class AcceleratorServiceClient : System.ServiceModel.ClientBase<IAcceleratorService>, IAcceleratorService {
+    internal class AcceleratorServiceClient : System.ServiceModel.ClientBase<ElvaRia.Upload.Accelerate.Services.IAcceleratorService>, ElvaRia.Upload.Accelerate.Services.IAcceleratorService {
         
         public AcceleratorServiceClient() {
         }

@@ -67,7 +67,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
 
 
         public AcceleratorServiceClientProxy(IServiceProvider parentProvider, Uri hostUri)
-            : base(ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri)) {
+            : base(ClientBindings.Create(ENDPOINT_CONFIGURE_NAME), new EndpointAddress(GetServicePath(hostUri))) {
 
             services = new ServiceContainer(parentProvider);
         }

@@ -66,10 +66,10 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
 
 
         /// <summary>
-        /// The endpoint name must exist in configuration; hostUri supplies the address.
+        /// The binding is built in code (ClientBindings); hostUri supplies the address.
         /// </summary>
         public AcceleratorServiceSettingClientProxy(IServiceProvider parentProvider, Uri hostUri)
-            : base(ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri)) {
+            : base(ClientBindings.Create(ENDPOINT_CONFIGURE_NAME), new EndpointAddress(GetServicePath(hostUri))) {
 
             services = new ServiceContainer(parentProvider);
         }

@@ -68,11 +68,11 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
 
 
         /// <summary>
-        /// ENDPOINT_CONFIGURE_NAME must match a client endpoint in the application config; the
-        /// address built from hostUri replaces the configured one.
+        /// ENDPOINT_CONFIGURE_NAME picks the binding built in code (ClientBindings); the
+        /// address is built from hostUri.
         /// </summary>
         public AcceleratorSyncReportServiceClientProxy(IServiceProvider parentProvider, Uri hostUri)
-            : base(ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri)) {
+            : base(ClientBindings.Create(ENDPOINT_CONFIGURE_NAME), new EndpointAddress(GetServicePath(hostUri))) {
 
             services = new ServiceContainer(parentProvider);
         }

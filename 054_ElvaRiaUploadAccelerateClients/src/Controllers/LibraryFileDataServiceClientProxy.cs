@@ -72,11 +72,11 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         
         
         /// <summary>
-        /// ENDPOINT_CONFIGURE_NAME must match the client endpoint name in configuration; it follows
+        /// ENDPOINT_CONFIGURE_NAME picks the streamed binding built in code (ClientBindings); it follows
         /// no interface-name pattern.
         /// </summary>
         public LibraryFileDataServiceClientProxy(IServiceProvider parentProvider, Uri hostUri)
-            : base(ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri)) {
+            : base(ClientBindings.Create(ENDPOINT_CONFIGURE_NAME), new EndpointAddress(GetServicePath(hostUri))) {
                 
                 services = new ServiceContainer(parentProvider);
         }

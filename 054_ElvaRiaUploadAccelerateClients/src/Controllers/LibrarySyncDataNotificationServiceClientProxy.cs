@@ -37,7 +37,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                     }
                 } else {
                     try {
-                        this.Close();
+                        ((ICommunicationObject)this).Close(this.Endpoint.Binding.CloseTimeout); // Mono's Close() ignores the binding's close timeout
                     } catch (Exception ex) {
                         try
                         {
@@ -77,7 +77,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         /// channel and does not release callbackInstance.
         /// </summary>
         public LibrarySyncDataNotificationServiceClientProxy(IServiceProvider parentProvider, InstanceContext callbackInstance, Uri hostUri)
-            : base(callbackInstance, ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri)) {
+            : base(callbackInstance, ClientBindings.Create(ENDPOINT_CONFIGURE_NAME), new EndpointAddress(GetServicePath(hostUri))) {
 
             services = new ServiceContainer(parentProvider);
         }

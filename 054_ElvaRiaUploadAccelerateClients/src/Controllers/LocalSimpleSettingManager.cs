@@ -1,5 +1,3 @@
-using ElvaRia.Upload.Accelerate.Dynamic;
-using ElvaRia.Upload.Accelerate.Dynamic.Settings;
 using ElvaRia.Upload.Components;
 using System;
 using System.ComponentModel.Design;

@@ -25,6 +25,9 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
 
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
+                // Set first: releasing the callback context may dispose this instance again.
+                disposed = true;
+
                 try {
                     // Each cleanup step has its own try, so a failure releasing the callback
                     // context still lets the container be disposed.
@@ -34,8 +37,6 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                 try {
                     services.Dispose();
                 } catch { }
-
-                disposed = true;
             }
         }
         object IServiceProvider.GetService(Type serviceType) {

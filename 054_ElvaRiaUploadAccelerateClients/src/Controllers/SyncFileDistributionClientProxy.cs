@@ -45,7 +45,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                 {
                     try
                     {
-                        base.Close();
+                        ((ICommunicationObject)this).Close(base.Endpoint.Binding.CloseTimeout); // Mono's Close() ignores the binding's close timeout
                     }
                     catch (Exception exception2)
                     {
@@ -88,7 +88,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
         // Constructors
 
         public SyncFileDistributionClientProxy(IServiceProvider parentProvider, InstanceContext callbackInstance, Uri hostUri)
-            : base(callbackInstance, ENDPOINT_CONFIGURE_NAME, GetServicePath(hostUri))
+            : base(callbackInstance, ClientBindings.Create(ENDPOINT_CONFIGURE_NAME), new EndpointAddress(GetServicePath(hostUri)))
         {
             // Services not registered here are looked up in the parent provider.
             this.services = new ServiceContainer(parentProvider);

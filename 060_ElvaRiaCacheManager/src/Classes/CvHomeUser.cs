@@ -4,6 +4,7 @@ using System.Data;
 using Microsoft.Win32;
 using System.Net;
 using ElvaRiaPackageUtil;
+using Log = ElvaRiaPackageUtil.Log;
 
 namespace ElvaRia.Cache.Manager.Classes
 {

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Reflection;
 using ElvaRiaPackageUtil;
+using Log = ElvaRiaPackageUtil.Log;
 
 namespace ElvaRia.Cache.Manager.Classes
 {

@@ -5,6 +5,7 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
     using System.Windows;
 
     using ElvaRia.Upload.Accelerate.UiLogic;
+    using ElvaRia.Upload.Accelerate.Wpf.Helper;
     using ElvaRia.Upload.Accelerate.Wpf.ViewModels;
     using ElvaRia.Upload.Components;
 

@@ -9,6 +9,7 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
     using ElvaRia.Upload.Accelerate.DataContracts;
     using ElvaRia.Upload.Accelerate.UiLogic;
     using ElvaRia.Upload.Accelerate.Wpf.Models;
+    using ElvaRia.Upload.Accelerate.Wpf.Helper;
     using ElvaRia.Upload.Accelerate.Wpf.ViewModels;
     using ElvaRia.Upload.Components;
 

@@ -5,6 +5,7 @@ using System.Net.Sockets;
 using System.ServiceProcess;
 using Microsoft.Win32;
 using ZalroNex;
+using ServiceController = ServiceControl.ServiceController;
 
 namespace ElvaRiaPackageUtil
 {
@@ -133,7 +134,8 @@ namespace ElvaRiaPackageUtil
         }
 
         /// <summary>
-        /// Null when the service is absent or service control is unavailable.
+        /// Null when the service is absent or service control is unavailable (the service control manager is the
+        /// stand-in of stubs/ServiceControl).
         /// </summary>
         public ServiceController GetServiceController(string name)
         {

@@ -19,7 +19,7 @@ namespace ElvaRia.Tests.LibraryApiClient
 
         // Mono resolves app.config contract names by scanning every loaded assembly's types; with the WPF parts
         // (030, 051) loaded in the same test host that scan fails on PresentationFramework (it passed before they joined).
-        [Fact(Skip = "Mono's WCF config scan fails once WPF assemblies are loaded in the shared test host")]
+        [Fact]
         public void GetLibraryUpdateInfo_ComparesWithLatestVersionOfProduct()
         {
             var online = Online.Start();

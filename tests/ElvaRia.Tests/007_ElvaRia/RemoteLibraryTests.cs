@@ -15,7 +15,7 @@ namespace ElvaRia.Tests.LibraryClient
     {
         // Passed before the WPF parts joined the shared test host: Mono resolves app.config contract names by
         // scanning every loaded assembly's types, which fails on PresentationFramework.
-        [Fact(Skip = "Mono's WCF config scan fails once WPF assemblies (030, 051) are loaded in the shared test host")]
+        [Fact]
         public void RemoteLibraryDataReader_reads_the_library_database()
         {
             using (var server = LibraryServerHost.Start(wcf: true))
@@ -36,7 +36,7 @@ namespace ElvaRia.Tests.LibraryClient
             }
         }
 
-        [Fact(Skip = "Mono's WCF config scan fails once WPF assemblies (030, 051) are loaded in the shared test host")]
+        [Fact]
         public void RemoteLibraryBinaryContentDeletionController_drives_the_deletion_on_the_server()
         {
             using (var server = LibraryServerHost.Start(wcf: true))

@@ -68,7 +68,7 @@ namespace ElvaRia.Tests.WizardLibrary
             Assert.Equal(new[] { false, false }, new[] { model.AutoActivate, model.TryDownload });
         }
 
-        [Fact(Skip = "In the shared run the service client makes 2 of its 3 tries; passes alone. To be found next session.")]
+        [Fact]
         public void AutomaticActivation_EndsInTheRefusalsOfTheLicenceServiceAndTheLicenceMirrors()
         {
             string product = ((ClientSection)ConfigurationManager.GetSection("system.serviceModel/client"))

@@ -38,7 +38,7 @@ namespace ElvaRia.Tests.License
             _services.Dispose();
         }
 
-        [Fact(Skip = "Mono's WCF config scan fails once WPF assemblies (030, 051) are loaded in the shared test host")]
+        [Fact]
         public void GetData_IsRefusedByTheLicenceServer()
         {
             var refusal = Assert.ThrowsAny<FaultException>(() => ActivateDataDownloader.GetData("0000ABCD"));

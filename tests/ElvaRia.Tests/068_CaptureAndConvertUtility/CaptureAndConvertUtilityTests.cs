@@ -229,7 +229,8 @@ namespace ElvaRia.Tests.ConversionHelper
             {
                 Assert.True(System.Threading.Tasks.Task.Run(() => processor.Start(null)).Wait(60000));
                 var converter = (CvMediaConverter)Helper.Field(processor, "hdlConverter");
-                Assert.Null(converter.RegisteredWaitHandle); // stopped and its wait closed, then the timeout message is built
+                // The timeout callback stops the converter (which releases Start) and then closes its wait.
+                Assert.True(System.Threading.SpinWait.SpinUntil(() => converter.RegisteredWaitHandle == null, 10000));
                 Assert.False(File.Exists(dir.File("stalled.wmv")));
             }
             finally

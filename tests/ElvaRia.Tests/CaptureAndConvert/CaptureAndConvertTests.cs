@@ -156,5 +156,21 @@ namespace ElvaRia.Tests.CaptureAndConvertPart
             list.Sort();
             Assert.Equal(new[] { early, late }, list);
         }
+
+        [Fact]
+        public void ProgressTimeEvaluatorEstimatesTheRestFromTheRateSinceStart()
+        {
+            var evaluator = new ProgressTimeEvaluator { Maximum = 100 };
+            int changes = 0;
+            evaluator.Changed += (s, e) => changes++;
+            evaluator.Value = 20;
+            evaluator.Start();
+            Assert.Equal(TimeSpan.Zero, evaluator.TimeRemain); // no progress since Start yet
+
+            Thread.Sleep(1000);
+            evaluator.Value = 30; // 10 in about 1 s: the 70 left take about 7 s
+            Assert.InRange(evaluator.TimeRemain.TotalSeconds, 7, 9);
+            Assert.Equal(2, changes);
+        }
     }
 }

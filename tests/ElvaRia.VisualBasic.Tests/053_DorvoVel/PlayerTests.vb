@@ -11,7 +11,7 @@ Namespace DorvoVelTests
     ''' <summary>The editor's player on the CVEditPlayer stand-in (ffprobe reads the duration of a clip ffmpeg makes).</summary>
     Public Class PlayerTests
 
-        Private Shared Function MakeClip(dir As String) As String
+        Friend Shared Function MakeClip(dir As String) As String
             Dim clip As String = Path.Combine(dir, "clip.mp4")
             Dim psi As New ProcessStartInfo("ffmpeg", "-y -loglevel error -f lavfi -i testsrc=duration=5:size=160x120:rate=5 -pix_fmt yuv420p """ & clip & """")
             psi.UseShellExecute = False
@@ -41,6 +41,12 @@ Namespace DorvoVelTests
                 Assert.Equal(CvPlayer.PlayerState.Paused, player.State)
                 pedal.Push(4, 0)
                 Assert.Equal(CvPlayer.PlayerState.Playing, player.State)
+                pedal.Push(0, 0)
+                Assert.Equal(CvPlayer.PlayerState.Paused, player.State)
+                ' Rewind pedal held: the position steps back (paused); released: stays paused.
+                player.CurrentPositionIn100NanoSec = TimeSpan.FromSeconds(3).Ticks
+                pedal.Push(1, 0)
+                Assert.True(WaitFor(Function() player.CurrentPositionIn100NanoSec < TimeSpan.FromSeconds(2).Ticks))
                 pedal.Push(0, 0)
                 Assert.Equal(CvPlayer.PlayerState.Paused, player.State)
 

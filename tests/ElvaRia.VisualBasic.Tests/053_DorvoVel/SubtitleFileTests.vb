@@ -51,6 +51,29 @@ Namespace DorvoVelTests
             End Try
         End Sub
 
+        <Fact>
+        Public Sub ImportAppendsCuesAndNewFileClearsThem_ABadTimeReadsAsZero()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir)
+            Try
+                File.WriteAllText(Path.Combine(dir, "a.srt"), "1" & vbCrLf & "00:00:01,000 --> 00:00:02,000" & vbCrLf & "A" & vbCrLf)
+                File.WriteAllText(Path.Combine(dir, "b.srt"), "1" & vbCrLf & "xx --> 00:00:04,000" & vbCrLf & "B" & vbCrLf)
+                Dim fc As FileController = Load(Path.Combine(dir, "a.srt"))
+                fc.AppendSubtitleData(Path.Combine(dir, "b.srt"))
+                Assert.Equal(2, fc.SubtitleData.CvSubtitleItem.Rows.Count)
+                Assert.Equal(0L, Row(fc, 1).StartTime)
+                Assert.Equal(TimeSpan.FromSeconds(4).Ticks, Row(fc, 1).EndTime)
+                Assert.True(fc.SubtitleDataChanged())
+
+                fc.ClearSubtitleData()
+                Assert.Equal(0, fc.SubtitleData.CvSubtitleItem.Rows.Count)
+                Assert.Equal("", fc.SourceSubtitleFilePath)
+                Assert.False(fc.SubtitleDataChanged())
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
     End Class
 
 End Namespace

@@ -106,7 +106,7 @@ namespace ElvaRia.Upload.Forms.Controller.Database
         {
             using (ClkPackage package = new ClkPackage())
             {
-                package.ReadLibraryRecord(true, id, CvState.DatabaseFilePath, CvState.BinaryDataDirPath);
+                ModelInitializer.ReadRecord(this, package, id);
                 foreach (ClkPackage.Chapter chapter in package.Chapters)
                 {
                     if (chapter.CachedData != null && !string.IsNullOrEmpty(chapter.CachedData.Path) && File.Exists(chapter.CachedData.Path))

@@ -1,6 +1,4 @@
 using System;
-using System.ComponentModel.Design;
-using System.Windows.Input;
 using System.Windows.Forms;
 using ElvaRia.Upload.Forms.ServerConnection.ViewModels;
 
@@ -10,68 +8,20 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Commands
     /// Lets the user pick the library database file for the database path input; the parameter is
     /// the path's InputWithValidationViewViewModel, whose text receives the file chosen.
     /// </summary>
-    internal class BrowseFileCommand : IDisposable, IServiceProvider, ICommand
+    internal class BrowseFileCommand : CommandBase
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private EventHandler canExecuteChangedHandler;
-
         public BrowseFileCommand(IServiceProvider parentProvider)
+            : base(parentProvider)
         {
-            services = new ServiceContainer(parentProvider);
         }
 
-        ~BrowseFileCommand()
-        {
-            Dispose(false);
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try
-                {
-                    services.Dispose();
-                }
-                catch
-                {
-                }
-                disposed = true;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            return services != null ? services.GetService(serviceType) : null;
-        }
-
-        public event EventHandler CanExecuteChanged
-        {
-            add { canExecuteChangedHandler += value; }
-            remove { canExecuteChangedHandler -= value; }
-        }
-
-        protected void OnCanExecuteChanged()
-        {
-            var handler = canExecuteChangedHandler;
-            if (handler != null)
-                UiInvokeExtensioncs.Dispatch(() => handler(this, EventArgs.Empty));
-        }
-
-        public bool CanExecute(object parameter)
+        public override bool CanExecute(object parameter)
         {
             var input = parameter as InputWithValidationViewViewModel;
             return input != null && input.ContentViewViewModel != null && !input.ContentViewViewModel.ReadOnly;
         }
 
-        public void Execute(object parameter)
+        public override void Execute(object parameter)
         {
             if (!CanExecute(parameter))
                 return;

@@ -1,66 +1,17 @@
 using System;
-using System.ComponentModel.Design;
-using System.Windows.Input;
 
 namespace ElvaRia.Upload.Forms.ServerConnection.Commands
 {
     /// <summary>
     /// Cancel of the dialog: closes it without saving.
     /// </summary>
-    internal class CancelCommand : IDisposable, IServiceProvider, ICommand
+    internal class CancelCommand : CommandBase
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private EventHandler canExecuteChangedHandler;
         private Action closeAction;
 
         public CancelCommand(IServiceProvider parentProvider)
+            : base(parentProvider)
         {
-            services = new ServiceContainer(parentProvider);
-        }
-
-        ~CancelCommand()
-        {
-            Dispose(false);
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try
-                {
-                    services.Dispose();
-                }
-                catch
-                {
-                }
-                disposed = true;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            return services != null ? services.GetService(serviceType) : null;
-        }
-
-        public event EventHandler CanExecuteChanged
-        {
-            add { canExecuteChangedHandler += value; }
-            remove { canExecuteChangedHandler -= value; }
-        }
-
-        protected void OnCanExecuteChanged()
-        {
-            var handler = canExecuteChangedHandler;
-            if (handler != null)
-                UiInvokeExtensioncs.Dispatch(() => handler(this, EventArgs.Empty));
         }
 
         /// <summary>
@@ -71,12 +22,12 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Commands
             closeAction = action;
         }
 
-        public bool CanExecute(object parameter)
+        public override bool CanExecute(object parameter)
         {
             return true;
         }
 
-        public void Execute(object parameter)
+        public override void Execute(object parameter)
         {
             if (closeAction != null)
                 closeAction();

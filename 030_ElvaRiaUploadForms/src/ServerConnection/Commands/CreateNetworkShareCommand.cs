@@ -1,6 +1,4 @@
 using System;
-using System.ComponentModel.Design;
-using System.Windows.Input;
 using ElvaRia.Upload.Forms.ServerConnection.ModelControllers;
 using ElvaRia.Upload.Forms.ServerConnection.Models;
 
@@ -11,62 +9,14 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Commands
     /// that was not found (\\server\share\): the binary folder or the local cache folder. Once the
     /// share exists the path is validated again. The parameter is the NetworkPathModel.
     /// </summary>
-    internal class CreateNetworkShareCommand : IDisposable, IServiceProvider, ICommand
+    internal class CreateNetworkShareCommand : CommandBase
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private EventHandler canExecuteChangedHandler;
-
         public CreateNetworkShareCommand(IServiceProvider parentProvider)
+            : base(parentProvider)
         {
-            services = new ServiceContainer(parentProvider);
         }
 
-        ~CreateNetworkShareCommand()
-        {
-            Dispose(false);
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try
-                {
-                    services.Dispose();
-                }
-                catch
-                {
-                }
-                disposed = true;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            return services != null ? services.GetService(serviceType) : null;
-        }
-
-        public event EventHandler CanExecuteChanged
-        {
-            add { canExecuteChangedHandler += value; }
-            remove { canExecuteChangedHandler -= value; }
-        }
-
-        protected void OnCanExecuteChanged()
-        {
-            var handler = canExecuteChangedHandler;
-            if (handler != null)
-                UiInvokeExtensioncs.Dispatch(() => handler(this, EventArgs.Empty));
-        }
-
-        public bool CanExecute(object parameter)
+        public override bool CanExecute(object parameter)
         {
             var model = parameter as NetworkPathModel;
             return model != null && model.LocalServer
@@ -74,7 +24,7 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Commands
                 && GetLocalDirPath(model) != null && !string.IsNullOrEmpty(model.Path) && model.Path.StartsWith(@"\\");
         }
 
-        public void Execute(object parameter)
+        public override void Execute(object parameter)
         {
             if (!CanExecute(parameter))
                 return;

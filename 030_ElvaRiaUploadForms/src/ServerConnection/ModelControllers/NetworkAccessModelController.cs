@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
-using System.ComponentModel.Design;
 using System.Linq;
 using ElvaRia.Upload.Forms.ServerConnection.Models;
 
@@ -14,7 +13,7 @@ namespace ElvaRia.Upload.Forms.ServerConnection.ModelControllers
     /// the query's events set each path's status. On the server machine the paths can be edited
     /// only while remote administration is allowed.
     /// </summary>
-    internal class NetworkAccessModelController : IDisposable, IServiceProvider, IModelController
+    internal class NetworkAccessModelController : BinaryContentDeletion.OperationContextBase, IModelController
     {
         public class Parameter
         {
@@ -28,46 +27,13 @@ namespace ElvaRia.Upload.Forms.ServerConnection.ModelControllers
             NetworkPathTypes.BinaryDirPath, NetworkPathTypes.DatabaseFilePath, NetworkPathTypes.LocalCacheDirPath
         };
 
-        private bool disposed;
-        private ServiceContainer services;
         private Dictionary<Guid, NetworkAccessModel> models;
         private bool querierRegistered;
 
         public NetworkAccessModelController(IServiceProvider parentProvider)
+            : base(parentProvider)
         {
-            services = new ServiceContainer(parentProvider);
             models = new Dictionary<Guid, NetworkAccessModel>();
-        }
-
-        ~NetworkAccessModelController()
-        {
-            Dispose(false);
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try
-                {
-                    services.Dispose();
-                }
-                catch
-                {
-                }
-                disposed = true;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            return services != null ? services.GetService(serviceType) : null;
         }
 
         /// <summary>

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
-using System.ComponentModel.Design;
 using ElvaRia.Upload.Forms.ServerConnection.Controllers;
 using ElvaRia.Upload.Forms.ServerConnection.Models;
 
@@ -13,7 +12,7 @@ namespace ElvaRia.Upload.Forms.ServerConnection.ModelControllers
     /// IServerStatusQuerier; the query's events set ServerStatus and the ping status. Once a remote
     /// server answers, its network paths are retrieved.
     /// </summary>
-    internal class ServerStatusModelController : IDisposable, IServiceProvider, IModelController
+    internal class ServerStatusModelController : BinaryContentDeletion.OperationContextBase, IModelController
     {
         public class Parameter
         {
@@ -23,46 +22,13 @@ namespace ElvaRia.Upload.Forms.ServerConnection.ModelControllers
             public string ServerName { get; set; }
         }
 
-        private bool disposed;
-        private ServiceContainer services;
         private Dictionary<Guid, ServerStatusModel> models;
         private bool querierRegistered;
 
         public ServerStatusModelController(IServiceProvider parentProvider)
+            : base(parentProvider)
         {
-            services = new ServiceContainer(parentProvider);
             models = new Dictionary<Guid, ServerStatusModel>();
-        }
-
-        ~ServerStatusModelController()
-        {
-            Dispose(false);
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try
-                {
-                    services.Dispose();
-                }
-                catch
-                {
-                }
-                disposed = true;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            return services != null ? services.GetService(serviceType) : null;
         }
 
         /// <summary>

@@ -6,13 +6,11 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
     /// Network access to the server: whether remote administration is allowed and the network
     /// paths it opens.
     /// </summary>
-    internal class NetworkAccessModel : ModelBase
+    internal class NetworkAccessModel : ServerModelBase
     {
         private Guid id;
-        private bool localServer;
         private bool remoteAdminAllowed;
         private NetworkPathsModel networkPathsModel;
-        private bool synchronized;
 
         public Guid Id
         {
@@ -23,19 +21,6 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
                 {
                     id = value;
                     OnPropertyChanged("Id");
-                }
-            }
-        }
-
-        public bool LocalServer
-        {
-            get { return localServer; }
-            set
-            {
-                if (localServer != value)
-                {
-                    localServer = value;
-                    OnPropertyChanged("LocalServer");
                 }
             }
         }
@@ -66,23 +51,9 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
             }
         }
 
-        public bool Synchronized
-        {
-            get { return synchronized; }
-            set
-            {
-                if (synchronized != value)
-                {
-                    synchronized = value;
-                    OnPropertyChanged("Synchronized");
-                }
-            }
-        }
-
         public NetworkAccessModel()
         {
             networkPathsModel = new NetworkPathsModel();
-            synchronized = true;
         }
     }
 }

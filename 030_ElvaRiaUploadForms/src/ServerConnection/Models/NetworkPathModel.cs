@@ -6,16 +6,14 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
     /// One network path of the server (binary folder, database file or local cache folder): the
     /// path, its query state and error, and the access model it belongs to.
     /// </summary>
-    internal class NetworkPathModel : ModelBase
+    internal class NetworkPathModel : ServerModelBase
     {
         private NetworkPathTypes networkPathType;
-        private bool localServer;
         private string path;
         private NetworkPathQueryingStatus networkPathStatus;
         private Exception error;
         private bool useDefaultPath;
         private NetworkAccessModel networkAccessModel;
-        private bool synchronized;
 
         public NetworkPathTypes NetworkPathType
         {
@@ -26,19 +24,6 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
                 {
                     networkPathType = value;
                     OnPropertyChanged("NetworkPathType");
-                }
-            }
-        }
-
-        public bool LocalServer
-        {
-            get { return localServer; }
-            set
-            {
-                if (localServer != value)
-                {
-                    localServer = value;
-                    OnPropertyChanged("LocalServer");
                 }
             }
         }
@@ -106,24 +91,6 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
                     OnPropertyChanged("NetworkAccessModel");
                 }
             }
-        }
-
-        public bool Synchronized
-        {
-            get { return synchronized; }
-            set
-            {
-                if (synchronized != value)
-                {
-                    synchronized = value;
-                    OnPropertyChanged("Synchronized");
-                }
-            }
-        }
-
-        public NetworkPathModel()
-        {
-            synchronized = true;
         }
     }
 }

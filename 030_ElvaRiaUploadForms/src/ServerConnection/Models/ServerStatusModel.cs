@@ -7,15 +7,13 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
     /// the server, the query state of the server and of its ping, and whether the values are
     /// saved (Synchronized).
     /// </summary>
-    internal class ServerStatusModel : ModelBase
+    internal class ServerStatusModel : ServerModelBase
     {
         private Guid id;
-        private bool localServer;
         private string serverName;
         private string serverAddress;
         private ServerStatusQueryingStatus serverStatus;
         private ServerPingStatusModel serverPingStatusModel;
-        private bool synchronized;
 
         public Guid Id
         {
@@ -26,19 +24,6 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
                 {
                     id = value;
                     OnPropertyChanged("Id");
-                }
-            }
-        }
-
-        public bool LocalServer
-        {
-            get { return localServer; }
-            set
-            {
-                if (localServer != value)
-                {
-                    localServer = value;
-                    OnPropertyChanged("LocalServer");
                 }
             }
         }
@@ -95,23 +80,9 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Models
             }
         }
 
-        public bool Synchronized
-        {
-            get { return synchronized; }
-            set
-            {
-                if (synchronized != value)
-                {
-                    synchronized = value;
-                    OnPropertyChanged("Synchronized");
-                }
-            }
-        }
-
         public ServerStatusModel()
         {
             serverPingStatusModel = new ServerPingStatusModel();
-            synchronized = true;
         }
     }
 }

@@ -92,8 +92,14 @@ namespace ElvaRia.Cache.Manager.Classes.Controllers {
 		/// </summary>
 		/// <returns></returns>
 		internal List<CacheCleanResult> CleanUpCachedFiles() {
-			List<string>			hdlLstCacheableFileChecksum	=null;
-			List<string>			hdlLstRecordId				=null;
+			//Database内から検索したビデオのIDのリストとchapter.Checksumのリストを取得
+			return this.CleanUpCachedFiles(this.GetCacheableRecordIdList(),this.GetCacheableFileChecksumList());
+		}//internal List<CacheCleanResult> CleanUpCachedFiles() {
+
+		/// <summary>
+		/// Deletes the cache files whose names match none of the given record IDs and chapter checksums.
+		/// </summary>
+		internal List<CacheCleanResult> CleanUpCachedFiles(List<string> hdlLstRecordId, List<string> hdlLstCacheableFileChecksum) {
 			List<CacheCleanResult>	hdlLstCacheCleanResult		=null;
 			CacheCleanResult		stcSingleCacheCleanResult	=CacheCleanResult.Empty;
 
@@ -101,15 +107,11 @@ namespace ElvaRia.Cache.Manager.Classes.Controllers {
 			try {
 				hdlLstCacheCleanResult=new List<CacheCleanResult>();
 
-				//Database内から検索したビデオのIDのリストを取得
-				hdlLstRecordId=this.GetCacheableRecordIdList();
 				//JPEG拡張子のファイルで、ファイル名がビデオのIDと一致しない物を削除
 				stcSingleCacheCleanResult=this.CleanCoverImages(hdlLstRecordId);
 				if (stcSingleCacheCleanResult!=CacheCleanResult.Empty)
 					hdlLstCacheCleanResult.Add(stcSingleCacheCleanResult);
 
-				//Database内から検索したchapter.Checksumのリストを取得
-				hdlLstCacheableFileChecksum=this.GetCacheableFileChecksumList();
 				//WMV拡張子のファイルで、ファイル名がchapter.Checksumと一致しない物を削除(結果は一覧に含めない)
 				stcSingleCacheCleanResult=this.CleanSyncConvertedFiles(hdlLstCacheableFileChecksum);
 				//JPEG拡張子のファイルで、ファイル名がchapter.Checksumと一致しない物を削除
@@ -130,7 +132,7 @@ namespace ElvaRia.Cache.Manager.Classes.Controllers {
 				LoggerManager<CvLogger>.RecordMessage(ex,null,"{E9853CD0-40F5-492e-955D-16B1A6A8C3F8}");
 				return null;
 			}
-		}//internal List<CacheCleanResult> CleanUpCachedFiles() {
+		}//internal List<CacheCleanResult> CleanUpCachedFiles(List<string> hdlLstRecordId, List<string> hdlLstCacheableFileChecksum) {
 		#endregion//#region PUBLIC FUNCTIONS
 
 		#region DEVELOPER'S REGION

@@ -6,6 +6,7 @@ using ElvaRia.LocalCache.Manager.DataAccess;
 using ElvaRia.LocalCache.Manager.Interfaces;
 using ElvaRia.LocalCache.Manager.ModelControllers;
 using ElvaRia.LocalCache.Manager.Models;
+using ElvaRia.LocalCache.Manager.Resources;
 using ElvaRia.LocalCache.Manager.ViewModelControllers;
 using ElvaRiaPackageUtil;
 using Xunit;
@@ -26,14 +27,14 @@ namespace ElvaRia.Tests.LocalCacheManager
             return row;
         }
 
-        private static LibraryCategory LoadTree()
+        internal static LibraryCategory LoadTree()
         {
             var source = new DirectLibraryDataSource(null);
             var ds = source.RawData;
             var cat = ds.CV_Categories.NewCV_CategoriesRow();
             cat.ID = 2; cat.ParentID = 0; cat.CategoryTitle = "Music";
             ds.CV_Categories.AddCV_CategoriesRow(cat);
-            Video(ds, 10, 2, 1, "Zulu concert");
+            Video(ds, 10, 2, 1, "Zulu concert").HomeURL = "http://127.0.0.1/player/?p=TC1&a=false";
             Video(ds, 11, 2, 3, "Anthem");
             Video(ds, 12, 2, 4, "Pictures");
             foreach (var n in new[] { 2, 1 })
@@ -69,10 +70,41 @@ namespace ElvaRia.Tests.LocalCacheManager
             Assert.Equal(new[] { "Anthem", "Zulu concert" }, music.LibraryVideos.Select(v => v.Title));
             var video = music.LibraryVideos[1];
             Assert.True(video.IsVideoObject);
+            Assert.Equal("TC1", video.TrackingCode);
             Assert.Equal(new[] { 101, 102 }, video.LibraryChapters.Select(c => c.Id));
             Assert.Equal(2048L * 1024, video.LibraryChapters[0].ApproximateSize);
             // An audio record takes its chapters from CV_AudioChapters.
             Assert.Equal(200, Assert.Single(music.LibraryVideos[0].LibraryChapters).Id);
+        }
+
+        [Fact]
+        public void TreeNodes_AreCheckableWhileAVideoCanStillBeDownloaded()
+        {
+            var music = LoadTree().LibraryCategories[0];
+            var anthem = music.LibraryVideos[0];
+            var zulu = music.LibraryVideos[1];
+            ILibraryTreeNodeDisplayController display = new LibraryTreeNodeDisplayController(null);
+            Assert.True(display.IsCheckable(music));
+            // Without a tracking code a video has no online link: disabled, and the status says so.
+            Assert.False(display.IsEnabled(anthem));
+            Assert.Equal(TextStrings.NoLinkMessage, TextUtil.GetMessage(anthem));
+            zulu.Selected = true;
+            Assert.Equal(TextStrings.ReadyToDownloadMessage, TextUtil.GetMessage(zulu));
+            zulu.Downloaded = true;
+            Assert.False(display.IsCheckable(music));
+        }
+
+        [Fact]
+        public void DownloadTakesOnlyExplicitlySelectedVideos_ChildCategoriesFirst()
+        {
+            var root = LoadTree();
+            var music = root.LibraryCategories[0];
+            var own = new LibraryVideo { Id = 30, Title = "Alpha", Selected = true };
+            root.LibraryVideos.Add(own);
+            root.LibraryVideos.Add(new LibraryVideo { Id = 31, Title = "Beta", Selected = null });
+            music.LibraryVideos[0].Selected = false;
+            music.LibraryVideos[1].Selected = true;
+            Assert.Equal(new[] { music.LibraryVideos[1], own }, root.GetSelectedVideos());
         }
 
         [Fact]

@@ -118,12 +118,13 @@ namespace ElvaRia.Tests.UploadForms
         public void Dispose() { library.Dispose(); }
 
         [Fact]
-        public void Command_line_gives_the_record_id_and_the_strongest_link_bit()
+        public void Command_line_gives_the_record_id_and_the_panel_of_the_strongest_link_bit()
         {
             var both = new CvCommandAnalyzer(new[] { "ID=42", "link=" + (long)(LinkType.CvLink | LinkType.WebLink) });
-            Assert.Equal((42, LinkType.WebLink), (both.RecordId, both.MainLinkType));
-            Assert.Equal(LinkType.FilePath, new CvCommandAnalyzer(new[] { "link=" + (long)(LinkType.CvLink | LinkType.FilePath) }).MainLinkType);
-            var bad = new CvCommandAnalyzer(new[] { "id=x", "link=" + (long)LinkType.ElvaRiaOnline, "stray" });
+            Assert.Equal((42, LinkType.ElvaRiaOnline), (both.RecordId, both.MainLinkType));
+            Assert.Equal(LinkType.ElvaRiaWireless, new CvCommandAnalyzer(new[] { "link=" + (long)(LinkType.CvLink | LinkType.FilePath) }).MainLinkType);
+            Assert.Equal(LinkType.None, new CvCommandAnalyzer(new[] { "link=" + (long)LinkType.StructSync }).MainLinkType);
+            var bad = new CvCommandAnalyzer(new[] { "id=x", "link=x", "stray" });
             Assert.Equal((0, LinkType.None), (bad.RecordId, bad.MainLinkType));
         }
 
@@ -227,6 +228,29 @@ namespace ElvaRia.Tests.UploadForms
                 Assert.Equal(task == LinkType.ElvaRiaHome ? DataLocations.MP4_480 : DataLocations.MP4_720,
                     ((ProcessController)Wait.Field(panel, "_hdlCtrlProcess")).DataLocation);
             }
+        }
+
+        [Fact]
+        public void Link_details_show_the_wireless_link_and_reconverting_deletes_the_converted_files()
+        {
+            library.AddRecord(6, "Deserts");
+            library.AddChapter(6, 60, 1, "EE000000000000000000000000000060");
+            string wmv = ModelInitializer.GetWmvFilePath("EE000000000000000000000000000060");
+            Directory.CreateDirectory(Path.GetDirectoryName(wmv));
+            File.WriteAllText(wmv, "encoded");
+            RecordDetails record = library.Load(6);
+            record.WirelessLink = "http://127.0.0.1:9053/Player.htm?6";
+            var services = new ServiceContainer(ServiceInitializer.GetRootService(library.Services));
+            services.AddService(typeof(ProcessorContext), new ProcessorContext { Task = LinkType.ElvaRiaWireless });
+            using (var panel = new CtrlLinkDetails(services) { RecordInfo = record })
+            {
+                Wait.Call(panel, "CtrlLinkDetails_Load", panel, EventArgs.Empty);
+                Assert.Equal(record.WirelessLink, ((System.Windows.Forms.TextBox)Wait.Field(panel, "txtNetworkLink")).Text);
+                using (var resync = new ResyncManager(panel))
+                    resync.ReconvertRecord(record);
+            }
+            Assert.False(File.Exists(wmv));
+            Assert.Equal((null, FormsStatus.Completed | FormsStatus.Stopped), (record.WirelessLink, record.Status));
         }
 
         [Fact]

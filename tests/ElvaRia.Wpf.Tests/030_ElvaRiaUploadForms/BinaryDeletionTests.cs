@@ -219,6 +219,23 @@ namespace ElvaRia.Tests.UploadForms
             }
         }
 
+        [Fact]
+        public void A_single_record_is_deleted_through_the_deleter_controller_which_caches_its_result()
+        {
+            using (var deleter = new ElvaRia.Upload.Forms.BinaryContentDeletion.RemoteLibraryContentDeleterController(services))
+            {
+                var remote = (ILibraryContentDeleter)deleter;
+                deleter.ClearCacheData();
+                remote.BeginDeletion(new LibraryContentDeletionState { RecordIds = new[] { 10 } });
+                Assert.Equal(new[] { 10 }, host.Deleted);
+                Assert.True(remote.IsBinaryDeleted(10));
+
+                deleter.UseCacheDataOnly = true;
+                Assert.True(remote.IsBinaryDeleted(10));
+                Assert.False(remote.IsBinaryDeleted(12));
+            }
+        }
+
         private class Lists : ElvaRia.Upload.Forms.BinaryContentDeletion.IDataModelController
         {
             public int Updates, Cleared;

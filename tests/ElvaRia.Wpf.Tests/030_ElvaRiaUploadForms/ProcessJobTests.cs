@@ -65,6 +65,31 @@ namespace ElvaRia.Tests.UploadForms
         }
 
         [Fact]
+        public void The_wireless_panel_opens_and_its_run_links_the_record_at_the_cache_server_set_in_hklm()
+        {
+            library.AddRecord(23, "Clip");
+            library.AddChapter(23, 230, 1, Checksum, clip: true);
+            using (var home = new RegistryValues(@"SOFTWARE\ElvaRia\ElvaRia Home", "CacheServerAddress"))
+            {
+                home.Set("CacheServerAddress", "127.0.0.1");
+                CvState.ResetState();
+                Assert.Equal("127.0.0.1", CvState.HomeUser.CacheServerAddress);
+                using (var form = new frmLinkManager(library.Services) { MainLinkType = LinkType.ElvaRiaWireless })
+                {
+                    Wait.Call(form, "ShowLinkStatus");
+                    Assert.IsType<ElvaRia.Upload.Forms.UI.Option_Panels.CtrlGenerateLinks>(Wait.Field(form, "currentPanel"));
+                }
+
+                RecordDetails record = library.Load(23);
+                using (var controller = new ProcessController(Services(LinkType.ElvaRiaWireless)) { RecordInfo = record })
+                    Run(controller, record, 23);
+
+                Assert.Equal(FormsStatus.Completed | FormsStatus.Stopped, record.Status);
+                Assert.Equal("http://127.0.0.1:9053/Player.htm?23", record.WirelessLink);
+            }
+        }
+
+        [Fact]
         public void The_encoding_service_backs_up_the_chapter_and_encodes_it_into_wmv()
         {
             library.AddRecord(21, "Clip");

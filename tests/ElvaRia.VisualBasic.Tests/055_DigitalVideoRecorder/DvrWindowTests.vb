@@ -1,0 +1,155 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports DigitalVideoRecorder
+Imports OBLETRA
+Imports OBLETRA.Utility
+Imports Xunit
+
+Namespace DigitalVideoRecorderTests
+
+    ''' <summary>055 (a): the DVR window's start, tuner actions, schedule, folders, devices, disk space and DVD rip.</summary>
+    <Collection("ElvaRia registry")>
+    Public Class DvrWindowTests
+
+        <Fact>
+        Public Sub StartUp_CreatesTheRecordingFolderAndClosesAtTheOperatingSystemCheck()
+            Using dvr As New DvrScope()
+                Directory.Delete(dvr.Capture)
+                dvr.Form.Show()
+                Assert.True(Directory.Exists(dvr.Capture))
+                Assert.Contains(dvr.Boxes, Function(t) t.Contains("does not support current Windows version"))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ScheduleDialog_QueuesAndSavesTheItemAndRefusesAnOverlap()
+            Using dvr As New DvrScope()
+                Dim queue As ActionQueue = ActionQueue.Instance(1)
+                queue.FileName = Nothing
+                queue.OnStart()
+                Dim dialog As addScheduleItemForManagedCPP = addScheduleItemForManagedCPP.Instance(1)
+                dialog.base = CDVRRecordControl.Instance(1)
+                Dim start As Date = Date.Today.AddDays(2).AddHours(20)
+                dvr.Get(Of ComboBox)("recordModeComboBox", dialog).Items.Add("Composite")
+                dvr.Get(Of ComboBox)("recordModeComboBox", dialog).SelectedIndex = 0
+                dvr.Get(Of DateTimePicker)("startDateTimePicker", dialog).Value = start
+                dvr.Get(Of NumericUpDown)("scheduledStartHourNumericUpDown", dialog).Value = 20
+                dvr.Get(Of NumericUpDown)("scheduledStartMinuteNumericUpDown", dialog).Value = 0
+                dvr.Get(Of NumericUpDown)("scheduledStopHourNumericUpDown", dialog).Value = 21
+                dvr.Get(Of NumericUpDown)("scheduledStopMinuteNumericUpDown", dialog).Value = 0
+                dvr.Call("btnOK_Click", {Nothing, EventArgs.Empty}, dialog)
+                Dim saved As XmlDVRTunerAction = CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName)
+                Assert.Equal(start, saved.ItemQueue.Single().StartTimeValue)
+                Assert.Equal(TunerActions.Record, saved.ItemQueue.Single().Action)
+                dvr.Call("btnOK_Click", {Nothing, EventArgs.Empty}, dialog)
+                Assert.Contains(dvr.Boxes, Function(t) t.StartsWith("The selected start and stop time conflict"))
+                Assert.Single(CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName).ItemQueue)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub RecordNow_QueuesAndSavesACaptureStartOnTheTunersQueue()
+            Using dvr As New DvrScope(), host As New Form()
+                CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2"}, DVR_STAKEHOLDER.DVR_SERVICE, 2)
+                Dim control As CDVRRecordControl = CDVRRecordControl.Instance(2)
+                Dim queue As ActionQueue = ActionQueue.Instance(2)
+                queue.FileName = Nothing
+                host.Controls.Add(control)
+                host.Show()
+                DvrScope.Pump(Function() False, 1)
+                dvr.Call("startManualRecordButton_Click", {Nothing, EventArgs.Empty}, control)
+                Assert.True(DvrScope.Pump(Function() queue.FileName.Exists AndAlso CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName).ItemQueue.Any(Function(t) t.Action = TunerActions.TunerWork_CaptureStartRequested)))
+                host.Controls.Remove(control)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ServiceStart_ReportsThatTheServiceStatusCannotBeRead()
+            Using dvr As New DvrScope()
+                Dim controller As New CDVRServiceController("Checking")
+                Assert.False(controller.CheckAndStartDVRRecordingService())
+                controller.CloseLoadScreen()
+                Assert.Contains(dvr.Boxes, Function(t) t.StartsWith("ElvaRia Digital Video Recorder could not detect ElvaRia DVR Recording Service status."))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub MoveRecordingFolder_CopiesClearsAndRegistersTheNewFolder()
+            Using dvr As New DvrScope(), form As New CDVRWorkingDirectoryForm()
+                Dim target As String = Path.Combine(dvr.Dir, "New")
+                Directory.CreateDirectory(Path.Combine(dvr.Capture, "Tuner1"))
+                System.IO.File.WriteAllText(Path.Combine(dvr.Capture, "a.wtv"), "a")
+                System.IO.File.WriteAllText(Path.Combine(dvr.Capture, "Tuner1", "b.xml"), "b")
+                Directory.CreateDirectory(target)
+                form.Show()
+                dvr.Get(Of FolderBrowserDialog)("FolderBrowserDialog1", form).SelectedPath = target
+                dvr.Call("applyBtn_Click", {Nothing, EventArgs.Empty}, form)
+                Assert.True(System.IO.File.Exists(Path.Combine(target, "a.wtv")))
+                Assert.True(System.IO.File.Exists(Path.Combine(target, "Tuner1", "b.xml")))
+                Assert.False(System.IO.File.Exists(Path.Combine(dvr.Capture, "a.wtv")))
+                Assert.Equal(Path.GetFullPath(target), CaptureAndConvert.Utilities.DirectShowUtils.Instance.GetFullPathToDefaultCaptureFolder(CaptureAndConvert.ApplicationSource.DigitalVideoRecorder))
+                Assert.True(form.isDiskSpaceAvailable(target))
+                Assert.False(form.isDiskSpaceAvailable(""))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DevicesSettings_SavesTheUncheckedTunersAsDisabled()
+            Using dvr As New DvrScope()
+                ElvaRia.Components.Configuration.CConfig.DVR.MaxTunersCount = 2
+                ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners = ""
+                Dim devices As New List(Of XmlDVRTunerAction) From {New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2", .TunerFriendlyID = 1}, New XmlDVRTunerAction With {.TunerDisplayName = "DVBT_TUNER", .TunerFriendlyID = 2}}
+                Using form As New DevicesSettingsForm(devices)
+                    form.Show()
+                    Dim boxes = dvr.Get(Of IList(Of CheckBox))("TunerCheckBoxList", form)
+                    Assert.True(boxes.All(Function(b) b.Checked))
+                    boxes(1).Checked = False
+                    Assert.True(dvr.Get(Of Button)("OKBtn", form).Enabled)
+                    dvr.Call("OKBtn_Click", {Nothing, EventArgs.Empty}, form)
+                End Using
+                Assert.Equal("DVBT_TUNER_2", ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners)
+                ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners = ""
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DiskSpaceAndOrphans_ShowTheFreeSpaceAndDeleteFilesWithoutTheirEditFile()
+            Using dvr As New DvrScope()
+                For Each name In {"kept.wtv", "kept.edit", "orphan.wtv", "orphan.srt", "kept.dvr-ms", "kept.srt", "kept.edit.chapterization.xml", "kept.edit.add", "gone.edit.chapterization.xml"}
+                    System.IO.File.WriteAllText(Path.Combine(dvr.Capture, name), "x")
+                Next
+                dvr.Call("CheckOrphanVideoFiles", {CaptureAndConvert.Constants.FILE_EXTENSION_WTV})
+                dvr.Call("CheckOrphanSRTFiles", {})
+                dvr.Call("CheckOrphanChapterizationFiles", {})
+                Assert.Equal({"kept.dvr-ms", "kept.edit", "kept.edit.add", "kept.edit.chapterization.xml", "kept.srt", "kept.wtv"}, Directory.GetFiles(dvr.Capture).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f, StringComparer.Ordinal))
+                dvr.Form.UpdateLocalSpace()
+                Assert.EndsWith(" Available Locally for Recording", dvr.Get(Of Label)("localDiskSpaceLabel").Text)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub RipDvd_RipsTheDiscFolderIntoTheEditQueue()
+            Using dvr As New DvrScope()
+                Dim drives As String = Path.Combine(dvr.Dir, "Drives")
+                Directory.CreateDirectory(Path.Combine(drives, "D1"))
+                Media.Make(Path.Combine(drives, "MOVIE", "VIDEO_TS", "VTS_01_1.VOB"), "-f vob")
+                ElvaRia.DVDRIP.BLL.DeviceOperation.DrivesFolder = drives
+                Try
+                    Dim handle = dvr.Form.Handle
+                    Dim menu As New MenuItem()
+                    dvr.Call("GetDVDMenuItem", {menu, EventArgs.Empty})
+                    Assert.Equal({False, True}, menu.MenuItems.Cast(Of MenuItem)().Select(Function(m) m.Enabled))
+                    dvr.Call("RunDvdRipper", {menu.MenuItems(1), EventArgs.Empty})
+                    Dim list = dvr.Get(Of ListView)("step2ListView")
+                    Assert.True(DvrScope.Pump(Function() list.Items.Count = 1, 60))
+                    Assert.True(System.IO.File.Exists(Path.Combine(dvr.Capture, "MOVIE.mpg")))
+                    Assert.True(System.IO.File.Exists(Path.Combine(dvr.Capture, "MOVIE.edit")))
+                Finally
+                    ElvaRia.DVDRIP.BLL.DeviceOperation.DrivesFolder = Nothing
+                End Try
+            End Using
+        End Sub
+
+    End Class
+
+End Namespace
