@@ -7,18 +7,13 @@ using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
 using System.IO;
-using System.Net;
 using System.Net.Sockets;
 using System.Text;
-using System.Threading;
 
 namespace HttpProxy
 {
-    public sealed class HttpProxyServer : IDisposable
+    public sealed class HttpProxyServer : LoopbackServer
     {
-        private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-        private volatile bool running;
-
         /// <summary>Host name (any port) to "127.0.0.1:port" of the local site that stands for it.</summary>
         public ConcurrentDictionary<string, string> HostMap { get; } = new ConcurrentDictionary<string, string>(StringComparer.OrdinalIgnoreCase);
         /// <summary>When set, requests need Proxy-Authorization: Basic base64(RequiredUser:RequiredPassword).</summary>
@@ -27,35 +22,15 @@ namespace HttpProxy
         /// <summary>Request lines seen, in order (e.g. "GET http://host/ HTTP/1.1").</summary>
         public ConcurrentQueue<string> Requests { get; } = new ConcurrentQueue<string>();
 
-        public int Port => ((IPEndPoint)listener.LocalEndpoint).Port;
         public string Address => "http://127.0.0.1:" + Port;
 
         public HttpProxyServer Start()
         {
-            listener.Start();
-            running = true;
-            new Thread(AcceptLoop) { IsBackground = true, Name = "HttpProxy" }.Start();
+            StartListening("HttpProxy");
             return this;
         }
 
-        public void Dispose()
-        {
-            running = false;
-            listener.Stop();
-        }
-
-        private void AcceptLoop()
-        {
-            while (running)
-            {
-                TcpClient client;
-                try { client = listener.AcceptTcpClient(); }
-                catch { return; }
-                ThreadPool.QueueUserWorkItem(_ => Serve(client));
-            }
-        }
-
-        private void Serve(TcpClient client)
+        protected override void Serve(TcpClient client)
         {
             using (client)
             {
@@ -80,7 +55,7 @@ namespace HttpProxy
                         string expected = "Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(RequiredUser + ":" + RequiredPassword));
                         if (!string.Equals(Header(headers, "Proxy-Authorization"), expected, StringComparison.Ordinal))
                         {
-                            Answer(stream, "407 Proxy Authentication Required", "Proxy-Authenticate: Basic realm=\"HttpProxy\"\r\n", "Proxy authentication required");
+                            Answer(stream, "407 Proxy Authentication Required", "Proxy-Authenticate: Basic realm=\"HttpProxy\"\r\n", "text/plain", "Proxy authentication required");
                             return;
                         }
                     }
@@ -89,7 +64,7 @@ namespace HttpProxy
                     Uri target;
                     if (parts.Length < 3 || !Uri.TryCreate(parts[1], UriKind.Absolute, out target))
                     {
-                        Answer(stream, "200 OK", "", "HttpProxy");
+                        Answer(stream, "200 OK", "", "text/plain", "HttpProxy");
                         return;
                     }
 
@@ -111,7 +86,7 @@ namespace HttpProxy
                     catch (Exception ex)
                     {
                         upstream.Close();
-                        Answer(stream, "502 Bad Gateway", "", "Cannot reach " + target.Authority + ": " + ex.GetBaseException().Message);
+                        Answer(stream, "502 Bad Gateway", "", "text/plain", "Cannot reach " + target.Authority + ": " + ex.GetBaseException().Message);
                         return;
                     }
 
@@ -167,15 +142,6 @@ namespace HttpProxy
                 if (b != '\r') sb.Append((char)b);
             }
             return b == -1 && sb.Length == 0 ? null : sb.ToString();
-        }
-
-        private static void Answer(Stream stream, string status, string extraHeaders, string text)
-        {
-            byte[] body = Encoding.UTF8.GetBytes(text);
-            byte[] head = Encoding.ASCII.GetBytes("HTTP/1.1 " + status + "\r\n" + extraHeaders + "Content-Type: text/plain\r\nContent-Length: " + body.Length + "\r\nConnection: close\r\n\r\n");
-            stream.Write(head, 0, head.Length);
-            stream.Write(body, 0, body.Length);
-            stream.Flush();
         }
     }
 }

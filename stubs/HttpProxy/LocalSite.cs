@@ -2,54 +2,29 @@
 // exchange servers of ZalroNex's Proxy Test form). Listens on 127.0.0.1 only and answers every request with the
 // status, content type and body that the test gives it; it keeps the method and body of the last request.
 using System;
-using System.Net;
 using System.Net.Sockets;
 using System.Text;
-using System.Threading;
 
 namespace HttpProxy
 {
-    public sealed class LocalSite : IDisposable
+    public sealed class LocalSite : LoopbackServer
     {
-        private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-        private volatile bool running;
-
         public string Status { get; set; } = "200 OK";
         public string ContentType { get; set; } = "text/plain";
         public string Body { get; set; } = "";
         public string LastMethod { get; private set; }
         public string LastBody { get; private set; }
 
-        public int Port => ((IPEndPoint)listener.LocalEndpoint).Port;
         /// <summary>"127.0.0.1:port", the form HttpProxyServer.HostMap takes.</summary>
         public string Endpoint => "127.0.0.1:" + Port;
 
         public LocalSite Start()
         {
-            listener.Start();
-            running = true;
-            new Thread(AcceptLoop) { IsBackground = true, Name = "LocalSite" }.Start();
+            StartListening("LocalSite");
             return this;
         }
 
-        public void Dispose()
-        {
-            running = false;
-            listener.Stop();
-        }
-
-        private void AcceptLoop()
-        {
-            while (running)
-            {
-                TcpClient client;
-                try { client = listener.AcceptTcpClient(); }
-                catch { return; }
-                ThreadPool.QueueUserWorkItem(_ => Serve(client));
-            }
-        }
-
-        private void Serve(TcpClient client)
+        protected override void Serve(TcpClient client)
         {
             using (client)
             {
@@ -69,12 +44,7 @@ namespace HttpProxy
                     while (read < length && (n = stream.Read(body, read, length - read)) > 0) read += n;
                     LastMethod = lines[0].Split(' ')[0];
                     LastBody = Encoding.UTF8.GetString(body, 0, read);
-
-                    byte[] answer = Encoding.UTF8.GetBytes(Body ?? "");
-                    byte[] answerHead = Encoding.ASCII.GetBytes("HTTP/1.1 " + Status + "\r\nContent-Type: " + ContentType + "\r\nContent-Length: " + answer.Length + "\r\nConnection: close\r\n\r\n");
-                    stream.Write(answerHead, 0, answerHead.Length);
-                    stream.Write(answer, 0, answer.Length);
-                    stream.Flush();
+                    Answer(stream, Status, "", ContentType, Body ?? "");
                 }
                 catch (Exception)
                 {

@@ -86,8 +86,7 @@ namespace ElvaRia.Tests.LocalCacheService
         /// complete), so the start enables the service and connects its channel.</param>
         public LocalCacheHost(string connectionMethod = "Auto", string localCacheApi = null, bool setUp = false)
         {
-            Cloud = new LocalCacheCloudServer().Start().StartTcp();
-            Cloud.Clients["localcache"] = "secret";
+            Cloud = HostParts.StartCloud();
             Cloud.Clients["online"] = "secret2";
             Temp.Write("appsettings.json", "{ \"Port\": 5080, \"SecurePort\": 5443, \"BindAddresses\": \"127.0.0.1\", \"BandwidthLimit\": 0, " +
                 "\"ConnectionMethod\": \"" + connectionMethod + "\", \"LogDebug\": false, \"MinimumCacheStoreSize\": 65536, \"DataPath\": \"data\" }");
@@ -184,11 +183,7 @@ namespace ElvaRia.Tests.LocalCacheService
             {
                 // As an earlier run left it: the login is stored without its sign-in event.
                 Get<ILocalAuthService>().SetUser("admin", "pw");
-                var device = Cloud.RegisterDevice("cache");
-                Cloud.DeviceTokens[device.Token] = device.DeviceName;
-                Get<IDeviceStore>().SetDevice(device.DeviceName, device.Token);
-                new AuthProvider(Get<AuthProviderConfig>(), Get<IObjectStore>(), Get<IWebClientFactory>(), new NoEvents(), NullLogger<AuthProvider>.Instance)
-                    .CompleteAuthorization(Cloud.IssueCode("localcache")).GetAwaiter().GetResult();
+                AddDevice(auth: new AuthProvider(Get<AuthProviderConfig>(), Get<IObjectStore>(), Get<IWebClientFactory>(), new NoEvents(), NullLogger<AuthProvider>.Instance));
                 Get<IApplicationState>().SetupComplete();
             }
 
@@ -197,13 +192,13 @@ namespace ElvaRia.Tests.LocalCacheService
             Engine.Start();
         }
 
-        /// <summary>A cache device registered at the stand-in's API and known to its hub, with a login.</summary>
-        public string AddDevice(string name = "cache")
+        /// <summary>A cache device registered at the stand-in's API and known to its hub, with a login (through the
+        /// service's auth provider unless another is given).</summary>
+        public string AddDevice(string name = "cache", IAuthProvider auth = null)
         {
             var device = Cloud.RegisterDevice(name);
-            Cloud.DeviceTokens[device.Token] = name;
             Get<IDeviceStore>().SetDevice(name, device.Token);
-            Get<IAuthProvider>().CompleteAuthorization(Cloud.IssueCode("localcache")).GetAwaiter().GetResult();
+            (auth ?? Get<IAuthProvider>()).CompleteAuthorization(Cloud.IssueCode("localcache")).GetAwaiter().GetResult();
             return device.Token;
         }
 
@@ -283,15 +278,7 @@ namespace ElvaRia.Tests.LocalCacheService
             Temp.Dispose();
         }
 
-        public static async Task WaitFor(Func<bool> condition, int milliseconds = 20000)
-        {
-            var until = DateTime.UtcNow.AddMilliseconds(milliseconds);
-            while (!condition())
-            {
-                if (DateTime.UtcNow > until) throw new TimeoutException("Condition not met in time");
-                await Task.Delay(50);
-            }
-        }
+        public static Task WaitFor(Func<bool> condition, int milliseconds = 20000) => HostParts.WaitFor(condition, milliseconds);
 
         internal sealed class Response
         {
@@ -309,23 +296,7 @@ namespace ElvaRia.Tests.LocalCacheService
             public string Location => Headers["Location"];
         }
 
-        private readonly Lifetime _lifetime = new Lifetime();
-
-        private sealed class NoEvents : IEventService
-        {
-            public void FireAndForget(ElvaRia.Eventer.Event evt) { }
-            public Task RaiseEventAsync(ElvaRia.Eventer.Event evt) => Task.CompletedTask;
-        }
-
-        private sealed class Lifetime : IApplicationLifetime
-        {
-            private readonly CancellationTokenSource _stopping = new CancellationTokenSource();
-            public readonly CancellationTokenSource Stopped = new CancellationTokenSource();
-            public CancellationToken ApplicationStarted => CancellationToken.None;
-            public CancellationToken ApplicationStopping => _stopping.Token;
-            public CancellationToken ApplicationStopped => Stopped.Token;
-            public void StopApplication() => _stopping.Cancel();
-        }
+        private readonly TestLifetime _lifetime = new TestLifetime();
 
         /// <summary>The web host's part: Start runs Startup.Configure and keeps its pipeline; the server listens
         /// (in name) on 127.0.0.1 at 5080 and 5443; Dispose stops the application and its services.</summary>

@@ -1,5 +1,4 @@
 using System;
-using System.Threading.Tasks;
 using ElvaRia.LocalCache.ApiClient;
 using ElvaRia.LocalCache.Common.Application;
 using ElvaRia.LocalCache.Common.Auth;
@@ -20,12 +19,6 @@ namespace ElvaRia.Tests.LocalCacheApi
     /// </summary>
     public sealed class CloudFixture : IDisposable
     {
-        private sealed class NoEvents : IEventService
-        {
-            public void FireAndForget(ElvaRia.Eventer.Event evt) { }
-            public Task RaiseEventAsync(ElvaRia.Eventer.Event evt) => Task.CompletedTask;
-        }
-
         public readonly TempFolder Temp = new TempFolder();
         public readonly LocalCacheCloudServer Cloud = new LocalCacheCloudServer().Start();
         public readonly LiteDbRepositoryFactory Db;

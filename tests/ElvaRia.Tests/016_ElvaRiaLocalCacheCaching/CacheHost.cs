@@ -16,6 +16,7 @@ using ElvaRia.LocalCache.Common.Http;
 using ElvaRia.LocalCache.Common.Initializer;
 using ElvaRia.LocalCache.Common.Proxy;
 using ElvaRia.LocalCache.Statistics.Implementations.AppMetrics;
+using ElvaRia.Tests.LocalCacheCommon;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Logging.Abstractions;
@@ -36,7 +37,7 @@ namespace ElvaRia.Tests.LocalCacheCaching
             var services = new ServiceCollection();
             services.AddSingleton<ILoggerFactory>(NullLoggerFactory.Instance);
             services.AddSingleton(typeof(ILogger<>), typeof(NullLogger<>));
-            services.AddSingleton<IApplicationPaths>(new Paths(data));
+            services.AddSingleton<IApplicationPaths>(new DataPaths(data));
             services.AddSingleton<ILiteDbRepositoryFactory>(p => new LiteDbRepositoryFactory(data, "data.db"));
             services.AddSingleton<IProxyProvider>(p => new ProxyProvider(new LiteDbObjectStore(p.GetRequiredService<ILiteDbRepositoryFactory>())));
             services.AddSingleton<IWebClientFactory>(p => new WebClientFactory(p.GetRequiredService<IProxyProvider>(), new ApplicationInformation("LocalCache", "1.0")));
@@ -65,20 +66,6 @@ namespace ElvaRia.Tests.LocalCacheCaching
         }
 
         public void Dispose() => Services.Dispose();
-
-        private sealed class Paths : IApplicationPaths
-        {
-            public Paths(string data) { Data = data; }
-            public string Logs { get; set; }
-            public string Cache => Data;
-            public string Data { get; }
-            public string Base => Data;
-            public string Temp => Data;
-            public string Backup => Data;
-            public string NewUpdate => Data;
-            public void CreatePaths() { }
-            public IEnumerable<string> GetAllPaths() => new[] { Data };
-        }
 
         private sealed class RecordingEvents : IEventService
         {

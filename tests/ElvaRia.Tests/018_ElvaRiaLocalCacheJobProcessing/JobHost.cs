@@ -6,10 +6,8 @@ using System.Threading.Tasks;
 using ElvaRia.LocalCache.Common.Config.Application;
 using ElvaRia.LocalCache.JobProcessing;
 using ElvaRia.LocalCache.JobProcessing.Processes;
-using Microsoft.AspNetCore.Builder;
+using ElvaRia.Tests.LocalCacheCommon;
 using Microsoft.AspNetCore.Hosting;
-using Microsoft.AspNetCore.Http;
-using Microsoft.AspNetCore.Http.Features;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Logging.Abstractions;
@@ -67,41 +65,7 @@ namespace ElvaRia.Tests.LocalCacheJobProcessing
     /// </summary>
     public sealed class JobHost : IDisposable
     {
-        private sealed class Paths : IApplicationPaths
-        {
-            public Paths(string data) { Data = data; }
-            public string Logs { get; set; }
-            public string Cache => Data;
-            public string Data { get; }
-            public string Base => Data;
-            public string Temp => Data;
-            public string Backup => Data;
-            public string NewUpdate => Data;
-            public void CreatePaths() { }
-            public IEnumerable<string> GetAllPaths() => new[] { Data };
-        }
-
-        private sealed class Lifetime : IApplicationLifetime
-        {
-            private readonly CancellationTokenSource _stopping = new CancellationTokenSource();
-            public readonly CancellationTokenSource Stopped = new CancellationTokenSource();
-            public CancellationToken ApplicationStarted => CancellationToken.None;
-            public CancellationToken ApplicationStopping => _stopping.Token;
-            public CancellationToken ApplicationStopped => Stopped.Token;
-            public void StopApplication() => _stopping.Cancel();
-        }
-
-        private sealed class App : IApplicationBuilder
-        {
-            public IServiceProvider ApplicationServices { get; set; }
-            public IFeatureCollection ServerFeatures => null;
-            public IDictionary<string, object> Properties { get; } = new Dictionary<string, object>();
-            public IApplicationBuilder Use(Func<RequestDelegate, RequestDelegate> middleware) => this;
-            public IApplicationBuilder New() => this;
-            public RequestDelegate Build() => c => Task.CompletedTask;
-        }
-
-        private readonly Lifetime _lifetime = new Lifetime();
+        private readonly TestLifetime _lifetime = new TestLifetime();
         public readonly ServiceProvider Services;
         public readonly Recorder Recorder = new Recorder();
 
@@ -110,7 +74,7 @@ namespace ElvaRia.Tests.LocalCacheJobProcessing
             var services = new ServiceCollection();
             services.AddSingleton<ILoggerFactory>(NullLoggerFactory.Instance);
             services.AddSingleton(typeof(ILogger<>), typeof(NullLogger<>));
-            services.AddSingleton<IApplicationPaths>(new Paths(dataPath));
+            services.AddSingleton<IApplicationPaths>(new DataPaths(dataPath));
             services.AddSingleton<IApplicationLifetime>(_lifetime);
             services.AddSingleton(Recorder);
             services.AddJobProcessing();
@@ -121,7 +85,7 @@ namespace ElvaRia.Tests.LocalCacheJobProcessing
 
         public JobHost Use(JobProcessorOptions options)
         {
-            new App { ApplicationServices = Services }.UseJobProcessing(options);
+            new TestApp { ApplicationServices = Services }.UseJobProcessing(options);
             return this;
         }
 

@@ -4,9 +4,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
-using System.Threading;
 using System.Threading.Tasks;
-using ElvaRia.Eventer;
 using ElvaRia.LocalCache.Caching;
 using ElvaRia.LocalCache.Common.Abstractions.Services;
 using ElvaRia.LocalCache.Common.Application;
@@ -30,10 +28,7 @@ using ElvaRia.LocalCache.Sockets.Models.Enums;
 using ElvaRia.LocalCache.Statistics.Implementations.AppMetrics;
 using ElvaRia.Stubs.LocalCacheCloud;
 using ElvaRia.Tests.LocalCacheCommon;
-using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Hosting;
-using Microsoft.AspNetCore.Http;
-using Microsoft.AspNetCore.Http.Features;
 using Microsoft.Extensions.DependencyInjection;
 using Microsoft.Extensions.Logging;
 using Microsoft.Extensions.Logging.Abstractions;
@@ -58,8 +53,7 @@ namespace ElvaRia.Tests.LocalCacheSockets
 
         public SocketsHost()
         {
-            Cloud = new LocalCacheCloudServer().Start().StartTcp();
-            Cloud.Clients["localcache"] = "secret";
+            Cloud = HostParts.StartCloud();
             var paths = new Paths(Temp.Path);
             var services = new ServiceCollection();
             services.AddSingleton<ILoggerFactory>(NullLoggerFactory.Instance);
@@ -104,20 +98,12 @@ namespace ElvaRia.Tests.LocalCacheSockets
             await WaitFor(() => Channel.GetCurrentStatus() == SocketConnectionStatus.Ready);
         }
 
-        public static async Task WaitFor(Func<bool> condition, int milliseconds = 45000)
-        {
-            var until = DateTime.UtcNow.AddMilliseconds(milliseconds);
-            while (!condition())
-            {
-                if (DateTime.UtcNow > until) throw new TimeoutException("Condition not met in time");
-                await Task.Delay(50);
-            }
-        }
+        public static Task WaitFor(Func<bool> condition, int milliseconds = 45000) => HostParts.WaitFor(condition, milliseconds);
 
         public bool HubReceived(string message) => Cloud.HubMessages.Contains(message);
 
         /// <summary>Starts 018's job workers as 014's Startup does (UseJobProcessing).</summary>
-        public void StartJobs() => new App { ApplicationServices = Services }.UseJobProcessing(new JobProcessorOptions());
+        public void StartJobs() => new TestApp { ApplicationServices = Services }.UseJobProcessing(new JobProcessorOptions());
 
         public void Dispose()
         {
@@ -128,27 +114,7 @@ namespace ElvaRia.Tests.LocalCacheSockets
             Temp.Dispose();
         }
 
-        private readonly Lifetime _lifetime = new Lifetime();
-
-        private sealed class Lifetime : IApplicationLifetime
-        {
-            private readonly CancellationTokenSource _stopping = new CancellationTokenSource();
-            public readonly CancellationTokenSource Stopped = new CancellationTokenSource();
-            public CancellationToken ApplicationStarted => CancellationToken.None;
-            public CancellationToken ApplicationStopping => _stopping.Token;
-            public CancellationToken ApplicationStopped => Stopped.Token;
-            public void StopApplication() => _stopping.Cancel();
-        }
-
-        private sealed class App : IApplicationBuilder
-        {
-            public IServiceProvider ApplicationServices { get; set; }
-            public IFeatureCollection ServerFeatures => null;
-            public IDictionary<string, object> Properties { get; } = new Dictionary<string, object>();
-            public IApplicationBuilder Use(Func<RequestDelegate, RequestDelegate> middleware) => this;
-            public IApplicationBuilder New() => this;
-            public RequestDelegate Build() => c => Task.CompletedTask;
-        }
+        private readonly TestLifetime _lifetime = new TestLifetime();
 
         public sealed class RecordingPopulator : ICachePopulatorService
         {
@@ -187,12 +153,6 @@ namespace ElvaRia.Tests.LocalCacheSockets
             public SocketConnectionMethod ConnectionMethod => SocketConnectionMethod.Auto;
             public bool LogDebug => false;
             public long MinimumCacheStoreSize => 0;
-        }
-
-        private sealed class NoEvents : IEventService
-        {
-            public void FireAndForget(Event evt) { }
-            public Task RaiseEventAsync(Event evt) => Task.CompletedTask;
         }
     }
 }
