@@ -176,8 +176,12 @@ namespace ElvaRiaPackageUtil
         {
         }
 
+        // One reader at a time: under Mono, closing one handle of a key empties the other open handles of it.
+        private static readonly object LibraryKeyLock = new object();
+
         internal static string GetLibraryValue(string name)
         {
+            lock (LibraryKeyLock)
             using (RegistryKey key = Registry.LocalMachine.OpenSubKey(LIBRARY_KEY_NAME, false))
             {
                 object value = key == null ? null : key.GetValue(name);

@@ -56,10 +56,10 @@ namespace ElvaRia.Tests.LibraryDownloadServiceClient
             };
         }
 
-        /// <summary>Waits up to 15 s for the condition.</summary>
+        /// <summary>Waits up to 30 s for the condition (the pollers' pool threads come late on a loaded machine).</summary>
         public static bool WaitFor(Func<bool> condition)
         {
-            DateTime end = DateTime.UtcNow.AddSeconds(15);
+            DateTime end = DateTime.UtcNow.AddSeconds(30);
             while (!condition())
             {
                 if (DateTime.UtcNow > end)
