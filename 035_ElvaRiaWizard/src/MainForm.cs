@@ -136,7 +136,10 @@ namespace ElvaRia.Wizard
 
         void WizardNavigatableChanged(object sender, EventArgs e)
         {
-            // Closing the window is allowed only while the wizard allows navigation.
+            // Closing the window is allowed only while the wizard allows navigation. The close
+            // box is greyed through Windows' own user32; elsewhere it stays as it is.
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT)
+                return;
             this.CloseButton = _services.GetRequiredService<IWizardService>().Navigatable;
         }
 

@@ -81,6 +81,9 @@ namespace ElvaRia.Wizard
         /// </summary>
         public void HideCancelWarnning()
         {
+            // FindWindowEx is Windows' own (user32); elsewhere no box is looked for.
+            if (Environment.OSVersion.Platform != PlatformID.Win32NT)
+                return;
             uint WM_CLOSE = 0x0010;
             IntPtr hWnd = IntPtr.Zero;
             do

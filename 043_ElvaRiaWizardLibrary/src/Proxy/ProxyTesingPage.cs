@@ -60,7 +60,9 @@ namespace ElvaRia.Wizard.Library.Proxy
         public override void OnActive()
         {
             Services.GetRequiredService<IWizardService>().Navigatable = false;
-            // Testing runs off the UI thread, so every control change below goes through Invoke.
+            // Testing runs off the UI thread, so every control change below goes through Invoke,
+            // which needs this page's handle also before the host first shows the page.
+            CreateControl();
             _testingThread = ThreadFactory.CreateThread(this.TestConnection);
             _testingThread.Start();
         }

@@ -189,6 +189,8 @@ namespace ElvaRia.Tests.WizardShell
             Assert.Equal(new[] { "First", "Second" }, list.Items.Cast<object>().Select(list.GetItemText));
             Assert.Same(Page, host.Controls.Cast<Control>().Single());
             Assert.False(list.Enabled);                    // Navigatable setting is False
+            wizards.Navigatable = false;                   // a page at work: Windows greys the close box (user32)
+            wizards.Navigatable = true;
 
             wizards.ActiveWizard = wizards.Wizards[1];
             Application.DoEvents();
@@ -217,6 +219,8 @@ namespace ElvaRia.Tests.WizardShell
             var messages = services.GetRequiredService<IMessageService>();
             using (Answer("Cancel"))
                 Assert.Equal(DialogResult.Cancel, messages.ShowCancelWarnning());
+            messages.HideCancelWarnning();                 // Windows closes stray boxes (user32); here none is looked for
+            Assert.True(form.Visible);
         }
 
         [Fact]

@@ -14,7 +14,7 @@ namespace ElvaRia.Tests.WizardLibrary
     /// <summary>
     /// 035's shell around one wizard of 043's pages: the wizard service, the logger and a page host in a
     /// shown window, as Program.Main joins them. The message service answers OK to the cancel warning
-    /// (035's own one closes its warnings through user32, which Mono does not have).
+    /// without showing a box and counts the warnings hidden.
     /// </summary>
     internal sealed class WizardHarness : IDisposable, IMessageService
     {
@@ -45,7 +45,6 @@ namespace ElvaRia.Tests.WizardLibrary
             page.Name = name;
             if (settings != null)
                 page.LoadSettings(settings);
-            var handle = page.Control.Handle; // as a page that the host has shown before
             return page;
         }
 
