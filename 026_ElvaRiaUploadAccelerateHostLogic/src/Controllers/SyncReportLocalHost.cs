@@ -8,7 +8,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
     {
         protected override void CreateAndStartHost()
         {
-            Uri serviceServerUri = new Uri(ServerUri, "AcceleratorSyncReportService");
+            Uri serviceServerUri = new Uri(ServerUri, "AcceleratorSyncReportService/");
 
             host = new ServiceHost(typeof(LocalSyncReportService), serviceServerUri);
 

@@ -243,7 +243,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                 // Null when the list is empty or every queued file is already held by some client.
                 RepositoryFileInfo file = this.GetRepositoryFileFromList(clientId);
 
-                LibraryOnlineFileInfo fileInfo = file.ConvertToRemoteFileInfoOnline();
+                LibraryOnlineFileInfo fileInfo = file == null ? null : file.ConvertToRemoteFileInfoOnline();
 
                 return fileInfo;
             }

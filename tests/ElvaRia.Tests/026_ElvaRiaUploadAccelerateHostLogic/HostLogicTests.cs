@@ -1,8 +1,12 @@
 using System;
+using System.ComponentModel.Design;
+using System.ServiceModel;
 using ElvaRia.Tests.UploadAccelerateServices;
+using ElvaRia.Tests.UploadAccelerateUiLogic;
 using ElvaRia.Upload.Accelerate.HostLogic;
 using ElvaRia.Upload.Accelerate.HostLogic.Controllers;
 using ElvaRia.Upload.Accelerate.Services;
+using ElvaRia.Upload.Accelerate.UiLogic.Controllers;
 using Xunit;
 
 namespace ElvaRia.Tests.UploadAccelerateHostLogic
@@ -46,6 +50,22 @@ namespace ElvaRia.Tests.UploadAccelerateHostLogic
                 Assert.True(second.StartHosting());
             }
             Assert.Throws<ArgumentException>(() => new ServiceHostApplication(null).StartHosting());
+        }
+    }
+
+    /// <summary>Reads the service elements of App.config, so it runs in a collection of its own, ahead of System.Web.</summary>
+    public class HostAddressTests
+    {
+        [Fact]
+        public void The_client_reaches_the_host_at_its_address_and_the_unactivated_service_refuses()
+        {
+            // As HostServiceInitializer sets a host up, on the service and binding of the App.config.
+            using (var search = new FileSearcherLocalHost(null) { ServerUri = new Uri("net.tcp://127.0.0.1:28126"), HostId = "Global\\{" + Guid.NewGuid() + "}" })
+            {
+                Assert.True(search.StartHosting());
+                using (var inspector = InspectorFactory.CreateHostCommunicationInspector(new ServiceContainer(), new Messages(), new Uri("net.tcp://127.0.0.1:28126/")))
+                    Assert.Throws<FaultException>(() => inspector.Inspect());
+            }
         }
     }
 }
