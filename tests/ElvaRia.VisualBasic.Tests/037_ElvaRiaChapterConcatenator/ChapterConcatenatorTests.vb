@@ -226,7 +226,26 @@ Namespace ChapterConcatenatorTests
     End Class
 
     ''' <summary>Merging a video's chapters: gathering the files, transcoding, stitching, and the Jet record step.</summary>
+    <Collection("ElvaRia registry")>
     Public Class MergeTests
+        Implements IDisposable
+
+        ''' <summary>The form's services keep their files under the library's DataPath (a fresh one; flushed at once, as
+        ''' Mono writes the registry file late).</summary>
+        Public Sub New()
+            Using key = Registry.LocalMachine.CreateSubKey(FormRun.LibraryKey)
+                key.SetValue("DataPath", FormRun.Folder())
+                key.Flush()
+            End Using
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Using key = Registry.LocalMachine.CreateSubKey(FormRun.LibraryKey)
+                key.DeleteValue("DataPath", False)
+                key.Flush()
+            End Using
+            MainForm.DataPath = Nothing
+        End Sub
 
         ''' <summary>The record step reached the library database (Jet; here no database is set up) and reported its error -1530.</summary>
         Private Shared Function RecordStepReached(r As FormRun) As Boolean

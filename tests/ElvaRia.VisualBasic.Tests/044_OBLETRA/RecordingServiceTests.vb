@@ -87,6 +87,13 @@ Namespace DVRServiceTests
         Public Sub ServiceRecordsAnActionFileItemWithTheRecorderThenMarksItFinished()
             InstallRecorderBesideTheService()
             Dim culture = Thread.CurrentThread.CurrentCulture
+            ' Once another test has built a SOAP client, Mono's System.Web answers ConfigurationManager and no longer
+            ' finds the App.config section: the service's settings are read from that file here, and restored after.
+            Dim settingsField = GetType(CV247Settings).GetField("_settings", BindingFlags.NonPublic Or BindingFlags.Static)
+            Dim savedSettings = settingsField.GetValue(Nothing)
+            Dim config As New Xml.XmlDocument()
+            config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
+            settingsField.SetValue(Nothing, New CV247SettingsHandler().Create(Nothing, Nothing, config.SelectSingleNode("configuration/elvaRia.247/settings")))
             Using scope As New OBLETRATests.Scope247(), dvr As New DvrRegistry(Path.Combine(scope.Root, "Captures"), "Stand-in DVB-T Tuner")
                 Dim u = CV247Utility.Instance
                 Dim services = ServicesManager.Default
@@ -112,6 +119,7 @@ Namespace DVRServiceTests
                     services.OnEnd()
                     services.Uninitialize()
                     Thread.CurrentThread.CurrentCulture = culture
+                    settingsField.SetValue(Nothing, savedSettings)
                 End Try
                 Dim recorderLog = u.GetDVRServiceLogDirectoryInfo().GetFiles("T1_*_action.log").Single()
                 WaitFor(Function() File.ReadAllText(recorderLog.FullName).Contains("Exit."), 10, "the recorder to close")
