@@ -13,8 +13,8 @@ namespace ElvaRia.Tests.WizardLibrary
 {
     /// <summary>
     /// 035's shell around one wizard of 043's pages: the wizard service, the logger and a page host in a
-    /// shown window, as Program.Main joins them. The message service answers OK to the cancel warning
-    /// without showing a box and counts the warnings hidden.
+    /// shown window (the size of MainForm's page host), as Program.Main joins them. The message service
+    /// answers OK to the cancel warning without showing a box and counts the warnings hidden.
     /// </summary>
     internal sealed class WizardHarness : IDisposable, IMessageService
     {
@@ -22,7 +22,7 @@ namespace ElvaRia.Tests.WizardLibrary
 
         public readonly ServiceContainer Services = new ServiceContainer();
         public readonly WizardService Wizards;
-        readonly Form _window = new Form();
+        readonly Form _window = new Form { ClientSize = new System.Drawing.Size(560, 400) };
 
         public WizardHarness()
         {

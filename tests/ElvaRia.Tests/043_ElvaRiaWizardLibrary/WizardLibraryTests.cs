@@ -54,18 +54,33 @@ namespace ElvaRia.Tests.WizardLibrary
         }
 
         [Fact]
-        public void ManualActivation_SkipsTheDownload()
+        public void ManualActivation_SkipsTheDownloadAndGoesOnFromTheFailedPage()
         {
             var model = new ActivateModel();
             var type = _shell.Page<ActivateTypePage>("type");
             var failed = _shell.Page<DownloadFailedPage>("downloadFailed");
-            _shell.Run(model, type, _shell.Page<DownloadActivateDataPage>("download"), failed);
+            var libraries = _shell.Page<LicensedContentLibrariesPage>("libraries", WizardHarness.Settings());
+            _shell.Run(model, type, _shell.Page<DownloadActivateDataPage>("download"), failed, libraries);
 
             WizardHarness.Find<RadioButton>(type, "radioButton2").Checked = true;
             WizardHarness.Find<Button>(type, "NextButton").PerformClick();
 
             Assert.Same(failed, _shell.Wizards.ActivePage);
             Assert.Equal(new[] { false, false }, new[] { model.AutoActivate, model.TryDownload });
+            Assert.True(ButtonsApart(failed));
+            WizardHarness.Find<CheckBox>(failed, "EnableManualActivateCheckBox").Checked = true;
+            WizardHarness.Find<Button>(failed, "NextButton").PerformClick();
+            Assert.Same(libraries, _shell.Wizards.ActivePage);
+            Assert.True(model.ManualActivate);
+            Assert.True(ButtonsApart(libraries));
+        }
+
+        /// <summary>The page's Back and Next buttons, as shown in the shell, are both visible and apart.</summary>
+        static bool ButtonsApart(Control page)
+        {
+            Application.DoEvents();
+            Button back = WizardHarness.Find<Button>(page, "BackButton"), next = WizardHarness.Find<Button>(page, "NextButton");
+            return back.Visible && next.Visible && !back.Bounds.IntersectsWith(next.Bounds);
         }
 
         [Fact]
