@@ -79,5 +79,8 @@ namespace ElvaRia.Stubs.Online
         public JArray Diagnostics { get; set; } = new JArray();
 
         public JArray UploadedSubtitles { get; set; } = new JArray();
+
+        /// <summary>Account portal tokens that the online service's Login handed out, token to user name.</summary>
+        public Dictionary<string, string> PortalTokens { get; set; } = new Dictionary<string, string>();
     }
 }

@@ -2,9 +2,9 @@
 // (connect/token), the domain API (v1/exchange, v1/ratings, v1/channels), the internal API
 // (v2/v3 notifications, v3/master, v1/software/log-install), the webplayer API (videos/), the
 // thumb API (coverImages), the online service (schoolssourl), the admin API (v1/admin/customers),
-// the heartbeat API (v1/heartbeat, v1/diagnostics), the home API (v1/subtitles) and the files
-// behind the URLs it hands out (/files/). One HttpListener on 127.0.0.1; every reply is computed
-// from the request and from OnlineData.
+// the heartbeat API (v1/heartbeat, v1/diagnostics), the home API (v1/subtitles), 038's online
+// service (SOAP Login at OnlineService.svc) and the files behind the URLs it hands out (/files/).
+// One HttpListener on 127.0.0.1; every reply is computed from the request and from OnlineData.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -15,6 +15,7 @@ using System.Net.Sockets;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
+using System.Xml.Linq;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
@@ -422,7 +423,35 @@ namespace ElvaRia.Stubs.Online
                 return Json(200, null);
             }
 
+            // Online service (SOAP, 038's ElvaRiaOnlineService).
+            if (path == "OnlineService.svc" && m == "POST")
+                return OnlineService(body);
+
             return Status(404, "No route " + m + " " + path);
+        }
+
+        private static readonly XNamespace Soap = "http://schemas.xmlsoap.org/soap/envelope/";
+        private static readonly XNamespace OnlineNs = "http://online.videoservice.example";
+        private static readonly XNamespace PagesNs = "http://schemas.datacontract.org/2004/07/ElvaRia.Web.Online.Pages";
+
+        /// <summary>Login(username, password) against Users: a valid pair gets a new portal token.</summary>
+        private Reply OnlineService(string body)
+        {
+            var call = XDocument.Parse(body).Root.Element(Soap + "Body").Elements().First();
+            XElement answer;
+            if (call.Name == OnlineNs + "Login")
+            {
+                var user = (string)call.Element(OnlineNs + "username");
+                string password, token = null;
+                if (user != null && Data.Users.TryGetValue(user, out password) && password == (string)call.Element(OnlineNs + "password"))
+                    Data.PortalTokens[token = Guid.NewGuid().ToString("N")] = user;
+                answer = new XElement(OnlineNs + "LoginResponse", new XElement(OnlineNs + "LoginResult",
+                    new XElement(PagesNs + "Success", token != null), token == null ? null : new XElement(PagesNs + "Token", token)));
+            }
+            else
+                answer = new XElement(Soap + "Fault", new XElement("faultcode", "soap:Client"), new XElement("faultstring", "Unknown operation " + call.Name.LocalName));
+            var envelope = new XElement(Soap + "Envelope", new XAttribute(XNamespace.Xmlns + "soap", Soap), new XElement(Soap + "Body", answer));
+            return new Reply { Status = answer.Name == Soap + "Fault" ? 500 : 200, ContentType = "text/xml; charset=utf-8", Body = Encoding.UTF8.GetBytes(envelope.ToString()) };
         }
 
         private static JToken Strip(JToken video)
