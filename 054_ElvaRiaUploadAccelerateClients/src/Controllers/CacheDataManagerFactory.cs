@@ -1,5 +1,4 @@
 using System;
-using System.ComponentModel.Design;
 using System.IO;
 using System.ServiceModel;
 
@@ -25,21 +24,11 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
     /// The converted files cached on the COSA host, by checksum and location (sent as the
     /// resolution of the same number).
     /// </summary>
-    internal class RemoteCacheDataManager : IDisposable, IServiceProvider, ICacheDataManager
+    internal class RemoteCacheDataManager : RemoteHostClient, ICacheDataManager
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private Uri hostUri;
-
         public RemoteCacheDataManager(IServiceProvider parentProvider, Uri hostUri)
+            : base(parentProvider, hostUri)
         {
-            this.services = new ServiceContainer(parentProvider);
-            this.hostUri = hostUri;
-        }
-
-        ~RemoteCacheDataManager()
-        {
-            Dispose(false);
         }
 
         /// <summary>
@@ -47,21 +36,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
         /// </summary>
         Stream ICacheDataManager.GetCacheData(Guid checksum, DataLocations location)
         {
-            var proxy = new LibraryFileDataServiceClientProxy(this, hostUri);
             try
             {
-                Stream stream = proxy.GetLibraryCacheData(checksum, location.ConvertToResolution());
-                return new ProxyOwnedStream(stream, proxy);
+                return ReadThrough(new LibraryFileDataServiceClientProxy(this, hostUri), proxy => proxy.GetLibraryCacheData(checksum, location.ConvertToResolution()));
             }
             catch (FaultException<string>)
             {
-                proxy.Dispose();
                 return null;
-            }
-            catch
-            {
-                proxy.Dispose();
-                throw;
             }
         }
 
@@ -88,29 +69,6 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
             {
                 LibraryDataMessageContract info = proxy.GetLibraryCacheDataInfo(checksum, location.ConvertToResolution());
                 return info != null && info.Exists;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            if (services != null)
-                return services.GetService(serviceType);
-            return null;
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try { services.Dispose(); }
-                catch { }
-                disposed = true;
             }
         }
     }

@@ -1,5 +1,4 @@
 using System;
-using System.ComponentModel.Design;
 using System.ServiceModel;
 using System.Threading;
 
@@ -30,7 +29,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
     /// Registered with the host's data notification service while monitoring; raises DataChanged
     /// for each notice that is not older than the last one and carries a new data stamp.
     /// </summary>
-    internal class RemoteSyncLibraryDataChangeMonitor : IDisposable, IServiceProvider, IDataChangeMonitor, INotificationServiceCallback
+    internal class RemoteSyncLibraryDataChangeMonitor : RemoteHostClient, IDataChangeMonitor, INotificationServiceCallback
     {
         /// <summary>
         /// Receives the host's notices for the monitor; a context closing with its session does not
@@ -43,10 +42,6 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
             public NotificationCallback(INotificationServiceCallback monitor) { this.monitor = monitor; }
             void INotificationServiceCallback.NotifyClient(NotificationInfo notification) { monitor.NotifyClient(notification); }
         }
-
-        private bool disposed;
-        private ServiceContainer services;
-        private Uri hostUri;
 
         private readonly object accessLock = new object();
         private bool monitoring;
@@ -63,18 +58,12 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
         public int ReconnectionIntervalMillisecond { get; set; }
 
         public RemoteSyncLibraryDataChangeMonitor(IServiceProvider parentProvider, Uri hostUri)
+            : base(parentProvider, hostUri)
         {
-            this.services = new ServiceContainer(parentProvider);
-            this.hostUri = hostUri;
             this.clientId = Guid.Empty;
             this.lastDataStamp = Guid.Empty;
             this.lastStampTime = DateTime.MinValue;
             this.reconnectionTimer = new Timer(state => Reconnect(), null, Timeout.Infinite, Timeout.Infinite);
-        }
-
-        ~RemoteSyncLibraryDataChangeMonitor()
-        {
-            Dispose(false);
         }
 
         #region IDataChangeMonitor Members
@@ -192,33 +181,14 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                 handler(this, new DataChangedEventArgs { DataStamp = notification.DataStamp, StampTime = notification.Time });
         }
 
-        object IServiceProvider.GetService(Type serviceType)
+        protected override void DisposeClient(bool disposing)
         {
-            if (services != null)
-                return services.GetService(serviceType);
-            return null;
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
+            if (disposing)
             {
-                if (disposing)
-                {
-                    try { StopMonitoring(); }
-                    catch { }
-                    try { reconnectionTimer.Dispose(); }
-                    catch { }
-                }
-                try { services.Dispose(); }
+                try { StopMonitoring(); }
                 catch { }
-                disposed = true;
+                try { reconnectionTimer.Dispose(); }
+                catch { }
             }
         }
     }

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.ComponentModel.Design;
 using System.IO;
 using System.Net.Sockets;
 using System.ServiceModel;
@@ -37,24 +36,14 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
     /// repository and has no file left; while it is still analyzing, it is asked again every
     /// PollIntervalMillisecond.
     /// </summary>
-    internal class RemoteFileSearcher : IDisposable, IServiceProvider, IFileSearcher
+    internal class RemoteFileSearcher : RemoteHostClient, IFileSearcher
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private Uri hostUri;
-
         public int PollIntervalMillisecond { get; set; }
 
         public RemoteFileSearcher(IServiceProvider parentProvider, Uri hostUri)
+            : base(parentProvider, hostUri)
         {
-            this.services = new ServiceContainer(parentProvider);
-            this.hostUri = hostUri;
             this.PollIntervalMillisecond = 3000;
-        }
-
-        ~RemoteFileSearcher()
-        {
-            Dispose(false);
         }
 
         /// <summary>
@@ -105,45 +94,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
         /// </summary>
         Stream IFileSearcher.GetDataStream(Guid checksum)
         {
-            var proxy = new AcceleratorServiceClientProxy(this, hostUri);
-            try
-            {
-                Stream stream = proxy.GetDataStream(checksum);
-                if (stream == null)
-                {
-                    proxy.Dispose();
-                    return null;
-                }
-                return new ProxyOwnedStream(stream, proxy);
-            }
-            catch
-            {
-                proxy.Dispose();
-                throw;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            if (services != null)
-                return services.GetService(serviceType);
-            return null;
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try { services.Dispose(); }
-                catch { }
-                disposed = true;
-            }
+            return ReadThrough(new AcceleratorServiceClientProxy(this, hostUri), proxy => proxy.GetDataStream(checksum), true);
         }
     }
 
@@ -151,21 +102,11 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
     /// The files the host's sync file distribution service hands to this client until it has none
     /// left; their data comes from the host's library file data service.
     /// </summary>
-    internal class RemoteSyncFileSearcher : IDisposable, IServiceProvider, IFileSearcher
+    internal class RemoteSyncFileSearcher : RemoteHostClient, IFileSearcher
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private Uri hostUri;
-
         public RemoteSyncFileSearcher(IServiceProvider parentProvider, Uri hostUri)
+            : base(parentProvider, hostUri)
         {
-            this.services = new ServiceContainer(parentProvider);
-            this.hostUri = hostUri;
-        }
-
-        ~RemoteSyncFileSearcher()
-        {
-            Dispose(false);
         }
 
         IEnumerable<RepositoryFileInfo> IFileSearcher.GetFiles(FileSearchPara para)
@@ -259,39 +200,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
         /// </summary>
         Stream IFileSearcher.GetDataStream(Guid checksum)
         {
-            var proxy = new LibraryFileDataServiceClientProxy(this, hostUri);
-            try
-            {
-                return new ProxyOwnedStream(proxy.GetLibraryData(checksum), proxy);
-            }
-            catch
-            {
-                proxy.Dispose();
-                throw;
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            if (services != null)
-                return services.GetService(serviceType);
-            return null;
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try { services.Dispose(); }
-                catch { }
-                disposed = true;
-            }
+            return ReadThrough(new LibraryFileDataServiceClientProxy(this, hostUri), proxy => proxy.GetLibraryData(checksum));
         }
     }
 

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.ComponentModel.Design;
 using System.Linq;
 
 using ElvaRia.Data.Local;
@@ -28,12 +27,8 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
     /// The library chapters of the COSA host, kept by chapter id; they are reloaded by
     /// InitializeData and when the data change monitor reports a new data stamp.
     /// </summary>
-    internal class RemoteLibraryInfoManager : IDisposable, IServiceProvider, ILibraryInfoManager
+    internal class RemoteLibraryInfoManager : RemoteHostClient, ILibraryInfoManager
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private Uri hostUri;
-
         private int dataAccessToken;
         private bool dataInitialized;
         private bool monitorRegistered;
@@ -44,16 +39,10 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
         private List<int> recordIdList;
 
         public RemoteLibraryInfoManager(IServiceProvider parentProvider, Uri hostUri)
+            : base(parentProvider, hostUri)
         {
-            this.services = new ServiceContainer(parentProvider);
-            this.hostUri = hostUri;
             this.lastDataStamp = Guid.Empty;
             this.lastStampTime = DateTime.MinValue;
-        }
-
-        ~RemoteLibraryInfoManager()
-        {
-            Dispose(false);
         }
 
         /// <summary>
@@ -200,34 +189,15 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
             }
         }
 
-        object IServiceProvider.GetService(Type serviceType)
+        protected override void DisposeClient(bool disposing)
         {
-            if (services != null)
-                return services.GetService(serviceType);
-            return null;
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
+            try
             {
-                try
-                {
-                    var monitor = this.GetService<IDataChangeMonitor>();
-                    if (monitorRegistered && monitor != null)
-                        monitor.DataChanged -= new EventHandler<DataChangedEventArgs>(dataChangeMonitor_DataChanged);
-                }
-                catch { }
-                try { services.Dispose(); }
-                catch { }
-                disposed = true;
+                var monitor = this.GetService<IDataChangeMonitor>();
+                if (monitorRegistered && monitor != null)
+                    monitor.DataChanged -= new EventHandler<DataChangedEventArgs>(dataChangeMonitor_DataChanged);
             }
+            catch { }
         }
     }
 }

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.ComponentModel.Design;
 using System.Linq;
 
 using ElvaRia.Upload.Accelerate.DataContracts;
@@ -21,21 +20,11 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
     /// <summary>
     /// The sync reports kept by the COSA host. The host answers null lists and -1 when it fails.
     /// </summary>
-    internal class RemoteSyncReportManager : IDisposable, IServiceProvider, ISyncReportManager
+    internal class RemoteSyncReportManager : RemoteHostClient, ISyncReportManager
     {
-        private bool disposed;
-        private ServiceContainer services;
-        private Uri hostUri;
-
         public RemoteSyncReportManager(IServiceProvider parentProvider, Uri hostUri)
+            : base(parentProvider, hostUri)
         {
-            this.services = new ServiceContainer(parentProvider);
-            this.hostUri = hostUri;
-        }
-
-        ~RemoteSyncReportManager()
-        {
-            Dispose(false);
         }
 
         void ISyncReportManager.SaveReport(SyncReport report)
@@ -69,29 +58,6 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
             using (var proxy = new AcceleratorSyncReportServiceClientProxy(this, hostUri))
             {
                 return proxy.GetNumberOfCompletedRecords();
-            }
-        }
-
-        object IServiceProvider.GetService(Type serviceType)
-        {
-            if (services != null)
-                return services.GetService(serviceType);
-            return null;
-        }
-
-        public void Dispose()
-        {
-            Dispose(true);
-            GC.SuppressFinalize(this);
-        }
-
-        protected virtual void Dispose(bool disposing)
-        {
-            if (!disposed)
-            {
-                try { services.Dispose(); }
-                catch { }
-                disposed = true;
             }
         }
     }
