@@ -169,7 +169,7 @@ Namespace ChapterConcatenatorTests
 
         <Fact>
         Public Sub ExitsOffTheLibraryServer()
-            SetLibrary(New Dictionary(Of String, Object) From {{"DatabasePath", "/nonexistent/CVDB.mdb"}})
+            SetLibrary(New Dictionary(Of String, Object) From {{"DatabasePath", "/nonexistent/CVDB.mdb"}, {"DataPath", FormRun.Folder()}})
             Try
                 Dim r = FormRun.Run(Sub(run) run.Call("Form1_Load", run.Form, EventArgs.Empty))
                 Assert.False(MainForm.isLocalManager)
