@@ -180,9 +180,31 @@ Namespace ChapterConcatenatorTests
         End Sub
     End Class
 
+    ''' <summary>The form's services keep their files under the library's DataPath: each test gets a fresh one (flushed
+    ''' at once, as Mono writes the registry file late).</summary>
+    Public MustInherit Class DataPathTests
+        Implements IDisposable
+
+        Public Sub New()
+            Using key = Registry.LocalMachine.CreateSubKey(FormRun.LibraryKey)
+                key.SetValue("DataPath", FormRun.Folder())
+                key.Flush()
+            End Using
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Using key = Registry.LocalMachine.CreateSubKey(FormRun.LibraryKey)
+                key.DeleteValue("DataPath", False)
+                key.Flush()
+            End Using
+            MainForm.DataPath = Nothing
+        End Sub
+    End Class
+
     ''' <summary>The content-licence check: nothing passes it; its refusals withhold videos and refuse merges.</summary>
     <Collection("ElvaRia registry")>
     Public Class LicenceTests
+        Inherits DataPathTests
 
         <Fact>
         Public Sub WithoutActivationEveryLicensedVideoIsWithheldAndNotCounted()
@@ -228,24 +250,7 @@ Namespace ChapterConcatenatorTests
     ''' <summary>Merging a video's chapters: gathering the files, transcoding, stitching, and the Jet record step.</summary>
     <Collection("ElvaRia registry")>
     Public Class MergeTests
-        Implements IDisposable
-
-        ''' <summary>The form's services keep their files under the library's DataPath (a fresh one; flushed at once, as
-        ''' Mono writes the registry file late).</summary>
-        Public Sub New()
-            Using key = Registry.LocalMachine.CreateSubKey(FormRun.LibraryKey)
-                key.SetValue("DataPath", FormRun.Folder())
-                key.Flush()
-            End Using
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Using key = Registry.LocalMachine.CreateSubKey(FormRun.LibraryKey)
-                key.DeleteValue("DataPath", False)
-                key.Flush()
-            End Using
-            MainForm.DataPath = Nothing
-        End Sub
+        Inherits DataPathTests
 
         ''' <summary>The record step reached the library database (Jet; here no database is set up) and reported its error -1530.</summary>
         Private Shared Function RecordStepReached(r As FormRun) As Boolean
@@ -384,6 +389,7 @@ Namespace ChapterConcatenatorTests
                 reg.SetLibrary("useProxyServer", 1)
                 reg.SetLibrary("proxyAddress", "127.0.0.1")
                 reg.SetLibrary("proxyPort", proxy.Port.ToString())
+                reg.SetLibrary("DataPath", FormRun.Folder())
                 Dim r = FormRun.Run(Sub(run)
                                         run.Call("StartProxyValidation")
                                         run.WaitFor(Function() run.Boxes.Count > 0)
