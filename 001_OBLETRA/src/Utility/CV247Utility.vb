@@ -25,7 +25,6 @@ Public Class CV247Utility
     Private Const ISO8601_FORMAT As String = "yyyy-MM-ddTHH:mm:ss"
     Private Const ISO8601_OFFSET_FORMAT As String = "yyyy-MM-ddTHH:mm:sszzz"
     Private Const LOG_FILE_KEEP_DAYS As Integer = 30
-    Private Const DVR_START_ACTION_OFFSET_SECONDS As Integer = 5
 
     Private Shared _instance As CV247Utility = Nothing
     Private Shared ReadOnly _instanceSyncLockObj As New Object
@@ -174,10 +173,10 @@ Public Class CV247Utility
     End Function
 
     ''' <summary>
-    ''' The start of a DVR action submitted now: a few seconds ahead, to the whole second.
+    ''' The start of a DVR action submitted now: the 24-7 start/stop capture offset ahead, to the whole second.
     ''' </summary>
     Public Function GetDVRStartActionDateTimeOffset() As Date
-        Dim t As Date = Now.AddSeconds(DVR_START_ACTION_OFFSET_SECONDS)
+        Dim t As Date = Now.AddSeconds(CV247Constants.OBLETRA_SCHEDULE_RECORDING_TIME_OFFSET)
         Return New Date(t.Year, t.Month, t.Day, t.Hour, t.Minute, t.Second, t.Kind)
     End Function
 
@@ -504,7 +503,7 @@ Public Class CV247Utility
     End Function
 
     Public Function GetTunerSmoothStreamingWebsitePhysicalPath(ByVal tunerFriendlyID As Byte) As String
-        Return Path.Combine(CV247Constants.OBLETRA_IIS7_ROOT_PATH, GetTunerSmoothStreamingWebsiteName(tunerFriendlyID))
+        Return Path.Combine(CV247Constants.OBLETRA_IIS7_ROOT_PATH.Replace("\"c, Path.DirectorySeparatorChar), GetTunerSmoothStreamingWebsiteName(tunerFriendlyID))
     End Function
 
     ''' <summary>
@@ -655,7 +654,7 @@ Public Class CV247Utility
     End Function
 
     ''' <summary>
-    ''' Reads the file under the named machine-wide mutex; Nothing when the file does not exist.
+    ''' Reads the file under the named machine-wide mutex; Nothing when the file does not exist or cannot be read (logged).
     ''' </summary>
     Private Function ReadXmlLocked(Of T As Class)(ByVal file As FileInfo, ByVal mutexName As String) As T
         Using m As MutexLocker = CreateMutex(False, GetGlobalMutexName(mutexName))
@@ -674,9 +673,14 @@ Public Class CV247Utility
     Private Function ReadXml(Of T As Class)(ByVal file As FileInfo) As T
         file.Refresh()
         If Not file.Exists Then Return Nothing
-        Using fs As New FileStream(file.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
-            Return DirectCast(New XmlSerializer(GetType(T)).Deserialize(fs), T)
-        End Using
+        Try
+            Using fs As New FileStream(file.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
+                Return DirectCast(New XmlSerializer(GetType(T)).Deserialize(fs), T)
+            End Using
+        Catch ex As Exception
+            Log("Could not read " & file.FullName & ": " & ex.Message)
+            Return Nothing
+        End Try
     End Function
 
     Private Sub WriteXml(Of T)(ByVal file As FileInfo, ByVal obj As T)

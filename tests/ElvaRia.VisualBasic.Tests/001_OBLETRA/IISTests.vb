@@ -46,7 +46,7 @@ Namespace OBLETRATests
         End Sub
 
         <Fact>
-        Public Sub TunerWebsiteIsAddedStartedAndBoundToItsPort()
+        Public Sub TunerWebsiteIsAddedStartedBoundToItsPortAndPublishesFromItsFolder()
             Dim siteName = CV247Utility.Instance.GetTunerSmoothStreamingWebsiteName(6)
             Using website As New IISWebsiteManagement(siteName, 6)
                 Assert.True(website.CheckAndAddWebsite())
@@ -67,6 +67,13 @@ Namespace OBLETRATests
                 Assert.Equal(ObjectState.Stopped, website.WebSite.State)
                 Assert.Equal({"*:8086:", "*:9006:"}, website.WebSite.Bindings.Select(Function(b) b.BindingInformation))
             End Using
+            ' A publishing point on the tuner website's own folder (created on first use).
+            Dim folder = CV247Utility.Instance.GetTunerSmoothStreamingWebsitePhysicalPath(6)
+            Try
+                Assert.True(New IISPublishPointManagement With {.DefaultWebSite = siteName, .TunerFriendlyID = 6}.StartPublishPoint(New IISPublishingPoint With {.Name = "T6.isml", .SiteName = siteName, .VirtualPath = "/"}))
+            Finally
+                Directory.Delete(folder, True)
+            End Try
         End Sub
 
         <Fact>

@@ -105,8 +105,8 @@ Namespace DVRServiceTests
                 Try
                     Dim action = u.ReadXmlDVRTunerAction(actionFile)
                     Assert.Equal("Stand-in DVB-T Tuner", action.TunerDisplayName)
-                    Dim start = Date.Now.AddSeconds(7)
-                    start = start.AddTicks(-(start.Ticks Mod TimeSpan.TicksPerSecond))
+                    ' The start that 055's Record now submits.
+                    Dim start = u.GetDVRStartActionDateTimeOffset()
                     action.ItemQueue.Add(New TunerConfig.Tuner With {.ID = 1, .Action = TunerActions.START_CAPTURE_MANUAL, .VideoSource = TunerInput.Composite,
                                          .StartTime = Iso(start), .StopTime = Iso(start.AddSeconds(5))})
                     u.WriteXmlDVRTunerAction(action, DVR_STAKEHOLDER.DVR_CLIENT, 1)
@@ -179,13 +179,22 @@ Namespace DVRServiceTests
         End Sub
 
         <Fact>
-        Public Sub CorruptQueueFileIsReplacedByAnEmptyOne()
-            Using scope As New OBLETRATests.Scope247()
-                Dim file As New FileInfo(Path.Combine(scope.Root, "DVREventQueue.xml"))
-                System.IO.File.WriteAllText(file.FullName, "<DVREventQueue><QItem ID=""x""")
-                Dim queue As New EventQueue() With {.FileName = file}
+        Public Sub StartOverCorruptFilesRewritesTheActionFileAndQueuesAnew()
+            Using scope As New OBLETRATests.Scope247(), dvr As New DvrRegistry(Path.Combine(scope.Root, "Captures"), "Tuner A")
+                Dim u = CV247Utility.Instance
+                Dim watchDir = u.GetCVDVRFileWatchDirectory().FullName
+                Dim actionFile = u.GetWatchXMLQueueDVRAction(watchDir, 1)
+                Dim queueFile = u.GetWatchXMLQueueDVREvent(watchDir)
+                Directory.CreateDirectory(watchDir)
+                System.IO.File.WriteAllText(actionFile.FullName, "<XmlDVRTunerAction><ItemQueue")
+                System.IO.File.WriteAllText(queueFile.FullName, "<DVREventQueue><QItem ID=""x""")
+                Dim manager As New TunerManager()
+                manager.Initialize()
+                Assert.Equal("Tuner A", u.ReadXmlDVRTunerAction(actionFile).TunerDisplayName)
+                Dim queue As New EventQueue() With {.FileName = queueFile}
                 queue.OnStart()
-                Assert.Empty(ReadQueue(file))
+                queue.SyncAndUpdateQueueByTuner(1, {Item(1, Date.Now.AddHours(1))})
+                Assert.Single(ReadQueue(queueFile))
             End Using
         End Sub
 

@@ -53,8 +53,9 @@ Namespace DigitalVideoRecorderTests
                 Dim one As String = Media.Make(Path.Combine(dvr.Capture, "one.mp4"), "-c:v mpeg4 -c:a aac", 2)
                 Dim two As String = Media.Make(Path.Combine(dvr.Capture, "two.mp4"), "-c:v mpeg4 -c:a aac", 2)
                 Dim item As New XmlDVROptimise.QItem With {.Title = "Show", .Series = "S1", .Rating = "", .BroadcastDate = ""}
-                Dim host As New LibraryHost()
-                dvr.Form.GetType().GetField("base", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(dvr.Form, host)
+                Dim added As ElvaRia.Components.CommonFolder.CLKAddedEventArgs = Nothing
+                ElvaRia.Components.CommonFolder.RemoteService.Instance.InitializeService()
+                AddHandler ElvaRia.Components.CommonFolder.RemoteService.Instance.Added, Sub(s, e) added = e
                 dvr.Call("MoveToSharedFolder", {New String() {one, two}, New String() {"One", "Two"}, Nothing, TunerOptimiseItem.TranscodeMode.Video, item})
                 Dim folder As String = Path.Combine(dvr.Dir, "Shared", ElvaRia.Components.CommonFolder.DVRFolder.Instance.Path, "Show")
                 Assert.Equal({"one.mp4", "two.mp4"}, Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
@@ -62,7 +63,9 @@ Namespace DigitalVideoRecorderTests
                 Dim package As String = System.IO.File.ReadAllText(folder & ".xml")
                 Assert.Contains("One", package)
                 Assert.Contains("Show\two.mp4", package)
-                Assert.Equal(2, host.Added.Chapters.Count)
+                Assert.True(DvrScope.Pump(Function() added IsNot Nothing))
+                ElvaRia.Components.CommonFolder.RemoteService.Instance.UninitalizeSerivce()
+                Assert.Equal("Show.xml", added.FileName)
             End Using
         End Sub
 
@@ -116,15 +119,6 @@ Namespace DigitalVideoRecorderTests
                 Assert.Contains("hello viewers", System.IO.File.ReadAllText(Directory.GetFiles(Path.Combine(dvr.Dir, "out"), "*.srt").Single()))
             End Using
         End Sub
-
-        ''' <summary>The library manager that opens the DVR window (its baseForm): it takes in the published package.</summary>
-        Public Class LibraryHost
-            Public Added As ElvaRia.Components.CommonFolder.CLK
-
-            Public Sub AddCLK(folder As Object, clk As ElvaRia.Components.CommonFolder.CLK)
-                Added = clk
-            End Sub
-        End Class
 
     End Class
 

@@ -42,7 +42,7 @@ Namespace DigitalVideoRecorderTests
 
         Friend ReadOnly Property Form As CDVRMultipleCaptureDevices
             Get
-                If _form Is Nothing Then _form = New CDVRMultipleCaptureDevices(Nothing, 0, Dir & "\", Path.Combine(Dir, "ElvaRia.mdb"), True, "127.0.0.1")
+                If _form Is Nothing Then _form = New CDVRMultipleCaptureDevices(New LibraryHost(), 0, Dir & "\", Path.Combine(Dir, "ElvaRia.mdb"), True, "127.0.0.1")
                 Return _form
             End Get
         End Property

@@ -12,12 +12,13 @@ Namespace DigitalVideoRecorderTests
     Public Class DvrWindowTests
 
         <Fact>
-        Public Sub StartUp_CreatesTheRecordingFolderAndClosesAtTheOperatingSystemCheck()
+        Public Sub StartUp_CreatesTheRecordingFolderAndClosesCleanlyAtTheOperatingSystemCheck()
             Using dvr As New DvrScope()
                 Directory.Delete(dvr.Capture)
                 dvr.Form.Show()
                 Assert.True(Directory.Exists(dvr.Capture))
                 Assert.Contains(dvr.Boxes, Function(t) t.Contains("does not support current Windows version"))
+                Assert.True(dvr.Form.IsDisposed)
             End Using
         End Sub
 
