@@ -43,6 +43,34 @@ Namespace DorvoVelTests
             End Try
         End Sub
 
+        ''' <summary>The built exe, run on its own: its OS-warning box and its title bar carry its name (read from the X server).</summary>
+        <Fact>
+        Public Sub BuiltExe_ShowsItsNameInItsBoxAndTitle()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53n_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir)
+            Dim srt As String = Path.Combine(dir, "a.srt")
+            System.IO.File.WriteAllText(srt, TwoCues)
+            Dim args As String = String.Format("-f ""{0}"" -s ""{1}""", PlayerTests.MakeClip(dir), srt)
+            Using editor As Process = Process.Start(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ElvaRia Subtitle Creator.exe"), args) With {.UseShellExecute = False, .WorkingDirectory = dir})
+                Try
+                    Dim windows As String = ""
+                    Dim until As DateTime = DateTime.Now.AddSeconds(30)
+                    While Not windows.Contains("""ElvaRia Subtitle Creator - " & srt & """") AndAlso DateTime.Now < until
+                        Threading.Thread.Sleep(500)
+                        Using xwininfo As Process = Process.Start(New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                            windows = xwininfo.StandardOutput.ReadToEnd()
+                        End Using
+                    End While
+                    Assert.Contains("""ElvaRia Subtitle Creator"": ", windows)
+                    Assert.Contains("""ElvaRia Subtitle Creator - " & srt & """", windows)
+                Finally
+                    editor.Kill()
+                    editor.WaitForExit(10000)
+                    Directory.Delete(dir, True)
+                End Try
+            End Using
+        End Sub
+
         <Fact>
         Public Sub UnhandledError_ShutsDownOnlyWhileThereIsNoMainForm()
             Using ed As New EditorScope(TwoCues)

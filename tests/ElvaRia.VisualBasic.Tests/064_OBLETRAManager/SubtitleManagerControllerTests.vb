@@ -164,12 +164,18 @@ Namespace OBLETRAManagerTests
             End Using
         End Sub
 
+        ''' <summary>053's build in the startup folder: found by its GUID under another name, and first by its own name.</summary>
         <Fact>
-        Public Sub EditorBesideEntryAssemblyComesBeforeGuidLookup()
+        Public Sub RealEditorBuildIsFoundByGuidAndFirstByItsDefaultName()
             Using scope As New EditorScope()
-                RecordingExe.Make(scope.Root, "sub_a.exe", New Version(2, 0, 0, 0))
-                Dim beside = RecordingExe.Make(scope.Root, "ElvaRia Subtitle Creator.exe", withEditorGuid:=False)
+                Dim built = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ElvaRia Subtitle Creator.exe")
+                Dim renamed = Path.Combine(scope.Root, "subtitle.exe")
+                File.Copy(built, renamed)
+                Assert.Equal("True|True|" & renamed, scope.LookUpFromRoot())
 
+                Dim beside = Path.Combine(scope.Root, "ElvaRia Subtitle Creator.exe")
+                File.Copy(built, beside)
+                File.Delete(Path.Combine(scope.Root, "lookup.txt"))
                 Assert.Equal("True|True|" & beside, scope.LookUpFromRoot())
             End Using
         End Sub
