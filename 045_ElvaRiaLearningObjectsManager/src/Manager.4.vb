@@ -320,7 +320,7 @@ Partial Public Class Manager
             cblObject = sourceList.GetObjectList("local")
             If cblObject Is Nothing Then
                 cblObject = New ObjectList(TempLOFilesPath + "\", "local.resp")
-                cblObject.ObjectType = "Lorax proxy server"
+                cblObject.ObjectType = "Local Source"
                 cblObject.ServerName = "local"
                 cblObject.WebAddressDetails = New WebAddressDetails
                 sourceList.Add(cblObject)

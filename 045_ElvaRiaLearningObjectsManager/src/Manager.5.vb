@@ -366,7 +366,7 @@ Partial Public Class Manager
             objList = New ObjectList(TempLOFilesPath, dtls.ServerName & ".resp")
             dtls.UserName = ""
             dtls.Password = ""
-            objList.ObjectType = "Lorax proxy server"
+            objList.ObjectType = "LORAX Proxy Server"
             objList.ServerName = dtls.ServerName
 
             objList.WebAddressDetails = dtls

@@ -77,14 +77,23 @@ Namespace LearningObjectsTests
             End Using
         End Sub
 
+        ''' <summary>The server's list (L1001, L1002) and a local scan (L1001, L1002 and a later L1004 "Lava lamp").</summary>
         <Fact>
-        Public Sub SearchFindsOnlyTheObjectsThatMatch()
+        Public Sub SearchFindsOnlyTheObjectsThatMatchInThePickedSource()
             Using scope As New ManagerScope()
                 scope.Open()
+                scope.Connect()
+                scope.WriteZip("L1004", ManagerScope.Manifest("Lava lamp", "A lamp", {"light"}, "Science"), "index.html")
                 ScanLocal(scope)
-                Assert.Equal({"L1001"}, Search(scope, "LAVA"))
-                Assert.Equal({"L1002"}, Search(scope, "numbers"))
+                Assert.Equal({"L1001", "L1001", "L1004"}, Search(scope, "LAVA").OrderBy(Function(t) t))
+                Assert.Equal({"L1002", "L1002"}, Search(scope, "numbers"))
                 Assert.Empty(Search(scope, "history"))
+
+                scope.Ctl(Of CheckBox)("chkAllSources").Checked = False
+                scope.Ctl(Of ComboBox)("sourceComboBox").SelectedIndex = 0
+                Assert.Equal({"L1001"}, Search(scope, "lava"))
+                scope.Ctl(Of ComboBox)("sourceComboBox").SelectedIndex = 1
+                Assert.Equal({"L1001", "L1004"}, Search(scope, "lava").OrderBy(Function(t) t))
             End Using
         End Sub
 
