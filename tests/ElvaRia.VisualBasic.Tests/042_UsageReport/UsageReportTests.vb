@@ -172,10 +172,13 @@ Namespace UsageReportTests
                 CvRequestDataAccess.Criteria = New CvReportCriteria("ALL USERS", "ALL DOMAINS", Date.Today.AddMonths(-6), Date.Today)
 
                 ' The Excel provider (Jet) does not run here: each range's step logs its failure and the export
-                ' goes on, so the report is the blank template.
+                ' goes on, so the report is the unfilled template.
                 Dim export = RunExport(Path.Combine(scope.Root, "report.xls"))
                 Assert.Equal("Finished", export.Item1)
                 Assert.True(File.Exists(Path.Combine(scope.Root, "report.xls")))
+                ' It holds the named ranges the steps write into (an .xls keeps their names as plain text).
+                Dim report = Text.Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(Path.Combine(scope.Root, "report.xls")))
+                Assert.All({"SearchCriteria", "StatisticsSummary", "StatisticsVideoAccess", "StatisticsAudioAccess", "StatisticsImageCollectionAccess", "StatisticsLearningObjectAccess"}, Sub(name) Assert.Contains(name, report))
 
                 ' The report cannot be copied to a missing folder.
                 export = RunExport(Path.Combine(scope.Root, "missing", "report.xls"))
