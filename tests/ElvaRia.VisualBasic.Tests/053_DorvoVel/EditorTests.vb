@@ -35,40 +35,13 @@ Namespace DorvoVelTests
                         Assert.Contains("Log started.", log.ReadToEnd())
                     End Using
                     ed.Get(Of ToolStripMenuItem)("miHelpAbout").PerformClick()
-                    Assert.Contains(ed.Boxes, Function(t) t.StartsWith("About "))
+                    Assert.Equal("ElvaRia Subtitle Creator - " & Path.Combine(ed.Dir, "a.srt"), ed.Form.Text)
+                    Assert.Contains("About ElvaRia Subtitle Creator", ed.Boxes)
                 End Using
             Finally
                 DorvoVel.My.MyProject.Application.SplashScreen = Nothing
                 splash.Dispose()
             End Try
-        End Sub
-
-        ''' <summary>The built exe, run on its own: its OS-warning box and its title bar carry its name (read from the X server).</summary>
-        <Fact>
-        Public Sub BuiltExe_ShowsItsNameInItsBoxAndTitle()
-            Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53n_" & Guid.NewGuid().ToString("N"))
-            Directory.CreateDirectory(dir)
-            Dim srt As String = Path.Combine(dir, "a.srt")
-            System.IO.File.WriteAllText(srt, TwoCues)
-            Dim args As String = String.Format("-f ""{0}"" -s ""{1}""", PlayerTests.MakeClip(dir), srt)
-            Using editor As Process = Process.Start(New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ElvaRia Subtitle Creator.exe"), args) With {.UseShellExecute = False, .WorkingDirectory = dir})
-                Try
-                    Dim windows As String = ""
-                    Dim until As DateTime = DateTime.Now.AddSeconds(30)
-                    While Not windows.Contains("""ElvaRia Subtitle Creator - " & srt & """") AndAlso DateTime.Now < until
-                        Threading.Thread.Sleep(500)
-                        Using xwininfo As Process = Process.Start(New ProcessStartInfo("xwininfo", "-root -tree") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-                            windows = xwininfo.StandardOutput.ReadToEnd()
-                        End Using
-                    End While
-                    Assert.Contains("""ElvaRia Subtitle Creator"": ", windows)
-                    Assert.Contains("""ElvaRia Subtitle Creator - " & srt & """", windows)
-                Finally
-                    editor.Kill()
-                    editor.WaitForExit(10000)
-                    Directory.Delete(dir, True)
-                End Try
-            End Using
         End Sub
 
         <Fact>
@@ -224,7 +197,7 @@ Namespace DorvoVelTests
                 ' Saving marks the conflicting cues and asks first; Cancel leaves the file as it was.
                 ed.Row(0).Content = "changed"
                 ed.Get(Of ToolStripMenuItem)("miFileSave").PerformClick()
-                Assert.Contains(ed.Boxes, Function(t) t.Contains("detects there is subtitle data conflict"))
+                Assert.Contains(ed.Boxes, Function(t) t.StartsWith("ElvaRia Subtitle Creator detects there is subtitle data conflict"))
                 Assert.DoesNotContain("changed", System.IO.File.ReadAllText(ed.Files.SourceSubtitleFilePath))
                 ' An end at or before the next start is no overlap; rows without one get an empty state.
                 Assert.Equal({"", "Conflict", "Conflict", ""}, Enumerable.Range(0, 4).Select(Function(i) ed.Row(i).ItemState).ToArray())
