@@ -35,7 +35,8 @@ Namespace DorvoVelTests
                         Assert.Contains("Log started.", log.ReadToEnd())
                     End Using
                     ed.Get(Of ToolStripMenuItem)("miHelpAbout").PerformClick()
-                    Assert.Contains(ed.Boxes, Function(t) t.StartsWith("About "))
+                    Assert.Equal("ElvaRia Subtitle Creator - " & Path.Combine(ed.Dir, "a.srt"), ed.Form.Text)
+                    Assert.Contains("About ElvaRia Subtitle Creator", ed.Boxes)
                 End Using
             Finally
                 DorvoVel.My.MyProject.Application.SplashScreen = Nothing
@@ -196,7 +197,7 @@ Namespace DorvoVelTests
                 ' Saving marks the conflicting cues and asks first; Cancel leaves the file as it was.
                 ed.Row(0).Content = "changed"
                 ed.Get(Of ToolStripMenuItem)("miFileSave").PerformClick()
-                Assert.Contains(ed.Boxes, Function(t) t.Contains("detects there is subtitle data conflict"))
+                Assert.Contains(ed.Boxes, Function(t) t.StartsWith("ElvaRia Subtitle Creator detects there is subtitle data conflict"))
                 Assert.DoesNotContain("changed", System.IO.File.ReadAllText(ed.Files.SourceSubtitleFilePath))
                 ' An end at or before the next start is no overlap; rows without one get an empty state.
                 Assert.Equal({"", "Conflict", "Conflict", ""}, Enumerable.Range(0, 4).Select(Function(i) ed.Row(i).ItemState).ToArray())
