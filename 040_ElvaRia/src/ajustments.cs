@@ -131,6 +131,7 @@ namespace ElvaRia
 
         #endregion
 
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
         public static List<Level> GetAudienceLevelInfo(Level.RangePosition initialPosition)
         {
             List<Level> audienceLevelInfoList = null;

@@ -52,6 +52,7 @@ namespace ElvaRia.Tests.LibraryHost
             Assert.Equal("206 Partial Content", part.Status);
             Assert.Equal("bytes 65530-65545/70000", part.Headers["Content-Range"]);
             Assert.Equal(plain.Skip(65530).Take(16), part.Body);
+            Assert.Equal(part.Body.Length.ToString(), part.Headers["Content-Length"]);
 
             Assert.Equal("404 Not Found", host.Request("GET /binary/6.mp4 HTTP/1.1").Status);
         }
@@ -77,6 +78,7 @@ namespace ElvaRia.Tests.LibraryHost
             Response byHeader = host.Request("GET /binary/package/a.mp4?fileName=pack.clk&checksum=abc123 HTTP/1.1", "Range: bytes=100-");
             Assert.Equal("206 Partial Content", byHeader.Status);
             Assert.Equal(one.Skip(100), byHeader.Body);
+            Assert.Equal(byHeader.Body.Length.ToString(), byHeader.Headers["Content-Length"]);
 
             Response byHash = host.Request("GET /binary/package/b.mp4?fileName=pack.clk&checksum=" + Md5(two) + " HTTP/1.1");
             Assert.Equal("200 OK", byHash.Status);
@@ -97,6 +99,7 @@ namespace ElvaRia.Tests.LibraryHost
             Response get = host.Request("GET " + url + " HTTP/1.1", "Range: bytes=0-99");
             Assert.Equal("206 Partial Content", get.Status);
             Assert.Equal(media.Take(100), get.Body);
+            Assert.Equal("100", get.Headers["Content-Length"]);
 
             Response head = host.Request("HEAD " + url + " HTTP/1.1");
             Assert.Equal("200 OK", head.Status);

@@ -65,6 +65,24 @@ namespace ElvaRia.Tests.LibraryDownloadServiceHost
             }
         }
         [Fact]
+        public void TwoMediaStorePushesDownloadedTogetherOnAFreshHostBothComplete()
+        {
+            using (var server = new PushToServer())
+            {
+                server.Push("HOSTED_COLLECTION", "511", "Glaciers");
+                server.Push("HOSTED_COLLECTION", "512", "Deltas");
+                // The audience levels 040 keeps for the process, empty as on a freshly started host.
+                ((System.Collections.IDictionary)typeof(global::ElvaRia.Resources).GetField("audienceLevelList",
+                    System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).GetValue(null)).Clear();
+                server.Start("AUS");
+                var records = WaitForRecords(2);
+
+                System.Threading.Tasks.Parallel.ForEach(records, record => PushToServer.Call(c => { c.DownloadRecord(record); return 0; }));
+                Assert.All(records, record => Assert.Equal(ProcessStatus.WorkComplete, WaitForEnd(record, ProcessStatus.WorkComplete)));
+            }
+        }
+
+        [Fact]
         public void ExchangePushIsDownloadedToTheExchangeShareAndReportedDownloaded()
         {
             using (var server = new PushToServer())

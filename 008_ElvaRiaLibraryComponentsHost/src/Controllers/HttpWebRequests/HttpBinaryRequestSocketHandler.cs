@@ -265,7 +265,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             return null;
         }
 
-        private string GetGetResponseHeader(RequestSocketState state, long contentLength)
+        private string GetGetResponseHeader(RequestSocketState state, long contentLength, long bodyLength)
         {
             string referenceUrl = state.ReferenceUrl;
             // content type
@@ -300,7 +300,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 
 
             string responseHeader = string.Format("{1}Server: {2}{0}Access-Control-Allow-Origin: *{0}Content-Length: {3}{0}Content-Type: {4}{0}Accept-Ranges: bytes{0}{5}Connection: {6}{0}{0}",
-                "\r\n", headerContent, this.serverHeaderContent, contentLength, contentType, contentRangeHeader, connectionContent);
+                "\r\n", headerContent, this.serverHeaderContent, bodyLength, contentType, contentRangeHeader, connectionContent);
             return responseHeader;
         }
 
@@ -325,7 +325,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                 HttpWebRequestUtil.FormatRange(physicalContentLength, state.Ranged, state.RangeStart, state.RangeEnd, out startPosition, out mappedLength);
                 bodyLength = mappedLength;
 
-                headers = this.GetGetResponseHeader(state, physicalContentLength);
+                headers = this.GetGetResponseHeader(state, physicalContentLength, mappedLength);
 
 
                 // data stream

@@ -341,7 +341,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             return null;
         }
 
-        private string GetGetResponseHeader(RequestSocketState state, long contentLength)
+        private string GetGetResponseHeader(RequestSocketState state, long contentLength, long bodyLength)
         {
             string referenceUrl = state.ReferenceUrl;
             string fileName = HttpWebRequestUtil.GetFileName(referenceUrl);
@@ -384,7 +384,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                                                     "\r\n",
                                                     firstLine,
                                                     this.serverHeaderContent,
-                                                    contentLength,
+                                                    bodyLength,
                                                     contentType,
                                                     rangeResponseHeader,
                                                     keepAlive);
@@ -415,7 +415,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                 HttpWebRequestUtil.FormatRange(fileLength, state.Ranged, state.RangeStart, state.RangeEnd, out startPosition, out mappedLength);
                 streamLength = mappedLength;
 
-                headers = this.GetGetResponseHeader(state, fileLength);
+                headers = this.GetGetResponseHeader(state, fileLength, mappedLength);
                 if (state.HttpVerb == RequestSocketState.HttpVerbs.GET)
                 {
                     string sourceFilePath = localCacheFileInfo.FullName;

@@ -212,7 +212,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             // Don't cache it - file source may not existed forever.
         }
 
-        private string GetGetResponseHeader(RequestSocketState state, string fileName, long contentLength)
+        private string GetGetResponseHeader(RequestSocketState state, string fileName, long contentLength, long bodyLength)
         {
             string contentType = HttpWebRequestUtil.GetContentType(fileName);
 
@@ -249,7 +249,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                                                     "\r\n",
                                                     firstLine,
                                                     this.serverHeaderContent,
-                                                    contentLength,
+                                                    bodyLength,
                                                     contentType,
                                                     rangeResponseHeader,
                                                     keepAlive);
@@ -394,7 +394,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                 HttpWebRequestUtil.FormatRange(fileLength, state.Ranged, state.RangeStart, state.RangeEnd, out startPosition, out mappedLength);
                 streamLength = mappedLength;
 
-                headers = this.GetGetResponseHeader(state, checksumedFileName, fileLength);
+                headers = this.GetGetResponseHeader(state, checksumedFileName, fileLength, mappedLength);
                 // For HEAD the factory stays null, so SendData writes the headers alone.
                 if (state.HttpVerb == RequestSocketState.HttpVerbs.GET)
                 {
