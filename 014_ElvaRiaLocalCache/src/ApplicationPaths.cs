@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.IO;
 using ElvaRia.LocalCache.Common.Config.Application;
@@ -6,15 +7,15 @@ namespace ElvaRia.LocalCache
 {
     /// <summary>
     /// Base is the program's folder; Data, Cache, Logs, Temp, Backup and NewUpdate are folders of
-    /// the data path (relative to Base unless rooted). The updater finds Backup and Temp beside
-    /// NewUpdate.
+    /// the data path (relative to the common application data folder unless rooted), outside the
+    /// install folder that the updater empties. The updater finds Backup and Temp beside NewUpdate.
     /// </summary>
     public class ApplicationPaths : IApplicationPaths
     {
         public ApplicationPaths(string basePath, string dataPath)
         {
             Base = basePath;
-            var root = Path.Combine(basePath, dataPath);
+            var root = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), dataPath);
             Data = Path.Combine(root, "Data");
             Cache = Path.Combine(root, "Cache");
             Logs = Path.Combine(root, "Logs");

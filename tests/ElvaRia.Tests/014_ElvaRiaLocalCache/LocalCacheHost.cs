@@ -84,15 +84,16 @@ namespace ElvaRia.Tests.LocalCacheService
 
         /// <param name="setUp">Set up before the start (admin user, device known to the cloud, login, setup
         /// complete), so the start enables the service and connects its channel.</param>
-        public LocalCacheHost(string connectionMethod = "Auto", string localCacheApi = null, bool setUp = false)
+        /// <param name="dataPath">The DataPath setting (a temp folder beside the install folder "app" unless given).</param>
+        public LocalCacheHost(string connectionMethod = "Auto", string localCacheApi = null, bool setUp = false, string dataPath = null)
         {
             Cloud = HostParts.StartCloud();
             Cloud.Clients["online"] = "secret2";
             Temp.Write("appsettings.json", "{ \"Port\": 5080, \"SecurePort\": 5443, \"BindAddresses\": \"127.0.0.1\", \"BandwidthLimit\": 0, " +
-                "\"ConnectionMethod\": \"" + connectionMethod + "\", \"LogDebug\": false, \"MinimumCacheStoreSize\": 65536, \"DataPath\": \"data\" }");
+                "\"ConnectionMethod\": \"" + connectionMethod + "\", \"LogDebug\": false, \"MinimumCacheStoreSize\": 65536, \"DataPath\": \"" + (dataPath ?? Temp.Combine("data")) + "\" }");
             var settings = new ConfigurationBuilder().SetBasePath(Temp.Path).AddJsonFile("appsettings.json").Build();
             var configuration = new ApplicationConfiguration(settings);
-            var paths = new ApplicationPaths(Temp.Path, "data");
+            var paths = new ApplicationPaths(Temp.Combine("app"), dataPath ?? Temp.Combine("data"));
             paths.CreatePaths();
             var initializer = new Initializer();
             var environment = new HostingEnvironment

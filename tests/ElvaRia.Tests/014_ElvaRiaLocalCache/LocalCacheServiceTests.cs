@@ -15,6 +15,7 @@ using ElvaRia.LocalCache.Sockets.Abstractions;
 using ElvaRia.LocalCache.Sockets.Models.Enums;
 using ElvaRia.LocalCache.Statistics.Abstractions;
 using ElvaRia.Tests.LocalCacheCaching;
+using ElvaRia.Tests.LocalCacheSockets;
 using Microsoft.Extensions.Logging;
 using Xunit;
 
@@ -134,6 +135,39 @@ namespace ElvaRia.Tests.LocalCacheService
             finally
             {
                 UpdaterTaskFactory.AutoUpdateSucceed = null;
+            }
+        }
+
+        [Fact]
+        public async Task UpdateFromTheHubReplacesTheProgramFilesAndKeepsTheDataFolders()
+        {
+            // A relative DataPath, as appsettings.json ships it: under the common application data folder.
+            var dataPath = "ElvaRia-LocalCache-" + Guid.NewGuid().ToString("N");
+            try
+            {
+                using (var files = new FileServer())
+                using (var host = new LocalCacheHost("TcpSocket", setUp: true, dataPath: dataPath))
+                {
+                    var paths = host.Get<IApplicationPaths>();
+                    host.Temp.Write(Path.Combine("app", "ElvaRia.LocalCache.exe"), "1.0");
+                    host.Temp.Write(Path.Combine("app", "old.dll"), "1.0");
+                    var package = ChannelTests.UpdatePackage(true, ("ElvaRia.LocalCache.exe", "2.0"), ("Updater/AppUpdateFeed.xml", "<updateFeed />"));
+                    host.Cloud.Builds[Program.Information.Version] = new { Id = 1, Version = Program.Information.Version };
+                    await LocalCacheHost.WaitFor(() => host.State.IsReady);
+
+                    host.Cloud.Push("update", new { Id = 2, Version = "2.0", FileUrl = files.Add("/update.zip", package).ToString(), Checksum = ChannelTests.Sha256(package) });
+
+                    var log = Path.Combine(paths.Logs, "updater.log");
+                    await LocalCacheHost.WaitFor(() => File.Exists(log) && File.ReadAllText(log).Contains("Updater finished with exit code 0"), 60000);
+                    Assert.Equal("2.0", File.ReadAllText(host.Temp.Combine("app", "ElvaRia.LocalCache.exe")));
+                    Assert.False(File.Exists(host.Temp.Combine("app", "old.dll")));
+                    Assert.True(File.Exists(Path.Combine(paths.Data, "data.db")));
+                    Assert.All(paths.GetAllPaths(), path => Assert.True(Directory.Exists(path)));
+                }
+            }
+            finally
+            {
+                Directory.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), dataPath), true);
             }
         }
 

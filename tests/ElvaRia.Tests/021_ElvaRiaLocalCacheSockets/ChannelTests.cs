@@ -155,14 +155,17 @@ namespace ElvaRia.Tests.LocalCacheSockets
             }
         }
 
-        /// <summary>A zip of 017's updater program (with the libraries it loads), or of a readme only.</summary>
-        private static byte[] UpdatePackage(bool withUpdater)
+        /// <summary>A zip of 017's updater program (with the libraries it loads), or of a readme only, and the given files.</summary>
+        internal static byte[] UpdatePackage(bool withUpdater, params (string Name, string Content)[] entries)
         {
             using (var zipBytes = new MemoryStream())
             {
                 using (var zip = new ZipArchive(zipBytes, ZipArchiveMode.Create, true))
                 {
                     zip.CreateEntry("readme.txt");
+                    foreach (var (name, content) in entries)
+                        using (var writer = new StreamWriter(zip.CreateEntry(name).Open()))
+                            writer.Write(content);
                     if (withUpdater)
                     {
                         var updater = typeof(ElvaRia.LocalCache.Updater.Program).Assembly;
@@ -190,7 +193,7 @@ namespace ElvaRia.Tests.LocalCacheSockets
             }
         }
 
-        private static string Sha256(byte[] bytes)
+        internal static string Sha256(byte[] bytes)
         {
             using (var sha = SHA256.Create())
                 return string.Concat(sha.ComputeHash(bytes).Select(b => b.ToString("x2")));
