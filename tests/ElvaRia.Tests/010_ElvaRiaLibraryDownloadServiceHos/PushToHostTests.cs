@@ -64,6 +64,7 @@ namespace ElvaRia.Tests.LibraryDownloadServiceHost
                     Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs", "ElvaRia Download Service Host")).Single()));
             }
         }
+
         [Fact]
         public void TwoMediaStorePushesDownloadedTogetherOnAFreshHostBothComplete()
         {
@@ -81,7 +82,6 @@ namespace ElvaRia.Tests.LibraryDownloadServiceHost
                 Assert.All(records, record => Assert.Equal(ProcessStatus.WorkComplete, WaitForEnd(record, ProcessStatus.WorkComplete)));
             }
         }
-
         [Fact]
         public void ExchangePushIsDownloadedToTheExchangeShareAndReportedDownloaded()
         {
