@@ -44,6 +44,9 @@ namespace CaptureAndConvertUtility
                     // If upload controller could be initilized..
                     if (null != processController)
                     {
+                        // A failed command ends the program with exit code 1, which its caller
+                        // (029's CvAlternativeHomeUploader, CvConverter) reads as the failure.
+                        processController.ProcedureAborted += (s, e) => Environment.ExitCode = 1;
                         processController.Start(null);
                     }
                 }
@@ -62,6 +65,7 @@ namespace CaptureAndConvertUtility
             }
             catch (Exception ex)
             {
+                Environment.ExitCode = 1;
                 CvLog.RecordMessage(ex, null, "{77F4383B-A4F0-4ce5-A2A1-80A94B539D17}");
             }
         }

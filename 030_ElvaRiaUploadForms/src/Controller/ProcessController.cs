@@ -127,8 +127,17 @@ namespace ElvaRia.Upload.Forms.Controller
                             result = ProcessStatus.Aborted;
                             continue;
                         }
-                        if (!this.ProcessChapter(package, chapter, details))
-                            result = this.cancelled ? ProcessStatus.Cancelled : ProcessStatus.Aborted;
+                        // Library chapters are stored encrypted: the steps work on their plain copy.
+                        string source = chapter.Extract();
+                        try
+                        {
+                            if (!this.ProcessChapter(package, chapter, source, details))
+                                result = this.cancelled ? ProcessStatus.Cancelled : ProcessStatus.Aborted;
+                        }
+                        finally
+                        {
+                            CvFileController.DeleteFileIfExists(source);
+                        }
                     }
 
                     if (result == ProcessStatus.Completed)
@@ -157,18 +166,18 @@ namespace ElvaRia.Upload.Forms.Controller
             }
         }
 
-        private bool ProcessChapter(ClkPackage package, ClkPackage.Chapter chapter, ChapterDetails details)
+        private bool ProcessChapter(ClkPackage package, ClkPackage.Chapter chapter, string source, ChapterDetails details)
         {
             LinkType task = this.Task;
             if (task == LinkType.EncodingService)
-                return this.EncodeChapter(package, chapter, details);
+                return this.EncodeChapter(chapter, source, details);
 
             DataLocations location = task == LinkType.ElvaRiaWireless ? DataLocations.ALL
                                    : task == LinkType.ElvaRiaOnline ? this.GetOnlineLocation(package)
                                    : this.DataLocation;
 
             details.Stage = ChapterStage.Conversion;
-            CvMediaConvertAlternative converter = CvMediaConvertFactory.CreateConverter(chapter.Path, CvState.CacheDataDirPath,
+            CvMediaConvertAlternative converter = CvMediaConvertFactory.CreateConverter(source, CvState.CacheDataDirPath,
                 chapter.Checksum, location, H264_ENCODER_MODE, ClkPackage.ObjectType.Video);
             converter.ExecutableDirPath = CvState.ExecutableDirPath;
             using (converter)
@@ -203,16 +212,16 @@ namespace ElvaRia.Upload.Forms.Controller
         }
 
         /// <summary>
-        /// Backs up the original chapter, then encodes it into WMV; an encoding already made is
-        /// kept unless OverwriteConvertedFiles.
+        /// Backs up the original chapter (stored encrypted, as the backup is), then encodes its plain
+        /// copy into WMV; an encoding already made is kept unless OverwriteConvertedFiles.
         /// </summary>
-        private bool EncodeChapter(ClkPackage package, ClkPackage.Chapter chapter, ChapterDetails details)
+        private bool EncodeChapter(ClkPackage.Chapter chapter, string source, ChapterDetails details)
         {
             details.Stage = ChapterStage.Conversion;
             string destination = ModelInitializer.GetWmvFilePath(chapter.Checksum);
             FileBackupManager.BinaryDataDirPath = CvState.BinaryDataDirPath;
             using (var backupManager = new FileBackupManager())
-                details.BackupFilePath = backupManager.BackupFile(chapter.Path, chapter.Checksum, package.PackageDataEncrypted);
+                details.BackupFilePath = backupManager.BackupFile(chapter.Path, chapter.Checksum, true);
             if (File.Exists(destination) && !this.OverwriteConvertedFiles)
             {
                 details.Progress = 100;
@@ -222,7 +231,7 @@ namespace ElvaRia.Upload.Forms.Controller
             CvFileController.CreateDirectoryIfNotExists(Path.GetDirectoryName(destination));
             using (var encoder = new CvMediaWmvEncoder
             {
-                SourceFilePath = chapter.Path,
+                SourceFilePath = source,
                 DestinationFilePath = destination,
                 ExecutableDirPath = CvState.ExecutableDirPath
             })

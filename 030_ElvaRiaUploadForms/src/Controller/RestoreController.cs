@@ -68,9 +68,10 @@ namespace ElvaRia.Upload.Forms.Controller
                         CvFileController.DeleteFileIfExists(strDestinationFilePath);
                         File.Move(strFilePath, strDestinationFilePath);
 
-                        // Reached only after the move succeeds, so a failed move leaves the
-                        // previous chapter file in place.
-                        CvFileController.DeleteFileIfExists(objClkChapter.Path);
+                        // The encoding leaves the chapter file where it was and makes its WMV
+                        // apart (ModelInitializer.GetWmvFilePath); that WMV goes once the move
+                        // succeeds, so the record no longer reads as encoded.
+                        CvFileController.DeleteFileIfExists(ModelInitializer.GetWmvFilePath(objClkChapter.Checksum));
 
                         objClkChapter.Path = strDestinationFilePath;
 

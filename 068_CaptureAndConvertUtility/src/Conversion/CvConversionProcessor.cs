@@ -290,6 +290,7 @@ namespace CaptureAndConvertUtility.Conversion
             catch (Exception z)
             {
                 CvLogger.RecordMessage(z, null, "{8AD0F57B-E3DB-47eb-BC68-E1844CEF2943}");
+                OnProcedureAborted(new CvEventArgs(null, z));
             }
         }
 
@@ -359,6 +360,7 @@ namespace CaptureAndConvertUtility.Conversion
 
             CvConversionMessage msg = null;
 
+            OnProcedureAborted(e);
             try
             {
                 CvLogger.RecordMessage(null, string.Format(string.Format("Conversion failed on file: {0}",

@@ -91,8 +91,8 @@ namespace CaptureAndConvertUtility.Graphic
 			object[] objParam = null;
 			try
 			{
-				// Every failure in Start, including these checks, is logged and never reaches the
-				// caller.
+				// Every failure in Start, including these checks, is logged and reported through
+				// ProcedureAborted; none is thrown to the caller.
 				if (strMethodName == null || strMethodName.Length == 0)
 				{
 					throw new Exception("No method name is provided");
@@ -128,6 +128,7 @@ namespace CaptureAndConvertUtility.Graphic
 			catch (Exception ex)
 			{
 				LoggerManager<CvLogger>.RecordMessage(ex, null, "{85131109-58C0-44ab-B0B1-FFB1E2E9CC5A}");
+				OnProcedureAborted(new CvEventArgs(null, ex));
 			}
 		}
 

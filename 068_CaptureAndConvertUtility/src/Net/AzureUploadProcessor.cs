@@ -229,6 +229,7 @@ namespace CaptureAndConvertUtility.Net
 		}
 
 		private void uploader_ProcedureAborted(object sender, EventArgs e) {
+			OnProcedureAborted(e);
 			try
 			{
 				ipcMgr.SendEventArgsToPipe(e);

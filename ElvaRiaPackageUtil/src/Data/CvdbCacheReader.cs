@@ -5,13 +5,15 @@ using System.Linq;
 namespace ElvaRiaPackageUtil.CvCache
 {
     /// <summary>
-    /// Finds the converted copies of a record's chapters and audio: the files named by their
-    /// checksum (checksum.ext, or checksum_location.ext) in Cache\Converted Files\ under the local
-    /// cache folder, else under the library's data folder.
+    /// Finds the converted copies of a record's chapters and audio: the local cache's own copy
+    /// (Cache\Home\Media\CV_checksum.cache, which the wireless run makes), else the files named by
+    /// their checksum (checksum.ext, or checksum_location.ext) in Cache\Converted Files\ under the
+    /// local cache folder, else under the library's data folder.
     /// </summary>
     public class CvdbCacheReader : IDisposable
     {
         private const string ConvertedFilesDir = @"Cache\Converted Files\";
+        private const string CachedFilesDir = @"Cache\Home\Media\";
 
         private readonly string binaryDirPath;
 
@@ -52,6 +54,9 @@ namespace ElvaRiaPackageUtil.CvCache
         {
             if (string.IsNullOrEmpty(checksum))
                 return null;
+            string cached = Path.Combine(this.LocalCacheDataPath ?? string.Empty, CachedFilesDir + "CV_" + checksum + ".cache");
+            if (!string.IsNullOrEmpty(this.LocalCacheDataPath) && File.Exists(cached))
+                return cached;
             foreach (string root in new[] { this.LocalCacheDataPath, this.binaryDirPath })
             {
                 if (string.IsNullOrEmpty(root))

@@ -25,13 +25,14 @@ namespace ElvaRia.Tests.ConversionHelper
             get { return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "CaptureAndConvertUtility.exe"); }
         }
 
-        public static void Run(string exe, string arguments)
+        public static int Run(string exe, string arguments)
         {
             var info = new ProcessStartInfo(exe, arguments) { UseShellExecute = false };
             info.EnvironmentVariables["MONO_IOMAP"] = "all";
             using (var p = Process.Start(info))
             {
                 Assert.True(p.WaitForExit(120000), exe + " did not end");
+                return p.ExitCode;
             }
         }
 
@@ -60,13 +61,17 @@ namespace ElvaRia.Tests.ConversionHelper
         public void Dispose() { dir.Dispose(); }
 
         [Fact]
-        public void Video_command_converts_the_source_into_the_destination()
+        public void Video_command_converts_the_source_into_the_destination_and_exits_non_zero_when_it_cannot()
         {
             string src = Helper.Clip(dir, "in.avi", "160x120");
-            Helper.Run(Helper.Exe, "-cmd video -src \"" + src + "\" -des \"" + dir.File("out.wmv") + "\"");
+            Assert.Equal(0, Helper.Run(Helper.Exe, "-cmd video -src \"" + src + "\" -des \"" + dir.File("out.wmv") + "\""));
 
             byte[] head = File.ReadAllBytes(dir.File("out.wmv")).Take(4).ToArray();
             Assert.Equal(new byte[] { 0x30, 0x26, 0xB2, 0x75 }, head); // the ASF header object
+
+            File.WriteAllText(dir.File("text.avi"), "no video");
+            Assert.NotEqual(0, Helper.Run(Helper.Exe, "-cmd video -src \"" + dir.File("text.avi") + "\" -des \"" + dir.File("bad.wmv") + "\""));
+            Assert.NotEqual(0, Helper.Run(Helper.Exe, "-cmd video -src \"" + dir.File("gone.avi") + "\" -des \"" + dir.File("bad.wmv") + "\""));
         }
 
         [Fact]

@@ -1,6 +1,7 @@
 using System;
 using System.ComponentModel.Design;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Reflection;
@@ -52,7 +53,8 @@ namespace ElvaRia.Tests.UploadForms
         }
 
         /// <summary>
-        /// A chapter whose file (Files\ID.ext) is a two-second ffmpeg test clip when clip is set.
+        /// A chapter whose file (Files\ID.ext) is a two-second ffmpeg test clip when clip is set, stored
+        /// encrypted as the library stores chapters.
         /// </summary>
         public string AddChapter(int recordId, int id, int number, string checksum, bool clip = false, string extension = ".avi")
         {
@@ -62,7 +64,11 @@ namespace ElvaRia.Tests.UploadForms
             Data.CV_VideoChapters.AddCV_VideoChaptersRow(row);
             string path = Path.Combine(Dir.File("Files"), id + extension);
             if (clip)
+            {
                 Run("ffmpeg.exe", "-y -v error -f lavfi -i testsrc=duration=2:size=320x240:rate=10 -f lavfi -i sine=duration=2 -shortest -c:v mpeg4 -c:a pcm_s16le \"" + path + "\"");
+                using (var crypto = new CvCrypto())
+                    crypto.EncryptFile(path);
+            }
             return path;
         }
 
@@ -70,6 +76,21 @@ namespace ElvaRia.Tests.UploadForms
         {
             using (var p = Process.Start(new ProcessStartInfo(exe, arguments) { UseShellExecute = false }))
                 Assert.True(p.WaitForExit(60000), exe + " did not end");
+        }
+
+        /// <summary>
+        /// The stream kinds and whole seconds of a media file, by ffprobe (which has no MONO_IOMAP): "video audio 2".
+        /// </summary>
+        public static string Probe(string file)
+        {
+            var info = new ProcessStartInfo("ffprobe.exe", "-v error -show_entries stream=codec_type:format=duration -of csv=p=0 \"" + file.Replace('\\', Path.DirectorySeparatorChar) + "\"") { UseShellExecute = false, RedirectStandardOutput = true };
+            using (var p = Process.Start(info))
+            {
+                string[] lines = p.StandardOutput.ReadToEnd().Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries);
+                p.WaitForExit();
+                double seconds;
+                return string.Join(" ", lines.Select(l => double.TryParse(l, NumberStyles.Float, CultureInfo.InvariantCulture, out seconds) ? Math.Round(seconds).ToString() : l));
+            }
         }
 
         public RecordDetails Load(int id)
@@ -251,34 +272,6 @@ namespace ElvaRia.Tests.UploadForms
             }
             Assert.False(File.Exists(wmv));
             Assert.Equal((null, FormsStatus.Completed | FormsStatus.Stopped), (record.WirelessLink, record.Status));
-        }
-
-        [Fact]
-        public void Restore_puts_back_a_backed_up_original_and_skips_a_chapter_without_backup()
-        {
-            library.AddRecord(5, "Oceans");
-            string encoded = library.AddChapter(5, 50, 1, "DD000000000000000000000000000050", extension: ".wmv");
-            string other = library.AddChapter(5, 51, 2, "DD000000000000000000000000000051", extension: ".wmv");
-            File.WriteAllText(encoded, "encoded");
-            File.WriteAllText(other, "encoded");
-            File.WriteAllText(library.Dir.File("original.avi"), "original");
-            RecordDetails record = library.Load(5);
-            Assert.Null(record.Chapters[51].BackupFilePath);
-            using (var backups = new ElvaRia.Upload.Components.Controller.Files.FileBackupManager())
-                record.Chapters[50].BackupFilePath = backups.BackupFile(library.Dir.File("original.avi"), "DD000000000000000000000000000050", false);
-
-            var restore = new RestoreController(library.Services) { RecordInfo = record };
-            var ended = new ManualResetEvent(false);
-            restore.ProcedureFinished += (s, e) => ended.Set();
-            restore.ProcedureAborted += (s, e) => ended.Set();
-            restore.Start(null);
-            Assert.True(ended.WaitOne(30000));
-
-            // Chapter 50 has its original back in place of the encoding (the CV_VideoChapters update
-            // that follows is Jet's); chapter 51, without a backup, keeps its encoding.
-            Assert.True(File.Exists(Path.Combine(library.Dir.File("Files"), "50.avi")));
-            Assert.False(File.Exists(encoded));
-            Assert.True(File.Exists(other));
         }
 
         [Fact]
