@@ -222,7 +222,8 @@ namespace ElvaRia.Tests.LibraryApiClient
         {
             var online = Online.Start();
             HeartbeatApiClientFactory.CreateServiceClient(null).SendHeartbeat(new CustomerId { CrmId = 42 });
-            WaitFor(() => online.Data.Heartbeats.Count > 0);
+            // The stand-in lists a request after it has handled it: wait for the resent heartbeat's entry.
+            WaitFor(() => online.Requests.Count >= 3);
             Assert.Equal(42, (int)online.Data.Heartbeats.Single()["CrmId"]);
             Assert.Equal(new[] { "/v1/heartbeat", "/connect/token", "/v1/heartbeat" }, online.Requests.Select(r => r.Url));
         }

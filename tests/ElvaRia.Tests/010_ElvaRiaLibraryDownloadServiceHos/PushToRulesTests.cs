@@ -93,10 +93,11 @@ namespace ElvaRia.Tests.LibraryDownloadServiceHost
                 Assert.True(PushToServer.WaitFor(() => Progress(records[1]) == null));
                 Assert.True(PushToServer.Call(c => c.CancelRecordDownload(records[0])));
                 ProcessProgress progress = null;
-                Assert.True(PushToServer.WaitFor(() => ((progress = Progress(records[0])).Status & ProcessStatus.Aborted) != 0));
+                // The task is Aborted before its abort handler removes the files: wait for both.
+                string files = Path.Combine(server.DataPath, "Shared", "MediaStore", "801");
+                Assert.True(PushToServer.WaitFor(() => ((progress = Progress(records[0])).Status & ProcessStatus.Aborted) != 0
+                    && !Directory.Exists(files) && !File.Exists(files + ".xml")));
                 Assert.Equal(ProcessStatus.DownloadCancelled | ProcessStatus.Aborted, progress.Status);
-                Assert.False(Directory.Exists(Path.Combine(server.DataPath, "Shared", "MediaStore", "801")));
-                Assert.False(File.Exists(Path.Combine(server.DataPath, "Shared", "MediaStore", "801.xml")));
             }
         }
 
@@ -113,9 +114,9 @@ namespace ElvaRia.Tests.LibraryDownloadServiceHost
 
                 PushToServer.Call(c => { c.DownloadRecord(record); return 0; });
                 ProcessProgress progress = null;
-                Assert.True(PushToServer.WaitFor(() => ((progress = Progress(record)).Status & ProcessStatus.Aborted) != 0));
+                Assert.True(PushToServer.WaitFor(() => ((progress = Progress(record)).Status & ProcessStatus.Aborted) != 0
+                    && !Directory.Exists(Path.Combine(server.DataPath, "Shared", "MediaStore", "901"))));
                 Assert.Equal(ProcessStatus.Error | ProcessStatus.Aborted, progress.Status);
-                Assert.False(Directory.Exists(Path.Combine(server.DataPath, "Shared", "MediaStore", "901")));
 
                 // A cover image cut short is not kept.
                 var resources = (IResourceManager)server.Basic.GetService(typeof(IResourceManager));

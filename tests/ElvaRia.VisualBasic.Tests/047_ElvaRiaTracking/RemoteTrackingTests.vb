@@ -74,7 +74,8 @@ Namespace ElvaRiaTrackingTests
                 Assert.Empty(manager.GetListeners())
 
                 host.StartHost()
-                Assert.True(TracksHostScope.WaitUntil(Function() manager.Status = TrackStatus.Online AndAlso upload.Status = TrackStatus.Online))
+                ' The manager's status changes before its StatusChanged handler runs: wait for the handler too.
+                Assert.True(TracksHostScope.WaitUntil(Function() manager.Status = TrackStatus.Online AndAlso upload.Status = TrackStatus.Online AndAlso statuses.Count >= 2))
                 Assert.Equal({TrackStatus.Offline, TrackStatus.Online}, statuses.ToArray())
                 Using listener = manager.GetListeners().Single()
                     Assert.Equal(New Object() {upload.ID, "uploading"}, New Object() {listener.ID, listener("Message")})

@@ -160,8 +160,8 @@ namespace ElvaRia.Tests.UploadForms
                 Assert.Null(record.Title);
 
                 record.Status = FormsStatus.Completed | FormsStatus.Stopped;
-                Wait.Until(() => record.Title == "Rivers");
-                Assert.Equal(RecordDetails.RecordStatuses.Draft, record.Status);
+                Wait.Until(() => record.Status == RecordDetails.RecordStatuses.Draft);
+                Assert.Equal("Rivers", record.Title);
             }
         }
 
