@@ -33,6 +33,11 @@ namespace ElvaRia.Wizard {
     public interface IWizardData {
         bool IsDirty { get; }
         bool Cancelled { get; }
+        /// <summary>
+        /// True once the wizard's work has been carried out (the activation wizard: its licences
+        /// applied); the shell exits with 0 only then.
+        /// </summary>
+        bool Applied { get; }
     }
 
     public interface IWizardService {

@@ -1,17 +1,19 @@
 using System;
 using System.ComponentModel.Design;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace ElvaRia.Wizard
 {
     /// <summary>
     /// Builds the service container (wizard service, message service, main form), starts each
-    /// service with its Site and runs the main form through RunAppCommand.
+    /// service with its Site and runs the main form through RunAppCommand. Exits with 0 only when a
+    /// wizard's data says it was applied (037's licence renewal reads this), otherwise with 1.
     /// </summary>
     static class Program
     {
         [STAThread]
-        static void Main()
+        static int Main()
         {
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
@@ -36,6 +38,7 @@ namespace ElvaRia.Wizard
             messageService.UninitializeService();
             mainForm.UninitializeService();
             wizardService.UninitializeService();
+            return wizardService.Wizards.Any(w => w.Data != null && w.Data.Applied) ? 0 : 1;
         }
     }
 }

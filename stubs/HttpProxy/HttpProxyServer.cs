@@ -24,6 +24,10 @@ namespace HttpProxy
 
         public string Address => "http://127.0.0.1:" + Port;
 
+        public HttpProxyServer(int port = 0) : base(port)
+        {
+        }
+
         public HttpProxyServer Start()
         {
             StartListening("HttpProxy");
@@ -50,6 +54,14 @@ namespace HttpProxy
                     Requests.Enqueue(requestLine);
                     byte[] body = ReadBody(stream, Header(headers, "Content-Length"));
 
+                    string[] parts = requestLine.Split(' ');
+                    Uri target;
+                    if (parts.Length < 3 || !Uri.TryCreate(parts[1], UriKind.Absolute, out target))
+                    {
+                        Answer(stream, "200 OK", "", "text/plain", "HttpProxy");
+                        return;
+                    }
+
                     if (RequiredUser != null)
                     {
                         string expected = "Basic " + Convert.ToBase64String(Encoding.ASCII.GetBytes(RequiredUser + ":" + RequiredPassword));
@@ -58,14 +70,6 @@ namespace HttpProxy
                             Answer(stream, "407 Proxy Authentication Required", "Proxy-Authenticate: Basic realm=\"HttpProxy\"\r\n", "text/plain", "Proxy authentication required");
                             return;
                         }
-                    }
-
-                    string[] parts = requestLine.Split(' ');
-                    Uri target;
-                    if (parts.Length < 3 || !Uri.TryCreate(parts[1], UriKind.Absolute, out target))
-                    {
-                        Answer(stream, "200 OK", "", "text/plain", "HttpProxy");
-                        return;
                     }
 
                     string endpoint;

@@ -1,4 +1,4 @@
-// Base of the stand-ins in this folder: a TCP listener on 127.0.0.1 (a free port) that serves each connection on the
+// Base of the stand-ins in this folder: a TCP listener on 127.0.0.1 (a given or a free port) that serves each connection on the
 // thread pool until disposed.
 using System;
 using System.IO;
@@ -11,8 +11,14 @@ namespace HttpProxy
 {
     public abstract class LoopbackServer : IDisposable
     {
-        private readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+        private readonly TcpListener listener;
         private volatile bool running;
+
+        /// <summary>Port 0 takes a free port.</summary>
+        protected LoopbackServer(int port = 0)
+        {
+            listener = new TcpListener(IPAddress.Loopback, port);
+        }
 
         public int Port => ((IPEndPoint)listener.LocalEndpoint).Port;
 

@@ -40,6 +40,8 @@ namespace ElvaRia.Wizard.Library.Lincesing
         protected override void OnClosed(string followingPage)
         {
             _model.IsDirty = false;
+            // Every action ran (no failure, no cancel): the licences are applied.
+            _model.Applied = !_model.Violation.HasViolation;
             base.OnClosed(followingPage);
         }
 

@@ -91,6 +91,7 @@ namespace ElvaRia.Wizard.Library.Proxy
         private void UpdateData()
         {
             _model.Enabled = chkRequireProxy.Checked;
+            _model.BypassLocal = chkBypassLocal.Checked;
             if (rdoAutoProxyConfigure.Checked)
             {
                 _model.IsAutoConfig = true;

@@ -12,6 +12,8 @@ namespace ElvaRia.Utils
 
         public bool Cancelled { get; set; }
 
+        public bool Applied { get; set; }
+
         public event PropertyChangedEventHandler PropertyChanged;
 
         protected virtual void OnPropertyChanged(string propertyName)

@@ -27,6 +27,7 @@ namespace ElvaRia.Tests.WizardShell
     {
         public bool IsDirty { get; set; }
         public bool Cancelled { get; set; }
+        public bool Applied { get; set; }
     }
 
     /// <summary>

@@ -175,8 +175,10 @@ namespace ElvaRia.Tests.WizardLibrary
         public void ProxySettings_AreSavedByThePageAndReadBack()
         {
             var page = _shell.Page<ProxySettingsPage>("proxy");
+            new ZalroNex.ZalroNexObjectEx().SetProxyBypassOnLocalStatus(true);
             _shell.Run(new ProxySettingsModel { ShowProxySettings = true }, page);
             WizardHarness.Find<CheckBox>(page, "chkRequireProxy").Checked = true;
+            WizardHarness.Find<CheckBox>(page, "chkBypassLocal").Checked = false;
             WizardHarness.Find<RadioButton>(page, "rdoManualProxyConfigure").Checked = true;
             WizardHarness.Find<TextBox>(page, "txtManualProxyAddress").Text = "proxy.school.example";
             WizardHarness.Find<TextBox>(page, "txtManualProxyPort").Text = "8080";
@@ -189,8 +191,8 @@ namespace ElvaRia.Tests.WizardLibrary
             var saved = new ProxySettingsModel();
 
             Assert.Equal("@previous", page.FollowingPage);
-            Assert.Equal(new object[] { true, false, "http://proxy.school.example", "8080", true, @"SCHOOL\teacher", "pw-1" },
-                new object[] { saved.Enabled, saved.IsAutoConfig, saved.ManualUrl, saved.ManualPort, saved.RequiredAuthentication, saved.UserName, saved.Password });
+            Assert.Equal(new object[] { true, false, false, "http://proxy.school.example", "8080", true, @"SCHOOL\teacher", "pw-1" },
+                new object[] { saved.Enabled, saved.BypassLocal, saved.IsAutoConfig, saved.ManualUrl, saved.ManualPort, saved.RequiredAuthentication, saved.UserName, saved.Password });
             Assert.Equal(new Uri("http://proxy.school.example:8080/"), ((WebProxy)saved.CreateProxy("http://www.elvaria.example/")).Address);
         }
 

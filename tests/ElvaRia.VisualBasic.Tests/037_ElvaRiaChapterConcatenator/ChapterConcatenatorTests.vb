@@ -1,9 +1,11 @@
 Imports System.IO
 Imports System.Reflection
+Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports System.Windows.Forms
 Imports ElvaRia.ChapterConcatenator
 Imports ElvaRia.Data.Local
+Imports ElvaRia.Stubs.LicenseServices
 Imports ElvaRia.Stubs.Online
 Imports ElvaRiaPackageUtil
 Imports HttpProxy
@@ -128,6 +130,50 @@ Namespace ChapterConcatenatorTests
         End Function
     End Class
 
+    ''' <summary>Clicks another program's windows on the X display as a user does (X names Mono's windows by their text).</summary>
+    Friend NotInheritable Class XScreen
+        Private Declare Function XOpenDisplay Lib "libX11.so.6" (name As IntPtr) As IntPtr
+        Private Declare Function XDefaultRootWindow Lib "libX11.so.6" (d As IntPtr) As IntPtr
+        Private Declare Function XQueryTree Lib "libX11.so.6" (d As IntPtr, w As IntPtr, ByRef root As IntPtr, ByRef parent As IntPtr, ByRef children As IntPtr, ByRef n As Integer) As Integer
+        Private Declare Function XFetchName Lib "libX11.so.6" (d As IntPtr, w As IntPtr, ByRef name As IntPtr) As Integer
+        Private Declare Function XTranslateCoordinates Lib "libX11.so.6" (d As IntPtr, w As IntPtr, dest As IntPtr, x As Integer, y As Integer, ByRef dx As Integer, ByRef dy As Integer, ByRef child As IntPtr) As Boolean
+        Private Declare Function XSync Lib "libX11.so.6" (d As IntPtr, discard As Boolean) As Integer
+        Private Declare Function XTestFakeMotionEvent Lib "libXtst.so.6" (d As IntPtr, screen As Integer, x As Integer, y As Integer, delay As IntPtr) As Integer
+        Private Declare Function XTestFakeButtonEvent Lib "libXtst.so.6" (d As IntPtr, button As Integer, press As Boolean, delay As IntPtr) As Integer
+        Private Delegate Function ErrorHandler(d As IntPtr, e As IntPtr) As Integer
+        Private Declare Function XSetErrorHandler Lib "libX11.so.6" (handler As ErrorHandler) As IntPtr
+        ' A window the program drops while it is searched is skipped, not fatal.
+        Private Shared ReadOnly Skip As ErrorHandler = Function(d, e) 0
+        Private ReadOnly d As IntPtr = XOpenDisplay(IntPtr.Zero)
+
+        Private Function Find(w As IntPtr, name As String) As IntPtr
+            Dim text, root, parent, children As IntPtr, n As Integer
+            If XFetchName(d, w, text) <> 0 AndAlso Marshal.PtrToStringAnsi(text) = name Then Return w
+            XQueryTree(d, w, root, parent, children, n)
+            For i = 0 To n - 1
+                Dim found = Find(Marshal.ReadIntPtr(children, i * IntPtr.Size), name)
+                If found <> IntPtr.Zero Then Return found
+            Next
+            Return IntPtr.Zero
+        End Function
+
+        ''' <summary>Once the window titled top shows the page (a window named so), clicks its window named button.</summary>
+        Public Sub Click(top As String, page As String, button As String)
+            XSetErrorHandler(Skip)
+            Dim target = IntPtr.Zero, until = DateTime.Now.AddSeconds(60)
+            While target = IntPtr.Zero AndAlso DateTime.Now < until
+                Dim window = Find(XDefaultRootWindow(d), top)
+                If window <> IntPtr.Zero AndAlso Find(window, page) <> IntPtr.Zero Then target = Find(window, button) Else Thread.Sleep(200)
+            End While
+            Dim x, y As Integer, child As IntPtr
+            XTranslateCoordinates(d, target, XDefaultRootWindow(d), 5, 5, x, y, child)
+            XTestFakeMotionEvent(d, -1, x, y, IntPtr.Zero)
+            XTestFakeButtonEvent(d, 1, True, IntPtr.Zero)
+            XTestFakeButtonEvent(d, 1, False, IntPtr.Zero)
+            XSync(d, False)
+        End Sub
+    End Class
+
     ''' <summary>Start-up: the registry values it reads, the library-server check, and where Jet stops it here.</summary>
     <Collection("ElvaRia registry")>
     Public Class StartupTests
@@ -244,6 +290,30 @@ Namespace ChapterConcatenatorTests
             Dim r = FormRun.Run(Sub(run) renewed = New Subscriptions(True, "", 1).Renew())
             Assert.False(renewed)
             Assert.Contains(r.Boxes, Function(b) b.Contains("License activation program is missing."))
+        End Sub
+
+        <Fact>
+        Public Sub RenewalEndsUnrenewedWhenTheLicenceServerRefusesTheActivation()
+            ' Renew starts the wizard shell beside the running program: here csharp.exe, copied beside the shell, runs it.
+            Dim bin = Path.GetDirectoryName(GetType(LicenceTests).Assembly.Location) & "/", dir = FormRun.Folder()
+            For Each f In {"ElvaRia.Library.InitializeWizard.exe", "ElvaRia.Library.InitializeWizard.exe.config"}
+                File.Copy(bin & f, dir & f)
+            Next
+            File.Copy(Path.Combine(Path.GetDirectoryName(GetType(Object).Assembly.Location), "csharp.exe"), dir & "csharp.exe")
+            Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\Configuration\ElvaRia").SetValue("ActivationKey", "0000ABCD")
+            Dim start As New ProcessStartInfo("mono", String.Format("""{0}csharp.exe"" -r:""{1}ElvaRia.ChapterConcatenator.exe"" -e ""print(new ElvaRia.ChapterConcatenator.Subscriptions(true, null, 1).Renew());""", dir, bin)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            start.EnvironmentVariables("MONO_PATH") = bin
+            Using services As New LicenseServicesHost("http://127.0.0.1:28063/licence/", Nothing), mirror As New LicenceFileMirror("http://127.0.0.1:28043/licences/"), renewal = Process.Start(start)
+                ' Automatic activation, refused by the licence service and the mirror; then on to the wizard's end.
+                Dim screen As New XScreen()
+                screen.Click("ElvaRia Wizard", "Activate ElvaRia", "Next")
+                screen.Click("ElvaRia Wizard", "Download failed", "Activate manually")
+                screen.Click("ElvaRia Wizard", "Download failed", "Next")
+                screen.Click("ElvaRia Wizard", "Licensed content libraries", "Next")
+                screen.Click("ElvaRia Wizard", "Finished", "Close")
+                Assert.EndsWith("False", renewal.StandardOutput.ReadToEnd().Trim())
+                Assert.NotEmpty(services.StandIn.Requests)
+            End Using
         End Sub
     End Class
 
