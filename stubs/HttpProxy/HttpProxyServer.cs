@@ -1,8 +1,9 @@
 // Stand-in for the customer's HTTP proxy server (the proxy that ZalroNex and its callers are configured to use).
 // Listens on 127.0.0.1 only. It relays each proxied request (absolute URI in the request line) to its target and the
-// target's answer back; host names in HostMap are sent to the local address given there (names that do not resolve
-// here). It answers 407 when RequiredUser is set and Proxy-Authorization does not carry "Basic user:password", and
-// 502 when the target cannot be reached. A request made to the proxy itself (not proxied) gets a short 200 page.
+// target's answer back; host names in HostMap (names that do not resolve here) are sent to the local address given
+// there, with that address as Host. It answers 407 when RequiredUser is set and Proxy-Authorization does not carry
+// "Basic user:password", and 502 when the target cannot be reached. A request made to the proxy itself (not proxied)
+// gets a short 200 page.
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -102,6 +103,11 @@ namespace HttpProxy
                         foreach (var h in headers)
                         {
                             if (h.Key.StartsWith("Proxy-", StringComparison.OrdinalIgnoreCase) || h.Key.Equals("Connection", StringComparison.OrdinalIgnoreCase)) continue;
+                            if (endpoint != null && h.Key.Equals("Host", StringComparison.OrdinalIgnoreCase))
+                            {
+                                sb.Append("Host: ").Append(endpoint).Append("\r\n");
+                                continue;
+                            }
                             sb.Append(h.Key).Append(": ").Append(h.Value).Append("\r\n");
                         }
                         sb.Append("Connection: close\r\n\r\n");
