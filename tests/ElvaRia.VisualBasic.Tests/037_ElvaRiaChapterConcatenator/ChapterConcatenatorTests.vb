@@ -136,15 +136,19 @@ Namespace ChapterConcatenatorTests
         Private Declare Function XDefaultRootWindow Lib "libX11.so.6" (d As IntPtr) As IntPtr
         Private Declare Function XQueryTree Lib "libX11.so.6" (d As IntPtr, w As IntPtr, ByRef root As IntPtr, ByRef parent As IntPtr, ByRef children As IntPtr, ByRef n As Integer) As Integer
         Private Declare Function XFetchName Lib "libX11.so.6" (d As IntPtr, w As IntPtr, ByRef name As IntPtr) As Integer
-        Private Declare Function XTranslateCoordinates Lib "libX11.so.6" (d As IntPtr, w As IntPtr, dest As IntPtr, x As Integer, y As Integer, ByRef dx As Integer, ByRef dy As Integer, ByRef child As IntPtr) As Boolean
+        Private Declare Function XSendEvent Lib "libX11.so.6" (d As IntPtr, w As IntPtr, propagate As Boolean, mask As IntPtr, ByRef e As XButtonEvent) As Integer
         Private Declare Function XSync Lib "libX11.so.6" (d As IntPtr, discard As Boolean) As Integer
-        Private Declare Function XTestFakeMotionEvent Lib "libXtst.so.6" (d As IntPtr, screen As Integer, x As Integer, y As Integer, delay As IntPtr) As Integer
-        Private Declare Function XTestFakeButtonEvent Lib "libXtst.so.6" (d As IntPtr, button As Integer, press As Boolean, delay As IntPtr) As Integer
         Private Delegate Function ErrorHandler(d As IntPtr, e As IntPtr) As Integer
         Private Declare Function XSetErrorHandler Lib "libX11.so.6" (handler As ErrorHandler) As IntPtr
         ' A window the program drops while it is searched is skipped, not fatal.
         Private Shared ReadOnly Skip As ErrorHandler = Function(d, e) 0
         Private ReadOnly d As IntPtr = XOpenDisplay(IntPtr.Zero)
+
+        <StructLayout(LayoutKind.Sequential, Size:=192)>
+        Private Structure XButtonEvent
+            Public type As Integer, serial As IntPtr, sendEvent As Integer, display, window, root, subwindow, time As IntPtr
+            Public x, y, xRoot, yRoot As Integer, state, button As UInteger, sameScreen As Integer
+        End Structure
 
         Private Function Find(w As IntPtr, name As String) As IntPtr
             Dim text, root, parent, children As IntPtr, n As Integer
@@ -157,7 +161,8 @@ Namespace ChapterConcatenatorTests
             Return IntPtr.Zero
         End Function
 
-        ''' <summary>Once the window titled top shows the page (a window named so), clicks its window named button.</summary>
+        ''' <summary>Once the window titled top shows the page (a window named so), presses and releases the left button
+        ''' on the client area (the named window's child) of its window named button.</summary>
         Public Sub Click(top As String, page As String, button As String)
             XSetErrorHandler(Skip)
             Dim target = IntPtr.Zero, until = DateTime.Now.AddSeconds(60)
@@ -165,11 +170,12 @@ Namespace ChapterConcatenatorTests
                 Dim window = Find(XDefaultRootWindow(d), top)
                 If window <> IntPtr.Zero AndAlso Find(window, page) <> IntPtr.Zero Then target = Find(window, button) Else Thread.Sleep(200)
             End While
-            Dim x, y As Integer, child As IntPtr
-            XTranslateCoordinates(d, target, XDefaultRootWindow(d), 5, 5, x, y, child)
-            XTestFakeMotionEvent(d, -1, x, y, IntPtr.Zero)
-            XTestFakeButtonEvent(d, 1, True, IntPtr.Zero)
-            XTestFakeButtonEvent(d, 1, False, IntPtr.Zero)
+            Dim root, parent, children As IntPtr, n As Integer
+            XQueryTree(d, target, root, parent, children, n)
+            For Each type In {4, 5}     ' ButtonPress, ButtonRelease (with Button1 held)
+                Dim e As New XButtonEvent With {.type = type, .display = d, .window = Marshal.ReadIntPtr(children), .root = root, .x = 5, .y = 5, .button = 1, .sameScreen = 1, .state = If(type = 5, 256UI, 0UI)}
+                XSendEvent(d, e.window, False, IntPtr.Zero, e)
+            Next
             XSync(d, False)
         End Sub
     End Class
@@ -311,6 +317,7 @@ Namespace ChapterConcatenatorTests
                 screen.Click("ElvaRia Wizard", "Download failed", "Next")
                 screen.Click("ElvaRia Wizard", "Licensed content libraries", "Next")
                 screen.Click("ElvaRia Wizard", "Finished", "Close")
+                Assert.True(renewal.WaitForExit(60000), "the renewal did not end")
                 Assert.EndsWith("False", renewal.StandardOutput.ReadToEnd().Trim())
                 Assert.NotEmpty(services.StandIn.Requests)
             End Using
