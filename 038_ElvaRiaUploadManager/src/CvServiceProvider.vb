@@ -1,4 +1,5 @@
 Imports ElvaRia.Upload.Manager.Controller
+Imports ElvaRia.Upload.Manager.ServiceIPC
 
 ''' <summary>
 ''' The manager's service host: holds the background controllers and monitors that the panels
@@ -19,6 +20,12 @@ Friend Class CvServiceProvider
         Me.CreateService(Of CvServiceController)()
         Me.CreateService(Of CvLibraryDatabaseChangeMonitor)()
         Me.AddService(Of CvContentSyncStatusController)(New CvContentSyncStatusController(Me.Services))
+        Me.CreateService(Of ServiceStateReceiver)()
+        Me.CreateService(Of ProcessStateListReceiver)()
+        Me.CreateService(Of ProcessingQueueStateReceiver)()
+        Me.CreateService(Of FileStateReceiver)()
+        Me.CreateService(Of ErrorStateReceiver)()
+        Me.CreateService(Of RecordStateReceiver)()
     End Sub
 
     Public Sub AddService(Of T)(ByVal instance As T)
@@ -26,16 +33,29 @@ Friend Class CvServiceProvider
     End Sub
 
     ''' <summary>
-    ''' The first online call: the account info query.
+    ''' The first online call: the account info query; the receivers join the upload service's
+    ''' tracks (one that finds no tracks server yet joins when it comes online).
     ''' </summary>
     Public Sub StartServiceInitialCall()
         Dim querier = Me.GetServiceInType(Of CvOnlineAccountInfoQuerier)()
         If querier IsNot Nothing AndAlso Not querier.Running Then
             querier.Start(Nothing)
         End If
+        Me.GetServiceInType(Of ServiceStateReceiver)().TryConnectToServer()
+        Me.GetServiceInType(Of ProcessStateListReceiver)().TryConnectToServer()
+        Me.GetServiceInType(Of ProcessingQueueStateReceiver)().TryConnectToServer()
+        Me.GetServiceInType(Of FileStateReceiver)().TryConnectToServer()
+        Me.GetServiceInType(Of ErrorStateReceiver)().TryConnectToServer()
+        Me.GetServiceInType(Of RecordStateReceiver)().TryConnectToServer()
     End Sub
 
     Public Shadows Sub DisposeServices()
+        Me.DisposeService(Of RecordStateReceiver)()
+        Me.DisposeService(Of ErrorStateReceiver)()
+        Me.DisposeService(Of FileStateReceiver)()
+        Me.DisposeService(Of ProcessingQueueStateReceiver)()
+        Me.DisposeService(Of ProcessStateListReceiver)()
+        Me.DisposeService(Of ServiceStateReceiver)()
         Me.DisposeService(Of CvContentSyncStatusController)()
         Me.DisposeService(Of CvLibraryDatabaseChangeMonitor)()
         Me.DisposeService(Of CvServiceController)()

@@ -331,6 +331,7 @@ Friend Class ElvaRiaOnlineLoginPanel
     End Sub
 
     Private Sub StartSummaryQuery()
+        RefreshLibraryStatusInCurrentPanel()
     End Sub
 
     Private Sub ctrlVideoSyncSummary_ProcedureStarted(ByVal sender As Object, ByVal e As System.EventArgs)

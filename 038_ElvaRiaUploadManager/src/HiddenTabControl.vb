@@ -21,6 +21,11 @@ Partial Friend Class HiddenTabControl
     ''' unusable.
     ''' </summary>
     Protected Overrides Sub OnPaintBackground(ByVal pevent As PaintEventArgs)
+        ' DrawThemeParentBackground is Windows' own (uxtheme); elsewhere the base class paints.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+            MyBase.OnPaintBackground(pevent)
+            Return
+        End If
         'must create an HDC handle
         Dim dc As IntPtr = pevent.Graphics.GetHdc()
         Dim myRect As New Rectangle(pevent.ClipRectangle.Location, pevent.ClipRectangle.Size)

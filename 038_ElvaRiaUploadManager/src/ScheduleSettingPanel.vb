@@ -26,6 +26,12 @@ Friend Class ScheduleSettingPanel
         Me.cmbScheduleSelection.DisplayMember = "Title"
         Me.cmbScheduleSelection.ValueMember = "ScheduleOption"
     End Sub
+    Public Overrides Sub LoadContent()
+        MyBase.LoadContent()
+
+        ' Reads the current schedule; its ProcedureFinished fills the options.
+        StartController(Of CvScheduleSettingController)(Nothing, Me)
+    End Sub
     Private Sub ScheduleSettingPanel_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
     End Sub

@@ -166,6 +166,7 @@ Public Class SyncManagerForm
                 ' This runs even when loading fails. A missing monitor or any other error here is
                 ' ignored.
                 Me.GetServiceInType(Of CvLibraryDatabaseChangeMonitor)().RaiseDataChangedEvent = True
+                Me.GetServiceInType(Of CvLibraryDatabaseChangeMonitor)().StartMonitoringDatabaseFile()
             Catch ex As Exception
                 ' Nothing yet.
             End Try
@@ -397,6 +398,8 @@ Public Class SyncManagerForm
     End Sub
 
     Private Sub AccountInfoQuerier_Finished(sender As Object, e As EventArgs)
+        ' The account is read: its cache settings follow the default cache server.
+        Me.TryUpdateCacheSettings()
     End Sub
 
     Private Function StartUpdateAccountInfo() As Boolean
