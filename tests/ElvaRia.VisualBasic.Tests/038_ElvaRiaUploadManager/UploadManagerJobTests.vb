@@ -2,12 +2,9 @@ Imports System.IO
 Imports System.ServiceProcess
 Imports System.Windows.Forms
 Imports ElvaRia.Upload.Components
-Imports ElvaRia.Upload.Components.Data.Schedule
 Imports ElvaRia.Upload.Manager
 Imports ElvaRia.Upload.Manager.Controller
-Imports ElvaRia.Upload.Manager.ServiceIPC
 Imports ElvaRia.Stubs.WsAdmin
-Imports ElvaRia.VisualBasic.Tests.ElvaRiaTrackingTests
 Imports Microsoft.Win32
 Imports Xunit
 
@@ -35,7 +32,7 @@ Namespace UploadManager
             Return ended
         End Function
 
-        Private Shared Function TempDatabaseFile() As String
+        Friend Shared Function TempDatabaseFile() As String
             Dim dir = Path.Combine(Path.GetTempPath(), "t038_" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(dir)
             Dim file = Path.Combine(dir, "CVDB.mdb")
@@ -97,29 +94,6 @@ Namespace UploadManager
         End Sub
 
         <Fact>
-        Public Sub ScheduleIsWrittenToTheKeptScheduleFileAndReadBack()
-            ' The default path (none kept) comes from the entry assembly, which the test host lacks.
-            Dim file = Path.Combine(Path.GetTempPath(), "t038_" & Guid.NewGuid().ToString("N") & ".xml")
-            ScheduleManager.SetScheduleFilePath(file)
-            Try
-                Using controller As New CvScheduleSettingController()
-                    Dim afterHours = PredefinedScheduleSettings.GetScheduleSetting(PredefinedScheduleOptions.AfterHours)
-                    Assert.IsType(Of CvScheduleSettingChangedEventArgs)(RunController(controller, afterHours))
-                    Assert.True(System.IO.File.Exists(file))
-
-                    Dim read = DirectCast(RunController(controller, Nothing), CvScheduleSettingChangedEventArgs)
-                    Assert.Equal(afterHours.Frequency, read.CurrentScheduleSetting.Frequency)
-                    Assert.Equal(afterHours.ScheduleItems.Keys.OrderBy(Function(d) d), read.CurrentScheduleSetting.ScheduleItems.Keys.OrderBy(Function(d) d))
-                End Using
-            Finally
-                System.IO.File.Delete(file)
-                Using key = Registry.LocalMachine.CreateSubKey(HomeKey)
-                    key.DeleteValue("HomeConfigFile", False)
-                End Using
-            End Try
-        End Sub
-
-        <Fact>
         Public Sub TickingARecordForSyncSetsItAndReachesTheJetWrite()
             TempDatabaseFile()
             Dim record As New CvdbRecordWithChapter() With {.ID = 5, .CompressError = True, .Synchronized = False}
@@ -132,24 +106,7 @@ Namespace UploadManager
             Assert.False(record.CompressError)
         End Sub
 
-        <Fact>
-        Public Sub DatabaseMonitorRaisesDataChangedWhenTheDatabaseFileIsWritten()
-            Dim file = TempDatabaseFile()
-            Using key = Registry.LocalMachine.CreateSubKey(HomeKey)
-                key.SetValue("LibraryDataRefreshRate", "1000")   ' below the 36000 ms minimum: ignored
-            End Using
-            Dim changed As New Threading.ManualResetEventSlim()
-            Using monitor As New CvLibraryDatabaseChangeMonitor()
-                AddHandler monitor.DataChanged, Sub(s, e) changed.Set()
-                monitor.RaiseDataChangedEvent = True
-                monitor.StartMonitoringDatabaseFile()
-                Threading.Thread.Sleep(500)
-                System.IO.File.AppendAllText(file, "x")
-                Assert.True(changed.Wait(15000))
-            End Using
-        End Sub
-
-        Private Shared Sub Click(control As Control)
+        Friend Shared Sub Click(control As Control)
             GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {EventArgs.Empty})
         End Sub
 
@@ -210,27 +167,6 @@ Namespace UploadManager
             CvState.GetCurrentState().DatabaseFilePath = Path.Combine(Path.GetTempPath(), "t038_none", "CVDB.mdb")
             Using exporter As New CVExcelExporter()
                 Assert.Throws(Of FileNotFoundException)(Sub() exporter.ExportHomeLinksToExcel(Path.GetTempFileName()))
-            End Using
-        End Sub
-
-        ''' <summary>The service-state receiver on the tracks host of the test (047's stand-in host).</summary>
-        Private Class TestServiceStateReceiver
-            Inherits ServiceStateReceiver
-            Protected Overrides Function GetServiceUrl() As String
-                Return TracksHostScope.Url
-            End Function
-        End Class
-
-        <Fact>
-        Public Sub QueueReceiverReportsTheServiceOfflineWhenTheTracksHostGoes()
-            Dim messages As New Concurrent.ConcurrentQueue(Of String)
-            Using host As New TracksHostScope()
-                Using receiver As New TestServiceStateReceiver()
-                    AddHandler receiver.ServiceStateReceived, Sub(s, e) messages.Enqueue(e.ServiceState.Message)
-                    receiver.TryConnectToServer()
-                    host.StopHost()
-                    Assert.True(TracksHostScope.WaitUntil(Function() messages.Contains("ElvaRia Online Upload Service is offline.")))
-                End Using
             End Using
         End Sub
 
