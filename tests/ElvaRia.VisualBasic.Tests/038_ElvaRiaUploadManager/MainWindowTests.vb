@@ -124,19 +124,21 @@ Namespace UploadManager
             Try
                 Using form As New Form(), panel As New ScheduleSettingPanel() With {.Services = services.Services}
                     form.Controls.Add(panel)
+                    form.Show()
+                    UiInvokeExtension.SetBaseForm(form)   ' the panel's window, as the main window sets itself
                     panel.LoadContent()
                     Dim controller = DirectCast(services.GetService(GetType(CvScheduleSettingController)), CvScheduleSettingController)
-                    controller.Wait()
                     Dim options = DirectCast(panel.Controls.Find("cmbScheduleSelection", True).Single(), ComboBox)
-                    Assert.Equal(5, options.Items.Count)
+                    Assert.True(TracksHostScope.WaitUntil(Function() options.Items.Count = 5))
                     options.SelectedValue = PredefinedScheduleOptions.AfterHours
                     UploadManagerJobTests.Click(panel.Controls.Find("btnApply", True).Single())
-                    controller.Wait()
+                    Assert.True(TracksHostScope.WaitUntil(Function() Not controller.Running))
                 End Using
                 Using manager As New ScheduleManager()
                     Assert.Equal(ScheduleFrequency.Daily, manager.GetScheduleSettings().Frequency)
                 End Using
             Finally
+                UiInvokeExtension.SetBaseForm(Nothing)
                 services.DisposeServices()
                 System.IO.File.Delete(file)
                 Using key = Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Home")
