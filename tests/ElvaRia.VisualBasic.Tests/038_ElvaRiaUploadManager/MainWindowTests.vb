@@ -42,6 +42,9 @@ Namespace UploadManager
 
         Public Sub Dispose() Implements IDisposable.Dispose
             _closer.Dispose()
+            Using key = Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Library")
+                key.DeleteValue("DatabasePath", False)
+            End Using
             ' Mono keeps the entry in RemotingConfiguration and the redirection of "New" in ActivationServices.
             CType(GetType(RemotingConfiguration).GetField("wellKnownClientEntries", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), Hashtable).Remove(GetType(RemoteTracksManager))
             GetType(RemotingConfiguration).Assembly.GetType("System.Runtime.Remoting.Activation.ActivationServices").GetMethod("EnableProxyActivation", BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {GetType(RemoteTracksManager), False})
