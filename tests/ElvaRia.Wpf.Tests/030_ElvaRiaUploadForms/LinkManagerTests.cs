@@ -215,6 +215,9 @@ namespace ElvaRia.Tests.UploadForms
         [InlineData(LinkType.ElvaRiaWireless, "ElvaRia Wireless")]
         public void Links_are_not_generated_without_a_library_account_or_a_cache_server(LinkType link, string caption)
         {
+            using (var home = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@"SOFTWARE\ElvaRia\ElvaRia Home"))
+                home.DeleteValue("CacheServerAddress", false);
+            CvState.ResetState();
             var services = new ServiceContainer(library.Services);
             services.AddService(typeof(CvHomeUser), new CvHomeUser());
             using (var form = new frmLinkManager(services) { MainLinkType = link })
