@@ -5,6 +5,22 @@ using ElvaRia.Upload.Accelerate.DataContracts;
 
 namespace ElvaRia.Upload.Accelerate.Services
 {
+    /// <summary>
+    /// Where each COSA service listens (026's hosts) and is called (054's clients): the host address
+    /// with the service's path, on a port of its own, the host port plus the service's place in
+    /// Paths; each host has a ServiceHost, so a TCP listener, of its own.
+    /// </summary>
+    public static class ServiceAddresses
+    {
+        static readonly string[] Paths = { "AcceleratorService/", "AcceleratorSettingService/", "AcceleratorSyncReportService/",
+            "LibrarySyncDataNotificationService/", "LibrarySyncFileDistributionService/", "LibraryFileDataService/" };
+
+        public static System.Uri Get(System.Uri hostUri, string servicePath)
+        {
+            return new System.Uri(new System.UriBuilder(hostUri) { Port = hostUri.Port + System.Array.IndexOf(Paths, servicePath) }.Uri, servicePath);
+        }
+    }
+
     [ServiceContract]
     public interface IAcceleratorService
     {

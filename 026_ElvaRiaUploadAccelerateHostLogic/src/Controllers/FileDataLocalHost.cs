@@ -9,7 +9,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
     {
         protected override void CreateAndStartHost()
         {
-            Uri serviceServerUri = new Uri(ServerUri, "LibraryFileDataService/");
+            Uri serviceServerUri = ServiceAddresses.Get(ServerUri, "LibraryFileDataService/");
 
             host = new ServiceHost(typeof(LocalFileDataService), serviceServerUri);
 

@@ -11,7 +11,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
         {
             // ServerUri must be set before StartHosting; a null base throws here, and StartHosting
             // catches it, logs it and returns false.
-            Uri serviceServerUri = new Uri(ServerUri, "AcceleratorService/");
+            Uri serviceServerUri = ServiceAddresses.Get(ServerUri, "AcceleratorService/");
 
             host = new ServiceHost(typeof(LocalLibraryAcceleratorService), serviceServerUri);
 

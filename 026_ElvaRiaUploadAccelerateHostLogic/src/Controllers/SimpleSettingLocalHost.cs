@@ -8,7 +8,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
     {
         protected override void CreateAndStartHost()
         {
-            Uri serviceServerUri = new Uri(ServerUri, "AcceleratorSettingService/");
+            Uri serviceServerUri = ServiceAddresses.Get(ServerUri, "AcceleratorSettingService/");
 
             // Opening fails if this address is already in use; StartHosting then releases the
             // mutex, logs the error and returns false.

@@ -10,7 +10,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
         {
             // Only the last path segment comes from here; scheme, host and port are taken from
             // ServerUri, which must be an absolute URI.
-            Uri serviceServerUri = new Uri(ServerUri, "LibrarySyncDataNotificationService/");
+            Uri serviceServerUri = ServiceAddresses.Get(ServerUri, "LibrarySyncDataNotificationService/");
 
             host = new ServiceHost(typeof(LocalLibrarySyncDataNotificationService), serviceServerUri);
 

@@ -8,7 +8,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
     {
         protected override void CreateAndStartHost()
         {
-            Uri serviceServerUri = new Uri(ServerUri, "LibrarySyncFileDistributionService/");
+            Uri serviceServerUri = ServiceAddresses.Get(ServerUri, "LibrarySyncFileDistributionService/");
 
             // Assigned before Open, so if Open throws, the host stays in the field for StopHosting
             // or Dispose to close.

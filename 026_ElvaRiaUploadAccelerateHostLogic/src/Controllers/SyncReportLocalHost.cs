@@ -8,7 +8,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic.Controllers
     {
         protected override void CreateAndStartHost()
         {
-            Uri serviceServerUri = new Uri(ServerUri, "AcceleratorSyncReportService/");
+            Uri serviceServerUri = ServiceAddresses.Get(ServerUri, "AcceleratorSyncReportService/");
 
             host = new ServiceHost(typeof(LocalSyncReportService), serviceServerUri);
 

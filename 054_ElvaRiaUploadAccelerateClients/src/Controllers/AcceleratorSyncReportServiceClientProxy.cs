@@ -82,7 +82,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         }
 
         static Uri GetServiceUri(Uri hostUri) {
-            return new Uri(hostUri, ENDPOINT_SERVICE_PATH);
+            return ElvaRia.Upload.Accelerate.Services.ServiceAddresses.Get(hostUri, ENDPOINT_SERVICE_PATH);
         }
 
         static string GetServicePath(Uri hostUri) {

@@ -103,7 +103,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
 
         private static Uri GetServiceUri(Uri hostUri)
         {
-            return new Uri(hostUri, ENDPOINT_SERVICE_PATH);
+            return ElvaRia.Upload.Accelerate.Services.ServiceAddresses.Get(hostUri, ENDPOINT_SERVICE_PATH);
         }
 
         private static string GetServicePath(Uri hostUri)

@@ -8,10 +8,11 @@ using Xunit;
 
 namespace ElvaRia.Tests.UploadAccelerateUiLogic
 {
-    /// <summary>The files the COSA host's searcher would hand out; BeforeEach runs as each is handed out.</summary>
+    /// <summary>The files the COSA host's searcher would hand out, and their data; BeforeEach runs as each is handed out.</summary>
     public class HostFiles : IFileSearcher
     {
         public List<RepositoryFileInfo> Files { get; } = new List<RepositoryFileInfo>();
+        public Dictionary<Guid, byte[]> Data { get; } = new Dictionary<Guid, byte[]>();
         public Action<RepositoryFileInfo> BeforeEach { get; set; }
 
         public IEnumerable<RepositoryFileInfo> GetFiles(FileSearchPara para)
@@ -23,7 +24,7 @@ namespace ElvaRia.Tests.UploadAccelerateUiLogic
             }
         }
 
-        public Stream GetDataStream(Guid checksum) { throw new NotSupportedException(); }
+        public Stream GetDataStream(Guid checksum) { return Data.ContainsKey(checksum) ? new MemoryStream(Data[checksum]) : null; }
     }
 
     /// <summary>The host's cache of converted files, by checksum and location.</summary>

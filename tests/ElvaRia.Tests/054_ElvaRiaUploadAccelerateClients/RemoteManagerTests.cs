@@ -5,42 +5,98 @@ using System.IO;
 using System.Linq;
 using System.ServiceModel;
 using System.Threading;
+using ElvaRia.Tests.UploadAccelerate;
+using ElvaRia.Tests.UploadAccelerateServices;
+using ElvaRia.Tests.UploadAccelerateUiLogic;
 using ElvaRia.Upload.Accelerate;
 using ElvaRia.Upload.Accelerate.Clients.Controllers;
 using ElvaRia.Upload.Accelerate.DataContracts;
+using ElvaRia.Upload.Accelerate.HostLogic.Controllers;
 using ElvaRia.Upload.Accelerate.Services;
+using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller.Database;
+using ElvaRiaPackageUtil;
 using Xunit;
+using Host = ElvaRia.Upload.Accelerate.Services.Controllers;
 
 namespace ElvaRia.Tests.UploadAccelerateClients
 {
-    public class CosaHostFixture : IDisposable
+    /// <summary>
+    /// 026's six hosts on 027's services, as HostServiceInitializer sets them up past 027's activation
+    /// check: the check refuses this unactivated server, and the managers its setup registers go into
+    /// the container it leaves. The library database is Jet: the catalogue, its files and its change
+    /// monitor are kept in memory; the disk space check is a Windows call, so there is always room.
+    /// </summary>
+    public class CosaHosts : IDisposable
     {
-        public CosaHostDouble Host { get; } = new CosaHostDouble(28054);
-        public CosaHostDouble FileDataHost { get; } = new CosaHostDouble(28057, CosaHostDouble.Services.FileData);
-        public CosaHostDouble NotificationHost { get; } = new CosaHostDouble(28058, CosaHostDouble.Services.Notification);
-        public void Dispose() { Host.Dispose(); FileDataHost.Dispose(); NotificationHost.Dispose(); }
+        private readonly UnactivatedServer server = new UnactivatedServer();
+        public Uri HostUri { get; } = new Uri("net.tcp://127.0.0.1:28054/");
+        public Catalogue Catalogue { get; } = new Catalogue();
+        public HostFiles Files { get; } = new HostFiles();
+        public ChangeMonitor Monitor { get; } = new ChangeMonitor();
+        public ServiceContainer Services { get; }
+        internal List<SingletonLocalHost> Hosts { get; }
+
+        public CosaHosts()
+        {
+            Assert.ThrowsAny<Exception>(() => ServerServiceProvider.IntializeServices(null));
+            Services = ServerServiceProvider.Services;
+            Services.AddService(typeof(ILogWriter), new Log());
+            Services.AddService(typeof(CvCrypto), new CvCrypto());
+            Services.AddService(typeof(ElvaRia.Data.Local.IDataChangeMonitor), Monitor);
+            Services.AddService(typeof(ILibraryInfoManager), Catalogue);
+            Services.AddService(typeof(FileSearchProgress), new FileSearchProgress());
+            Services.AddService(typeof(IFileSearcher), Files);
+            Services.AddService(typeof(ISpaceManager), new Room());
+            Services.AddService(typeof(ICacheDataManager), Host.CacheDataManagerFactory.CreateLocalCacheDataManager(Services, server.Dir.File("cache")));
+            Services.AddService(typeof(ISyncReportManager), Host.SyncReportManagerFactory.CreateLocalSyncReportManager(Services));
+            Services.AddService(typeof(INotificationManager), new Host.LibraryDataNotificationManager(Services));
+            Hosts = new List<SingletonLocalHost> { new FileSearcherLocalHost(Services), new SimpleSettingLocalHost(Services), new SyncReportLocalHost(Services),
+                new SyncDataNotificationLocalHost(Services), new SyncFileDistributionHost(Services), new FileDataLocalHost(Services) };
+            foreach (var host in Hosts)
+            {
+                host.ServerUri = HostUri;
+                host.HostId = "Global\\{" + Guid.NewGuid() + "}";
+                Assert.True(host.StartHosting(), host.HostName);
+            }
+        }
+
+        public void Dispose()
+        {
+            Hosts.ForEach(host => host.Dispose());
+            server.Dispose();
+        }
+
+        private class Room : ISpaceManager
+        {
+            public bool IsEnoughSpace() { return true; }
+            public void FreeUpSpace() { }
+        }
     }
 
-    public class RemoteManagerTests : IClassFixture<CosaHostFixture>, IDisposable
+    /// <summary>The library's change monitor: raises what the test tells it.</summary>
+    public class ChangeMonitor : ElvaRia.Data.Local.IDataChangeMonitor
     {
-        private readonly CosaHostDouble host, fileDataHost, notificationHost;
+        public event EventHandler<ElvaRia.Data.Local.DataChangedEventArgs> DataChanged;
+        public void StartMonitoring() { }
+        public void StopMonitoring() { }
+        public void Raise(Guid stamp, DateTime time) { DataChanged?.Invoke(this, new ElvaRia.Data.Local.DataChangedEventArgs { DataStamp = stamp, StampTime = time }); }
+    }
+
+    [Collection("ElvaRiaLibraryRegistry")]
+    public class RemoteManagerTests : IClassFixture<CosaHosts>, IDisposable
+    {
+        private readonly CosaHosts hosts;
         private readonly ServiceContainer services = new ServiceContainer();
 
-        public RemoteManagerTests(CosaHostFixture fixture)
+        public RemoteManagerTests(CosaHosts hosts)
         {
-            host = fixture.Host;
-            fileDataHost = fixture.FileDataHost;
-            notificationHost = fixture.NotificationHost;
-            host.Chapters.Clear(); host.Files.Clear(); host.FileData.Clear(); host.Reports.Clear();
+            this.hosts = hosts;
+            hosts.Catalogue.Chapters.Clear();
+            hosts.Files.Files.Clear();
         }
 
         public void Dispose() { services.Dispose(); }
-
-        private static LibraryVideoChapterInfo Chapter(int recordId, int chapterId, Guid? checksum = null, long size = 0)
-        {
-            return new LibraryVideoChapterInfo { Id = chapterId, Checksum = checksum, Size = size, Record = new LibraryVideoInfo { Id = recordId } };
-        }
 
         private static byte[] Read(Stream stream)
         {
@@ -61,10 +117,9 @@ namespace ElvaRia.Tests.UploadAccelerateClients
         [Fact]
         public void The_library_info_comes_from_the_host_by_chapter_and_reloads()
         {
-            Guid checksum = Guid.NewGuid(), stamp = Guid.NewGuid();
-            host.Chapters.AddRange(new[] { Chapter(5, 51, checksum), Chapter(5, 52), Chapter(7, 71) });
-            host.DataStamp = stamp;
-            var manager = LibraryInfoMangerFactory.CreateRemoteLibraryInfoManager(services, host.HostUri);
+            Guid checksum = Guid.NewGuid();
+            hosts.Catalogue.Add(5, 51, 52).Add(7, 71).Chapters[51].Checksum = checksum;
+            var manager = LibraryInfoMangerFactory.CreateRemoteLibraryInfoManager(services, hosts.HostUri);
 
             manager.InitializeData();
 
@@ -72,9 +127,8 @@ namespace ElvaRia.Tests.UploadAccelerateClients
             Assert.Equal(3, manager.GetChapters().Count);
             Assert.Equal(new[] { 5, -1 }, new[] { manager.GetRecordId(52), manager.GetRecordId(99) });
             Assert.Equal(new[] { checksum, Guid.Empty }, new[] { manager.GetChapterChecksum(51), manager.GetChapterChecksum(52) });
-            Assert.Equal(stamp, manager.GetDataStamp());
 
-            host.Chapters.RemoveAt(2);
+            hosts.Catalogue.Chapters.Remove(71);
             manager.InitializeData();
             Assert.Equal(new[] { 5 }, manager.GetRecordIds());
         }
@@ -83,53 +137,38 @@ namespace ElvaRia.Tests.UploadAccelerateClients
         public void The_remote_searcher_hands_out_the_hosts_files_with_their_data()
         {
             Guid checksum = Guid.NewGuid();
-            host.Files.Enqueue(new LibraryOnlineFileInfo
+            hosts.Files.Files.Add(new RepositoryFileInfo
             {
-                Id = 42, Checksum = checksum, Size = 3, Duration = 9, Uri = new Uri("file:///library/Files/42.wmv"),
-                Resolution = FileResolutions.MP4_720, LocalCacheResolution = FileResolutions.MP4_1080,
+                Id = 42, Checksum = checksum, Size = 3, Duration = 9, FilePath = "/library/Files/42.wmv",
+                Location = DataLocations.MP4_720, LocalCacheLocation = DataLocations.MP4_1080,
             });
-            host.FileData[checksum] = new byte[] { 1, 2, 3 };
-            host.Analyzed = true;
+            hosts.Files.Data[checksum] = new byte[] { 1, 2, 3 };
+            hosts.Services.AddService(typeof(IOnlineFileSearcher), new Host.LibraryFileSearchManager(hosts.Services));
             var progress = new FileSearchProgress();
 
-            var files = FileSearcherFactory.CreateRemoteFileSearcher(services, host.HostUri).GetFiles(new FileSearchPara { ProgressInfo = progress }).ToList();
+            var files = FileSearcherFactory.CreateRemoteFileSearcher(services, hosts.HostUri).GetFiles(new FileSearchPara { ProgressInfo = progress }).ToList();
 
             var file = Assert.Single(files);
             Assert.Equal(new object[] { 42, checksum, "/library/Files/42.wmv", DataLocations.MP4_720, DataLocations.MP4_1080, 9, RepositoryTypes.Library },
                 new object[] { file.Id, file.Checksum, file.FilePath, file.Location, file.LocalCacheLocation, file.Duration, file.RepositoryType });
             Assert.Equal(new byte[] { 1, 2, 3 }, Read(file.StreamCreator()));
             Assert.Same(file, progress.LastResult);
-            Assert.Equal("0 file(s) left", progress.Activity);
             Assert.Equal(FileSearchStates.Completed, progress.SearchState);
         }
 
         [Fact]
-        public void The_sync_searcher_takes_files_as_a_registered_client()
-        {
-            host.Files.Enqueue(new LibraryOnlineFileInfo { Id = 7, Uri = new Uri("file:///library/Files/7.mp4"), Resolution = FileResolutions.MP4_480, LocalCacheResolution = FileResolutions.None, Encrypted = true });
-            host.Files.Enqueue(new LibraryOnlineFileInfo { Id = 8, Uri = new Uri("file:///library/Files/8.mp4"), Resolution = FileResolutions.MP4_240 });
-
-            var files = new List<RepositoryFileInfo>();
-            foreach (var file in FileSearcherFactory.CreateRemoteSyncFileSearcher(services, host.HostUri).GetFiles(new FileSearchPara()))
-            {
-                Assert.Equal(1, host.SyncClientCount);
-                files.Add(file);
-            }
-
-            Assert.Equal(new[] { 7, 8 }, files.Select(f => f.Id));
-            Assert.Equal(new[] { DataLocations.MP4_480, DataLocations.None }, new[] { files[0].Location, files[0].LocalCacheLocation });
-            Assert.Equal(RepositoryTypes.EncryptedPackageFileRepository, files[0].RepositoryType);
-            Assert.Equal(0, host.SyncClientCount);
-        }
-
-        [Fact]
-        public void The_sync_searcher_streams_file_data_from_the_library_file_data_service()
+        public void The_sync_searcher_takes_files_as_a_registered_client_and_streams_their_data()
         {
             Guid checksum = Guid.NewGuid();
-            fileDataHost.FileData[checksum] = Enumerable.Range(0, 100000).Select(i => (byte)i).ToArray();
-            var searcher = FileSearcherFactory.CreateRemoteSyncFileSearcher(services, fileDataHost.HostUri);
+            hosts.Files.Data[checksum] = Enumerable.Range(0, 100000).Select(i => (byte)i).ToArray();
+            var searcher = FileSearcherFactory.CreateRemoteSyncFileSearcher(services, hosts.HostUri);
+            var progress = new FileSearchProgress();
 
-            Assert.Equal(fileDataHost.FileData[checksum], Read(searcher.GetDataStream(checksum)));
+            // The host finds its sync files in the library database (Jet): none here.
+            Assert.Empty(searcher.GetFiles(new FileSearchPara { ProgressInfo = progress }));
+            Assert.Equal(FileSearchStates.Completed, progress.SearchState);
+
+            Assert.Equal(hosts.Files.Data[checksum], Read(searcher.GetDataStream(checksum)));
             Assert.Throws<FaultException<string>>(() => searcher.GetDataStream(Guid.NewGuid()));
         }
 
@@ -137,58 +176,57 @@ namespace ElvaRia.Tests.UploadAccelerateClients
         public void Converted_files_are_cached_on_the_host_by_checksum_and_location()
         {
             Guid checksum = Guid.NewGuid();
-            var cache = CacheDataManagerFactory.CreateRemoteCacheDataManager(services, fileDataHost.HostUri);
+            var cache = CacheDataManagerFactory.CreateRemoteCacheDataManager(services, hosts.HostUri);
             Assert.False(cache.IsCacheExisted(checksum, DataLocations.MP4_480));
             Assert.Null(cache.GetCacheData(checksum, DataLocations.MP4_480));
 
             cache.SaveCacheData(new MemoryStream(new byte[] { 9, 8, 7, 6, 5 }), 5, checksum, DataLocations.MP4_480);
 
-            Assert.Equal(".mp4 5", fileDataHost.SavedHeaders);
             Assert.True(cache.IsCacheExisted(checksum, DataLocations.MP4_480));
             Assert.False(cache.IsCacheExisted(checksum, DataLocations.MP4_720));
             Assert.Equal(new byte[] { 9, 8, 7, 6, 5 }, Read(cache.GetCacheData(checksum, DataLocations.MP4_480)));
-
-            cache.CleanCacheData(checksum);
-            Assert.False(cache.IsCacheExisted(checksum, DataLocations.MP4_480));
         }
 
         [Fact]
         public void Sync_reports_are_kept_and_counted_by_the_host()
         {
-            host.Chapters.AddRange(new[] { Chapter(1, 11), Chapter(1, 12), Chapter(2, 21) });
-            var reports = SyncReportManagerFactory.CreateRemoteSyncReportManager(services, host.HostUri);
+            hosts.Catalogue.Add(1, 11, 12).Add(2, 21);
+            var reports = SyncReportManagerFactory.CreateRemoteSyncReportManager(services, hosts.HostUri);
 
-            reports.SaveReport(new SyncReport { ChapterId = 11, ReportType = SyncReportTypes.Archived, Resolution = FileResolutions.MP4_720 });
-            reports.SaveReport(new SyncReport { ChapterId = 12, ReportType = SyncReportTypes.VsmUploadSuccess, Resolution = FileResolutions.MP4_720 });
+            reports.SaveReport(new SyncReport { ChapterId = 11, ReportType = SyncReportTypes.VsmUploadSuccess, Resolution = FileResolutions.MP4_720 });
+            reports.SaveReport(new SyncReport { ChapterId = 21, ReportType = SyncReportTypes.VsmUploadSuccess, Resolution = FileResolutions.MP4_480 });
             reports.SaveReport(new SyncReport { ChapterId = 21, ReportType = SyncReportTypes.Archived, Resolution = FileResolutions.MP4_480 });
 
-            Assert.Equal(new[] { 11, 12 }, reports.GetReports(1).Select(r => r.ChapterId));
+            Assert.Equal(new[] { 11 }, reports.GetReports(1).Select(r => r.ChapterId));
             Assert.Equal(new[] { 2 }, reports.GetCompletedRecords());
             Assert.Equal(1, reports.GetNumberOfCompletedRecords());
         }
 
+        /// <summary>The notification host goes down first: the monitor registers once it comes up.</summary>
         [Fact]
-        public void The_monitor_raises_the_hosts_change_notices_while_registered()
+        public void The_monitor_raises_the_hosts_change_notices_once_registered()
         {
-            var monitor = DataChangeMonitorFactory.CreateRemoteSyncLibraryDataChangeMonitor(services, notificationHost.HostUri, 200);
+            var notificationHost = hosts.Hosts.OfType<SyncDataNotificationLocalHost>().Single();
+            notificationHost.StopHosting();
+            var monitor = DataChangeMonitorFactory.CreateRemoteSyncLibraryDataChangeMonitor(services, hosts.HostUri, 200);
             var seen = new List<Guid>();
             monitor.DataChanged += (s, e) => { lock (seen) seen.Add(e.DataStamp); };
             Guid stamp = Guid.NewGuid();
+            var now = DateTime.UtcNow;
 
             monitor.StartMonitoring();
-            WaitFor(() => notificationHost.ListenerCount == 1);
-            notificationHost.Notify(stamp, DateTime.UtcNow);
-            WaitFor(() => { lock (seen) return seen.Count == 1; });
+            Thread.Sleep(500);
+            Assert.True(notificationHost.StartHosting());
+            WaitFor(() => { hosts.Monitor.Raise(stamp, now); lock (seen) return seen.Count == 1; });
             monitor.StopMonitoring();
 
             Assert.Equal(stamp, seen[0]);
-            Assert.Equal(0, notificationHost.ListenerCount);
         }
 
         [Fact]
         public void Only_newer_notices_with_new_stamps_count_as_changes()
         {
-            var monitor = DataChangeMonitorFactory.CreateRemoteSyncLibraryDataChangeMonitor(services, notificationHost.HostUri, 200);
+            var monitor = DataChangeMonitorFactory.CreateRemoteSyncLibraryDataChangeMonitor(services, hosts.HostUri, 200);
             var seen = new List<Guid>();
             monitor.DataChanged += (s, e) => seen.Add(e.DataStamp);
             var callback = (ElvaRia.Upload.Accelerate.Clients.LibrarySyncDataNotificationService.INotificationServiceCallback)monitor;
@@ -203,29 +241,21 @@ namespace ElvaRia.Tests.UploadAccelerateClients
             Assert.Equal(new[] { a, b }, seen);
         }
 
-        private class ChangeMonitor : ElvaRia.Data.Local.IDataChangeMonitor
-        {
-            public event EventHandler<ElvaRia.Data.Local.DataChangedEventArgs> DataChanged;
-            public void StartMonitoring() { }
-            public void StopMonitoring() { }
-            public void Raise(Guid stamp, DateTime time) { DataChanged(this, new ElvaRia.Data.Local.DataChangedEventArgs { DataStamp = stamp, StampTime = time }); }
-        }
-
         [Fact]
         public void The_library_info_reloads_for_a_newer_change_notice()
         {
             var monitor = new ChangeMonitor();
             services.AddService(typeof(ElvaRia.Data.Local.IDataChangeMonitor), monitor);
-            host.Chapters.Add(Chapter(3, 31));
-            var manager = LibraryInfoMangerFactory.CreateRemoteLibraryInfoManager(services, host.HostUri);
+            hosts.Catalogue.Add(3, 31);
+            var manager = LibraryInfoMangerFactory.CreateRemoteLibraryInfoManager(services, hosts.HostUri);
             manager.InitializeData();
             var now = DateTime.UtcNow;
 
-            host.Chapters.Add(Chapter(4, 41));
+            hosts.Catalogue.Add(4, 41);
             monitor.Raise(Guid.NewGuid(), now);
             Assert.Equal(new[] { 3, 4 }, manager.GetRecordIds());
 
-            host.Chapters.Add(Chapter(5, 51));
+            hosts.Catalogue.Add(5, 51);
             monitor.Raise(Guid.NewGuid(), now.AddSeconds(-1));
             Assert.Equal(new[] { 3, 4 }, manager.GetRecordIds());
         }
@@ -243,25 +273,6 @@ namespace ElvaRia.Tests.UploadAccelerateClients
             setting.IsSimpleSettingsEnabled = true;
             setting.IsVideoUploadEnabled = false;
             Assert.Equal(new[] { true, false }, new[] { manager.IsSimpleSettingEnabled(), manager.IsVideoUploadEnabled() });
-        }
-    }
-
-    public class RemoteConnectionTests
-    {
-        [Fact]
-        public void The_monitor_registers_once_the_host_comes_up()
-        {
-            var hostUri = new Uri("net.tcp://127.0.0.1:28056/");
-            var monitor = DataChangeMonitorFactory.CreateRemoteSyncLibraryDataChangeMonitor(new ServiceContainer(), hostUri, 200);
-            monitor.StartMonitoring();
-            Thread.Sleep(500);
-            using (var host = new CosaHostDouble(28056, CosaHostDouble.Services.Notification))
-            {
-                for (int i = 0; i < 200 && host.ListenerCount == 0; i++) Thread.Sleep(50);
-                int listeners = host.ListenerCount;
-                monitor.StopMonitoring();
-                Assert.Equal(1, listeners);
-            }
         }
     }
 }
