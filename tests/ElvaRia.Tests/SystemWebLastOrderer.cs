@@ -14,7 +14,7 @@ namespace ElvaRia.Tests
     /// </summary>
     public class SystemWebLastOrderer : ITestCollectionOrderer
     {
-        private static readonly string[] First = { ".ClientFactoryTests", "ElvaRiaOnline", "ElvaRiaWizard", "Licence", ".License.", ".LicenseValidator.", "Library server client", ".HostAddressTests" };
+        private static readonly string[] First = { ".ClientFactoryTests", "ElvaRiaOnline", "ElvaRiaWizard", "Licence", ".License.", ".LicenseValidator.", "Library server client", ".HostAddressTests", ".RemoteManagerTests" };
 
         public IEnumerable<ITestCollection> OrderTestCollections(IEnumerable<ITestCollection> testCollections)
         {

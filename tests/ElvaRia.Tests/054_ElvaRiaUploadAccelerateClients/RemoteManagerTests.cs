@@ -64,6 +64,7 @@ namespace ElvaRia.Tests.UploadAccelerateClients
         public void Dispose()
         {
             Hosts.ForEach(host => host.Dispose());
+            Services.Dispose();     // the static container is left empty, as for an unactivated server
             server.Dispose();
         }
 
@@ -83,7 +84,7 @@ namespace ElvaRia.Tests.UploadAccelerateClients
         public void Raise(Guid stamp, DateTime time) { DataChanged?.Invoke(this, new ElvaRia.Data.Local.DataChangedEventArgs { DataStamp = stamp, StampTime = time }); }
     }
 
-    [Collection("ElvaRiaLibraryRegistry")]
+    /// <summary>026's hosts read their bindings from App.config, so these run in a collection of their own, ahead of System.Web.</summary>
     public class RemoteManagerTests : IClassFixture<CosaHosts>, IDisposable
     {
         private readonly CosaHosts hosts;
