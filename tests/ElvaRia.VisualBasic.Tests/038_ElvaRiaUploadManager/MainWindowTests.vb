@@ -135,7 +135,7 @@ Namespace UploadManager
                     Assert.True(TracksHostScope.WaitUntil(Function() options.Items.Count = 5))
                     options.SelectedValue = PredefinedScheduleOptions.AfterHours
                     UploadManagerJobTests.Click(panel.Controls.Find("btnApply", True).Single())
-                    Assert.True(TracksHostScope.WaitUntil(Function() Not controller.Running))
+                    Assert.True(TracksHostScope.WaitUntil(Function() System.IO.File.Exists(file) AndAlso Not controller.Running))
                 End Using
                 Using manager As New ScheduleManager()
                     Assert.Equal(ScheduleFrequency.Daily, manager.GetScheduleSettings().Frequency)
