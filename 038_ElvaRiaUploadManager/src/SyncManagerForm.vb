@@ -165,8 +165,9 @@ Public Class SyncManagerForm
             Try
                 ' This runs even when loading fails. A missing monitor or any other error here is
                 ' ignored.
-                Me.GetServiceInType(Of CvLibraryDatabaseChangeMonitor)().RaiseDataChangedEvent = True
-                Me.GetServiceInType(Of CvLibraryDatabaseChangeMonitor)().StartMonitoringDatabaseFile()
+                Dim monitor = Me.GetServiceInType(Of CvLibraryDatabaseChangeMonitor)()
+                monitor.RaiseDataChangedEvent = True
+                monitor.StartMonitoringDatabaseFile()
             Catch ex As Exception
                 ' Nothing yet.
             End Try

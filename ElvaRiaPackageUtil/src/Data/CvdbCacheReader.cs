@@ -54,9 +54,12 @@ namespace ElvaRiaPackageUtil.CvCache
         {
             if (string.IsNullOrEmpty(checksum))
                 return null;
-            string cached = Path.Combine(this.LocalCacheDataPath ?? string.Empty, CachedFilesDir + "CV_" + checksum + ".cache");
-            if (!string.IsNullOrEmpty(this.LocalCacheDataPath) && File.Exists(cached))
-                return cached;
+            if (!string.IsNullOrEmpty(this.LocalCacheDataPath))
+            {
+                string cached = Path.Combine(this.LocalCacheDataPath, CachedFilesDir + "CV_" + checksum + ".cache");
+                if (File.Exists(cached))
+                    return cached;
+            }
             foreach (string root in new[] { this.LocalCacheDataPath, this.binaryDirPath })
             {
                 if (string.IsNullOrEmpty(root))
