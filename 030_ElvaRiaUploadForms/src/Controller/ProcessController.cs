@@ -40,6 +40,7 @@ namespace ElvaRia.Upload.Forms.Controller
         /// </summary>
         private const int H264_ENCODER_MODE = 3;
         private const int ARCHIVE_TIMEOUT = 10 * 60 * 1000;
+        private const int STEP_END_TIMEOUT = 60 * 1000;
 
         private readonly object currentLock = new object();
         private object currentStep;
@@ -281,19 +282,25 @@ namespace ElvaRia.Upload.Forms.Controller
 
         /// <summary>
         /// Starts a conversion or upload step, shows its progress while it runs and waits for it;
-        /// the step succeeds when it was neither aborted nor cancelled and its check holds.
+        /// the step succeeds when it was neither aborted nor cancelled and its check holds. A step
+        /// reports how it ended from its process's exit handler, which may still run when its
+        /// WaitForFinish returns, so the report is awaited too.
         /// </summary>
         private bool RunStep(IProcedureController step, Action waitForFinish, ChapterDetails details, Func<double> progress, Func<bool> succeeded)
         {
             Exception error = null;
             bool aborted = false;
+            var ended = new ManualResetEvent(false);
             EventHandler onAborted = (s, e) =>
             {
                 aborted = true;
                 var args = e as CvEventArgs;
                 if (args != null && args.Exception != null) error = args.Exception;
+                ended.Set();
             };
+            EventHandler onFinished = (s, e) => ended.Set();
             step.ProcedureAborted += onAborted;
+            step.ProcedureFinished += onFinished;
             lock (this.currentLock)
                 this.currentStep = step;
             details.Status = ProcessStatus.Running;
@@ -310,12 +317,14 @@ namespace ElvaRia.Upload.Forms.Controller
                         return false;
                     step.Start(null);
                     waitForFinish();
+                    ended.WaitOne(STEP_END_TIMEOUT);
                 }
                 finally
                 {
                     lock (this.currentLock)
                         this.currentStep = null;
                     step.ProcedureAborted -= onAborted;
+                    step.ProcedureFinished -= onFinished;
                 }
             }
             bool ok = !aborted && !this.cancelled && succeeded();
