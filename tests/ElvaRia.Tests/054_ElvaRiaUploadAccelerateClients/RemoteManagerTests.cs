@@ -109,9 +109,13 @@ namespace ElvaRia.Tests.UploadAccelerateClients
             }
         }
 
+        /// <summary>
+        /// Up to 90 s: a connection that Mono's net.tcp listener misses while a host opens holds a call up to
+        /// WCF's one-minute timeout before the client tries again (seen on a loaded two-core machine).
+        /// </summary>
         private static void WaitFor(Func<bool> condition)
         {
-            for (int i = 0; i < 200 && !condition(); i++) Thread.Sleep(50);
+            for (int i = 0; i < 1800 && !condition(); i++) Thread.Sleep(50);
             Assert.True(condition());
         }
 
