@@ -727,11 +727,21 @@ SANITY_CHECK:
         Log("Message: " & msg)
         SyncLock _sendSyncMsgSyncObj
             LnLog("Entering _sendSyncMsgSyncObj")
+            ' The event is made before the command goes out: the recorder answers the command and
+            ' then reports, and that report may come before SendAsyncMessage returns.
+            Dim isNewEvent As Boolean = IsNothing(mre)
+            If isNewEvent Then
+                mre = New ManualResetEvent(False)
+            End If
             Dim ret As Boolean = SendAsyncMessage(msg)
             Log("SendAsyncMessage result: " & ret.ToString)
             ' If the recorder cannot be reached and its process has exited, the worker is
             ' marked Idle so the next start launches a new process.
             If Not ret Then
+                If isNewEvent Then
+                    mre.Close()
+                    mre = Nothing
+                End If
                 If IsTunerSubprocessHasExited() Then
                     SetTunerWorkState(TunerWorkStates.Idle)
                     TunerActionProcess = Nothing
@@ -740,10 +750,6 @@ SANITY_CHECK:
             End If
 
             Try
-                If IsNothing(mre) Then
-                    mre = New ManualResetEvent(False)
-                End If
-
                 Log("SendSynchronousMessage : blocked.")
                 Dim IsStateChangedTimely As Boolean = mre.WaitOne(millisecondsTimeout, False)
                 LnLog("SendSynchronousMessage:unblocked result: " & IsStateChangedTimely.ToString())
