@@ -158,8 +158,13 @@ public class SignalRClient : ISocketClient
             switch (values[0])
             {
                 case "ping":
-                case "disconnect":
                     await _connection.SendAsync(values[0]);
+                    break;
+
+                case "disconnect":
+                    // Invoked, so this returns once the hub has it: SendAsync returns once the message
+                    // is queued, and the close that follows a disconnect drops what is still queued.
+                    await _connection.InvokeAsync(values[0]);
                     break;
                 
                 case "auth":
