@@ -235,7 +235,8 @@ namespace ElvaRia.LocalCache.Sockets.Implementations
                     await client.ReconnectAsync().ConfigureAwait(false);
                 else
                     await client.ConnectAsync().ConfigureAwait(false);
-                SetCurrentStatus(SocketConnectionStatus.Connected);
+                // Only from ConnectInProgress: the hub's verify may already have led to auth, or to Ready.
+                Interlocked.CompareExchange(ref _status, (int)SocketConnectionStatus.Connected, (int)SocketConnectionStatus.ConnectInProgress);
                 _logger.LogInformation("Connected to {HostUrl}", _hostUrl);
             }
             catch (Exception e)
