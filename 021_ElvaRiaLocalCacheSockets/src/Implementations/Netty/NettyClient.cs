@@ -161,6 +161,15 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
         }
 
         /// <summary>
+        /// The new channel is taken as soon as it is connected: the server's first message (verify)
+        /// may be answered before ConnectAsync returns.
+        /// </summary>
+        public void NotifyChannelActive(IChannel channel)
+        {
+            _bootstrapChannel = channel;
+        }
+
+        /// <summary>
         /// The current channel closed without DisconnectAsync or ReconnectAsync: the server went away.
         /// </summary>
         public void NotifyChannelClosed(IChannel channel)

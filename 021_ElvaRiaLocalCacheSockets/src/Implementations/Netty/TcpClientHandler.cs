@@ -36,6 +36,12 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Netty
             _parent?.NotifyDataReceived(serverResponse); ;
         }
 
+        public override void ChannelActive(IChannelHandlerContext context)
+        {
+            _parent?.NotifyChannelActive(context.Channel);
+            base.ChannelActive(context);
+        }
+
         public override void ChannelInactive(IChannelHandlerContext context)
         {
             _parent?.NotifyChannelClosed(context.Channel);
