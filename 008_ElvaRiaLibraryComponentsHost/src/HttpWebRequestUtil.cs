@@ -469,7 +469,7 @@ namespace ElvaRia.Library.Components.Host {
 					// before the range is used.
 					rangeLength = rangeEnd.Value - startPosition + 1; //((e.g. start = 0, end = 3 --- total length = 4 bytes)
 					// invalid query. request exceed the available buffer length.
-					if (rangeLength > length) {
+					if (startPosition + rangeLength > length) {
 						rangeLength = length - startPosition;
 						return;
 					}

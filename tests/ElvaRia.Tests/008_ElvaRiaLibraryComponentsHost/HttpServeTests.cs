@@ -48,10 +48,11 @@ namespace ElvaRia.Tests.LibraryHost
             Assert.Equal("video/mp4", whole.Headers["Content-Type"]);
             Assert.Equal(plain, whole.Body);
 
-            Response part = host.Request("GET /binary/5.mp4 HTTP/1.1", "Range: bytes=65530-65545");
+            // An end past the data (as a player seeking near the end asks) gets the rest of the file.
+            Response part = host.Request("GET /binary/5.mp4 HTTP/1.1", "Range: bytes=65530-70010");
             Assert.Equal("206 Partial Content", part.Status);
-            Assert.Equal("bytes 65530-65545/70000", part.Headers["Content-Range"]);
-            Assert.Equal(plain.Skip(65530).Take(16), part.Body);
+            Assert.Equal("bytes 65530-69999/70000", part.Headers["Content-Range"]);
+            Assert.Equal(plain.Skip(65530), part.Body);
             Assert.Equal(part.Body.Length.ToString(), part.Headers["Content-Length"]);
 
             Assert.Equal("404 Not Found", host.Request("GET /binary/6.mp4 HTTP/1.1").Status);
@@ -75,7 +76,7 @@ namespace ElvaRia.Tests.LibraryHost
                 writer.Write(two);
             }
 
-            Response byHeader = host.Request("GET /binary/package/a.mp4?fileName=pack.clk&checksum=abc123 HTTP/1.1", "Range: bytes=100-");
+            Response byHeader = host.Request("GET /binary/package/a.mp4?fileName=pack.clk&checksum=abc123 HTTP/1.1", "Range: bytes=100-3050");
             Assert.Equal("206 Partial Content", byHeader.Status);
             Assert.Equal(one.Skip(100), byHeader.Body);
             Assert.Equal(byHeader.Body.Length.ToString(), byHeader.Headers["Content-Length"]);
@@ -96,10 +97,10 @@ namespace ElvaRia.Tests.LibraryHost
             File.WriteAllBytes(Path.Combine(host.MediaDir, "CV_" + checksum.ToString("N").ToUpper() + "_MP4_720.cache"), media);
             string url = "/media/CV_" + checksum.ToString("N") + "_mp4_720.mp4?route=A46F45F47B37415F9D321F2D34D85642";
 
-            Response get = host.Request("GET " + url + " HTTP/1.1", "Range: bytes=0-99");
+            Response get = host.Request("GET " + url + " HTTP/1.1", "Range: bytes=3950-4049");
             Assert.Equal("206 Partial Content", get.Status);
-            Assert.Equal(media.Take(100), get.Body);
-            Assert.Equal("100", get.Headers["Content-Length"]);
+            Assert.Equal(media.Skip(3950), get.Body);
+            Assert.Equal("50", get.Headers["Content-Length"]);
 
             Response head = host.Request("HEAD " + url + " HTTP/1.1");
             Assert.Equal("200 OK", head.Status);
