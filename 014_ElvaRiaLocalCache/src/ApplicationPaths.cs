@@ -6,15 +6,17 @@ using ElvaRia.LocalCache.Common.Config.Application;
 namespace ElvaRia.LocalCache
 {
     /// <summary>
-    /// Base is the program's folder; Data, Cache, Logs, Temp, Backup and NewUpdate are folders of
-    /// the data path (relative to the common application data folder unless rooted), outside the
-    /// install folder that the updater empties. The updater finds Backup and Temp beside NewUpdate.
+    /// Base is the program's folder, without the trailing separator that AppDomain's BaseDirectory
+    /// has (the updater's relative paths would otherwise lead out of Backup); Data, Cache, Logs,
+    /// Temp, Backup and NewUpdate are folders of the data path (relative to the common application
+    /// data folder unless rooted), outside the install folder that the updater empties. The
+    /// updater finds Backup and Temp beside NewUpdate.
     /// </summary>
     public class ApplicationPaths : IApplicationPaths
     {
         public ApplicationPaths(string basePath, string dataPath)
         {
-            Base = basePath;
+            Base = basePath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
             var root = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), dataPath);
             Data = Path.Combine(root, "Data");
             Cache = Path.Combine(root, "Cache");

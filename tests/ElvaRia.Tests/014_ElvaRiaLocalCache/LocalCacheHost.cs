@@ -93,7 +93,8 @@ namespace ElvaRia.Tests.LocalCacheService
                 "\"ConnectionMethod\": \"" + connectionMethod + "\", \"LogDebug\": false, \"MinimumCacheStoreSize\": 65536, \"DataPath\": \"" + (dataPath ?? Temp.Combine("data")) + "\" }");
             var settings = new ConfigurationBuilder().SetBasePath(Temp.Path).AddJsonFile("appsettings.json").Build();
             var configuration = new ApplicationConfiguration(settings);
-            var paths = new ApplicationPaths(Temp.Combine("app"), dataPath ?? Temp.Combine("data"));
+            // The install folder in the form Program passes it (AppDomain's BaseDirectory, with a trailing separator).
+            var paths = new ApplicationPaths(Temp.Combine("app") + Path.DirectorySeparatorChar, dataPath ?? Temp.Combine("data"));
             paths.CreatePaths();
             var initializer = new Initializer();
             var environment = new HostingEnvironment

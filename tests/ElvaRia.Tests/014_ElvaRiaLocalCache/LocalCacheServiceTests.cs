@@ -139,7 +139,7 @@ namespace ElvaRia.Tests.LocalCacheService
         }
 
         [Fact]
-        public async Task UpdateFromTheHubReplacesTheProgramFilesAndKeepsTheDataFolders()
+        public async Task UpdateFromTheHubReplacesTheProgramFilesKeepsTheDataFoldersAndRollsAFailedOneBack()
         {
             // A relative DataPath, as appsettings.json ships it: under the common application data folder.
             var dataPath = "ElvaRia-LocalCache-" + Guid.NewGuid().ToString("N");
@@ -163,6 +163,14 @@ namespace ElvaRia.Tests.LocalCacheService
                     Assert.False(File.Exists(host.Temp.Combine("app", "old.dll")));
                     Assert.True(File.Exists(Path.Combine(paths.Data, "data.db")));
                     Assert.All(paths.GetAllPaths(), path => Assert.True(Directory.Exists(path)));
+                    Assert.Equal("1.0", File.ReadAllText(Path.Combine(paths.Backup, "old.dll")));
+
+                    // A file "lib" in the install folder stops the copy of lib/plugin.dll: the backup comes back.
+                    host.Temp.Write(Path.Combine("app", "lib"), "");
+                    package = ChannelTests.UpdatePackage(true, ("ElvaRia.LocalCache.exe", "3.0"), ("lib/plugin.dll", "3.0"), ("Updater/AppUpdateFeed.xml", "<updateFeed />"));
+                    host.Cloud.Push("update", new { Id = 3, Version = "3.0", FileUrl = files.Add("/update3.zip", package).ToString(), Checksum = ChannelTests.Sha256(package) });
+                    await LocalCacheHost.WaitFor(() => File.ReadAllText(log).Contains("Updater finished with exit code " + UpdaterConstants.ExitCode.AppUpdateFailed), 60000);
+                    Assert.Equal("2.0", File.ReadAllText(host.Temp.Combine("app", "ElvaRia.LocalCache.exe")));
                 }
             }
             finally
