@@ -5,7 +5,6 @@ Imports System.Windows.Forms
 Imports ElvaRia.Stubs.WsAdmin
 Imports ElvaRia.Tracking
 Imports ElvaRia.Upload.Components.Data.Schedule
-Imports ElvaRia.Upload.Components.IPC.ServiceIPC
 Imports ElvaRia.Upload.Manager
 Imports ElvaRia.Upload.Manager.Controller
 Imports ElvaRia.VisualBasic.Tests.ElvaRiaTrackingTests
@@ -83,21 +82,21 @@ Namespace UploadManager
 
         <Fact>
         Public Sub ServiceTracksReachTheServicePanelAndQueueChangesRefreshTheSummary()
-            Using host As New TracksHostScope(), manager = TracksManagerAccessor.Default.GetManager(TracksHostScope.Url), form As New SyncManagerForm()
-                Dim service = CType(manager.CreateProvider(ServiceState.PROVIDER_NAME, ServiceState.PROVIDER_CATEGORY,
-                                                           New Hashtable From {{GetType(ServiceState).FullName, New ServiceState With {.Message = "Uploading 2 videos."}}}), TrackProvider)
+            Using host As New TracksHostScope("--service"), form As New SyncManagerForm()
+                host.Send("ServiceState Uploading 2 videos.")
                 form.Show()
                 Dim status = form.Controls.Find("lblMessage", True).Single()
                 Assert.True(TracksHostScope.WaitUntil(Function() status.Text = "Uploading 2 videos."))
+                host.Send("ServiceState Converting 1 video.")
+                Assert.True(TracksHostScope.WaitUntil(Function() status.Text = "Converting 1 video."))
 
                 Dim refreshes = SummaryRefreshes()
-                service(GetType(QueueState).FullName) = New QueueState()
+                host.Send("QueueState")
                 Assert.True(TracksHostScope.WaitUntil(Function() SummaryRefreshes() > refreshes))
 
                 host.StopHost()
                 Assert.True(TracksHostScope.WaitUntil(Function() status.Text = "ElvaRia Online Upload Service is offline."))
                 CloseWhenIdle(form)
-                service.Dispose()
             End Using
         End Sub
 

@@ -27,8 +27,11 @@ Namespace ElvaRiaTrackingTests
         Public Const Url As String = "tcp://127.0.0.1:24701/RemoteTracksManager.rem"
         Private Shared _channel As TcpChannel
         Private _host As Process
+        Private ReadOnly _options As String
 
-        Public Sub New()
+        ''' <param name="options">After the port on the host's command line (--service: 038's upload service track).</param>
+        Public Sub New(Optional options As String = "")
+            _options = options
             SyncLock GetType(TracksHostScope)
                 If _channel Is Nothing Then
                     Dim props As New Hashtable From {{"port", 0}, {"bindTo", "127.0.0.1"}, {"machineName", "127.0.0.1"}, {"name", "elvaria-tracking-tests"}}
@@ -41,11 +44,16 @@ Namespace ElvaRiaTrackingTests
         End Sub
 
         Public Sub StartHost()
-            Dim info As New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TracksHost.exe"), Port.ToString()) With {
+            Dim info As New ProcessStartInfo(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TracksHost.exe"), Port & " " & _options) With {
                 .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
             _host = Process.Start(info)
             Dim ready = _host.StandardOutput.ReadLineAsync()
             Assert.True(ready.Wait(20000) AndAlso ready.Result IsNot Nothing AndAlso ready.Result.StartsWith("ready"), "tracks host did not start")
+        End Sub
+
+        ''' <summary>Types a line into the host (a service track value with --service).</summary>
+        Public Sub Send(line As String)
+            _host.StandardInput.WriteLine(line)
         End Sub
 
         Public Sub StopHost()
