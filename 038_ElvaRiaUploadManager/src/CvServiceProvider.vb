@@ -34,7 +34,9 @@ Friend Class CvServiceProvider
 
     ''' <summary>
     ''' The first online call: the account info query; the receivers join the upload service's
-    ''' tracks (one that finds no tracks server yet joins when it comes online).
+    ''' Service track if the tracks server holds it as they connect; one that finds no tracks server
+    ''' joins at the 2-second refresh that finds it online, if the track is there then (a track
+    ''' added later is not joined: TrackAdded only writes a line).
     ''' </summary>
     Public Sub StartServiceInitialCall()
         Dim querier = Me.GetServiceInType(Of CvOnlineAccountInfoQuerier)()
