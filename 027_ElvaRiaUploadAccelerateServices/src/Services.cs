@@ -7,8 +7,9 @@ namespace ElvaRia.Upload.Accelerate.Services
 {
     /// <summary>
     /// Where each COSA service listens (026's hosts) and is called (054's clients): the host address
-    /// with the service's path, on a port of its own, the host port plus the service's place in
-    /// Paths; each host has a ServiceHost, so a TCP listener, of its own.
+    /// with the service's path, on a port of its own, the host port minus the service's place in
+    /// Paths (9063 down to 9058: 9064 is 010's download host); each host has a ServiceHost, so a
+    /// TCP listener, of its own.
     /// </summary>
     public static class ServiceAddresses
     {
@@ -17,7 +18,7 @@ namespace ElvaRia.Upload.Accelerate.Services
 
         public static System.Uri Get(System.Uri hostUri, string servicePath)
         {
-            return new System.Uri(new System.UriBuilder(hostUri) { Port = hostUri.Port + System.Array.IndexOf(Paths, servicePath) }.Uri, servicePath);
+            return new System.Uri(new System.UriBuilder(hostUri) { Port = hostUri.Port - System.Array.IndexOf(Paths, servicePath) }.Uri, servicePath);
         }
     }
 

@@ -3,6 +3,8 @@ using System.Collections.Generic;
 using System.ComponentModel.Design;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.ServiceModel;
 using System.Threading;
 using ElvaRia.Tests.UploadAccelerate;
@@ -30,7 +32,7 @@ namespace ElvaRia.Tests.UploadAccelerateClients
     public class CosaHosts : IDisposable
     {
         private readonly UnactivatedServer server = new UnactivatedServer();
-        public Uri HostUri { get; } = new Uri("net.tcp://127.0.0.1:28054/");
+        public Uri HostUri { get; } = new Uri("net.tcp://127.0.0.1:28059/");   // the hosts on 28059 down to 28054
         public Catalogue Catalogue { get; } = new Catalogue();
         public HostFiles Files { get; } = new HostFiles();
         public ChangeMonitor Monitor { get; } = new ChangeMonitor();
@@ -278,6 +280,27 @@ namespace ElvaRia.Tests.UploadAccelerateClients
             setting.IsSimpleSettingsEnabled = true;
             setting.IsVideoUploadEnabled = false;
             Assert.Equal(new[] { true, false }, new[] { manager.IsSimpleSettingEnabled(), manager.IsVideoUploadEnabled() });
+        }
+
+        [Fact]
+        public void The_setting_host_opens_at_the_configured_port_and_answers_while_010s_download_port_is_held()
+        {
+            var hostUri = new Uri("net.tcp://127.0.0.1:9063/");         // 026's IFileRepositoryServicePort
+            var download = new TcpListener(IPAddress.Loopback, 9064);    // 010's DownloadServerPort
+            download.Start();
+            try
+            {
+                using (var setting = new SimpleSettingLocalHost(hosts.Services) { ServerUri = hostUri, HostId = "Global\\{" + Guid.NewGuid() + "}" })
+                using (var client = new AcceleratorServiceSettingClientProxy(services, hostUri))
+                {
+                    Assert.True(setting.StartHosting());
+                    Assert.False(client.IsSimpleSettingEnabled());   // the service's answer: this server has no simple setting manager
+                }
+            }
+            finally
+            {
+                download.Stop();
+            }
         }
     }
 }
