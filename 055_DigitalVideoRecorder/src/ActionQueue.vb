@@ -134,7 +134,10 @@ Public Class ActionQueue
         If FileName.Exists Then
             Log("Found xml file: " & FileName.FullName)
             Try
-                TunerActionQueue = CV247Utility.Instance.ReadXmlDVRTunerAction(FileName)
+                ' An unreadable file reads as Nothing; it takes the Catch below, so the queue is kept.
+                Dim read As XmlDVRTunerAction = CV247Utility.Instance.ReadXmlDVRTunerAction(FileName)
+                If IsNothing(read) Then Throw New IO.InvalidDataException(FileName.FullName)
+                TunerActionQueue = read
                 TunerActionQueue.Sort(New DVRTunerScheduleStartTimeComparer)
                 If TunerActionQueue.ItemQueue.Count > 0 Then
                     ' The next new item gets the ID of the last item after sorting plus one. If

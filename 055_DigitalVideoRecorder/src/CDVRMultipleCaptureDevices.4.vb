@@ -536,7 +536,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             ' Access to watch folder to find enabled tuner information.
             Dim actionFiles As FileInfo() = CV247Utility.Instance().GetCVDVRFileWatchDirectory().GetFiles("T*_action.xml")
             ' The list is built only once; a second call keeps the existing entries. Action files
-            ' that are not valid are left out.
+            ' that are not valid or cannot be read are left out.
             If Not IsNothing(actionFiles) AndAlso IsNothing(allDevices) Then 'Read files before anything else. Tuners from file Not in the list would be added there
                 allDevices = New List(Of KeyValuePair(Of CV_XmlHDHRTunerAction, Boolean))(actionFiles.Count)
                 For Each actionFile As FileInfo In actionFiles
@@ -545,7 +545,7 @@ Partial Public Class CDVRMultipleCaptureDevices
                     ' would also give 1.
                     Dim xmlqueuefile As FileInfo = CV247Utility.Instance().GetWatchXMLQueueDVRAction(CV247Utility.Instance().GetCVDVRFileWatchDirectory().FullName, CByte(actionFile.Name.Substring(1, 1)))
                     Dim action As CV_XmlHDHRTunerAction = CV247Utility.Instance().ReadXmlDVRTunerAction(xmlqueuefile)
-                    If action.IsValidFile() Then
+                    If Not IsNothing(action) AndAlso action.IsValidFile() Then
                         allDevices.Add(New KeyValuePair(Of CV_XmlHDHRTunerAction, Boolean)(action, True))
                     End If
                 Next actionFile

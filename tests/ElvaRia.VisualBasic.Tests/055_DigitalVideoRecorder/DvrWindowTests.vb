@@ -23,11 +23,14 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
-        Public Sub ScheduleDialog_QueuesAndSavesTheItemAndRefusesAnOverlap()
+        Public Sub ScheduleDialog_QueuesAndSavesTheItemOverAnUnreadableActionFileAndRefusesAnOverlap()
             Using dvr As New DvrScope()
                 Dim queue As ActionQueue = ActionQueue.Instance(1)
                 queue.FileName = Nothing
+                queue.FileName.Directory.Create()
+                System.IO.File.WriteAllText(queue.FileName.FullName, "<XmlDVRTunerAction>")
                 queue.OnStart()
+                Assert.Equal(0, queue.Count)
                 Dim dialog As addScheduleItemForManagedCPP = addScheduleItemForManagedCPP.Instance(1)
                 dialog.base = CDVRRecordControl.Instance(1)
                 Dim start As Date = Date.Today.AddDays(2).AddHours(20)
