@@ -8,6 +8,17 @@ Imports ElvaRia.Components.CommonFolder
 Public Class LibraryHost
     Public ReadOnly CVTrayIcon As New TrayIcon()
 
+    ''' <summary>The DVR window Program.Main runs: the last one opened.</summary>
+    Public Window As CDVRMultipleCaptureDevices
+
+    ''' <summary>
+    ''' Opens a new DVR window with the values Program.Main passes. The window calls it once it has closed
+    ''' itself after new tuner settings or a new recording folder, and Program.Main then runs the new one.
+    ''' </summary>
+    Public Sub OpenDVRDelegate()
+        Window = New CDVRMultipleCaptureDevices(Me, My.Settings.CategoryID, My.Settings.DataPath, My.Settings.DatabasePath, My.Settings.IsLocalManager, My.Settings.ServerIP)
+    End Sub
+
     Public Sub AddCLK(ByVal folder As IFolder, ByVal clk As CLK)
         SharedFolderService.AddCLK(folder, clk)
     End Sub

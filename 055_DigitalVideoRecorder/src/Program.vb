@@ -5,6 +5,11 @@
 Module Program
     Sub Main()
         Application.EnableVisualStyles()
-        Application.Run(New CDVRMultipleCaptureDevices(New LibraryHost(), My.Settings.CategoryID, My.Settings.DataPath, My.Settings.DatabasePath, My.Settings.IsLocalManager, My.Settings.ServerIP))
+        Dim host As New LibraryHost()
+        host.OpenDVRDelegate()
+        ' A window that closes itself to take new settings opens the next one through the host.
+        Do Until host.Window.IsDisposed
+            Application.Run(host.Window)
+        Loop
     End Sub
 End Module

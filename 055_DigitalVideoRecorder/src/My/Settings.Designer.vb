@@ -22,8 +22,8 @@ Namespace My
             End Get
         End Property
 
-        ''' <summary>The library's data folder, ending with a backslash.</summary>
-        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("Data\")>
+        ''' <summary>The library's data folder, ending with a separator ("/" serves on Windows and under Mono).</summary>
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("Data/")>
         Public ReadOnly Property DataPath() As String
             Get
                 Return CType(Me("DataPath"), String)

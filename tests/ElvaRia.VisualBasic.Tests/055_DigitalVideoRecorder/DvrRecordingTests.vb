@@ -57,7 +57,7 @@ Namespace DigitalVideoRecorderTests
                 ElvaRia.Components.CommonFolder.RemoteService.Instance.InitializeService()
                 AddHandler ElvaRia.Components.CommonFolder.RemoteService.Instance.Added, Sub(s, e) added = e
                 dvr.Call("MoveToSharedFolder", {New String() {one, two}, New String() {"One", "Two"}, Nothing, TunerOptimiseItem.TranscodeMode.Video, item})
-                Dim folder As String = Path.Combine(dvr.Dir, "Shared", ElvaRia.Components.CommonFolder.DVRFolder.Instance.Path, "Show")
+                Dim folder As String = Path.Combine(dvr.Dir, "Data", "Shared", ElvaRia.Components.CommonFolder.DVRFolder.Instance.Path, "Show")
                 Assert.Equal({"one.mp4", "two.mp4"}, Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
                 Assert.False(System.IO.File.Exists(one))
                 Dim package As String = System.IO.File.ReadAllText(folder & ".xml")

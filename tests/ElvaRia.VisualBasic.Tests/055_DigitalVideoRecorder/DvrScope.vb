@@ -8,8 +8,9 @@ Namespace DigitalVideoRecorderTests
 
     ''' <summary>
     ''' A fresh recording folder (the library's CaptureFolder registry value), SystemRoot (under which the DVR
-    ''' file-watch folder lies), the 24-7 country code (UK), the DVR window built as Program.Main builds it,
-    ''' and a timer that answers (and records) its message boxes.
+    ''' file-watch folder lies), the 24-7 country code (UK), the DVR window built as Program.Main builds it
+    ''' (through its host, with the program's settings; the folder is the current one, which the settings'
+    ''' relative DataPath names), and a timer that answers (and records) its message boxes.
     ''' </summary>
     Friend NotInheritable Class DvrScope
         Implements IDisposable
@@ -19,12 +20,14 @@ Namespace DigitalVideoRecorderTests
         Friend ReadOnly Capture As String = Path.Combine(Dir, "Capture")
         Friend ReadOnly Boxes As New List(Of String)
         Private ReadOnly _timer As New Timer() With {.Interval = 50}
-        Private _form As CDVRMultipleCaptureDevices
+        Friend ReadOnly Host As New LibraryHost()
         Private ReadOnly _oldSystemRoot As String = Environment.GetEnvironmentVariable("SystemRoot")
+        Private ReadOnly _cwd As String = Environment.CurrentDirectory
 
         Friend Sub New()
             Directory.CreateDirectory(Capture)
             Environment.SetEnvironmentVariable("SystemRoot", Dir)
+            Environment.CurrentDirectory = Dir
             OBLETRA.Utility.CV247Utility.Instance.Write247RegistryValue("CountryCode", "44")
             OBLETRA.Utility.CV247Utility.Instance.Dispose()
             Using key = Registry.LocalMachine.CreateSubKey(LibraryKey)
@@ -42,8 +45,8 @@ Namespace DigitalVideoRecorderTests
 
         Friend ReadOnly Property Form As CDVRMultipleCaptureDevices
             Get
-                If _form Is Nothing Then _form = New CDVRMultipleCaptureDevices(New LibraryHost(), 0, Dir & "\", Path.Combine(Dir, "ElvaRia.mdb"), True, "127.0.0.1")
-                Return _form
+                If Host.Window Is Nothing Then Host.OpenDVRDelegate()
+                Return Host.Window
             End Get
         End Property
 
@@ -71,10 +74,11 @@ Namespace DigitalVideoRecorderTests
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If _form IsNot Nothing AndAlso Not _form.IsDisposed Then _form.Dispose()
+            If Host.Window IsNot Nothing AndAlso Not Host.Window.IsDisposed Then Host.Window.Dispose()
             _timer.Dispose()
             OBLETRA.Utility.CV247Utility.Instance.Dispose()
             Environment.SetEnvironmentVariable("SystemRoot", _oldSystemRoot)
+            Environment.CurrentDirectory = _cwd
             Using key = Registry.LocalMachine.CreateSubKey(OBLETRA.Utility.CV247Utility.CV247_REGISTRY_KEY)
                 key.DeleteValue("CountryCode", False)
             End Using

@@ -98,21 +98,35 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
-        Public Sub DevicesSettings_SavesTheUncheckedTunersAsDisabled()
-            Using dvr As New DvrScope()
+        Public Sub TunerSettings_SavesTheUncheckedTunerAsDisabledAndReopensTheWindowWithIt()
+            Using dvr As New DvrScope(), answer As New Timer() With {.Interval = 50}
                 ElvaRia.Components.Configuration.CConfig.DVR.MaxTunersCount = 2
                 ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners = ""
-                Dim devices As New List(Of XmlDVRTunerAction) From {New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2", .TunerFriendlyID = 1}, New XmlDVRTunerAction With {.TunerDisplayName = "DVBT_TUNER", .TunerFriendlyID = 2}}
-                Using form As New DevicesSettingsForm(devices)
-                    form.Show()
-                    Dim boxes = dvr.Get(Of IList(Of CheckBox))("TunerCheckBoxList", form)
-                    Assert.True(boxes.All(Function(b) b.Checked))
-                    boxes(1).Checked = False
-                    Assert.True(dvr.Get(Of Button)("OKBtn", form).Enabled)
-                    dvr.Call("OKBtn_Click", {Nothing, EventArgs.Empty}, form)
-                End Using
-                Assert.Equal("DVBT_TUNER_2", ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners)
-                ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners = ""
+                ElvaRia.Settings.Default("EnableRecorder") = True
+                Try
+                    CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2"}, DVR_STAKEHOLDER.DVR_SERVICE, 1)
+                    CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "DVBT_TUNER"}, DVR_STAKEHOLDER.DVR_SERVICE, 2)
+                    System.IO.File.WriteAllText(CV247Utility.Instance.GetWatchXMLQueueDVRAction(CV247Utility.Instance.GetCVDVRFileWatchDirectory().FullName, 3).FullName, "<XmlDVRTunerAction>")
+                    Dim window As CDVRMultipleCaptureDevices = dvr.Form
+                    dvr.Call("GetEnabledTuners", {})
+                    AddHandler answer.Tick, Sub()
+                                                For Each form In Application.OpenForms.OfType(Of DevicesSettingsForm)().ToList()
+                                                    answer.Stop()
+                                                    dvr.Get(Of IList(Of CheckBox))("TunerCheckBoxList", form).Where(Function(b) CStr(b.Tag) = "DVBT_TUNER_2").ToList().ForEach(Sub(b) b.Checked = False)
+                                                    dvr.Call("OKBtn_Click", {Nothing, EventArgs.Empty}, form)
+                                                Next
+                                            End Sub
+                    answer.Start()
+                    dvr.Call("ShowDevicesSettings", {Nothing, EventArgs.Empty})
+                    Assert.Equal("DVBT_TUNER_2", ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners)
+                    Assert.True(window.IsDisposed)
+                    Assert.False(dvr.Form.IsDisposed)
+                    dvr.Call("GetEnabledTuners", {})
+                    Assert.Equal(1, dvr.Call("GetNumberOfEnabledTuners", {}))
+                Finally
+                    ElvaRia.Settings.Default("EnableRecorder") = False
+                    ElvaRia.Components.Configuration.CConfig.DVR.DisabledTuners = ""
+                End Try
             End Using
         End Sub
 
