@@ -131,7 +131,8 @@ Namespace UploadManager
                     panel.LoadContent()
                     Dim controller = DirectCast(services.GetService(GetType(CvScheduleSettingController)), CvScheduleSettingController)
                     Dim options = DirectCast(panel.Controls.Find("cmbScheduleSelection", True).Single(), ComboBox)
-                    Assert.True(TracksHostScope.WaitUntil(Function() options.Items.Count = 5))
+                    ' The options are bound first and the current one selected after: wait for the whole read.
+                    Assert.True(TracksHostScope.WaitUntil(Function() options.Items.Count = 5 AndAlso Not controller.Running))
                     options.SelectedValue = PredefinedScheduleOptions.AfterHours
                     UploadManagerJobTests.Click(panel.Controls.Find("btnApply", True).Single())
                     Assert.True(TracksHostScope.WaitUntil(Function() System.IO.File.Exists(file) AndAlso Not controller.Running))
