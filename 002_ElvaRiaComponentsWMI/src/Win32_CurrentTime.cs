@@ -13,7 +13,7 @@ namespace ElvaRia.Components.WMI
 		/// <summary>
 		/// "=@" names the class's single instance, so no key is needed.
 		/// </summary>
-		private static string CreatedClassPath = "Win32_CurrentTime=@";
+		private static string CreatedClassPath = "Win32_LocalTime=@";
 		public static Win32_CurrentTime CreateInstance()
 		{
 			return new Win32_CurrentTime();
