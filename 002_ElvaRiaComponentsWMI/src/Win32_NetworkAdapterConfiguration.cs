@@ -48,7 +48,7 @@ namespace ElvaRia.Components.WMI
         {
             // A null result is mapped to 0 below. A caller therefore cannot tell "no output
             // object" apart from a method that returned 0.
-            ManagementBaseObject outParams = (this.theObj.InvokeMethod(methodName, null) as ManagementBaseObject);
+            ManagementBaseObject outParams = this.theObj.InvokeMethod(methodName, null, null);
             if (outParams != null)
                 return Convert.ToUInt32(outParams.Properties["ReturnValue"].Value);
             else
@@ -323,7 +323,7 @@ namespace ElvaRia.Components.WMI
         {
             // This call is made directly rather than through InvokeMethod(string). A null result
             // is therefore not mapped to 0 and throws on the Properties access.
-            ManagementBaseObject outParams = (this.theObj.InvokeMethod("DisableIPSec", null) as ManagementBaseObject);
+            ManagementBaseObject outParams = this.theObj.InvokeMethod("DisableIPSec", null, null);
             return Convert.ToUInt32(outParams.Properties["ReturnValue"].Value);
         }
 
