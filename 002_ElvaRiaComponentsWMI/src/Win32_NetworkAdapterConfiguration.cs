@@ -111,13 +111,12 @@ namespace ElvaRia.Components.WMI
         }
         public DateTime DHCPLeaseExpires
         {
-            // The raw WMI value is cast straight to DateTime. If the stored value is not a boxed
-            // DateTime, this throws InvalidCastException instead of converting.
-            get { return (DateTime)this.theObj["DHCPLeaseExpires"]; }
+            // WMI reports dates as DMTF datetime strings, converted here to DateTime.
+            get { return ManagementDateTimeConverter.ToDateTime((string)this.theObj["DHCPLeaseExpires"]); }
         }
         public DateTime DHCPLeaseObtained
         {
-            get { return (DateTime)this.theObj["DHCPLeaseObtained"]; }
+            get { return ManagementDateTimeConverter.ToDateTime((string)this.theObj["DHCPLeaseObtained"]); }
         }
 
         public string DHCPServer

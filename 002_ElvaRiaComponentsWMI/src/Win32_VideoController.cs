@@ -172,7 +172,7 @@ namespace ElvaRia.Components.WMI
 
 		public System.DateTime DriverDate {
 			get {
-				return (System.DateTime)theObj["DriverDate"];
+				return ManagementDateTimeConverter.ToDateTime((string)theObj["DriverDate"]);
 			}
 		}
 
@@ -223,7 +223,7 @@ namespace ElvaRia.Components.WMI
 				// Unlike the other value-type getters, any failure to read or cast this property
 				// is swallowed, and DateTime.MinValue is returned.
 				try {
-					return (System.DateTime)theObj["InstallDate"];
+					return ManagementDateTimeConverter.ToDateTime((string)theObj["InstallDate"]);
 				} catch {
 					// DateTime.MinValue doubles as "not available", so callers cannot tell a
 					// missing date from a failed read.
@@ -363,7 +363,7 @@ namespace ElvaRia.Components.WMI
 				try {
 					// This getter falls back the same way as InstallDate, returning
 					// DateTime.MinValue on any exception.
-					return (System.DateTime)theObj["TimeOfLastReset"];
+					return ManagementDateTimeConverter.ToDateTime((string)theObj["TimeOfLastReset"]);
 				} catch {
 					return System.DateTime.MinValue;
 				}
