@@ -48,7 +48,7 @@ namespace ElvaRia.Exchange.Client.Component
                     throw new InvalidOperationException("Malformed callback URL.");
                 }
                 // A repeated parameter name makes Add throw ArgumentException.
-                returnUrls.Add(parameter[0], parameter[1]);
+                returnUrls.Add(Uri.UnescapeDataString(parameter[0]), Uri.UnescapeDataString(parameter[1]));
             }
             return returnUrls;
         }
@@ -60,7 +60,7 @@ namespace ElvaRia.Exchange.Client.Component
                 htmlDoc.GetElementsByTagName("input")
                 .Cast<HtmlElement>()
                 .Select(
-                    input => input.GetAttribute("name") + "=" + input.GetAttribute("value"))
+                    input => Uri.EscapeDataString(input.GetAttribute("name")) + "=" + Uri.EscapeDataString(input.GetAttribute("value")))
             );
         }
 

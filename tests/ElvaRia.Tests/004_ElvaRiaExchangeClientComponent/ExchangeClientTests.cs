@@ -110,6 +110,7 @@ namespace ElvaRia.Tests.ExchangeClient
             Assert.Equal("abc", keys["code"]);
             Assert.Equal("s1", keys["state"]);
             Assert.Equal("1", WebBrowserHelper.GetKeys("x=1")["x"]);
+            Assert.Equal("a+b==", WebBrowserHelper.GetKeys("code=a%2Bb%3D%3D&state=s1")["code"]);
             Assert.Throws<InvalidOperationException>(() => WebBrowserHelper.GetKeys("cb?code"));
             Assert.Throws<ArgumentException>(() => WebBrowserHelper.GetKeys("cb?a=1&a=2"));
         }
