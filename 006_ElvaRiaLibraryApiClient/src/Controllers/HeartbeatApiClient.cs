@@ -143,6 +143,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
                     }
                     catch 
                     {
+                        count++;
                     }
                 } while (count < MAX_RETRY_COUNT);
             });
@@ -189,6 +190,7 @@ namespace ElvaRia.Library.Api.Client.Controllers
                     }
                     catch 
                     {
+                        count++;
                     }
                 } while (count < MAX_RETRY_COUNT);
             });
