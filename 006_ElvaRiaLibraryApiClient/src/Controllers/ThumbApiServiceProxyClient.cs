@@ -87,6 +87,11 @@ namespace ElvaRia.Library.Api.Client.Controllers
             string imageUrl = null;
 
             var response = _client.Execute(request);
+            // An error answered by the service itself, not after a redirect, names no image.
+            if (response.ResponseUri == null || ((int)response.StatusCode >= 400 && response.ResponseUri.AbsolutePath == _client.BuildUri(request).AbsolutePath))
+            {
+                return null;
+            }
             // The URL is taken from the final response URI, after any redirects, not from the
             // body. The service is therefore expected to redirect to the image itself.
             imageUrl = response.ResponseUri.AbsoluteUri;

@@ -197,6 +197,10 @@ namespace ElvaRia.Tests.LibraryApiClient
             Assert.Equal(online.BaseUri + "files/covers/tc1.jpg", thumb.GetUrlByTrackingCode("TC1"));
             // Only the placeholder exists: no cover.
             Assert.Null(thumb.GetUrlByTrackingCode("TC2"));
+            // Unreachable service: no cover.
+            online.Offline = true;
+            try { Assert.Null(thumb.GetUrlByTrackingCode("TC1")); }
+            finally { online.Offline = false; }
 
             var sso = OnlineServiceClientFactory.CreateServiceClient(null).GetSchoolSso(school.ToString());
             Assert.True(sso.HasSsoUrl);
