@@ -59,6 +59,7 @@ namespace ElvaRia.Library.Api.Client.Models
         public MasterVideoAsset(MasterVideo baseAsset)
         {
             IsMaster = true;
+            Publisher = baseAsset.Publisher;
             Name = baseAsset.Name;
             Duration = baseAsset.Duration;
             Description = baseAsset.Description;
