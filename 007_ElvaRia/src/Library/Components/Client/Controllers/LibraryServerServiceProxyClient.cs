@@ -153,8 +153,8 @@ namespace ElvaRia.Library.Components.Client.Controllers
 
         #region IDisposable and IServiceProvider members
         /// <summary>
-        /// services is created in the constructor and is the only resource released by Dispose. The
-        /// disposed flag makes repeated Dispose calls do nothing.
+        /// services is created in the constructor and is released by Dispose, which also closes or
+        /// aborts the channel. The disposed flag makes repeated Dispose calls do nothing.
         /// </summary>
         private bool disposed;
         private ServiceContainer services;
@@ -168,6 +168,24 @@ namespace ElvaRia.Library.Components.Client.Controllers
         {
             if (!disposed)
             {
+                if (disposing)
+                {
+                    try
+                    {
+                        if (State == CommunicationState.Faulted)
+                        {
+                            Abort();
+                        }
+                        else
+                        {
+                            Close();
+                        }
+                    }
+                    catch
+                    {
+                        Abort();
+                    }
+                }
                 // Exceptions from disposing the container are swallowed, so neither Dispose nor
                 // the finalizer throws.
                 try
