@@ -229,9 +229,18 @@ namespace ElvaRia.Library.Components.Client.Controllers
 
 		public Dictionary<String, Boolean> GetValues()
 		{
-            Dictionary<String, Boolean> values = this.list.Items.ToDictionary( i => i.Value, i => i.Valid );
-            
-            return values;
+			try
+			{
+				ThreadSafeAccessor.AcquireAccess( ref this.accessToken );
+
+				Dictionary<String, Boolean> values = this.list.Items.ToDictionary( i => i.Value, i => i.Valid );
+
+				return values;
+			}
+			finally
+			{
+				ThreadSafeAccessor.ReturnAccess( ref this.accessToken );
+			}
 		}
 
 		#endregion methods
