@@ -33,6 +33,7 @@ namespace ElvaRia.Tests.LibraryHost
             Response category = host.Request("GET /database/category/?id=1 HTTP/1.1");
             Assert.Equal("200 OK", category.Status);
             Assert.Equal("application/json", category.Headers["Content-Type"]);
+            Assert.Equal(category.Body.Length.ToString(), category.Headers["Content-Length"]);
             Assert.Contains("\"title\":\"Science\"", category.Text);
 
             Assert.Contains("\"title\":\"Physics\"", host.Request("GET /database/category/?id=1&context=childCategory HTTP/1.1").Text);

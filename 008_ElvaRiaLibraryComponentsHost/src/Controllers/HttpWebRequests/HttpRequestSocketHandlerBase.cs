@@ -171,9 +171,9 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 		/// <returns>cache key</returns>
 		protected virtual string GetCacheKey (RequestSocketState state)
 		{
-			// Requests with the same verb, reference URL and instruction length map to the same
-			// cache entry. The key has the form "GET : <url>, 120".
-			string key = string.Format ("{0} : {1}, {2}", state.HttpVerb, state.ReferenceUrl, state.InitialData.Instruction.Length);
+			// Requests with the same verb, reference URL and instruction map to the same
+			// cache entry. The key has the form "GET : <url>, <instruction>".
+			string key = string.Format ("{0} : {1}, {2}", state.HttpVerb, state.ReferenceUrl, state.InitialData.Instruction);
 			return key;
 		}
 
@@ -240,9 +240,6 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 			// generate response header
 			string headerString = GetResponseHeader (state, responseCode, result);
 
-			// ascii may not handle unicode character
-			byte[] headerData = Encoding.ASCII.GetBytes (headerString);
-
 			// generate response body
 			byte[] bodyData = null;
 			if (result != null && result.bodyType != null && result.bodyObject != null) {
@@ -263,6 +260,13 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 					bodyData = stream.ToArray ();
 				}
 			}
+
+			// announce body length before the blank line that ends the header
+			int bodyLength = bodyData == null ? 0 : bodyData.Length;
+			headerString = headerString.Substring (0, headerString.Length - 2) + "Content-Length: " + bodyLength + "\r\n\r\n";
+
+			// ascii may not handle unicode character
+			byte[] headerData = Encoding.ASCII.GetBytes (headerString);
 
 			// compile response data result
 			var response = new ResponseData(){
@@ -322,12 +326,12 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 				// keep-alive doesn't need special flag
 				sender.Send (response.header);
 			} else {
-				// keep-alive needs special flag
+				// send header and body in order
 				// send header
-				sender.Send (response.header, SocketFlags.Partial);
+				sender.Send (response.header, SocketFlags.None);
 
 				// send data
-				sender.Send (response.body, SocketFlags.Partial);
+				sender.Send (response.body, SocketFlags.None);
 			}
 		}
 		#endregion
