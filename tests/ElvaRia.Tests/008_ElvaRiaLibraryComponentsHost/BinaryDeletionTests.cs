@@ -52,6 +52,11 @@ namespace ElvaRia.Tests.LibraryHost
             public void RemoveAllChaptersFileStatus(LibraryFileStatus fileStatus) { Library.Chapters.ForEach(c => c.FileStatus &= ~fileStatus); }
         }
 
+        private class ChaptersFailFor2 : MemoryLibrary, ILibraryDataReader
+        {
+            LibraryChapterData[] ILibraryDataReader.GetChildChapters(int recordId) { if (recordId == 2) throw new IOException("read failed"); return GetChildChapters(recordId); }
+        }
+
         private string Write(string folder, string name, byte value)
         {
             string path = Path.Combine(dir, folder, "Files", name);
@@ -70,7 +75,8 @@ namespace ElvaRia.Tests.LibraryHost
             File.WriteAllLines(Path.Combine(dir, "backupconfig.ini"), new[] { "TargetPath=" + Path.Combine(dir, "Backup"), "Schedule=true", "ScheduleFrequency=Weekly" });
             library.Set("LibraryServerAppPath", dir);
 
-            var rows = new MemoryLibrary();
+            var rows = new ChaptersFailFor2();
+            rows.Records.Add(new LibraryRecordData { Id = 2, Title = "Broken", ObjectType = 1 });    // its failure does not stop record 3
             rows.Records.Add(new LibraryRecordData { Id = 3, Title = "Atoms", ObjectType = 1 });
             rows.Chapters.Add(new LibraryChapterData { Id = 30, ParentId = 3, Title = "One", FileExtension = ".mp4",
                 FileStatus = LibraryFileStatus.BinaryExists | LibraryFileStatus.InitialFinalized | LibraryFileStatus.MasterMediaFileSizeExceedLimit });
@@ -80,7 +86,7 @@ namespace ElvaRia.Tests.LibraryHost
             services.AddService(typeof(ElvaRia.Upload.Components.IDisplayer), new ConsoleDisplayer());
             services.AddService(typeof(ILibraryDataReader), rows);
             services.AddService(typeof(ILibraryDataWriter), new Writer { Library = rows });
-            services.AddService(typeof(ILibraryRecordEnumerator), new Enumerator { 3 });
+            services.AddService(typeof(ILibraryRecordEnumerator), new Enumerator { 2, 3 });
             services.AddService(typeof(IBackupManager), new LibraryLocalBackupManager(services));
             services.AddService(typeof(ILibraryDataRemover), new LibraryDataRemover(services) { BinaryDirPath = binaryDir });
             services.AddService(typeof(ILibraryContentValidator), new LibraryContentBinaryBackupValidator(services) { BinaryDirPath = binaryDir });

@@ -519,7 +519,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
                         procedureMessage = string.Format("Error occurred while processing {0} ({1}). Error: {2}", (record?.Title ?? "(N/A)"), recordId, ex.Message);
                         DisplayMessage(procedureMessage, s);
                         OnRecordDeletionAborted(new DeletionProcessEventArgs {Error = ex, RecordId = recordId, State = state});
-                        throw;
+                        continue;
                     }
                     finally
                     {
