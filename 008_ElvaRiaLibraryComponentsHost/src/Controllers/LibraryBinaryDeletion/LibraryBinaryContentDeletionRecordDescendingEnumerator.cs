@@ -47,6 +47,10 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
             }
             // The query fills only what the queue left, so the total stays within the limit: a
             // limit of 50 with 20 queued IDs gives TOP 30.
+            if (subResult == null)
+            {
+                subResult = new List<int>();
+            }
             maxRecordNumber -= subResult.Count;
             string sql = null;
             // The covered range is skipped only when both bounds are positive; otherwise the whole
