@@ -163,8 +163,9 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
                     Valid = true
                 });
             }
-            catch (LibraryContentValidatorException e)
+            catch (Exception e)
             {
+                returnStatus = LibraryFileStatus.None;
                 // any validator's failure means the content file is not valid
                 // quit and report the result immediately 
                 this.OnValidated(new LibraryContentValidatorEventArgs()
