@@ -297,32 +297,24 @@ namespace ElvaRia.Library.Components.Host.Controllers
             // A missing id yields a placeholder with only Id set: empty Title and null child lists
             // until loaded.
             T toReturn = default(T);
-            // Try quick get. This is thread safe for read-only access.
-            if (cacheContainer.ContainsKey(id))
+            // Other threads may add entries, so reads also take the lock.
+            lock (cacheContainer)
             {
-                toReturn = cacheContainer[id];
-            }
-            else
-            {
-                lock (cacheContainer)
+                if (cacheContainer.ContainsKey(id))
                 {
-                    // Do a proper try get.
-                    if (cacheContainer.ContainsKey(id))
+                    toReturn = cacheContainer[id];
+                }
+                else
+                {
+                    // Create new if the requested item doesn't exist.
+                    var newItem = new T
                     {
-                        toReturn = cacheContainer[id];
-                    }
-                    else
-                    {
-                        // Create new if the requested item doesn't exist.
-                        var newItem = new T
-                        {
-                            Id = id,
-                        };
-                        toReturn = newItem;
-                        // The placeholder is added under the lock, so racing callers for the same
-                        // id share one instance.
-                        cacheContainer.Add(id, toReturn);
-                    }
+                        Id = id,
+                    };
+                    toReturn = newItem;
+                    // The placeholder is added under the lock, so racing callers for the same
+                    // id share one instance.
+                    cacheContainer.Add(id, toReturn);
                 }
             }
             return toReturn;
