@@ -187,15 +187,28 @@ namespace ElvaRia.Library.Components.Host.Controllers
         /// </summary>
         ScheduledTask ILibraryScheduler.GetTask(Guid id)
         {
-            Dictionary<Guid, TaskItem> scheduledTasks = this.scheduledTasks;
-            TaskItem scheduledItem = GetTaskItem(scheduledTasks, id);
-            if (scheduledItem != null)
+            Boolean acquiredAccess = ThreadSafeAccessor.AcquireAccess(ref this.scheduledTaskAccessToken, DEFAULT_ACCESS_WAIT_TIME);
+            if (!acquiredAccess)
             {
-                ScheduledTask task = scheduledItem.task;
-                return task;
+                throw new Exception("Unable to get schedule due to timeout.");
             }
 
-            return null;
+            try
+            {
+                Dictionary<Guid, TaskItem> scheduledTasks = this.scheduledTasks;
+                TaskItem scheduledItem = GetTaskItem(scheduledTasks, id);
+                if (scheduledItem != null)
+                {
+                    ScheduledTask task = scheduledItem.task;
+                    return task;
+                }
+
+                return null;
+            }
+            finally
+            {
+                ThreadSafeAccessor.ReturnAccess(ref this.scheduledTaskAccessToken);
+            }
         }
 
         void ILibraryScheduler.Remove(System.Guid scheduleId)
