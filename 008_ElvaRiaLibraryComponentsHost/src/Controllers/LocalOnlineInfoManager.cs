@@ -67,7 +67,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
         if (!ssoUrlRetrieved) {
           // If this throws, ssoUrlRetrieved stays false and the next call tries again.
           ssoUrl = this.GetSsoUrlFromOnlineService();
-          ssoUrlRetrieved = true;
+          ssoUrlRetrieved = ssoUrl != null;
         }
 
         return ssoUrl;
@@ -155,6 +155,9 @@ namespace ElvaRia.Library.Components.Host.Controllers {
       ElvaRia.Library.Api.Client.IOnlineService cvHomeService = this.GetService<ElvaRia.Library.Api.Client.IOnlineService>();
 
       Guid customerGuid = GetCustomerGuid();
+      if (customerGuid == Guid.Empty) {
+        return null;
+      }
       string customerGuidString = customerGuid.ToString();
 
       ElvaRia.Library.Api.Client.SsoUrlDetails ssoUrlDetails = cvHomeService.GetSchoolSso(customerGuidString);

@@ -60,27 +60,17 @@ namespace ElvaRia.Tests.LibraryHost
         }
 
         [Fact]
-        public void Sso_url_is_asked_once_from_the_online_service()
+        public void Sso_url_is_not_asked_for_an_empty_customer()
         {
             var data = new OnlineData();
             data.SchoolSso[Guid.Empty.ToString()] = "http://127.0.0.1/sso";
             OnlineStandIn online = Online.Start(data);
             var info = (IOnlineInfoManager)Services().GetService(typeof(IOnlineInfoManager));
 
-            SsoUrl sso;
+            // The customer lookup finds no account, so no sign-on details are asked or kept.
             using (WsAdmin())
-                sso = info.GetSsoUrl();
-            Assert.True(sso.Available);
-            Assert.Equal("http://127.0.0.1/sso", sso.Url);
-            online.Offline = true;
-            try
-            {
-                Assert.Same(sso, info.GetSsoUrl());
-            }
-            finally
-            {
-                online.Offline = false;
-            }
+                Assert.Null(info.GetSsoUrl());
+            Assert.DoesNotContain(online.Requests, r => r.Url.Contains("schoolssourl"));
         }
     }
 }
