@@ -17,6 +17,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
     {
         private const string LINK_CACHE_KEY = "Global\\{EF967C57-E3EF-4A93-9DA2-7614235A3FEC}";
         private const int ACCESS_TIMEOUT = 1000;
+        private static readonly object CacheSync = new object();
 
         private bool disposed = false;
         private ServiceContainer services;
@@ -72,7 +73,10 @@ namespace ElvaRia.Library.Components.Host.Controllers
             }
             try
             {
-                OnlineLink link = GetLinkFromMemoryCache(trackingCode);
+                OnlineLink link;
+                lock (CacheSync) {
+                    link = GetLinkFromMemoryCache(trackingCode);
+                }
                 return link;
             }
             finally
@@ -93,7 +97,9 @@ namespace ElvaRia.Library.Components.Host.Controllers
                 if (link != null)  
                 {
                     if (!string.IsNullOrEmpty(link.PlayLink)) {
-                        SetLinkToMemoryCache(trackingCode, link);
+                        lock (CacheSync) {
+                            SetLinkToMemoryCache(trackingCode, link);
+                        }
                     }
                 }
             } finally {
