@@ -555,7 +555,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             try
             {
-                string retrievedSubtitleExtension = Path.GetExtension(subtitleUrl);
+                string retrievedSubtitleExtension = Path.GetExtension(subtitleUrl?.Split('?', '#')[0]);
                 if (!string.IsNullOrWhiteSpace(retrievedSubtitleExtension))
                 {
                     subtitleExtension = retrievedSubtitleExtension;
