@@ -689,9 +689,10 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception exception)
             {
-                // Failures in rename or encryption are only logged; they do not set
-                // _currentException, so the download loop carries on.
+                // Failures in rename or encryption are logged and stored in _currentException,
+                // so the download loop handles them like a download error.
                 this.GetService<IWriter>().Write(exception, null, "{6DE3CC28-5510-43D1-842F-3A88CBFB4C1B}");
+                _currentException = exception;
             }
         }
 
