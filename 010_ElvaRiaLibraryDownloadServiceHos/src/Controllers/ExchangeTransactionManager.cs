@@ -6,6 +6,7 @@ using ElvaRia.Upload.Components;
 using ElvaRia.Workspace.Components;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using System.Net;
 using System.Threading;
@@ -534,7 +535,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             // Legacy means a blank version or one below 1.1. For example, "1.0" is legacy and
             // "1.1" is not.
-            var legacies = assetList.Where(a => (string.IsNullOrWhiteSpace(a.Version) || Convert.ToDouble(a.Version) < 1.1));
+            var legacies = assetList.Where(a => (string.IsNullOrWhiteSpace(a.Version) || IsLegacyVersion(a.Version)));
             if (legacies == null || legacies.Count() <= 0)
                 return;
 
@@ -604,6 +605,19 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     }
                 }
             }
+        }
+
+        private static bool IsLegacyVersion(string version)
+        {
+            double number;
+            if (double.TryParse(version, NumberStyles.Float, CultureInfo.InvariantCulture, out number))
+                return number < 1.1;
+
+            Version parsed;
+            if (Version.TryParse(version.Trim(), out parsed))
+                return parsed < new Version(1, 1);
+
+            return false;
         }
 
         private void NotifyOnline(string assetId, PushToAction actionType)
