@@ -168,7 +168,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 					// Tasks are picked by the InProcess bit. CancelItem sets the status to Abort,
 					// which clears the bit, so a cancelled task is never started here.
 					var downloadingItems = from task in downloadTaskList
-										   where (((int)task.CurrentProgress.Status & (int)ProcessStatus.InProcess) > 0)
+										   where !task.ProcessHasStarted && (((int)task.CurrentProgress.Status & (int)ProcessStatus.InProcess) > 0)
 										   select task;
 
 					if (downloadingItems != null)
