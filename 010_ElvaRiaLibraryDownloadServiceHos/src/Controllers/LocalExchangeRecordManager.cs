@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.ComponentModel.Design;
+using System.Globalization;
 using System.Linq;
 using ElvaRia.Components.CommonFolder;
 using ElvaRia.Data.Local;
@@ -265,6 +266,13 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             return res;
         }
 
+        private static bool IsLegacyVersion(string version)
+        {
+            double value;
+            return double.TryParse(version, NumberStyles.Float, CultureInfo.InvariantCulture, out value) &&
+                   value == 1.1;
+        }
+
         /// <summary>
         /// Returns the input record unchanged when it is null, its RemoteId is not an unsigned
         /// integer, or the asset or transaction cannot be found. Otherwise it returns a new record
@@ -397,7 +405,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                             exchangeManager.SaveAssetInfo(assetInfo);
                         }
                         else if (assetInfo != null && !string.IsNullOrWhiteSpace(assetInfo.Version) &&
-                                 Convert.ToDouble(assetInfo.Version) == 1.1)
+                                 IsLegacyVersion(assetInfo.Version))
                         {
                             // The asset info which was previously added is an out-dated one,
                             // To fix this, move the old info to legacy asset folder and re-add a new info.
@@ -422,7 +430,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                         // the loaded info is still cached. Otherwise the legacy folder is read,
                         // and a new "1.1" entry is saved only when none exists there.
                         if (assetInfo != null && !string.IsNullOrWhiteSpace(assetInfo.Version) &&
-                            Convert.ToDouble(assetInfo.Version) == 1.1)
+                            IsLegacyVersion(assetInfo.Version))
                         {
                             exchangeManager.MoveToLegacyAssetFolder(record.RemoteId);
                         }
@@ -513,7 +521,10 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     {
                         lock (this._exchangeAssetList)
                         {
-                            this._exchangeAssetList.Add(transaction.TrackingCode, assetInfo);
+                            if (!this._exchangeAssetList.ContainsKey(transaction.TrackingCode))
+                            {
+                                this._exchangeAssetList.Add(transaction.TrackingCode, assetInfo);
+                            }
                         }
                     }
                 }
