@@ -80,6 +80,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 			// The thread starts before the limits and BinaryDirPath are set, so its passes start
 			// nothing until MaximumProcessingItems is above 0.
 			_downloadManagerThread = new Thread(PerformDownloadTask);
+			_downloadManagerThread.IsBackground = true;
 			_downloadManagerThread.Start();
 		}
 

@@ -230,6 +230,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             this._downloadItemList = new Dictionary<string, MediaStoreDownloadTask>();
             this._downloadItemProgressList = new Dictionary<string, ProcessProgress>();
             this._downloadManagerThread = new Thread(this.PerformDownloadTask);
+            this._downloadManagerThread.IsBackground = true;
             this._downloadManagerThread.Start();
         }
 

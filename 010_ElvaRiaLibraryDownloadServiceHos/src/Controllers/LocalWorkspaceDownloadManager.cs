@@ -206,6 +206,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             _downloadItemProgressList = new Dictionary<string, ProcessProgress>();
             // Polling begins here, before BinaryDirPath and the limits are assigned.
             _downloadManagerThread = new Thread(new ThreadStart(PerformDownloadTask));
+            _downloadManagerThread.IsBackground = true;
             _downloadManagerThread.Start();
 
 
