@@ -716,8 +716,8 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
                 if (downloader.DownloadFileType == FileType.Chapter)
                 {
-                    // Only a missing video after the rename sets _currentException, which stops
-                    // the chapter loop. Any exception thrown in this handler is only logged.
+                    // A missing video after the rename sets _currentException, which stops
+                    // the chapter loop. An exception thrown for a video is recorded the same way.
                     if (!File.Exists(newPath))
                         _currentException = new Exception("The downloaded video cannot be found.");
                     else
@@ -731,6 +731,8 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             catch (Exception ex)
             {
                 base.GetService<IWriter>().Write(ex, null, "{20B92BD2-083E-40E8-A9B8-1FE08878EAD7}");
+                if (((VideoDownloader)sender).DownloadFileType == FileType.Chapter)
+                    _currentException = ex;
             }
         }
 
