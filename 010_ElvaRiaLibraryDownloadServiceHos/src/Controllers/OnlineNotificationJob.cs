@@ -176,7 +176,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (_logWriter != null)
             {
                 // Enum.GetName returns null for a ProductType value that is not defined.
-                _logWriter.Write(null, string.Format("Unable to notify online for {0} content: {1}", System.Enum.GetName(typeof(ProductTypes), RecordDetail.ProductType), RecordDetail.RemoteId), "{DD0364AC-D150-46F9-ADE9-47AB53DEDAF8}");
+                _logWriter.Write(null, RecordDetail == null ? "Unable to notify online: no Push-To content detail is found." : string.Format("Unable to notify online for {0} content: {1}", System.Enum.GetName(typeof(ProductTypes), RecordDetail.ProductType), RecordDetail.RemoteId), "{DD0364AC-D150-46F9-ADE9-47AB53DEDAF8}");
             }
         }
 
