@@ -543,6 +543,9 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers {
             }
             catch (Exception ex) {
                 this.GetService<IWriter>().Write(ex, null, "{C90EF21D-57CD-42A3-ABE5-A6B8BF34503D}");
+                if ((sender as VideoDownloader)?.DownloadFileType == FileType.Chapter) {
+                    this._currentException = ex;
+                }
             }
         }
 
