@@ -315,10 +315,10 @@ namespace ElvaRia.LocalCache
             var process = Process.GetCurrentProcess();
 
             statisticsLogger.CreateGauge("Uptime", Unit.Seconds).Set(() => (long)(DateTime.Now - process.StartTime).TotalSeconds);
-            statisticsLogger.CreateGauge("Memory Usage Physical", Unit.Bytes).Set(() => process.WorkingSet64);
-            statisticsLogger.CreateGauge("Memory Usage Private", Unit.Bytes).Set(() => process.PrivateMemorySize64);
-            statisticsLogger.CreateGauge("Processor Time User", Unit.Seconds).Set(() => process.UserProcessorTime.TotalSeconds);
-            statisticsLogger.CreateGauge("Processor Time System ", Unit.Seconds).Set(() => process.PrivilegedProcessorTime.TotalSeconds);
+            statisticsLogger.CreateGauge("Memory Usage Physical", Unit.Bytes).Set(() => { process.Refresh(); return process.WorkingSet64; });
+            statisticsLogger.CreateGauge("Memory Usage Private", Unit.Bytes).Set(() => { process.Refresh(); return process.PrivateMemorySize64; });
+            statisticsLogger.CreateGauge("Processor Time User", Unit.Seconds).Set(() => { process.Refresh(); return process.UserProcessorTime.TotalSeconds; });
+            statisticsLogger.CreateGauge("Processor Time System ", Unit.Seconds).Set(() => { process.Refresh(); return process.PrivilegedProcessorTime.TotalSeconds; });
         }
 
         internal static string GetWithoutPath(string url)
