@@ -31,7 +31,7 @@ namespace ElvaRia.LocalCache.Caching.Extensions
             for (var i = 0; i < parameters.Count; i++)
             {
                 var key = parameters.Keys[i];
-                buffer.Append(key + "=" + parameters[key]);
+                buffer.Append(string.Join("&", parameters.GetValues(i).Select(value => key == null ? Escape(value) : Escape(key) + "=" + Escape(value))));
                 if (i < parameters.Count - 1)
                 {
                     buffer.Append("&");
@@ -39,6 +39,13 @@ namespace ElvaRia.LocalCache.Caching.Extensions
             }
 
             return buffer.ToString();
+        }
+
+        // Only the characters that would change how the query is read are escaped again, so the
+        // rest of the address keeps the text it had.
+        private static string Escape(string text)
+        {
+            return text.Replace("%", "%25").Replace("&", "%26").Replace("#", "%23").Replace("+", "%2B");
         }
     }
 }
