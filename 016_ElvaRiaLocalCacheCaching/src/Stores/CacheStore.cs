@@ -483,11 +483,11 @@ namespace ElvaRia.LocalCache.Caching.Stores
                     cachedBytes = cachedStat.TotalBytes;
                 }
 
-                // Free room here counts only Cached bytes against MaxSize; Permanent bytes are
-                // weighed separately in the ratio below. The ulong subtraction has no floor, so if
-                // cached bytes exceed MaxSize the result wraps to a very large number instead of
+                // Free room here counts only Permanent bytes against MaxSize, because Cached bytes
+                // can be evicted. The ulong subtraction has no floor, so if
+                // permanent bytes exceed MaxSize the result wraps to a very large number instead of
                 // going negative.
-                var freeBytes = fs.Value.Repository.MaxSize - (ulong)cachedBytes;
+                var freeBytes = fs.Value.Repository.MaxSize - (ulong)permBytes;
                 if (approxSize != null && approxSize.Value > (long)freeBytes)
                 {
                     continue;
@@ -502,9 +502,12 @@ namespace ElvaRia.LocalCache.Caching.Stores
                     return (fs.Key, fs.Value.FileSystem, fs.Value.Evictor);
                 }
 
-                // SortedList.Add throws on a duplicate key, so two stores with exactly the same
-                // ratio make this call fail rather than both being kept as candidates.
-                candidates.Add(ratio, fs);
+                // SortedList.Add throws on a duplicate key, so of two stores with exactly the same
+                // ratio only the first is kept as a candidate.
+                if (!candidates.ContainsKey(ratio))
+                {
+                    candidates.Add(ratio, fs);
+                }
             }
 
             if (candidates.Count == 0)

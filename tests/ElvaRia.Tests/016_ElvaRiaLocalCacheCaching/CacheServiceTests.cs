@@ -142,6 +142,25 @@ namespace ElvaRia.Tests.LocalCacheCaching
         }
 
         [Fact]
+        public async Task AFileLargerThanTheRoomLeftByCachedFilesEvictsThem()
+        {
+            using (var temp = new TempFolder())
+            using (var server = new FileServer())
+            using (var host = CacheHost.Start(temp.Path))
+            {
+                // 16 blocks of 4096: a cached file of 10 blocks, then one of 10 that fits only after eviction.
+                await host.Cache.AddRepository(temp.Path, 0, 16 * 4096, "opfs", 4096);
+                var first = server.Add("/h0", FileServer.Content(40000, 30));
+                await host.Get(first);
+
+                var second = server.Add("/h1", FileServer.Content(40000, 31));
+                Assert.Equal(FileServer.Content(40000, 31), await host.Get(second));
+                Assert.True(host.Cache.TryGetCachedObjectId(second, out _));
+                Assert.False(host.Cache.TryGetCachedObjectId(first, out _));
+            }
+        }
+
+        [Fact]
         public async Task TheStoreRejectsBadRequests()
         {
             using (var temp = new TempFolder())
