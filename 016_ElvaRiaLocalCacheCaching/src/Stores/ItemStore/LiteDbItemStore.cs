@@ -132,6 +132,12 @@ namespace ElvaRia.LocalCache.Caching.Stores.ItemStore
 
                 if (item.Lifestyle == lifestyle) return true;
 
+                // The item's object and bytes move from the old lifestyle row to the new one.
+                var completedBytes = item.Status == Models.CacheStatus.Completed ? item.Size : 0;
+                var pendingBytes = item.Size - completedBytes;
+                UpdateCounts(item.StoreId, item.Lifestyle, -1, -completedBytes, -pendingBytes);
+                UpdateCounts(item.StoreId, lifestyle, 1, completedBytes, pendingBytes);
+
                 item.Lifestyle = lifestyle;
                 if (itemCollection.Update(item) == false)
                     return false;
