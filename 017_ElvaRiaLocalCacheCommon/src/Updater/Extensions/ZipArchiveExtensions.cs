@@ -46,16 +46,16 @@ namespace ElvaRia.LocalCache.Common.Updater.Extensions
                     target = Path.Combine(destFolderName, fullname);
                 }
 
-                // The target is resolved against the full destination root. Entries containing
+                // The target is resolved to a full path and checked against the destination root. Entries containing
                 // ".." that climb out are rejected before any directory or file is written.
-                var fullTarget = Path.GetFullPath(Path.Combine(destinationRoot, target));
+                var fullTarget = Path.GetFullPath(target);
                 if (!fullTarget.StartsWith(destinationPrefix, StringComparison.Ordinal) &&
                     !string.Equals(fullTarget, destinationRoot, StringComparison.Ordinal))
                 {
                     throw new IOException($"Archive entry '{entry.FullName}' is outside of the destination folder.");
                 }
 
-                var directory = Path.GetDirectoryName(target);
+                var directory = Path.GetDirectoryName(fullTarget);
                 
                 // Ensure the directory exists
                 if (!Directory.Exists(directory))
