@@ -13,7 +13,7 @@ namespace ElvaRia.LocalCache.Common.Utils
         /// </summary>
         public static T DeserializeFromFile<T>([NotNull] string fileName)
         {
-            using (var fs = new FileStream(fileName, FileMode.Open))
+            using (var fs = new FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read))
             using (var reader = XmlReader.Create(fs))
             {
                 var ser = new XmlSerializer(typeof(T));
