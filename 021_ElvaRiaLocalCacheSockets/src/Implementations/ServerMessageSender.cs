@@ -206,15 +206,14 @@ namespace ElvaRia.LocalCache.Sockets.Implementations
         }
 
         /// <summary>
-        /// Returns a null Task, not a completed task, when no device is stored, so awaiting this
-        /// result then throws.
+        /// Returns a completed task with a null result when no device is stored.
         /// </summary>
         public Task<DeviceUpdateStatusResultResponse> SendDeviceUpdateStatus(DeviceUpdateStatus updateStatus, DateTimeOffset expireOn)
         {
             if (!_deviceStore.HasDevice)
             {
                 _logger.LogError("Unable to send device update status. Device is not found in the store.");
-                return null;
+                return Task.FromResult<DeviceUpdateStatusResultResponse>(null);
             }
 
             var token = _deviceStore.GetDevice().DeviceToken;
