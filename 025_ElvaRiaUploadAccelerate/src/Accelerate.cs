@@ -148,7 +148,7 @@ namespace ElvaRia.Upload.Accelerate {
         private Uri GenerateFileUri() {
             // Throws UriFormatException when filePath is null or not an absolute path.
             Uri uri = new Uri(filePath);
-            string query = string.Format(@"{0}://{1}?repository={2}&location={3}&checksum={4}", Uri.UriSchemeFile, filePath, repositoryType, location, checksum);
+            string query = string.Format(@"{0}://{1}?repository={2}&location={3}&checksum={4}", Uri.UriSchemeFile, filePath.Replace("%", "%25").Replace("#", "%23").Replace("?", "%3F"), repositoryType, location, checksum);
             Uri fileUri = new Uri(query);
             return fileUri;
         }
