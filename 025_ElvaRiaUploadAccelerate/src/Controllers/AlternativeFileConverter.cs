@@ -485,7 +485,8 @@ namespace ElvaRia.Upload.Accelerate.Controllers
                     progressInfo.ConversionState = FileConversionStates.Completed;                  
                 }
 
-                SaveSuccessReport(fcPara);
+                if (progressInfo.ConversionState == FileConversionStates.Completed)
+                    SaveSuccessReport(fcPara);
             }
             catch (ThreadAbortException ex)
             {
