@@ -115,9 +115,10 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                 fileAvailable = true;
             }
 
-            // An empty queue before the search completes starts a new pass in the background. This
+            // An empty queue before the search completes, or once the reindex interval has passed,
+            // starts a new pass in the background. This
             // call still returns null, so the caller gets no file this time.
-            if (!fileAvailable && !this.searchCompleted)
+            if (!fileAvailable && (!this.searchCompleted || this.IsTimeToReindex()))
             {
                 var para = new EnqueueParameters() { Reindexing = true };
                 this.StartEnqueuingFiles(para);
@@ -149,7 +150,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                 }
                 this.lastFinishTime = DateTime.UtcNow;
                 // This is set only after a pass enumerates every file without throwing. Once true,
-                // GetNextRepositoryFile stops starting new passes, and this class never resets it.
+                // GetNextRepositoryFile starts new passes only after ReIndexInterval, and this class never resets it.
                 this.searchCompleted = true;
             }
             catch (Exception e)

@@ -6,10 +6,13 @@ using System.IO;
 using System.Linq;
 using System.Security.Cryptography;
 using System.Text;
+using System.Threading;
 using ElvaRia.Tests.UploadAccelerate;
+using ElvaRia.Tests.UploadAccelerateUiLogic;
 using ElvaRia.Tests.UploadComponents;
 using ElvaRia.Upload.Accelerate;
 using ElvaRia.Upload.Accelerate.DataContracts;
+using ElvaRia.Upload.Accelerate.Services;
 using ElvaRia.Upload.Accelerate.Services.Controllers;
 using ElvaRia.Upload.Components;
 using ElvaRia.Upload.Components.Controller.Database;
@@ -105,6 +108,34 @@ namespace ElvaRia.Tests.UploadAccelerateServices
             var copy = new MemoryStream();
             stream.CopyTo(copy);
             return copy.ToArray();
+        }
+
+        [Fact]
+        public void Files_added_after_a_finished_search_are_handed_out_at_the_next_reindex()
+        {
+            var files = new HostFiles();
+            Func<int, RepositoryFileInfo> file = id => new RepositoryFileInfo { Id = id, Checksum = Guid.NewGuid(), FilePath = "/library/Files/" + id + ".mp4", Location = DataLocations.MP4_720, LocalCacheLocation = DataLocations.MP4_720 };
+            files.Files.Add(file(1));
+            services.AddService(typeof(IFileSearcher), files);
+            services.AddService(typeof(ISpaceManager), new Room());
+            using (var manager = new LibraryFileSearchManager(services) { ReIndexInterval = TimeSpan.Zero })
+            {
+                IOnlineFileSearcher searcher = manager;
+                // An empty queue gives null and starts a pass in the background: ask again a little later.
+                Func<int, bool> handsOut = id => SpinWait.SpinUntil(() => searcher.GetNextFile()?.Id == id, 5000);
+                Assert.True(handsOut(1));
+                Assert.True(SpinWait.SpinUntil(searcher.IsSearchCompleted, 5000));
+                Thread.Sleep(300);  // the passes asked for before the search completed end too
+
+                files.Files.Add(file(2));
+                Assert.True(handsOut(2));
+            }
+        }
+
+        private class Room : ISpaceManager
+        {
+            public bool IsEnoughSpace() { return true; }
+            public void FreeUpSpace() { }
         }
 
         [Fact]
