@@ -191,9 +191,9 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
         private Stream GetLocalCachedFileStream(String filePath)
         {
-            // ReadWrite sharing lets other readers and writers open the same file while this
-            // stream is open.
-            FileStream rawFileStream = new FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
+            // ReadWrite and Delete sharing lets other readers and writers open, replace or delete
+            // the same file while this stream is open.
+            FileStream rawFileStream = new FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete);
             CvDecryptedFileStream localFileStream = new CvDecryptedFileStream(rawFileStream);
 
             return localFileStream;
@@ -244,6 +244,11 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         private void MoveFileToLocal(String sourceFilePath, String localCacheRootDirPath, DataLocations location, String checksum)
         {
             String destFilePath = FilePathFinder.GetCachedFilePath(localCacheDirPath, checksum, location);
+            // Encryption happens in place on the temp file, before it reaches the final path.
+            // GetLocalCachedFileStream decrypts on read.
+            CvCrypto cvCrypto = this.GetService<CvCrypto>();
+            cvCrypto.EncryptFile(sourceFilePath);
+
             // File.Move throws if the destination exists, so an older copy at the same location is
             // removed first.
             if (File.Exists(destFilePath))
@@ -251,11 +256,6 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                 File.Delete(destFilePath);
             }
             File.Move(sourceFilePath, destFilePath);
-
-            // Encryption happens in place at the final path. GetLocalCachedFileStream decrypts on
-            // read.
-            CvCrypto cvCrypto = this.GetService<CvCrypto>();
-            cvCrypto.EncryptFile(destFilePath);
         }
 
         private void DeleteTemporaryFiles(String localCacheRootDirPath)
