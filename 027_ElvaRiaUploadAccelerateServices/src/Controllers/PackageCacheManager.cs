@@ -107,7 +107,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         this.fileList.Add(fileInfo.FullName.ToLower());
 
         //// Check if it exceeds the limit...
-        if (totalSize > MaximumSize)
+        while (totalSize > MaximumSize && fileList.Count > 1)
         {
           //// Remove the oldest file...
 
@@ -133,16 +133,16 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
       {
         var fileInfo = new FileInfo(filePath);
 
-        // The length is read before the delete for the same reason as in Add.
-        this.totalSize -= fileInfo.Length;
-        FileUtil.DeleteFileSilently(fileInfo.FullName);
-
         var index = fileList.IndexOf(fileInfo.FullName.ToLower());
 
         if (index >= 0)
         {
+          // The length is read before the delete for the same reason as in Add.
+          this.totalSize -= fileInfo.Length;
           fileList.RemoveAt(index);
         }
+
+        FileUtil.DeleteFileSilently(fileInfo.FullName);
       }
     }
 
