@@ -368,6 +368,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             {
                 ILogWriter logWriter = this.GetService<ILogWriter>();
                 logWriter.WriteError(e, "Error occurred while trying to contact client.", "{15DFAC8B-1D14-42ED-B5D6-0F10DCF7FFB3}");
+                return false;
             }
 
             return true;
