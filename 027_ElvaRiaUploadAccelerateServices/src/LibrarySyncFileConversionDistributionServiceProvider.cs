@@ -54,14 +54,22 @@ namespace ElvaRia.Upload.Accelerate.Services
                 return;
             }
 
-            services = new ServiceContainer(parentProvider);
+            try
+            {
+                services = new ServiceContainer(parentProvider);
 
-            // Paths are read first because the searcher set up next takes them as arguments.
-            InitializeParameters(services);
-            // The searcher is registered before the distribution manager is built, so the manager
-            // can resolve it from the container.
-            SetupAccelerator(services);
-            SetupLocalServices(services);
+                // Paths are read first because the searcher set up next takes them as arguments.
+                InitializeParameters(services);
+                // The searcher is registered before the distribution manager is built, so the manager
+                // can resolve it from the container.
+                SetupAccelerator(services);
+                SetupLocalServices(services);
+            }
+            catch
+            {
+                ThreadSafeAccessor.ReturnAccess(ref serviceAccessToken);
+                throw;
+            }
 
             serviceInitialized = true;
 
