@@ -236,7 +236,16 @@ namespace ElvaRia.Upload.Components.Controller.Database
         /// </summary>
         public Dictionary<int, string> GetValues()
         {
-            return dictionary.Items.ToDictionary(i => i.Id, i => i.Value);
+            try
+            {
+                ThreadSafeAccessor.AcquireAccess(ref accessToken);
+
+                return dictionary.Items.ToDictionary(i => i.Id, i => i.Value);
+            }
+            finally
+            {
+                ThreadSafeAccessor.ReturnAccess(ref accessToken);
+            }
         }
 
         #endregion
