@@ -297,9 +297,9 @@ namespace ElvaRia.Upload.Components.Controller.Database {
                     xpathExpr = string.Format("/{0}:{1}/{0}:{2}", prefix, ROOT_ELEMENT, RECORD_INFO_ELEMENT);
                   }
 
-                  // SelectNodes returns a snapshot list, so removing the elements it found during
-                  // the loop does not skip entries.
-                  foreach (System.Xml.XmlElement element in doc.SelectNodes(xpathExpr, nsMgr)) {
+                  // The matches are copied into a list first, so removing the elements it found
+                  // during the loop does not skip entries.
+                  foreach (System.Xml.XmlElement element in doc.SelectNodes(xpathExpr, nsMgr).Cast<System.Xml.XmlElement>().ToList()) {
                     int id = 0;
                     System.Xml.XmlElement idElement = element.SelectSingleNode(string.Format("{0}:{1}", prefix, RECORD_ID_ELEMENT), nsMgr) as System.Xml.XmlElement;
                     if (idElement != null && idElement.InnerText != null && int.TryParse(idElement.InnerText, out id)) {
