@@ -88,9 +88,10 @@ namespace ElvaRia.Upload.Components.Controller.FFProbe {
         #region Private methods
         // Only check whether url side is http or https, and no web proxy is present
         private bool CanReadMedia(Uri mediaUri) {
-            // Refuses whenever a default proxy is set, because the probe program is started with
+            // Refuses whenever a proxy would be used for this address, because the probe program is started with
             // only the address and no proxy settings.
-            if (System.Net.WebRequest.DefaultWebProxy != null) {
+            System.Net.IWebProxy proxy = System.Net.WebRequest.DefaultWebProxy;
+            if (proxy != null && !proxy.IsBypassed(mediaUri)) {
                 return false;
             }
 
