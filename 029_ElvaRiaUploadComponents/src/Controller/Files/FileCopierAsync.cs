@@ -82,9 +82,8 @@ namespace ElvaRia.Upload.Components.Controller.Files
                 OnFileCopyCancelled(EventArgs.Empty);
             }
 
-            // Cancel does not set _errorOccurred, so FileCopyFinished also fires after
-            // FileCopyCancelled.
-            if (!_errorOccurred)
+            // FileCopyFinished fires only when the copy neither failed nor was cancelled.
+            if (!_errorOccurred && !_operationCancelled)
             {
                 OnFileCopyFinished(EventArgs.Empty);
             }
