@@ -269,7 +269,17 @@ namespace ElvaRia.Upload.Components.Controller.Files
                 bytes = new byte[input.Length];
                 // The length is cast to int, so the file must be under 2 GB.
                 int numBytesToRead = (int)input.Length;
-                input.Read(bytes, 0, numBytesToRead);
+                int numBytesRead = 0;
+                while (numBytesToRead > 0)
+                {
+                    int n = input.Read(bytes, numBytesRead, numBytesToRead);
+                    if (n == 0)
+                    {
+                        break;
+                    }
+                    numBytesRead += n;
+                    numBytesToRead -= n;
+                }
             }
             base64String = System.Convert.ToBase64String(bytes);
             return base64String;
