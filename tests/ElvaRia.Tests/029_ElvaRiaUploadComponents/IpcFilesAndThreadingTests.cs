@@ -131,6 +131,27 @@ namespace ElvaRia.Tests.UploadComponents
         }
 
         [Fact]
+        public void A_job_that_keeps_its_source_keeps_it_where_the_archiver_removes_sources()
+        {
+            var completed = new ManualResetEventSlim();
+            using (var services = new ServiceContainer())
+            {
+                var archiver = LocalCacheDataArchiverFactory.CreateLocalCacheDataArchiver(services, dir.Path, true, false);
+                archiver.OnlineDataArchivingCompleted += (s, e) => completed.Set();
+                archiver.OnlineDataArchivingAborted += (s, e) => completed.Set();
+                archiver.ArchiveData(new OnlineDataArchivePara
+                {
+                    TargetLocation = DataLocations.MP4_480,
+                    KeepSourceDataAfterCaching = true,
+                    Source = new LibraryDataInfo { ID = 4, Checksum = Guid.NewGuid(), Size = content.Length, Uri = new Uri(dir.File("source.mp4")) }
+                });
+                Assert.True(completed.Wait(30000));
+                ((IDisposable)archiver).Dispose();
+            }
+            Assert.Equal(content, File.ReadAllBytes(dir.File("source.mp4")));
+        }
+
+        [Fact]
         public void LiteDbDataStore_keeps_values_by_key_and_refuses_a_second_add()
         {
             using (var store = new LiteDbDataStore(new LiteDbRepositoryFactory(dir.Path, "store.db"), DataStoreContext.Subtitle))

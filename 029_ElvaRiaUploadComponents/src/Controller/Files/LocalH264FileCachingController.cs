@@ -241,7 +241,7 @@ namespace ElvaRia.Upload.Components.Controller.Files
 
                 // A move empties the source path, so the later RemoveSourceData finds no file and
                 // deletes nothing.
-                if (this.RemoveSourceDataAfterCaching)
+                if (this.RemoveSourceDataAfterCaching && !para.KeepSourceDataAfterCaching)
                 {
                     /// to move the file from s to d
                     File.Move(sourceFilePath, destinationFilePath);
@@ -419,7 +419,8 @@ namespace ElvaRia.Upload.Components.Controller.Files
             if (!para.KeepSourceDataAfterCaching)
             {
                 string filePath = para.Source.Uri.LocalPath;
-                if (File.Exists(filePath))
+                Uri cachedFileUri = this.GetFileUri(FilePathFinder.GetCachedFilePath(this.LocalCacheRootPath, para.Source.Checksum.ToUpper(), para.TargetLocation));
+                if (File.Exists(filePath) && !this.AreTheSameUri(para.Source.Uri, cachedFileUri))
                 {
                     File.Delete(filePath);
                 }
