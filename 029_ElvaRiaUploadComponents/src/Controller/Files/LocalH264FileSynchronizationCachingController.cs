@@ -196,7 +196,7 @@ namespace ElvaRia.Upload.Components.Controller.Files
 				// first.
 				if (File.Exists(destinationFile))
 					File.Delete(destinationFile);
-				if (this.RemoveSourceDataAfterCaching)
+				if (this.RemoveSourceDataAfterCaching && !para.KeepSourceDataAfterCaching)
 					File.Move(sourceFilePath, destinationFile);
 				else
 					File.Copy(sourceFilePath, destinationFile);
@@ -294,7 +294,9 @@ namespace ElvaRia.Upload.Components.Controller.Files
 		private void RemoveSourceData(OnlineDataArchivePara para)
 		{
 			// KeepSourceDataAfterCaching on the parameter overrides this controller's setting.
-			if (!para.KeepSourceDataAfterCaching && File.Exists(para.Source.Uri.LocalPath))
+			var cachedFileUri = GetFileUri(FilePathFinder.GetCachedFilePath(this.LocalCacheRootDirPath, para.Source.Checksum.ToUpper(), para.TargetLocation));
+			if (!para.KeepSourceDataAfterCaching && File.Exists(para.Source.Uri.LocalPath)
+				&& !AreTheSameUri(para.Source.Uri, cachedFileUri))
 				File.Delete(para.Source.Uri.LocalPath);
 		}
 	}
