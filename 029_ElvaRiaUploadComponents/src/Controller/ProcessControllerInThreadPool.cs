@@ -144,6 +144,12 @@ namespace ElvaRia.Upload.Components.Controller
             if (Interlocked.CompareExchange(ref this.running, 1, 0) != 0)
                 return;
 
+            try
+            {
+                this.finishSignal.Reset();
+            }
+            catch { }
+
             if (sync)
             {
                 // With sync, the task and all its events run on the caller's thread.
