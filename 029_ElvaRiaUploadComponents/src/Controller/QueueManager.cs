@@ -289,6 +289,20 @@ namespace ElvaRia.Upload.Components.Controller
                         // dispatch.
                         Interlocked.Exchange(ref this.startingQueuedTask, 0);
                     }
+
+                    // Work queued while this pass was finishing would otherwise wait for a later
+                    // event, so dispatch again if a slot and an item are both available.
+                    bool pending;
+                    lock(this.processingList)
+                    {
+                        lock(this.waitingQueue)
+                        {
+                            pending = this.waitingQueue.Count > 0
+                                && this.processingList.Count < this.MaxNumberOfProcess;
+                        }
+                    }
+                    if (pending)
+                        this.StartQueuedTasks();
                 });
         }
 
@@ -322,6 +336,8 @@ namespace ElvaRia.Upload.Components.Controller
 
             //create processor from the creator function
             var proc = dataInfo.Creator(container);
+            if (proc == null)
+                return null;
 
             //connect with the processor
             proc.ProcessAborted += this.ProcessControllerInThreadPool_ProcessAborted;
