@@ -302,6 +302,7 @@ namespace ElvaRia.Upload.Components.Conversion
                 //Dispose process
                 //
                 DisposeProcess();
+                this._cacProcessExitEventHandled = false;
 
                 //
                 //Create new process
