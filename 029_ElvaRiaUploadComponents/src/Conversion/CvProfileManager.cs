@@ -134,9 +134,9 @@ namespace ElvaRia.Upload.Components.Conversion
         {
             ConversionGraphSettings graphSettings = new ConversionGraphSettings();
 
-            // CreateSubKey opens the key if it exists and creates it if not. Under HKLM this needs
-            // write access, and without it the call throws.
-            using (RegistryKey regKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\\ElvaRia\\ElvaRia Home"))
+            // OpenSubKey opens the key read-only and returns null when it is missing, so the
+            // defaults are returned.
+            using (RegistryKey regKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Home", false))
             {
                 if (regKey != null)
                 {
@@ -201,22 +201,23 @@ namespace ElvaRia.Upload.Components.Conversion
                         expectedValue = 0;
                     }
 
-                    // Unlike KeepAR below, this value is never created when it is missing or
-                    // unparsable. The setting is then silently not saved.
+                    // Like KeepAR below, this value is created or replaced when it is missing or
+                    // unparsable.
                     registryValue = regKey.GetValue(REG_ENABLE_CUSTOMIZED_PROFILE);
-                    if (registryValue != null)
+                    if (registryValue != null && int.TryParse(registryValue.ToString(), out actualValue))
                     {
-                        if (int.TryParse(registryValue.ToString(), out actualValue))
+                        if (actualValue <= 0 && expectedValue > 0)
                         {
-                            if (actualValue <= 0 && expectedValue > 0)
-                            {
-                                regKey.SetValue(REG_ENABLE_CUSTOMIZED_PROFILE, expectedValue);
-                            }
-                            else if (actualValue > 0 && expectedValue <= 0)
-                            {
-                                regKey.SetValue(REG_ENABLE_CUSTOMIZED_PROFILE, expectedValue);
-                            }
+                            regKey.SetValue(REG_ENABLE_CUSTOMIZED_PROFILE, expectedValue);
                         }
+                        else if (actualValue > 0 && expectedValue <= 0)
+                        {
+                            regKey.SetValue(REG_ENABLE_CUSTOMIZED_PROFILE, expectedValue);
+                        }
+                    }
+                    else
+                    {
+                        regKey.SetValue(REG_ENABLE_CUSTOMIZED_PROFILE, expectedValue);
                     }
 
                     expectedValue = 0;
