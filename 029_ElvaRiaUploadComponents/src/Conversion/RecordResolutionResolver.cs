@@ -268,7 +268,8 @@ namespace ElvaRia.Upload.Components.Conversion
                         }
                         catch (System.Exception e)
                         {
-                            displayer.Message = e.Message;
+                            if (displayer != null)
+                                displayer.Message = e.Message;
                         }
                     }
                 }
@@ -281,7 +282,8 @@ namespace ElvaRia.Upload.Components.Conversion
                     }
                     catch (System.Exception e)
                     {
-                        displayer.Message = e.Message;
+                        if (displayer != null)
+                            displayer.Message = e.Message;
                     }
                 }
             }
