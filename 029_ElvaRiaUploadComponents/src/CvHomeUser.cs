@@ -540,9 +540,9 @@ namespace ElvaRia.Upload.Components {
         }
 
         private void LoadRegistryHomeSettings() {
-            // The || short-circuits: off a library server the registry is skipped and only the XML
-            // is read.
-            if (blIsLibraryServer == false || this.LoadHomeAuthenticationInfoFromRegistry() == false) {
+            // The registry is read first. The XML is read only when the registry gives no
+            // credentials.
+            if (this.LoadHomeAuthenticationInfoFromRegistry() == false) {
                 this.LoadHomeAuthenticationInfoFromXml();
             }
         }

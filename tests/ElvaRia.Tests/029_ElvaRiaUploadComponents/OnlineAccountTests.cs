@@ -82,5 +82,17 @@ namespace ElvaRia.Tests.UploadComponents
                     Assert.Equal(expected, user.WirelessEnabled);
             }
         }
+
+        [Fact]
+        public void The_saved_account_is_read_back_from_the_registry()
+        {
+            using (var values = new RegistryValues(@"SOFTWARE\ElvaRia\ElvaRia Home", "HomeAccountName", "HomeAccountPassword"))
+            {
+                values.Set("HomeAccountName", "ann");
+                values.Set("HomeAccountPassword", new ElvaRiaPackageUtil.CvCrypto().EncryptTo64BaseString("pw1"));
+                using (var user = new CvHomeUser())
+                    Assert.Equal(new[] { "ann", "pw1" }, new[] { user.UserName, user.Password });
+            }
+        }
     }
 }
