@@ -157,7 +157,7 @@ namespace ElvaRia.Upload.Components
             }
             catch(Exception ex)
             {
-                if (!ex.GetType().IsAssignableFrom(typeof(System.Threading.ThreadAbortException)))
+                if (!(ex is System.Threading.ThreadAbortException))
                 {
 	                ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(
 		                ex, "ElvaRia Online Service didn't have sufficient permission to access the library binary data path and/or database file. Please use Windows service console or ElvaRia Publisher->Options->ElvaRia Online to setup the service access permission.",

@@ -163,7 +163,7 @@ namespace ElvaRia.Upload.Components.Net.Upload.Subtitles
             }
             catch (Exception e)
             {
-                if (!e.GetType().IsAssignableFrom(typeof(System.Threading.ThreadAbortException)))
+                if (!(e is System.Threading.ThreadAbortException))
                 {
                     ElvaRiaPackageUtil.Log.LoggerManager<ElvaRiaPackageUtil.CvLogger>.RecordMessage(e,
                         $"An error occurred while uploading a subtitle file for a video (Tracking Code: {trackingCode}) at {chapter.SubtitleFile.Path}.",
