@@ -328,13 +328,13 @@ namespace ElvaRia.Upload.Components.IPC {
                     throw new ArgumentNullException(String.Format("No source stream is provided. Pipe: {0}", this.strSvrPipeName));
                 }
                 // Cancel and flag clearing run before the Created check. On an uncreated pipe, a
-                // running write is still stopped, and the method then returns without raising any
-                // event.
+                // running write is still stopped, and the method then reports it through
+                // WriteAborted.
                 this.CancelWrite();
                 this.RemoveWritingFlags();
                 if ((intStatus & PipeStatus.Created) == 0)
                 {
-                    return;
+                    throw new Exception(String.Format("Pipe hasn't been created. Pipe: {0}", this.strSvrPipeName));
                 }
                 this.intStatus |= PipeStatus.Writing;
                 this.hdlDesWriter.BeginWrite(lpHdlSrcStream, intSrcOffSet, intSrcSeekOrigin, lngDesMaxWriteLength);
