@@ -412,10 +412,16 @@ namespace ElvaRia.Upload.Components.IPC
                     {
                         // The atom is disposed before it leaves the list. The lock is re-entrant,
                         // so callers that already hold it can call this method.
-                        lpHdlPipeSvrAtom.Dispose();
-                        if (this.hdlLstSvrAtom.Contains(lpHdlPipeSvrAtom))
+                        try
                         {
-                            this.hdlLstSvrAtom.Remove(lpHdlPipeSvrAtom);
+                            lpHdlPipeSvrAtom.Dispose();
+                        }
+                        finally
+                        {
+                            if (this.hdlLstSvrAtom.Contains(lpHdlPipeSvrAtom))
+                            {
+                                this.hdlLstSvrAtom.Remove(lpHdlPipeSvrAtom);
+                            }
                         }
                     }
                 }
