@@ -12,6 +12,7 @@ namespace ElvaRia.Upload.Components.IPC
 		// Local winapi constants
 		private const uint DUPLEX = 0x00000003; // local win32 Const that signifies duplex (inbound & outbound)
 		private const uint FILE_FLAG_OVERLAPPED = 0x40000000; // local win32 Const that signifies asynchronous writing
+		private const int ERROR_PIPE_CONNECTED = 535; // local win32 Const that signifies a client is already connected
 
 		// Local winapi message
 		[DllImport("kernel32.dll", SetLastError = true)]public static extern SafeFileHandle CreateNamedPipe(string pipeName, uint dwOpenMode, uint dwPipeMode, uint nMaxInstances, uint nOutBufferSize, uint nInBufferSize, uint nDefaultTimeOut, IntPtr lpSecurityAttributes);
@@ -75,9 +76,12 @@ namespace ElvaRia.Upload.Components.IPC
 				// With a null overlapped pointer this call blocks until a client connects, even
 				// though the pipe was opened for overlapped IO.
 				int intReturn = ConnectNamedPipe(hdlSvrPipe, IntPtr.Zero);
+				if (intReturn == 0 && Marshal.GetLastWin32Error() == ERROR_PIPE_CONNECTED) {
+					intReturn = 1;
+				}
 
-				// Zero from ConnectNamedPipe is failure; a connected time of 0 marks "not
-				// connected".
+				// Zero from ConnectNamedPipe is failure unless a client was already connected;
+				// a connected time of 0 marks "not connected".
 				if (intReturn == 0) {
 					lngTimeConnected = 0;
 				}
