@@ -127,9 +127,9 @@ namespace ElvaRia.Upload.Components.IPC
 
 				//Compare the total byte transferred and source stream length
 				ioState.TotalByteTransferred += ioState.LastByteTransferring;
-				// Reading Length requires a seekable source; a non-seekable one throws here and
-				// the write is reported as aborted.
-				if (ioState.TotalByteTransferred == ioState.SourceStream.Length) {
+				// Length is read only for a seekable source; a non-seekable one continues
+				// until a zero-byte read.
+				if (ioState.SourceStream.CanSeek && ioState.TotalByteTransferred == ioState.SourceStream.Length) {
 					OnWriteCompleted(new OperationEventArgs(ioState.SourceStream));
 				}
 				else if ((ioState.TotalByteTransferred >= ioState.MaximumByteTransferred) & (ioState.MaximumByteTransferred > 0)) {
