@@ -116,7 +116,7 @@ namespace ElvaRia.Upload.Components.Net.Download
 			{
 				OnDownloadCancelled(EventArgs.Empty);
 			}
-			else if(e.Error != null)
+			else if(e.Error != null && !_abortedByTimeout)
 			{
 				// Marks the download aborted so Execute skips the finished event after an error.
 				_downloadAborted = true;
