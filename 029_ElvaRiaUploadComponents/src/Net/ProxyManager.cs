@@ -37,9 +37,18 @@ namespace ElvaRia.Upload.Components.Net
         {
             using (FileStream fs = new FileStream(configurationFilePath, FileMode.Create))
             {
-                EncryptCredentialToBase64(configuration.LibraryCredential);
-                XmlSerializer serializer = new XmlSerializer(typeof(ProxyConfiguration));
-                serializer.Serialize(fs, configuration);
+                PlainCredential credential = configuration.LibraryCredential;
+                string plainPassword = credential != null ? credential.Password : null;
+                EncryptCredentialToBase64(credential);
+                try
+                {
+                    XmlSerializer serializer = new XmlSerializer(typeof(ProxyConfiguration));
+                    serializer.Serialize(fs, configuration);
+                }
+                finally
+                {
+                    if (credential != null) credential.Password = plainPassword;
+                }
             }
         }
 
