@@ -154,7 +154,7 @@ namespace ElvaRia.Upload.Components.Net.Upload
         /// The source order is the package cover, then the first video chapter, then the first
         /// audio file, matching GetCoverImageFile. For video and audio the identifier comes from
         /// the media file itself, not from the image later made from it. When no source file
-        /// qualifies, this returns false without setting _identifier.
+        /// qualifies, this returns false without setting _identifier, except for audio, which throws.
         /// </summary>
         private bool CoverImageUploaded(Guid recordGuid, ClkPackage clkPkg)
         {
@@ -201,6 +201,11 @@ namespace ElvaRia.Upload.Components.Net.Upload
                     {
                         coverImageFile = file.FullName;
                     }
+                }
+
+                if (String.IsNullOrEmpty(coverImageFile))
+                {
+                    throw new Exception($"No usable audio file in record can be used to uniquely identify a default cover image.");
                 }
             }
 
