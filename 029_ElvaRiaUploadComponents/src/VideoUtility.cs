@@ -4,6 +4,7 @@ namespace ElvaRia.Upload.Components {
     using ElvaRiaPackageUtil.Log;
     using System;
     using System.Drawing;
+    using System.Globalization;
     using System.IO;
     using System.Threading;
     using System.Collections.Generic;
@@ -118,7 +119,7 @@ namespace ElvaRia.Upload.Components {
                 FfProbeResult result = _reader.Read(uri);
                 if (result != null && result.format != null) {
                     // An unparsable duration leaves 0, which triggers the fallback below.
-                    Double.TryParse(result.format.duration, out mediaDuration);
+                    Double.TryParse(result.format.duration, NumberStyles.Float, CultureInfo.InvariantCulture, out mediaDuration);
                 }
             }
 

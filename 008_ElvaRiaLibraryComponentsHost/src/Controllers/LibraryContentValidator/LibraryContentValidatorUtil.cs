@@ -10,6 +10,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
     using ElvaRia.Upload.Components.Net;
     using System;
     using System.Collections.Generic;
+    using System.Globalization;
     using System.IO;
     using System.Linq;
     using System.Net;
@@ -749,9 +750,9 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             // A duration that does not parse is left at 0, which IsCloseDuration then treats as an
             // unknown value.
             double duration1;
-            double.TryParse(videoStream1.duration, out duration1);
+            double.TryParse(videoStream1.duration, NumberStyles.Float, CultureInfo.InvariantCulture, out duration1);
             double duration2;
-            double.TryParse(videoStream2.duration, out duration2);
+            double.TryParse(videoStream2.duration, NumberStyles.Float, CultureInfo.InvariantCulture, out duration2);
 
             if (IsCloseDuration(duration1, duration2))
             {
@@ -777,9 +778,9 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             // This reads the container (format) duration rather than the video stream duration, so
             // it can differ from IsSameDurationByStream for the same file.
             double duration1;
-            double.TryParse(format1.duration, out duration1);
+            double.TryParse(format1.duration, NumberStyles.Float, CultureInfo.InvariantCulture, out duration1);
             double duration2;
-            double.TryParse(format2.duration, out duration2);
+            double.TryParse(format2.duration, NumberStyles.Float, CultureInfo.InvariantCulture, out duration2);
 
             if (IsCloseDuration(duration1, duration2))
             {
