@@ -277,6 +277,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                     }
                 }
             }
+            UpdateChapterViewViewModelFileStatusCollectionVisibility(chapterViewViewModel.ChapterModel, chapterViewViewModel);
         }
 
         private void RemoveAllItems(ChapterViewViewModel chapterViewViewModel)
@@ -284,6 +285,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
             // ObservableCollection.Clear raises Reset with no OldItems, so the whole list is
             // dropped rather than item by item.
             UiInvokeExtensioncs.Dispatch(() => chapterViewViewModel.FileStatusViewViewModels.Clear());
+            UpdateChapterViewViewModelFileStatusCollectionVisibility(chapterViewViewModel.ChapterModel, chapterViewViewModel);
         }
         
         private bool DoesContainErrorStatus(FileStatusModel fileStatusModel)
