@@ -134,7 +134,20 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 
 		private void processMonitor_ProcessStateChanged(Object sender, ProcessMonitorEventArgs e)
 		{
-			foreach(MainModel mainModel in this.mainModels.Values)
+			List<MainModel> mainModelsSnapshot;
+
+			ThreadSafeAccessor.AcquireAccess(ref this.dataAccessToken);
+
+			try
+			{
+				mainModelsSnapshot = new List<MainModel>(this.mainModels.Values);
+			}
+			finally
+			{
+				ThreadSafeAccessor.ReturnAccess(ref this.dataAccessToken);
+			}
+
+			foreach(MainModel mainModel in mainModelsSnapshot)
 			{
 				this.UpdateMainModel(e.State, mainModel);
 			}
