@@ -573,10 +573,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 InitializeRecordListViewViewModel(subCategoryModel, recordListViewViewModel);
             }
 
-            // Only records whose type matches this list are added and registered here. Records of
-            // other types are picked up when the list for their type is created.
+            // Every record is registered here so a later ViewType change is observed, but only
+            // records whose type matches this list are added to it.
             var recordModels = from rm in categoryModel.ChildRecordModels
-                               where rm.ViewType == viewType
                                select rm;
 
             foreach (var recordModel in recordModels)
@@ -585,7 +584,10 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 
                 // Added directly rather than through Dispatch, because this list view model is
                 // still being built and is not yet stored in viewViewModels.
-                recordListViewViewModel.RecordViewViewModels.Add(recordViewViewModel);
+                if (recordModel.ViewType == viewType)
+                {
+                    recordListViewViewModel.RecordViewViewModels.Add(recordViewViewModel);
+                }
 
                 RegisterSingleRecordModel(recordModel);
             }
