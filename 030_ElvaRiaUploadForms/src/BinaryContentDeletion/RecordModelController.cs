@@ -313,11 +313,14 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
             if (recordIds != null && recordIds.Length > 0)
             {
                 var processingRecords = this.processingRecords;
-                foreach (var recordId in recordIds)
+                lock (processingRecords)
                 {
-                    if (!processingRecords.Contains(recordId))
+                    foreach (var recordId in recordIds)
                     {
-                        processingRecords.Add(recordId);
+                        if (!processingRecords.Contains(recordId))
+                        {
+                            processingRecords.Add(recordId);
+                        }
                     }
                 }
             }
@@ -329,9 +332,14 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
             var contentModelController = this.GetService<IDataModelController>();
             // At most 32 records per event, highest ids first. The copy is needed because the loop
             // removes ids from the list it was built from.
-            foreach (var id in (from i in recordIds
-                                orderby i descending
-                                select i).Take(MAX_UPDATING_PROCESSING_RECORDS).ToList())
+            List<int> ids;
+            lock (recordIds)
+            {
+                ids = (from i in recordIds
+                       orderby i descending
+                       select i).Take(MAX_UPDATING_PROCESSING_RECORDS).ToList();
+            }
+            foreach (var id in ids)
             {
                 var param = new RecordModelController.ModelParameter
                 {
@@ -341,7 +349,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 // A record without a model cannot be refreshed, so it stops being tracked.
                 if (recordModel == null)
                 {
-                    recordIds.Remove(id);
+                    lock (recordIds) recordIds.Remove(id);
                     continue;
                 }
 
@@ -356,11 +364,11 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                         break;
 
                     case RecordListViewTypes.Deleted:
-                        recordIds.Remove(id);
+                        lock (recordIds) recordIds.Remove(id);
                         break;
 
                     case RecordListViewTypes.Failed:
-                        recordIds.Remove(id);
+                        lock (recordIds) recordIds.Remove(id);
                         break;
                 }
             }
@@ -386,9 +394,12 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                     contentModelController.UpdateRecordModel(currentRecordId);
                 }
 
-                if (!processingRecords.Contains(currentRecordId))
+                lock (processingRecords)
                 {
-                    processingRecords.Add(currentRecordId);
+                    if (!processingRecords.Contains(currentRecordId))
+                    {
+                        processingRecords.Add(currentRecordId);
+                    }
                 }
 
                 // The deleter's processed-record list is fetched again only when the job moves on
