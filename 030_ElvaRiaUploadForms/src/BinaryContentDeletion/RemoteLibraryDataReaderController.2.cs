@@ -55,7 +55,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 return false;
             }
 
-            return false;
+            return true;
         }
 
         private bool IsCategoryResultChildCategoriesValid(DatabaseCategoryResult categoryResult)
