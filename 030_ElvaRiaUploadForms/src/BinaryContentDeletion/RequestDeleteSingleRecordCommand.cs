@@ -139,6 +139,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                     }
                     processingModels.Add(recordModel);
                 }
+                SignalRevaluateCanExecuteState();
 
                 try
                 {
@@ -191,6 +192,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                             processingModels.Remove(recordModel);
                         }
                     }
+                    SignalRevaluateCanExecuteState();
                     if (viewModel != null)
                     {
                         viewModel.SingleDeletionProcessing = false;
