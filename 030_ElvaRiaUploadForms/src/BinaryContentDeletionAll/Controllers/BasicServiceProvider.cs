@@ -258,7 +258,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
         /// </summary>
         private static void tcpServer_RequestAccepted(object sender, TcpServerEventArgs e)
         {
-            if (e.Handled)
+            if (e.Handled || basicServices == null)
                 return;
 
             IRequestSocketHandler handler = ServiceProviderExtension.GetService<IRequestSocketHandler>(basicServices);
