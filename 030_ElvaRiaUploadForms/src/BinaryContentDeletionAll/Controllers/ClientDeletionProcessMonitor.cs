@@ -147,6 +147,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers {
                 OnProcessStateChanged(new ProcessMonitorEventArgs { 
                     LibraryContentDeletionState = state 
                 });
+            } catch (OperationCanceledException) {
+                throw;
             } catch (EndpointNotFoundException) {
                 string message = String.Format("Unable to connect to ElvaRia Publisher Service to update deletion state.");
                 DisplayErrorMessage(message);
