@@ -27,6 +27,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
 
 		private EventHandler<LibraryDataManagerEventArgs> processAbortedEventHandler;
 
+		private ILibraryContentValidator libraryContentValidator;
+
 		#endregion
 
 		#region Public methods and operators
@@ -58,6 +60,12 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
 			// finalizer.
 			if (!disposed)
 			{
+				if (disposing)
+				{
+					libraryContentValidator.Validated -= libraryContentValidator_Validated;
+					libraryContentValidator.Validating -= libraryContentValidator_Validating;
+				}
+
 				try
 				{
 					// Errors from disposing the container are swallowed, so the instance is still
@@ -184,7 +192,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
 				// The validator must be available when the manager is constructed. From then on
 				// the validator holds both handlers, so validation events for chapters reach this
 				// instance for as long as it stays subscribed.
-				var libraryContentValidator = parentProvider.GetService<HostServiceContext>().DeletionProcessorServiceProvider.Value.GetService<ILibraryContentValidator>();
+				libraryContentValidator = parentProvider.GetService<HostServiceContext>().DeletionProcessorServiceProvider.Value.GetService<ILibraryContentValidator>();
 				libraryContentValidator.Validated += libraryContentValidator_Validated;
 				libraryContentValidator.Validating += libraryContentValidator_Validating;
 			}
