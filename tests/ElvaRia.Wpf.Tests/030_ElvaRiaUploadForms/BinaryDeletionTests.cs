@@ -129,6 +129,13 @@ namespace ElvaRia.Tests.UploadForms
         }
 
         [Fact]
+        public void A_chapter_that_fails_later_marks_its_record_failed()
+        {
+            Record(12).LibraryChapterModels.Single().RemovalFailed = true;
+            Assert.True(Record(12).RemovalFailed);
+        }
+
+        [Fact]
         public void Lists_hold_the_records_of_their_deletion_state_with_their_sizes()
         {
             Record(12).Selected = true;

@@ -340,6 +340,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Models
             switch (e.PropertyName)
             {
                 case "RemovalFailed":
+                    this.UpdateAfterLibraryChapterModelRemovalFailed(libraryChapterModel);
 
                     break;
                 case "LibraryFileStatus":
