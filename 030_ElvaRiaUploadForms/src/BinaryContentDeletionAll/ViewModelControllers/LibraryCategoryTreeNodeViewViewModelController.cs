@@ -296,7 +296,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 			Dictionary<int, LibraryCategoryTreeNodeViewViewModel> dictionary = this.viewModels[recordListType];
 			int id = libraryCategoryModel.Id;
 			LibraryCategoryTreeNodeViewViewModel libraryCategoryTreeNodeViewViewModel = dictionary[id];
-			if (this.registeredModels.Contains(libraryCategoryModel))
+			if (this.registeredModels.Contains(libraryCategoryModel) && !this.viewModels.Any(pair => pair.Key != recordListType && pair.Value.ContainsKey(id)))
 			{
 				libraryCategoryModel.LibraryCategoryModels.CollectionChanged -= this.LibraryCategoryModels_CollectionChanged;
 				libraryCategoryModel.LibraryRecordModels.CollectionChanged -= this.LibraryRecordModels_CollectionChanged;
