@@ -238,7 +238,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             var viewModel = viewModels[id];
             viewModel.PropertyChanged -= viewModel_PropertyChanged;
 
-            if (registeredModels.ContainsKey(id))
+            if (registeredModels.ContainsKey(id) && !this.viewModels.Any(kvp => kvp.Key != recordListType && kvp.Value.ContainsKey(id)))
             {
                 libraryRecordModel.PropertyChanged -= model_PropertyChanged;
                 ((INotifyCollectionChanged)libraryRecordModel.LibraryChapterModels).CollectionChanged -= LibraryChapterModels_CollectionChanged;
@@ -513,9 +513,12 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
                 var dicValue = kvp.Value;
 
                 var recordListType = dicKey;
-                // Indexes every list directly, so the record must have an entry in each list type,
-                // or this throws KeyNotFoundException.
-                var viewModel = dicValue[recordId];
+                // Lists that hold no entry for the record are skipped.
+                LibraryRecordTreeNodeViewViewModel viewModel;
+                if (!dicValue.TryGetValue(recordId, out viewModel))
+                {
+                    continue;
+                }
 
                 bool isVisible = recordListDisplayer.IsVisible(recordListType, model);
                 viewModel.IsVisible = isVisible;
