@@ -187,12 +187,18 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         private void Unregister(Parameter para)
         {
             Guid serviceGuid = para.ServiceGuid;
-            // An unknown Guid is ignored. Only this cache entry is removed. Event subscriptions
-            // and the content and message view models stay in their own dictionaries.
+            // An unknown Guid is ignored. This cache entry and the content view model for the Guid
+            // are removed. The message view models stay in their own dictionaries.
             if (viewModels.ContainsKey(serviceGuid))
             {
                 var viewModel = viewModels[serviceGuid];
                 viewModels.Remove(serviceGuid);
+                MainContentViewViewModel contentViewModel;
+                if (mainContentViewViewModels.TryGetValue(serviceGuid, out contentViewModel))
+                {
+                    contentViewModel.PropertyChanged -= viewModel_PropertyChanged;
+                    mainContentViewViewModels.Remove(serviceGuid);
+                }
             }
         }
 
