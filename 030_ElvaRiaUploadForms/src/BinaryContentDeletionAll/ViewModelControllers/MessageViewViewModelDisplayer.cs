@@ -67,9 +67,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             {
                 return;
             }
-            // Repeating the current text, or passing null or empty, leaves the message and its
-            // pending timer untouched.
-            if (viewModel.Message == message || string.IsNullOrEmpty(message))
+            // Repeating the current text while it is visible, or passing null or empty, leaves the
+            // message and its pending timer untouched.
+            if ((viewModel.Message == message && viewModel.MessageVisibility == Visibility.Visible) || string.IsNullOrEmpty(message))
             {
                 return;
             }
