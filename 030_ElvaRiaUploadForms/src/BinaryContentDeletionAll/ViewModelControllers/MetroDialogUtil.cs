@@ -1,5 +1,6 @@
 using System;
 using System.Windows.Forms;
+using System.Windows.Threading;
 using MahApps.Metro.Controls;
 using MahApps.Metro.Controls.Dialogs;
 
@@ -61,10 +62,17 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             // The dialog animates in but closes without animation.
             MetroDialogSettings settings = new MetroDialogSettings() { AffirmativeButtonText = affirmativeButtonText, NegativeButtonText = negativeButtonText, AnimateShow = true, AnimateHide = false };
 
-            // Result blocks the calling thread until the user closes the dialog, so the method
-            // returns a finished answer like MessageBox.Show. Only an Affirmative answer counts as
-            // acceptance; any other outcome takes the negative branch.
-            if (DialogManager.ShowMessageAsync(rootWindow, title, message, MessageDialogStyle.AffirmativeAndNegative, settings).Result == MessageDialogResult.Affirmative)
+            // On the window's thread a nested dispatcher frame keeps messages flowing until the user
+            // closes the dialog, so the method returns a finished answer like MessageBox.Show. Only
+            // an Affirmative answer counts as acceptance; any other outcome takes the negative branch.
+            var dialogTask = DialogManager.ShowMessageAsync(rootWindow, title, message, MessageDialogStyle.AffirmativeAndNegative, settings);
+            if (rootWindow.Dispatcher.CheckAccess())
+            {
+                DispatcherFrame frame = new DispatcherFrame();
+                dialogTask.ContinueWith(t => { frame.Continue = false; });
+                Dispatcher.PushFrame(frame);
+            }
+            if (dialogTask.Result == MessageDialogResult.Affirmative)
             {
                 switch (buttons)
                 {
