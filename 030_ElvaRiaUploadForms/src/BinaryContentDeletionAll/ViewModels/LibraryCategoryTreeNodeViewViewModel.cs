@@ -32,7 +32,21 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
             {
                 if (this.libraryTreeNodeViewViewModels != value)
                 {
+                    if (this.libraryTreeNodeViewViewModels != null)
+                    {
+                        this.libraryTreeNodeViewViewModels.CollectionChanged -= new NotifyCollectionChangedEventHandler(this.libraryTreeNodeViewViewModels_CollectionChanged);
+                        this.UpdateAfterRemoveLibraryTreeNodeViewViewModel(this.libraryTreeNodeViewViewModels);
+                    }
+
                     this.libraryTreeNodeViewViewModels = value;
+
+                    if (value != null)
+                    {
+                        value.CollectionChanged += new NotifyCollectionChangedEventHandler(this.libraryTreeNodeViewViewModels_CollectionChanged);
+                        this.UpdateAfterAddLibraryTreeNodeViewViewModel(value);
+                    }
+
+                    this.libraryTreeNodeViewCollectionView.Source = value;
                     this.OnPropertyChanged("LibraryTreeNodeViewViewModels");
                 }
             }
@@ -60,9 +74,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
             this.libraryTreeNodeViewViewModels = new System.Collections.ObjectModel.ObservableCollection<LibraryTreeNodeViewViewModel>();
             this.libraryTreeNodeViewViewModels.CollectionChanged += new NotifyCollectionChangedEventHandler(this.libraryTreeNodeViewViewModels_CollectionChanged);
 
-            // The view wraps the same collection instance, so replacing
-            // LibraryTreeNodeViewViewModels through the setter leaves this view and the
-            // CollectionChanged handler on the old collection.
+            // The view wraps the same collection instance; replacing
+            // LibraryTreeNodeViewViewModels through the setter moves this view and the
+            // CollectionChanged handler to the new collection.
             this.libraryTreeNodeViewCollectionView = new CollectionViewSource { Source = this.libraryTreeNodeViewViewModels };
             // Sorts on the SortingTag property, not on GetSortingTag; children must have
             // SortingTag assigned or they sort as null.
