@@ -130,6 +130,7 @@ namespace ElvaRia.Upload.Forms.Controller
                 {
                     string message = "ElvaRia Publisher has detected that there are ElvaRia videos in your library without a ElvaRia Online URL. Do you want to generate them now?";
                     var e = new ProcedureAbortingEventArgs { Message = message, Cancelled = false };
+                    this.OnProcedureAborting(e);
                     if (e.Cancelled)
                         throw new OperationCanceledException();
                     this.allowGenerateLinks = true;
