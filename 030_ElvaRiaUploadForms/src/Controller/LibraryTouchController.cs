@@ -99,7 +99,7 @@ namespace ElvaRia.Upload.Forms.Controller
                             {
                                 displayer.Message = String.Format("Sending library data to ElvaRia Online: {0}/{1}", i + 1, idlen);
 
-                                this.TouchRecords(videoGuidCategoryList);
+                                if (!this.TouchRecords(videoGuidCategoryList)) { throw new Exception("the library update batch was not started."); }
                                 videoGuidCategoryList.Clear();
                             }
                         }
