@@ -307,6 +307,13 @@ namespace ElvaRia.Upload.Forms.UI.Option_Panels
             // if the network is available we don't need to do anything
             if (e.IsAvailable) return;
 
+            // The event is raised on a worker thread; continue on the UI thread.
+            if (this.InvokeRequired)
+            {
+                this.BeginInvoke(new Action(() => NetworkChange_NetworkAvailabilityChanged(sender, e)));
+                return;
+            }
+
             // Check to see if a controller was executing, and abort it
             if (_hdlCtrlDataSync.Running) _hdlCtrlDataSync.Abort();
             // Only a stage that reports Running is aborted. The warning below is shown even when
