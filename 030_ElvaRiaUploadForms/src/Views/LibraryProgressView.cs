@@ -27,6 +27,8 @@ namespace ElvaRia.Upload.Forms.Views
                 if (this.viewModel != value)
                 {
                     LibraryProgressViewModel viewModel = value;
+                    this.lblMessage.DataBindings.Clear();
+                    this.prgProgress.DataBindings.Clear();
                     this.lblMessage.DataBindings.Add("Text", viewModel, "Message", false, DataSourceUpdateMode.OnPropertyChanged);
 
                     // The bar keeps its default 0 to 100 range, which matches the whole percentage
