@@ -32,6 +32,13 @@ namespace ElvaRia.Upload.Forms.Views
                 if (this.viewModel != value)
                 {
                     LibraryTraditionalProgressViewModel viewModel = value;
+                    if (this.viewModel != null)
+                    {
+                        this.viewModel.PropertyChanged -= new System.ComponentModel.PropertyChangedEventHandler(viewModel_PropertyChanged);
+                        this.DataBindings.Remove(this.DataBindings["Text"]);
+                        this.lblMainMessage.DataBindings.Remove(this.lblMainMessage.DataBindings["Text"]);
+                        this.lblProgressMessage.DataBindings.Remove(this.lblProgressMessage.DataBindings["Text"]);
+                    }
                     // Title and message texts follow through data bindings; progress is handled
                     // here because it resizes the image instead of binding to a property.
                     viewModel.PropertyChanged += new System.ComponentModel.PropertyChangedEventHandler(viewModel_PropertyChanged);
