@@ -228,12 +228,13 @@ namespace ElvaRia.Workspace.Components.Controllers {
 			bool newIdIsGUID = Guid.TryParse(assetInfo.Id, out newId);
 			foreach (var assetElementCandidate in assetElems) {
 				var assetInfoCandidate = assetElementCandidate.GetAssetInfo(2);
-				// Ids match ignoring case, or when the stored id equals the hyphenated form of a
-				// GUID id. Title and category must also match, otherwise a new Asset element is
-				// added even for the same id.
+				// Ids match ignoring case, or when the stored id equals the hyphenated or
+				// unhyphenated form of a GUID id. Title and category must also match, otherwise a
+				// new Asset element is added even for the same id.
 				if (0 == string.Compare(assetInfoCandidate.Id, assetInfo.Id, true)
 					|| (newIdIsGUID
-						&& 0 == string.Compare(assetInfoCandidate.Id, newId.ToString(), true)
+						&& (0 == string.Compare(assetInfoCandidate.Id, newId.ToString(), true)
+							|| 0 == string.Compare(assetInfoCandidate.Id, newId.ToString("N"), true))
 						)) {
 					if (assetInfoCandidate.CategoryName == assetInfo.CategoryName &&
 						assetInfoCandidate.Title == assetInfo.Title) {

@@ -66,6 +66,11 @@ namespace ElvaRia.Tests.WorkspaceComponents
             Assert.Equal("3.0", got.Version);
             Assert.Equal(new[] { 3, 4 }, got.InstalledAssets.Select(i => i.Id));
             Assert.Equal(2, File.ReadAllText(Record(id.ToString("N").ToUpper())).Split(new[] { "<Asset " }, StringSplitOptions.None).Length - 1);
+
+            Guid other = Guid.NewGuid();
+            _manager.SaveAssetInfo(Asset(other.ToString("N"), "Cells", "1.0", 3));
+            _manager.SaveAssetInfo(Asset(other.ToString(), "Cells", "2.0", 3));
+            Assert.Equal(1, File.ReadAllText(Record(other.ToString("N").ToUpper())).Split(new[] { "<Asset " }, StringSplitOptions.None).Length - 1);
         }
 
         [Fact]
