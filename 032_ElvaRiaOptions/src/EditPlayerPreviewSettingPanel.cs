@@ -25,7 +25,8 @@ namespace ElvaRia.Options
 
         public override void SaveChanges()
         {
-            CConfig.Library.VMR = (int)Enum.Parse(typeof(VmrVersion), (string)cmbVmr.SelectedItem);
+            if (cmbVmr.SelectedItem != null)
+                CConfig.Library.VMR = (int)Enum.Parse(typeof(VmrVersion), (string)cmbVmr.SelectedItem);
 			CConfig.Library.ElecardHA = chkElecardHaEnabled.Checked ? 1 : 0;
 
             base.SaveChanges();

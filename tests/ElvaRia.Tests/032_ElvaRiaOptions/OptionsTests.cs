@@ -211,6 +211,13 @@ namespace ElvaRia.Tests.OptionsPart
             Find<Button>(form, "btnOK").PerformClick();
             Assert.Equal(9, CConfig.Library.VMR);
             Assert.Equal(0, CConfig.Library.ElecardHA);
+
+            CConfig.Library.VMR = 8;                          // no VmrVersion: nothing selected, OK still saves
+            Open(false, "Editor Preview");
+            Find<CheckBox>(Panels.Single(), "chkElecardHaEnabled").Checked = true;
+            Find<Button>(form, "btnOK").PerformClick();
+            Assert.True(form.IsDisposed);
+            Assert.Equal((8, 1), (CConfig.Library.VMR, CConfig.Library.ElecardHA));
         }
     }
 }
