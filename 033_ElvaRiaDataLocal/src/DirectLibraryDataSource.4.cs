@@ -387,7 +387,7 @@ namespace ElvaRia.Data.Local
                     int id = c.ID;
                     // Loads only the new chapter by its ID into the in-memory copy, using the
                     // connection of the database that was just written.
-                    LoadAudioChapterTable(db.DataConnection, id);
+                    LoadAudioChapterTableItem(db.DataConnection, id);
                     return id;
                 }
             }
