@@ -449,8 +449,8 @@ namespace ElvaRia.Data.Local
                     "WHERE (ObjectTypeID={0} OR ObjectTypeID={1}) " +
                     "AND (HomeURL IS NOT NULL) AND (HomeURL <> '') " +
                     "AND (HomeEmbeddedLink IS NOT NULL) AND (HomeEmbeddedLink <> '') " +
-                    "AND ((HomeStatus/{2}) MOD 2 = 1) " +
-                    "AND ((HomeStatus/{3}) MOD 2 = 1);",
+                    "AND ((HomeStatus\\{2}) MOD 2 = 1) " +
+                    "AND ((HomeStatus\\{3}) MOD 2 = 1);",
                     (int)RecordObjectType.Video, (int)RecordObjectType.Audio,
                     (int)WebPublishingStatus.PublishedPublic, (int)WebPublishingStatus.PublishingCompleted);
                 return conn.ExecuteScalar<int>(sqlCountAVs);
