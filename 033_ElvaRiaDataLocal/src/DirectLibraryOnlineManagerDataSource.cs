@@ -86,11 +86,19 @@ namespace ElvaRia.Data.Local {
             using (ElvaRiaPackageUtil.Database db = new ElvaRiaPackageUtil.Database() { DataSource = this.DatabaseFilePath }) {
                 System.Data.OleDb.OleDbConnection conn = db.DataConnection;
                 foreach (int id in categoryList) {
+                    ElvaRia.Data.Local.Models.OleDbTransactionParameter trans = new ElvaRia.Data.Local.Models.OleDbTransactionParameter();
+                    trans.Items.Add(new ElvaRia.Data.Local.Models.OleDbTransactionParameter.OleDbTransactionParameterItem() { SqlStatement = "UPDATE CV_Categories SET HomeStatus=1 WHERE ID=? AND HomeStatus IS NULL;" });
+                    trans.Items[0].Parameters.Add(new System.Data.OleDb.OleDbParameter("@id", id));
+                    conn.ExecuteNonQuery(trans);
                     this.UpdateCategoryHomeStatus(conn, id, 1, true);
                 }
             }
             // The cache is updated only after every database update has run without throwing.
             foreach (int id in categoryList) {
+                ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow newRow = this.dsLib.CV_Categories.FirstOrDefault(c => (c.ID == id));
+                if (((newRow != null) && newRow.IsNull("HomeStatus"))) {
+                    newRow.HomeStatus = 0;
+                }
                 this.UpdateCategoryHomeStatusInCache(id, 1, true);
             }
         }
@@ -109,19 +117,15 @@ namespace ElvaRia.Data.Local {
         /// dsLib, not the database.
         /// </summary>
         private void GenerateHomeStatusUpdateQueriesForCategoriesCascade(System.Collections.Generic.List<string> sqlList, int categoryId, int homeStatus, bool set) {
-            string sqlStatement = this.GenerateHomeStatusUpdateQueryForCategory(categoryId, homeStatus, set);
-            sqlList.Add(sqlStatement);
-            foreach (ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow categoryRow in this.dsLib.CV_Categories.Where(c => (c.ParentID == categoryId))) {
-                int id = categoryRow.ID;
-                this.GenerateHomeStatusUpdateQueriesForCategoriesCascade(sqlList, id, homeStatus, set);
+            foreach (int id in this.GetCategoryCascadeIdList(categoryId)) {
+                string sqlStatement = this.GenerateHomeStatusUpdateQueryForCategory(id, homeStatus, set);
+                sqlList.Add(sqlStatement);
             }
         }
         
         private void UpdateCategoriesHomeStatusInCacheCascade(int categoryId, int homeStatus, bool set) {
-            this.UpdateCategoryHomeStatusInCache(categoryId, homeStatus, set);
-            foreach (ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow categoryRow in this.dsLib.CV_Categories.Where(c => (c.ParentID == categoryId))) {
-                int id = categoryRow.ID;
-                this.UpdateCategoriesHomeStatusInCacheCascade(id, homeStatus, set);
+            foreach (int id in this.GetCategoryCascadeIdList(categoryId)) {
+                this.UpdateCategoryHomeStatusInCache(id, homeStatus, set);
             }
         }
         
@@ -596,16 +600,14 @@ namespace ElvaRia.Data.Local {
         /// </summary>
         private void GenerateHomeStatusUpdateQueriesForCategoryRecord(System.Collections.Generic.List<string> sqlList, int categoryId, int homeStatus, bool set) {
             string sqlStatement = null;
-            if (set) {
-                sqlStatement = string.Format("UPDATE CV_Videos SET HomeStatus=HomeStatus+{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\\{0}) MOD 2=0;", homeStatus, categoryId);
-            }
-            else {
-                sqlStatement = string.Format("UPDATE CV_Videos SET HomeStatus=HomeStatus-{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\\{0}) MOD 2=1;", homeStatus, categoryId);
-            }
-            sqlList.Add(sqlStatement);
-            foreach (ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow dr in this.dsLib.CV_Categories.Where(c => (c.ParentID == categoryId))) {
-                int id = dr.ID;
-                this.GenerateHomeStatusUpdateQueriesForCategoryRecord(sqlList, id, homeStatus, set);
+            foreach (int id in this.GetCategoryCascadeIdList(categoryId)) {
+                if (set) {
+                    sqlStatement = string.Format("UPDATE CV_Videos SET HomeStatus=HomeStatus+{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\\{0}) MOD 2=0;", homeStatus, id);
+                }
+                else {
+                    sqlStatement = string.Format("UPDATE CV_Videos SET HomeStatus=HomeStatus-{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\\{0}) MOD 2=1;", homeStatus, id);
+                }
+                sqlList.Add(sqlStatement);
             }
         }
         
@@ -614,8 +616,9 @@ namespace ElvaRia.Data.Local {
         /// test agrees, as the SQL does.
         /// </summary>
         private void UpdateCategoryRecordHomeStatusInCache(int categoryId, int homeStatus, bool set) {
+            System.Collections.Generic.List<int> idList = this.GetCategoryCascadeIdList(categoryId);
             System.Collections.Generic.IEnumerable<ElvaRiaPackageUtil.ElvaRiaVideo.CV_VideosRow> videoRecords = from r in this.dsLib.CV_Videos
-                        where (r.CategoryID == categoryId)
+                        where idList.Contains(r.CategoryID)
                         where (r.ObjectTypeID == 1)
                         select r;
             if ((videoRecords == null)) {
@@ -636,10 +639,6 @@ namespace ElvaRia.Data.Local {
                     record.HomeStatus = (record.HomeStatus - homeStatus);
                     record.AcceptChanges();
                 }
-            }
-            foreach (ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow dr in this.dsLib.CV_Categories.Where(c => (c.ParentID == categoryId))) {
-                int id = dr.ID;
-                this.UpdateCategoryRecordHomeStatusInCache(id, homeStatus, set);
             }
         }
         

@@ -39,8 +39,8 @@ namespace ElvaRia.Data.Local
         /// <summary>
         /// Sets or clears one HomeStatus flag on a category and on all of its descendants.
         /// Descendants are found through the cached CV_Categories table, not through the database,
-        /// so the cache must already hold the category tree. The cascade recurses without tracking
-        /// visited IDs, so the cached ParentID links must contain no cycle.
+        /// so the cache must already hold the category tree. Each category is taken once, so a
+        /// cycle in the cached ParentID links ends the cascade.
         /// </summary>
         public void UpdateCategoriesHomeStatusCascade(int categoryId, int homeStatus, bool set)
         {
@@ -78,6 +78,10 @@ namespace ElvaRia.Data.Local
                 var conn = db.DataConnection;
                 foreach (var id in newCategoryList)
                 {
+                    var trans = new OleDbTransactionParameter();
+                    trans.Items.Add(new OleDbTransactionParameter.OleDbTransactionParameterItem() { SqlStatement = "UPDATE CV_Categories SET HomeStatus=1 WHERE ID=? AND HomeStatus IS NULL;" });
+                    trans.Items[0].Parameters.Add(new OleDbParameter("@id", id));
+                    conn.ExecuteNonQuery(trans);
                     //since it's impossible that itself has linked, so we don't have to link the sub-categories
                     this.UpdateCategoryHomeStatus(conn, id, 1, true);
                 }
@@ -87,6 +91,9 @@ namespace ElvaRia.Data.Local
             // that is missing from the cache is skipped silently.
             foreach (var id in newCategoryList)
             {
+                var newRow = dsLib.CV_Categories.FirstOrDefault(c => c.ID == id);
+                if (newRow != null && newRow.IsNull("HomeStatus"))
+                    newRow.HomeStatus = 0;
                 //since it's impossible that itself has linked, so we don't have to link the sub-categories
                 this.UpdateCategoryHomeStatusInCache(id, 1, true);
             }
@@ -107,20 +114,17 @@ namespace ElvaRia.Data.Local
         }
 
         /// <summary>
-        /// Adds the statement for this category before recursing into its children, so the list is
+        /// Adds the statement for this category before those of its children, so the list is
         /// in parent-first, depth-first order. For example, with 1 → {2, 3} and 2 → {4}, the order
         /// is 1, 2, 4, 3.
         /// </summary>
         private void GenerateHomeStatusUpdateQueriesForCategoriesCascade(List<string> sqlList, int categoryId, int homeStatus, bool set)
         {
             //this cool method generate and cache the sql statement for MULTIPLE-level categories
-            string sql = this.GenerateHomeStatusUpdateQueryForCategory(categoryId, homeStatus, set);
-            sqlList.Add(sql);
-
-            foreach (var childCategory in dsLib.CV_Categories.Where(c => c.ParentID == categoryId))
+            foreach (int id in this.GetCategoryCascadeIdList(categoryId))
             {
-                int childCategoryId = childCategory.ID;
-                this.GenerateHomeStatusUpdateQueriesForCategoriesCascade(sqlList, childCategoryId, homeStatus, set);
+                string sql = this.GenerateHomeStatusUpdateQueryForCategory(id, homeStatus, set);
+                sqlList.Add(sql);
             }
               
         }
@@ -132,13 +136,8 @@ namespace ElvaRia.Data.Local
         private void UpdateCategoriesHomeStatusInCacheCascade(int categoryId, int homeStatus, bool set)
         {
             //this cool method update in the ADO.NET cache for MULTIPLE-level categories
-            this.UpdateCategoryHomeStatusInCache(categoryId, homeStatus, set);
-
-            foreach (var childCategory in dsLib.CV_Categories.Where(c => c.ParentID == categoryId))
-            {
-                int childCategoryId = childCategory.ID;
-                this.UpdateCategoriesHomeStatusInCacheCascade(childCategoryId, homeStatus, set);
-            }
+            foreach (int id in this.GetCategoryCascadeIdList(categoryId))
+                this.UpdateCategoryHomeStatusInCache(id, homeStatus, set);
         }
 
         /// <summary>
@@ -1257,40 +1256,38 @@ namespace ElvaRia.Data.Local
             string sql = null;
             //this cool method generate and cache the sql statement for MULTIPLE-level categories
 
-            if (set)
+            foreach (int id in this.GetCategoryCascadeIdList(categoryId))
             {
-                sql =
-                    string.Format(
-                @"UPDATE CV_Videos SET HomeStatus=HomeStatus+{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\{0}) MOD 2=0;",
-                     homeStatus, categoryId);
-            }
-            else
-            {
-                sql =
-                    string.Format(
-                @"UPDATE CV_Videos SET HomeStatus=HomeStatus-{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\{0}) MOD 2=1;",
-                     homeStatus, categoryId);
-            }
+                if (set)
+                {
+                    sql =
+                        string.Format(
+                    @"UPDATE CV_Videos SET HomeStatus=HomeStatus+{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\{0}) MOD 2=0;",
+                         homeStatus, id);
+                }
+                else
+                {
+                    sql =
+                        string.Format(
+                    @"UPDATE CV_Videos SET HomeStatus=HomeStatus-{0} WHERE ObjectTypeID=1 AND CategoryID={1} AND (HomeStatus\{0}) MOD 2=1;",
+                         homeStatus, id);
+                }
 
-            sqlList.Add(sql);
-
-            foreach (var childCategory in dsLib.CV_Categories.Where(c => c.ParentID == categoryId))
-            {
-                int childCategoryId = childCategory.ID;
-                this.GenerateHomeStatusUpdateQueriesForCategoryRecord(sqlList, childCategoryId, homeStatus, set);
+                sqlList.Add(sql);
             }
 
         }
 
         /// <summary>
-        /// Cache twin of the record cascade. It uses the same bit test and recurses through the
-        /// cached children.
+        /// Cache twin of the record cascade. It uses the same bit test and covers the
+        /// cached descendants.
         /// </summary>
         private void UpdateCategoryRecordHomeStatusInCache(int categoryId, int homeStatus, bool set)
         {
             //this cool method update in the ADO.NET cache for MULTIPLE-level categories
 
-            var records = dsLib.CV_Videos.Where(r => r.CategoryID == categoryId).Where(r => r.ObjectTypeID == (int)ClkPackage.ObjectType.ScreenMedia);
+            var idList = this.GetCategoryCascadeIdList(categoryId);
+            var records = dsLib.CV_Videos.Where(r => idList.Contains(r.CategoryID)).Where(r => r.ObjectTypeID == (int)ClkPackage.ObjectType.ScreenMedia);
             if (records == null) return;
 
             foreach (var record in records)
@@ -1312,12 +1309,6 @@ namespace ElvaRia.Data.Local
                         record.AcceptChanges();
                     }
                 }
-            }
-
-            foreach (var childCategory in dsLib.CV_Categories.Where(c => c.ParentID == categoryId))
-            {
-                int childCategoryId = childCategory.ID;
-                this.UpdateCategoryRecordHomeStatusInCache(childCategoryId, homeStatus, set);
             }
         }
 

@@ -116,6 +116,27 @@ namespace ElvaRia.Data.Local.Controllers
 
         #region Functions
 
+        /// <summary>
+        /// Returns the category and its descendants depth-first, parent before children. Each ID
+        /// appears once, so parent loops in the cache do not repeat.
+        /// </summary>
+        protected System.Collections.Generic.List<int> GetCategoryCascadeIdList(int categoryId)
+        {
+            var idList = new System.Collections.Generic.List<int>();
+            var stack = new System.Collections.Generic.Stack<int>();
+            stack.Push(categoryId);
+            while (stack.Count > 0)
+            {
+                int id = stack.Pop();
+                if (idList.Contains(id))
+                    continue;
+                idList.Add(id);
+                foreach (int childId in dsLib.CV_Categories.Where(c => c.ParentID == id).Select(c => c.ID).Reverse())
+                    stack.Push(childId);
+            }
+            return idList;
+        }
+
         #region ILibraryDataSource Members
 
         void ILibraryDataSource.LoadLibraryContent()

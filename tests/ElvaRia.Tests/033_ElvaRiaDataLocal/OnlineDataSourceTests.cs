@@ -112,8 +112,9 @@ namespace ElvaRia.Tests.DataLocal
                 Call(typeof(DirectLibraryOnlineManagerDataSource), manager, "UpdateCategoriesHomeStatusInCacheCascade", 1, 2, true);
                 Call(typeof(DirectLibraryOnlineManagerDataSource), manager, "UpdateCategoryRecordHomeStatusInCache", 1, 2, true);
                 Call(typeof(DirectLibraryOnlineManagerDataSource), manager, "UpdateCategoryRecordHomeStatusInCache", 1, 2, true);
+                Call(typeof(DirectLibraryOnlineManagerDataSource), manager, "UpdateCategoriesHomeStatusInCacheCascade", 5, 2, true);
 
-                Assert.All(manager.RawData.CV_Categories.Where(c => c.ID <= 2), c => Assert.Equal(2, c.HomeStatus));
+                Assert.All(manager.RawData.CV_Categories, c => Assert.Equal(2, c.HomeStatus));
                 Assert.Equal(1 | 2, manager.RawData.CV_Videos.Single(v => v.ID == 20).HomeStatus);
                 Assert.Equal(1 | 2 | 4 | 8, manager.RawData.CV_Videos.Single(v => v.ID == 22).HomeStatus);
                 Assert.Equal(1, manager.RawData.CV_Videos.Single(v => v.ID == 25).HomeStatus);
