@@ -220,13 +220,14 @@ namespace ElvaRia.Data.Local
             {
                 string binaryDirPath = loadState.BinaryDirPath;
                 string databseFileName = loadState.DatabaseFilePath;
+                FileInfo databaseFileInfo = new FileInfo(databseFileName);
+                long loadedWriteTime = databaseFileInfo.LastWriteTime.Ticks;
                 TDATASOURCE newDataSource = new TDATASOURCE() { DatabaseFilePath = databseFileName, BinaryDirPath = binaryDirPath };
                 newDataSource.LoadLibraryContent();
                 this.OnDataSourceChanging(new DataSourceChangingEventArgs() { OldDataSource = this.datasource, NewDataSource = newDataSource });
                 TDATASOURCE oldDataSource = this.datasource;
                 this.datasource = newDataSource;
-                FileInfo databaseFileInfo = new FileInfo(databseFileName);
-                this.lastWriteTime = databaseFileInfo.LastWriteTime.Ticks;
+                this.lastWriteTime = loadedWriteTime;
                 this.OnDataSourceChanged(new DataSourceChangedEventArgs() { OldDataSource = oldDataSource, NewDataSource = newDataSource });
                 // This is set last, and only on success, so a failed load does not make queued
                 // requests drop out.

@@ -57,12 +57,15 @@ namespace ElvaRia.Tests.DataLocal
 
             CountingSource old = null;
             provider.DataSourceChanged += (s, e) => old = e.OldDataSource;
+            bool writeDuringLoad = true;
+            provider.DataSourceChanging += (s, e) => { if (writeDuringLoad) File.SetLastWriteTime(file, DateTime.Now.AddMinutes(2)); writeDuringLoad = false; };
             File.SetLastWriteTime(file, DateTime.Now.AddMinutes(1));
             CountingSource second = provider.GetLibraryDataSource(true);
 
             Assert.NotSame(first, second);
             Assert.Same(first, old);
-            Assert.Equal(2, CountingSource.Loads[file]);
+            Assert.NotSame(second, provider.GetLibraryDataSource(true));
+            Assert.Equal(3, CountingSource.Loads[file]);
         }
 
         [Fact]
