@@ -128,6 +128,10 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers
             {
                 if (listViews.ContainsKey(listView))
                 {
+                    listView.OwnerDraw = false;
+                    listView.DrawColumnHeader -= new DrawListViewColumnHeaderEventHandler(this.listView_DrawColumnHeader);
+                    listView.DrawItem -= new DrawListViewItemEventHandler(this.listView_DrawItem);
+                    listView.DrawSubItem -= new DrawListViewSubItemEventHandler(this.listView_DrawSubItem);
                     listViews.Remove(listView);
                 }
             }
