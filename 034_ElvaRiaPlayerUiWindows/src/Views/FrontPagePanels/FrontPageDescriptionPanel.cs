@@ -58,6 +58,7 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels
                     title = value;
                     lblTitle.Text = title;
                     lnkTitle.Text = title;
+                    lblTitle_SizeChanged(lblTitle, EventArgs.Empty);
                 }
             }
         }
