@@ -96,7 +96,7 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels {
             // refresh the layout.
             this.layoutMgr.SetMainPanelInfo(this.Left, this.Top, this.Width, this.Height);
             this.layoutMgr.SetDescriptionPanelInfo(this.pnlDescription.Left, this.pnlDescription.Top, this.pnlDescription.Width, this.pnlDescription.Height);
-            this.layoutMgr.SetPlatePanelInfo(this.picInfo.Top, this.picInfo.Top, this.picInfo.Width, this.picInfo.Height);
+            this.layoutMgr.SetPlatePanelInfo(this.picInfo.Left, this.picInfo.Top, this.picInfo.Width, this.picInfo.Height);
             this.layoutMgr.SetLayoutScales();
         }
 

@@ -79,7 +79,7 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels {
             // panel and the picture. Only main and plate info are recorded here, and
             // SetLayoutScales comes last.
             this.layoutMgr.SetMainPanelInfo(this.Left, this.Top, this.Width, this.Height);
-            this.layoutMgr.SetPlatePanelInfo(this.picOnline.Top, this.picOnline.Top, this.picOnline.Width, this.picOnline.Height);
+            this.layoutMgr.SetPlatePanelInfo(this.picOnline.Left, this.picOnline.Top, this.picOnline.Width, this.picOnline.Height);
             this.layoutMgr.SetLayoutScales();
         }
 
