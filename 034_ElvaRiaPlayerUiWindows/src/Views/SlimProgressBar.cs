@@ -215,7 +215,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
         {
             // Example: max 100, min 0, value 25 on a 561-wide background gives 0.25 × 561 =
             // 140.25, so the width is 140.
-            var percentage = value / (maxValue - minValue);
+            var percentage = (value - minValue) / (maxValue - minValue);
             var pictureWidth = (int)(picBackground.Width * percentage);
             var pictureLeft = picBackground.Left;
 
