@@ -341,7 +341,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
         private void SlimProgressBar2_Paint(object sender, PaintEventArgs e)
         {
             ProgressBarStyle pStyle = style;
-            Rectangle clip = e.ClipRectangle;
+            Rectangle clip = this.ClientRectangle;
             Graphics graphics = e.Graphics;
 
             double percentage = 0;
@@ -391,6 +391,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
             // position so the old offset cannot fall outside the new width.
             marqueeWidth = GetMarqueeWidth();
             lastMarqueePositionX = -marqueeWidth;
+            this.Invalidate();
         }
 
         protected override void Dispose(bool disposing)
