@@ -30,11 +30,11 @@ namespace ElvaRia.Wizard
             set
             {
                 // Pictures load only when the value changes. Invoke runs the update on the UI
-                // thread, so the control's handle must already exist.
+                // thread when a call comes from another thread.
                 if (_image != value)
                 {
                     _image = value;
-                    this.Invoke(new MethodInvoker(() =>
+                    MethodInvoker update = new MethodInvoker(() =>
                     {
                         // Any other value changes the field but leaves the shown picture as it is.
                         switch (_image)
@@ -49,7 +49,11 @@ namespace ElvaRia.Wizard
                                 this.pictureBox1.Image = Properties.Resources.FailureImage;
                                 break;
                         }
-                    }));
+                    });
+                    if (this.InvokeRequired)
+                        this.Invoke(update);
+                    else
+                        update();
                 }
             }
         }
