@@ -112,6 +112,7 @@ namespace ElvaRia.Wizard
                             // the destination is limited to the item bounds.
                             Rectangle rect_dest = new Rectangle(e.Bounds.Left, e.Bounds.Top, image.Width, image.Height);
                             rect_dest.Intersect(e.Bounds);
+                            rect_src.Size = rect_dest.Size;
                             e.Graphics.DrawImage(image, rect_dest, rect_src, GraphicsUnit.Pixel);
                             break;
                         case ImageListBoxSizeMode.StretchImage:
@@ -120,7 +121,10 @@ namespace ElvaRia.Wizard
                             e.Graphics.DrawImage(image, e.Bounds);
                             break;
                         case ImageListBoxSizeMode.Zoom:
-                            e.Graphics.DrawImageUnscaledAndClipped(image, this.Bounds);
+                            float zoom_scale = Math.Min((float)e.Bounds.Width / image.Width, (float)e.Bounds.Height / image.Height);
+                            int zoom_width = (int)(image.Width * zoom_scale);
+                            int zoom_height = (int)(image.Height * zoom_scale);
+                            e.Graphics.DrawImage(image, e.Bounds.Left + (e.Bounds.Width - zoom_width) / 2, e.Bounds.Top + (e.Bounds.Height - zoom_height) / 2, zoom_width, zoom_height);
                             break;
                     }
                 }
