@@ -77,8 +77,9 @@ namespace ElvaRia.Wizard {
                     if (nextPage == null) {
                         int wizardIndex = Wizards.IndexOf(_activeWizard);
                         if (wizardIndex < Wizards.Count - 1) {
-                            this.SetActiveWizard(Wizards[wizardIndex + 1]);
-                            nextPage = GetNextPage(_activeWizard, 0);
+                            if (this.SetActiveWizard(Wizards[wizardIndex + 1])) {
+                                nextPage = GetNextPage(_activeWizard, 0);
+                            }
                         }
                     }
                     break;
@@ -91,18 +92,21 @@ namespace ElvaRia.Wizard {
                     if (nextPage == null) {
                         int wizardIndex = Wizards.IndexOf(_activeWizard);
                         if (wizardIndex > 0) {
-                            this.SetActiveWizard(Wizards[wizardIndex - 1]);
-                            nextPage = GetNextPage(_activeWizard, 0);
+                            if (this.SetActiveWizard(Wizards[wizardIndex - 1])) {
+                                nextPage = GetPreviousPage(_activeWizard, _activeWizard.Pages.Count - 1);
+                            }
                         }
                     }
                     break;
                 case WellknownPages.GlobalFirst:
-                    this.SetActiveWizard(Wizards[0]);
-                    nextPage = GetNextPage(_activeWizard, 0);
+                    if (this.SetActiveWizard(Wizards[0])) {
+                        nextPage = GetNextPage(_activeWizard, 0);
+                    }
                     break;
                 case WellknownPages.GlobalLast:
-                    this.SetActiveWizard(Wizards.Last());
-                    nextPage = GetPreviousPage(_activeWizard, _activeWizard.Pages.Count - 1);
+                    if (this.SetActiveWizard(Wizards.Last())) {
+                        nextPage = GetPreviousPage(_activeWizard, _activeWizard.Pages.Count - 1);
+                    }
                     break;
                 // Jumps to the first enlisted page of the next wizard; on the last wizard nothing
                 // changes.
@@ -110,8 +114,9 @@ namespace ElvaRia.Wizard {
                     {
                         int wizardIndex = Wizards.IndexOf(_activeWizard);
                         if (wizardIndex < Wizards.Count - 1) {
-                            this.SetActiveWizard(Wizards[wizardIndex + 1]);
-                            nextPage = GetNextPage(_activeWizard, 0);
+                            if (this.SetActiveWizard(Wizards[wizardIndex + 1])) {
+                                nextPage = GetNextPage(_activeWizard, 0);
+                            }
                         }
                     }
                     break;

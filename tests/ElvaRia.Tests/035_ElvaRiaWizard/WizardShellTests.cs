@@ -180,6 +180,17 @@ namespace ElvaRia.Tests.WizardShell
         }
 
         [Fact]
+        public void CancelledWizardChangeKeepsTheLastPage()
+        {
+            wizards.InitializeService();
+            Page.Close(WellknownPages.Last);
+            wizards.ActiveWizardChanging += (s, e) => e.Cancel = true;
+            Page.Close(WellknownPages.Next);                // past the last page, but the change to "second" is cancelled
+            Assert.Same(wizards.Wizards[0], wizards.ActiveWizard);
+            Assert.Equal("Details", Page.Name);
+        }
+
+        [Fact]
         public void MainWindowListsWizardsAndShowsTheActivePage()
         {
             StartWindow();
