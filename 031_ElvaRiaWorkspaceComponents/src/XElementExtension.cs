@@ -48,14 +48,11 @@ namespace ElvaRia.Workspace.Components
                                     Version = version
                                 };
 
-            // Only the last Imports element among all descendants is read; earlier ones are
-            // ignored.
-            var importsElement = assetElement.Descendants("Imports").LastOrDefault();
+            // Only the last direct Imports child is read, and only its direct Import children.
+            var importsElement = assetElement.Elements("Imports").LastOrDefault();
             if (importsElement != null)
             {
-                // Descendants also picks up Import elements nested deeper, such as inside an
-                // import's own Asset.
-                var installedAssetElements = importsElement.Descendants("Import");
+                var installedAssetElements = importsElement.Elements("Import");
                 foreach (var installedAssetElement in installedAssetElements)
                 {
                     var installedAssetInfo = GetInstalledAssetInfo(installedAssetElement, level - 1);

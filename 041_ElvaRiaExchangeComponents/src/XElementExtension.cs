@@ -95,12 +95,11 @@ namespace ElvaRia.Exchange.Components
                 Version = version,
             };
 
-            // Only the last Imports element is read, and Descendants also picks up Import elements
-            // nested at any depth below it.
-            XElement importsElement = assetElement.Descendants(XName.Get("Imports")).LastOrDefault();
+            // Only the last direct Imports child is read, and only its direct Import children.
+            XElement importsElement = assetElement.Elements(XName.Get("Imports")).LastOrDefault();
             if (importsElement != null)
             {
-                foreach (var importElement in importsElement.Descendants(XName.Get("Import")))
+                foreach (var importElement in importsElement.Elements(XName.Get("Import")))
                 {
                     ExchangeInstalledAsset importInfo = GetInstalledAssetInfo(importElement, level - 1);
                     if (importInfo != null)
