@@ -360,7 +360,6 @@ namespace ElvaRia.Wizard.Library.Proxy
                     CancelButton.Enabled = false;
                     _testingThread.Abort();
                 }
-                _testingThread.Abort();
             }
         }
 
