@@ -525,7 +525,7 @@ namespace ElvaRia.Components.CommonFolder.Controllers
             bool lockedStatus = false;
             try
             {
-                using (var fileStream = File.Open(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)) { fileStream.Close(); }
+                using (var fileStream = File.Open(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.None)) { fileStream.Close(); }
             }
             catch (IOException)
             {

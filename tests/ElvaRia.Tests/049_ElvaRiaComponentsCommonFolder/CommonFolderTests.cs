@@ -271,6 +271,8 @@ namespace ElvaRia.Tests.CommonFolder
                 Assert.Contains("not located inside", Assert.Throws<IOException>(() => exporter.ExportToLibrary(clk, 1, library)).Message);
 
                 clk.Chapters[0].Path = "x.mp4";
+                Assert.Throws<IOException>(() => exporter.ExportToLibrary(clk, 1, library));   // listed, but missing
+                Assert.False(File.Exists(Path.Combine(_dir, "pkg", "x.mp4")));
                 using (File.Open(Path.Combine(_dir, "pkg", "x.mp4"), FileMode.Create, FileAccess.ReadWrite, FileShare.None))
                 {
                     Assert.Contains("used by another process", Assert.Throws<IOException>(() => exporter.ExportToLibrary(clk, 1, library)).Message);
