@@ -356,9 +356,9 @@ namespace ElvaRia.PlayerComponent
                     return 0;
                 }
 
-                // When Position equals Duration, including when both are 0, the result stays 0
-                // instead of 1, and a division by zero is never attempted.
-                if (videoController.DataModel.Position != videoController.DataModel.Duration)
+                // When Duration is 0 the result stays 0, and a division by zero is never
+                // attempted.
+                if (videoController.DataModel.Duration != 0)
                 {
                     dblCurrentPercentage = Convert.ToDouble(videoController.DataModel.Position) / Convert.ToDouble(videoController.DataModel.Duration);
                 }
