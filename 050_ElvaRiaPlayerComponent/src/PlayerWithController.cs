@@ -234,21 +234,27 @@ namespace ElvaRia.PlayerComponent
                 // queued.
                 if(Interlocked.CompareExchange(ref intDataProviderUpdateLock, 1, 0) == 0)
                 {
-                    if(e == null)
+                    try
                     {
-                    	return;
+                        if(e == null)
+                        {
+                        	return;
+                        }
+                    
+                        UnloadData();
+                    
+                        // A null or empty data list only unloads, so the controls stay disabled until
+                        // a non-empty source arrives.
+                        if(e.DataSource != null && e.DataSource.DataList != null && e.DataSource.DataList.Count > 0)
+                        {
+                            LoadData();
+                        }
+                    
                     }
-                    
-                    UnloadData();
-                    
-                    // A null or empty data list only unloads, so the controls stay disabled until
-                    // a non-empty source arrives.
-                    if(e.DataSource != null && e.DataSource.DataList != null && e.DataSource.DataList.Count > 0)
+                    finally
                     {
-                        LoadData();
+                        Interlocked.Exchange(ref intDataProviderUpdateLock, 0);
                     }
-                    
-                    Interlocked.Exchange(ref intDataProviderUpdateLock, 0);
                 }
             }
             catch (System.Threading.ThreadAbortException)

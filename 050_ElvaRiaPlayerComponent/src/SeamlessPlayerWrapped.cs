@@ -892,16 +892,17 @@ namespace ElvaRia.PlayerComponent
                 // empty provider leaves the component with no player.
                 if (Interlocked.CompareExchange(ref intDataProviderUpdateLock, 1, 0) == 0)
                 {
-                    DisposePlayer();
-                    if (null != e.DataSource &&
-                        null != e.DataSource.DataList &&
-                        0 != e.DataSource.DataList.Count)
+                    try
                     {
-                        InitializePlayer(e.DataSource);
+                        DisposePlayer();
+                        if (null != e.DataSource &&
+                            null != e.DataSource.DataList &&
+                            0 != e.DataSource.DataList.Count)
+                        {
+                            InitializePlayer(e.DataSource);
+                        }
                     }
-                    // The flag is cleared outside a finally block. If InitializePlayer throws, it
-                    // stays at 1 and later provider changes are dropped.
-                    Interlocked.Exchange(ref intDataProviderUpdateLock, 0);
+                    finally { Interlocked.Exchange(ref intDataProviderUpdateLock, 0); }
                 }
             }
             catch (ThreadAbortException)
