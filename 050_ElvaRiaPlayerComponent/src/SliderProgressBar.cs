@@ -68,13 +68,16 @@ namespace ElvaRia.PlayerComponent {
                     System.Threading.Interlocked.CompareExchange(ref intPositionUpdateLock, 1, 0) != 0) {
                     return;
                 }
-                // Example: Value 1234 of 5000 gives 0.2468, which rounds to 0.25; with Duration
-                // 200000 the seek goes to 50000.
-                dblPositionViewPercent = sldProgress.Value * 1d / sldProgress.Maximum;
-                dblPositionViewPercent = Math.Round(dblPositionViewPercent, DEFAULT_ACCURACY);
-                newPosition = (long)Math.Round(lpThisVideoPlayer.DataController.DataModel.Duration * dblPositionViewPercent, 0);
-                lpThisVideoPlayer.DataController.SeekTo(newPosition);
-                System.Threading.Interlocked.Exchange(ref intPositionUpdateLock, 0);
+                try {
+                    // Example: Value 1234 of 5000 gives 0.2468, which rounds to 0.25; with Duration
+                    // 200000 the seek goes to 50000.
+                    dblPositionViewPercent = sldProgress.Value * 1d / sldProgress.Maximum;
+                    dblPositionViewPercent = Math.Round(dblPositionViewPercent, DEFAULT_ACCURACY);
+                    newPosition = (long)Math.Round(lpThisVideoPlayer.DataController.DataModel.Duration * dblPositionViewPercent, 0);
+                    lpThisVideoPlayer.DataController.SeekTo(newPosition);
+                } finally {
+                    System.Threading.Interlocked.Exchange(ref intPositionUpdateLock, 0);
+                }
             } catch (System.Threading.ThreadAbortException) {
             } catch (Exception ex) {
                 System.Console.WriteLine(ex.ToString());
