@@ -9,6 +9,11 @@ namespace ElvaRia.PlayerComponent
     public class PlayerProgressBar : UserControl, IVideoView
     {
         private IVideoController videoController;
+        /// <summary>
+        /// The model the handlers were added to; they are removed from it even after the controller
+        /// has moved on to another model.
+        /// </summary>
+        private Model.VideoModel hookedVideoModel;
 
         // UI update can be too frequent, lock is not enough.
         private int intDurationUpdateLock;
@@ -93,8 +98,7 @@ namespace ElvaRia.PlayerComponent
 
         /// <summary>
         /// The controller may switch to a new data model, so the handlers are moved to whatever
-        /// DataModel now returns. Unregistering reaches only the current model, not the one that
-        /// was replaced.
+        /// DataModel now returns. Unregistering reaches the model that was replaced.
         /// </summary>
         private void videoController_VideoModelChanged(object sender, EventArgs e)
         {
@@ -111,6 +115,7 @@ namespace ElvaRia.PlayerComponent
                     return;
                 }
 
+                hookedVideoModel = videoController.DataModel;
                 videoController.DataModel.PlayerPositionChanged += new EventHandler<PlayerPositionChangedEventArgs>(DataModel_PlayerPositionChanged);
                 videoController.DataModel.PlayerStateChanged += new EventHandler<PlayerStateChangedEventArgs>(DataModel_PlayerStateChanged);
                 videoController.DataModel.VideoDurationChanged += new EventHandler<VideoDurationChangedEventArgs>(DataModel_VideoDurationChanged);
@@ -129,14 +134,14 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if (videoController == null || videoController.DataModel == null)
+                if (hookedVideoModel == null)
                 {
                     return;
                 }
 
-                videoController.DataModel.PlayerPositionChanged -= new EventHandler<PlayerPositionChangedEventArgs>(DataModel_PlayerPositionChanged);
-                videoController.DataModel.PlayerStateChanged -= new EventHandler<PlayerStateChangedEventArgs>(DataModel_PlayerStateChanged);
-                videoController.DataModel.VideoDurationChanged -= new EventHandler<VideoDurationChangedEventArgs>(DataModel_VideoDurationChanged);
+                hookedVideoModel.PlayerPositionChanged -= new EventHandler<PlayerPositionChangedEventArgs>(DataModel_PlayerPositionChanged);
+                hookedVideoModel.PlayerStateChanged -= new EventHandler<PlayerStateChangedEventArgs>(DataModel_PlayerStateChanged);
+                hookedVideoModel.VideoDurationChanged -= new EventHandler<VideoDurationChangedEventArgs>(DataModel_VideoDurationChanged);
             }
             catch (ThreadAbortException)
             {

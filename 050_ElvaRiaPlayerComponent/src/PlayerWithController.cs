@@ -20,6 +20,11 @@ namespace ElvaRia.PlayerComponent
         //--------------------------------------------
     	#region Private Variables
     	private IVideoController videoController;
+    	/// <summary>
+    	/// The model the handlers were added to; they are removed from it even after the controller
+    	/// has moved on to another model.
+    	/// </summary>
+    	private VideoModel hookedVideoModel;
     	private IAudioController audioController;
         
         /// <summary>
@@ -195,6 +200,7 @@ namespace ElvaRia.PlayerComponent
                     return;
                 }
                 
+                hookedVideoModel = this.videoController.DataModel;
                 this.videoController.DataModel.DataProviderChanged += this.DataModel_DataProviderChanged;
             }
             catch (System.Threading.ThreadAbortException)
@@ -210,12 +216,12 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if(this.videoController == null || this.videoController.DataModel == null)
+                if(hookedVideoModel == null)
                 {
                     return;
                 }
                 
-                this.videoController.DataModel.DataProviderChanged -= this.DataModel_DataProviderChanged;
+                hookedVideoModel.DataProviderChanged -= this.DataModel_DataProviderChanged;
             }
             catch (System.Threading.ThreadAbortException)
             {
@@ -275,6 +281,7 @@ namespace ElvaRia.PlayerComponent
                     return;
                 }
                 
+                hookedVideoModel = this.videoController.DataModel;
                 this.videoController.DataModel.PlayerStateChanged += this.DataModel_PlayerStateChanged;
             }
             catch (System.Threading.ThreadAbortException)
@@ -290,12 +297,12 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if(this.videoController == null || this.videoController.DataModel == null)
+                if(hookedVideoModel == null)
                 {
                     return;
                 }
                 
-                this.videoController.DataModel.PlayerStateChanged -= this.DataModel_PlayerStateChanged;
+                hookedVideoModel.PlayerStateChanged -= this.DataModel_PlayerStateChanged;
             }
             catch (System.Threading.ThreadAbortException)
             {

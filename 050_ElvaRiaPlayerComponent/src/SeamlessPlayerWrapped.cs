@@ -35,6 +35,12 @@ namespace ElvaRia.PlayerComponent
         private SeamlessPlayer hdlPlayer;
         private IVideoController videoController;
         private IAudioController audioController;
+        /// <summary>
+        /// The models the handlers were added to; they are removed from them even after a controller
+        /// has moved on to another model.
+        /// </summary>
+        private Model.VideoModel hookedVideoModel;
+        private Model.AudioModel hookedAudioModel;
         private bool blDurationUpdated;
         private int intDataProviderUpdateLock;
         private int intSelectedClipChangedLock;
@@ -854,6 +860,7 @@ namespace ElvaRia.PlayerComponent
             {
                 if (null == videoController || null == videoController.DataModel)
                     return;
+                hookedVideoModel = videoController.DataModel;
                 videoController.DataModel.DataProviderChanged += new EventHandler<PlayerDataProviderChanged>(DataModel_DataProviderChanged);
 
             }
@@ -869,9 +876,9 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if (null == videoController || null == videoController.DataModel)
+                if (null == hookedVideoModel)
                     return;
-                videoController.DataModel.DataProviderChanged -= new EventHandler<PlayerDataProviderChanged>(DataModel_DataProviderChanged);
+                hookedVideoModel.DataProviderChanged -= new EventHandler<PlayerDataProviderChanged>(DataModel_DataProviderChanged);
             }
             catch (ThreadAbortException)
             { }
@@ -926,6 +933,7 @@ namespace ElvaRia.PlayerComponent
                 if (null == videoController || null == videoController.DataModel)
                     return;
 
+                hookedVideoModel = videoController.DataModel;
                 videoController.DataModel.SelectedClipChanged += new EventHandler<SelectedClipChangedEventArgs>(DataModel_SelectedClipChanged);
                 videoController.DataModel.PlayerPositionChanged += new EventHandler<PlayerPositionChangedEventArgs>(DataModel_PlayerPositionChanged);
                 videoController.DataModel.PlayerStateChanged += new EventHandler<PlayerStateChangedEventArgs>(DataModel_PlayerStateChanged);
@@ -945,12 +953,12 @@ namespace ElvaRia.PlayerComponent
                 //
                 // unregister event callback from data model
                 //
-                if (null == videoController || null == videoController.DataModel)
+                if (null == hookedVideoModel)
                     return;
 
-                videoController.DataModel.SelectedClipChanged -= new EventHandler<SelectedClipChangedEventArgs>(DataModel_SelectedClipChanged);
-                videoController.DataModel.PlayerPositionChanged -= new EventHandler<PlayerPositionChangedEventArgs>(DataModel_PlayerPositionChanged);
-                videoController.DataModel.PlayerStateChanged -= new EventHandler<PlayerStateChangedEventArgs>(DataModel_PlayerStateChanged);
+                hookedVideoModel.SelectedClipChanged -= new EventHandler<SelectedClipChangedEventArgs>(DataModel_SelectedClipChanged);
+                hookedVideoModel.PlayerPositionChanged -= new EventHandler<PlayerPositionChangedEventArgs>(DataModel_PlayerPositionChanged);
+                hookedVideoModel.PlayerStateChanged -= new EventHandler<PlayerStateChangedEventArgs>(DataModel_PlayerStateChanged);
             }
             catch (ThreadAbortException)
             { }
@@ -1215,6 +1223,7 @@ namespace ElvaRia.PlayerComponent
                 if (null == audioController || null == audioController.DataModel)
                     return;
 
+                hookedAudioModel = audioController.DataModel;
                 audioController.DataModel.MuteStatusChanged += new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
                 audioController.DataModel.VolumeChanged += new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
             }
@@ -1230,11 +1239,11 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if (null == audioController || null == audioController.DataModel)
+                if (null == hookedAudioModel)
                     return;
 
-                audioController.DataModel.MuteStatusChanged -= new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
-                audioController.DataModel.VolumeChanged -= new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
+                hookedAudioModel.MuteStatusChanged -= new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
+                hookedAudioModel.VolumeChanged -= new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
             }
             catch (ThreadAbortException)
             { }

@@ -14,6 +14,11 @@ namespace ElvaRia.PlayerComponent {
         private const double VOLUME_CHANGE_RATE = 0.05;
         private IAudioController audioController;
         /// <summary>
+        /// Removes the handlers from the model they were added to, even after the controller has
+        /// moved on to another model.
+        /// </summary>
+        private MethodInvoker unregisterAudioModel;
+        /// <summary>
         /// Loaded once in the static constructor and shared by every instance.
         /// </summary>
         private static Image muteImage;
@@ -82,8 +87,13 @@ namespace ElvaRia.PlayerComponent {
                 if ((audioController == null) || (audioController.DataModel == null)) {
                     return;
                 }
-                audioController.DataModel.MuteStatusChanged += new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
-                audioController.DataModel.VolumeChanged += new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
+                var audioModel = audioController.DataModel;
+                audioModel.MuteStatusChanged += new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
+                audioModel.VolumeChanged += new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
+                unregisterAudioModel = delegate {
+                    audioModel.MuteStatusChanged -= new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
+                    audioModel.VolumeChanged -= new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
+                };
             } catch (System.Threading.ThreadAbortException) {
                 throw;
             } catch (Exception) {
@@ -91,11 +101,12 @@ namespace ElvaRia.PlayerComponent {
         }
         private void UnregisterAudioModelEvent() {
             try {
-                if ((audioController == null) || (audioController.DataModel == null)) {
+                if (unregisterAudioModel == null) {
                     return;
                 }
-                audioController.DataModel.MuteStatusChanged -= new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
-                audioController.DataModel.VolumeChanged -= new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
+                MethodInvoker unregister = unregisterAudioModel;
+                unregisterAudioModel = null;
+                unregister();
             } catch (System.Threading.ThreadAbortException) {
                 throw;
             } catch (Exception) {
