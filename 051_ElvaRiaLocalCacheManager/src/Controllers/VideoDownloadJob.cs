@@ -983,9 +983,22 @@ namespace ElvaRia.LocalCache.Manager.Controllers
                 _currentFileCopier.ExecuteFileCopy();
                 _currentFileCopier = null;
             }
+            catch (ThreadAbortException)
+            {
+                throw;
+            }
             catch (Exception ex)
             {
                 Logger.Log(ex, null, "{10492456-E928-4ADE-8CB2-7F825CF3B037}");
+                if (_currentState != JobState.Aborted)
+                {
+                    _currentState = JobState.Aborted;
+                    OnJobAborted(new JobAbortedEventArgs
+                        {
+                            Message = "File copy error",
+                            Exception = ex
+                        });
+                }
             }
         }
 
@@ -1074,6 +1087,21 @@ namespace ElvaRia.LocalCache.Manager.Controllers
             catch (Exception ex)
             {
                 Logger.Log(ex, null, "{3140CDD2-AE3B-44EC-B1F0-967C2007412C}");
+                // Remove the cache file that could not be encrypted
+                try
+                {
+                    File.Delete(fileCopier.DestionFilePath);
+                }
+                catch (Exception delEx)
+                {
+                    Logger.Log(delEx, null, "{3140CDD2-AE3B-44EC-B1F0-967C2007412C}");
+                }
+                _currentState = JobState.Aborted;
+                OnJobAborted(new JobAbortedEventArgs
+                    {
+                        Message = "File encryption error",
+                        Exception = ex
+                    });
             }
             finally
             {

@@ -10,6 +10,7 @@ using System.Threading.Tasks;
 using ElvaRia.Library.Api.Client;
 using ElvaRia.LocalCache.Manager.Controllers;
 using ElvaRia.LocalCache.Manager.Models;
+using ElvaRia.LocalCache.Manager.Models.ControllerDataModels;
 using ElvaRia.Stubs.Online;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Controller.Files;
@@ -112,6 +113,23 @@ namespace ElvaRia.Tests.LocalCacheManager
             var video = (Video)Call(job, "GetOnlineVideo", "TC2");
             Assert.Equal(DataLocations.None, Call(job, "GetHighestOnlineResolution", video));
             Assert.Null(Call(job, "GetDownloadLink", "zz99", video, DataLocations.MP4_720));
+        }
+
+        [Fact]
+        public void ACacheFolderThatCannotBeMadeAbortsTheJob()
+        {
+            var cacheRoot = NewDir();
+            var cacheDir = FilePathFinder.GetCachedFileDirPath(cacheRoot).TrimEnd('/', '\\');
+            Directory.CreateDirectory(Path.GetDirectoryName(cacheDir));
+            File.WriteAllText(cacheDir, "a file where the cache folder goes");
+            var job = Job(cacheRoot);
+            JobAbortedEventArgs aborted = null;
+            job.DownloadAborted += (s, e) => aborted = e;
+
+            Call(job, "VideoDownloader_DownloadFinished", new VideoDownloader("http://127.0.0.1/", Path.Combine(NewDir(), "CV_ab12_MP4_720.cache.download")), EventArgs.Empty);
+
+            Assert.Equal(JobState.Aborted, job.CurrentState);
+            Assert.Equal("File copy error", aborted.Message);
         }
 
         [Fact]
