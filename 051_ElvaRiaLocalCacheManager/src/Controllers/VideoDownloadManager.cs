@@ -427,7 +427,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
                         if (!taskIsExecutable)
                         {
-                            Thread.Sleep(150);
+                            Monitor.Wait(_accessLocker, 150);
                             continue;
                         }
 
