@@ -388,6 +388,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
           }
         case "IsVisible":
           {
+            VideoNodeViewModelHandler_IsVisibleChanged(source);
             break;
           }
         default:
