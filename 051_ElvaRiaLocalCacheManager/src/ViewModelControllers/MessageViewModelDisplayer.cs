@@ -103,9 +103,9 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
     public void DisplayMessage(MessageViewModel viewModel, string message)
     {
       if (!_messageTracks.ContainsKey(viewModel)) { return; }
-      // Null or empty text, or text equal to what the view model already holds, is ignored and
+      // Null or empty text, or text equal to what the view model already shows, is ignored and
       // does not restart the hide timer.
-      if (viewModel.Message == message || string.IsNullOrEmpty(message)) { return; }
+      if ((viewModel.Message == message && viewModel.MessageVisibility == Visibility.Visible) || string.IsNullOrEmpty(message)) { return; }
 
       MessageTrack track = _messageTracks[viewModel];
 
