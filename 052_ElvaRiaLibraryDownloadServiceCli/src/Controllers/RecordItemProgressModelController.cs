@@ -61,11 +61,12 @@ namespace ElvaRia.Library.DownloadService.Client.Controllers
 			var dictionary = progressList;
 			RecordItemProgress result = null;
 
-			if (dictionary.ContainsKey(key))
+			lock (accessLock)
 			{
-				result = dictionary[key];
+				dictionary.TryGetValue(key, out result);
 			}
-			else 
+
+			if (result == null)
 			{
 				// Checking again under the lock stops two threads that both missed from adding the
 				// same key, which Add would reject with an exception.
