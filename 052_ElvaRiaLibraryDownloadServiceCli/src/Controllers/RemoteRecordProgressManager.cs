@@ -84,7 +84,7 @@ namespace ElvaRia.Library.DownloadService.Client.Controllers
 		{
 			var key = record.GetKey();
 
-			if (monitoredProgressList.ContainsKey(key))
+			if (IsProgressMonitored(record))
 			{
 				return;
 			}
@@ -118,7 +118,7 @@ namespace ElvaRia.Library.DownloadService.Client.Controllers
 		{
 			var key = record.GetKey();
 
-			if (!monitoredProgressList.ContainsKey(key))
+			if (!IsProgressMonitored(record))
 			{
 				return;
 			}
@@ -209,10 +209,12 @@ namespace ElvaRia.Library.DownloadService.Client.Controllers
 		private AutoResetEvent waitObject;
 		private void WaitOrTimerCallback_UpdateProgress(object state, bool timeout)
 		{
+			bool lockTaken = false;
 			try
 			{
 				// Returns at once while another pass or the setup holds the flag.
-				if (!AquireLock())
+				lockTaken = AquireLock();
+				if (!lockTaken)
 				{
 					return;
 				}
@@ -261,7 +263,10 @@ namespace ElvaRia.Library.DownloadService.Client.Controllers
 			}
 			finally
 			{
-				ReleaseLock();
+				if (lockTaken)
+				{
+					ReleaseLock();
+				}
 			}
 		}
 	}
