@@ -46,6 +46,12 @@ namespace ElvaRia.Library.DownloadService.Client
                 }
                 catch (Exception ex)
                 {
+                    try
+                    {
+                        this.Abort();
+                    }
+                    catch { }
+
                     // Logging is wrapped too, because the writer lookup or the write itself may
                     // fail, and nothing may escape Dispose.
                     try
