@@ -242,7 +242,7 @@ namespace ElvaRia.Library.DownloadService.Client
                     {
                         _communicationError = true;
                         CommunicationEventArgs e = new CommunicationEventArgs("A communication error occurred. Please make sure the Publisher service is up and running and the communication port 9053 is unblocked in Windows Firewall.", healthStatus);
-                        CommunicationErrorOccurred(this, e);
+                        CommunicationErrorOccurred?.Invoke(this, e);
 
                         _lastUpdatedHealthStatus = healthStatus;
                     }
@@ -298,7 +298,7 @@ namespace ElvaRia.Library.DownloadService.Client
                     {
                         _communicationError = true;
                         CommunicationEventArgs e = new CommunicationEventArgs(message, healthStatus);
-                        CommunicationErrorOccurred(this, e);
+                        CommunicationErrorOccurred?.Invoke(this, e);
 
                         _lastUpdatedHealthStatus = healthStatus;
                     }
@@ -327,7 +327,7 @@ namespace ElvaRia.Library.DownloadService.Client
                 {
                     _communicationError = false;
 
-                    CommunicationRestored(this, null);
+                    CommunicationRestored?.Invoke(this, null);
                 }
 
                 // update record
@@ -465,7 +465,7 @@ namespace ElvaRia.Library.DownloadService.Client
                         if (((completedProcessingStatus & ProcessStatus.All_Downloaded) > 0 && (completedProcessingStatus & ProcessStatus.None_Error) > 0) ||
                             ((completedProcessingStatus & ProcessStatus.All_Deployed) > 0 && (completedProcessingStatus & ProcessStatus.None_Error) > 0))
                         {
-                            ContentDownloadCompleted(this, new ContentCompleteEventArgs()
+                            ContentDownloadCompleted?.Invoke(this, new ContentCompleteEventArgs()
                             {
                                 RecordDetails = reccordItem.RecordContent
                             });
@@ -475,7 +475,7 @@ namespace ElvaRia.Library.DownloadService.Client
                     {
                         // This repeats on every tick while the item is downloading and its
                         // progress is not monitored.
-                        RecordItemStatusChanged(this, new RecordStatusChangedEventArgs() 
+                        RecordItemStatusChanged?.Invoke(this, new RecordStatusChangedEventArgs() 
                         {
                             RecordDetails = reccordItem.RecordContent,
                             ShowDownloadProgress = true,
@@ -488,7 +488,11 @@ namespace ElvaRia.Library.DownloadService.Client
                 // -3 marks an unreachable endpoint, as distinct from the health status values.
                 _communicationError = true;
                 CommunicationEventArgs e = new CommunicationEventArgs("A communication error occurred. Please make sure the Publisher service is up and running and the communication port 9064 is unblocked in Windows Firewall.", -3);
-                CommunicationErrorOccurred(this, e);
+                CommunicationEventHandler handler = CommunicationErrorOccurred;
+                if (handler != null)
+                {
+                    handler(this, e);
+                }
 
                 (this as IServiceProvider).GetService<IWriter>().Write(ex,
                     "Unable to connect to download service in library server.", "{E8C2EFF3-05F1-4567-B69C-7CB56E3F2E2B}");
