@@ -22,7 +22,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Close throws on a Faulted channel, so a faulted channel is aborted instead.
-                if (State == CommunicationState.Faulted) {
+                bool faulted;
+                try {
+                    faulted = State == CommunicationState.Faulted;
+                } catch {
+                    faulted = true;
+                }
+                if (faulted) {
                     try {
                         Abort();
                     } catch (Exception ex) {
@@ -37,6 +43,9 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                     try {
                         Close();
                     } catch (Exception ex) {
+                        try {
+                            Abort();
+                        } catch { }
                         try {
                             ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
                             log.WriteError(ex, null, "{754C0D35-6006-4811-9096-D57AA26BF3C9}");

@@ -23,7 +23,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
             if (!disposed) {
                 // A Faulted channel cannot be closed gracefully; Close would throw, so it is
                 // aborted.
-                if (State == CommunicationState.Faulted) {
+                bool faulted;
+                try {
+                    faulted = State == CommunicationState.Faulted;
+                } catch {
+                    faulted = true;
+                }
+                if (faulted) {
                     try {
                         Abort();
                     } catch (Exception ex) {
@@ -38,6 +44,9 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                     try {
                         Close();
                     } catch (Exception ex) {
+                        try {
+                            Abort();
+                        } catch { }
                         try {
                             ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
                             log.WriteError(ex, null, "{754C0D35-6006-4811-9096-D57AA26BF3C9}");

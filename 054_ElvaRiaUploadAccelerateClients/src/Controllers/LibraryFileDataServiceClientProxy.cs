@@ -23,7 +23,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Faulted channels are aborted because Close on them throws.
-                if (State == CommunicationState.Faulted) {
+                bool faulted;
+                try {
+                    faulted = State == CommunicationState.Faulted;
+                } catch {
+                    faulted = true;
+                }
+                if (faulted) {
                     try {
                         Abort();
                     } catch (Exception ex) {
@@ -40,6 +46,9 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                     try {
                         Close();
                     } catch (Exception ex) {
+                        try {
+                            Abort();
+                        } catch { }
                         try
                         {
                             ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();

@@ -22,7 +22,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Close throws on a Faulted duplex channel, so it is aborted instead.
-                if (this.State == CommunicationState.Faulted) {
+                bool faulted;
+                try {
+                    faulted = State == CommunicationState.Faulted;
+                } catch {
+                    faulted = true;
+                }
+                if (faulted) {
                     try {
                         this.Abort();
                     } catch (Exception ex) {
@@ -39,6 +45,9 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                     try {
                         ((ICommunicationObject)this).Close(this.Endpoint.Binding.CloseTimeout); // Mono's Close() ignores the binding's close timeout
                     } catch (Exception ex) {
+                        try {
+                            Abort();
+                        } catch { }
                         try
                         {
                             ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();

@@ -21,7 +21,16 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
             {
                 // Close on a faulted channel throws, so a faulted channel is aborted, which tears
                 // it down without the closing handshake.
-                if (base.State == CommunicationState.Faulted)
+                bool faulted;
+                try
+                {
+                    faulted = base.State == CommunicationState.Faulted;
+                }
+                catch
+                {
+                    faulted = true;
+                }
+                if (faulted)
                 {
                     try
                     {
@@ -49,6 +58,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                     }
                     catch (Exception exception2)
                     {
+                        try
+                        {
+                            base.Abort();
+                        }
+                        catch
+                        {
+                        }
                         try
                         {
                             ILogWriter writer2 = (this as IServiceProvider).GetService<ILogWriter>();
