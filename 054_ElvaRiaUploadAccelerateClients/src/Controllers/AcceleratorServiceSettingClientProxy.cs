@@ -23,7 +23,13 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Close on a Faulted channel throws, so only Abort can release it.
-                if (State == CommunicationState.Faulted) {
+                CommunicationState state;
+                try {
+                    state = State;
+                } catch {
+                    state = CommunicationState.Faulted;
+                }
+                if (state == CommunicationState.Faulted) {
                     try {
                         Abort();
                     } catch (Exception ex) {
@@ -38,6 +44,9 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                     try {
                         Close();
                     } catch (Exception ex) {
+                        try {
+                            Abort();
+                        } catch { }
                         try {
                             ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
                             log.WriteError(ex, null, "{62228C47-4DB4-476F-B9D8-23A7363556F9}");
