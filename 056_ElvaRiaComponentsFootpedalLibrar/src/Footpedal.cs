@@ -85,6 +85,7 @@ namespace ElvaRia.Components.FootpedalLibrary
             // XOR keeps the pedals whose state changed, for example old 0b001 and new 0b100 give
             // 0b101, so pedals 0 and 2 are handled.
             var difBits  = new BitVector32(newBits.Data ^ _bits.Data);
+            var oldBits  = _bits;
 
             const int BUTTON_COUNT = 3;
             for (var i = 0; i < BUTTON_COUNT; i++) {
@@ -95,7 +96,7 @@ namespace ElvaRia.Components.FootpedalLibrary
                 if (difBits[value]) {
                     // The old state decides the direction: a changed bit that was set is a
                     // release, and one that was clear is a press.
-                    if (_bits[value]) {
+                    if (oldBits[value]) {
                         // currentButton (i) is being released...
                         if (FootpedalEvents._buttonRelease != null) {
                             FootpedalEvents._buttonRelease(this, new FootpedalEventArgs(_index, button));

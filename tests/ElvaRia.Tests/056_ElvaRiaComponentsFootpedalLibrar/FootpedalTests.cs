@@ -90,6 +90,17 @@ namespace ElvaRia.Tests.FootpedalLibrary
         }
 
         [Fact]
+        public void OneReport_CanReleaseOnePedalAndPressAnother()
+        {
+            var device = Plug();
+            Footpedals.RegisterAll(false);
+
+            device.Push(1, 0);
+            device.Push(4, 0);
+            Assert.Equal(new[] { "press 0 rewind", "release 0 rewind", "press 0 fastforward" }, _events);
+        }
+
+        [Fact]
         public void OtherReports_AreSkippedAndReadingGoesOn()
         {
             var device = Plug();
