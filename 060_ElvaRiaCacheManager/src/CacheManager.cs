@@ -320,6 +320,7 @@ namespace ElvaRia.Cache.Manager
                 // Only writes and size changes are watched, so a conversion growing a cached file
                 // triggers updates. Files created or renamed without a write do not.
                 m_fswProgressWatcher.NotifyFilter = NotifyFilters.LastWrite | NotifyFilters.Size;
+                m_fswProgressWatcher.SynchronizingObject = this;
                 m_fswProgressWatcher.Changed += new FileSystemEventHandler(fswProgressWatcher_Changed);
                 m_fswProgressWatcher.EnableRaisingEvents = true;
 
@@ -1534,8 +1535,8 @@ namespace ElvaRia.Cache.Manager
 
         /// <summary>
         /// Recomputes conversion progress from the database whenever a file in the cache folder
-        /// changes. It is also called directly once at setup. FileSystemWatcher raises Changed on a
-        /// pool thread, so the controls here can be touched from outside the UI thread.
+        /// changes. It is also called directly once at setup. The watcher's SynchronizingObject is
+        /// the form, so Changed is raised on the UI thread.
         /// </summary>
         void fswProgressWatcher_Changed(object sender, FileSystemEventArgs e)
         {
