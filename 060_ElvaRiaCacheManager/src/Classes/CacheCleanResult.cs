@@ -45,7 +45,9 @@ namespace ElvaRia.Cache.Manager.Classes {
 		}
 
 		public override bool Equals(object obj) {
-			return (this.GetHashCode()==obj.GetHashCode());
+			if (!(obj is CacheCleanResult))
+				return false;
+			return (this==(CacheCleanResult)obj);
 		}
 
 		public override string ToString() {
@@ -55,7 +57,7 @@ namespace ElvaRia.Cache.Manager.Classes {
 
 		#region OVERRIDE OPERATORS
 		public static bool operator == (CacheCleanResult lpStcFirst, CacheCleanResult lpStcSecond) {
-			if (lpStcFirst.GetHashCode()==lpStcSecond.GetHashCode())
+			if (lpStcFirst.Title==lpStcSecond.Title && lpStcFirst.NumberOfFiles==lpStcSecond.NumberOfFiles && lpStcFirst.TotalFileSize==lpStcSecond.TotalFileSize)
 				return true;
 
 			return false;
