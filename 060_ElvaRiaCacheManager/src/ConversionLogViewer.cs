@@ -245,7 +245,10 @@ namespace ElvaRia.Cache.Manager
                                 hdlReader.BaseStream.Position = 0;
 
                                 // clear the log window
-                                this.m_rtbConversionLog.Clear();
+                                if ( this.m_rtbConversionLog.InvokeRequired )
+                                    this.m_rtbConversionLog.BeginInvoke ( new MethodInvoker ( this.m_rtbConversionLog.Clear ) );
+                                else
+                                    this.m_rtbConversionLog.Clear();
 
                                 // read the remaining data
                                 data = hdlReader.ReadBytes((int)hdlReader.BaseStream.Length);
