@@ -146,8 +146,7 @@ namespace ElvaRia.Cache.Manager
 			IPAddress	targetIpAddress	= null;																//処理対象となるAddress Array
 			try
 			{
-				IPHostEntry hostEntry = Dns.GetHostEntry(strHostName);
-				IPAddress[] arrIpAddress = hostEntry.AddressList;
+				IPAddress[] arrIpAddress = _GetHostAddresses(strHostName);
 				if (arrIpAddress.Length > 0)
 				{
 					foreach (IPAddress singleIp in arrIpAddress) {
