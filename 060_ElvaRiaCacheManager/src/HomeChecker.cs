@@ -77,9 +77,9 @@ namespace ElvaRia.Cache.Manager
                     string.Format(
 						"SELECT b.*  \r\n" +
 						"FROM CV_Videos b \r\n" +
-						"WHERE [b.ObjectTypeID] = {0}\r\n" +
-						"AND [b.SourceURL] <> '{1}'\r\n" +
-						"AND [b.HomeURL] LIKE '%home.videoportal.example%'; ",
+						"WHERE b.[ObjectTypeID] = {0}\r\n" +
+						"AND b.[SourceURL] <> '{1}'\r\n" +
+						"AND b.[HomeURL] LIKE '%home.videoportal.example%'; ",
                     1,
                     "http://home.videoportal.example/"); 
 
