@@ -31,9 +31,9 @@ namespace ElvaRia.Cache.Manager
                 {
                     hdlRegKey = Registry.LocalMachine;
 
-                    // CreateSubKey opens the key, or creates it if it is absent, with write
-                    // access. A denied request ends in the catch and returns an empty address.
-                    hdlRegKey = hdlRegKey.CreateSubKey(@"SOFTWARE\ElvaRia\ElvaRia Home");
+                    // OpenSubKey opens the key read-only. A missing key or a denied request
+                    // ends in the catch and returns an empty address.
+                    hdlRegKey = hdlRegKey.OpenSubKey(@"SOFTWARE\ElvaRia\ElvaRia Home");
 
                     strCacheServerAddress = (string)hdlRegKey.GetValue("CacheServerAddress", string.Empty);
 
@@ -74,7 +74,7 @@ namespace ElvaRia.Cache.Manager
                     RegistryKey hdlRegKey = Registry.LocalMachine;
 
                     // Open the sub key
-                    hdlRegKey = hdlRegKey.CreateSubKey(@"SOFTWARE\ElvaRia\ElvaRia Home");
+                    hdlRegKey = hdlRegKey.OpenSubKey(@"SOFTWARE\ElvaRia\ElvaRia Home");
 
                     // Query the value
                     string strSchedule = (string)hdlRegKey.GetValue(ScheduleSettings.ScheduleRegKeyName, ConversionSchedule.NeverRun);
