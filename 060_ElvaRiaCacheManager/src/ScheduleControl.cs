@@ -510,7 +510,14 @@ namespace ElvaRia.Cache.Manager
                             //
                             // Clear all logs and reload the whole file instead
                             // 
-                            m_rtbGeneralLog.Clear();
+                            if (m_rtbGeneralLog.InvokeRequired)
+                            {
+                                m_rtbGeneralLog.BeginInvoke(new MethodInvoker(m_rtbGeneralLog.Clear));
+                            }
+                            else
+                            {
+                                m_rtbGeneralLog.Clear();
+                            }
                             //
                             // Reads those bytes
                             //
