@@ -144,10 +144,9 @@ namespace ElvaRia.Upload.Service.Update.Controller
                 XmlDocument xmlDoc = new XmlDocument();
                 XmlDeclaration xmldecl = xmlDoc.CreateXmlDeclaration("1.0", "utf-8", "yes");
                 xmlDoc.AppendChild(xmldecl);
-                XmlElement rootElement = xmlDoc.CreateElement(rootName);
-                // The namespace is set as an xmlns attribute on a no-namespace element, so this
-                // in-memory node has no namespace URI; the saved file does carry the default
-                // namespace, and readers get it only after the file is reloaded.
+                XmlElement rootElement = xmlDoc.CreateElement(rootName, namespaceName);
+                // The root is created in the given namespace and the matching xmlns attribute is
+                // set, so the saved file carries it as the default namespace.
                 rootElement.SetAttribute("xmlns", namespaceName);
                 xmlDoc.AppendChild(rootElement);
                 xmlDoc.Save(desXmlFilePath);
