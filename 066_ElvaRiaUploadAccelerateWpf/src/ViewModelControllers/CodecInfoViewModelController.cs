@@ -36,6 +36,11 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
             {
                 try
                 {
+                    if (disposing)
+                    {
+                        CodecInfo codecInfo = this.GetService<CodecInfo>();
+                        codecInfo.PropertyChanged -= new PropertyChangedEventHandler(this.codecInfo_PropertyChanged);
+                    }
                     this.services.Dispose();
                 }
                 catch { }

@@ -38,6 +38,14 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
             {
                 try
                 {
+                    if (disposing)
+                    {
+                        FileSearchProgress progressInfo = this.GetService<FileSearchProgress>();
+                        progressInfo.PropertyChanged -= new PropertyChangedEventHandler(this.progressInfo_PropertyChanged);
+
+                        FileSyncProcessController fileSyncProcCtrl = this.GetService<FileSyncProcessController>();
+                        fileSyncProcCtrl.ProcessAborted -= new EventHandler<ProcessAbortedEventArgs>(this.fileSyncProcCtrl_ProcessAborted);
+                    }
                     this.services.Dispose();
                 }
                 catch { }

@@ -39,6 +39,11 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
             {
                 try
                 {
+                    if (disposing)
+                    {
+                        IProgressCalculator progressCalculator = this.GetService<IProgressCalculator>();
+                        progressCalculator.ProcessProgressed -= new EventHandler<ProgressEventArgs>(this.progressCalculator_ProcessProgressed);
+                    }
                     this.services.Dispose();
                 }
                 catch { }

@@ -40,6 +40,13 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
             {
                 try
                 {
+                    if (disposing)
+                    {
+                        FileSyncProcessController fileSyncProcCtrl = this.GetService<FileSyncProcessController>();
+                        fileSyncProcCtrl.ProcessAborted -= new EventHandler<ProcessAbortedEventArgs>(this.fileSyncProcCtrl_ProcessAborted);
+                        fileSyncProcCtrl.ProcessCompleted -= new EventHandler(this.fileSyncProcCtrl_ProcessCompleted);
+                        fileSyncProcCtrl.ProcessStarted -= new EventHandler(this.fileSyncProcCtrl_ProcessStarted);
+                    }
                     this.services.Dispose();
                 }
                 catch { }

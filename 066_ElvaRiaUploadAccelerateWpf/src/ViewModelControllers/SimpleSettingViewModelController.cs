@@ -92,6 +92,9 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
             // The same cleanup runs whether called from Dispose or from the finalizer, and any
             // exception from the container is dropped.
             try {
+                if (disposing) {
+                    this.GetService<SimpleSetting>().PropertyChanged -= this.simpleSettings_PropertyChanged;
+                }
                 this.services.Dispose();
             }
             catch {

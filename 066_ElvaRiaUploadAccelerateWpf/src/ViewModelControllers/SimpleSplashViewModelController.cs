@@ -85,6 +85,9 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
             }
 
             try {
+                if (disposing) {
+                    this.GetService<SplashContent>().PropertyChanged -= this.content_PropertyChanged;
+                }
                 this.services.Dispose();
             }
             catch {

@@ -117,6 +117,12 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
             }
 
             try {
+                if (disposing) {
+                    var searchProgress = this.GetService<FileSearchProgress>();
+                    if (searchProgress != null) {
+                        searchProgress.PropertyChanged -= this.searchProgress_PropertyChanged;
+                    }
+                }
                 this.services.Dispose();
             }
             catch {
