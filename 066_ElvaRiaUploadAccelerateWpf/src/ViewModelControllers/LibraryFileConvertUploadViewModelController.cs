@@ -35,6 +35,20 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
         {
             if (!disposed)
             {
+                if (disposing)
+                {
+                    FileConversionProgress convertProgress = this.GetService<FileConversionProgress>();
+                    if (convertProgress != null)
+                    {
+                        convertProgress.PropertyChanged -= new PropertyChangedEventHandler(this.convertProgress_PropertyChanged);
+                    }
+
+                    FileUploadProgress uploadProgress = this.GetService<FileUploadProgress>();
+                    if (uploadProgress != null)
+                    {
+                        uploadProgress.PropertyChanged -= new PropertyChangedEventHandler(this.uploadProgress_PropertyChanged);
+                    }
+                }
                 try
                 {
                     this.services.Dispose();
