@@ -582,7 +582,7 @@ namespace CaptureAndConvertUtility
                     if (i < this.arrArgs.Length - 1)
                     {
                         // Parsed with the current culture's decimal separator.
-                        processor.AspectRatio = double.Parse(this.TrimParameter(this.arrArgs[++i]));
+                        processor.AspectRatio = double.Parse(this.TrimParameter(this.arrArgs[++i]), System.Globalization.NumberStyles.Float);
                     }
                 }
                 else if (0 == string.Compare(PARA_CMD_VIDEO_ID, strCommand, true))
