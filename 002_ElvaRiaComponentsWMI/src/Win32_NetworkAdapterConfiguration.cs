@@ -48,7 +48,7 @@ namespace ElvaRia.Components.WMI
         {
             // A null result is mapped to 0 below. A caller therefore cannot tell "no output
             // object" apart from a method that returned 0.
-            ManagementBaseObject outParams = (this.theObj.InvokeMethod(methodName, null) as ManagementBaseObject);
+            ManagementBaseObject outParams = this.theObj.InvokeMethod(methodName, null, null);
             if (outParams != null)
                 return Convert.ToUInt32(outParams.Properties["ReturnValue"].Value);
             else
@@ -111,13 +111,12 @@ namespace ElvaRia.Components.WMI
         }
         public DateTime DHCPLeaseExpires
         {
-            // The raw WMI value is cast straight to DateTime. If the stored value is not a boxed
-            // DateTime, this throws InvalidCastException instead of converting.
-            get { return (DateTime)this.theObj["DHCPLeaseExpires"]; }
+            // WMI reports dates as DMTF datetime strings, converted here to DateTime.
+            get { return ManagementDateTimeConverter.ToDateTime((string)this.theObj["DHCPLeaseExpires"]); }
         }
         public DateTime DHCPLeaseObtained
         {
-            get { return (DateTime)this.theObj["DHCPLeaseObtained"]; }
+            get { return ManagementDateTimeConverter.ToDateTime((string)this.theObj["DHCPLeaseObtained"]); }
         }
 
         public string DHCPServer
@@ -323,7 +322,7 @@ namespace ElvaRia.Components.WMI
         {
             // This call is made directly rather than through InvokeMethod(string). A null result
             // is therefore not mapped to 0 and throws on the Properties access.
-            ManagementBaseObject outParams = (this.theObj.InvokeMethod("DisableIPSec", null) as ManagementBaseObject);
+            ManagementBaseObject outParams = this.theObj.InvokeMethod("DisableIPSec", null, null);
             return Convert.ToUInt32(outParams.Properties["ReturnValue"].Value);
         }
 

@@ -20,6 +20,11 @@ namespace ElvaRia.PlayerComponent
         //--------------------------------------------
     	#region Private Variables
     	private IVideoController videoController;
+    	/// <summary>
+    	/// The model the handlers were added to; they are removed from it even after the controller
+    	/// has moved on to another model.
+    	/// </summary>
+    	private VideoModel hookedVideoModel;
     	private IAudioController audioController;
         
         /// <summary>
@@ -195,6 +200,7 @@ namespace ElvaRia.PlayerComponent
                     return;
                 }
                 
+                hookedVideoModel = this.videoController.DataModel;
                 this.videoController.DataModel.DataProviderChanged += this.DataModel_DataProviderChanged;
             }
             catch (System.Threading.ThreadAbortException)
@@ -210,12 +216,12 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if(this.videoController == null || this.videoController.DataModel == null)
+                if(hookedVideoModel == null)
                 {
                     return;
                 }
                 
-                this.videoController.DataModel.DataProviderChanged -= this.DataModel_DataProviderChanged;
+                hookedVideoModel.DataProviderChanged -= this.DataModel_DataProviderChanged;
             }
             catch (System.Threading.ThreadAbortException)
             {
@@ -234,21 +240,27 @@ namespace ElvaRia.PlayerComponent
                 // queued.
                 if(Interlocked.CompareExchange(ref intDataProviderUpdateLock, 1, 0) == 0)
                 {
-                    if(e == null)
+                    try
                     {
-                    	return;
+                        if(e == null)
+                        {
+                        	return;
+                        }
+                    
+                        UnloadData();
+                    
+                        // A null or empty data list only unloads, so the controls stay disabled until
+                        // a non-empty source arrives.
+                        if(e.DataSource != null && e.DataSource.DataList != null && e.DataSource.DataList.Count > 0)
+                        {
+                            LoadData();
+                        }
+                    
                     }
-                    
-                    UnloadData();
-                    
-                    // A null or empty data list only unloads, so the controls stay disabled until
-                    // a non-empty source arrives.
-                    if(e.DataSource != null && e.DataSource.DataList != null && e.DataSource.DataList.Count > 0)
+                    finally
                     {
-                        LoadData();
+                        Interlocked.Exchange(ref intDataProviderUpdateLock, 0);
                     }
-                    
-                    Interlocked.Exchange(ref intDataProviderUpdateLock, 0);
                 }
             }
             catch (System.Threading.ThreadAbortException)
@@ -269,6 +281,7 @@ namespace ElvaRia.PlayerComponent
                     return;
                 }
                 
+                hookedVideoModel = this.videoController.DataModel;
                 this.videoController.DataModel.PlayerStateChanged += this.DataModel_PlayerStateChanged;
             }
             catch (System.Threading.ThreadAbortException)
@@ -284,12 +297,12 @@ namespace ElvaRia.PlayerComponent
         {
             try
             {
-                if(this.videoController == null || this.videoController.DataModel == null)
+                if(hookedVideoModel == null)
                 {
                     return;
                 }
                 
-                this.videoController.DataModel.PlayerStateChanged -= this.DataModel_PlayerStateChanged;
+                hookedVideoModel.PlayerStateChanged -= this.DataModel_PlayerStateChanged;
             }
             catch (System.Threading.ThreadAbortException)
             {
