@@ -67,11 +67,11 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
                     "AND (b.ID>{1} OR b.ID<{2}) " +
                     "AND (c.FileStatus \\ {3}) MOD 2=1 AND (c.FileStatus \\ {4}) MOD 2=0 " +
                     "ORDER BY b.ID DESC;",
-                    (object)maxRecordNumber,
-                    (object)skippingIdUpper,
-                    (object)skippingIdLower,
-                    (object)1,
-                    (object)16
+                    maxRecordNumber,
+                    skippingIdUpper,
+                    skippingIdLower,
+                    (int)LibraryFileStatus.BinaryDeleteRequired,
+                    (int)LibraryFileStatus.BinaryDeleted
                     );
             }
             else
@@ -82,9 +82,9 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
                     "WHERE a.ID=b.CategoryID AND b.ID=c.VideoID AND b.ObjectTypeID=1 " +
                     "AND (c.FileStatus \\ {1}) MOD 2=1 AND (c.FileStatus \\ {2}) MOD 2=0 " +
                     "ORDER BY b.ID DESC;",
-                    (object)maxRecordNumber,
-                    (object)1,
-                    (object)16);
+                    maxRecordNumber,
+                    (int)LibraryFileStatus.BinaryDeleteRequired,
+                    (int)LibraryFileStatus.BinaryDeleted);
             }
             using (var database = new ElvaRiaPackageUtil.Database())
             {
