@@ -381,12 +381,12 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     var list = transactions.Where(trans => trans.Notified == 0);
                     foreach (var trans in list)
                     {
-                        ulong exg;
+                        ulong numericId;
                         Guid wsId;
                         // An ExternalId must parse as an unsigned 64-bit number (or as a GUID for
                         // workspace), and RegionCode must not be blank; otherwise the transaction
                         // is logged and dropped.
-                        if (!ulong.TryParse(trans.ExternalId, out exg) && !(this.GetProductType() == ProductTypes.Worksapce && Guid.TryParse(trans.ExternalId, out wsId)))
+                        if (!ulong.TryParse(trans.ExternalId, out numericId) && !(this.GetProductType() == ProductTypes.Worksapce && Guid.TryParse(trans.ExternalId, out wsId)))
                         {
                             this.GetService<IWriter>().Write(null, string.Format("Invalid Exchange Id (Tracking Code: {1}): {0}", trans.ExternalId, trans.TrackingCode), "{77BE31AC-1A36-4786-985C-DA5E6DAEF251}");
                             continue;

@@ -703,8 +703,8 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             try
             {
                 VideoDownloader downloader = (VideoDownloader)sender;
-                string orginalPath = downloader.SavePath;
-                string newPath = Path.ChangeExtension(orginalPath, downloader.FileExtension);
+                string savedPath = downloader.SavePath;
+                string newPath = Path.ChangeExtension(savedPath, downloader.FileExtension);
 
                 if (File.Exists(newPath))
                     File.Delete(newPath);
@@ -712,7 +712,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 // File.Move throws if the destination exists, so any file left by an earlier run
                 // is deleted first. Each file goes from the .cvms temporary name to its real
                 // extension, e.g. "ABC.cvms" to "ABC.mp4".
-                File.Move(orginalPath, newPath); // Rename the extension
+                File.Move(savedPath, newPath); // Rename the extension
 
                 if (downloader.DownloadFileType == FileType.Chapter)
                 {
