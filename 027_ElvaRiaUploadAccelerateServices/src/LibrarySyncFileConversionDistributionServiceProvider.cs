@@ -101,8 +101,8 @@ namespace ElvaRia.Upload.Accelerate.Services
             services.AddService(typeof(IDisplayer), progress);
 
             // create a searcher for the library sync file conversion.
-            IFileSearcher syncrFileConversionSearcher = FileSearcherFactory.CreateLibrarySyncFileConversionSearcher(services, binaryDirPath, databaseFilePath, additionalLocations, localCacheDataDirPath);
-            services.AddService(typeof(IFileSearcher), syncrFileConversionSearcher);
+            IFileSearcher syncFileConversionSearcher = FileSearcherFactory.CreateLibrarySyncFileConversionSearcher(services, binaryDirPath, databaseFilePath, additionalLocations, localCacheDataDirPath);
+            services.AddService(typeof(IFileSearcher), syncFileConversionSearcher);
         }
 
         private static void SetupLocalServices(ServiceContainer services)

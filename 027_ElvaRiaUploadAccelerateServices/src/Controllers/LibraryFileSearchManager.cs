@@ -171,9 +171,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         private Stream GetDataStreamByChecksum(Guid checksum)
         {
             var              fileSearcher = ((IServiceProvider)this).GetService<IFileSearcher>();
-            var              tempStream   = fileSearcher.GetDataStream(checksum);
-
-            return tempStream;
+            return fileSearcher.GetDataStream(checksum);
         }
 
         private bool IsFileSearchCompleted()
@@ -211,8 +209,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
         Stream IOnlineFileSearcher.GetDataStream(Guid checksum)
         {
-            var tempStream = GetDataStreamByChecksum(checksum);
-            return tempStream;
+            return GetDataStreamByChecksum(checksum);
         }
 
         LibraryOnlineFileInfo IOnlineFileSearcher.GetNextFile()
