@@ -9,10 +9,10 @@ namespace ElvaRia.Upload.Components
 	public static class ThreadSafeAccessor
 	{
 		/// <summary>
-		/// The shared int must only ever hold IDEL or BUSY. With any other value, CompareExchange
+		/// The shared int must only ever hold IDLE or BUSY. With any other value, CompareExchange
 		/// never succeeds and an untimed acquire never returns.
 		/// </summary>
-		public const int IDEL = 0;
+		public const int IDLE = 0;
 		public const int BUSY = 1;
 
 		/// <summary>
@@ -33,7 +33,7 @@ namespace ElvaRia.Upload.Components
 			// or the deadline passes. A timeout of 0 still makes one attempt.
 			do
 			{
-				isAcquired = Interlocked.CompareExchange(ref accessToken, BUSY, IDEL) == IDEL;
+				isAcquired = Interlocked.CompareExchange(ref accessToken, BUSY, IDLE) == IDLE;
 				if (!isAcquired && endTime != null && DateTime.Now > endTime)
 				{
 					break;
@@ -56,9 +56,9 @@ namespace ElvaRia.Upload.Components
 		/// <param name="accessToken">the access token</param>
 		public static void ReturnAccess(ref int accessToken)
 		{
-			// Only changes BUSY to IDEL, so releasing an idle token does nothing. Ownership is not
+			// Only changes BUSY to IDLE, so releasing an idle token does nothing. Ownership is not
 			// tracked, so any thread can release the token.
-			Interlocked.CompareExchange(ref accessToken, IDEL, BUSY);
+			Interlocked.CompareExchange(ref accessToken, IDLE, BUSY);
 		}
 
 		/// <summary>
