@@ -251,14 +251,14 @@ namespace ElvaRia.Workspace.Components.Controllers {
 			}
 		}
 
-		private void AddAssetInfo(WorkspaceAsset assetInfo, XElement paretntElement) {
+		private void AddAssetInfo(WorkspaceAsset assetInfo, XElement parentElement) {
 			var assetElem = new XElement("Asset");
 			assetElem.SetAttributeValue("id", assetInfo.Id);
 			assetElem.SetAttributeValue("title", assetInfo.Title);
 			assetElem.SetAttributeValue("description", assetInfo.Description);
 			assetElem.SetAttributeValue("category", assetInfo.CategoryName);
 			assetElem.SetAttributeValue("version", assetInfo.Version);
-			paretntElement.Add(assetElem);
+			parentElement.Add(assetElem);
 			this.AddImportInfo(assetInfo, assetElem);
 		}
 
