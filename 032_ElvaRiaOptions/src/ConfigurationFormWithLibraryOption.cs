@@ -26,7 +26,7 @@ namespace ElvaRia.Options
     /// </summary>
     public class ConfigurationFormWithLibraryOption : ConfigurationFormBase
     {
-        private const string DEFAUL_EXTERNAL_XML_FILE_NAME = "LibraryOptions.xml";
+        private const string DEFAULT_EXTERNAL_XML_FILE_NAME = "LibraryOptions.xml";
         
         /// <summary>
         /// Indicate if this form is for Library Server side use.
@@ -208,7 +208,7 @@ namespace ElvaRia.Options
         {
             // The directory of this assembly, not the working directory, so the file is found
             // however the program is started.
-            string relativePath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), DEFAUL_EXTERNAL_XML_FILE_NAME);
+            string relativePath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), DEFAULT_EXTERNAL_XML_FILE_NAME);
             XmlDocument optionXmlDoc = new XmlDocument();
             // With no resolver, external DTDs and entities referenced by the file are not fetched.
             optionXmlDoc.XmlResolver = null;
@@ -248,7 +248,7 @@ namespace ElvaRia.Options
                 TreeNode rootNode = CreateTreeNode(catNode);
                 if (rootNode != null)
                 {
-                    BuildOptionSubtress(rootNode, catNode);
+                    BuildOptionSubtrees(rootNode, catNode);
 
                     // Root categories are added even with no children, unlike nested categories.
                     this.tvConfigurationOptions.Nodes.Add(rootNode);
@@ -265,7 +265,7 @@ namespace ElvaRia.Options
         /// </summary>
         /// <param name="parentNode"></param>
         /// <param name="parentElement"></param>
-        private void BuildOptionSubtress(TreeNode parentNode, XmlElement parentElement)
+        private void BuildOptionSubtrees(TreeNode parentNode, XmlElement parentElement)
         {
             // CreateTreeNode runs for every child element, so a class attribute on any of them
             // must name a loadable type or loading throws.
@@ -278,7 +278,7 @@ namespace ElvaRia.Options
                     {
                         // Children are built before the empty check, so a category with no
                         // remaining children, none at all or all filtered out, is dropped.
-                        BuildOptionSubtress(treeNode, element);
+                        BuildOptionSubtrees(treeNode, element);
                         if (treeNode.Nodes.Count > 0)
                         {
                             parentNode.Nodes.Add(treeNode);
@@ -390,7 +390,7 @@ namespace ElvaRia.Options
             }
 
             // Relies on children being built and expanded before their parent is checked, as
-            // BuildOptionSubtress and BuildOptionTree do.
+            // BuildOptionSubtrees and BuildOptionTree do.
             foreach (TreeNode subNode in node.Nodes)
             {
                 if (NodeExpanded(subNode))

@@ -96,7 +96,7 @@ namespace ElvaRia.Options.Controllers
             return objVmrVersion;
         }
 
-        public void SetVmrVersion(Data.VmrVersion intNewVersion)
+        public void SetVmrVersion(Data.VmrVersion newVersion)
         {
             RegistryKey dvrRegistrySubKey = null;
 
@@ -110,7 +110,7 @@ namespace ElvaRia.Options.Controllers
                 {
                     // Stored as the integer in text, so VMR9 becomes "9", which GetVmrVersion
                     // parses back.
-                    dvrRegistrySubKey.SetValue(DvrRegistrySettingController.VMR_NAME, ((int)intNewVersion).ToString());
+                    dvrRegistrySubKey.SetValue(DvrRegistrySettingController.VMR_NAME, ((int)newVersion).ToString());
                 }
             }
             finally
