@@ -126,7 +126,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers {
             errorMessage.Message = message;
         }
 
-        private void RetrieveProccessState(ProcessMonitorParameter para) {
+        private void RetrieveProcessState(ProcessMonitorParameter para) {
             try {
                 var client = this.GetService<ILibraryContentDeleter>();
                 var state = client.GetState();
@@ -171,7 +171,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers {
                     try {
                         // Errors other than cancellation have already been reported inside and
                         // only delay the next attempt.
-                        RetrieveProccessState(para);
+                        RetrieveProcessState(para);
                     } catch (OperationCanceledException) {
                         // Cancel the monitor
                         break;

@@ -152,7 +152,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             var isExpanded = false;
 
             var message = TextUtil.GetMessage(recordListType, libraryRecordModel);
-            var errorMesssage = TextUtil.GetErrorMessage(recordListType, libraryRecordModel);
+            var errorMessage = TextUtil.GetErrorMessage(recordListType, libraryRecordModel);
 
             var progress = 0.0d;
             var progressVisibility = System.Windows.Visibility.Collapsed;
@@ -162,7 +162,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             var viewModel = new LibraryRecordTreeNodeViewViewModel()
             {
                 CheckboxVisibility = checkboxVisibility,
-                ErrorMessage = errorMesssage,
+                ErrorMessage = errorMessage,
                 IsCheckable = isCheckable ?? false,
                 IsChecked = isChecked,
                 IsEnabled = isEnabled,
