@@ -219,10 +219,10 @@ namespace ElvaRia.Data.Local
             try
             {
                 string binaryDirPath = loadState.BinaryDirPath;
-                string databseFileName = loadState.DatabaseFilePath;
-                FileInfo databaseFileInfo = new FileInfo(databseFileName);
+                string databaseFileName = loadState.DatabaseFilePath;
+                FileInfo databaseFileInfo = new FileInfo(databaseFileName);
                 long loadedWriteTime = databaseFileInfo.LastWriteTime.Ticks;
-                TDATASOURCE newDataSource = new TDATASOURCE() { DatabaseFilePath = databseFileName, BinaryDirPath = binaryDirPath };
+                TDATASOURCE newDataSource = new TDATASOURCE() { DatabaseFilePath = databaseFileName, BinaryDirPath = binaryDirPath };
                 newDataSource.LoadLibraryContent();
                 this.OnDataSourceChanging(new DataSourceChangingEventArgs() { OldDataSource = this.datasource, NewDataSource = newDataSource });
                 TDATASOURCE oldDataSource = this.datasource;

@@ -327,7 +327,7 @@ namespace ElvaRia.PlayerComponent
         {
             DisposePlayer();
             UnregisterVideoModelEvent();
-            UnegisterAudioModelEvent();
+            UnregisterAudioModelEvent();
             base.Dispose(disposing);
         }
 
@@ -849,7 +849,7 @@ namespace ElvaRia.PlayerComponent
             // The old model's handlers are removed before new ones are added, so a repeated call
             // never subscribes a handler twice.
             UnregisterVideoModelEvent();
-            UnregiserDataModelEvent();
+            UnregisterDataModelEvent();
             RegisterDataModelEvent();
             RegisterVideoModelEvent();
         }
@@ -872,7 +872,7 @@ namespace ElvaRia.PlayerComponent
             }
         }
 
-        private void UnregiserDataModelEvent()
+        private void UnregisterDataModelEvent()
         {
             try
             {
@@ -1212,7 +1212,7 @@ namespace ElvaRia.PlayerComponent
         /// </summary>
         private void audioController_AudioModelChanged(object sender, EventArgs e)
         {
-            UnegisterAudioModelEvent();
+            UnregisterAudioModelEvent();
             RegisterAudioModelEvent();
         }
 
@@ -1235,7 +1235,7 @@ namespace ElvaRia.PlayerComponent
             }
         }
 
-        private void UnegisterAudioModelEvent()
+        private void UnregisterAudioModelEvent()
         {
             try
             {

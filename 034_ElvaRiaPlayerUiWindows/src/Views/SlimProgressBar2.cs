@@ -38,7 +38,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
         int lastMarqueePositionX;
         int marqueeWidth;
         int marqueeSteps;
-        int marqueeAcessToken;
+        int marqueeAccessToken;
 
         IContainer components;
 
@@ -214,7 +214,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
             marqueeWidth = GetMarqueeWidth();
             lastMarqueePositionX = -marqueeWidth;
             marqueeSteps = 1;
-            marqueeAcessToken = 0;
+            marqueeAccessToken = 0;
 
             //default
             Value = 0;
@@ -359,8 +359,8 @@ namespace ElvaRia.Player.Ui.Windows.Views
                case ProgressBarStyle.Marquee:
 
                     //lock marquee operations
-                    bool acessed = (Interlocked.CompareExchange(ref marqueeAcessToken, 1, 0) == 0);
-                    if (!acessed) return; //skips if is already painting.
+                    bool accessed = (Interlocked.CompareExchange(ref marqueeAccessToken, 1, 0) == 0);
+                    if (!accessed) return; //skips if is already painting.
 
                     try
                     {
@@ -373,7 +373,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
                     }
                     finally 
                     {
-                        Interlocked.Exchange(ref marqueeAcessToken, 0);
+                        Interlocked.Exchange(ref marqueeAccessToken, 0);
                     }
                     
                     // Each marquee paint queues the next invalidation, so the animation keeps

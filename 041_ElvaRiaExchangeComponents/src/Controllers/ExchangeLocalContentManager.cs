@@ -320,8 +320,8 @@ namespace ElvaRia.Exchange.Components.Controllers
         /// Add a ExchangeAsset info to a xml node.
         /// </summary>
         /// <param name="assetInfo">Info of ExchangeAsset</param>
-        /// <param name="paretntElement">The xml node under which a asset xml node is created as parent.</param>
-        private void AddAssetInfo(ExchangeAsset assetInfo, XElement paretntElement)
+        /// <param name="parentElement">The xml node under which a asset xml node is created as parent.</param>
+        private void AddAssetInfo(ExchangeAsset assetInfo, XElement parentElement)
         {
             // SetAttributeValue with null removes the attribute, so null fields are simply not
             // written and read back as null.
@@ -335,7 +335,7 @@ namespace ElvaRia.Exchange.Components.Controllers
             assetElement.SetAttributeValue(XName.Get("region"), assetInfo.RegionName);
             assetElement.SetAttributeValue(XName.Get("version"), assetInfo.Version);
 
-            paretntElement.Add(assetElement);
+            parentElement.Add(assetElement);
 
             // Add import info.
             this.AddImportInfo(assetInfo, assetElement);
