@@ -542,7 +542,7 @@ namespace ElvaRia.Cache.Manager
                 rtbResult     = ( ( System.Windows.Forms.RichTextBox ) sender );
 
                 // convert the e to object
-                objResult               = ( ( ( Classes.CvMgrEventArgs ) ( object ) e ) );
+                objResult               = ( ( Classes.CvMgrEventArgs ) e );
 
                 // check if we need to invoke
                 if ( rtbResult.InvokeRequired )
@@ -602,7 +602,7 @@ namespace ElvaRia.Cache.Manager
                 ctlResult     = ( ( System.Windows.Forms.Control ) sender );
 
                 // convert the e to object
-                objResult               = ( ( ( Classes.CvMgrEventArgs ) ( object ) e ) );
+                objResult               = ( ( Classes.CvMgrEventArgs ) e );
 
                 // check if we need to invoke
                 if ( ctlResult.InvokeRequired )
@@ -654,7 +654,7 @@ namespace ElvaRia.Cache.Manager
                 objResult     = ( ( ProgressBar ) sender );
 
                 // convert the e to object
-                objResult2              = ( ( ( Classes.CvMgrEventArgs ) ( object ) e ) );
+                objResult2              = ( ( Classes.CvMgrEventArgs ) e );
 
                 // check if we need to invoke
                 if ( objResult.InvokeRequired )
