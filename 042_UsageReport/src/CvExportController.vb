@@ -350,7 +350,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765000)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_VIDEO_ACCESSED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -368,7 +368,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765010)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_VIDEO_CHAPTER_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -389,7 +389,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765020)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_DISTINCT_VIDEO_CHAPTER_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -407,7 +407,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765030)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_AUDIO_ACCESSED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -425,7 +425,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765040)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_AUDIO_CHAPTER_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -443,7 +443,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765050)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_DISTINCT_AUDIO_CHAPTER_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -461,7 +461,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765060)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_IMAGE_COLLECTION_ACCESSED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -479,7 +479,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765070)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_IMAGE_COLLECTION_ITEM_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -497,7 +497,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765080)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_DISTINCT_IMAGE_COLLECTION_ITEM_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -515,7 +515,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765090)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_LEARNING_OBJECT_ACCESSED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -533,7 +533,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765100)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_LEARNING_OBJECT_ITEM_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -551,7 +551,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765110)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_DISTINCT_LEARNING_OBJECT_ITEM_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -569,7 +569,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765120)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_LESSON_ACCESSED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -587,7 +587,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765130)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_RESOURCE_DOWNLOADED)
             End With
 
             oCellC = New CvExcelCellContent
@@ -605,7 +605,7 @@ Friend Class CvExportController
             oCellA = New CvExcelCellContent
             With oCellA
                 .ColumnNumber = 2
-                .Content = CStr(98765140)
+                .Content = CStr(CvConstants.CV_USAGE_REPORT_STATISTICS_SUMMARY_LIBRARY_SEARCH)
             End With
 
             oCellC = New CvExcelCellContent

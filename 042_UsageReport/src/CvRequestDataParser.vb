@@ -56,11 +56,11 @@ Friend Class CvRequestDataParser
                 Exit Sub
             End If
             Select Case CommandIndex
-                Case 22, 23, 2, 6, 24
+                Case CvConstants.SVC_REQUEST_AUDIO_DETAILS_CMD, CvConstants.SVC_REQUEST_IMAGE_COLLECTION_CMD, CvConstants.SVC_REQUEST_VIDEO_DETAILS_CMD, CvConstants.SVC_REQUEST_LESSON_DETAILS_CMD, CvConstants.SVC_REQUEST_LEARNING_OBJECT_CMD
                     AnalyseDetailsRequestContent(parameters)
-                Case 25, 26, 1, 3, 27
+                Case CvConstants.SVC_REQUEST_AUDIO_CHAPTER_BINARY_CMD, CvConstants.SVC_REQUEST_IMAGE_BINARY_CMD, CvConstants.SVC_REQUEST_VIDEO_CHAPTER_BINARY_CMD, CvConstants.SVC_REQUEST_RESOURCE_BNIARY_CMD, CvConstants.SVC_REQUEST_LEARNING_OBJECT_BINARY_CMD
                     AnalyseBinaryRequestContent(parameters)
-                Case 16, 11
+                Case CvConstants.SVC_REQUEST_SEARCH_ADVANCED_CMD, CvConstants.SVC_REQUEST_SEARCH_CMD
                     AnalyseSearchRequestContent(parameters)
                 ' These commands are recognised but nothing is recorded for them. Any command not
                 ' listed is ignored.
