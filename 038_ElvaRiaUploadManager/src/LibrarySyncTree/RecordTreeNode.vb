@@ -58,27 +58,27 @@ Friend Class RecordTreeNode
             ' A node without a record is treated as synchronized here.
             If ri Is Nothing OrElse ri.Synchronized Then
                 If ri IsNot Nothing AndAlso ri.Package_Type = ElvaRiaPackageUtil.ClkPackage.ObjectType.Presentation Then
-                    newNodeImageIndex = 7
+                    newNodeImageIndex = LibraryTreeView.SYNC_AUDIO_IMAGE_INDEX
                 Else
-                    newNodeImageIndex = 3
+                    newNodeImageIndex = LibraryTreeView.SYNC_VIDEO_IMAGE_INDEX
                 End If
             Else
                 ' All on an unsynchronized record shows the same image as None.
-                newNodeImageIndex = 4
+                newNodeImageIndex = LibraryTreeView.DESYNC_VIDEO_IMAGE_INDEX
             End If
         ElseIf newContentSyncState = ContentSyncStates.None Then
             If ri IsNot Nothing AndAlso ri.Package_Type = ElvaRiaPackageUtil.ClkPackage.ObjectType.Presentation Then
-                newNodeImageIndex = 8
+                newNodeImageIndex = LibraryTreeView.DESYNC_AUDIO_IMAGE_INDEX
             Else
-                newNodeImageIndex = 4
+                newNodeImageIndex = LibraryTreeView.DESYNC_VIDEO_IMAGE_INDEX
             End If
         Else
 
             ' Some, Unknow and any other state reuse the All images.
             If ri IsNot Nothing AndAlso ri.Package_Type = ElvaRiaPackageUtil.ClkPackage.ObjectType.Presentation Then
-                newNodeImageIndex = 7
+                newNodeImageIndex = LibraryTreeView.SYNC_AUDIO_IMAGE_INDEX
             Else
-                newNodeImageIndex = 3
+                newNodeImageIndex = LibraryTreeView.SYNC_VIDEO_IMAGE_INDEX
             End If
         End If
 
