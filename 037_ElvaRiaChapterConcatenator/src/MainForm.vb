@@ -321,7 +321,7 @@ Partial Public Class MainForm
         ' already replaced by the binary data path above.
         services.AddService(GetType(ElvaRia.Data.Local.DirectLibraryDataSource), directDataSource)
 
-        'Set up web services, issue CVL-6091
+        'Set up web services
 
         'Set up generic service client
         Dim oServiceClient As ElvaRia.Library.Api.Client.IOnlineApiClient = ElvaRia.Library.Api.Client.OnlineApiServiceClientFactory.CreateServiceClient(services)
