@@ -23,7 +23,7 @@ Public Class TrackView
     End Sub
 
     <System.ComponentModel.Category("Track")> _
-    <System.ComponentModel.DefaultValue(CStr(""))> _
+    <System.ComponentModel.DefaultValue("")> _
     Public Property Filter() As String
         Get
             Return _filter
@@ -51,7 +51,7 @@ Public Class TrackView
     End Function
 
     <System.ComponentModel.Category("Track")> _
-    <System.ComponentModel.DefaultValue(CInt(100))> _
+    <System.ComponentModel.DefaultValue(100)> _
     Public Property MaxCount() As Integer
         Get
             Return _maxCount
