@@ -424,8 +424,8 @@ Partial Public Class MainForm
         'Initialize progress bar
         CvUiUtil.UpdateControlValue(prgProgress, 0)
         ' A range of 0 to 100 means the values reported to this monitor are percentages.
-        CType(Me, IProgressMonitor).Minimum = 0
-        CType(Me, IProgressMonitor).Maximum = 100
+        Me.Minimum = 0
+        Me.Maximum = 100
     End Sub
 
 
