@@ -272,7 +272,7 @@ Friend Class CvRequestDataAccess
         Dim userBinaryRequestDictionary As New Dictionary(Of String, UserBinaryRequestInfo)
         For Each binaryRequestInfo As CvBinaryRequest In binaryRequest
 
-            Dim userKey As String = CStr(String.Format("{0}\{1}", binaryRequestInfo.ClientDetails.Domain, binaryRequestInfo.ClientDetails.User)).ToLower
+            Dim userKey As String = String.Format("{0}\{1}", binaryRequestInfo.ClientDetails.Domain, binaryRequestInfo.ClientDetails.User).ToLower
             Dim userBinaryRequest As UserBinaryRequestInfo = Nothing
             If userBinaryRequestDictionary.ContainsKey(userKey) Then
                 userBinaryRequest = userBinaryRequestDictionary(userKey)
