@@ -381,7 +381,7 @@ Partial Class ElvaRiaSubtitleEditForm
             intCurrentStep += 1
 
             ' The dots grow to "..." and clear on the fourth call, then the cycle repeats.
-            If intCurrentStep > 3 Then
+            If intCurrentStep > MAX_ACTIVITY_INDICATOR_VALUE Then
                 lblStatusBarActivityIndicator.Text = String.Empty
                 intCurrentStep = 0
             Else

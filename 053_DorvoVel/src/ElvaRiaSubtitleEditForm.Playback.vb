@@ -366,7 +366,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 				' thread about every 61 ms, and at each signal, until Unregister. Calling this
 				' again without UnbindPlayerFromTrackBar overwrites the field and leaves the
 				' earlier registration running.
-				cntTrkRegHandle = System.Threading.ThreadPool.RegisterWaitForSingleObject(cntTrkSigHandle, AddressOf WaitForTrackBarCallbackOrTimeout, cntTrkState, 61L, False)
+				cntTrkRegHandle = System.Threading.ThreadPool.RegisterWaitForSingleObject(cntTrkSigHandle, AddressOf WaitForTrackBarCallbackOrTimeout, cntTrkState, CvConstants.TRACKBAR_UPDATE_FREQUENCY, False)
 			End If
 		Catch ex As System.Threading.ThreadAbortException
 			Throw ex
@@ -395,7 +395,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 	Private Sub BindPlayerToDataGridView()
 		Try
 			If Not cntPlayer Is Nothing Then
-				cntDgvRegHandle = System.Threading.ThreadPool.RegisterWaitForSingleObject(cntDgvSigHandle, AddressOf WaitForDataGridViewCallbackOrTimeout, cntDgvState, 61L, False)
+				cntDgvRegHandle = System.Threading.ThreadPool.RegisterWaitForSingleObject(cntDgvSigHandle, AddressOf WaitForDataGridViewCallbackOrTimeout, cntDgvState, CvConstants.DATAGRIDVIEW_UPDATE_FREQUENCY, False)
 			End If
 
 		Catch ex As System.Threading.ThreadAbortException

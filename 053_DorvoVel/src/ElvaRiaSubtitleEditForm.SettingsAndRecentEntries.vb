@@ -211,7 +211,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
                 ' Runs after any duplicate of this video has been taken out, so the list is capped
                 ' at six after the add. For example, with six entries and a new path, index 0 (the
                 ' oldest) is dropped, leaving five, and the add makes six again.
-                Do While (Me.cntLstMiOpenedMovies.Count >= 6)
+                Do While (Me.cntLstMiOpenedMovies.Count >= CvConstants.DEFAULT_MAX_NUM_RECENT_OPENED_MOVIES)
                     Call Me.RemoveOpenedMsEditEntryFromRecentOpenedMsEditEntryList(0)
                 Loop
                 netNewOpenedMovieSubtitleEntry = New CvMovieSubtitleEditEntry()

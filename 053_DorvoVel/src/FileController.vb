@@ -1120,7 +1120,7 @@ Friend Class FileController
             ' wait (one minute) times out, and keeps doing so because executeOnlyOnce is False.
             ' The callback only saves on a timeout, so a signal on cntAutoSaveSignalHandle starts
             ' no save.
-            cntAutoSaveRegWaitHandle = ThreadPool.RegisterWaitForSingleObject(cntAutoSaveSignalHandle, AddressOf WaitForAutoSaveSignalOrTimeout, cntAutoSaveState, 60000L, False)
+            cntAutoSaveRegWaitHandle = ThreadPool.RegisterWaitForSingleObject(cntAutoSaveSignalHandle, AddressOf WaitForAutoSaveSignalOrTimeout, cntAutoSaveState, CvConstants.DEFAULT_AUTO_SAVE_INTERVAL, False)
 
         Catch expThreadAbort As ThreadAbortException
             Throw expThreadAbort

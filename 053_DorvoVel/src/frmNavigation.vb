@@ -264,11 +264,11 @@ Partial Friend Class frmNavigation
     Private Sub btnReset_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnReset.Click
         Try
             'to set back to original value.
-            cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy = 3
+            cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy = CvConstants.NORMAL_NAVIGATION_SPEED_ACCURACY
             ' 30000000 units of 100 nanoseconds is 3 seconds; accuracy 3 is 1/1000 second and the
             ' scale is 10 times.
-            cntPlayer.PlaybackControl.NaviSpeed.d = 30000000
-            cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale = 10
+            cntPlayer.PlaybackControl.NaviSpeed.d = CvConstants.NORMAL_NAVIGATION_SPEED
+            cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale = CvConstants.NORMAL_NAVIGATION_SPEED_SCALE
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while reset navigation speed.", "{32F88ECD-7451-428e-9D46-0BFE25DEE8E1}")
         End Try

@@ -38,11 +38,11 @@ Friend Class CvPlaybackControl
         ''' 300 * 100000 = 30000000, inside the range SetNavigationSpeed accepts.
         ''' ResetNavigationSpeed uses the same value.
         ''' </summary>
-        Private lngNavigationSpeed As Long = 300 * 100000
-        Private intNavigationSpeedScale As Integer = 10
+        Private lngNavigationSpeed As Long = CvConstants.NORMAL_NAVIGATION_SPEED
+        Private intNavigationSpeedScale As Integer = CvConstants.NORMAL_NAVIGATION_SPEED_SCALE
         Friend Sub New()
             ' Set directly, so no PlaybackNavigationAccuracyChanged is raised during construction.
-            intNaviAccuracy = 3
+            intNaviAccuracy = CvConstants.NORMAL_NAVIGATION_SPEED_ACCURACY
         End Sub
         Friend Overloads Property d() As Long
             Get
@@ -74,17 +74,17 @@ Friend Class CvPlaybackControl
             ResetNavigationSpeedScale()
         End Sub
         Friend Sub ResetNavigationAccurary()
-            SetNavigationAccuracy(3)
+            SetNavigationAccuracy(CvConstants.NORMAL_NAVIGATION_SPEED_ACCURACY)
         End Sub
         Friend Sub ResetNavigationSpeed()
-            SetNavigationSpeed(300 * 100000)
+            SetNavigationSpeed(CvConstants.NORMAL_NAVIGATION_SPEED)
         End Sub
         Friend Sub ResetNavigationSpeedScale()
-            SetNavigationSpeedScale(10)
+            SetNavigationSpeedScale(CvConstants.NORMAL_NAVIGATION_SPEED_SCALE)
         End Sub
         Private Sub SetNavigationSpeed(lngNewSpeed As Long)
             ' Values outside 10000 to 100000000 are ignored silently, with no event.
-            If lngNewSpeed >= 10000 And lngNewSpeed <= 100000000 Then
+            If lngNewSpeed >= CvConstants.MIN_NAVIGATION_SPEED And lngNewSpeed <= CvConstants.MAX_NAVIGATION_SPEED Then
                 lngNavigationSpeed = lngNewSpeed
                 RaiseEvent PlaybackNavigationSpeedChanged(Me, EventArgs.Empty)
             End If
@@ -107,7 +107,7 @@ Friend Class CvPlaybackControl
         Private Sub SetNavigationAccuracy(intNewAccuracy As Integer)
             ' Only 0 to 5 is accepted. Other values leave the accuracy as it was and raise
             ' nothing.
-            If intNewAccuracy >= 0 And intNewAccuracy <= 5 Then
+            If intNewAccuracy >= CvConstants.MIN_NAVIGATION_SPEED_ACCURACY And intNewAccuracy <= CvConstants.MAX_NAVIGATION_SPEED_ACCURACY Then
                 intNaviAccuracy = intNewAccuracy
                 RaiseEvent PlaybackNavigationAccuracyChanged(Me, EventArgs.Empty)
             End If
