@@ -85,7 +85,7 @@ Public Class ActionQueue
     Public Shared Function Instance(ByVal tunerFriendlyID As Byte) As ActionQueue
         ' IDs outside 1..6 are clamped, so 0 shares the queue of tuner 1 and 9 shares the queue of
         ' tuner 6. Slot index is ID - 1.
-        If tunerFriendlyID > 6 Then tunerFriendlyID = 6
+        If tunerFriendlyID > CV247Constants.CVDVR_MAX_SUPPORT_TUNERS Then tunerFriendlyID = CV247Constants.CVDVR_MAX_SUPPORT_TUNERS
         If tunerFriendlyID < 1 Then tunerFriendlyID = 1
 
         If IsNothing(_instance) Then

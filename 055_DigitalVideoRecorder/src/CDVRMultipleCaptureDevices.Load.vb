@@ -351,7 +351,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             ' Update TV turner icons positions and disable TV tuner which is not available in Digital Video Recorder interface.
             If IsNothing(allDevices) Then
                 ' There are six tuner icon slots, numbered 1 to 6.
-                For i As Byte = 1 To 6
+                For i As Byte = 1 To CV247Constants.CVDVR_MAX_SUPPORT_TUNERS
                     DisableTunerIcon(i)
                 Next
             Else
@@ -371,9 +371,9 @@ Partial Public Class CDVRMultipleCaptureDevices
                 Next
 
                 ' Disable remaing TV tuner icons.
-                If allDevices.Count < 6 Then
+                If allDevices.Count < CV247Constants.CVDVR_MAX_SUPPORT_TUNERS Then
                     ' Icon slots numbered above the list count are disabled.
-                    For i As Byte = CType(allDevices.Count + 1, Byte) To 6
+                    For i As Byte = CType(allDevices.Count + 1, Byte) To CV247Constants.CVDVR_MAX_SUPPORT_TUNERS
                         DisableTunerIcon(i)
                     Next
                 End If

@@ -80,8 +80,8 @@ Public Class CDVRRecordControl
 
     Public Shared Function Instance(ByVal tunerFriendlyID As Byte) As CDVRRecordControl
         ' Out-of-range IDs are clamped to 1–6, so 0 shares slot 1 and 9 shares slot 6.
-        If (tunerFriendlyID > 6) Then
-            tunerFriendlyID = 6
+        If (tunerFriendlyID > CV247Constants.CVDVR_MAX_SUPPORT_TUNERS) Then
+            tunerFriendlyID = CV247Constants.CVDVR_MAX_SUPPORT_TUNERS
         ElseIf (tunerFriendlyID < 1) Then
             tunerFriendlyID = 1
         End If

@@ -70,7 +70,7 @@ Public Class addScheduleItemForManagedCPP
     ''' form is reused across showings until it is disposed.
     ''' </summary>
     Public Shared Function Instance(ByVal tunerFriendlyID As Byte) As addScheduleItemForManagedCPP
-        If (tunerFriendlyID > 6) Then tunerFriendlyID = 6
+        If (tunerFriendlyID > OBLETRA.Utility.CV247Constants.CVDVR_MAX_SUPPORT_TUNERS) Then tunerFriendlyID = OBLETRA.Utility.CV247Constants.CVDVR_MAX_SUPPORT_TUNERS
         If (tunerFriendlyID < 1) Then tunerFriendlyID = 1
 
 
