@@ -59,8 +59,7 @@ Public Class XmlTunerRecording
 
     Public ReadOnly Property Count() As Integer Implements System.Collections.ICollection.Count
         Get
-            Dim value As Integer = Me.DVBTProgramList.Count
-            Return value
+            Return Me.DVBTProgramList.Count
         End Get
     End Property
 
