@@ -10,8 +10,7 @@ Partial Friend Class HiddenTabControl
 
     Protected Overrides ReadOnly Property CreateParams() As CreateParams
         Get
-            Dim params As CreateParams = MyBase.CreateParams
-            Return params
+            Return MyBase.CreateParams
         End Get
     End Property
 
