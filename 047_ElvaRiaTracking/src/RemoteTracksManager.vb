@@ -176,8 +176,7 @@ Public Class RemoteTracksManager
     End Sub
 
     Public Function GetTrackIDs() As Guid()
-        Dim idArray As Guid() = DirectCast(_tracksIds.ToArray(GetType(Guid)), Guid())
-        Return idArray
+        Return DirectCast(_tracksIds.ToArray(GetType(Guid)), Guid())
     End Function
 
     Public Overrides Function InitializeLifetimeService() As Object
