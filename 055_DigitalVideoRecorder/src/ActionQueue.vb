@@ -567,18 +567,15 @@ Public Class ActionQueue
     End Function
 
     Public Function GetManualCapturingItem() As TunerConfig.Tuner
-        Dim lviItem As TunerConfig.Tuner = Me.TunerActionQueue.ItemQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.IsTunerManualCapturingStarted)
-        Return lviItem
+        Return Me.TunerActionQueue.ItemQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.IsTunerManualCapturingStarted)
     End Function
 
     Public Function GetScheduleCapturingItem() As TunerConfig.Tuner
-        Dim lviItem As TunerConfig.Tuner = Me.TunerActionQueue.ItemQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.IsTunerScheduleCapturingInitialised OrElse p1.IsTunerScheduleCapturingStarted())
-        Return lviItem
+        Return Me.TunerActionQueue.ItemQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.IsTunerScheduleCapturingInitialised OrElse p1.IsTunerScheduleCapturingStarted())
     End Function
 
     Public Function GetDVBTScanItem() As OBLETRA.TunerConfig.Tuner
-        Dim lviItem As TunerConfig.Tuner = Me.TunerActionQueue.ItemQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.IsScanDVBTIntheMiddle)
-        Return lviItem
+        Return Me.TunerActionQueue.ItemQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.IsScanDVBTIntheMiddle)
 
     End Function
 
