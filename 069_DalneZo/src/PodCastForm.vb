@@ -574,7 +574,7 @@ Partial Public Class PodCastForm
             End If
             'Creates the object in the new position
             Dim targetTreeView As System.Windows.Forms.TreeView = CType(sender, System.Windows.Forms.TreeView)
-            Dim draggedNode As PodcastNode = CType(CType(e.Data.GetData("DalneZo.PodcastNode"), TreeNode), PodcastNode)
+            Dim draggedNode As PodcastNode = CType(e.Data.GetData("DalneZo.PodcastNode"), PodcastNode)
             Dim targetNode As CvCategoryNode = CType(targetTreeView.SelectedNode, CvCategoryNode)
 
             If (Not targetNode Is Nothing) Then
