@@ -23,7 +23,7 @@ Partial Public Class AccessManagerForm
 
             End If
             'retrieve the permission value for the selected library object and add it to the list
-            Dim allowedList As ArrayList = ReturnAccessibleGroups2(CType(libraryNode.PermissionValue, Integer))
+            Dim allowedList As ArrayList = ReturnAccessibleGroups(CType(libraryNode.PermissionValue, Integer))
 
             For c As Integer = 0 To allowedList.Count - 1
                 Dim li As New ListViewItem
@@ -34,7 +34,7 @@ Partial Public Class AccessManagerForm
                 accessAllowedListView.Items.Add(li)
             Next
             'populate the right hand side with accessible groups: i.e. the difference between the total permission value of "administrator" minus permission value for current node
-            Dim deniedList As ArrayList = ReturnAccessibleGroups2(CInt(totalPermissionValue - CType(libraryNode.PermissionValue, Double)))
+            Dim deniedList As ArrayList = ReturnAccessibleGroups(CInt(totalPermissionValue - CType(libraryNode.PermissionValue, Double)))
             For c As Integer = 0 To deniedList.Count - 1
                 Dim li As New ListViewItem
                 Dim rw As DataRow = CType(deniedList.Item(c), DataRow)
@@ -68,7 +68,7 @@ Partial Public Class AccessManagerForm
                 ' For ratings the tag holds the value of the denied groups, so this is the reverse
                 ' of RefreshAccessLists. The allowed list gets the total minus the tag and the
                 ' denied list gets the tag itself.
-                Dim allowedList As ArrayList = ReturnAccessibleGroups2(CType(ratingAdmin - li.Tag, Integer))
+                Dim allowedList As ArrayList = ReturnAccessibleGroups(CType(ratingAdmin - li.Tag, Integer))
                 For c As Integer = 0 To allowedList.Count - 1
                     Dim lii As New ListViewItem
                     Dim rw As DataRow = CType(allowedList.Item(c), DataRow)
@@ -78,7 +78,7 @@ Partial Public Class AccessManagerForm
                     videoRatingAccessAllowedListView.Items.Add(lii)
                 Next
 
-                Dim deniedList As ArrayList = ReturnAccessibleGroups2(CInt(li.Tag))
+                Dim deniedList As ArrayList = ReturnAccessibleGroups(CInt(li.Tag))
                 For c As Integer = 0 To deniedList.Count - 1
                     Dim lii As New ListViewItem
                     Dim rw As DataRow = CType(deniedList.Item(c), DataRow)
@@ -114,7 +114,7 @@ Partial Public Class AccessManagerForm
 
             End If
             'retrieve the permission value for the selected library object and add it to the list
-            Dim allowedList As ArrayList = ReturnAccessibleGroups2(CType(libraryNode.PermissionValue, Integer))
+            Dim allowedList As ArrayList = ReturnAccessibleGroups(CType(libraryNode.PermissionValue, Integer))
 
             For c As Integer = 0 To allowedList.Count - 1
                 Dim li As New ListViewItem
@@ -125,7 +125,7 @@ Partial Public Class AccessManagerForm
                 lessonAccessAllowedListView.Items.Add(li)
             Next
             'populate the right hand side with accessible groups: i.e. the difference between the total permission value of "administrator" minus permission value for current node
-            Dim deniedList As ArrayList = ReturnAccessibleGroups2(CInt(totalPermissionValue - CType(libraryNode.PermissionValue, Double)))
+            Dim deniedList As ArrayList = ReturnAccessibleGroups(CInt(totalPermissionValue - CType(libraryNode.PermissionValue, Double)))
             For c As Integer = 0 To deniedList.Count - 1
                 Dim li As New ListViewItem
                 Dim rw As DataRow = CType(deniedList.Item(c), DataRow)

@@ -113,7 +113,7 @@ Partial Public Class AccessManagerForm
     ''' whose AccessValue equals that power of two, e.g. 6 returns the rows with AccessValue 2 and
     ''' 4. On error the user is told and an empty list is returned.
     ''' </summary>
-    Private Function ReturnAccessibleGroups2(ByVal number As Integer) As ArrayList
+    Private Function ReturnAccessibleGroups(ByVal number As Integer) As ArrayList
         Try
 
 
