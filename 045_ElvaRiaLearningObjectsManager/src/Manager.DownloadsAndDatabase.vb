@@ -67,7 +67,7 @@ Partial Public Class Manager
     ''' child of a category node with categoryID and its id equals loraxid. Only category nodes
     ''' are descended. Returns Nothing when there is no match.
     ''' </summary>
-    Private Function findNode4(ByVal ParentNode As CVTreeNode, ByVal loraxid As String, ByVal categoryID As String) As CVTreeNode
+    Private Function findNodeByLoraxId(ByVal ParentNode As CVTreeNode, ByVal loraxid As String, ByVal categoryID As String) As CVTreeNode
         'return values
         Dim rtnNode As CVTreeNode
         Dim currentNode As CVTreeNode
@@ -87,7 +87,7 @@ Partial Public Class Manager
 
                 ' Subcategories are searched after this category's own videos and before the
                 ' next sibling category. The first match in that order is returned.
-                rtnNode = findNode4(currentNode, loraxid, categoryID)
+                rtnNode = findNodeByLoraxId(currentNode, loraxid, categoryID)
                 If rtnNode IsNot Nothing Then
                     Return rtnNode
 
@@ -316,7 +316,7 @@ Partial Public Class Manager
                                 cmpltCount += 1
                             Else
                                 node = findNode(tvCVCategories.Nodes.Item(0), objItem)
-                                inode = findNode2(tvCVCategories.Nodes.Item(0), objItem, True)
+                                inode = findNodeByCategoryName(tvCVCategories.Nodes.Item(0), objItem, True)
                                 ' Either tree lookup may return Nothing, and each icon is
                                 ' changed only when its node was found.
                                 If inode IsNot Nothing Then

@@ -708,7 +708,7 @@ Partial Public Class Manager
         Return Nothing
     End Function
 
-    Private Function findNode2(ByVal ParentNode As CVTreeNode, ByVal obj As ObjectItem, Optional ByVal blRecursive As Boolean = True) As CVTreeNode
+    Private Function findNodeByCategoryName(ByVal ParentNode As CVTreeNode, ByVal obj As ObjectItem, Optional ByVal blRecursive As Boolean = True) As CVTreeNode
         If obj Is Nothing Then
             Return Nothing
         End If
@@ -717,7 +717,7 @@ Partial Public Class Manager
         For Each catNode As CVTreeNode In ParentNode.Nodes
             ' When blRecursive is False, child categories are not searched.
             If (catNode.GetNodeType = CVNodeType.CVCategory) And blRecursive = True Then
-                objNode = findNode2(catNode, obj, True)
+                objNode = findNodeByCategoryName(catNode, obj, True)
                 If (objNode IsNot Nothing) Then
                     Return objNode
                 End If
@@ -735,7 +735,7 @@ Partial Public Class Manager
         Return Nothing
     End Function
 
-    Private Function findNode3(ByVal ParentNode As CVTreeNode, ByVal obj As ObjectItem) As CVTreeNode
+    Private Function findNodeByCategoryNameRecursive(ByVal ParentNode As CVTreeNode, ByVal obj As ObjectItem) As CVTreeNode
         If obj Is Nothing Then
             Return Nothing
         End If
@@ -743,7 +743,7 @@ Partial Public Class Manager
         Dim objNode As CVTreeNode
         For Each catNode As CVTreeNode In ParentNode.Nodes
             If (catNode.GetNodeType() = CVNodeType.CVCategory) Then
-                objNode = findNode3(catNode, obj)
+                objNode = findNodeByCategoryNameRecursive(catNode, obj)
                 If objNode IsNot Nothing Then
                     Return objNode
                 End If

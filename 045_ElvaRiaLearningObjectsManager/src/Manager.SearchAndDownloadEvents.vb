@@ -453,7 +453,7 @@ Partial Public Class Manager
 
                 Try
                     ' The first column holds the category ID, which
-                    ' lvElvaRiaCategories_DoubleClick passes to findNode4.
+                    ' lvElvaRiaCategories_DoubleClick passes to findNodeByLoraxId.
                     dgiItem = lvElvaRiaCategories.Items.Add(dtrCategory.ID)
                     dgiItem.SubItems.Add(dtrCategory.CategoryTitle)
                 Catch ex As Threading.ThreadAbortException
@@ -559,7 +559,7 @@ Partial Public Class Manager
         If lvDownloads.SelectedIndices.Count > 0 Then
             ' The row index is used directly as an index into downloadList, so the rows must stay
             ' in the same order as that list.
-            tvObjects.SelectedNode = findNode2(DirectCast(tvObjects.Nodes(0), CVTreeNode), downloadList.GetObject(lvDownloads.SelectedIndices(0)), True)
+            tvObjects.SelectedNode = findNodeByCategoryName(DirectCast(tvObjects.Nodes(0), CVTreeNode), downloadList.GetObject(lvDownloads.SelectedIndices(0)), True)
             tvCVCategories.SelectedNode = findNode(DirectCast(tvCVCategories.Nodes(0), CVTreeNode), downloadList.GetObject(lvDownloads.SelectedIndices(0)))
         End If
     End Sub
@@ -747,7 +747,7 @@ Partial Public Class Manager
             Exit Sub
         End If
 
-        tvCVCategories.SelectedNode = findNode4(DirectCast(tvCVCategories.Nodes(0), CVTreeNode), txtLoraxID.Text, lvElvaRiaCategories.SelectedItems(0).Text)
+        tvCVCategories.SelectedNode = findNodeByLoraxId(DirectCast(tvCVCategories.Nodes(0), CVTreeNode), txtLoraxID.Text, lvElvaRiaCategories.SelectedItems(0).Text)
 
         tbcManager.SelectedTab = tabOverview
         tvCVCategories.Select()
