@@ -30,7 +30,7 @@ Class CvUiUtil
                    "The database may have been corrupted." & vbCrLf & vbCrLf & _
                    ex.Message + ex.StackTrace, MsgBoxStyle.Critical, CvPodcastInfo.Product)
 
-            Log.z("refreshCategoryTree" & vbCrLf & vbCrLf & ex.Message)
+            Log.WriteInfo("refreshCategoryTree" & vbCrLf & vbCrLf & ex.Message)
         End Try
     End Sub
 

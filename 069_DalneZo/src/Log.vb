@@ -14,7 +14,7 @@ Public Class Log
         End Get
     End Property
 
-    Public Shared Sub z(ByVal message As String)
+    Public Shared Sub WriteInfo(ByVal message As String)
         Write("INFO", message)
     End Sub
 

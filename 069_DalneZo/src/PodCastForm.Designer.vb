@@ -17,7 +17,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
 
-            Log.z("dispose : " & ex.ToString())
+            Log.WriteInfo("dispose : " & ex.ToString())
 
         End Try
 

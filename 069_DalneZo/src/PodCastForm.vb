@@ -151,7 +151,7 @@ Partial Public Class PodCastForm
                 ' such a file back gives a DataSet with no Channels table. This is why every
                 ' reader checks Tables.Contains and adds the columns again.
                 If Not (System.IO.File.Exists(cacheDirectory & "\Channels.xml")) Then
-                    Log.z("Writing empty channels xml")
+                    Log.WriteInfo("Writing empty channels xml")
                     channelsDataSet.Tables.Add("Channels")
                     channelsDataTable = channelsDataSet.Tables("Channels")
                     channelsDataTable.Columns.Add("Title")
@@ -180,7 +180,7 @@ Partial Public Class PodCastForm
                 End If
             Catch ex As Exception
                 MsgBox("Podcast Manager could not write downloaded episode list to file. Error Code : -5789" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-                Log.z("Form_load Error Code : -5789" & ex.Message + vbNewLine + ex.StackTrace)
+                Log.WriteInfo("Form_load Error Code : -5789" & ex.Message + vbNewLine + ex.StackTrace)
             End Try
 
             refreshChannelList()
@@ -190,7 +190,7 @@ Partial Public Class PodCastForm
 
             ManifestFileWriter.WriteManifest()
         Catch ex As Exception
-            Log.z("Podcast Load : " & ex.ToString())
+            Log.WriteInfo("Podcast Load : " & ex.ToString())
         End Try
         'Creates the download queue thread
         Try
@@ -202,7 +202,7 @@ Partial Public Class PodCastForm
             downloadQueueThread.Priority = ThreadPriority.Lowest
             downloadQueueThread.Start()
         Catch ex As Exception
-            Log.z("Could not start download queue " & ex.ToString())
+            Log.WriteInfo("Could not start download queue " & ex.ToString())
         End Try
     End Sub
     Private Sub FormClose(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
@@ -223,7 +223,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Closing form : " & ex.ToString())
+            Log.WriteInfo("Closing form : " & ex.ToString())
         End Try
     End Sub
     ''' <summary>
@@ -274,7 +274,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox("Podcast Manager encountered a problem while accessing a the database. The database may have been corrupted. Error Code : -5775." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Podcast Manager encountered a problem whilst retrieving categories from ElvaRia database. Error Code : -5775 " & ex.ToString())
+            Log.WriteInfo("Podcast Manager encountered a problem whilst retrieving categories from ElvaRia database. Error Code : -5775 " & ex.ToString())
         End Try
     End Sub
     ''' <summary>
@@ -326,7 +326,7 @@ Partial Public Class PodCastForm
             Return childNodeArray
         Catch ex As Exception
             MsgBox("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code : -5731. " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code : -5731. " & ex.ToString())
+            Log.WriteInfo("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code : -5731. " & ex.ToString())
             Throw ex
         End Try
     End Function
@@ -341,7 +341,7 @@ Partial Public Class PodCastForm
             Return audioChapterArray
         Catch ex As Exception
             MsgBox("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code: -5732. " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code: -5732 " & ex.ToString())
+            Log.WriteInfo("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code: -5732 " & ex.ToString())
             Throw ex
         End Try
     End Function
@@ -353,7 +353,7 @@ Partial Public Class PodCastForm
         ' Builds one ChannelNode per channel and adds a PodcastNode under it for each row of
         ' Downloadedepisodes.xml whose ChannelURL equals the channel's Link. That file is read
         ' once for every channel.
-        Log.z("Refreshing channel tree")
+        Log.WriteInfo("Refreshing channel tree")
 
         channelTreeView.Nodes.Clear()
 
@@ -362,21 +362,21 @@ Partial Public Class PodCastForm
         Dim ChannelDataTable As New DataTable
 
         If Not (System.IO.File.Exists(cacheDirectory & "\Channels.xml")) Then
-            Log.z("refreshChannelTree : Could not find the channel list")
+            Log.WriteInfo("refreshChannelTree : Could not find the channel list")
             MsgBox("Podcast Manager could not locate the channel list. Please restart the Podcast Download Manager", MsgBoxStyle.Critical, "Podcast Download Manager")
         End If
 
         Try
             ChannelDataSet.ReadXml(cacheDirectory & "\Channels.xml")
         Catch ex As Exception
-            Log.z("refreshChannelTree : " & ex.ToString())
+            Log.WriteInfo("refreshChannelTree : " & ex.ToString())
             MsgBox("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list.", MsgBoxStyle.Exclamation, Me.Text)
         End Try
 
         'If the Channels.xml does not contain a channels table, write it
         Try
             If Not (ChannelDataSet.Tables.Contains("Channels")) Then
-                Log.z("Writing empty channels xml")
+                Log.WriteInfo("Writing empty channels xml")
                 ChannelDataSet.Tables.Add("Channels")
                 ChannelDataTable = ChannelDataSet.Tables("Channels")
                 ChannelDataTable.Columns.Add("Title")
@@ -385,7 +385,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox("Podcast Manager could not write channel list to file" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Podcast Manager could not write channel list to file. Error Code : -5791" & ex.ToString())
+            Log.WriteInfo("Podcast Manager could not write channel list to file. Error Code : -5791" & ex.ToString())
         End Try
 
         Try
@@ -406,7 +406,7 @@ Partial Public Class PodCastForm
                         downloadedEpisodesDataSet.ReadXml(cacheDirectory & "\Downloadedepisodes.xml")
                     Catch exml As Exception
                         MsgBox("Podcast Manager could not parse the downloaded episodes list, it may have been corrupted or missing. Creating new downloaded episode list" & vbNewLine & vbNewLine & exml.Message, MsgBoxStyle.Exclamation, Me.Text)
-                        Log.z("refreshChannelTree : " & exml.ToString())
+                        Log.WriteInfo("refreshChannelTree : " & exml.ToString())
                     End Try
 
                     Try
@@ -421,7 +421,7 @@ Partial Public Class PodCastForm
                         End If
                     Catch eml As Exception
                         MsgBox("Podcast Manager could not write downloaded episode list to file" & vbNewLine & vbNewLine & eml.Message, MsgBoxStyle.Critical, Me.Text)
-                        Log.z("refreshChannelTree" & eml.ToString())
+                        Log.WriteInfo("refreshChannelTree" & eml.ToString())
                     End Try
 
                     Try
@@ -440,7 +440,7 @@ Partial Public Class PodCastForm
                         End If
                     Catch oml2 As Exception
                         MsgBox("Podcast Manager could not parse the downloaded episodes list, it may have been corrupted" & vbNewLine & vbNewLine & oml2.Message, MsgBoxStyle.Exclamation, Me.Text)
-                        Log.z("refreshChannelTree : " & oml2.ToString())
+                        Log.WriteInfo("refreshChannelTree : " & oml2.ToString())
                     End Try
                     channelTreeView.Nodes.Add(channelLink)
                 Next
@@ -448,7 +448,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox("Podcast Manager encountered a problem while accessing a dataset/datatable. Error Code : -5733. " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Podcast Download Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code : -5733. " & ex.ToString())
+            Log.WriteInfo("Podcast Download Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted. Error Code : -5733. " & ex.ToString())
         End Try
 
     End Sub
@@ -481,7 +481,7 @@ Partial Public Class PodCastForm
             'Begin dragging
             DoDragDrop(e.Item, DragDropEffects.Move)
         Catch ex As Exception
-            Log.z("Podcast Manager could not perform a drag drop action " & ex.ToString())
+            Log.WriteInfo("Podcast Manager could not perform a drag drop action " & ex.ToString())
         End Try
     End Sub
 
@@ -511,7 +511,7 @@ Partial Public Class PodCastForm
                 e.Effect = DragDropEffects.None
             End If
         Catch ex As Exception
-            Log.z("Podcast Download Manager could not perform a drag drop action " & ex.ToString())
+            Log.WriteInfo("Podcast Download Manager could not perform a drag drop action " & ex.ToString())
 
         End Try
     End Sub
@@ -564,7 +564,7 @@ Partial Public Class PodCastForm
 
             e.Effect = DragDropEffects.Move
         Catch ex As Exception
-            Log.z("Podcast Download Manager could not perform a drag drop action " & ex.ToString())
+            Log.WriteInfo("Podcast Download Manager could not perform a drag drop action " & ex.ToString())
         End Try
     End Sub
     Public Sub elvariaCategoriesView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles elvariaCategoriesView.DragDrop
@@ -597,7 +597,7 @@ Partial Public Class PodCastForm
                                 episode.EnsureVisible()
                                 targetTreeView.SelectedNode = filesystemFile
                             Else
-                                Log.z("Unable to insert " & episode.podcastTitle & " into database")
+                                Log.WriteInfo("Unable to insert " & episode.podcastTitle & " into database")
                             End If
                         Else
                             ' The target category no longer exists in the database, so the tree is
@@ -611,7 +611,7 @@ Partial Public Class PodCastForm
             End If
 
         Catch ex As Exception
-            Log.z("Podcast Download Manager could not perform a drag drop action " & ex.ToString())
+            Log.WriteInfo("Podcast Download Manager could not perform a drag drop action " & ex.ToString())
         End Try
     End Sub
 
@@ -631,25 +631,25 @@ Partial Public Class PodCastForm
         Try
             If (Not (System.IO.File.Exists(cacheDirectory & "\" & cvFileName))) Then
                 MsgBox(cvFileName & " was missing from the cache directory, please re-download this file.", MsgBoxStyle.Exclamation, Me.Text)
-                Log.z("insertIntoDatabase : File was missing : " & cvFileName)
+                Log.WriteInfo("insertIntoDatabase : File was missing : " & cvFileName)
                 refreshDownloadedEpisodeList()
                 refreshChannelTree()
                 Return False
             End If
         Catch exch As Exception
             MsgBox(exch.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("insertIntoDatabase : " + exch.ToString())
+            Log.WriteInfo("insertIntoDatabase : " + exch.ToString())
             Return False
         End Try
 
-        Log.z("Connecting to database")
+        Log.WriteInfo("Connecting to database")
 
         Dim OleDB_cx As OleDbConnection
         Try
             OleDB_cx = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" + databaseFilePath + ";Persist Security Info=False")
             OleDB_cx.Open()
         Catch ex As Exception
-            Log.z("insertIntoDatabase : " + ex.ToString())
+            Log.WriteInfo("insertIntoDatabase : " + ex.ToString())
             MsgBox("Podcast Manager could not connect to ElvaRia database. Error: -5702 " & vbNewLine & vbNewLine & ex.Message & System.Environment.NewLine _
                    & "It should be located at " & databaseFilePath & System.Environment.NewLine & _
                    "Please report this error to your system adminstrator." & System.Environment.NewLine & _
@@ -658,11 +658,11 @@ Partial Public Class PodCastForm
         End Try
 
         'Checks if the Category ID actually exists and inserts a new audio chapter entry
-        Log.z("Insert into CV_Videos")
+        Log.WriteInfo("Insert into CV_Videos")
         ' The category is checked again on its own connection, so one removed since the tree was
         ' loaded is rejected here.
         If (Not (ifCategoryExists(categoryID))) Then
-            Log.z("Category ID : " & CStr(categoryID) & "does not exist")
+            Log.WriteInfo("Category ID : " & CStr(categoryID) & "does not exist")
             Return False
 
         Else
@@ -749,7 +749,7 @@ Partial Public Class PodCastForm
 
             Catch ex As Exception
                 MsgBox("Podcast Manager encountered an error while updating the database, Error Code : -5720 " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-                Log.z("Podcast Manager encountered an error while updating the database, Error Code : -5720." & ex.ToString())
+                Log.WriteInfo("Podcast Manager encountered an error while updating the database, Error Code : -5720." & ex.ToString())
                 Return False
             End Try
 
@@ -763,32 +763,32 @@ Partial Public Class PodCastForm
 
             Catch ex As Exception
                 MsgBox("Podcast Manager encountered an error while reading from the database. Error Code : -5711 " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-                Log.z("Podcast Manager encountered an error while reading from the database. Error Code : -5711. " & ex.ToString())
+                Log.WriteInfo("Podcast Manager encountered an error while reading from the database. Error Code : -5711. " & ex.ToString())
                 Try
                     OleDB_tx.Rollback()
                 Catch ex2 As Exception
-                    Log.z("insertIntoDatabase : " + ex.ToString())
+                    Log.WriteInfo("insertIntoDatabase : " + ex.ToString())
                 End Try
                 Return False
             End Try
 
             'Copies the file into the ElvaRia Media Library
             Try
-                Log.z("Copying " & cvFileName & " to datapath")
+                Log.WriteInfo("Copying " & cvFileName & " to datapath")
                 ' File.Copy without the overwrite flag throws if the target exists. A leftover
                 ' file with this ID is therefore deleted first.
                 If (System.IO.File.Exists(audioFileDirPath & "\" & CStr(audioChapterID) & ".mp3")) Then
                     System.IO.File.Delete(audioFileDirPath & "\" & CStr(audioChapterID) & ".mp3")
-                    Log.z("insertIntoDatabase : Deleting a file from the ElvaRia Library - does not match database entry ")
+                    Log.WriteInfo("insertIntoDatabase : Deleting a file from the ElvaRia Library - does not match database entry ")
                 End If
                 System.IO.File.Copy(cacheDirectory & "\" & cvFileName, audioFileDirPath & "\" & CStr(audioChapterID) & ".mp3")
             Catch ex2 As Exception
-                Log.z("insertIntoDatabase : " + ex2.ToString())
+                Log.WriteInfo("insertIntoDatabase : " + ex2.ToString())
                 MsgBox("Podcast Manager was unable to copy the file " & CStr(audioChapterID) & ".mp3 to the ElvaRia Library Server. Error Code : -5780" & vbNewLine & vbNewLine & ex2.Message, MsgBoxStyle.Critical, Me.Text)
                 Try
                     OleDB_tx.Rollback()
                 Catch ex3 As Exception
-                    Log.z("insertIntoDatabase : " + ex2.ToString())
+                    Log.WriteInfo("insertIntoDatabase : " + ex2.ToString())
                 End Try
                 Return False
             End Try
@@ -798,12 +798,12 @@ Partial Public Class PodCastForm
                 Dim fileEncryptor As New Encryption
                 fileEncryptor.EncryptFile(audioFileDirPath & "\" & CStr(audioChapterID) & ".mp3")
             Catch ex2 As Exception
-                Log.z("insertIntoDatabase : " + ex2.ToString())
+                Log.WriteInfo("insertIntoDatabase : " + ex2.ToString())
                 MsgBox("Podcast Manager was unable to encrypt the file " & CStr(audioChapterID) & ".mp3  the target file may be used by another process. Error Code : -5781" & vbNewLine & vbNewLine & ex2.Message, MsgBoxStyle.Critical, Me.Text)
                 Try
                     OleDB_tx.Rollback()
                 Catch ex3 As Exception
-                    Log.z("insertIntoDatabase : " + ex2.ToString())
+                    Log.WriteInfo("insertIntoDatabase : " + ex2.ToString())
                 End Try
                 Return False
             End Try
@@ -815,7 +815,7 @@ Partial Public Class PodCastForm
                 OleDB_tx.Commit()
                 OleDB_cx.Close()
             Catch ex As Exception
-                Log.z("insertIntoDatabase : " + ex.ToString())
+                Log.WriteInfo("insertIntoDatabase : " + ex.ToString())
             End Try
 
             Return True
@@ -848,7 +848,7 @@ Partial Public Class PodCastForm
             End Using
 
         Catch ex As Exception
-            Log.z(String.Format("Failed to get library category info (Category ID: {0}) - {1}", categoryID, ex.ToString()))
+            Log.WriteInfo(String.Format("Failed to get library category info (Category ID: {0}) - {1}", categoryID, ex.ToString()))
 
         Finally
             If OleDB_cx IsNot Nothing Then
@@ -876,7 +876,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("podcastManagement_resize : " & ex.ToString())
+            Log.WriteInfo("podcastManagement_resize : " & ex.ToString())
         End Try
 
         Try
@@ -896,7 +896,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("podcastManagement_resize :" & ex.ToString())
+            Log.WriteInfo("podcastManagement_resize :" & ex.ToString())
         End Try
 
 
@@ -929,7 +929,7 @@ Partial Public Class PodCastForm
                                 NewnodePosition.ImageIndex = 2
                                 selectedCvNode.Nodes.Add(NewnodePosition)
                             Else
-                                Log.z("Podcast Download Manager could not insert" & existingChannelNode.podcastTitle & "into database")
+                                Log.WriteInfo("Podcast Download Manager could not insert" & existingChannelNode.podcastTitle & "into database")
                             End If
                         End If
                     End If
@@ -940,7 +940,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("Failed to add podcast audio to the library: " + ex.ToString())
+            Log.WriteInfo("Failed to add podcast audio to the library: " + ex.ToString())
         End Try
     End Sub
     ''' <summary>
@@ -964,7 +964,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("channelTreeView_AfterSelect : " & ex.ToString())
+            Log.WriteInfo("channelTreeView_AfterSelect : " & ex.ToString())
         End Try
     End Sub
     Private Sub elvariaCategoriesView_AfterSelect(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvariaCategoriesView.AfterSelect
@@ -985,7 +985,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("elvariaCategoriesView_AfterSelect : " & ex.ToString())
+            Log.WriteInfo("elvariaCategoriesView_AfterSelect : " & ex.ToString())
         End Try
     End Sub
     Private Sub channelTreeView_onClick(ByVal sender As Object, ByVal e As MouseEventArgs) Handles channelTreeView.MouseDown
@@ -997,7 +997,7 @@ Partial Public Class PodCastForm
                 channelTreeView.SelectedNode = selectednode
             End If
         Catch ex As Exception
-            Log.z("channelTreeView_onClick" & ex.ToString())
+            Log.WriteInfo("channelTreeView_onClick" & ex.ToString())
         End Try
     End Sub
 
@@ -1016,14 +1016,14 @@ Partial Public Class PodCastForm
         Try
             ChannelDataSet.ReadXml(cacheDirectory & "\Channels.xml")
         Catch ex As Exception
-            Log.z("refreshChannelList : " & ex.ToString())
+            Log.WriteInfo("refreshChannelList : " & ex.ToString())
             MsgBox("Podcast Manager could not parse the channel list, it may have been corrupted or is missing. Creating new channel list." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, Me.Text)
         End Try
 
         'If the Channels.xml does not contain a channels table, write it
         Try
             If Not (ChannelDataSet.Tables.Contains("Channels")) Then
-                Log.z("Writing empty channels xml")
+                Log.WriteInfo("Writing empty channels xml")
                 ChannelDataSet.Tables.Add("Channels")
                 ChannelDataTable = ChannelDataSet.Tables("Channels")
                 ChannelDataTable.Columns.Add("Title")
@@ -1031,7 +1031,7 @@ Partial Public Class PodCastForm
                 ChannelDataSet.WriteXml(cacheDirectory & "\Channels.xml")
             End If
         Catch ex As Exception
-            Log.z("refreshChannelList : " & ex.ToString())
+            Log.WriteInfo("refreshChannelList : " & ex.ToString())
             MsgBox("Podcast Manager could not write channel list to file" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
 
@@ -1048,7 +1048,7 @@ Partial Public Class PodCastForm
                 Next
             End If
         Catch ex As Exception
-            Log.z("refreshChannelList : " & ex.ToString())
+            Log.WriteInfo("refreshChannelList : " & ex.ToString())
             MsgBox("Podcast Manager encountered an error while accessing the channel listview control" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
     End Sub
@@ -1092,7 +1092,7 @@ Partial Public Class PodCastForm
             feedRequest.AllowAutoRedirect = True
             feedRequest.UserAgent = CvPodcastInfo.HttpUserAgentString
         Catch ex As Exception
-            Log.z("addFeed_click : " & ex.ToString())
+            Log.WriteInfo("addFeed_click : " & ex.ToString())
             MsgBox(String.Format("ElvaRia Podcast Manager cannot connect to {0}. " & _
                     "Please make sure that the entered podcast URL is correct and the proxy settings are correct.{1}{1}{2}", channelURL, vbNewLine, ex.Message), _
                     MsgBoxStyle.Exclamation, Me.Text)
@@ -1102,7 +1102,7 @@ Partial Public Class PodCastForm
         Try
             feedRequest.Proxy = GetCurrentProxy()
         Catch eproxy As Exception
-            Log.z("addFeed_click : " + eproxy.ToString())
+            Log.WriteInfo("addFeed_click : " + eproxy.ToString())
             MsgBox("Podcast Manager could not create a web proxy. Error : -5760 " & vbNewLine & vbNewLine & eproxy.Message, MsgBoxStyle.Exclamation, Me.Text)
             Return
         End Try
@@ -1119,7 +1119,7 @@ Partial Public Class PodCastForm
             End If
             Return
         Catch exfeed As Exception
-            Log.z("addFeed_click : " + exfeed.ToString())
+            Log.WriteInfo("addFeed_click : " + exfeed.ToString())
             MsgBox("Podcast Manager encountered a problem while loading the podcast feed :" & vbNewLine & vbNewLine & exfeed.Message, MsgBoxStyle.Critical, Me.Text)
             Return
         End Try
@@ -1158,7 +1158,7 @@ Partial Public Class PodCastForm
                 Dim podcastChannelLinkDescription As String = feedNode.InnerText
             Next
         Catch exxml As Exception
-            Log.z("addFeed_click : " + exxml.ToString())
+            Log.WriteInfo("addFeed_click : " + exxml.ToString())
             MsgBox("Podcast Manager encountered a problem while parsing the podcast feed - feed may not conform to the RSS 2.0 Specification" & vbNewLine & vbNewLine & exxml.Message, MsgBoxStyle.Critical, Me.Text)
             Return
         End Try
@@ -1174,7 +1174,7 @@ Partial Public Class PodCastForm
         Try
             channelsDataSet.ReadXml(cacheDirectory & "\Channels.xml")
         Catch ex As Exception
-            Log.z("addFeed_click : " & ex.ToString())
+            Log.WriteInfo("addFeed_click : " & ex.ToString())
             MsgBox("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list.", MsgBoxStyle.Exclamation, Me.Text)
         End Try
 
@@ -1194,7 +1194,7 @@ Partial Public Class PodCastForm
         Try
             channelsDataSet.ReadXml(cacheDirectory & "\Channels.xml")
         Catch ex As Exception
-            Log.z("addFeed_Click : " & ex.ToString())
+            Log.WriteInfo("addFeed_Click : " & ex.ToString())
             MsgBox("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list.", MsgBoxStyle.Exclamation, Me.Text)
         End Try
 
@@ -1214,7 +1214,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox("Podcast Manager could not write channel list to file." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("addFeed_click : " & ex.ToString())
+            Log.WriteInfo("addFeed_click : " & ex.ToString())
         End Try
 
         txtFeedUrl.Text = ""
@@ -1255,10 +1255,10 @@ Partial Public Class PodCastForm
             ' way. A change here must be made in all of them, or downloaded files will no longer
             ' be found.
             md5EncryptedfileName = Encryption.MD5Encrypt(episodeURL) & ".mp3"
-            Log.z("Downloading file : " & episodeURL & ":" & md5EncryptedfileName)
+            Log.WriteInfo("Downloading file : " & episodeURL & ":" & md5EncryptedfileName)
         Catch exg As Exception
             MsgBox(exg.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("downloadPodcast : " & exg.ToString())
+            Log.WriteInfo("downloadPodcast : " & exg.ToString())
         End Try
 
         ' A VB array bound is the upper index, so this array has 257 bytes. Each Read asks for at
@@ -1276,7 +1276,7 @@ Partial Public Class PodCastForm
             dlWebRequest.AllowAutoRedirect = True
             dlWebRequest.UserAgent = CvPodcastInfo.HttpUserAgentString
         Catch exr As Exception
-            Log.z("downloadPodcast : " & exr.ToString())
+            Log.WriteInfo("downloadPodcast : " & exr.ToString())
             MsgBox("Podcast Manager encountered a problem while creating a web request. Error Code : -5751. " & vbNewLine & vbNewLine & exr.Message, MsgBoxStyle.Critical, Me.Text)
             queueView.Items(0).Selected = True
             continueDownload = False
@@ -1287,7 +1287,7 @@ Partial Public Class PodCastForm
         Try
             dlWebRequest.Proxy = GetCurrentProxy()
         Catch eproxy As Exception
-            Log.z("downloadPodcast : " + eproxy.ToString())
+            Log.WriteInfo("downloadPodcast : " + eproxy.ToString())
             MsgBox("Podcast Manager could not create a web proxy. Error : -5760 " & vbNewLine & vbNewLine & eproxy.Message, MsgBoxStyle.Exclamation, Me.Text)
             Return
         End Try
@@ -1299,7 +1299,7 @@ Partial Public Class PodCastForm
             dlWebResponse = dlWebRequest.GetResponse()
         Catch exw As Exception
             MsgBox("Podcast Manager encountered a problem while waiting for a response from the server. Error Code : -5752. " & vbNewLine & vbNewLine & exw.Message, MsgBoxStyle.Exclamation, Me.Text)
-            Log.z("Download Podcast exception : " & exw.ToString())
+            Log.WriteInfo("Download Podcast exception : " & exw.ToString())
             ' A failed response removes the item from both lists before throwing, so this episode
             ' is not tried again. downloadQueue still counts the throw as a failed attempt.
             queueView.Items.RemoveAt(0)
@@ -1319,7 +1319,7 @@ Partial Public Class PodCastForm
             refreshEpisodeView()
         Catch ex5 As Exception
             MsgBox(ex5.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("downloadPodcast : " & ex5.ToString())
+            Log.WriteInfo("downloadPodcast : " & ex5.ToString())
         End Try
 
         'Resets the byte read
@@ -1330,7 +1330,7 @@ Partial Public Class PodCastForm
         Dim contentLength As Integer
 
 
-        ' Tag holds the enclosure length in bytes, set by refreshEpisodeView2 from the feed. The
+        ' Tag holds the enclosure length in bytes, set by refreshEpisodeViewOnUiThread from the feed. The
         ' response's Content-Length is used only when the feed gave no length or one that could
         ' not be parsed.
         If retrieveEpisodeItem.Tag Is Nothing Then
@@ -1487,7 +1487,7 @@ Partial Public Class PodCastForm
                         Try
                             dlWebRequest.abort()
                         Catch abexc As Exception
-                            Log.z("DownloadPodcast : " & abexc.ToString())
+                            Log.WriteInfo("DownloadPodcast : " & abexc.ToString())
                         End Try
                         System.IO.File.Delete(cacheDirectory & "\" & md5EncryptedfileName)
                         transferTimer.Stop()
@@ -1506,7 +1506,7 @@ Partial Public Class PodCastForm
             lblTransferQueue.Text = " Transfer Queue"
 
         Catch ex4 As Exception
-            Log.z("Download podcast : " & ex4.ToString())
+            Log.WriteInfo("Download podcast : " & ex4.ToString())
             Throw New Exception()
         Finally
             ' This runs on success, cancel and error alike, so the timer always stops and the rate
@@ -1521,7 +1521,7 @@ Partial Public Class PodCastForm
             cacheFileStream.Close()
         Catch exf As Exception
             MsgBox(exf.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("downloadPodCast : " & exf.ToString())
+            Log.WriteInfo("downloadPodCast : " & exf.ToString())
         End Try
     End Sub
 
@@ -1554,7 +1554,7 @@ Partial Public Class PodCastForm
         Try
             downloadedEpisodesDataSet.ReadXml(cacheDirectory & "\Downloadedepisodes.xml")
         Catch ex As Exception
-            Log.z("ifPodCastsBelongToChannel : " & ex.ToString())
+            Log.WriteInfo("ifPodCastsBelongToChannel : " & ex.ToString())
             MsgBox("Podcast Manager could not parse the downloaded episodes list, it may have been corrupted or missing. Creating new downloaded episode list", MsgBoxStyle.Exclamation, Me.Text)
         End Try
 
@@ -1571,7 +1571,7 @@ Partial Public Class PodCastForm
             End If
 
         Catch ex As Exception
-            Log.z("ifPodCastsBelongToChannel : " & ex.ToString())
+            Log.WriteInfo("ifPodCastsBelongToChannel : " & ex.ToString())
             MsgBox("Podcast Manager could not write downloaded episode list to file." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
 
@@ -1587,7 +1587,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("ifPodCastsBelongToChannel : " & ex.ToString())
+            Log.WriteInfo("ifPodCastsBelongToChannel : " & ex.ToString())
         End Try
         Return False
 
@@ -1605,7 +1605,7 @@ Partial Public Class PodCastForm
         Try
             downloadedEpisodesDataSet.ReadXml(cacheDirectory & "\Downloadedepisodes.xml")
         Catch ex As Exception
-            Log.z("deletePodCastsBelongingToChannel : " & ex.ToString())
+            Log.WriteInfo("deletePodCastsBelongingToChannel : " & ex.ToString())
             MsgBox("Podcast Manager could not parse the downloaded episodes list, it may have been corrupted or missing. Creating new downloaded episode list", MsgBoxStyle.Exclamation, Me.Text)
         End Try
 
@@ -1622,7 +1622,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox("Podcast Manager could not write downloaded episode list to file. " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("deletePodCastsBelongingToChannel : " & ex.ToString())
+            Log.WriteInfo("deletePodCastsBelongingToChannel : " & ex.ToString())
         End Try
 
         Try
@@ -1648,7 +1648,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("deletePodCastsBelongingToChannel : " & ex.ToString())
+            Log.WriteInfo("deletePodCastsBelongingToChannel : " & ex.ToString())
         End Try
         Return False
     End Function
@@ -1663,7 +1663,7 @@ Partial Public Class PodCastForm
                 refreshEpisodeThread.Join()
             End If
         Catch exinter As Exception
-            Log.z("timeOutTimerFired : " & exinter.ToString())
+            Log.WriteInfo("timeOutTimerFired : " & exinter.ToString())
         End Try
     End Sub
 
@@ -1673,11 +1673,11 @@ Partial Public Class PodCastForm
 
     Private Sub refreshEpisodeView()
         ' refreshEpisodeView is called from the refresh threads, from the queue thread and from
-        ' the UI thread. Invoke runs refreshEpisodeView2 on the UI thread and, when already there,
+        ' the UI thread. Invoke runs refreshEpisodeViewOnUiThread on the UI thread and, when already there,
         ' runs it directly. Errors are dropped, including the one Invoke throws once the form's
         ' handle is gone.
         Try
-            Invoke(New System.Windows.Forms.MethodInvoker(AddressOf refreshEpisodeView2))
+            Invoke(New System.Windows.Forms.MethodInvoker(AddressOf refreshEpisodeViewOnUiThread))
         Catch ex4 As Exception
         End Try
     End Sub
@@ -1685,7 +1685,7 @@ Partial Public Class PodCastForm
     ''' Rebuilds episodeView from the feed of the selected channel, with one row per item whose
     ''' first enclosure is an MP3. The subitems follow the column layout set in PodCast_Load.
     ''' </summary>
-    Private Sub refreshEpisodeView2()
+    Private Sub refreshEpisodeViewOnUiThread()
         Dim TempItem As ListViewItem = Nothing
         Dim refreshEpisodeDoc As New XmlDocument()
         refreshEpisodeDoc.XmlResolver = Nothing
@@ -1710,7 +1710,7 @@ Partial Public Class PodCastForm
                 System.Windows.Forms.Application.DoEvents()
 
             Catch ex1 As Exception
-                Log.z("RefreshEpisodeView : " & ex1.ToString())
+                Log.WriteInfo("RefreshEpisodeView : " & ex1.ToString())
             End Try
 
             'Loads the channel's xml file
@@ -1725,7 +1725,7 @@ Partial Public Class PodCastForm
                 Try
                     refreshEpisodeReq.Proxy = GetCurrentProxy()
                 Catch eproxy As Exception
-                    Log.z("addFeed_click : " + eproxy.ToString())
+                    Log.WriteInfo("addFeed_click : " + eproxy.ToString())
                     MsgBox("Podcast Manager could not create a web proxy. Error : -5760 " & vbNewLine & vbNewLine & eproxy.Message, MsgBoxStyle.Exclamation, Me.Text)
                     Return
                 End Try
@@ -1738,7 +1738,7 @@ Partial Public Class PodCastForm
                 refreshEpisodeDoc = Nothing
                 Dim updateEpisodeItem As New ListViewItem("The Channel timed out while retrieving available episodes")
                 episodeView.Items.Add(updateEpisodeItem)
-                Log.z("refreshEpisodeView : " & channelView.SelectedItems(0).SubItems(1).Text & " timed out")
+                Log.WriteInfo("refreshEpisodeView : " & channelView.SelectedItems(0).SubItems(1).Text & " timed out")
                 Return
             Catch exaor As ArgumentOutOfRangeException
                 Return
@@ -1747,7 +1747,7 @@ Partial Public Class PodCastForm
                 refreshEpisodeDoc = Nothing
                 Dim TempItem2 As New ListViewItem("Unable to download episode info : " & ex2.Message)
                 episodeView.Items.Add(TempItem2)
-                Log.z("refreshEpisodeView" & ex2.ToString())
+                Log.WriteInfo("refreshEpisodeView" & ex2.ToString())
                 Return
             End Try
 
@@ -1804,7 +1804,7 @@ Partial Public Class PodCastForm
                                 TempItem.SubItems.Add(refreshEpisodeNode.ChildNodes.Item(n).Attributes.GetNamedItem("url").Value)
                                 podcastURL = refreshEpisodeNode.ChildNodes.Item(n).Attributes.GetNamedItem("url").Value
                             Catch exurl As Exception
-                                Log.z("refreshEpisodeView : " & exurl.ToString())
+                                Log.WriteInfo("refreshEpisodeView : " & exurl.ToString())
                             End Try
 
                             'Checks if the file is an MP3 ( as podcast can contain videos ) 
@@ -1860,7 +1860,7 @@ Partial Public Class PodCastForm
                             End If
                         Catch eml As Exception
                             MsgBox("Podcast Manager could not write downloaded episode list to file." & vbNewLine & vbNewLine & eml.Message, MsgBoxStyle.Critical, Me.Text)
-                            Log.z("refreshEpisodeView : " & eml.ToString())
+                            Log.WriteInfo("refreshEpisodeView : " & eml.ToString())
                         End Try
 
                         If (downloadedEpisodesDataSet.Tables.Contains("downloadedEpisodes")) Then
@@ -1900,10 +1900,10 @@ Partial Public Class PodCastForm
 
                 Dim TempItem2 As New ListViewItem("Unable to download episode info")
                 episodeView.Items.Add(TempItem2)
-                Log.z(ex2.ToString())
+                Log.WriteInfo(ex2.ToString())
             End Try
         Catch ex3 As Exception
-            Log.z("refreshEpiodeView : " & ex3.ToString())
+            Log.WriteInfo("refreshEpiodeView : " & ex3.ToString())
 
         End Try
     End Sub
@@ -1952,7 +1952,7 @@ Partial Public Class PodCastForm
 
         Catch ex2 As Exception
             MsgBox(ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("download_Click : " & ex2.ToString())
+            Log.WriteInfo("download_Click : " & ex2.ToString())
         End Try
     End Sub
 
@@ -1971,7 +1971,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("existsInQueue : " & ex.ToString())
+            Log.WriteInfo("existsInQueue : " & ex.ToString())
             ' Nothing converts to False, so an error reads as not queued.
             Return Nothing
         End Try
@@ -1987,10 +1987,10 @@ Partial Public Class PodCastForm
 
         'Parses the channels XML list
         Try
-            Log.z("Reading from Channels.xml")
+            Log.WriteInfo("Reading from Channels.xml")
             ChannelDataSet.ReadXml(cacheDirectory & "\Channels.xml")
         Catch ex As Exception
-            Log.z("channels xml empty" & ex.ToString())
+            Log.WriteInfo("channels xml empty" & ex.ToString())
             Return False
         End Try
 
@@ -2007,7 +2007,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("checkIfChannelExists : " & ex.ToString())
+            Log.WriteInfo("checkIfChannelExists : " & ex.ToString())
         End Try
     End Function
     '*****************************************************************
@@ -2029,7 +2029,7 @@ Partial Public Class PodCastForm
 
             OleDB_cx.Open()
         Catch ex As Exception
-            Log.z("ifCategoryExists : " & ex.ToString())
+            Log.WriteInfo("ifCategoryExists : " & ex.ToString())
             MsgBox("Podcast Manager could not connect to the ElvaRia Library Server database. Please restart the Podcast Manager and try again. Error: -5703" & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
 
@@ -2054,7 +2054,7 @@ Partial Public Class PodCastForm
             Return False
 
         Catch liex As Exception
-            Log.z("ifCategoryExists: " & liex.ToString())
+            Log.WriteInfo("ifCategoryExists: " & liex.ToString())
             MsgBox("Podcast Download encountered an error while reading from the database. Error Code : -5712" & vbNewLine & vbNewLine & liex.Message, MsgBoxStyle.Critical, Me.Text)
             Return False
         End Try
@@ -2154,7 +2154,7 @@ Partial Public Class PodCastForm
                 episodeView.ContextMenu = rightMouseMenu
             End If
         Catch ex As Exception
-            Log.z("episodeView_MouseDown : " & ex.ToString())
+            Log.WriteInfo("episodeView_MouseDown : " & ex.ToString())
         End Try
 
     End Sub
@@ -2177,7 +2177,7 @@ Partial Public Class PodCastForm
         Dim channelDataSet As New DataSet("Channels")
         Dim channelDataTable As New DataTable
         Dim removeChannelList As New ArrayList
-        Log.z("Removing channel from Channels.xml")
+        Log.WriteInfo("Removing channel from Channels.xml")
         For Each item As ListViewItem In channelView.Items
             'Checks if the item is selected
 
@@ -2200,11 +2200,11 @@ Partial Public Class PodCastForm
 
                 'Parses the channels XML list
                 Try
-                    Log.z("Reading from Channels.xml")
+                    Log.WriteInfo("Reading from Channels.xml")
                     channelDataSet.ReadXml(cacheDirectory & "\Channels.xml")
                 Catch ex As Exception
                     MsgBox("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list.", MsgBoxStyle.Exclamation, Me.Text)
-                    Log.z("removeChannelMenu_click : " & ex.ToString())
+                    Log.WriteInfo("removeChannelMenu_click : " & ex.ToString())
                 End Try
 
                 'Iterates through the rows to find one with the same URL
@@ -2221,7 +2221,7 @@ Partial Public Class PodCastForm
                     End If
                 Catch ex As Exception
                     MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-                    Log.z("removeChannelMenu : " & ex.ToString())
+                    Log.WriteInfo("removeChannelMenu : " & ex.ToString())
                 End Try
             End If
         Next
@@ -2235,26 +2235,26 @@ Partial Public Class PodCastForm
             'writes the xml to the file
             channelDataSet.WriteXml(cacheDirectory & "\Channels.xml")
         Catch ex As Exception
-            Log.z("episodeView_MouseDown : " & ex.ToString())
+            Log.WriteInfo("episodeView_MouseDown : " & ex.ToString())
             MsgBox("Podcast Manager could not write channel list to file." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
         'Refreshes the treeview and channellist
         Try
-            Log.z("Refreshing ChannelList")
+            Log.WriteInfo("Refreshing ChannelList")
             refreshChannelList()
-            Log.z("Refreshing ChannelTree")
+            Log.WriteInfo("Refreshing ChannelTree")
             refreshChannelTree()
-            Log.z("Refreshing DownloadQueue")
-            Log.z("Refreshing DownloadedEpisodeList")
+            Log.WriteInfo("Refreshing DownloadQueue")
+            Log.WriteInfo("Refreshing DownloadedEpisodeList")
             refreshDownloadedEpisodeList()
-            Log.z("Refreshing EpisodeView")
+            Log.WriteInfo("Refreshing EpisodeView")
             ' The channel list was just reloaded with no selection, so refreshEpisodeView finds
             ' nothing to fetch. The clear after it removes its placeholder row.
             refreshEpisodeView()
             episodeView.Items.Clear()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("removeChannelMenu_Click : " & ex.ToString())
+            Log.WriteInfo("removeChannelMenu_Click : " & ex.ToString())
         End Try
 
 
@@ -2276,7 +2276,7 @@ Partial Public Class PodCastForm
             continueDownload = False
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("removedqueuedPodcasts : " & ex.ToString())
+            Log.WriteInfo("removedqueuedPodcasts : " & ex.ToString())
         End Try
 
     End Sub
@@ -2333,7 +2333,7 @@ Partial Public Class PodCastForm
             End If
 
         Catch ex As Exception
-            Log.z("channelView_MouseDown :" & ex.ToString())
+            Log.WriteInfo("channelView_MouseDown :" & ex.ToString())
         End Try
 
     End Sub
@@ -2376,7 +2376,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex2 As Exception
             MsgBox("Podcast Manager could not write downloaded episode list to file." & vbNewLine & vbNewLine & ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("refreshDownloadedEpisodeList : " & ex2.ToString())
+            Log.WriteInfo("refreshDownloadedEpisodeList : " & ex2.ToString())
         End Try
 
         Try
@@ -2401,7 +2401,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex2 As Exception
             MsgBox(ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("refreshDownloadedEpisodeList : " & ex2.ToString())
+            Log.WriteInfo("refreshDownloadedEpisodeList : " & ex2.ToString())
         End Try
 
         For i As Integer = 0 To removalList.Count - 1
@@ -2469,7 +2469,7 @@ Partial Public Class PodCastForm
 
                     Catch exdw As Exception
                         retryCount += 1
-                        Log.z("Download Queue : " & exdw.ToString())
+                        Log.WriteInfo("Download Queue : " & exdw.ToString())
                     End Try
 
                     ' Reads the updated file and marshals the refresh calls onto the UI thread
@@ -2488,7 +2488,7 @@ Partial Public Class PodCastForm
         Catch ex8 As Exception
             ' Reached when the thread is interrupted or a refresh throws. Either way the queue
             ' thread ends here.
-            Log.z("Download Queue : " & ex8.ToString())
+            Log.WriteInfo("Download Queue : " & ex8.ToString())
         End Try
 
     End Sub
@@ -2519,7 +2519,7 @@ Partial Public Class PodCastForm
             End If
         Catch eml As Exception
             MsgBox("Podcast Manager could not write downloaded episode list to file." & vbNewLine & vbNewLine & eml.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("hasBeenDownloaded : " & eml.ToString())
+            Log.WriteInfo("hasBeenDownloaded : " & eml.ToString())
         End Try
 
         Try
@@ -2536,7 +2536,7 @@ Partial Public Class PodCastForm
 
         Catch ex2 As Exception
             MsgBox(ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("hasBeenDownloaded : " & ex2.ToString())
+            Log.WriteInfo("hasBeenDownloaded : " & ex2.ToString())
         End Try
     End Function
 
@@ -2569,7 +2569,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex2xml As Exception
             MsgBox("Podcast Manager could not write downloaded episode list to file." & vbNewLine & vbNewLine & ex2xml.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("addToDownloadedXMLList : " & ex2xml.ToString())
+            Log.WriteInfo("addToDownloadedXMLList : " & ex2xml.ToString())
         End Try
 
         Try
@@ -2589,13 +2589,13 @@ Partial Public Class PodCastForm
             downloadedEpisodesDataRow("Title") = downloadedEpisodeItem.SubItems(0).Text
 
             md5Filename = Encryption.MD5Encrypt(downloadedEpisodeItem.SubItems(2).Text) & ".mp3"
-            Log.z("Adding episode " & downloadedEpisodeItem.SubItems(2).Text & ":" & downloadedEpisodeItem.SubItems(2).Text & " to downloaded episode list")
+            Log.WriteInfo("Adding episode " & downloadedEpisodeItem.SubItems(2).Text & ":" & downloadedEpisodeItem.SubItems(2).Text & " to downloaded episode list")
             ' This is the size in MB as a Double. Values of 1 MB or less are written in KB below.
             filesize = FileLen(cacheDirectory & "\" & md5Filename) / 1048576D
 
         Catch ex2 As Exception
             MsgBox(ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("addtoDownloadedXMLList : " & ex2.ToString())
+            Log.WriteInfo("addtoDownloadedXMLList : " & ex2.ToString())
         End Try
 
         ' Changes the file size to MB if the file exceeds 1 MB
@@ -2606,7 +2606,7 @@ Partial Public Class PodCastForm
                 downloadedEpisodesDataRow("FileSize") = Format((FileLen(cacheDirectory & "\" & md5Filename)) / 1024, "0.0") + " KB"
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-                Log.z("addtoDownloadedXMLList : " & ex.ToString())
+                Log.WriteInfo("addtoDownloadedXMLList : " & ex.ToString())
             End Try
         End If
 
@@ -2616,14 +2616,14 @@ Partial Public Class PodCastForm
             downloadedEpisodesDataTable.Rows.Add(downloadedEpisodesDataRow)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("addtoDownloadedXMLList : " & ex.ToString())
+            Log.WriteInfo("addtoDownloadedXMLList : " & ex.ToString())
         End Try
 
         Try
             downloadedEpisodesDataSet.WriteXml(cacheDirectory & "\Downloadedepisodes.xml")
         Catch ex2 As Exception
             MsgBox("Podcast Manager could not write downloaded episode list to file." & vbNewLine & vbNewLine & ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("addToDownloadedXMLList : " & ex2.ToString())
+            Log.WriteInfo("addToDownloadedXMLList : " & ex2.ToString())
         End Try
 
     End Sub
@@ -2643,7 +2643,7 @@ Partial Public Class PodCastForm
 
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("refreshDownloadQueue " & ex.ToString())
+            Log.WriteInfo("refreshDownloadQueue " & ex.ToString())
         End Try
 
     End Sub
@@ -2663,7 +2663,7 @@ Partial Public Class PodCastForm
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("queueView_MouseDown " & ex.ToString())
+            Log.WriteInfo("queueView_MouseDown " & ex.ToString())
         End Try
 
     End Sub
@@ -2681,7 +2681,7 @@ Partial Public Class PodCastForm
                 addFeed_Click(sender, e)
             End If
         Catch ex As Exception
-            Log.z("FeedURL_TextChanged" & ex.ToString())
+            Log.WriteInfo("FeedURL_TextChanged" & ex.ToString())
         End Try
 
     End Sub
@@ -2698,7 +2698,7 @@ Partial Public Class PodCastForm
                 lblDownloadedEpisodes.Width = Form.ActiveForm.Width
             End If
         Catch ex As Exception
-            Log.z("PodCastForm_Resize " & ex.ToString())
+            Log.WriteInfo("PodCastForm_Resize " & ex.ToString())
         End Try
     End Sub
     ''' <summary>
@@ -2726,7 +2726,7 @@ Partial Public Class PodCastForm
 
 
         Catch ex As Exception
-            Log.z("KeyUP - refresh episode thread " & ex.ToString())
+            Log.WriteInfo("KeyUP - refresh episode thread " & ex.ToString())
             MsgBox(ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
     End Sub
@@ -2745,7 +2745,7 @@ Partial Public Class PodCastForm
                 downloadedEpisodeView.ContextMenu = rightMouseMenu
             End If
         Catch ex As Exception
-            Log.z("episodeView_MouseDown : " & ex.ToString())
+            Log.WriteInfo("episodeView_MouseDown : " & ex.ToString())
         End Try
     End Sub
 
@@ -2768,7 +2768,7 @@ Partial Public Class PodCastForm
                             System.IO.File.Delete(cacheDirectory & "/" & MD5Filename1)
                         Catch ex As Exception
                             MsgBox("Podcast Manager could not delete the podcast, Please try deleting the file: " & MD5Filename1 & " manually", MsgBoxStyle.Critical, Me.Text)
-                            Log.z("deletePodcast_click : " & ex.ToString())
+                            Log.WriteInfo("deletePodcast_click : " & ex.ToString())
                             refreshDownloadedEpisodeList()
                         End Try
                     End If
@@ -2780,7 +2780,7 @@ Partial Public Class PodCastForm
 
         Catch ex2 As Exception
             MsgBox(ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("deletePodcast_Click : " & ex2.ToString())
+            Log.WriteInfo("deletePodcast_Click : " & ex2.ToString())
         End Try
 
 

@@ -85,7 +85,7 @@ Public Class PodcastChannelManager
                     Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Catch ex As Exception
-            Log.z("Add feed" + vbNewLine + vbNewLine + ex.Message)
+            Log.WriteInfo("Add feed" + vbNewLine + vbNewLine + ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -127,7 +127,7 @@ Public Class PodcastChannelManager
         Try
             channelTreeView.Nodes.Clear()
         Catch e As Exception
-            Log.z("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list." + vbNewLine + vbNewLine + e.Message)
+            Log.WriteInfo("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list." + vbNewLine + vbNewLine + e.Message)
         End Try
 
         ' If the file is missing or unreadable, the empty dataset is written over it. That file
@@ -136,7 +136,7 @@ Public Class PodcastChannelManager
             dataset.ReadXml(CvPodcastInfo.PcmFilePath)
         Catch e As Exception
             dataset.WriteXml(CvPodcastInfo.PcmFilePath)
-            Log.z("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list" + vbNewLine + vbNewLine + e.Message)
+            Log.WriteInfo("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list" + vbNewLine + vbNewLine + e.Message)
 
         End Try
         channelCount = 0
@@ -262,13 +262,13 @@ Public Class PodcastChannelManager
                 Next
             End If
         Catch threadEx As ThreadInterruptedException
-            Log.z("RefreshChannelTree" + vbNewLine + vbNewLine + threadEx.Message)
+            Log.WriteInfo("RefreshChannelTree" + vbNewLine + vbNewLine + threadEx.Message)
         Catch invEx As InvalidOperationException
-            Log.z("RefreshChannelTree" + vbNewLine + vbNewLine + invEx.Message)
+            Log.WriteInfo("RefreshChannelTree" + vbNewLine + vbNewLine + invEx.Message)
         Catch ex As Exception
             ' An unexpected error has occurred.
             MsgBox("Podcast Manager encountered a problem while accessing a dataset/datatable, Error Code : -5733. " + vbNewLine + vbNewLine + ex.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("RefreshChannelTree" + vbNewLine + vbNewLine + ex.Message + ex.StackTrace)
+            Log.WriteInfo("RefreshChannelTree" + vbNewLine + vbNewLine + ex.Message + ex.StackTrace)
         End Try
 
         ' Re-enables the Refresh link, which was disabled when the refresh started, whether or not
@@ -399,7 +399,7 @@ Public Class PodcastChannelManager
 
         Catch ex2 As Exception
             MsgBox("Podcast Manager encountered a problem while parsing the podcast feed - feed may not conform to the RSS 2.0 Specification" + vbNewLine + vbNewLine + ex2.Message, MsgBoxStyle.Critical, Me.Text)
-            Log.z("refreshCategoryTree" + vbNewLine + vbNewLine + ex2.Message)
+            Log.WriteInfo("refreshCategoryTree" + vbNewLine + vbNewLine + ex2.Message)
         End Try
         Try
             'Adds rows and fields to DataTable
@@ -421,7 +421,7 @@ Public Class PodcastChannelManager
 
             MsgBox("Podcast Manager could not write channel list to file" + vbNewLine + vbNewLine + ex.Message, MsgBoxStyle.Critical, Me.Text)
 
-            Log.z("refreshCategoryTree" + vbNewLine + vbNewLine + ex.Message)
+            Log.WriteInfo("refreshCategoryTree" + vbNewLine + vbNewLine + ex.Message)
 
         End Try
 
@@ -498,7 +498,7 @@ Public Class PodcastChannelManager
 
         Catch ex As Exception
             MsgBox("Podcast Manager encountered an error" + vbNewLine + vbNewLine + ex.Message, MsgBoxStyle.Critical, "Podcast Manager")
-            Log.z("AddCategory" + vbNewLine + vbNewLine + ex.Message)
+            Log.WriteInfo("AddCategory" + vbNewLine + vbNewLine + ex.Message)
         End Try
     End Sub
 
@@ -615,7 +615,7 @@ Public Class PodcastChannelManager
             End If
 
         Catch ex As Exception
-            Log.z("channels xml empty" + ex.Message + ex.StackTrace)
+            Log.WriteInfo("channels xml empty" + ex.Message + ex.StackTrace)
 
         End Try
     End Sub
@@ -643,7 +643,7 @@ Public Class PodcastChannelManager
                     Return rows.Count > 0
                 End If
             Catch ex As Exception
-                Log.z("channels xml empty" + ex.Message + ex.StackTrace)
+                Log.WriteInfo("channels xml empty" + ex.Message + ex.StackTrace)
             End Try
         End Using
 
@@ -819,7 +819,7 @@ Public Class PodcastChannelManager
                         removeEpisodeMenu.Enabled = False
                         removeChannelMenu.Enabled = False
                     Catch ex As Exception
-                        Log.z("AfterLabelEdit" + vbNewLine + vbNewLine + ex.Message)
+                        Log.WriteInfo("AfterLabelEdit" + vbNewLine + vbNewLine + ex.Message)
                     End Try
                     Return
                 End If
@@ -856,7 +856,7 @@ Public Class PodcastChannelManager
             End If
         Catch ex As Exception
             MsgBox("Podcast Manager encountered an error" + vbNewLine + vbNewLine + ex.Message, MsgBoxStyle.Critical, "Podcast Manager")
-            Log.z("AfterLabelEdit" + vbNewLine + vbNewLine + ex.Message)
+            Log.WriteInfo("AfterLabelEdit" + vbNewLine + vbNewLine + ex.Message)
         End Try
     End Sub
 
@@ -1000,7 +1000,7 @@ Public Class PodcastChannelManager
         Catch ex As Exception
             MsgBox("Podcast Manager encountered a problem while accessing a dataset/datatable, the database may have been corrupted." + vbNewLine + vbNewLine + _
                     ex.Message + ex.StackTrace, MsgBoxStyle.Critical, "Podcast Manager")
-            Log.z("RefreshChannelButton" + vbNewLine + vbNewLine + ex.Message)
+            Log.WriteInfo("RefreshChannelButton" + vbNewLine + vbNewLine + ex.Message)
         End Try
     End Sub
 
@@ -1032,7 +1032,7 @@ Public Class PodcastChannelManager
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Podcast Manager")
-            Log.z("podcastManagement_resize : " + ex.Message + ex.StackTrace)
+            Log.WriteInfo("podcastManagement_resize : " + ex.Message + ex.StackTrace)
         End Try
     End Sub
 
