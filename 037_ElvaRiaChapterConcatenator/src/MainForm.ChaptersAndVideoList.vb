@@ -632,7 +632,7 @@ Partial Public Class MainForm
                 Me.RefreshRecordCount_Cache(datasource)
             End If
         Catch ex As Exception
-            MsgBox2(ex.ToString, MsgBoxStyle.OkOnly, "ElvaRia Chapter Concatenator")
+            ShowMessageBox(ex.ToString, MsgBoxStyle.OkOnly, "ElvaRia Chapter Concatenator")
         End Try
     End Sub
 

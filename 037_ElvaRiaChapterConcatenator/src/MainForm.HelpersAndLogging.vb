@@ -71,14 +71,14 @@ Partial Public Class MainForm
                 If dgvVideos.SelectedRows.Count > 1 Then
                     ' The style flags are added as integers to combine them. The result is
                     ' compared against Cancel further down.
-                    confirmationOfDeletion = CInt(Me.MsgBox2("Are you sure you want to delete these " & CStr(dgvVideos.SelectedRows.Count) & " chapters?", CType(CInt(MsgBoxStyle.Question) + CInt(MsgBoxStyle.OkCancel), MsgBoxStyle), Me.Text))
+                    confirmationOfDeletion = CInt(Me.ShowMessageBox("Are you sure you want to delete these " & CStr(dgvVideos.SelectedRows.Count) & " chapters?", CType(CInt(MsgBoxStyle.Question) + CInt(MsgBoxStyle.OkCancel), MsgBoxStyle), Me.Text))
                 Else
-                    confirmationOfDeletion = CInt(Me.MsgBox2("Are you sure you want to delete this chapter?", CType(CInt(MsgBoxStyle.Question) + CInt(MsgBoxStyle.OkCancel), MsgBoxStyle), Me.Text))
+                    confirmationOfDeletion = CInt(Me.ShowMessageBox("Are you sure you want to delete this chapter?", CType(CInt(MsgBoxStyle.Question) + CInt(MsgBoxStyle.OkCancel), MsgBoxStyle), Me.Text))
                 End If
             Else
                 ' With nothing selected, a non-silent call returns here and no files or records
                 ' are touched.
-                Me.MsgBox2("Please select the chapter you wish to delete and then click the Delete button", MsgBoxStyle.Information, Me.Text)
+                Me.ShowMessageBox("Please select the chapter you wish to delete and then click the Delete button", MsgBoxStyle.Information, Me.Text)
                 Return
             End If
         End If
@@ -176,7 +176,7 @@ Partial Public Class MainForm
                 'been collected in DeletionTransactionParameters object
                 dbConnection.ExecuteNonQuery(deletionTransactionParameters)
             Catch ex As Exception
-                Me.MsgBox2(String.Format("{0} has encountered an error whilst removing the selected chapters from the ElvaRia database. Error: -1530" & vbCr & vbCr & "Please restart {1} and try again.", "ElvaRia Chapter Concatenator", "ElvaRia Chapter Concatenator"), MsgBoxStyle.Exclamation, Me.Text)
+                Me.ShowMessageBox(String.Format("{0} has encountered an error whilst removing the selected chapters from the ElvaRia database. Error: -1530" & vbCr & vbCr & "Please restart {1} and try again.", "ElvaRia Chapter Concatenator", "ElvaRia Chapter Concatenator"), MsgBoxStyle.Exclamation, Me.Text)
             End Try
 
             ' This is outside the Try, so the connection is closed whether or not the deletion
@@ -305,23 +305,23 @@ Partial Public Class MainForm
     ''' <param name="Title"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function MsgBox2(ByVal Prompt As Object, Optional ByVal Buttons As MsgBoxStyle = Nothing, Optional ByVal Title As Object = "ElvaRia Chapter Concatenator") As MsgBoxResult
+    Private Function ShowMessageBox(ByVal Prompt As Object, Optional ByVal Buttons As MsgBoxStyle = Nothing, Optional ByVal Title As Object = "ElvaRia Chapter Concatenator") As MsgBoxResult
         'To create a message box as a thread-safe way 
         If Me.InvokeRequired Then
             ' Invoke blocks until the UI thread returns. The re-entered call then takes the direct
             ' MsgBox branch. A Buttons value of Nothing is 0, the OK-only style.
-            Return CType(CInt(Me.Invoke(New Func(Of Object, MsgBoxStyle, Object, MsgBoxResult)(AddressOf MsgBox2), New Object() {Prompt, Buttons, Title})), MsgBoxResult)
+            Return CType(CInt(Me.Invoke(New Func(Of Object, MsgBoxStyle, Object, MsgBoxResult)(AddressOf ShowMessageBox), New Object() {Prompt, Buttons, Title})), MsgBoxResult)
         End If
 
         Return MsgBox(Prompt, Buttons, Title)
     End Function
 
-    Private Function MsgBox2(ByVal ownerWindow As IWin32Window, ByVal messageText As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icons As MessageBoxIcon, ByVal defaultButton As MessageBoxDefaultButton) As DialogResult
+    Private Function ShowMessageBox(ByVal ownerWindow As IWin32Window, ByVal messageText As String, ByVal caption As String, ByVal buttons As MessageBoxButtons, ByVal icons As MessageBoxIcon, ByVal defaultButton As MessageBoxDefaultButton) As DialogResult
         'To create a message box as a thread-safe way 
         If Me.InvokeRequired Then
             ' Same marshalling as the MsgBox overload above. The caller's thread waits for the
             ' user's answer.
-            Return CType(CInt(Me.Invoke(New Func(Of IWin32Window, String, String, MessageBoxButtons, MessageBoxIcon, MessageBoxDefaultButton, DialogResult)(AddressOf MsgBox2), New Object() {ownerWindow, messageText, caption, buttons, icons, defaultButton})), DialogResult)
+            Return CType(CInt(Me.Invoke(New Func(Of IWin32Window, String, String, MessageBoxButtons, MessageBoxIcon, MessageBoxDefaultButton, DialogResult)(AddressOf ShowMessageBox), New Object() {ownerWindow, messageText, caption, buttons, icons, defaultButton})), DialogResult)
         End If
 
         Return MessageBox.Show(ownerWindow, messageText, caption, buttons, icons, defaultButton)

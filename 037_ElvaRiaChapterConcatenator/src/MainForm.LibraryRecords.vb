@@ -134,24 +134,24 @@ Partial Public Class MainForm
                     Throw New IOException("Cannot copy file to ElvaRia: " & newChapterDestPath)
                 End If
             Catch ex As UnauthorizedAccessException
-                MsgBox2(String.Format("The current user account does not have permission to write to ElvaRia video folder:{0}{0}{1}Files\{0}{0}" &
+                ShowMessageBox(String.Format("The current user account does not have permission to write to ElvaRia video folder:{0}{0}{1}Files\{0}{0}" &
                                       "Please ensure that the current user can read and write to this folder and then try again.", _
                            vbNewLine, DataPath), vbExclamation, Me.Text)
             Catch ex As DirectoryNotFoundException
-                MsgBox2("ElvaRia binary data directory could not be located at the following path:" + vbCrLf + vbCrLf + _
+                ShowMessageBox("ElvaRia binary data directory could not be located at the following path:" + vbCrLf + vbCrLf + _
                        DataPath + "Files\" + vbCrLf + vbCrLf + _
                        "Please ensure that this folder can be accessed and then try again.", _
                    vbExclamation, Me.Text)
             Catch ex As FileNotFoundException
-                MsgBox2(String.Format("An error has occurred whilst trying to locate the following video file:{0}{0}{1}",
+                ShowMessageBox(String.Format("An error has occurred whilst trying to locate the following video file:{0}{0}{1}",
                                       vbNewLine, ex.FileName), vbExclamation, Me.Text)
             Catch ex As IOException
-                MsgBox2("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
+                ShowMessageBox("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
                         String.Format("{0}{0}Please try again.{0}{0}For more information please visit http://{1}/support/", _
                         vbCr, ElvaRia.Resources.LocalWebSite), _
                         MsgBoxStyle.Critical, Me.Text)
             Catch ex As Exception
-                MsgBox2("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
+                ShowMessageBox("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
                         String.Format("{0}{0}Please restart {1} and try again.{0}{0}For more information please visit http://{2}",
                                       vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Resources.LocalWebSite), _
                         MsgBoxStyle.Critical, Me.Text)
@@ -222,7 +222,7 @@ Partial Public Class MainForm
                                     fileCopier.CopyFile(oldVideoChapter.SubtitleFile.Path, destSubtitleFilePath, True)
                                 End If
                             Catch ex As UnauthorizedAccessException
-                                MsgBox2(String.Format("The current user account does not have permission to write to ElvaRia video folder:{0}{0}{1}Files\{0}{0}" &
+                                ShowMessageBox(String.Format("The current user account does not have permission to write to ElvaRia video folder:{0}{0}{1}Files\{0}{0}" &
                                                       "Please ensure that the current user can read and write to this folder and then try again.", _
                                            vbNewLine, DataPath), vbExclamation, Me.Text)
                                 ' The first failure stops the remaining chapters. Rows already
@@ -230,23 +230,23 @@ Partial Public Class MainForm
                                 ' database.
                                 Exit For
                             Catch ex As DirectoryNotFoundException
-                                MsgBox2("ElvaRia binary data directory could not be located at the following path:" + vbCrLf + vbCrLf + _
+                                ShowMessageBox("ElvaRia binary data directory could not be located at the following path:" + vbCrLf + vbCrLf + _
                                        DataPath + "Files\" + vbCrLf + vbCrLf + _
                                        "Please ensure that this folder can be accessed and then try again.", _
                                    vbExclamation, Me.Text)
                                 Exit For
                             Catch ex As FileNotFoundException
-                                MsgBox2(String.Format("An error has occurred whilst trying to locate the following video file:{0}{0}{1}",
+                                ShowMessageBox(String.Format("An error has occurred whilst trying to locate the following video file:{0}{0}{1}",
                                                       vbNewLine, ex.FileName), vbExclamation, Me.Text)
                                 Exit For
                             Catch ex As IOException
-                                MsgBox2("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
+                                ShowMessageBox("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
                                         String.Format("{0}{0}Please try again.{0}{0}For more information please visit http://{1}/support/", _
                                         vbCr, ElvaRia.Resources.LocalWebSite), _
                                         MsgBoxStyle.Critical, Me.Text)
                                 Exit For
                             Catch ex As Exception
-                                MsgBox2("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
+                                ShowMessageBox("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
                                         String.Format("{0}{0}Please restart {1} and try again.{0}{0}For more information please visit http://{2}",
                                                       vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Resources.LocalWebSite), _
                                         MsgBoxStyle.Critical, Me.Text)
@@ -477,25 +477,25 @@ Partial Public Class MainForm
                         End If
                     Catch ex As UnauthorizedAccessException
                         abortBatchCopy = True
-                        MsgBox2(String.Format("The current user account does not have permission to access ElvaRia cache video folder:{0}{0}{1}{0}{0}Please ensure that the current user can read and write to this folder and then try again.",
+                        ShowMessageBox(String.Format("The current user account does not have permission to access ElvaRia cache video folder:{0}{0}{1}{0}{0}Please ensure that the current user can read and write to this folder and then try again.",
                                                 vbNewLine, sourceDirPath), vbExclamation, Me.Text)
                     Catch ex As DirectoryNotFoundException
                         abortBatchCopy = True
-                        MsgBox2(String.Format("ElvaRia local cache data directory could not be located at the following path:{0}{0}{1}{0}{0}Please ensure that this folder can be accessed and then try again.",
+                        ShowMessageBox(String.Format("ElvaRia local cache data directory could not be located at the following path:{0}{0}{1}{0}{0}Please ensure that this folder can be accessed and then try again.",
                                                 vbNewLine, sourceDirPath), vbExclamation, Me.Text)
                     Catch ex As FileNotFoundException
                         abortBatchCopy = True
-                        MsgBox2("An error has occurred whilst trying to locate the following video cache file:" & vbCrLf & vbCrLf & _
+                        ShowMessageBox("An error has occurred whilst trying to locate the following video cache file:" & vbCrLf & vbCrLf & _
                                 ex.FileName, vbExclamation, Me.Text)
                     Catch ex As IOException
                         abortBatchCopy = True
-                        MsgBox2("An I/O error has occurred whilst transferring the compressed video from ElvaRia cache data file system." + vbCr + vbCr + _
+                        ShowMessageBox("An I/O error has occurred whilst transferring the compressed video from ElvaRia cache data file system." + vbCr + vbCr + _
                                 "Please try again." + vbCr + vbCr + _
                                 "For more information please visit http://" & ElvaRia.Resources.LocalWebSite & "/support/", _
                            MsgBoxStyle.Critical, Me.Text)
                     Catch ex As Exception
                         abortBatchCopy = True
-                        MsgBox2("An error has occurred whilst copying the video cache file to your file system." & vbCr & vbCr & _
+                        ShowMessageBox("An error has occurred whilst copying the video cache file to your file system." & vbCr & vbCr & _
                                 String.Format("Please restart {0} and try again.", "ElvaRia Chapter Concatenator") & _
                                 vbCr & vbCr & _
                                 "For more information please visit http://" & ElvaRia.Resources.LocalWebSite,
@@ -526,7 +526,7 @@ Partial Public Class MainForm
                             loadFiles.Add(destVideoFilePath)
                         Else
                             abortBatchCopy = True
-                            MsgBox2("Unable to copy the file from " + sourceDirPath + " to " + destVideoFilePath + vbCr + vbCr + _
+                            ShowMessageBox("Unable to copy the file from " + sourceDirPath + " to " + destVideoFilePath + vbCr + vbCr + _
                                     "Chapters merging/editing operation is aborted. Please ensure sufficient file access permission is granted for the current user and then try again later." + vbCr + vbCr + _
                                "For more information please visit http://" & ElvaRia.Resources.LocalWebSite, _
                                MsgBoxStyle.Critical, Me.Text)

@@ -43,7 +43,7 @@ Partial Public Class MainForm
         isLocalManager = LibraryInfoReader.IsLibraryServer
 
         If Not isLocalManager Then
-            MsgBox2("Please start the ElvaRia Chapter Concatenator on a ElvaRia Publisher Service PC.", MsgBoxStyle.Information, "ElvaRia Chapter Concatenator")
+            ShowMessageBox("Please start the ElvaRia Chapter Concatenator on a ElvaRia Publisher Service PC.", MsgBoxStyle.Information, "ElvaRia Chapter Concatenator")
             Application.Exit()
             Return
         End If
@@ -232,7 +232,7 @@ Partial Public Class MainForm
         Try
             ' The backup warning is shown once per run. After the first Yes, later starts skip it.
             If (Not isWarningDisplayedToUsers) Then
-                Dim result As MsgBoxResult = MsgBox2("Please use the ElvaRia Backup Utility to back up your videos before proceeding to concatenate chapters." + ControlChars.CrLf + ControlChars.Cr + "Do you want to continue to concatenate chapters?", MsgBoxStyle.YesNo, "ElvaRia Chapter Concatenator")
+                Dim result As MsgBoxResult = ShowMessageBox("Please use the ElvaRia Backup Utility to back up your videos before proceeding to concatenate chapters." + ControlChars.CrLf + ControlChars.Cr + "Do you want to continue to concatenate chapters?", MsgBoxStyle.YesNo, "ElvaRia Chapter Concatenator")
 
                 If result = MsgBoxResult.No Then
                     Return
