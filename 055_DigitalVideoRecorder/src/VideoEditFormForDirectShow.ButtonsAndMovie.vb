@@ -607,7 +607,7 @@ Partial Public Class VideoEditFormForDirectShow
             chapterRefTimes.Sort()
 
             Dim index As Integer = chapterRefTimes.IndexOf(player.CurrentPositionIn100NanoSec)
-            DisplayChapterSplits2(index)
+            DisplayInsertedChapterSplit(index)
 
             If Not hasPaused Then player.Play()
         Else

@@ -46,7 +46,7 @@ Partial Public Class VideoEditFormForDirectShow
     ''' item's end moves to the new point, and a new item is inserted covering entries index to
     ''' index + 1.
     ''' </summary>
-    Private Sub DisplayChapterSplits2(ByVal index As Integer)
+    Private Sub DisplayInsertedChapterSplit(ByVal index As Integer)
 
         chapterRefTimes.Sort()
 
