@@ -437,7 +437,7 @@ Public Class CvExcelExporter
         Dim strExcelPath As String = String.Empty
 
         Try
-            If Me.GenerateWirelessLinkList2() = False Then
+            If Me.GenerateCacheServerWirelessLinkList() = False Then
                 Log.LoggerManager(Of ManagerLogger).RecordMessage(Nothing, "Cannot generate home link list. Export to Excel fails.", "{BE47B3D8-1911-4d08-995C-57B7C77E41CC}")
                 Return String.Empty
             End If
@@ -517,7 +517,7 @@ Public Class CvExcelExporter
         End Try
     End Function
 
-    Private Function GenerateWirelessLinkList2() As Boolean
+    Private Function GenerateCacheServerWirelessLinkList() As Boolean
         Dim blState As Boolean = True
         Dim strSqlCommand As String = String.Empty
         Dim strDatabasePath As String = String.Empty
