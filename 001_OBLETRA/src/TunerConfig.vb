@@ -321,7 +321,7 @@ Public Class TunerConfig
         ''' Same as IsTunerCapturingDone except that a CAPTURE_DELETED status does not count as
         ''' done.
         ''' </summary>
-        Public Function IsTunerCapturingDone2() As Boolean
+        Public Function IsTunerCapturingDoneExceptDeleted() As Boolean
             If (Action = TunerActions.START_CAPTURE_MANUAL OrElse _
                 Action = TunerActions.START_CAPTURE_SCHEDULE) AndAlso _
                 (Status = TunerWorkStates.CAPTURE_STOPPED OrElse _

@@ -375,7 +375,7 @@ Public Class ActionQueue
             End If
 
             Dim localItem As TunerConfig.Tuner = Nothing
-            Dim lviItems As IList(Of OBLETRA.TunerConfig.Tuner) = TunerActionQueue.ItemQueue.FindAll(Function(p1 As OBLETRA.TunerConfig.Tuner) Not p1.IsTunerCapturingDone2)
+            Dim lviItems As IList(Of OBLETRA.TunerConfig.Tuner) = TunerActionQueue.ItemQueue.FindAll(Function(p1 As OBLETRA.TunerConfig.Tuner) Not p1.IsTunerCapturingDoneExceptDeleted)
 
             If Not IsNothing(lviItems) Then
                 'if fails to find any item then the above items in lvi is reverted.

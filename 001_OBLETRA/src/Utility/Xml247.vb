@@ -268,7 +268,7 @@ Public Class Xml247Event
         ''' Shows Country and Region together, as "AUS - SYD" for a new item. Unlike ToString, the
         ''' result ends with a line break.
         ''' </summary>
-        Public Function ToString2() As String
+        Public Function ToDisplayText() As String
             Dim pad As Integer = 20
 
             Return ("ID:").PadRight(pad) + vbTab + vbTab + Me.ID.ToString + vbCrLf _
