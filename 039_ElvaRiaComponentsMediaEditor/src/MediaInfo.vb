@@ -272,7 +272,7 @@ Public Class MediaInfo
         Return splicePoints
     End Function
 
-    Public Function GetSplicePoints2() As List(Of Long)
+    Public Function GetSplicePointsWithFileEnd() As List(Of Long)
         'Brightcove require end of chapter
         Dim splicePoints As List(Of Long) = GetSplicePoints()
         splicePoints.Add(Me.FileLength.Ticks)
@@ -294,7 +294,7 @@ Public Class MediaInfo
     ''' <summary>
     ''' The result has one more entry than there are chapters.
     ''' </summary>
-    Public Function GetSelectedChapters2() As List(Of Boolean)
+    Public Function GetSelectedChaptersWithFileEnd() As List(Of Boolean)
         'Brightcove require end of chapter
         Dim isSelected As List(Of Boolean) = GetSelectedChapters()
         isSelected.Add(False)
