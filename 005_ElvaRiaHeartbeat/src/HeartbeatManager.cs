@@ -273,73 +273,73 @@ namespace ElvaRia.Heartbeat
 
             if (settings.Frequency == ScheduleFrequency.Daily)
             {
-                bool bOption = true;
-                foreach (var dic in settings.ScheduleItems)
+                bool matches = true;
+                foreach (var entry in settings.ScheduleItems)
                 {
-                    if (dic.Value.Duration != 24)
-                        bOption = false;
+                    if (entry.Value.Duration != 24)
+                        matches = false;
                 }
-                if (bOption == true)
+                if (matches == true)
                     return PredefinedScheduleOptions.Always;
 
-                bOption = true;
-                foreach (var dic in settings.ScheduleItems)
+                matches = true;
+                foreach (var entry in settings.ScheduleItems)
                 {
-                    ScheduleItem item = dic.Value;
-                    int tmpVal = item.StartTime.Hour * 60 + item.StartTime.Minute;
+                    ScheduleItem item = entry.Value;
+                    int startMinute = item.StartTime.Hour * 60 + item.StartTime.Minute;
                     // 18 * 60 = 1080 is the minute of day for 18:00, so a start at 18:01 already
                     // fails.
-                    if (tmpVal != 18 * 60 || (dic.Value.Duration != 13))
-                        bOption = false;
+                    if (startMinute != 18 * 60 || (entry.Value.Duration != 13))
+                        matches = false;
                 }
-                if (bOption == true)
+                if (matches == true)
                     return PredefinedScheduleOptions.AfterHours;
 
-                bOption = true;
-                foreach (var dic in settings.ScheduleItems)
+                matches = true;
+                foreach (var entry in settings.ScheduleItems)
                 {
-                    ScheduleItem item = dic.Value;
-                    int tmpVal = item.StartTime.Hour * 60 + item.StartTime.Minute;
-                    if (tmpVal != 0 || (dic.Value.Duration != 6))
-                        bOption = false;
+                    ScheduleItem item = entry.Value;
+                    int startMinute = item.StartTime.Hour * 60 + item.StartTime.Minute;
+                    if (startMinute != 0 || (entry.Value.Duration != 6))
+                        matches = false;
                 }
-                if (bOption == true)
+                if (matches == true)
                     return PredefinedScheduleOptions.NightTime;
             }
             else if (settings.Frequency == ScheduleFrequency.WeekdaysAndWeekends)
             {
-                bool bOption = true;
-                foreach (var dic in settings.ScheduleItems)
+                bool matches = true;
+                foreach (var entry in settings.ScheduleItems)
                 {
-                    ScheduleItem item = dic.Value;
-                    int tmpVal = item.StartTime.Hour * 60 + item.StartTime.Minute;
+                    ScheduleItem item = entry.Value;
+                    int startMinute = item.StartTime.Hour * 60 + item.StartTime.Minute;
                     // Each weekday needs its own start and duration. The loop stops at the first
                     // mismatch.
                     if (item.DayOfWeek == DayOfWeek.Sunday)
                     {
-                        if (tmpVal != 0 || (item.Duration != 31))
-                            bOption = false;
+                        if (startMinute != 0 || (item.Duration != 31))
+                            matches = false;
                     }
                     else if (item.DayOfWeek == DayOfWeek.Friday)
                     {
-                        if (tmpVal != 18 * 60 || (item.Duration != 6))
-                            bOption = false;
+                        if (startMinute != 18 * 60 || (item.Duration != 6))
+                            matches = false;
                     }
                     else if (item.DayOfWeek == DayOfWeek.Saturday)
                     {
-                        if (tmpVal != 0 || (item.Duration != 24))
-                            bOption = false;
+                        if (startMinute != 0 || (item.Duration != 24))
+                            matches = false;
                     }
                     else
                     {
-                        if (tmpVal != 18 * 60 || (item.Duration != 13))
-                            bOption = false;
+                        if (startMinute != 18 * 60 || (item.Duration != 13))
+                            matches = false;
                     }
 
-                    if (bOption == false)
+                    if (matches == false)
                         break;
                 }
-                if (bOption == true)
+                if (matches == true)
                     return PredefinedScheduleOptions.AfterHoursExtendedInWeekend;
             }
 
@@ -352,8 +352,7 @@ namespace ElvaRia.Heartbeat
 
 			// The client goes into a new container that falls back to parentProvider for any other
 			// service.
-			IHeartbeatApiClient _serviceHeartbeat = HeartbeatApiClientFactory.CreateServiceClient(serviceContainer);
-			serviceContainer.AddService(typeof(IHeartbeatApiClient), _serviceHeartbeat);
+			serviceContainer.AddService(typeof(IHeartbeatApiClient), HeartbeatApiClientFactory.CreateServiceClient(serviceContainer));
 
 			return serviceContainer;
 		}
