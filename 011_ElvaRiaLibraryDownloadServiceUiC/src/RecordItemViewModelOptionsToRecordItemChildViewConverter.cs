@@ -17,8 +17,7 @@ namespace ElvaRia.Library.DownloadService.Ui.Classic
         {
             // Throws if the bound value is not a boxed RecordItemViewModelOptions.
             var option = (RecordItemViewModelOptions)value;
-            var descriptionTemplate = this.CreateComponent(option);
-            return descriptionTemplate;
+            return this.CreateComponent(option);
         }
 
         public object ConvertBack(object value, Type targetType, object parameter, CultureInfo culture)

@@ -75,7 +75,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic
         /// </summary>
         private static void InitializeParameters()
         {
-            string ifileRepository        = Properties.Settings.Default.IFileRepositoryServiceIp;            
+            string serverIp        = Properties.Settings.Default.IFileRepositoryServiceIp;            
             int ifileRepositoryServicePort = Properties.Settings.Default.IFileRepositoryServicePort;
 
             // The CvNetEx instance is disposed at the end of the block, so every lookup that needs
@@ -87,24 +87,24 @@ namespace ElvaRia.Upload.Accelerate.HostLogic
                 // An address in the settings always wins. Only when it is null or empty is the
                 // address taken from the local server IP or the remote server IP, depending on the
                 // machine role.
-                if (string.IsNullOrEmpty(ifileRepository))
+                if (string.IsNullOrEmpty(serverIp))
                 {
                     if (isLocalServer)
                     {
-                        ifileRepository = cvnet.GetLocalServerIp().ToString();
+                        serverIp = cvnet.GetLocalServerIp().ToString();
                     }
                     else
                     {
-                        ifileRepository = cvnet.GetRemoteServerIP();
+                        serverIp = cvnet.GetRemoteServerIP();
                     }                    
                 }
             }
 
             // If no address is found, hostUri stays unset, and every host below gets that value as
             // its ServerUri.
-            if (!string.IsNullOrEmpty(ifileRepository))
+            if (!string.IsNullOrEmpty(serverIp))
             {
-                hostUri = GetHostUri(ifileRepository, ifileRepositoryServicePort);
+                hostUri = GetHostUri(serverIp, ifileRepositoryServicePort);
             }
 
             enableFileSearchHost               = Properties.Settings.Default.EnableFileSearchHost;
@@ -265,9 +265,7 @@ namespace ElvaRia.Upload.Accelerate.HostLogic
         {
             string uriString = string.Format("{0}://{1}:{2}", Uri.UriSchemeNetTcp, serverIp, hostPort);
 
-            Uri uri = new Uri(uriString);
-
-            return uri;
+            return new Uri(uriString);
         }
 
         #endregion

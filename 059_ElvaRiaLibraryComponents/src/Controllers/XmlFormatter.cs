@@ -18,8 +18,7 @@ namespace ElvaRia.Library.Components.Controllers
             // Built from the declared T, so the stream's root element must match what T declares
             // or Deserialize throws InvalidOperationException.
             XmlSerializer serializer = new XmlSerializer(typeof(T));
-            T result = (T)serializer.Deserialize(source);
-            return result;
+            return (T)serializer.Deserialize(source);
         }
 
         /// <summary>

@@ -185,8 +185,7 @@ namespace ElvaRia.Upload.Accelerate.UiLogic.Controllers.Inspectors
         @"COSA encountered an error while validating conversion configurations.{0}{1}",
         "\r\n",
         originalException.Message);
-      Exception e = new Exception(msg, originalException);
-      return e;
+      return new Exception(msg, originalException);
     }
     #endregion
 
