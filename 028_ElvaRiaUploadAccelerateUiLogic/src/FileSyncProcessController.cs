@@ -266,12 +266,11 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
                     return null;
                 }
 
-                var tempFileManage = this.GetService<ElvaRiaPackageUtil.CvTempFileController>();
-                string extendFileName = null;
-                extendFileName = ElvaRia.Upload.Components.Data.FilePathFinder.GetConvertedFileExtension(location);
+                var tempFileController = this.GetService<ElvaRiaPackageUtil.CvTempFileController>();
+                string extendFileName = ElvaRia.Upload.Components.Data.FilePathFinder.GetConvertedFileExtension(location);
                 // The temp file extension comes from the location so the copied file matches the
                 // converted format.
-                var filePath = tempFileManage.GetTempFile(extendFileName, true);
+                var filePath = tempFileController.GetTempFile(extendFileName, true);
 
                 stream.SaveToFile(filePath);
                 return filePath;
@@ -445,10 +444,10 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
             IFileUploader uploader = this.GetService<IFileUploader>();
             // The stream factory opens the file lazily each time it is called, so the path has to
             // exist until the uploader is done.
-            RepositoryFileInfo uoloadFile = new RepositoryFileInfo { Checksum = repositoryFile.Checksum, FilePath = sourceFilePath, Location = repositoryFile.Location,  LocalCacheLocation = repositoryFile.LocalCacheLocation, RepositoryType = RepositoryTypes.CacheFiles, StreamCreator = () => { string filePath = sourceFilePath; return new FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite); }, Id = repositoryFile.Id};
+            RepositoryFileInfo uploadFile = new RepositoryFileInfo { Checksum = repositoryFile.Checksum, FilePath = sourceFilePath, Location = repositoryFile.Location,  LocalCacheLocation = repositoryFile.LocalCacheLocation, RepositoryType = RepositoryTypes.CacheFiles, StreamCreator = () => new FileStream(sourceFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), Id = repositoryFile.Id};
             FileUploadPara uploadPara = new FileUploadPara
             {
-                FileInfo = uoloadFile,
+                FileInfo = uploadFile,
                 ProgressInfo = uploadProgress
             };
 

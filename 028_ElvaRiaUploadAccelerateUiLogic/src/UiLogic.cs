@@ -201,12 +201,12 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
             reconnectionIntervalInMillisecond = Properties.Settings.Default.ReconnectionIntervalInMillisecond;
 
             fileSearcherType = FileSearcherTypes.FileSearcher;
-            string saearcherType = Properties.Settings.Default.IFileSearcherType;
+            string searcherType = Properties.Settings.Default.IFileSearcherType;
             // An unknown or misspelled name leaves the default FileSearcher. IsDefined matches
             // exact, case-sensitive names only, and throws if the setting is null.
-            if (Enum.IsDefined(typeof(FileSearcherTypes), saearcherType))
+            if (Enum.IsDefined(typeof(FileSearcherTypes), searcherType))
             {
-                fileSearcherType = (FileSearcherTypes)Enum.Parse(typeof(FileSearcherTypes), saearcherType);
+                fileSearcherType = (FileSearcherTypes)Enum.Parse(typeof(FileSearcherTypes), searcherType);
             }
 
             fileConverterTypes = new List<ConverterTypes>();
@@ -303,21 +303,21 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
             var fileSyncManager = new FileSyncManager(services);
             services.AddService(typeof(FileSyncManager), fileSyncManager);
 
-            var resolver = new CvImageConverter(services);
-            services.AddService(typeof(CvImageConverter), resolver);
+            var imageConverter = new CvImageConverter(services);
+            services.AddService(typeof(CvImageConverter), imageConverter);
 
-            var controller2 = new FileSyncController(services);
-            services.AddService(typeof(FileSyncController), controller2);
+            var fileSyncController = new FileSyncController(services);
+            services.AddService(typeof(FileSyncController), fileSyncController);
 
             ILogWriter logWriter = new LogWriter();
             services.AddService(typeof(ILogWriter), logWriter);
 
-            IProgressDisplayer pMgr = new Displayer();
-            services.AddService(typeof(IProgressDisplayer), pMgr);
+            IProgressDisplayer progressDisplayer = new Displayer();
+            services.AddService(typeof(IProgressDisplayer), progressDisplayer);
 
             // for Video info
-            var videFileInfoManager = new VideoFileInfoManager(services);
-            services.AddService(typeof(VideoFileInfoManager), videFileInfoManager);
+            var videoFileInfoManager = new VideoFileInfoManager(services);
+            services.AddService(typeof(VideoFileInfoManager), videoFileInfoManager);
 
             var videoFileInfoController = new VideoFileInfoController(services);
             services.AddService(typeof(VideoFileInfoController), videoFileInfoController);
@@ -474,8 +474,7 @@ namespace ElvaRia.Upload.Accelerate.UiLogic
             if (string.IsNullOrEmpty(serverIp))
                 return null;
             string uriText = string.Format("{0}://{1}:{2}", Uri.UriSchemeNetTcp, serverIp, hostPort);
-            var hostUri = new Uri(uriText);
-            return hostUri;
+            return new Uri(uriText);
         }
         #endregion
     }
