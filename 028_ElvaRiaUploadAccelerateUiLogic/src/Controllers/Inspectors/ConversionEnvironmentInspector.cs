@@ -118,20 +118,20 @@ namespace ElvaRia.Upload.Accelerate.UiLogic.Controllers.Inspectors
     }
     void InspectAviToH264EncodingEnvironment()
     {
-      ISampleDataManager dm = this.GetService<ISampleDataManager>();
+      ISampleDataManager sampleDataManager = this.GetService<ISampleDataManager>();
       string file = null;
       Stream stream = null;
       try
       {
         if (this.displayer != null)
           this.displayer.Message = @"Retrieving AVI sample data...";
-        stream = dm.GetAviDataSample();
+        stream = sampleDataManager.GetAviDataSample();
         file = CreateFile(stream, ".avi");
         if (this.displayer != null)
           this.displayer.Message = @"Validating AVI to MP4 encoding...";
         // Passing this lets the validator resolve services through this inspector's container.
-        using (EncoderValidator ev = new EncoderValidator(this))
-          ev.ValidateH264EncoderComponents(file);
+        using (EncoderValidator validator = new EncoderValidator(this))
+          validator.ValidateH264EncoderComponents(file);
       }
       finally
       {
@@ -150,19 +150,19 @@ namespace ElvaRia.Upload.Accelerate.UiLogic.Controllers.Inspectors
 
     void InspectWmvToH264EncodingEnvironment()
     {
-      ISampleDataManager dm = this.GetService<ISampleDataManager>();
+      ISampleDataManager sampleDataManager = this.GetService<ISampleDataManager>();
       string file = null;
       Stream stream = null;
       try
       {
         if (this.displayer != null)
           this.displayer.Message = @"Retrieving WMV sample data...";
-        stream = dm.GetWmvDataSample();
+        stream = sampleDataManager.GetWmvDataSample();
         file = CreateFile(stream, ".wmv");
         if (this.displayer != null)
           this.displayer.Message = @"Validating WMV to MP4 encoding...";
-        using (EncoderValidator ev = new EncoderValidator(this))
-          ev.ValidateH264EncoderComponents(file);
+        using (EncoderValidator validator = new EncoderValidator(this))
+          validator.ValidateH264EncoderComponents(file);
       }
       finally
       {
