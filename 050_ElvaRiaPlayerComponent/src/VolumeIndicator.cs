@@ -14,10 +14,10 @@ namespace ElvaRia.PlayerComponent {
         private const double VOLUME_CHANGE_RATE = 0.05;
         private IAudioController audioController;
         /// <summary>
-        /// Removes the handlers from the model they were added to, even after the controller has
-        /// moved on to another model.
+        /// The model the handlers were added to; they are removed from it even after the controller
+        /// has moved on to another model.
         /// </summary>
-        private MethodInvoker unregisterAudioModel;
+        private Model.AudioModel hookedAudioModel;
         /// <summary>
         /// Loaded once in the static constructor and shared by every instance.
         /// </summary>
@@ -87,13 +87,9 @@ namespace ElvaRia.PlayerComponent {
                 if ((audioController == null) || (audioController.DataModel == null)) {
                     return;
                 }
-                var audioModel = audioController.DataModel;
-                audioModel.MuteStatusChanged += new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
-                audioModel.VolumeChanged += new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
-                unregisterAudioModel = delegate {
-                    audioModel.MuteStatusChanged -= new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
-                    audioModel.VolumeChanged -= new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
-                };
+                audioController.DataModel.MuteStatusChanged += new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
+                audioController.DataModel.VolumeChanged += new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
+                hookedAudioModel = audioController.DataModel;
             } catch (System.Threading.ThreadAbortException) {
                 throw;
             } catch (Exception) {
@@ -101,12 +97,11 @@ namespace ElvaRia.PlayerComponent {
         }
         private void UnregisterAudioModelEvent() {
             try {
-                if (unregisterAudioModel == null) {
+                if (hookedAudioModel == null) {
                     return;
                 }
-                MethodInvoker unregister = unregisterAudioModel;
-                unregisterAudioModel = null;
-                unregister();
+                hookedAudioModel.MuteStatusChanged -= new EventHandler<PlayerMuteStatusChangedEventArgs>(DataModel_MuteStatusChanged);
+                hookedAudioModel.VolumeChanged -= new EventHandler<AudioVolumeChangedEventArgs>(DataModel_VolumeChanged);
             } catch (System.Threading.ThreadAbortException) {
                 throw;
             } catch (Exception) {
