@@ -22,13 +22,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Close throws on a Faulted channel, so a faulted channel is aborted instead.
-                bool faulted;
-                try {
-                    faulted = State == CommunicationState.Faulted;
-                } catch {
-                    faulted = true;
-                }
-                if (faulted) {
+                if (ChannelState.IsFaulted(this)) {
                     try {
                         Abort();
                     } catch (Exception ex) {

@@ -23,13 +23,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Close on a Faulted channel throws, so only Abort can release it.
-                CommunicationState state;
-                try {
-                    state = State;
-                } catch {
-                    state = CommunicationState.Faulted;
-                }
-                if (state == CommunicationState.Faulted) {
+                if (ChannelState.IsFaulted(this)) {
                     try {
                         Abort();
                     } catch (Exception ex) {

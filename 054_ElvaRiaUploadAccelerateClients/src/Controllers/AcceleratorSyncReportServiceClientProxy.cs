@@ -23,13 +23,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
             if (!disposed) {
                 // A Faulted channel cannot be closed gracefully; Close would throw, so it is
                 // aborted.
-                bool faulted;
-                try {
-                    faulted = State == CommunicationState.Faulted;
-                } catch {
-                    faulted = true;
-                }
-                if (faulted) {
+                if (ChannelState.IsFaulted(this)) {
                     try {
                         Abort();
                     } catch (Exception ex) {

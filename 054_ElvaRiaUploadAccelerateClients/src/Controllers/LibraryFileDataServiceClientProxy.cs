@@ -23,13 +23,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
         protected virtual void Dispose(bool disposing) {
             if (!disposed) {
                 // Faulted channels are aborted because Close on them throws.
-                bool faulted;
-                try {
-                    faulted = State == CommunicationState.Faulted;
-                } catch {
-                    faulted = true;
-                }
-                if (faulted) {
+                if (ChannelState.IsFaulted(this)) {
                     try {
                         Abort();
                     } catch (Exception ex) {

@@ -21,16 +21,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
             {
                 // Close on a faulted channel throws, so a faulted channel is aborted, which tears
                 // it down without the closing handshake.
-                bool faulted;
-                try
-                {
-                    faulted = base.State == CommunicationState.Faulted;
-                }
-                catch
-                {
-                    faulted = true;
-                }
-                if (faulted)
+                if (ChannelState.IsFaulted(this))
                 {
                     try
                     {
