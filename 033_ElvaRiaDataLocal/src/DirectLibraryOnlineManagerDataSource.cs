@@ -86,19 +86,13 @@ namespace ElvaRia.Data.Local {
             using (ElvaRiaPackageUtil.Database db = new ElvaRiaPackageUtil.Database() { DataSource = this.DatabaseFilePath }) {
                 System.Data.OleDb.OleDbConnection conn = db.DataConnection;
                 foreach (int id in categoryList) {
-                    ElvaRia.Data.Local.Models.OleDbTransactionParameter trans = new ElvaRia.Data.Local.Models.OleDbTransactionParameter();
-                    trans.Items.Add(new ElvaRia.Data.Local.Models.OleDbTransactionParameter.OleDbTransactionParameterItem() { SqlStatement = "UPDATE CV_Categories SET HomeStatus=1 WHERE ID=? AND HomeStatus IS NULL;" });
-                    trans.Items[0].Parameters.Add(new System.Data.OleDb.OleDbParameter("@id", id));
-                    conn.ExecuteNonQuery(trans);
+                    FillNullCategoryHomeStatus(conn, id);
                     this.UpdateCategoryHomeStatus(conn, id, 1, true);
                 }
             }
             // The cache is updated only after every database update has run without throwing.
             foreach (int id in categoryList) {
-                ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow newRow = this.dsLib.CV_Categories.FirstOrDefault(c => (c.ID == id));
-                if (((newRow != null) && newRow.IsNull("HomeStatus"))) {
-                    newRow.HomeStatus = 0;
-                }
+                this.FillNullCategoryHomeStatusInCache(id);
                 this.UpdateCategoryHomeStatusInCache(id, 1, true);
             }
         }

@@ -78,10 +78,7 @@ namespace ElvaRia.Data.Local
                 var conn = db.DataConnection;
                 foreach (var id in newCategoryList)
                 {
-                    var trans = new OleDbTransactionParameter();
-                    trans.Items.Add(new OleDbTransactionParameter.OleDbTransactionParameterItem() { SqlStatement = "UPDATE CV_Categories SET HomeStatus=1 WHERE ID=? AND HomeStatus IS NULL;" });
-                    trans.Items[0].Parameters.Add(new OleDbParameter("@id", id));
-                    conn.ExecuteNonQuery(trans);
+                    FillNullCategoryHomeStatus(conn, id);
                     //since it's impossible that itself has linked, so we don't have to link the sub-categories
                     this.UpdateCategoryHomeStatus(conn, id, 1, true);
                 }
@@ -91,9 +88,7 @@ namespace ElvaRia.Data.Local
             // that is missing from the cache is skipped silently.
             foreach (var id in newCategoryList)
             {
-                var newRow = dsLib.CV_Categories.FirstOrDefault(c => c.ID == id);
-                if (newRow != null && newRow.IsNull("HomeStatus"))
-                    newRow.HomeStatus = 0;
+                this.FillNullCategoryHomeStatusInCache(id);
                 //since it's impossible that itself has linked, so we don't have to link the sub-categories
                 this.UpdateCategoryHomeStatusInCache(id, 1, true);
             }

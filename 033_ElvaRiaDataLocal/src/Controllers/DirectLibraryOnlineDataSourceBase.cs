@@ -117,6 +117,28 @@ namespace ElvaRia.Data.Local.Controllers
         #region Functions
 
         /// <summary>
+        /// A new category may hold a NULL HomeStatus, which the flag arithmetic leaves NULL; it is
+        /// given a value before its flag is set.
+        /// </summary>
+        protected static void FillNullCategoryHomeStatus(OleDbConnection conn, int categoryId)
+        {
+            var trans = new ElvaRia.Data.Local.Models.OleDbTransactionParameter();
+            trans.Items.Add(new ElvaRia.Data.Local.Models.OleDbTransactionParameter.OleDbTransactionParameterItem() { SqlStatement = "UPDATE CV_Categories SET HomeStatus=1 WHERE ID=? AND HomeStatus IS NULL;" });
+            trans.Items[0].Parameters.Add(new OleDbParameter("@id", categoryId));
+            conn.ExecuteNonQuery(trans);
+        }
+
+        /// <summary>
+        /// The cache twin of FillNullCategoryHomeStatus.
+        /// </summary>
+        protected void FillNullCategoryHomeStatusInCache(int categoryId)
+        {
+            var newRow = dsLib.CV_Categories.FirstOrDefault(c => c.ID == categoryId);
+            if (newRow != null && newRow.IsNull("HomeStatus"))
+                newRow.HomeStatus = 0;
+        }
+
+        /// <summary>
         /// Returns the category and its descendants depth-first, parent before children. Each ID
         /// appears once, so parent loops in the cache do not repeat.
         /// </summary>
