@@ -8,6 +8,7 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using ElvaRia.Tests.UploadAccelerate;
+using ElvaRia.Tests.UploadAccelerateClients;
 using ElvaRia.Tests.UploadAccelerateUiLogic;
 using ElvaRia.Tests.UploadComponents;
 using ElvaRia.Upload.Accelerate;
@@ -130,12 +131,6 @@ namespace ElvaRia.Tests.UploadAccelerateServices
                 files.Files.Add(file(2));
                 Assert.True(handsOut(2));
             }
-        }
-
-        private class Room : ISpaceManager
-        {
-            public bool IsEnoughSpace() { return true; }
-            public void FreeUpSpace() { }
         }
 
         [Fact]

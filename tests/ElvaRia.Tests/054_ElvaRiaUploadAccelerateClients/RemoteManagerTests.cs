@@ -69,12 +69,13 @@ namespace ElvaRia.Tests.UploadAccelerateClients
             Services.Dispose();     // the static container is left empty, as for an unactivated server
             server.Dispose();
         }
+    }
 
-        private class Room : ISpaceManager
-        {
-            public bool IsEnoughSpace() { return true; }
-            public void FreeUpSpace() { }
-        }
+    /// <summary>A space manager that always has room.</summary>
+    public class Room : ISpaceManager
+    {
+        public bool IsEnoughSpace() { return true; }
+        public void FreeUpSpace() { }
     }
 
     /// <summary>The library's change monitor: raises what the test tells it.</summary>
