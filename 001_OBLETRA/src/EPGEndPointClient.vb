@@ -14,15 +14,18 @@ Public Class EPGEndPointClient
     Inherits AbstractService
     Private Shared SendEPGDataSyncObj As New Object
     Private Shared epgEPClient As EPGEndPointClient = Nothing
+    Private Shared InstanceSyncObj As New Object
     Protected Property SearchConversionType As ConversionType
     Protected Overridable Property ClassName As String
     Public Property Logger As TextWriterTraceListener
 
     Public Shared Function Instance() As EPGEndPointClient
-        If IsNothing(epgEPClient) Then
-            epgEPClient = New EPGEndPointClient
-        End If
-        Return epgEPClient
+        SyncLock InstanceSyncObj
+            If IsNothing(epgEPClient) Then
+                epgEPClient = New EPGEndPointClient
+            End If
+            Return epgEPClient
+        End SyncLock
     End Function
 
     Protected Sub New()
@@ -38,7 +41,7 @@ Public Class EPGEndPointClient
 
         ' SyncLock is re-entrant, so the Log calls made while holding SendEPGDataSyncObj below
         ' do not deadlock. Other threads' log calls wait until the lock is released.
-        LnLog("ReportEPG " & epgData.ProgramId & "...")
+        LnLog(If(IsNothing(epgData), "ReportEPG ...", "ReportEPG " & epgData.ProgramId & "..."))
         Log("EPG end point: " & CV247Utility.Instance().ReadCloud247EndPointEPG())
 
         Dim result As Boolean = False
@@ -339,9 +342,15 @@ Public Class EPGEndPointClient
             Log("Bad RestResponse.StatusCode: " & CType(response.StatusCode, Integer))
         End If
         ' epgMissing is overwritten from the body whatever the status, so callers must check
-        ' the return value first. A body that isn't valid JSON makes DeserializeObject throw,
-        ' and nothing in this method catches it.
-        epgMissing = JsonConvert.DeserializeObject(Of EPGMissing)(response.Content)
+        ' the return value first. A body that isn't valid JSON is logged, and the method then
+        ' returns False.
+        Try
+            epgMissing = JsonConvert.DeserializeObject(Of EPGMissing)(response.Content)
+        Catch ex As Exception
+            LogException(ex)
+            epgMissing = Nothing
+            ResponseSuccess = False
+        End Try
 
         Return ResponseSuccess
     End Function

@@ -70,6 +70,29 @@ Namespace OBLETRATests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub MonitorPageThatIsNotJsonCountsAsAFailedCompare()
+            Dim free As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            free.Start()
+            Dim url = "http://127.0.0.1:" & DirectCast(free.LocalEndpoint, IPEndPoint).Port & "/"
+            free.Stop()
+            Using monitor As New HttpListener()
+                monitor.Prefixes.Add(url)
+                monitor.Start()
+                Dim answer = Threading.Tasks.Task.Run(Sub()
+                                                          Dim context = monitor.GetContext()
+                                                          Dim page = Text.Encoding.UTF8.GetBytes("<html><body>502 Bad Gateway</body></html>")
+                                                          context.Response.StatusCode = 502
+                                                          context.Response.OutputStream.Write(page, 0, page.Length)
+                                                          context.Response.Close()
+                                                      End Sub)
+                Dim missing As EPGMissing = Nothing
+                Assert.False(EPGEndPointClient.Instance().Post(url, "programs/notfound", New EPGExpected With {.ProgramIds = {"P1"}}, missing))
+                Assert.Null(missing)
+                Assert.True(answer.Wait(5000))
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
