@@ -341,24 +341,25 @@ Public Class IISPublishPointManagement
             LogLn("GetConfigurationElement DONE.")
             Return configElement
         Catch ex As Exception
-            ' Errors here are not logged. The caller gets whatever was found before the failure,
-            ' possibly Nothing.
-            Return configElement
+            ' Errors here are passed on to the caller, which logs them.
+            Throw
         End Try
     End Function
 
     Protected Function GetPaysicalPathToPublishingPointFolder(pubPoint As IISPublishingPoint) As String
         LnLog("GetPaysicalPathToPublishingPointFolder...")
 
-        Dim serverManager As ServerManager = New ServerManager
-        ' Requires SiteName and VirtualPath to be set already. Points from GetPublishingPoints
-        ' have them. A caller-built point needs them filled in before StartPublishPoint.
-        Dim as1 As Microsoft.Web.Administration.Application = serverManager.Sites(pubPoint.SiteName).Applications(pubPoint.VirtualPath)
-        ' Only the first virtual directory of the application is used.
-        Dim vd As Microsoft.Web.Administration.VirtualDirectory = as1.VirtualDirectories(0)
-        ' IIS often stores paths with environment variables such as %SystemDrive%, so they are
-        ' expanded before file access.
-        Dim path As String = Environment.ExpandEnvironmentVariables(vd.PhysicalPath)
+        Dim path As String
+        Using serverManager As ServerManager = New ServerManager
+            ' Requires SiteName and VirtualPath to be set already. Points from GetPublishingPoints
+            ' have them. A caller-built point needs them filled in before StartPublishPoint.
+            Dim as1 As Microsoft.Web.Administration.Application = serverManager.Sites(pubPoint.SiteName).Applications(pubPoint.VirtualPath)
+            ' Only the first virtual directory of the application is used.
+            Dim vd As Microsoft.Web.Administration.VirtualDirectory = as1.VirtualDirectories(0)
+            ' IIS often stores paths with environment variables such as %SystemDrive%, so they are
+            ' expanded before file access.
+            path = Environment.ExpandEnvironmentVariables(vd.PhysicalPath)
+        End Using
 
         Log("Physical path to publishing piont folder: " & path)
         LogLn("GetPaysicalPathToPublishingPointFolder DONE.")
