@@ -88,4 +88,9 @@ Public Class IISPublishingPoint : Implements IEquatable(Of IISPublishingPoint)
         End If
         Return Me.Equals(DirectCast(value, IISPublishingPoint))
     End Function
+    Public Overrides Function GetHashCode() As Integer
+        Return If(Name, String.Empty).GetHashCode() Xor If(SiteName, String.Empty).GetHashCode() _
+        Xor If(VirtualPath, String.Empty).GetHashCode() Xor LiveSourceType.GetHashCode() _
+        Xor ArchiveState.GetHashCode() Xor If(Title, String.Empty).GetHashCode()
+    End Function
 End Class
