@@ -32,6 +32,7 @@ Public Class IISWebsiteBindingManagement
 
             ' Remove port 80 binding
             Dim idx As Integer = GetSiteBindingIndex(80)
+            Dim removedBinding As Boolean = (idx <> -1)
             If idx <> -1 Then
                 Log("Found target binding, remove it")
                 WebSite.Bindings.RemoveAt(idx)
@@ -50,6 +51,8 @@ Public Class IISWebsiteBindingManagement
 
                 ' A short delay for IIS to load new config.
                 System.Threading.Thread.Sleep(2000)
+            ElseIf removedBinding Then
+                OBLETRA.Utility.CV247Utility.Instance.CommitIISServerConfigChanges(WebServerManager)
             End If
             LogLn("CheckAndAddSiteBindings done.")
             Return True
