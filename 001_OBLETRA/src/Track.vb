@@ -222,7 +222,6 @@ Class Track
                         RemoveHandler StatusChanged, _data.invocation
                 End Select
             End SyncLock
-            Throw
         End Try
     End Sub
 
