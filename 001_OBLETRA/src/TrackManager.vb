@@ -85,7 +85,6 @@ Public Class TrackManager
             SyncLock _delegateSyncRoot
                 RemoveHandler TrackAdded, _data.Invocation
             End SyncLock
-            Throw
         End Try
     End Sub
 
