@@ -36,6 +36,8 @@ Public Class TrackView
 
                 If (_filter IsNot Nothing AndAlso _filter IsNot String.Empty) Then
                     _filterRegex = New Regex(_filter)
+                Else
+                    _filterRegex = Nothing
                 End If
 
             End If
@@ -72,6 +74,7 @@ Public Class TrackView
                 ' Subscribing before reading the existing listeners means no track added in
                 ' between is missed. A track that arrives both ways is added once, through the ID
                 ' check in AddTrack.
+                RemoveHandler TrackManagerAccessor.Manager("").TrackAdded, AddressOf TrackManagerTrackAdded
                 AddHandler TrackManagerAccessor.Manager("").TrackAdded, AddressOf TrackManagerTrackAdded
 
                 Dim listeners As IEnumerable = TrackManagerAccessor.Manager("").GetListeners()
@@ -95,7 +98,9 @@ Public Class TrackView
         ListView.SuspendLayout()
         Try
             Dim tracker As ITrackListener = TrackManagerAccessor.Manager("").GetListenerByID(id)
-            AddTrack(tracker)
+            If tracker IsNot Nothing Then
+                AddTrack(tracker)
+            End If
         Finally
             ListView.ResumeLayout()
         End Try
@@ -196,6 +201,7 @@ Public Class TrackView
         SyncLock _syncLockObj
             ' The handlers are detached so finished or remaining tracks no longer raise updates
             ' into this control.
+            RemoveHandler TrackManagerAccessor.Manager("").TrackAdded, AddressOf TrackManagerTrackAdded
             _trackItems.Clear()
 
             For Each item As ListViewItem In ListView.Items
