@@ -532,7 +532,7 @@ Public Class CV247Constants
     ''' same codes that end the AUS, NZL, GBR and ZAF names here.
     ''' </summary>
     Public Const LOCALE_SISO3166CTRYNAME2 As Integer = &H68
-    Public Const LOCALE_USER_DEFAULT As Integer = &H800
+    Public Const LOCALE_USER_DEFAULT As Integer = &H400
 
 
     ''' <summary>
@@ -561,7 +561,7 @@ Public Class CV247Constants
     Public Const CVDVR_RecordingServicePipeName As String = "CVDVR_RecordingService_T"
     Public Const CVDVR_TunerPipeName As String = "CVDVR_RecordingCMD_T"
     Public Const CVDVR_LOG_FOLDER As String = "Logs\ElvaRia DVR Service"
-    Public Const CVDVR_LOG_FOLDER2 As String = "Logs\ElvaRia DVR Service \" & "Pipe\"
+    Public Const CVDVR_LOG_FOLDER2 As String = "Logs\ElvaRia DVR Service\" & "Pipe\"
 
     ''' <summary>
     ''' The minimum schedule time gap from Now in minute
