@@ -227,8 +227,8 @@ Public Class CV247CultureInfo
         End If
 
         ' Only the time zone name currently in effect is checked, so the daylight name is compared
-        ' during daylight saving. Australia, the UK and New Zealand have accepted names. Any other
-        ' code, including South Africa, ends in the exception below.
+        ' during daylight saving. Australia, the UK, New Zealand and South Africa have accepted
+        ' names. Any other code ends in the exception below.
         If Me.IsCountryCodeAUS Then
             If (Not currentTZName.Equals("AUS Central Standard Time") And _
                 Not currentTZName.Equals("AUS Central Daylight Time") And _
@@ -255,6 +255,11 @@ Public Class CV247CultureInfo
             If (Not currentTZName.Equals("New Zealand Standard Time") AndAlso _
                 Not currentTZName.Equals("New Zealand Daylight Time")) Then
                 Throw New Exception("Please change your Time Zone to '(GMT +12:00) Auckland, Wellington' in the Control Panel.")
+            End If
+        ElseIf Me.IsCountryCodeZAF Then
+            If (Not currentTZName.Equals("South Africa Standard Time") AndAlso _
+                Not currentTZName.Equals("South Africa Daylight Time")) Then
+                Throw New Exception("Please change your Time Zone to '(GMT +02:00) Harare, Pretoria' in the Control Panel.")
             End If
         Else
             Throw New Exception("Detected unsupported country code: " & _countryCode.ToString + "!")
