@@ -129,6 +129,7 @@ Public Class CV247TimeServer : Implements IDisposable
             p.WaitForExit()
 
             Dim exitCode As Integer = p.ExitCode
+            p.Dispose()
 
             ' A non-zero exit code is only logged, not thrown. The service restart below still
             ' runs for both domain types.
@@ -391,11 +392,12 @@ Public Class CV247TimeServer : Implements IDisposable
             'Remove the handler to not show the message box "There is no process sync is started"
             Log("Windows Time Service event handler is removed")
 
-            DisposeW32TimeProcess()
+            RemoveHandler _wtsSyncProcess.Exited, AddressOf WTS32tmExited
 
             ' Killing the process
             _wtsSyncProcess.Kill()
             Log("Windows Time Service sync process is killed")
+            DisposeW32TimeProcess()
         Else
             Log("Me._wtsSyncProcess is nothing.")
         End If
