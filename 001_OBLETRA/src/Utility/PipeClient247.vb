@@ -39,7 +39,12 @@ Public Class PipeClient247
             Try
                 Log("PipeClient Send: " & sendStr)
                 Dim pipeClient As New NamedPipeClientStream(".", Me.PipeName, PipeDirection.InOut, PipeOptions.Asynchronous)
-                pipeClient.Connect(timeOut)
+                Try
+                    pipeClient.Connect(timeOut)
+                Catch
+                    pipeClient.Dispose()
+                    Throw
+                End Try
                 Log("Pipe connection established")
 
                 Dim bytesToWrite As Byte() = Encoding.UTF8.GetBytes(sendStr)
@@ -55,6 +60,7 @@ Public Class PipeClient247
 
                         Catch ex As Exception
                             Me.LogException(ex)
+                            pipeClient.Dispose()
                             Me.AutoEvent.Set()
                         End Try
 
@@ -100,18 +106,22 @@ Public Class PipeClient247
             Dim npssw As NamedPipeServerStreamWrapper = DirectCast(iar.AsyncState, NamedPipeServerStreamWrapper)
             ' Using must dispose this server before the next one is built below, because only one
             ' instance may exist per name.
-            Using pipeServer As NamedPipeServerStream = npssw.PipeServer
-                Log("npssw.PipeServer is casted")
-                pipeServer.EndWaitForConnection(iar)
-                Dim sMessage As String = Me.ProcessSingleReceivedMessage(pipeServer)
+            Try
+                Using pipeServer As NamedPipeServerStream = npssw.PipeServer
+                    Log("npssw.PipeServer is casted")
+                    pipeServer.EndWaitForConnection(iar)
+                    Dim sMessage As String = Me.ProcessSingleReceivedMessage(pipeServer)
 
-                LnLog("IPC message received: " & sMessage)
-                Me.RaiseEventPipeMessage(New PipeMessageEventArgs With {.Instance = npssw.Instance, .Reply = sMessage})
+                    LnLog("IPC message received: " & sMessage)
+                    Me.RaiseEventPipeMessage(New PipeMessageEventArgs With {.Instance = npssw.Instance, .Reply = sMessage})
 
-                pipeServer.Close()
-            End Using
-            ' This re-arms listening for the next client. If an earlier step throws, it is skipped
-            ' and listening stops until Listen is called again.
+                    pipeServer.Close()
+                End Using
+            Catch ex As Exception
+                LogException(ex)
+            End Try
+            ' This re-arms listening for the next client. It still runs if reading or handling the
+            ' message throws.
             Dim pipeServer_ As New System.IO.Pipes.NamedPipeServerStream(Me.PipeName, PipeDirection.InOut, 1, PipeTransmissionMode.Message, PipeOptions.Asynchronous)
             pipeServer_.BeginWaitForConnection(AddressOf Me.WaitForConnectionCallBack, New NamedPipeServerStreamWrapper With {.Instance = npssw.Instance, .PipeServer = pipeServer_})
         Catch ex As Exception
@@ -134,10 +144,12 @@ Public Class PipeClient247
         Dim sbMessage As New StringBuilder
         Dim sText As String = String.Empty
         Dim b(5 - 1) As Byte
+        Dim decoder As Decoder = Encoding.UTF8.GetDecoder()
         Do
             ' Read the request from the client.
             namedPipeServer.Read(b, 0, b.Length)
-            sText = Encoding.UTF8.GetString(b)
+            Dim c(decoder.GetCharCount(b, 0, b.Length) - 1) As Char
+            sText = New String(c, 0, decoder.GetChars(b, 0, b.Length, c, 0))
             sbMessage.Append(sText.Trim(vbNullChar))
 
             ' ReDim without Preserve gives a fresh zeroed 5-byte buffer. A short last read
