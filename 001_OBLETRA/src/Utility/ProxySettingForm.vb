@@ -248,6 +248,8 @@ Public Class ProxySettingForm
       End If
 
     Catch ex As Exception
+      Log(ex.ToString())
+      MsgBox("The proxy settings could not be saved:" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Exclamation, Me.Text)
       Return False
     End Try
 
@@ -404,6 +406,10 @@ Public Class ProxySettingForm
           Me.Cursor = Cursors.Default
           MsgBox("A proxy response could not be obtained from the following proxy server:" & vbCrLf & vbCrLf & proxyAddressTextBox.Text & ":" & proxyPortTextBox.Text & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Information, "ElvaRia Library")
         End If
+      End If
+      ' An error response (either mode) is closed once its status has been shown.
+      If TypeOf (ex) Is Net.WebException AndAlso DirectCast(ex, Net.WebException).Response IsNot Nothing Then
+        DirectCast(ex, Net.WebException).Response.Close()
       End If
     Finally
       ' Runs on success and failure alike, so the request and any response are released after
