@@ -175,17 +175,31 @@ End Namespace
 Namespace Utility
 Public Class XmlSerializeHelper
 
+    Private Shared _serializerCache As New System.Collections.Generic.Dictionary(Of String, XmlSerializer)
+    Private Shared _serializerCacheLock As New Object
+
     Private Sub New()
 
     End Sub
+
+    Private Shared Function GetSerializer(ByVal t As Type, ByVal rootName As String) As XmlSerializer
+        Dim key As String = t.AssemblyQualifiedName & vbNullChar & rootName
+        SyncLock _serializerCacheLock
+            Dim xs As XmlSerializer = Nothing
+            If Not _serializerCache.TryGetValue(key, xs) Then
+                xs = New XmlSerializer(t, New XmlRootAttribute(rootName))
+                _serializerCache.Add(key, xs)
+            End If
+            Return xs
+        End SyncLock
+    End Function
 
     ''' <summary>
     ''' The root name is taken from the element, so it need not match the type's default root name.
     ''' This lets it read back elements written by Serialize with a custom elementName.
     ''' </summary>
     Public Shared Function Deserialize(ByVal t As Type, ByVal element As XmlElement) As Object
-        Dim namespaceNode As New XmlRootAttribute(element.Name)
-        Dim serializer As New XmlSerializer(t, namespaceNode)
+        Dim serializer As XmlSerializer = GetSerializer(t, element.Name)
         Dim nodeReader As New XmlNodeReader(element)
         Return serializer.Deserialize(nodeReader)
     End Function
@@ -197,8 +211,7 @@ Public Class XmlSerializeHelper
         Dim xs As XmlSerializer
 
         If ((elementName IsNot Nothing) AndAlso (elementName <> String.Empty)) Then
-            Dim namespaceNode As New XmlRootAttribute(elementName)
-            xs = New XmlSerializer(o.GetType(), namespaceNode)
+            xs = GetSerializer(o.GetType(), elementName)
         Else
             xs = New XmlSerializer(o.GetType())
         End If
