@@ -185,6 +185,9 @@ Namespace Utility
                 newQItem.CaptionCompositePageId = Me.CaptionCompositePageId
                 newQItem.Submitted = Me.Submitted
                 newQItem.SubmitTime = Me.SubmitTime
+                newQItem.RecordingStartTime = Me.RecordingStartTime
+                newQItem.RecordingStopTime = Me.RecordingStopTime
+                newQItem.RecordingStopTimeActual = Me.RecordingStopTimeActual
                 newQItem.Status = Me.Status
                 Return newQItem
             End Function
