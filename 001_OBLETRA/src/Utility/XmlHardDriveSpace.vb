@@ -19,7 +19,7 @@ Namespace Utility
             currentDiskSpace = diskSize
         End Sub
 
-        Public Overloads Function ToString() As String
+        Public Overrides Function ToString() As String
             Dim output As String = ""
             output &= "Disk Letter: " & diskLetter & vbNewLine
             output &= "Total Space: " & totalDiskSpace & vbNewLine
