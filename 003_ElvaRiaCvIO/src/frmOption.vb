@@ -67,8 +67,9 @@ Friend Class frmOption
         ' All five flags are written before DialogResult is set. Setting DialogResult closes
         ' the dialog when it is shown modally.
         Try
-            Me.SaveOptions()
-            Me.DialogResult = Windows.Forms.DialogResult.OK
+            If Me.SaveOptions() Then
+                Me.DialogResult = Windows.Forms.DialogResult.OK
+            End If
         Catch lpEx As System.Threading.ThreadAbortException
             Exit Sub
         Catch lpEx As System.Exception
@@ -165,7 +166,7 @@ Friend Class frmOption
         Catch lpEx As System.Threading.ThreadAbortException
             Return False
         Catch lpEx As System.Exception
-            Return True
+            Return False
         End Try
     End Function
 
