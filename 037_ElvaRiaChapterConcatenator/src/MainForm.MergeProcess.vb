@@ -23,8 +23,8 @@ Partial Public Class MainForm
     ''' </summary>
     ''' <param name="clkPkg">The clickpackage of the selected video</param>
     ''' <param name="chapterChecksums">The list of selected chapters' file checksums</param>
-    ''' <remarks>return: This function will return the list of selected chapter file download link if all selected chapter file exist on server
-    ''' Otherwise it will return null</remarks>
+    ''' <remarks>return: This function will return the list of selected chapter file download link. A chapter that is not on server
+    ''' is left out, so the caller counts the missing links. It returns null for an invalid package, a failed lookup or an error</remarks>
     Private Function GetChapterFileDownloadLinks(clkPkg As ElvaRiaPackageUtil.ClkPackage, chapterChecksums As List(Of String)) As List(Of String)
         Dim listOfChapterFileDownloadLink As List(Of String) = New List(Of String)()
         Dim onlineVideo As Video = Nothing
@@ -63,16 +63,16 @@ Partial Public Class MainForm
                         If (chapterFileToDownload IsNot Nothing) Then
                             ' Download a file with the lowest resolution
 
-                            If (chapterFileToDownload.Has1080p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url1080p)) Then
-                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url1080p)
-                            ElseIf (chapterFileToDownload.Has720p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url720p)) Then
-                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url720p)
-                            ElseIf (chapterFileToDownload.Has480p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url480p)) Then
-                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url480p)
+                            If (chapterFileToDownload.Has240p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url240p)) Then
+                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url240p)
                             ElseIf (chapterFileToDownload.Has360p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url360p)) Then
                                 listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url360p)
-                            ElseIf (chapterFileToDownload.Has240p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url240p)) Then
-                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url240p)
+                            ElseIf (chapterFileToDownload.Has480p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url480p)) Then
+                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url480p)
+                            ElseIf (chapterFileToDownload.Has720p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url720p)) Then
+                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url720p)
+                            ElseIf (chapterFileToDownload.Has1080p AndAlso Not String.IsNullOrEmpty(chapterFileToDownload.Url1080p)) Then
+                                listOfChapterFileDownloadLink.Add(chapterFileToDownload.Url1080p)
                             End If
                         End If
                     End If

@@ -422,7 +422,7 @@ Namespace ChapterConcatenatorTests
         End Sub
 
         <Fact>
-        Public Sub TakesTheFirstDownloadLinkFrom1080pDown()
+        Public Sub TakesTheLowestResolutionDownloadLink()
             Online(Nothing, New JObject(New JProperty("CheckSum", "c1"), New JProperty("Has1080p", True), New JProperty("Has720p", True), New JProperty("Url720p", "u720"), New JProperty("Has480p", True), New JProperty("Url480p", "u480")),
                    New JObject(New JProperty("CheckSum", "c2"), New JProperty("Has240p", True), New JProperty("Url240p", "u240"), New JProperty("Url360p", "u360")))
             Dim links As Object = Nothing
@@ -430,7 +430,7 @@ Namespace ChapterConcatenatorTests
                             Dim pkg As New ClkPackage() With {.HomeDirectLink = "http://127.0.0.1/?p=TC10"}
                             links = run.Call("GetChapterFileDownloadLinks", pkg, New List(Of String) From {"c1", "c2"})
                         End Sub)
-            Assert.Equal({"u720", "u240"}, CType(links, List(Of String)))
+            Assert.Equal({"u480", "u240"}, CType(links, List(Of String)))
         End Sub
 
         <Fact>
