@@ -65,6 +65,7 @@ Partial Public Class MainForm
 
                             ' Convert MP4 file to MPEG transport stream file
                             Dim tsFilePath As String = Path.ChangeExtension(mp4FilePath, ".ts")
+                            tsFilePaths.Add(tsFilePath)
                             stitcher.ConvertMp4ToTs(mp4FilePath, tsFilePath)
 
                             ' Wait until the operation is done
@@ -83,7 +84,6 @@ Partial Public Class MainForm
                                 Return False
                             End Try
 
-                            tsFilePaths.Add(tsFilePath)
                         Next
 
                         ' After a stop, the transport stream files made so far are deleted here.
@@ -188,6 +188,11 @@ Partial Public Class MainForm
                 chapterSrtInfoList = Nothing
             End If
 
+            'To remove the intermediate transport stream files
+            If tsFilePaths IsNot Nothing Then
+                tsFilePaths.ForEach(Sub(f) DeleteFile(f))
+            End If
+
             stitcher = Nothing
         End Try
 
@@ -263,31 +268,28 @@ Partial Public Class MainForm
                         End If
 
                     Catch ex As Exception
-                        videoFileData = Nothing
                         ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, String.Format("The affected chapter file: {0}", srcFilePath), "{B8DE6BCA-626B-497C-BAC9-1F17A372704E}")
-                        Exit For
+                        Return Nothing
                     End Try
 
                     If File.Exists(destFilePath) Then
+                        videoFileData.Add(destFilePath)
 
                         If crypto IsNot Nothing Then
                             ' Decryption works only on the local copy. The repository file at
                             ' srcFilePath is only read.
                             crypto.DecryptFile(destFilePath)
                         End If
-
-                        videoFileData.Add(destFilePath)
                     Else
-                        videoFileData = Nothing
                         ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).RecordMessage(Nothing, String.Format("Unable to copy the file from {0} to {1}. Please ensure sufficient file access permission is granted for the current user.", srcFilePath, destFilePath), "{C048E7CB-4AD0-437C-8BB8-95283CF72316}")
-                        Exit For
+                        Return Nothing
                     End If
                 Next
                 isFileLoaded = True
             End If
         Catch ex As Exception
-            videoFileData = Nothing
             ElvaRiaPackageUtil.Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{87C331F6-AC4F-4518-9531-3703D1F16BF5}")
+            Return Nothing
         Finally
             Try
                 If Not isFileLoaded Then

@@ -350,6 +350,7 @@ Namespace ChapterConcatenatorTests
             Assert.True(RecordStepReached(r))
             Assert.Equal(MergeStates.MergeFailure, item.MergeStatus)
             Assert.True(File.Exists(MainForm.DataPath & "Files/1.mp4"), "the stored chapter stays")
+            Assert.False(File.Exists(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElvaRia", "VideoEditor", "1.ts")), "the transport stream is deleted")
         End Sub
 
         <Fact>
