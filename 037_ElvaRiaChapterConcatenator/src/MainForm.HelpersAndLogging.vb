@@ -250,7 +250,8 @@ Partial Public Class MainForm
                     lvhItem.errorIcon = My.Resources.Exclamation
                     ' The row is matched by reference to the bound object (Is), not by equal
                     ' values. Column 2 is the status cell.
-                    Dim mergedChapterStatusDataGridViewCell As DataGridViewCell = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is lvhItem).FirstOrDefault().Cells(2)
+                    Dim mergedChapterRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is lvhItem).FirstOrDefault()
+                    Dim mergedChapterStatusDataGridViewCell As DataGridViewCell = If(mergedChapterRow Is Nothing, Nothing, mergedChapterRow.Cells(2))
 
                     If (Not IsNothing(mergedChapterStatusDataGridViewCell)) Then
                         CV247Utility.Instance().UpdateDataGridViewCellItem(mergedChapterStatusDataGridViewCell, My.Resources.Exclamation)

@@ -579,7 +579,8 @@ Partial Public Class MainForm
                         Dim failedItem As CVVideoBinding = item
                         failedItem.errorIcon = My.Resources.Exclamation
 
-                        Dim cell As DataGridViewCell = dgvVideos.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(p) CType(p.DataBoundItem, CVVideoBinding).Equals(failedItem)).Cells(2)
+                        Dim failedRow As DataGridViewRow = dgvVideos.Rows.Cast(Of DataGridViewRow)().FirstOrDefault(Function(p) CType(p.DataBoundItem, CVVideoBinding).Equals(failedItem))
+                        Dim cell As DataGridViewCell = If(failedRow Is Nothing, Nothing, failedRow.Cells(2))
                         If Not IsNothing(cell) Then
                             CV247Utility.Instance().UpdateDataGridViewCellItem(cell, My.Resources.Exclamation)
                             CV247Utility.Instance().UpdateDataGridViewCellItemTooltip(cell, "Click to open the conversion log file.")

@@ -356,11 +356,14 @@ Namespace ChapterConcatenatorTests
         <Fact>
         Public Sub OneChapterIsNotMerged()
             Dim item As CVVideoBinding = Nothing
+            Dim nextVideo As Boolean
             Dim r = FormRun.Run(Sub(run)
                                     item = run.Library(10 * 8379L, {1, ".mp4", 0, ""})
                                     run.Form.StartMergeNewVideo(item)
+                                    nextVideo = CType(GetType(MainForm).GetField("_queueEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(run.Form), ManualResetEvent).WaitOne(0)
                                 End Sub)
             Assert.NotNull(item.errorIcon)
+            Assert.True(nextVideo, "the queue goes on to the next video, also when the video's row is gone")
             Assert.DoesNotContain(r.Messages, Function(m) m.StartsWith("Loading video(s)"))
         End Sub
 
