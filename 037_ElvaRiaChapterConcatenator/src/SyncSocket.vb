@@ -102,6 +102,7 @@ Public Class SyncSocket
             Catch ex As Exception
                 LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{03E570BD-B483-4608-BF76-3D914B1B2338}")
                 connectionThread.Abort()
+                If client IsNot Nothing Then client.Close()
                 Return Nothing
             End Try
         Catch ex As Exception
@@ -359,6 +360,7 @@ Public Class SyncSocket
             received = Nothing
             CloseConnection(client)
         Catch ex As Exception
+            LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "{7B2E4C91-3F6A-4D8E-9A15-C2D84E6F0B37}")
             CloseConnection(client)
         End Try
         Return result
@@ -549,21 +551,23 @@ Public Class SyncSocket
         Dim ms As New MemoryStream()
         Dim br As New BinaryReader(ms)
 
-        While recv > 0
-            ms.Write(received, 0, recv)
-            recv = client.Receive(received, 65536, SocketFlags.None)
-        End While
+        Try
+            While recv > 0
+                ms.Write(received, 0, recv)
+                recv = client.Receive(received, 65536, SocketFlags.None)
+            End While
 
-        ms.Seek(0, SeekOrigin.Begin)
-        bw.Write(Decrypt(br.ReadBytes(CInt(ms.Length)), CInt(ms.Length)))
+            ms.Seek(0, SeekOrigin.Begin)
+            bw.Write(Decrypt(br.ReadBytes(CInt(ms.Length)), CInt(ms.Length)))
+        Finally
+            CloseStream(fs)
 
-        CloseStream(fs)
+            Me.CloseStream(ms)
 
-        Me.CloseStream(ms)
+            received = Nothing
 
-        received = Nothing
-
-        CloseConnection(client)
+            CloseConnection(client)
+        End Try
         Return True
     End Function
 #End Region
