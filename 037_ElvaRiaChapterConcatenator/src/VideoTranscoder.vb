@@ -29,8 +29,8 @@ Public Class VideoTranscoder
     Private _converter As IVideoConverter = Nothing
 
     ''' <summary>
-    ''' Set only by the stop handler and never cleared here; it tells a user cancel apart from
-    ''' an error.
+    ''' Set by the stop handler and cleared when a conversion starts; it tells a user cancel
+    ''' apart from an error.
     ''' </summary>
     Dim userAbortsTranscoding As Boolean = False
     ''' <summary>
@@ -58,6 +58,7 @@ Public Class VideoTranscoder
             ' values.
             outputFile = Nothing
             errorMsg = Nothing
+            userAbortsTranscoding = False
 
             ' add a file logger for the duration of the conversion
             Logger.AddLogFile(New TextWriterTraceListener(fullPathTotranscodeLog))
@@ -113,6 +114,7 @@ Public Class VideoTranscoder
             Log.LoggerManager(Of GeneralLogger).RecordMessage(te, Nothing, "{46232426-D70C-4393-BD55-3623704B92A9}")
             Return result
         Catch ex As Exception
+            Log.LoggerManager(Of GeneralLogger).RecordMessage(ex, Nothing, "")
             Beep()
             Thread.Sleep(200)
             Beep()
