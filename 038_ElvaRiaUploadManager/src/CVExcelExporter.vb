@@ -359,6 +359,7 @@ Public Class CvExcelExporter
                 dbDataAdapter.Update(olHomeLinks, olHomeLinks._ElvariaHomeVideoLinks_.TableName)
             Catch ex As Exception
                 Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, "Error occurred while updating the database records.", "{C59EFA58-07B7-44e4-84C1-774F1F6A2E0E}")
+                blState = False
             End Try
 
             Return blState
