@@ -29,7 +29,12 @@ Friend Class ContentPanel
 
 #Region "Method: GetService (for Aerable Control just in case)"
     Public Function GetService(ByVal serviceType As System.Type) As Object Implements System.IServiceProvider.GetService
-        Return Me.GetServiceInType(Of Object)()
+        Dim _result As Object = Nothing
+        If Services IsNot Nothing Then
+            _result = Services.GetService(serviceType)
+        End If
+
+        Return _result
     End Function
 #End Region
 
