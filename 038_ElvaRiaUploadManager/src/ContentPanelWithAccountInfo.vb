@@ -92,7 +92,12 @@ Partial Class ContentPanelWithAccountInfo
         Dim mutexAquired As Boolean = False
 
         Try
-            mutexAquired = accessMutex.WaitOne(ACQUIRE_MUTEX_TIMEOUT, False)
+            Try
+                mutexAquired = accessMutex.WaitOne(ACQUIRE_MUTEX_TIMEOUT, False)
+            Catch ex As AbandonedMutexException
+                ' The wait still took ownership of the lock, so it is used and released below.
+                mutexAquired = True
+            End Try
             If mutexAquired AndAlso Not IsAccountControllersRunning() Then
                 Return StartController(Of T)(parameter, Me)
             End If
