@@ -52,12 +52,12 @@ Class CvLibraryData
 
     <Obsolete("Don't use this class. It is not good for data sync.")>
     Private Shared Sub LibraryDataMgr_DataSourceChanging(sender As Object, e As LibraryDataProvider(Of CvLibraryDataSource).DataSourceChangingEventArgs)
-        ' Any exception while building the collection is ignored, and the previous
+        ' Any exception while building the collection is logged, and the previous
         ' LibraryDataCollection stays in place.
         Try
             LibraryDataCollection = GetLibraryDataCollection(e.NewDataSource)
         Catch ex As Exception
-
+            Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, "Error occurred while building the library data collection.", "{AF3B00E7-DCFE-41DA-ADDC-B24026CC419C}")
         End Try
     End Sub
 
