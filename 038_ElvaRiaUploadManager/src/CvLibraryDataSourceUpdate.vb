@@ -15,6 +15,7 @@ Module CvLibraryDataSourceUpdate
             videoRow.HomeStatus = homeStatus
             ' Writes back just the CV_Videos table of the dataset, chosen by its table name.
             dbConn.Update(datasource.RawData, dbTableName)
+            Return homeStatus
         End If
     End Function
 
