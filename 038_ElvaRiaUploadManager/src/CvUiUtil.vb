@@ -130,7 +130,7 @@ Friend Class CvUiUtil
         End If
 
         ' Passing Nothing leaves SelectedValue as it is.
-        If (initialValue <> Nothing) Then
+        If (initialValue IsNot Nothing) Then
             UpdateControlContent(targetBox, New UiEventArgs("SelectedValue", Nothing, initialValue))
         End If
     End Sub
