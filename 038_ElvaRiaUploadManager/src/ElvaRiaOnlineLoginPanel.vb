@@ -357,6 +357,7 @@ Friend Class ElvaRiaOnlineLoginPanel
         If Not String.IsNullOrEmpty(ErrorMessage) Then
             CvUiUtil.UpdateControlText(lblTotalVideos, ErrorMessage)
             CvUiUtil.UpdateControlText(lblTotalVideosSync, ErrorMessage)
+            CvUiUtil.UpdateControlText(lblTotalVideosSyncQueued, ErrorMessage)
         End If
     End Sub
 
