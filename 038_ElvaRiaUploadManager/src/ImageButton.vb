@@ -37,6 +37,7 @@ Partial Class ImageButton
         Me.DoubleBuffered = True
         AvailableStates = ImageButtonStates.Normal Or ImageButtonStates.Activated Or ImageButtonStates.MouseHover
         KeepActivatedState = True
+        AddHandler Me.Disposed, Sub(sender As Object, e As EventArgs) ClearImageList()
     End Sub
 
     ''' <summary>
