@@ -223,6 +223,7 @@ Namespace LibrarySyncTree
                 Throw ex
             Catch ex As Exception
                 ' something wrong.
+                Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, "An error occurred while building the library tree.", "{3C9E5A17-6D42-4B8F-9E21-A7F0C4D85B36}")
             Finally
                 tvLibraryContent.Enabled = True
             End Try
@@ -279,9 +280,6 @@ Namespace LibrarySyncTree
                     Try
                         Dim categoryList As Dictionary(Of Integer, CvCate(Of CvdbRecordWithChapter)) = Nothing
                         Dim recordList As Dictionary(Of Integer, CvdbRecordWithChapter)
-                        ' The map is emptied first so the Add calls in CreateCategoryNode and
-                        ' CreateRecordNode don't collide with keys from the previous load.
-                        _contentNodeList.Clear()
                         ' get data
                         dataSource = CvLibraryData.CreateDataSource()
                         dataSource.LoadAllLibraryVideos()
@@ -290,13 +288,17 @@ Namespace LibrarySyncTree
                         recordList = libData.RecordList ' recordList not used, just for init.
 
                         ' Key 0 is the root folder. If it is missing, the KeyNotFoundException is
-                        ' swallowed by the catch below and the tree is not rebuilt.
+                        ' caught and logged below and the tree is not rebuilt.
                         Dim rootCategory As CvCate(Of CvdbRecordWithChapter) = categoryList(0)
                         ' The root is forced to synchronized and titled with the licence name,
                         ' whatever the loaded data says.
                         rootCategory.Synchronized = True
                         rootCategory.Title = _libInfo.LicenceName
 
+                        ' The map is emptied only now that the data is loaded, so a failed load leaves
+                        ' the old tree with its map; emptied, the Add calls in CreateCategoryNode and
+                        ' CreateRecordNode don't collide with keys from the previous load.
+                        _contentNodeList.Clear()
                         UiInvokeExtension.Dispatch(New Action(Sub() tvLibraryContent.Nodes.Clear()))
                         AddCategoryNodesToTree(tvLibraryContent, rootCategory)
 
@@ -305,6 +307,7 @@ Namespace LibrarySyncTree
                     Catch ex As Exception
                         ' if the sub thread is aborted, there's not much we can do.
                         ' maybe popup a error dialog is better.
+                        Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, "An error occurred while loading library data.", "{B2D71F48-95A3-4E6C-8C0D-1F6E9A3B7C52}")
                     Finally
                         ' The data source is disposed only after AddCategoryNodesToTree has
                         ' returned, because that call blocks until the tree is built.
@@ -591,6 +594,7 @@ Namespace LibrarySyncTree
                     ' The count covers videos only, so audio in the folder is not included in the
                     ' message.
                     Dim recordCount As Integer = dataSource.GetRecordCount(category, ClkPackage.ObjectType.Video)
+                    dataSource.Dispose()
                     Dim libraryContentText As String = "videos"
                     ' Singular for 0 or 1: 0 gives "0 video", 1 gives "1 video", and 3 gives "3
                     ' videos".
@@ -640,7 +644,7 @@ Namespace LibrarySyncTree
         Private Sub ContentSyncStatusController_ProcedureFinished(ByVal sender As Object, e As System.EventArgs)
             Dim evt As CvContentSyncStatusChangedEventArgs = DirectCast(e, CvContentSyncStatusChangedEventArgs)
             ' The lookup uses the object the change was made on. Objects from an earlier load are
-            ' not in the map, so the node is not updated and the cursor is left as is.
+            ' not in the map, so the node is not updated.
             If _contentNodeList.ContainsKey(evt.ContentData) Then
                 Dim updatingNode As ContentTreeNode = _contentNodeList(evt.ContentData)
                 UiInvokeExtension.Dispatch(New Action(Sub() updatingNode.UpdateSyncState()))
@@ -658,9 +662,9 @@ Namespace LibrarySyncTree
                         UiInvokeExtension.Dispatch(New Action(Sub() categoryNode.Expand()))
                     End If
                 End If
-                CvUiUtil.UpdateControlCursor(Me, Cursors.Default)
 
             End If
+            CvUiUtil.UpdateControlCursor(Me, Cursors.Default)
         End Sub
 
         Private Sub RefreshCategoriesTreeInThread(ByVal workState As UserWorkItemState)
