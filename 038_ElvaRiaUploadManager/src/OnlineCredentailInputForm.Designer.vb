@@ -69,6 +69,7 @@ Partial Class OnlineCredentailInputForm
         '
         Me.txtPassword.Location = New System.Drawing.Point(12, 104)
         Me.txtPassword.Name = "txtPassword"
+        Me.txtPassword.UseSystemPasswordChar = True
         Me.txtPassword.Size = New System.Drawing.Size(391, 20)
         Me.txtPassword.TabIndex = 4
         '
