@@ -33,6 +33,7 @@ Partial Class ProcessingRecordStatePanel
     ''' updated.
     ''' </summary>
     Private rowUpdateLock As Dictionary(Of Integer, Integer)
+    Private rowUpdateSync As New Object
     Private queueItemFilter As CvQueueItemFilter
 
     Private libInfo As ILibraryInfo
@@ -157,11 +158,13 @@ Partial Class ProcessingRecordStatePanel
         ' Only a record with a flag entry can be updated. If its flag is already taken by another
         ' thread, this call returns Nothing instead of waiting.
         Dim doUpdate As Boolean = False
-        If rowUpdateLock.ContainsKey(state.ID) Then
-            doUpdate = (Interlocked.CompareExchange(rowUpdateLock(state.ID), 1, 0) = 0)
-        Else
-            doUpdate = False
-        End If
+        SyncLock rowUpdateSync
+            If rowUpdateLock.ContainsKey(state.ID) Then
+                doUpdate = (Interlocked.CompareExchange(rowUpdateLock(state.ID), 1, 0) = 0)
+            Else
+                doUpdate = False
+            End If
+        End SyncLock
 
         If doUpdate Then
             Try
@@ -190,9 +193,11 @@ Partial Class ProcessingRecordStatePanel
                 ' The flag is released only by the call that took it. ContainsKey is checked again
                 ' because a refresh may have replaced the dictionary meanwhile, and the indexer
                 ' would then throw for a missing ID.
-                If doUpdate AndAlso rowUpdateLock.ContainsKey(state.ID) Then
-                    Interlocked.Exchange(rowUpdateLock(state.ID), 0)
-                End If
+                SyncLock rowUpdateSync
+                    If doUpdate AndAlso rowUpdateLock.ContainsKey(state.ID) Then
+                        Interlocked.Exchange(rowUpdateLock(state.ID), 0)
+                    End If
+                End SyncLock
             End Try
         End If
 
@@ -276,14 +281,20 @@ Partial Class ProcessingRecordStatePanel
                 ' the collection passed on.
                 Dim chapterId As Integer = e.FileState.ID
                 Dim datasource As CvLibraryDataSource = CvLibraryData.CreateDataSource()
-                datasource.LoadVideoChapter(chapterId)
-                Dim dataCollection As CvLibraryDataCollection = CvLibraryData.GetLibraryDataCollection(datasource)
+                Try
+                    datasource.LoadVideoChapter(chapterId)
+                    Dim dataCollection As CvLibraryDataCollection = CvLibraryData.GetLibraryDataCollection(datasource)
 
-                Dim recordState As RecordState
-                recordState = queueItemFilter.GetDynamicRecordState(e.FileState, dataCollection)
-                If recordState IsNot Nothing Then
-                    UpdateRecordStateInfo(recordState, dataCollection)
-                End If
+                    Dim recordState As RecordState
+                    recordState = queueItemFilter.GetDynamicRecordState(e.FileState, dataCollection)
+                    If recordState IsNot Nothing Then
+                        UpdateRecordStateInfo(recordState, dataCollection)
+                    End If
+                Finally
+                    If datasource IsNot Nothing Then
+                        datasource.Dispose()
+                    End If
+                End Try
             End If
         Catch exception As System.Threading.ThreadAbortException
             Throw

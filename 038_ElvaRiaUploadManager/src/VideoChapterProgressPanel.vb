@@ -19,6 +19,9 @@ Friend Class VideoChapterProgressPanel
 
     'Store rows by id
     Dim rowUpdateLock As New Dictionary(Of Integer, Integer)
+    ' Guards the flags: a dictionary value passed ByRef is copied in and out, so Interlocked alone
+    ' is not atomic on it.
+    Private rowUpdateSync As New Object
     Private fileInfoRowList As New Dictionary(Of Integer, VideoChapterProgressRow)
 
     Private fileSyncMgr As FileSyncManager
@@ -235,7 +238,9 @@ Friend Class VideoChapterProgressPanel
             ' of waiting, so a concurrent update for the same chapter is lost.
             If rowUpdateLock.ContainsKey(fileID) Then
                 'Not implement the mutex/wait penalty because there is no such process does the FileState polling
-				lockGranted = Interlocked.CompareExchange(rowUpdateLock(fileID), 1, 0) = 0
+                SyncLock rowUpdateSync
+                    lockGranted = Interlocked.CompareExchange(rowUpdateLock(fileID), 1, 0) = 0
+                End SyncLock
             Else
                 lockGranted = True
             End If
@@ -250,7 +255,9 @@ Friend Class VideoChapterProgressPanel
             Finally
                 ' The release is in Finally so an exception while setting the row cannot leave the
                 ' flag at 1 and block every later update for that chapter.
-                If rowUpdateLock.ContainsKey(fileID) Then Interlocked.Exchange(rowUpdateLock(fileID), 0)
+                SyncLock rowUpdateSync
+                    If rowUpdateLock.ContainsKey(fileID) Then Interlocked.Exchange(rowUpdateLock(fileID), 0)
+                End SyncLock
             End Try
 		End If
 
@@ -269,7 +276,9 @@ Friend Class VideoChapterProgressPanel
             Dim lockGranted = False
             If rowUpdateLock.ContainsKey(fileID) Then
                 'Not implement the mutex/wait penalty because there is no such process does the FileState polling
-				lockGranted = Interlocked.CompareExchange(rowUpdateLock(fileID), 1, 0) = 0
+                SyncLock rowUpdateSync
+                    lockGranted = Interlocked.CompareExchange(rowUpdateLock(fileID), 1, 0) = 0
+                End SyncLock
             Else
                 lockGranted = True
             End If
@@ -325,7 +334,9 @@ Friend Class VideoChapterProgressPanel
                     If Not String.IsNullOrEmpty(newChapStatus) Then row.Status = newChapStatus
                 End If
             Finally
-                If rowUpdateLock.ContainsKey(fileID) Then Interlocked.Exchange(rowUpdateLock(fileID), 0)
+                SyncLock rowUpdateSync
+                    If rowUpdateLock.ContainsKey(fileID) Then Interlocked.Exchange(rowUpdateLock(fileID), 0)
+                End SyncLock
             End Try
 		End If
 
