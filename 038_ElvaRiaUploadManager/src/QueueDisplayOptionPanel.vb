@@ -22,9 +22,12 @@ Partial Class QueueDisplayOptionPanel
             End Try
         End Get
         Set(value As QueueDisplayOptions)
-            If currentOption <> SelectedOption Then
+            If value <> SelectedOption Then
                 cmbSelectedOptions.SelectedValue = value
-                OnSelectedOptionChanged(EventArgs.Empty)
+                If currentOption <> SelectedOption Then
+                    currentOption = SelectedOption
+                    OnSelectedOptionChanged(EventArgs.Empty)
+                End If
             End If
         End Set
     End Property
@@ -87,6 +90,9 @@ Partial Class QueueDisplayOptionPanel
     End Class
 
     Private Sub cmbSelectedOptions_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbSelectedOptions.SelectedIndexChanged
-        OnSelectedOptionChanged(EventArgs.Empty)
+        If currentOption <> SelectedOption Then
+            currentOption = SelectedOption
+            OnSelectedOptionChanged(EventArgs.Empty)
+        End If
     End Sub
 End Class
