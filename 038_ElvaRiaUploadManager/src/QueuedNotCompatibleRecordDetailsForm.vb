@@ -143,6 +143,6 @@ Class QueuedNotCompatibleRecordDetailsForm
     End Property
 
     Protected Overrides Function GetService(ByVal service As Type) As Object Implements System.IServiceProvider.GetService
-        Return GetServiceInType(Of Object)()
+        Return If(Services IsNot Nothing, Services.GetService(service), Nothing)
     End Function
 End Class
