@@ -386,8 +386,7 @@ Partial Class QueuedNotCompatibleRecordList
 
         ' Both maps must be emptied before the rebuild because CreateCategoryGroup and
         ' CreateRecordItem use Dictionary.Add, which throws on a key that is already present. A
-        ' record listed under two categories throws here, and RefreshList's Catch leaves the list
-        ' partly filled.
+        ' record listed under two categories is shown only once, under the first category met.
         contentItemList.Clear()
         recordErrorDetailList.Clear()
 
@@ -439,7 +438,7 @@ Partial Class QueuedNotCompatibleRecordList
     End Function
 
     Private Function CreateRecordItem([record] As CvdbRecordWithChapter, categoryGroup As ListViewGroup) As ListViewItem
-        If [record] Is Nothing Then
+        If [record] Is Nothing OrElse contentItemList.ContainsKey([record]) Then
             Return Nothing
         End If
 
