@@ -125,7 +125,7 @@ Partial Class QueuedNotCompatibleRecordList
                         '/ from "Ready to Upload" to Ready for Production" in order to allow this
                         '/ record to be eventually reduced to "Ready to Upload Manually".
 
-                        Dim chapterCount As Integer = recordWithChapter.Chapters.Count
+                        Dim chapterCount As Integer = If(recordWithChapter.Chapters Is Nothing, 0, recordWithChapter.Chapters.Count)
                         ' Both availability flags start from chapterCount > 0. With zero chapters
                         ' neither re-upload entry is shown, and both flags stay False, which keeps
                         ' sepReupload hidden.

@@ -83,7 +83,7 @@ Friend Class QueuedNotCompatibleRecordTree
     Private Sub tvLibrary_BeforeCollapse(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvLibrary.BeforeCollapse
         ' Only category nodes swap icons on collapse. The root and record nodes are identified
         ' here by their current image key.
-        If e.Node.ImageKey = "library_root" Or e.Node.ImageKey = "video" Or e.Node.ImageKey = "video_disabled" Then Exit Sub
+        If e.Node.ImageKey = "library_root" Or e.Node.ImageKey = "video" Or e.Node.ImageKey = "video_disabled" Or e.Node.ImageKey = "audio" Or e.Node.ImageKey = "audio_disabled" Then Exit Sub
         Dim nodecate As CvCate(Of CvdbRecordWithChapter) = CType(e.Node.Tag, CvCate(Of CvdbRecordWithChapter))
         If nodecate Is Nothing Then Exit Sub
 
@@ -99,7 +99,7 @@ Friend Class QueuedNotCompatibleRecordTree
     Private Sub tvLibrary_BeforeExpand(ByVal sender As Object, ByVal e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvLibrary.BeforeExpand
         ' Same rule as BeforeCollapse: only category nodes switch to the expanded icon, picked by
         ' Synchronized.
-        If e.Node.ImageKey = "library_root" Or e.Node.ImageKey = "video" Or e.Node.ImageKey = "video_disabled" Then Exit Sub
+        If e.Node.ImageKey = "library_root" Or e.Node.ImageKey = "video" Or e.Node.ImageKey = "video_disabled" Or e.Node.ImageKey = "audio" Or e.Node.ImageKey = "audio_disabled" Then Exit Sub
         Dim nodecate As CvCate(Of CvdbRecordWithChapter) = CType(e.Node.Tag, CvCate(Of CvdbRecordWithChapter))
         If nodecate Is Nothing Then Exit Sub
 
@@ -188,7 +188,7 @@ Friend Class QueuedNotCompatibleRecordTree
 
         ' A record with no chapters offers neither re-upload item. Both flags stay False unless
         ' Chapters.Count > 0.
-        Dim showReuploadMenu As Boolean = record.Chapters.Count > 0
+        Dim showReuploadMenu As Boolean = record.Chapters IsNot Nothing AndAlso record.Chapters.Count > 0
         Dim showReuploadOptionsMenu As Boolean = showReuploadMenu
         Dim showReuploadManually As Boolean = showReuploadMenu
 
