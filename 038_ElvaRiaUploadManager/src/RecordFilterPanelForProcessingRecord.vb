@@ -85,7 +85,8 @@ Friend Class RecordFilterPanelForProcessingRecord
     Private Sub RecordFilterPanelForProcessingRecord_Load(sender As Object, e As EventArgs) Handles Me.Load
         Dim libraryDataSource As CvLibraryDataSource = Nothing
         ' If any step throws, the later lists stay unloaded and the exception does not leave this
-        ' handler. The data source is still disposed.
+        ' handler; it is logged and its message is shown to the user. The data source is still
+        ' disposed.
         Try
             libraryDataSource = CvLibraryData.CreateDataSource()
             libraryDataSource.LoadAllLibraryVideos()
@@ -101,6 +102,8 @@ Friend Class RecordFilterPanelForProcessingRecord
             Me.SelectedFilters = Me.GetCurrentFiltersFromControl()
 
         Catch ex As Exception
+            ElvaRiaPackageUtil.Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, Nothing, "{FB58BAD2-B7D1-455C-930C-C51138A78360}")
+            Me.ShowSimpleErrorMessage(ex.Message)
         Finally
             If libraryDataSource IsNot Nothing Then
                 libraryDataSource.Dispose()
