@@ -57,8 +57,10 @@ Namespace ServiceIPC
         ''' <returns>True if connection is available, otherwise False.</returns>
         ''' <remarks></remarks>
         Public Overridable Function TryConnectToServer() As Boolean
-            'close current listener
+            'close current listener, and the manager of an earlier call (GetManager makes a new
+            'one each time), so only one manager's handlers stay attached
             CloseListener()
+            CloseTracksManager()
 
 
             'get service URL
@@ -66,14 +68,14 @@ Namespace ServiceIPC
 
             '1. Gets the Track Manager;
             '2. Adds event handlers;
-            Dim trkMgr As TracksManager = TracksManagerAccessor.Default.GetManager(trkMgrUrl)
+            Me.trkManager = TracksManagerAccessor.Default.GetManager(trkMgrUrl)
             ' StatusChanged lets the receiver create the listener later, even if none is found
             ' now, and drop it again when the status changes.
-            AddHandler trkMgr.StatusChanged, AddressOf Me.trkMgr_OnStatusChanged
-            AddHandler trkMgr.TrackAdded, AddressOf Me.trkMgr_OnTrackAdded
+            AddHandler Me.trkManager.StatusChanged, AddressOf Me.trkMgr_OnStatusChanged
+            AddHandler Me.trkManager.TrackAdded, AddressOf Me.trkMgr_OnTrackAdded
 
             'tries to create a listener.
-            Return Me.CreateListener(trkMgr)
+            Return Me.CreateListener(Me.trkManager)
         End Function
 
         ''' <summary>
@@ -166,13 +168,14 @@ Namespace ServiceIPC
         ''' </summary>
         ''' <remarks></remarks>
         Private Sub CloseTracksManager()
-            Dim trkMgrUrl As String = GetServiceUrl()
-            ' Looks up the manager by the same URL used when connecting.
-            Dim trkMgr As TracksManager = TracksManagerAccessor.Default.GetManager(trkMgrUrl)
-
-            'do nothing but close it
-            'there are no related events to remove
-            trkMgr.Dispose()
+            ' The manager taken by the last TryConnectToServer, if any.
+            If Not Me.trkManager Is Nothing Then
+                'remove the related events and close it
+                RemoveHandler Me.trkManager.StatusChanged, AddressOf Me.trkMgr_OnStatusChanged
+                RemoveHandler Me.trkManager.TrackAdded, AddressOf Me.trkMgr_OnTrackAdded
+                Me.trkManager.Dispose()
+                Me.trkManager = Nothing
+            End If
         End Sub
 
         ''' <summary>
@@ -279,6 +282,12 @@ Namespace ServiceIPC
         ''' </summary>
         ''' <remarks></remarks>
         Private trkListener As ITrackListener = Nothing
+
+        ''' <summary>
+        ''' The tracks manager whose events this receiver handles.
+        ''' </summary>
+        ''' <remarks></remarks>
+        Private trkManager As TracksManager = Nothing
 
 #End Region
 

@@ -101,6 +101,23 @@ Namespace UploadManager
         End Sub
 
         <Fact>
+        Public Sub ADisposedReceiverIsNotToldThatTheServiceWentOffline()
+            Using host As New TracksHostScope("--service"), gone As New ServiceIPC.ServiceStateReceiver(), live As New ServiceIPC.ServiceStateReceiver()
+                Dim goneMessages As Integer = 0, liveMessage As String = Nothing
+                AddHandler gone.ServiceStateReceived, Sub(s, e) goneMessages += 1
+                AddHandler live.ServiceStateReceived, Sub(s, e) liveMessage = e.ServiceState.Message
+                ' Connected first, so its manager would be refreshed before the live one's.
+                gone.TryConnectToServer()
+                live.TryConnectToServer()
+                gone.Dispose()
+                goneMessages = 0
+                host.StopHost()
+                Assert.True(TracksHostScope.WaitUntil(Function() liveMessage = "ElvaRia Online Upload Service is offline."))
+                Assert.Equal(0, goneMessages)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub AccountQueryAtStartPutsTheAccountOnTheDefaultCacheServer()
             Using key = Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Home")
                 key.DeleteValue("CacheServerAddress", False)
