@@ -56,7 +56,7 @@ Class SettingSelectionPanelWithImagesLess
     ''' </summary>
     Private Sub SelectionButton_MouseDown(ByVal sender As Object, ByVal e As EventArgs)
         Dim option_ As PanelSelectionOptions = CType(CType(sender, ImageButton).Tag, PanelSelectionOptions)
-        If option_ <> Me.currentSelection Then
+        If option_ <> Me.currentSelection AndAlso Me.selectionControlList.ContainsKey(Me.currentSelection) Then
             Me.DeactivateButtonBySelection(Me.currentSelection)
         End If
     End Sub

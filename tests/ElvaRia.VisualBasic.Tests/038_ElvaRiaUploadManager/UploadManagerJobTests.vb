@@ -163,6 +163,16 @@ Namespace UploadManager
         End Sub
 
         <Fact>
+        Public Sub PressingAnOptionButtonBeforeAnyIsSelectedSelectsIt()
+            Using panel As New SettingSelectionPanelWithImagesLess()
+                Dim button = panel.Controls.Find("btnScheduling", True).Single()
+                GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(button, {New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)})
+                Click(button)
+                Assert.Equal(PanelSelectionOptions.Scheduling, panel.SelectedOption)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ExportRefusesAMissingDatabase()
             CvState.GetCurrentState().DatabaseFilePath = Path.Combine(Path.GetTempPath(), "t038_none", "CVDB.mdb")
             Using exporter As New CVExcelExporter()
