@@ -536,7 +536,7 @@ Partial Class ProcessingRecordStatePanel
                     Dim streamList As List(Of Integer) = queueItemFilter.GetQueuedRecordList(dataCollection)
                     ' ToDictionary sets each value to its own key, so the loop below resets them:
                     ' queued IDs {12, 40} give {12:12, 40:40}, then {12:0, 40:0}. Duplicate IDs
-                    ' make ToDictionary throw, which the catch below swallows, dropping this
+                    ' make ToDictionary throw, which the catch below logs, dropping this
                     ' refresh.
                     rowUpdateLock = streamList.ToDictionary(Function(r) r)
                     ' Keys is copied with ToList because setting a value through the indexer while
@@ -555,7 +555,7 @@ Partial Class ProcessingRecordStatePanel
                 Catch exception As System.Threading.ThreadAbortException
                     Throw
                 Catch exception As Exception
-                    'Do nothing
+                    ElvaRiaPackageUtil.Log.LoggerManager(Of ManagerLogger).RecordMessage(exception, Nothing, "{DB29B8C6-DD05-41E5-8C08-AFB5FEB709BF}")
                 Finally
                     If datasource IsNot Nothing Then
                         datasource.Dispose()

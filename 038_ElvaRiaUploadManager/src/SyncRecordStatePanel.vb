@@ -123,7 +123,10 @@ Friend Class SyncRecordStatePanel
                     DisplayRecordList(stateList.ToList(), dataCollection)
                 Catch tae As ThreadAbortException
                     Throw tae
-                Catch
+                Catch ex As Exception
+                    Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, Nothing, "{6B0F2A4E-8C1D-4E57-9A3B-2D7C5E1F8A94}")
+                    ' The searching text would otherwise stay for good.
+                    DisplayEmptyListMessage()
                 Finally
                     If datasource IsNot Nothing Then
                         datasource.Dispose()
@@ -168,6 +171,8 @@ Friend Class SyncRecordStatePanel
         Catch tae As ThreadAbortException
             Throw tae
         Catch ex As Exception
+            Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, Nothing, "{A3E9C7D1-5B24-4F86-B0E2-7C1D9F3A6E58}")
+            DisplayEmptyListMessage()
         Finally
             tblVideoInfo.Enabled = True
         End Try
@@ -175,6 +180,10 @@ Friend Class SyncRecordStatePanel
 
     Private Sub DisplayEmptyListMessage()
         Try
+            If tblVideoInfo.InvokeRequired Then
+                tblVideoInfo.Invoke(New Action(AddressOf DisplayEmptyListMessage))
+                Exit Sub
+            End If
             If tblMdlVideoInfo.Rows.Count > 0 Then Exit Sub
             tblVideoInfo.NoItemsText = "There are no videos recently uploaded."
         Catch tae As ThreadAbortException

@@ -138,6 +138,7 @@ namespace XPTable.Models
     {
         private ColumnModel _columnModel;
         private TableModel _tableModel;
+        private string _noItemsText = string.Empty;
         private readonly ToolTip _toolTip = new ToolTip();
         private Cell _tipCell;
         private int _selectedRow = -1;
@@ -165,7 +166,7 @@ namespace XPTable.Models
         public bool FullRowSelect { get; set; }
         public bool MultiSelect { get; set; }
         public ColumnHeaderStyle HeaderStyle { get; set; } = ColumnHeaderStyle.Clickable;
-        public string NoItemsText { get; set; } = string.Empty;
+        public string NoItemsText { get => _noItemsText; set { _noItemsText = value; Invalidate(); } }
         public int ToolTipAutoPopDelay { get => _toolTip.AutoPopDelay; set => _toolTip.AutoPopDelay = value; }
         public Font HeaderFont { get; set; }
         public EditStartAction EditStartAction { get; set; }

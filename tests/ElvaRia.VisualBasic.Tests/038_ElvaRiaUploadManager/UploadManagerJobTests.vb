@@ -173,6 +173,19 @@ Namespace UploadManager
         End Sub
 
         <Fact>
+        Public Sub RecentUploadsStopSearchingWhenTheLibraryCannotBeRead()
+            TempDatabaseFile()
+            Using form As New Form(), panel As New SyncRecordStatePanel()
+                form.Controls.Add(panel)
+                form.Show()
+                panel.LoadContent()
+                Dim table As Object = panel.Controls.Find("tblVideoInfo", True).Single()
+                ' Under Mono the library read stops at Jet.
+                Assert.True(ElvaRiaTrackingTests.TracksHostScope.WaitUntil(Function() table.NoItemsText = "There are no videos recently uploaded."))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ExportRefusesAMissingDatabase()
             CvState.GetCurrentState().DatabaseFilePath = Path.Combine(Path.GetTempPath(), "t038_none", "CVDB.mdb")
             Using exporter As New CVExcelExporter()
