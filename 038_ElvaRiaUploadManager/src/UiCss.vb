@@ -66,7 +66,16 @@ Friend Class UiCss
     Private Shared Function GetRegIntValue(ByVal keyName As String, ByVal defaultValue As Integer, ByVal setDefaultValueIfEmptyOrInvalid As Boolean) As Integer
         Dim value As Integer = defaultValue
         ' CreateSubKey opens the key and creates it when absent, which needs write access to HKLM.
-        Using skey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Home")
+        Dim regKey As Microsoft.Win32.RegistryKey
+        Try
+            regKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Home")
+        Catch ex As UnauthorizedAccessException
+            ' Without write access the key is opened read-only and no default is written back.
+            regKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\ElvaRia\ElvaRia Home")
+            setDefaultValueIfEmptyOrInvalid = False
+        End Try
+        If regKey Is Nothing Then Return value
+        Using skey As Microsoft.Win32.RegistryKey = regKey
             Dim temp = skey.GetValue(keyName)
             If temp Is Nothing Then
                 If setDefaultValueIfEmptyOrInvalid Then
