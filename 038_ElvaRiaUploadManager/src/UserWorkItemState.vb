@@ -27,7 +27,7 @@ Friend Class UserWorkItemState
     ''' 1.
     ''' </summary>
     Public Sub New()
-        Me.ID = Interlocked.Increment(CurrentId)
+        Me.ID = Interlocked.Increment(_CurrentId)
     End Sub
 
 End Class
