@@ -182,7 +182,7 @@ Friend Class VideoChapterProgressPanel
 
 		For Each chapterToChk In Record.Chapters
 			Dim chapStatus As String = Nothing
-			Dim chapProgress As Integer = 100
+			Dim chapProgress As Integer = 1
 
 			Dim chapter As CvdbVideoChapter(Of CvdbRecordWithChapter) = chapterToChk.Value
 
