@@ -5,7 +5,7 @@ Partial Friend Class VideoProcessDetailsForm
     Public Property Services As System.IServiceProvider Implements IWithServices.Services
 
     Protected Overloads Overrides Function GetService(ByVal service As Type) As Object Implements System.IServiceProvider.GetService
-        Return GetServiceInType(Of Object)()
+        Return If(Me.Services IsNot Nothing, Me.Services.GetService(service), Nothing)
     End Function
 
     ''' <summary>
