@@ -45,7 +45,7 @@ Partial Friend Class VideoTitlePanel
                     End If
                 Catch ex As Exception
                 Finally
-                    libDs.Dispose()
+                    If libDs IsNot Nothing Then libDs.Dispose()
                 End Try
             End If
 
