@@ -60,7 +60,7 @@ Partial Public Class ChaptersListView
     Private Function CreateListViewItem(ByVal chapter As MediaChapter) As ListViewItem
         ' Sub-item order is 0 name, 1 start, 2 end, 3 subtitles. HandleChapterChanged and
         ' EvalDispalyTimes address sub-items by these positions.
-        Dim ret As ListViewItem = New ListViewItem(chapter.Name)
+        Dim ret As ListViewItem = New ListViewItem(If(chapter.IsVirtualChapter AndAlso Not String.IsNullOrEmpty(chapter.VirtualChapter), chapter.VirtualChapter, chapter.Name))
         ret.Tag = chapter
         ret.SubItems.Add(TimespanToString(chapter.StartTime))
         ret.SubItems.Add(TimespanToString(chapter.EndTime))
