@@ -27,7 +27,7 @@ Namespace Controls
         Private Shared Sub TextBoxEnter(ByVal sender As Object, ByVal e As System.EventArgs)
             With DirectCast(sender, TextBox)
                 Dim invoker = New System.Windows.Forms.MethodInvoker(AddressOf .SelectAll)
-                invoker.BeginInvoke(Nothing, Nothing)
+                .BeginInvoke(invoker)
             End With
         End Sub
 
