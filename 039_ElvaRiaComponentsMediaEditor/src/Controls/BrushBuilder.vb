@@ -121,13 +121,14 @@ Namespace Controls
                     Case ImageWrapMode.Stretch
                         ' In VB, "/" on integers gives a Double, so the ratio keeps its fraction.
                         ' For example, a 10x10 image in a 40x15 rectangle scales by 4 and 1.5.
-                        brush.ScaleTransform(rectangle.Width / brush.Image.Width, rectangle.Height / brush.Image.Height)
+                        brush.ScaleTransform(rectangle.Width / img.Width, rectangle.Height / img.Height)
                     Case ImageWrapMode.Tile
                         brush.WrapMode = Drawing.Drawing2D.WrapMode.Tile
                     ' Other wrap modes get neither scaling nor a wrap setting.
                     Case Else
 
                 End Select
+                img.Dispose()
                 Return brush
             ElseIf Not _color.IsEmpty Then
                 Return New SolidBrush(_color)
@@ -162,8 +163,8 @@ Namespace Controls
                 rect.Width -= 1
                 rect.Height -= 1
 
-                e.Graphics.DrawRectangle(System.Drawing.SystemPens.WindowFrame, rect)
                 e.Graphics.FillRectangle(brush, e.Bounds)
+                e.Graphics.DrawRectangle(System.Drawing.SystemPens.WindowFrame, rect)
                 brush.Dispose()
             End If
         End Sub
@@ -274,9 +275,10 @@ Namespace Controls
 
         Public Function Add(ByVal value As BrushBuilder) As Integer
             AssertNotNull(value, "value")
-            _palettes.Add(value)
+            Dim index As Integer = _palettes.Add(value)
             AddHandler value.Changed, AddressOf Me.ItemChanged
             onChanged()
+            Return index
         End Function
 
         Private Function System_Collections_IList_Add(ByVal value As Object) As Integer Implements System.Collections.IList.Add
