@@ -80,7 +80,7 @@ Namespace Controls
             Private Function LParamToPoint(ByVal lparam As IntPtr) As Point
                 Dim x As Int32 = lparam.ToInt32() And 65535
                 If x > 32767 Then
-                    x = x - 65535
+                    x = x - 65536
                 End If
                 Dim y As Int32 = lparam.ToInt32() >> 16
                 Return New Point(x, y)
@@ -119,7 +119,7 @@ Namespace Controls
         Private Declare Auto Function InvalidateRect Lib "user32.dll" (ByVal hWnd As HandleRef, ByVal rect As COMRECT, ByVal [erase] As Boolean) As Boolean
 
         ''' <summary>
-        ''' Returns True on an empty list, so the click is swallowed. Only X is tested, because
+        ''' Returns True on an empty list, so the click is swallowed. X and Y are both tested;
         ''' _deleteRect spans the full height of the hovered row. Example: row X 0, width 200,
         ''' height 18 gives a hit for X from 182 to 200.
         ''' </summary>
@@ -134,7 +134,7 @@ Namespace Controls
             Dim remainWidth As Integer = Me.DropDownWidth - Me.ItemHeight
 
             If (_hoverIndex >= 0) Then
-                If _deleteRect.Left <= e.X AndAlso e.X <= _deleteRect.Right Then
+                If _deleteRect.Left <= e.X AndAlso e.X <= _deleteRect.Right AndAlso _deleteRect.Top <= e.Y AndAlso e.Y < _deleteRect.Bottom Then
 
                     ' The selection is kept as an object, not an index, because removal shifts
                     ' indices. IndexOf gives -1 when the removed item was the selection itself.
@@ -213,6 +213,7 @@ Namespace Controls
                 Dim brush2 As New SolidBrush(ForeColor)
                 e.Graphics.DrawString(str, e.Font, brush2, rect2, format)
                 brush2.Dispose()
+                format.Dispose()
             End If
 
             If (e.State And DrawItemState.Focus) > 0 Then
