@@ -105,7 +105,7 @@ Namespace Controls
         End Property
 
         <System.ComponentModel.Category("Behavior"), _
-        System.ComponentModel.DefaultValue(0)> _
+        System.ComponentModel.DefaultValue(0.0F)> _
         Public Property Value() As Single
             Get
                 Return _thumb.Value
