@@ -16,10 +16,10 @@ Namespace Controls
             ' of overlapping. For example, a 100x20 rectangle with radius 15 is drawn with radius
             ' 10.
             If rect.Height < radius * 2 Then
-                radius = rect.Height / 2
+                radius = rect.Height \ 2
             End If
             If rect.Width < radius * 2 Then
-                radius = rect.Width / 2
+                radius = rect.Width \ 2
             End If
 
             Dim d As Integer = radius * 2
