@@ -138,6 +138,7 @@ Namespace Controls
                                      Palette.CreateSelectedBrush(rect)}
 
                     For i As Integer = 0 To _images.Length - 1
+                        If _images(i) IsNot Nothing Then _images(i).Dispose()
                         _images(i) = New Bitmap(Width, Guage.Bounds.Height)
                         Dim g As Graphics = Graphics.FromImage(_images(i))
                         g.FillRectangle(columnBrushes(i), rect)
@@ -192,6 +193,7 @@ Namespace Controls
                     e.Graphics.FillRegion(columnBrush, clipRegion)
                     columnBrush.Dispose()
                 End If
+                clipRegion.Dispose()
             Next
 
 
@@ -244,7 +246,7 @@ Namespace Controls
 
         Private Sub HandleMouseDown(ByVal e As SliderBarEventsArgs)
             Dim args As MouseEventArgs = e.EventArgs
-            If (args.Button Or Windows.Forms.MouseButtons.Left) > 0 Then
+            If (args.Button And Windows.Forms.MouseButtons.Left) > 0 Then
                 _selecting = True
                 Control.Capture = True
                 ' Fixed at press time; every move builds the frame from this point.
@@ -279,9 +281,9 @@ Namespace Controls
 
         Private Sub HandleMouseUp(ByVal e As SliderBarEventsArgs)
             Dim args As MouseEventArgs = e.EventArgs
-            If _selecting And ((args.Button Or Windows.Forms.MouseButtons.Left) > 0) Then
+            If _selecting And ((args.Button And Windows.Forms.MouseButtons.Left) > 0) Then
                 _selecting = False
-                Control.Capture = True
+                Control.Capture = False
 
                 Dim r As Rectangle = _selectionFrame
                 ' Grown by one pixel so the repaint covers the frame's right and bottom edge
@@ -363,6 +365,9 @@ Namespace Controls
             Next
 
             If deselectAllFlag Then
+                For Each selected As SeperatedGuageItem In Guage.SelectedItems
+                    e.UpdatingRegion.Union(GetColumnRectangle(Guage.Items.IndexOf(selected)))
+                Next
                 Guage.SelectedItems.Clear()
             End If
         End Sub
