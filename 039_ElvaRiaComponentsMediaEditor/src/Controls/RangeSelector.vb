@@ -94,6 +94,7 @@ Public Class RangeSelector
     End If
     dirtyRegion.Union(RangeBounds)
     InvalidateControl(dirtyRegion)
+    dirtyRegion.Dispose()
     OnRangeChanged(EventArgs.Empty)
   End Sub
 
@@ -247,6 +248,7 @@ Public Class RangeSelector
         StartThumb.Value = value
         dirtyRegion.Union(RangeBounds)
         InvalidateControl(dirtyRegion)
+        dirtyRegion.Dispose()
         _rangeChangedLocked = False
         OnRangeChanged(EventArgs.Empty)
       End If
@@ -268,6 +270,7 @@ Public Class RangeSelector
         EndThumb.Value = value
         dirtyRegion.Union(RangeBounds)
         InvalidateControl(dirtyRegion)
+        dirtyRegion.Dispose()
         _rangeChangedLocked = False
         OnRangeChanged(EventArgs.Empty)
       End If
