@@ -105,6 +105,12 @@ Namespace Controls
                     states(i).Dispose()
                 Next
 
+                Dim oldImages() As Bitmap = TryCast(_images(state), Bitmap())
+                If oldImages IsNot Nothing Then
+                    For Each oldImage As Bitmap In oldImages
+                        If oldImage IsNot Nothing Then oldImage.Dispose()
+                    Next
+                End If
                 _images(state) = images
 
             End If
@@ -129,7 +135,7 @@ Namespace Controls
         ''' otherwise the decorated gadget decides.
         ''' </summary>
         Public Overrides Sub GetGadgetFromPoint(ByVal x As Integer, ByVal y As Integer, ByRef name As String, ByRef index As Integer)
-            For i As Integer = 1 To Items.Count - 1
+            For i As Integer = 0 To Items.Count - 1
                 If GetItemRectangle(i).Contains(x, y) Then
                     name = "Item"
                     index = i
@@ -218,12 +224,14 @@ Namespace Controls
                         Dim b As New TextureBrush(img, New Rectangle(itemrect.X - client.X, itemrect.Top - client.Top, itemrect.Width, itemrect.Height))
 
                         ' Texture tiling starts at the world origin, so the transform moves it to
-                        ' the client's top-left corner.
-                        b.TranslateTransform(client.X, client.Y)
+                        ' the segment's top-left corner.
+                        b.TranslateTransform(itemrect.X, itemrect.Y)
                         e.Graphics.FillRegion(b, rgn)
                         b.Dispose()
 
                     End If
+
+                    rgn.Dispose()
 
                 Next
 
@@ -232,8 +240,11 @@ Namespace Controls
                 ' Render a not-selected region
                 Dim deselectedBrush As New SolidBrush(Color.White)
                 e.Graphics.FillRegion(deselectedBrush, r)
+                deselectedBrush.Dispose()
 
             End If
+
+            r.Dispose()
 
         End Sub
 
