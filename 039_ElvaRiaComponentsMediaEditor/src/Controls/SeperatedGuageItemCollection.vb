@@ -57,7 +57,7 @@ Namespace Controls
 
         Public Function Add(ByVal value As SeperatedGuageItem) As Integer
             AssertNotNull(value, "value")
-            _list.Add(value)
+            Add = _list.Add(value)
             ' Adding the same item twice hooks it twice, so one change to that item raises Changed
             ' twice.
             AddHandler value.Changed, AddressOf ItemChanged
