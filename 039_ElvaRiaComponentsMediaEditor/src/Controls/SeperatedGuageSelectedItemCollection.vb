@@ -116,12 +116,13 @@ Namespace Controls
         End Sub
 
         Public Function Add(ByVal value As SeperatedGuageItem) As Integer
-            If _items.IndexOf(value) > 0 Then
+            If _items.IndexOf(value) >= 0 Then
                 ' Selecting an item that is already selected does nothing and raises no event.
                 If Not Contains(value) Then
                     _list.Add(value)
                     OnChanged()
                 End If
+                Return IndexOf(value)
             Else
                 Throw New ArgumentException("Value must be in Items", "value")
             End If
@@ -156,7 +157,7 @@ Namespace Controls
         End Function
 
         Public Sub Insert(ByVal index As Integer, ByVal value As SeperatedGuageItem)
-            If _items.IndexOf(value) > 0 Then
+            If _items.IndexOf(value) >= 0 Then
                 If Not Contains(value) Then
                     _list.Insert(index, value)
                     OnChanged()
