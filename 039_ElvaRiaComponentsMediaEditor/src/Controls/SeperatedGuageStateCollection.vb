@@ -53,11 +53,12 @@ Namespace Controls
 
         Public Function Add(ByVal value As SeperatedGuageState) As Integer
             AssertNotNull(value, "value")
-            _list.Add(value)
+            Dim index As Integer = _list.Add(value)
             ' Adding the same state twice hooks it twice, so one change to that state raises
             ' Changed twice.
             AddHandler value.Changed, AddressOf ItemChanged
             OnChanged()
+            Return index
         End Function
 
         Private Function IList_Add(ByVal value As Object) As Integer Implements System.Collections.IList.Add
