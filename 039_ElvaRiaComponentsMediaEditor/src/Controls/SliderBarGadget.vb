@@ -92,8 +92,9 @@ Namespace Controls
 
         Protected Sub InvalidateControl(ByVal rect As Rectangle)
             If Control IsNot Nothing Then
-                Dim updateRegion As New Region(rect)
-                InvalidateControl(updateRegion)
+                Using updateRegion As New Region(rect)
+                    InvalidateControl(updateRegion)
+                End Using
             End If
         End Sub
 
