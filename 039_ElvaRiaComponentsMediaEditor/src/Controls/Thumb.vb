@@ -77,6 +77,7 @@ Namespace Controls
                                                            Palette.CreateDragBrush(imageBounds)}
 
                 For i As Integer = 0 To _images.Length - 1
+                    If _images(i) IsNot Nothing Then _images(i).Dispose()
                     _images(i) = New Bitmap(Me.Size.Width, Me.Size.Height)
 
                     With Graphics.FromImage(_images(i))
@@ -131,6 +132,7 @@ Namespace Controls
                     updateRegion.Union(ThumbBounds)
                     Call InvalidateControl(updateRegion)
                 End If
+                updateRegion.Dispose()
 
                 RaiseEvent ValueChanged(Me, EventArgs.Empty)
             End If
@@ -165,6 +167,7 @@ Namespace Controls
                 e.Graphics.FillRegion(thumbBrush, paintRegion)
                 thumbBrush.Dispose()
             End If
+            paintRegion.Dispose()
         End Sub
 
         Public Property Size() As Size
@@ -308,7 +311,7 @@ Namespace Controls
 
             If _dragging And (mArgs.Button And MouseButtons.Left) > 0 Then
                 _dragging = False
-                Control.Capture = True
+                Control.Capture = False
                 e.UpdatingRegion.Union(ThumbBounds)
                 e.Handled = True
             End If

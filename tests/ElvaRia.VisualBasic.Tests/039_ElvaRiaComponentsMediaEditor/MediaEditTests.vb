@@ -117,6 +117,7 @@ Namespace MediaEditorTests
 
                 Assert.Equal(0.5F, slider.Value)
                 Assert.Equal(1, changes)
+                Assert.False(slider.Capture)
                 Assert.Throws(Of ArgumentOutOfRangeException)(Sub() slider.Value = 1.5F)
             End Using
         End Sub
