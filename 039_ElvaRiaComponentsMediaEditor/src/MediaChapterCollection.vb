@@ -108,10 +108,12 @@ Public Class MediaChapterCollection
         ' Add and Insert reject Nothing. Remove ignores it because Contains is then False.
         AssertNotNull(value, "value")
 
-        _list.Add(value)
+        Dim index As Integer = _list.Add(value)
 
         AddEventHandler(value)
         OnChapterAdded(value)
+
+        Return index
     End Function
 
     Public Sub Clear()
