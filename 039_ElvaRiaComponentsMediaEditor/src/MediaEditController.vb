@@ -509,7 +509,7 @@ Public Class MediaEditController
         continuousChapters = True
         Dim startTime As New TimeSpan(-1), endTime As New TimeSpan(-1)
 
-        Dim chapterList As New ArrayList(Me.Media.Chapters.Count - 1)
+        Dim chapterList As New ArrayList(Me.Media.Chapters.Count)
         For Each o As Object In Selection.GetSelectedComponents
             If TypeOf (o) Is MediaChapter Then
                 chapterList.Add(o)
@@ -543,15 +543,15 @@ Public Class MediaEditController
 
     ''' <summary>
     ''' Compares each selected chapter's start with the previous one's end, in selection order.
-    ''' Non-chapter items are ignored, and zero start ticks mean no chapter has been seen yet.
+    ''' Non-chapter items are ignored, and a start tick of -1 means no chapter has been seen yet.
     ''' </summary>
     Public Function AreChaptersContinuous() As Boolean
-        Dim endTime As New TimeSpan(0)
-        Dim startTime As New TimeSpan(0)
+        Dim endTime As New TimeSpan(-1)
+        Dim startTime As New TimeSpan(-1)
         For Each o As Object In Selection.GetSelectedComponents
             If TypeOf (o) Is MediaChapter Then
                 Dim _chapter As MediaChapter = DirectCast(o, MediaChapter)
-                If startTime.Ticks <> 0 AndAlso _chapter.StartTime <> endTime Then
+                If startTime.Ticks <> -1 AndAlso _chapter.StartTime <> endTime Then
                     Return False
                 Else
                     startTime = _chapter.StartTime
@@ -579,9 +579,12 @@ Public Class MediaEditController
     ''' <summary>
     ''' Replaces all chapters with consecutive chapters of the given length, clipping the last one.
     ''' For example, 0-25 min with length 10 gives 0-10, 10-20, 20-25. A zero or negative length
-    ''' never advances offset. If start is not before end, no chapters are made.
+    ''' throws ArgumentOutOfRangeException. If start is not before end, no chapters are made.
     ''' </summary>
     Public Sub AutoSliceChapter(ByVal length As TimeSpan)
+        If length.CompareTo(TimeSpan.Zero) <= 0 Then
+            Throw New ArgumentOutOfRangeException("length", length, "Slice length must be greater than zero")
+        End If
         SuspendEvents()
         Try
             Me.Media.Chapters.Clear()
@@ -592,6 +595,7 @@ Public Class MediaEditController
                 Dim new_ As New MediaChapter
                 new_.Name = Me.CreateChapterName(index, True)
                 new_.Enabled = True
+                new_.IsAudioOnly = _media.IsAudioOly
                 new_.StartTime = offset
                 offset = offset.Add(length)
                 If (offset.CompareTo(Me.Media.EndTime) <= 0) Then
