@@ -83,19 +83,19 @@ Public Class SrtFileReader
 
                 'Next line should be a start time -> end time
                 line = Me.ReadLine()
-                m = _timeRegex.Match(line)
+                m = _timeRegex.Match(If(line, String.Empty))
                 Me.ValidMatch(m)
 
                 ' TimeSpan.Parse reads the digits as a fraction of a second: "00:00:01,25" becomes
                 ' "00:00:01.25", 1.25 seconds.
                 Dim timeStr As String = String.Format("{0}.{1}", _
                     m.Groups("fromTime").Value, _
-                    m.Groups("fromTicks").Value)
+                    If(m.Groups("fromTicks").Success, m.Groups("fromTicks").Value, "0"))
                 _current.StartTime = TimeSpan.Parse(timeStr)
 
                 timeStr = String.Format("{0}.{1}", _
                     m.Groups("toTime").Value, _
-                    m.Groups("toTicks").Value)
+                    If(m.Groups("toTicks").Success, m.Groups("toTicks").Value, "0"))
                 _current.EndTime = TimeSpan.Parse(timeStr)
 
                 'Follow by one or more lines of Text. The block ends with an empty line. 

@@ -64,6 +64,16 @@ Namespace MediaEditorTests
         End Sub
 
         <Fact>
+        Public Sub Reader_TimesWithoutMilliseconds_AreRead()
+            Using reader As New SrtFileReader(WriteSrt("whole.srt", "1", "00:00:01 --> 00:00:02,500", "hi"))
+                reader.Open()
+                Assert.True(reader.Read())
+                Assert.Equal(TimeSpan.FromSeconds(1), reader.Current.StartTime)
+                Assert.Equal(TimeSpan.FromSeconds(2.5), reader.Current.EndTime)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Stitcher_OffsetsEachChapterByTheDurationsBeforeIt()
             Dim q As New Queue(Of ChapterSrtInfo)
             q.Enqueue(New ChapterSrtInfo With {.ChapterDuration = 60, .SrtAvailable = True,
