@@ -82,25 +82,26 @@ Namespace Srt
                                 newFullPathToLogFile = Path.Combine(loggingDirectoryInfo.FullName, newFullPathToLogFile)
                             End If
                         End If
-                        Dim dvbSubtitleToSrt As Process = CreateDVBSubtitleToSRTProcess(inputSubFile, pageID, newFullPathToLogFile)
-                        dvbSubtitleToSrt.Start()
-                        Dim sub2srtLogFileInfo As New FileInfo(newFullPathToLogFile)
-                        'Wait for the finished state:
-                        While Not dvbSubtitleToSrt.HasExited
-                            dvbSubtitleToSrt.WaitForExit(1000)
-                            GetConversionProgress(sub2srtLogFileInfo)
-                        End While
-                        ' The last progress line can reach the log after exit, so it is read once
-                        ' more after a short wait.
-                        If Me.ConversionProgress <> 100 Then
-                            System.Windows.Forms.Application.DoEvents()
-                            System.Threading.Thread.Sleep(2000)
-                            GetConversionProgress(sub2srtLogFileInfo)
-                        End If
-                        If dvbSubtitleToSrt.HasExited Then
-                            returnedFailed = (dvbSubtitleToSrt.ExitCode <> 0)
-                            Log("Converter status: " + If(Not returnedFailed, "Success", "Failure : " & dvbSubtitleToSrt.ExitCode.ToString))
-                        End If
+                        Using dvbSubtitleToSrt As Process = CreateDVBSubtitleToSRTProcess(inputSubFile, pageID, newFullPathToLogFile)
+                            dvbSubtitleToSrt.Start()
+                            Dim sub2srtLogFileInfo As New FileInfo(newFullPathToLogFile)
+                            'Wait for the finished state:
+                            While Not dvbSubtitleToSrt.HasExited
+                                dvbSubtitleToSrt.WaitForExit(1000)
+                                GetConversionProgress(sub2srtLogFileInfo)
+                            End While
+                            ' The last progress line can reach the log after exit, so it is read once
+                            ' more after a short wait.
+                            If Me.ConversionProgress <> 100 Then
+                                System.Windows.Forms.Application.DoEvents()
+                                System.Threading.Thread.Sleep(2000)
+                                GetConversionProgress(sub2srtLogFileInfo)
+                            End If
+                            If dvbSubtitleToSrt.HasExited Then
+                                If dvbSubtitleToSrt.ExitCode <> 0 Then returnedFailed = True
+                                Log("Converter status: " + If(dvbSubtitleToSrt.ExitCode = 0, "Success", "Failure : " & dvbSubtitleToSrt.ExitCode.ToString))
+                            End If
+                        End Using
                     Catch ex As Exception
                         LogException(ex)
                         ' An error stops the loop; later files are not converted and the result is
@@ -129,11 +130,11 @@ Namespace Srt
         Private Sub GetConversionProgress(ByVal sub2srtLogfileInfo As FileInfo)
             If sub2srtLogfileInfo.Exists Then
                 Dim tmpLogfile As String = Path.Combine(sub2srtLogfileInfo.DirectoryName, sub2srtLogfileInfo.Name & "_tmp.txt")
-                ' The converter keeps its log open while writing, so a copy is read instead.
-                sub2srtLogfileInfo.CopyTo(tmpLogfile, True)
 
                 Dim tmpLogfileInfo As New FileInfo(tmpLogfile)
                 Try
+                    ' The converter keeps its log open while writing, so a copy is read instead.
+                    sub2srtLogfileInfo.CopyTo(tmpLogfile, True)
                     Using sr As New StreamReader(tmpLogfileInfo.FullName)
                         Dim content As String = sr.ReadToEnd()
                         Dim progressList As IList(Of String) = GetProgressList(content)
