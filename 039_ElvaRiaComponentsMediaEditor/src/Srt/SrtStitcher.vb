@@ -33,7 +33,9 @@ Public Class SrtStitcher
                             Dim newStart As TimeSpan = seg.StartTime.Add(TimeSpan.FromSeconds(offset))
                             Dim newEnd As TimeSpan = seg.EndTime.Add(TimeSpan.FromSeconds(offset))
 
-                            addedSegmentCount = docOut.AddNewSegment(New SrtSegment(newIndex, newStart, newEnd, seg.Subtitles))
+                            ' AddNewSegment returns the segment's Index, not a count, so each add counts once.
+                            docOut.AddNewSegment(New SrtSegment(newIndex, newStart, newEnd, seg.Subtitles))
+                            addedSegmentCount += 1
                         Next
                         index += addedSegmentCount
                     End If
