@@ -21,6 +21,7 @@ Namespace VideoConversion
         Private _context As ConversionContext
         Private _dvrmsGraph As DVRMS2AVIConvertGraph
         Private _aviGraph As ConvertGraph
+        Private _stopRequested As Boolean = False
 
         Public Sub New(ByVal context As ConversionContext)
             _context = context
@@ -38,10 +39,13 @@ Namespace VideoConversion
         End Property
 
         ''' <summary>
-        ''' _aviGraph exists only after a two-pass Run, and InputFile and Aborted both need it.
+        ''' _aviGraph exists only after a two-pass Run; otherwise InputFile and Aborted use _dvrmsGraph.
         ''' </summary>
         Public ReadOnly Property InputFile() As String Implements IVideoConverter.InputFile
             Get
+                If _aviGraph Is Nothing Then
+                    Return _dvrmsGraph.SourceFilename
+                End If
                 Return _aviGraph.SourceFilename
             End Get
         End Property
@@ -49,6 +53,12 @@ Namespace VideoConversion
         Public ReadOnly Property Aborted() As Boolean Implements IVideoConverter.Aborted
             Get
                 ' Any progress below 1.0 counts as aborted.
+                If _aviGraph Is Nothing Then
+                    If _dvrmsGraph Is Nothing Then
+                        Return False
+                    End If
+                    Return _dvrmsGraph.Progress < 1.0
+                End If
                 Return _aviGraph.Progress < 1.0
             End Get
         End Property
@@ -66,7 +76,12 @@ Namespace VideoConversion
         End Property
 
         Public Sub [Stop]() Implements IVideoConverter.Stop
+            ' The flag keeps Run from starting the second pass after a stop.
+            _stopRequested = True
             GraphExecutor.StopGraph(_dvrmsGraph)
+            If _aviGraph IsNot Nothing Then
+                GraphExecutor.StopGraph(_aviGraph)
+            End If
         End Sub
 
         Public Sub Run(ByVal services As System.IServiceProvider) Implements IVideoConverter.Run
@@ -112,6 +127,7 @@ Namespace VideoConversion
                 ' The second pass reads the intermediate file using the split points and chapter
                 ' flags the first pass computed, with frame mode off.
                 _aviGraph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.Avi, _dvrmsGraph.DvrMsSplitPoints, False, _dvrmsGraph.DvrMsCreateChapters, _dvrmsGraph.OutputFiles(0), _context.TargetDirectory)
+                If _stopRequested Then Return
 
                 If statusBar IsNot Nothing Then
                     statusBar.SetStatus("Transcoding avi to avi.")

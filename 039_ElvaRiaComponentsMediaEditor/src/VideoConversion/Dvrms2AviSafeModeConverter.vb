@@ -58,7 +58,8 @@ Namespace VideoConversion
 
         Public ReadOnly Property InputFile() As String Implements IVideoConverter.InputFile
             Get
-                ' Needs Run to have reached step 2, because _aviGraph is created there.
+                ' _aviGraph is created in step 2; until then the source file is the input.
+                If _aviGraph Is Nothing Then Return _context.GetFirstSourceFile()
                 Return _aviGraph.SourceFilename
             End Get
         End Property

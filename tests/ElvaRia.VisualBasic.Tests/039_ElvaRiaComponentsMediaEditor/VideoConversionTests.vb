@@ -110,6 +110,21 @@ Namespace MediaEditorTests
             Assert.Throws(Of ApplicationException)(Function() VideoConverterFactory.CreateConverter(named))
         End Sub
 
+        <Theory>
+        <InlineData(ConversionStrategy.Avi, "one.dvr-ms", "mpeg")>
+        Public Sub OneChapterRun_ReportsItsInputAndNoAbort(strategy As ConversionStrategy, name As String, format As String)
+            Dim source As String = MakeMedia(name, 1, format)
+            Dim context As ConversionContext = NewContext(strategy, source, New Long() {}, {True})
+            context.Captions = {"one"}
+
+            Using converter As IVideoConverter = VideoConverterFactory.CreateConverter(context)
+                converter.Run(New ServiceContainer())
+
+                Assert.False(converter.Aborted)
+                Assert.Equal(source, converter.InputFile)
+            End Using
+        End Sub
+
         <Fact>
         Public Sub CompressChapters_WritesOneMp4PerEnabledChapter_AndReportsProgress()
             Dim source As String = MakeMedia("recording.mpg", 3)
