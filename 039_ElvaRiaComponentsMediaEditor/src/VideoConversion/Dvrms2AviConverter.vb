@@ -85,8 +85,10 @@ Namespace VideoConversion
         End Sub
 
         Public Sub Run(ByVal services As System.IServiceProvider) Implements IVideoConverter.Run
-            ' An exception from either pass leaves Run without raising Completed or FatalError.
+            ' An exception from either pass sets HasError, raises FatalError and is rethrown, so
+            ' Completed is not raised.
             RaiseEvent Start(Me, EventArgs.Empty)
+            Try
             Dim statusBar As IStatusBarService = DirectCast(services.GetService(GetType(IStatusBarService)), IStatusBarService)
             Dim monitor As IProgressMonitor = DirectCast(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
             Dim submonitor As MultiTasksProgressMonitor = Nothing
@@ -141,6 +143,11 @@ Namespace VideoConversion
             Else
                 _outputFileNames = New String() {_dvrmsGraph.OutputFiles(0)}
             End If
+            Catch ex As Exception
+                IsError = True
+                RaiseEvent FatalError(Me, New EventArgWrapper(ex))
+                Throw
+            End Try
 
             RaiseEvent Completed(Me, EventArgs.Empty)
         End Sub

@@ -39,6 +39,7 @@ Namespace VideoConversion
         Dim _dvrmsGraph As DVRMS2AVIConvertGraph
         Dim _aviGraph As ConvertGraph
         Dim IsError As Boolean = False
+        Dim _stopRequested As Boolean = False
 
 #End Region
 
@@ -67,6 +68,7 @@ Namespace VideoConversion
         Public ReadOnly Property Aborted() As Boolean Implements IVideoConverter.Aborted
             Get
                 'If the graph is not finished, return true.
+                If _aviGraph Is Nothing Then Return True
                 Return _aviGraph.Progress < 1
             End Get
         End Property
@@ -167,12 +169,16 @@ Namespace VideoConversion
         End Sub
 
         Public Sub [Stop]() Implements IVideoConverter.Stop
-            ' Only the dvr-ms-to-mpeg graph is targeted, not the avi step.
+            ' Both graphs are targeted; the flag keeps Run from starting the avi step.
+            _stopRequested = True
             GraphExecutor.StopGraph(_dvrmsGraph)
+            If Not _aviGraph Is Nothing Then GraphExecutor.StopGraph(_aviGraph)
         End Sub
 
         Public Sub Run(ByVal services As IServiceProvider) Implements IVideoConverter.Run
             RaiseEvent Start(Me, EventArgs.Empty)
+            _stopRequested = False
+            Try
 
             Dim step1Pts As Long()
             Dim step2Pts As Long()
@@ -209,6 +215,7 @@ Namespace VideoConversion
             If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(1))
 
             _aviGraph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.AVI, step2Pts, _context.UseFrame, step2Enabled, mpegFilePath, _context.TargetDirectory)
+            If _stopRequested Then Return
 
             If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding mpeg to avi.")
             GraphExecutor.RunGraph(_aviGraph, svrContainer)
@@ -218,6 +225,11 @@ Namespace VideoConversion
 
             ' remove intermedia file.
             File.Delete(mpegFilePath)
+            Catch ex As Exception
+                IsError = True
+                RaiseEvent FatalError(Me, New EventArgWrapper(ex))
+                Throw
+            End Try
 
             RaiseEvent Completed(Me, EventArgs.Empty)
         End Sub

@@ -115,6 +115,8 @@ Namespace VideoConversion
         Public Sub Run(ByVal services As System.IServiceProvider) Implements IVideoConverter.Run
 
             RaiseEvent Start(Me, EventArgs.Empty)
+            ' A failure sets HasError, raises FatalError and is rethrown; Completed is not raised.
+            Try
 
             Dim statusBar As IStatusBarService = CType(services.GetService(GetType(IStatusBarService)), IStatusBarService)
             Dim monitor As IProgressMonitor = CType(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
@@ -223,6 +225,11 @@ Namespace VideoConversion
                 'add one mp3 file in only. 
                 _outputFileNames = New List(Of String)(New String() {wtvtomp3Graph.OutputFiles(0)})
             End If
+            Catch ex As Exception
+                IsError = True
+                RaiseEvent FatalError(Me, New EventArgWrapper(ex))
+                Throw
+            End Try
             RaiseEvent Completed(Me, EventArgs.Empty)
         End Sub
 

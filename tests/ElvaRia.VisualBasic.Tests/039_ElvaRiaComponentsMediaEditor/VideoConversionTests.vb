@@ -267,6 +267,24 @@ Namespace MediaEditorTests
             End Using
         End Sub
 
+        <Theory>
+        <InlineData(ConversionStrategy.Avi Or ConversionStrategy.SafeMode, "gone.dvr-ms")>
+        <InlineData(ConversionStrategy.Avi, "gone.dvr-ms")>
+        <InlineData(ConversionStrategy.MP3, "gone.wtv")>
+        Public Sub MultiStepConverter_MissingSource_ReportsTheError(strategy As ConversionStrategy, name As String)
+            Dim context As ConversionContext = NewContext(strategy, Path.Combine(_dir, name), New Long() {}, {True})
+            context.Captions = {"gone"}
+            Dim errors As New List(Of Exception)
+
+            Using converter As IVideoConverter = VideoConverterFactory.CreateConverter(context)
+                AddHandler converter.FatalError, Sub(sender, e) errors.Add(DirectCast(e, EventArgWrapper).ex)
+
+                Assert.Throws(Of RecorderException)(Sub() converter.Run(New ServiceContainer()))
+                Assert.True(converter.HasError)
+                Assert.IsType(Of RecorderException)(Assert.Single(errors))
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
