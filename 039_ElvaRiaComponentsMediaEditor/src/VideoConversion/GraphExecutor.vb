@@ -27,7 +27,7 @@ Namespace VideoConversion
 
         ''' <summary>
         ''' Released by whichever of completion, failure or stop comes first. ExitProcess then
-        ''' closes it and clears it, so any later signal does nothing.
+        ''' clears it, so any later signal does nothing, and the waiter closes it.
         ''' </summary>
         Protected exitEvent As New ManualResetEvent(False)
 
@@ -160,8 +160,9 @@ Namespace VideoConversion
                     monitor.Maximum = 100
                 End If
 
-                ' This wait for the Running state has no timeout, unlike the loop below.
-                While transcodeGgraph.State <> GraphState.Running
+                ' This wait for the Running state has no timeout, unlike the loop below, but it
+                ' ends once the run has already been released.
+                While transcodeGgraph.State <> GraphState.Running AndAlso exitEvent IsNot Nothing
                     Threading.Thread.Sleep(300)
                 End While
 
@@ -220,18 +221,21 @@ Namespace VideoConversion
 #Region "Syncronization"
 
         Protected Sub BlockAndWait()
-            exitEvent.WaitOne()
+            Dim ev As ManualResetEvent = exitEvent
+            If ev IsNot Nothing Then
+                ev.WaitOne()
+                ev.Close()
+            End If
         End Sub
 
         ''' <summary>
-        ''' Set comes before Close so that a waiter is released. The null check makes repeated calls
-        ''' do nothing.
+        ''' The event is taken out of the field before Set, so repeated calls do nothing. The
+        ''' waiter closes it once released.
         ''' </summary>
         Protected Sub ExitProcess()
-            If Not IsNothing(exitEvent) Then
-                exitEvent.Set()
-                exitEvent.Close()
-                exitEvent = Nothing
+            Dim ev As ManualResetEvent = Interlocked.Exchange(exitEvent, Nothing)
+            If Not IsNothing(ev) Then
+                ev.Set()
             End If
         End Sub
 
