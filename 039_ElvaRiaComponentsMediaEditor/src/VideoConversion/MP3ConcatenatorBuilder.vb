@@ -55,6 +55,7 @@ Namespace VideoConversion
 
         Private wtvtomp3Graph As ConvertGraph
         Private mp3concatenator As ConvertGraph
+        Private stopRequested As Boolean = False
 
 #End Region
 
@@ -77,8 +78,9 @@ Namespace VideoConversion
         Private _outputFileNames As New List(Of String)
         Public ReadOnly Property InputFile() As String Implements IVideoConverter.InputFile
             Get
-                ' Reads the last concatenation graph created by Run, so Run must have taken the
-                ' multi-chapter path.
+                ' Reads the last concatenation graph created by Run, or the first source file when
+                ' no concatenation graph exists.
+                If mp3concatenator Is Nothing Then Return _context.GetFirstSourceFile()
                 Return mp3concatenator.SourceFilename
             End Get
         End Property
@@ -91,7 +93,10 @@ Namespace VideoConversion
 
         Public ReadOnly Property Aborted() As Boolean Implements IVideoConverter.Aborted
             Get
-                ' True when the last concatenation graph did not reach a progress of 1.
+                ' True after a stop, which may leave virtual chapters unjoined, or when the last
+                ' graph run did not reach a progress of 1.
+                If stopRequested Then Return True
+                If mp3concatenator Is Nothing Then Return wtvtomp3Graph.Progress < 1
                 Return mp3concatenator.Progress < 1
             End Get
         End Property
@@ -108,8 +113,10 @@ Namespace VideoConversion
 #Region "Functions"
 
         Public Sub [Stop]() Implements IVideoConverter.Stop
-            ' Only the WTV-to-MP3 graph is targeted, not a concatenation in progress.
+            ' Stops the WTV-to-MP3 graph and any concatenation in progress.
+            stopRequested = True
             GraphExecutor.StopGraph(wtvtomp3Graph)
+            If Not mp3concatenator Is Nothing Then GraphExecutor.StopGraph(mp3concatenator)
         End Sub
 
         Public Sub Run(ByVal services As System.IServiceProvider) Implements IVideoConverter.Run
@@ -166,6 +173,7 @@ Namespace VideoConversion
                 ' Hashtable order is not insertion order, so virtual chapters may be joined in any
                 ' order.
                 For Each de As DictionaryEntry In mp3FilesToConcatenate
+                    If stopRequested Then Exit For
 
                     'get all files to concaternate
                     Dim outputFiles As New List(Of String)
@@ -180,6 +188,7 @@ Namespace VideoConversion
 
                     ' No split points and a single enabled segment, so each virtual chapter yields
                     ' one joined file.
+                    If Not mp3concatenator Is Nothing Then mp3concatenator.Dispose()
                     mp3concatenator = GraphCreator.CreateConcatenateGraph(_context.ApplicationSource, VideoContainerType.MP3, New Long() {}, False, New Boolean() {True}, outputFiles.ToArray(), _context.TargetDirectory)
                     mp3concatenator.FullPathToOutputFile = outputFilename
 

@@ -112,6 +112,7 @@ Namespace MediaEditorTests
 
         <Theory>
         <InlineData(ConversionStrategy.Avi, "one.dvr-ms", "mpeg")>
+        <InlineData(ConversionStrategy.MP3, "one.wtv", "wtv")>
         Public Sub OneChapterRun_ReportsItsInputAndNoAbort(strategy As ConversionStrategy, name As String, format As String)
             Dim source As String = MakeMedia(name, 1, format)
             Dim context As ConversionContext = NewContext(strategy, source, New Long() {}, {True})
