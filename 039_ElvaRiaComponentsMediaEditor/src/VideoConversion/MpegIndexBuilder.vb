@@ -62,6 +62,7 @@ Namespace VideoConversion
                     Thread.Sleep(50)
                 End While
             Catch ex As Exception
+                Throw
 
             Finally
                 ' Disposed on every path, including after a caught exception.

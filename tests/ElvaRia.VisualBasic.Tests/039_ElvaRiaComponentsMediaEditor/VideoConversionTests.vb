@@ -209,6 +209,11 @@ Namespace MediaEditorTests
         End Sub
 
         <Fact>
+        Public Sub MpegIndex_MissingSource_Throws()
+            Assert.Throws(Of RecorderException)(Sub() Call New MpegIndexBuilder(Path.Combine(_dir, "gone.ts"), _dir).Run(New ServiceContainer()))
+        End Sub
+
+        <Fact>
         Public Sub Stop_AbortsARunningConversion()
             Dim source As String = MakeMedia("long.mpg", 30)
             Dim converter As IVideoConverter = VideoConverterFactory.CreateConverter(NewContext(ConversionStrategy.Transcoding, source, New Long() {}, {True}))
