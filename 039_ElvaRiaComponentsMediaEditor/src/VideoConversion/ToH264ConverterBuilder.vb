@@ -53,14 +53,14 @@ Namespace VideoConversion
                             g.UserVideoBitrateKBPS = CUInt(bitrate.Value)
                         End If
 
-                        Dim e As Nullable(Of H264Encoder) = context.GetValue(Of H264Encoder)("H264Encoder")
+                        Dim e As Nullable(Of H264Encoder) = context.GetValue(Of Nullable(Of H264Encoder))("H264Encoder")
                         If e IsNot Nothing Then
                             ' The encoder overrides the graph only when the context supplies one.
                             g.H264EncoderInUse = e.Value
                         End If
 
                     ElseIf (context.ApplicationSource = ApplicationSource.Camtasia OrElse context.ApplicationSource = ApplicationSource.AvcM4a) Then
-                        Dim ch264Encoder As Nullable(Of H264Encoder) = context.GetValue(Of H264Encoder)("H264Encoder")
+                        Dim ch264Encoder As Nullable(Of H264Encoder) = context.GetValue(Of Nullable(Of H264Encoder))("H264Encoder")
                         If (ch264Encoder IsNot Nothing) Then
                             g.H264EncoderInUse = ch264Encoder.Value
                         Else

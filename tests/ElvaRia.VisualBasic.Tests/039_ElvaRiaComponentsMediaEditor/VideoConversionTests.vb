@@ -99,6 +99,16 @@ Namespace MediaEditorTests
         End Sub
 
         <Fact>
+        Public Sub Mp4ForCamtasia_WithoutAnEncoder_FallsBackToHaali()
+            Dim context As ConversionContext = NewContext(ConversionStrategy.Mp4, Path.Combine(_dir, "screen.avi"), New Long() {}, {True})
+            context.ApplicationSource = ApplicationSource.Camtasia
+
+            Using converter As IVideoConverter = VideoConverterFactory.CreateConverter(context)
+                Assert.Equal(H264Encoder.Haali, DirectCast(converter, SimpleGraphVideoConverter).Graph.H264EncoderInUse)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Factory_WithoutABuilder_ThrowsApplicationException()
             Dim ex As ApplicationException = Assert.Throws(Of ApplicationException)(
                 Function() VideoConverterFactory.CreateConverter(NewContext(ConversionStrategy.Undefined, "rec.ts", New Long() {}, {True})))
