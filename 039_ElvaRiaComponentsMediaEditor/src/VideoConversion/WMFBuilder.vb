@@ -53,12 +53,13 @@ Namespace VideoConversion
         End Function
 
         ''' <summary>
-        ''' Deletes the profile file and its sibling ".temp" file. File.Delete does not throw when a
+        ''' Deletes the profile file and its sibling ".temp" and ".tmp" files. File.Delete does not throw when a
         ''' file is absent.
         ''' </summary>
         Private Sub Converter_Completed(ByVal sender As Object, ByVal e As EventArgs)
             ' clean up the profile file
             File.Delete(Path.ChangeExtension(_profile, "temp"))
+            File.Delete(Path.ChangeExtension(_profile, "tmp"))
             File.Delete(_profile)
         End Sub
 
