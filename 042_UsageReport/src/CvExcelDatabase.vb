@@ -31,6 +31,7 @@ Friend Class CvExcelDatabase
         For Each detailRequest As CvDetailRequest In detailRequestList
 
             strSql = Nothing
+            Dim isFirstRow As Boolean = firstData
             Try
                 If firstData Then
                     strSql = String.Format("UPDATE [{0}] SET [{1}]=[{2}], [{3}]=[{4}], [{5}]=[{6}], [{7}]=[{8}], [{9}]=[{10}], [{11}]=[{12}], [{13}]=[{14}] WHERE [{15}] LIKE '{16}';", rangeName, _
@@ -59,7 +60,7 @@ Friend Class CvExcelDatabase
 
                     Dim effectedRows As Integer = cmd.ExecuteNonQuery()
                     If effectedRows = 0 Then
-                        CvLog.RecordMessage(Nothing, String.Format("Cannot update row in Excel. Range Name: {0}; First row: {1}", rangeName, firstData), "{A4878CC8-D920-4776-A6DC-77BAAEB90E9D}", CvLog.MessageDetailLevel.DetailMessage)
+                        CvLog.RecordMessage(Nothing, String.Format("Cannot update row in Excel. Range Name: {0}; First row: {1}", rangeName, isFirstRow), "{A4878CC8-D920-4776-A6DC-77BAAEB90E9D}", CvLog.MessageDetailLevel.DetailMessage)
                     End If
                 End Using
 
@@ -207,9 +208,9 @@ Friend Class CvExcelDatabase
                 Dim parameter As OleDbParameter = Nothing
 
                 If IsNumeric(content.Content) Then
-                    parameter = New OleDbParameter("Para2", OleDbType.Integer)
+                    parameter = New OleDbParameter("Para2", OleDbType.Double)
 
-                    parameter.Value = Integer.Parse(content.Content)
+                    parameter.Value = CDbl(content.Content)
                 Else
                     parameter = New OleDbParameter("Para2", OleDbType.LongVarChar)
 
@@ -218,9 +219,9 @@ Friend Class CvExcelDatabase
                 cmdUpdateRange.Parameters.Add(parameter)
 
                 If IsNumeric(criteria.Content) Then
-                    parameter = New OleDbParameter("Para3", OleDbType.Integer)
+                    parameter = New OleDbParameter("Para3", OleDbType.Double)
 
-                    parameter.Value = Integer.Parse(criteria.Content)
+                    parameter.Value = CDbl(criteria.Content)
                 Else
                     parameter = New OleDbParameter("Para3", OleDbType.LongVarChar)
 
