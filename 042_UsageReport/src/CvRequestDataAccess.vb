@@ -264,7 +264,7 @@ Friend Class CvRequestDataAccess
 
         binaryRequest = _
             From binaryRequestInfo In filteredBinaryRequestList _
-            Where binaryRequestInfo.Command = requestType _
+            Where binaryRequestInfo.Command = requestType AndAlso binaryRequestInfo.ClientDetails IsNot Nothing _
             Join attachedFile In attachedFileList _
             On binaryRequestInfo.BinaryFile.ID Equals attachedFile.ID _
             Select binaryRequestInfo

@@ -54,6 +54,32 @@ Namespace UsageReportTests
         End Sub
 
         <Fact>
+        Public Sub NoonWithPmStaysNoon()
+            Dim culture = Thread.CurrentThread.CurrentCulture
+            Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+            Try
+                Using scope As New UsageScope("2|5|DOM\bob@PC1|2021-03-06|12.30 pm")
+                    CvRequestData.Refresh()
+                    Assert.Equal(New TimeSpan(12, 30, 0), Assert.Single(CvRequestData.DetailRequest).RequestTime.TimeOfDay)
+                End Using
+            Finally
+                Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub DownloadsByUserSkipADownloadWithoutClient()
+            Using scope As New UsageScope(RecentLog().Concat({$"1|50.mp4||{UsageScope.Day(1)}|10:05"}).ToArray())
+                scope.LoadLibrary()
+                CvRequestData.Refresh()
+                CvRequestDataAccess.Criteria = New CvReportCriteria("ALL USERS", "ALL DOMAINS", Date.Today.AddMonths(-6), Date.Today)
+
+                Dim users = CvRequestDataAccess.GetRecordBinaryRequestGroupByUser(5)
+                Assert.Equal({"bob|3", "amy|1"}, users.Select(Function(u) u.User.User & "|" & u.RequestInfoList.Count))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub MissingLogIsCreatedEmptyByTheFormAndGivesEmptyLists()
             Using scope As New UsageScope()
                 File.Delete(scope.LogFile)
