@@ -309,7 +309,7 @@ Friend Class CvRequestDataParser
         Dim flagMinute As Boolean = Integer.TryParse(MinuteString, Minute)
         ' If either part has no digits, the result stays Nothing, which is Date.MinValue.
         If (flagHour And flagMinute) Then
-            If timeString.IndexOf("P") >= 0 Or timeString.IndexOf("p") >= 0 Then
+            If (timeString.IndexOf("P") >= 0 Or timeString.IndexOf("p") >= 0) AndAlso Hour <> 12 Then
                 Hour = Hour + 12
             End If
             ' Example: 23 with a "p" becomes 35, and 35 Mod 24 gives 11.
