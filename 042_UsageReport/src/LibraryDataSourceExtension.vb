@@ -199,7 +199,7 @@ Module LibraryDataSourceExtension
     'Looping
 
     For Each resourceRow In resourceRows
-      Dim resourceFile As Resource = CvdbReader.TransformResourceInfo(Of Resource)(resourceRow)
+      Dim resourceFile As TCvdbResource = CvdbReader.TransformResourceInfo(Of TCvdbResource)(resourceRow)
       If resourceFile Is Nothing Then Continue For
       If returnList.ContainsKey(resourceFile.ID) = True Then Continue For
 
