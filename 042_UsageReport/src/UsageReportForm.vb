@@ -64,6 +64,7 @@ Public Class UsageReportForm
             ' Setting these dates during Load also fires this handler, but the library tab is not
             ' selected then, so nothing loads.
             If tabMain.SelectedIndex = 1 Then
+                CvRequestDataAccess.Criteria = GetCriteriaByContent()
                 If Not tvLibraryRecords.SelectedNode Is Nothing Then
                     UpdateItemInformation(tvLibraryRecords.SelectedNode)
                 End If

@@ -191,6 +191,25 @@ Namespace UsageReportTests
         End Sub
 
         <Fact>
+        Public Sub ByContentTabCountsTheRecordAgainInTheNewDateRange()
+            Using scope As New UsageScope(RecentLog()), boxes As New MessageBoxAnswerer()
+                scope.LoadLibrary()
+                Using form As New UsageReportForm()
+                    form.Show()
+                    Application.DoEvents()
+                    FormDriver.Ctl(Of TabControl)(form, "tabMain").SelectedIndex = 1
+                    Dim tree = FormDriver.Ctl(Of TreeView)(form, "tvLibraryRecords")
+                    tree.SelectedNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Old news")
+                    Assert.Empty(Rows(form, "lvVideoAccessedLib"))
+
+                    FormDriver.Ctl(Of DateTimePicker)(form, "dtpDateFromLib").Value = Date.Today.AddYears(-1)
+                    Assert.Equal({"DOM\bob|1", "Total|1"}, Rows(form, "lvVideoAccessedLib").Select(Function(r) r.Trim()))
+                    form.Close()
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ExportCopiesTheTemplateAndReportsAFailedStepAsAborted()
             Using scope As New UsageScope(RecentLog())
                 scope.LoadLibrary()
