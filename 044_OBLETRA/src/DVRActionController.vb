@@ -15,6 +15,7 @@ Public Class DVRActionController
     Protected _queue As EventQueue
     Protected _queueEvent As New System.Threading.AutoResetEvent(False)
     Private Shared _syncLockObj As New Object
+    Private ReadOnly _newItemLockObj As New Object
     Protected Property LowHDSpace As Boolean = False
     Protected Property NewItemQueue As New Queue(Of NewItemParam)
 
@@ -200,15 +201,17 @@ Public Class DVRActionController
     ''' </summary>
     Protected Function OnHandleNewItem(ByVal param As NewItemParam) As Boolean
         Try
-            Dim _tunerFriendlyID As Integer = param.TunerFriendlyID
-            TryPeekQueue(_tunerFriendlyID)
+            SyncLock _newItemLockObj
+                Dim _tunerFriendlyID As Integer = param.TunerFriendlyID
+                TryPeekQueue(_tunerFriendlyID)
 
-            Dim workThread As DVRWorkThread = _workThreads(_tunerFriendlyID - 1)
-            If Not workThread Is Nothing Then
-                If Not workThread.Started Then
-                    workThread.Start()
+                Dim workThread As DVRWorkThread = _workThreads(_tunerFriendlyID - 1)
+                If Not workThread Is Nothing Then
+                    If Not workThread.Started Then
+                        workThread.Start()
+                    End If
                 End If
-            End If
+            End SyncLock
             Return True
         Catch ex As Exception
             LogException(ex)
