@@ -22,6 +22,9 @@ Public Class DVRActionFileWatcher
     ''' across every instance.
     ''' </summary>
     Private Shared _syncLockObj As Object = New Object()
+    Private ReadOnly _stateLock As Object = New Object()
+    Private _isRunning As Boolean = False
+    Private _watcherDeviceIndexes As List(Of Integer)
 
     Public Sub New()
         ' do nothing here
@@ -45,6 +48,7 @@ Public Class DVRActionFileWatcher
 
         dvrTunerMgr = ServicesManager.Default.GetService(GetType(TunerManager))
         _watchers = New List(Of FileSystemWatcher)(dvrTunerMgr.TunerDevices.Count)
+        _watcherDeviceIndexes = New List(Of Integer)(dvrTunerMgr.TunerDevices.Count)
 
         For Each _tuner As TunerInfo In CV247Settings.Settings.Tuners
             ' A tuner whose Id exceeds the device count, or that is not accessible, gets no
@@ -62,6 +66,8 @@ Public Class DVRActionFileWatcher
                 Log("File to watch: " & IO.Path.Combine(watcher.Path, watcher.Filter))
 
                 _watchers.Add(watcher)
+                ' TunerManager numbers its devices 1..N by position, so tuner Id n is device n - 1.
+                _watcherDeviceIndexes.Add(_tuner.Id - 1)
             Else
                 Log("Ingores " & _tuner.WatchFile)
             End If
@@ -162,7 +168,8 @@ Public Class DVRActionFileWatcher
 
     ''' <summary>
     ''' The sender stops raising events while the file is processed, so changes made meanwhile are
-    ''' not reported. Finally turns events back on even after an exception.
+    ''' not reported. Finally turns events back on even after an exception, unless the service was
+    ''' paused or ended meanwhile.
     ''' </summary>
     Protected Overridable Sub OnFileChanged(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs)
         Dim watcher As FileSystemWatcher = Nothing
@@ -183,7 +190,9 @@ Public Class DVRActionFileWatcher
         Catch ex As Exception
             LogException(ex)
         Finally
-            If Not IsNothing(watcher) Then watcher.EnableRaisingEvents = True
+            SyncLock _stateLock
+                If Not IsNothing(watcher) AndAlso _isRunning Then watcher.EnableRaisingEvents = True
+            End SyncLock
         End Try
     End Sub
 
@@ -197,22 +206,23 @@ Public Class DVRActionFileWatcher
             LnLog("FileWatch::OnStart...")
             SyncLock _syncLockObj  ' for WatchTuner file
                 Dim dvrTunerMgr As TunerManager = ServicesManager.Default.GetService(GetType(TunerManager))
-                ' Watcher i is taken to belong to TunerDevices(i).
+                ' Watcher i belongs to the device recorded for it in _watcherDeviceIndexes.
                 For i As Integer = 0 To _watchers.Count - 1
+                    Dim d As Integer = _watcherDeviceIndexes(i)
                     Dim wFile As New FileInfo(Path.Combine(_watchers(i).Path, _watchers(i).Filter))
                     If Not wFile.Exists Then
                         Log("Could not find watch file! Create empty one...")
                         Dim nTunerActions As New XmlDVRTunerAction
 
                         ' Before serialization, the properties of *Tuners in the objTunerActions* should be set.
-                        nTunerActions.TunerFriendlyID = dvrTunerMgr.TunerDevices(i).FriendlyID
-                        nTunerActions.TunerDisplayName = dvrTunerMgr.TunerDevices(i).Name.ToString()
+                        nTunerActions.TunerFriendlyID = dvrTunerMgr.TunerDevices(d).FriendlyID
+                        nTunerActions.TunerDisplayName = dvrTunerMgr.TunerDevices(d).Name.ToString()
                         nTunerActions.PrecedentDiffTunersNumber = dvrTunerMgr.GetNumberOfPrecedentDifferentTuners(Convert.ToByte(nTunerActions.TunerFriendlyID))
-                        CV247Utility.Instance.WriteXmlDVRTunerAction(nTunerActions, DVR_STAKEHOLDER.TUNER_STAKEHOLDER, Convert.ToByte(dvrTunerMgr.TunerDevices(i).FriendlyID))
+                        CV247Utility.Instance.WriteXmlDVRTunerAction(nTunerActions, DVR_STAKEHOLDER.TUNER_STAKEHOLDER, Convert.ToByte(dvrTunerMgr.TunerDevices(d).FriendlyID))
                     Else
                         Log("Found watch file: " & wFile.FullName)
 
-                        Dim watchFile As FileInfo = CV247Utility.Instance().GetWatchXMLQueueDVRAction(CV247Utility.Instance.GetCVDVRFileWatchDirectory().FullName, Convert.ToByte(dvrTunerMgr.TunerDevices(i).FriendlyID))
+                        Dim watchFile As FileInfo = CV247Utility.Instance().GetWatchXMLQueueDVRAction(CV247Utility.Instance.GetCVDVRFileWatchDirectory().FullName, Convert.ToByte(dvrTunerMgr.TunerDevices(d).FriendlyID))
                         Dim tunerActions As XmlDVRTunerAction = CV247Utility.Instance.ReadXmlDVRTunerAction(watchFile)
 
                         ' Removes the outdated schedules.
@@ -220,12 +230,15 @@ Public Class DVRActionFileWatcher
                         ' Write back only when something was removed.
                         If numberOfRemoved > 0 Then
                             Log(String.Format("Removed {0} outdated items from {1}", numberOfRemoved.ToString(), wFile.Name))
-                            CV247Utility.Instance.WriteXmlDVRTunerAction(tunerActions, DVR_STAKEHOLDER.TUNER_STAKEHOLDER, Convert.ToByte(dvrTunerMgr.TunerDevices(i).FriendlyID))
+                            CV247Utility.Instance.WriteXmlDVRTunerAction(tunerActions, DVR_STAKEHOLDER.TUNER_STAKEHOLDER, Convert.ToByte(dvrTunerMgr.TunerDevices(d).FriendlyID))
                         End If
                     End If
                 Next
             End SyncLock
 
+            SyncLock _stateLock
+                _isRunning = True
+            End SyncLock
             For Each _watch As FileSystemWatcher In _watchers
                 _watch.EnableRaisingEvents = True
             Next
@@ -243,6 +256,9 @@ Public Class DVRActionFileWatcher
     ''' after OnContinue.
     ''' </summary>
     Public Overrides Sub OnPause()
+        SyncLock _stateLock
+            _isRunning = False
+        End SyncLock
         For Each _watch As FileSystemWatcher In _watchers
             _watch.EnableRaisingEvents = False
         Next
@@ -255,6 +271,9 @@ Public Class DVRActionFileWatcher
     Public Overrides Sub OnEnd()
         LnLog("FileWatch::OnEnd...")
 
+        SyncLock _stateLock
+            _isRunning = False
+        End SyncLock
         For Each _watch As FileSystemWatcher In _watchers
             ' Disabled first so the rewrite below raises no change event.
             _watch.EnableRaisingEvents = False
@@ -290,6 +309,9 @@ Public Class DVRActionFileWatcher
     End Sub
 
     Public Overrides Sub OnContinue()
+        SyncLock _stateLock
+            _isRunning = True
+        End SyncLock
         For Each _watch As FileSystemWatcher In _watchers
             _watch.EnableRaisingEvents = True
         Next
