@@ -23,7 +23,9 @@ Public Class EventQueue
 
     Default Public ReadOnly Property Item(index As Integer) As XmlDVREvent.QItem
         Get
-            Return Me.CVDVREventQueue(index)
+            SyncLock _syncLockObj
+                Return Me.CVDVREventQueue(index)
+            End SyncLock
         End Get
     End Property
 
@@ -97,7 +99,11 @@ Public Class EventQueue
 
                 If (Not IsNothing(validItem)) Then
                     Log("Valid schedule item: " & validItem.ToString())
-                    OnItemAdded(New RemovedItem() With {.TunerFriendlyID = validItem.TunerFriendlyID})
+                    Try
+                        OnItemAdded(New RemovedItem() With {.TunerFriendlyID = validItem.TunerFriendlyID})
+                    Catch exItem As Exception
+                        LogException(exItem)
+                    End Try
                 End If
 
             Catch ex As Exception

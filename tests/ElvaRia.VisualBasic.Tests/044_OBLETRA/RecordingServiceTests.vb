@@ -179,6 +179,23 @@ Namespace DVRServiceTests
         End Sub
 
         <Fact>
+        Public Sub RestartKeepsTheSavedQueueWhenWakingItsTunerFails()
+            Using scope As New OBLETRATests.Scope247()
+                Dim file As New FileInfo(Path.Combine(scope.Root, "DVREventQueue.xml"))
+                Dim saved As New XmlDVREvent()
+                saved.Add(Item(1, Date.Now.AddHours(1)))
+                CV247Utility.Instance.WriteXmlDVREvent(file, saved)
+
+                Dim queue As New EventQueue() With {.FileName = file}
+                AddHandler queue.ItemAdded, Sub(s, e) Throw New InvalidOperationException("tuner 1 is not ready")
+                queue.OnStart()
+
+                Assert.Single(ReadQueue(file))
+                Assert.NotNull(queue.GetNextQueuedItem(1, Nothing, New List(Of DVRWorkThread)))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub StartOverCorruptFilesRewritesTheActionFileAndQueuesAnew()
             Using scope As New OBLETRATests.Scope247(), dvr As New DvrRegistry(Path.Combine(scope.Root, "Captures"), "Tuner A")
                 Dim u = CV247Utility.Instance
