@@ -501,6 +501,11 @@ Partial Public Class Manager
         Dim selNodeCV As CVTreeNode = CType(e.Node, CVTreeNode)
         Dim parID As Integer
         Dim pnode As CVTreeNode = CType(selNodeCV.Parent, CVTreeNode)
+        If e.Label Is Nothing Then
+            tvCVCategories.LabelEdit = False
+            selNodeCV.Remove()
+            Exit Sub
+        End If
         selNodeCV.Text = e.Label
         ' Editing is turned off again, so labels can only be edited right after a new folder is
         ' made.
@@ -510,14 +515,14 @@ Partial Public Class Manager
             parID = pnode.CVCategory.CategoryID
         End If
 
-        ' The return value is stored as the category ID as it is, including -1 and -2.
+        ' A negative return value means the folder was not added, and the new node is removed.
         Dim result As Integer = AddCategoryFolderToDB(selNodeCV.Text, parID)
 
         With selNodeCV.CVCategory
-            If result = -1 Then
-
-            ElseIf result = -2 Then
-
+            If result < 0 Then
+                MsgBox("The category folder could not be added.")
+                selNodeCV.Remove()
+                Exit Sub
             End If
             .CategoryID = result
             .CategoryName = selNodeCV.Text

@@ -169,18 +169,19 @@ Namespace LearningObjectsTests
                 Assert.Equal({"Mathematics", "Science/Geology"}, ManagerScope.Texts(tree.Nodes(0)))
                 Assert.Equal("Volcano explorer", ManagerScope.Find(tree.Nodes(0), "Geology").Nodes(0).Text)
 
-                ' A new folder under Science, named when its label edit ends; Jet refuses it the ID (-1).
+                ' A new folder under Science, named when its label edit ends; Jet refuses it an ID, so it is taken away again.
                 tree.SelectedNode = ManagerScope.Find(tree.Nodes(0), "Science")
                 scope.Field(Of MenuItem)("miNewFolder").PerformClick()
                 Dim folder = CType(tree.SelectedNode, CVTreeNode)
                 scope.CallPrivate("tvCVCategories_AfterEdit", tree, New NodeLabelEditEventArgs(folder, "Rocks"))
-                Assert.Equal(("Rocks", "Rocks", -1), (folder.Text, folder.CVCategory.CategoryName, folder.CVCategory.CategoryID))
+                Assert.Contains("The category folder could not be added.", scope.Boxes.Texts)
+                Assert.Null(ManagerScope.Find(tree.Nodes(0), "Rocks"))
 
                 scope.Boxes.Answer = DialogResult.Yes
-                tree.SelectedNode = folder
+                tree.SelectedNode = ManagerScope.Find(tree.Nodes(0), "Geology")
                 scope.Field(Of MenuItem)("miRemoveFolder").PerformClick()
-                Assert.Contains("Are you sure you want to delete Rocks?", scope.Boxes.Texts)
-                Assert.Null(ManagerScope.Find(tree.Nodes(0), "Rocks"))
+                Assert.Contains("Are you sure you want to delete Geology?", scope.Boxes.Texts)
+                Assert.Null(ManagerScope.Find(tree.Nodes(0), "Geology"))
 
                 ' Dropping a server object on Mathematics files it there and queues its download.
                 Dim maths = ManagerScope.Find(tree.Nodes(0), "Mathematics")
