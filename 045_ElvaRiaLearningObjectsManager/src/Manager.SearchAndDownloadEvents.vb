@@ -34,17 +34,19 @@ Partial Public Class Manager
                 Exit Sub
             End If
 
-            ' The flag is set before the thread starts so that a second click is treated as Stop
-            ' even before the thread has run.
-            blLocalSearch = True
-
-            ' Any earlier worker is aborted so that only one scan writes local.resp at a time.
+            ' Any earlier worker is aborted and waited for, so that only one scan writes local.resp
+            ' at a time and its Finally cannot clear the flag of the new scan.
             If thdLocalSearch IsNot Nothing Then
                 Try
                     thdLocalSearch.Abort()
+                    thdLocalSearch.Join()
                 Catch
                 End Try
             End If
+
+            ' The flag is set before the thread starts so that a second click is treated as Stop
+            ' even before the thread has run.
+            blLocalSearch = True
 
             thdLocalSearch = New Thread(AddressOf localSearchStart)
             thdLocalSearch.Start()
@@ -755,7 +757,7 @@ Partial Public Class Manager
 
     Private Sub AssignButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AssignButton.Click
         If Not tvCVCategories.SelectedNode Is Nothing And _
-        Not tvCVCategories.SelectedNode Is Nothing Then
+        Not tvObjects.SelectedNode Is Nothing Then
             ' Only a category node can receive an object.
             If DirectCast(tvCVCategories.SelectedNode, CVTreeNode).GetNodeType = CVNodeType.CVCategory Then
                 importObject(DirectCast(tvObjects.SelectedNode, CVTreeNode), DirectCast(tvCVCategories.SelectedNode, CVTreeNode))
