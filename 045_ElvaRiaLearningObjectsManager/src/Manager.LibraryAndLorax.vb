@@ -325,21 +325,21 @@ Partial Public Class Manager
 
     Public Sub startLoraxConnection()
 
-        Dim source As String = txtServer.Text
+        Dim source As String = CStr(Me.Invoke(New TextGetter(AddressOf GetServerText)))
         Dim parentNode As CVTreeNode = tvObjects.Nodes(0)
-        Dim dtls As New WebAddressDetails(txtServer.Text)
+        Dim dtls As New WebAddressDetails(source)
 
         If dtls.TestConnection() = False Then
             blLoraxConnect = False
-            btnLoraxConnect.ImageIndex = 0
-            MsgBox("Could not establish a connection to the server " & txtServer.Text)
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf ResetConnectButton))
+            MsgBox("Could not establish a connection to the server " & source)
             Return
         End If
 
         'Connect to source
-        If getLoraxSummary(txtServer.Text, TempLOFilesPath) = False Then
+        If getLoraxSummary(source, TempLOFilesPath) = False Then
             blLoraxConnect = False
-            btnLoraxConnect.ImageIndex = 0
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf ResetConnectButton))
             Return
         End If
         'Save details to registry
@@ -352,16 +352,17 @@ Partial Public Class Manager
                 regKey = Registry.LocalMachine.CreateSubKey("Software\\ElvaRia\\ElvaRia Library")
             End If
             Try
-                regKey.SetValue("LoraxServer", txtServer.Text)
+                regKey.SetValue("LoraxServer", source)
             Catch ex As Exception
 
             End Try
+            regKey.Close()
 
         Catch ex As Exception
         End Try
 
         'Load objects from source
-        Dim objList As ObjectList = sourceList.GetObjectList(txtServer.Text.Trim)
+        Dim objList As ObjectList = sourceList.GetObjectList(source.Trim)
         If objList Is Nothing Then
             objList = New ObjectList(TempLOFilesPath, dtls.ServerName & ".resp")
             dtls.UserName = ""
@@ -372,8 +373,10 @@ Partial Public Class Manager
             objList.WebAddressDetails = dtls
             sourceList.Add(objList)
         Else
-            objList.WebAddressDetails.ServerName = txtServer.Text
+            objList.WebAddressDetails.ServerName = source
         End If
+        ' Save reads the summary just downloaded, fetches each object's metadata and rebuilds the
+        ' source's index (Load would only read the index kept from an earlier connection).
         objList.Save(True, True)
         objList.Found = 0
         objList.NotFound = 0
@@ -401,6 +404,16 @@ Partial Public Class Manager
 
 
         blLoraxConnect = False
+        Me.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf ResetConnectButton))
+    End Sub
+
+    Private Delegate Function TextGetter() As String
+
+    Private Function GetServerText() As String
+        Return txtServer.Text
+    End Function
+
+    Private Sub ResetConnectButton()
         btnLoraxConnect.ImageIndex = 0
     End Sub
 
