@@ -125,29 +125,29 @@ Partial Public Class Manager
         objItem.Status = ObjectItemDownload.statusCode.cvDownloadWaiting
         SyncLock downloadList
             downloadList.Add(objItem)
-        End SyncLock
-        objItem.WebAddressDetails.BytesToRead += objItem.FileSize
+            objItem.WebAddressDetails.BytesToRead += objItem.FileSize
 
 
-        ' Rows are added in the same call and the same order as downloadList.Add, so row i in
-        ' lvDownloads always describes downloadList item i. Both updateDownloadList overloads
-        ' rely on this and on the column order ID, Name, Server, Category, Size, Status
-        ' (sub-item 5), Attempts (sub-item 6).
-        SyncLock lvDownloads
-            lvItem = lvDownloads.Items.Add(objItem.ID)
-            lvItem.SubItems.Add(objItem.Name)
-            lvItem.SubItems.Add(objItem.WebAddressDetails.ServerName)
-            If objItem.DestinationCategory.Initalised Then
-                lvItem.SubItems.Add(objItem.DestinationCategory.CategoryName())
-            Else
-                ' "Select" is shown until a destination category has been chosen.
-                lvItem.SubItems.Add("Select")
-            End If
+            ' Rows are added in the same call and the same order as downloadList.Add, so row i in
+            ' lvDownloads always describes downloadList item i. Both updateDownloadList overloads
+            ' rely on this and on the column order ID, Name, Server, Category, Size, Status
+            ' (sub-item 5), Attempts (sub-item 6).
+            SyncLock lvDownloads
+                lvItem = lvDownloads.Items.Add(objItem.ID)
+                lvItem.SubItems.Add(objItem.Name)
+                lvItem.SubItems.Add(objItem.WebAddressDetails.ServerName)
+                If objItem.DestinationCategory.Initalised Then
+                    lvItem.SubItems.Add(objItem.DestinationCategory.CategoryName())
+                Else
+                    ' "Select" is shown until a destination category has been chosen.
+                    lvItem.SubItems.Add("Select")
+                End If
 
-            ' Bytes are shown in megabytes, for example 5,242,880 / 1024 / 1024 = 5.00 MB.
-            lvItem.SubItems.Add(Format(objItem.FileSize / 1024 / 1024, "0.00") & " MB")
-            lvItem.SubItems.Add(objItem.StatusText)
-            lvItem.SubItems.Add(objItem.DownloadAttempts)
+                ' Bytes are shown in megabytes, for example 5,242,880 / 1024 / 1024 = 5.00 MB.
+                lvItem.SubItems.Add(Format(objItem.FileSize / 1024 / 1024, "0.00") & " MB")
+                lvItem.SubItems.Add(objItem.StatusText)
+                lvItem.SubItems.Add(objItem.DownloadAttempts)
+            End SyncLock
         End SyncLock
     End Sub
 
@@ -166,7 +166,7 @@ Partial Public Class Manager
         SyncLock downloadList
             arraySize = downloadList.Count
 
-            For i = 0 To arraySize - 1
+            For i = arraySize - 1 To 0 Step -1
                 objItem = downloadList.GetObject(i)
                 'if the objItem is downloading then update it to reflect its current status
                 If objItem IsNot Nothing Then
@@ -293,7 +293,7 @@ Partial Public Class Manager
                     End SyncLock
                     ' These checks end the pass after this iteration. With an empty queue both
                     ' counts are 0 >= 0, so the pass stops on its first check. Both counts are
-                    ' reset only when a new pass starts.
+                    ' reset when a new pass starts and whenever the index wraps to the start.
                     If (failCount >= arraySize) Or (cmpltCount >= arraySize) Then
                         'if the end of the array has been reached then reset
                         intNodeIndex = 0
@@ -303,7 +303,11 @@ Partial Public Class Manager
                     lblDownloadStatus.Text = arraySize & " downloading"
 
                     'if the index number has reached the array size then reset the array pointer
-                    If intNodeIndex >= arraySize Then intNodeIndex = 0
+                    If intNodeIndex >= arraySize Then
+                        intNodeIndex = 0
+                        failCount = 0
+                        cmpltCount = 0
+                    End If
                     'if there are elements in the download array then loop through them.
                     If arraySize > 0 Then
                         SyncLock downloadList
@@ -446,9 +450,13 @@ Partial Public Class Manager
             If fileSizeOriginal = -1 Then
                 objItem.Status = ObjectItemDownload.statusCode.cvNoFileError
                 updateDownloadList(objItem, index)
+                objItem.SaveStatus()
+                Return success
             ElseIf fileSizeOriginal = -2 Then
                 objItem.Status = ObjectItemDownload.statusCode.cvNoFilepermissions
                 updateDownloadList(objItem, index)
+                objItem.SaveStatus()
+                Return success
             ElseIf fileSizeOriginal = -3 Then
 
             End If
@@ -656,6 +664,9 @@ Partial Public Class Manager
                 ' earlier video with the same title is not chosen over this one. getLastID
                 ' returns -1 when no row is found.
                 strObjectId = CStr(getLastID(objItem.Name))
+                If strObjectId = "-1" Then
+                    Throw New InvalidOperationException(String.Concat("Cannot find the new video row. Title: ", objItem.Name))
+                End If
 
                 strSqlQuery = String.Format("INSERT INTO CV_LearningObjectFiles (LearningObjectID, FileExtension, FileSize, EntryPoint, LORAXID, VersionID, PermissionValue) VALUES ({0}, '.zip', {1}, '{2}', '{3}', {4}, {5})" _
                                            , CInt(strObjectId) _
@@ -690,6 +701,21 @@ Partial Public Class Manager
             ' Every failure in the steps above ends here as 1. The Finally block still
             ' disposes the database and closes the zip.
             Console.WriteLine(ex.ToString)
+            ' Rows already inserted for this object are removed so a later attempt starts clean.
+            If slDb IsNot Nothing AndAlso strObjectId <> String.Empty AndAlso CInt(strObjectId) > 0 Then
+                Try
+                    Using cnn As OleDbConnection = slDb.GetConnection()
+                        cnn.Open()
+                        For Each deleteQuery As String In {"DELETE FROM CV_LearningObjectFiles WHERE LearningObjectID = ?", "DELETE FROM CV_Videos WHERE ID = ?"}
+                            Using cmd As New OleDbCommand(deleteQuery, cnn)
+                                cmd.Parameters.AddWithValue("@ID", CInt(strObjectId))
+                                cmd.ExecuteNonQuery()
+                            End Using
+                        Next
+                    End Using
+                Catch
+                End Try
+            End If
             Return 1
 
         Finally
@@ -714,8 +740,8 @@ Partial Public Class Manager
         ' Returns the highest CV_Videos id with the given title, or -1 when none is found.
         ' Errors are shown in a message box and also return -1.
         Dim Cmd As OleDbCommand
-        Dim Cnn As OleDbConnection
-        Dim Dtr As OleDbDataReader
+        Dim Cnn As OleDbConnection = Nothing
+        Dim Dtr As OleDbDataReader = Nothing
         Dim lastId As Integer = -1
 
         Try
@@ -735,6 +761,9 @@ Partial Public Class Manager
         Catch ex As Exception
             Dim msg As String = ex.ToString
             MsgBox(msg)
+        Finally
+            If Dtr IsNot Nothing Then Dtr.Close()
+            If Cnn IsNot Nothing Then Cnn.Close()
         End Try
         Return lastId
     End Function
@@ -745,8 +774,8 @@ Partial Public Class Manager
     ''' </summary>
     Private Function getLastObjectID(ByVal objectId As String) As Integer
         Dim Cmd As OleDbCommand
-        Dim Cnn As OleDbConnection
-        Dim Dtr As OleDbDataReader
+        Dim Cnn As OleDbConnection = Nothing
+        Dim Dtr As OleDbDataReader = Nothing
         Dim lastId As Integer = -1
 
         Try
@@ -766,6 +795,9 @@ Partial Public Class Manager
         Catch ex As Exception
             Dim msg As String = ex.ToString
             MsgBox(msg)
+        Finally
+            If Dtr IsNot Nothing Then Dtr.Close()
+            If Cnn IsNot Nothing Then Cnn.Close()
         End Try
         Return lastId
 

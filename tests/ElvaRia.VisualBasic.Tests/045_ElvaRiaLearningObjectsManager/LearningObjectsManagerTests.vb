@@ -148,6 +148,25 @@ Namespace LearningObjectsTests
         End Sub
 
         <Fact>
+        Public Sub AZipThatIsGoneFromTheServerIsReportedAsNotFound()
+            Using scope As New ManagerScope()
+                scope.Open()
+                scope.Connect()
+                Dim library = scope.Ctl(Of TreeView)("tvCVCategories")
+                library.SelectedNode = library.Nodes(0)
+                scope.Ctl(Of TreeView)("tvObjects").SelectedNode = ManagerScope.Find(scope.Field(Of CVTreeNode)("loraxNode"), "Volcano explorer")
+                scope.Ctl(Of Button)("AssignButton").PerformClick()
+                scope.Ctl(Of TreeView)("tvObjects").SelectedNode = Nothing
+                scope.Ctl(Of TabControl)("tbcManager").SelectedTab = scope.Ctl(Of TabPage)("tabDownloads")
+                File.Delete(Path.Combine(scope.Zips, "L1001.zip"))
+                scope.Ctl(Of TextBox)("txtRetry").Text = "1"
+                scope.Ctl(Of Button)("btnDownload").PerformClick()
+                Assert.True(FormDriver.PumpUntil(Function() Not scope.Field(Of Boolean)("blDownload")))
+                Assert.EndsWith("|File not found|1", Rows(scope.Ctl(Of ListView)("lvDownloads")).Single())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub LibraryCategoriesAreShownAddedRemovedAndReceiveDroppedObjects()
             Using scope As New ManagerScope()
                 scope.Open()
