@@ -47,8 +47,8 @@ Public Class CVBackup
   Private cacheHomeMediaFilesForBackup As List(Of String) = New List(Of String)
   Private cacheHomeThumbnailFilesForBackup As List(Of String) = New List(Of String)
   ''' <summary>
-  ''' Exceptions from the database copy and file copies. Emptied by InitializeAttributes and after
-  ''' being written to the registry.
+  ''' Exceptions from the database copy, the file lists and file copies. Emptied by
+  ''' InitializeAttributes and after being written to the registry.
   ''' </summary>
   Private copyerr As List(Of Exception) = New List(Of Exception)
 
@@ -63,7 +63,8 @@ Public Class CVBackup
 
   ''' <summary>
   ''' Probes the global mutex and releases it at once. Returns True when it cannot be taken within
-  ''' ACQUIRE_MUTEX_TIMEOUT, and also when anything throws, because result then stays False.
+  ''' ACQUIRE_MUTEX_TIMEOUT, and also when anything else throws, because result then stays False. An
+  ''' abandoned mutex is taken, so it counts as free.
   ''' </summary>
   Public Shared Function IsBackupInOtherProcess() As Boolean
     Dim result As Boolean = False
@@ -78,6 +79,7 @@ Public Class CVBackup
             ' The global mutex is abandoned by the terminated process that we host.
             ' But we still have chance to acquire it.
             LoggerManager(Of CvLogger).RecordMessage(ex, Nothing, "{CBFE79D1-7E97-43EA-8691-0CB640749784}")
+            result = True
           End Try
 
         Finally
@@ -275,6 +277,7 @@ Public Class CVBackup
             ' The global mutex is abandoned by the terminated process that we host.
             ' But we still have chance to acquire it.
             LoggerManager(Of CvLogger).RecordMessage(ex, "Global mutex for backup process is abandoned. Backup continues.", "{CBFE79D1-7E97-43EA-8691-0CB640749784}")
+            result = True
           End Try
 
           Me.BackupLibraryData()
@@ -372,6 +375,7 @@ Public Class CVBackup
       Me.ProgressDisplayer.SetProgress(0)
       Me.ProgressDisplayer.SetStatusText(String.Empty)
       Me.OnProcedureAborted(System.EventArgs.Empty)
+      Me.TryToLogErrorMessage()
       Exit Sub
     End If
 
@@ -604,13 +608,13 @@ Public Class CVBackup
 
       If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\")) Then
         Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\")
-        If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\")) Then
-          Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\")
-          If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\CoverImages\")) Then Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\CoverImages\")
-          If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\Media\")) Then Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\Media\")
-          If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\Thumbnails\")) Then Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\Thumbnails\")
-        End If
       End If
+      If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\")) Then
+        Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\")
+      End If
+      If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\CoverImages\")) Then Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\CoverImages\")
+      If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\Media\")) Then Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\Media\")
+      If (False = Directory.Exists(config.TargetDirPath & "\" & "Cache\Home\Thumbnails\")) Then Directory.CreateDirectory(config.TargetDirPath & "\" & "Cache\Home\Thumbnails\")
     Else
       Throw New DirectoryNotFoundException(String.Format("Cannot find target directory {0}", Me.config.TargetDirPath))
     End If
@@ -835,9 +839,11 @@ Public Class CVBackup
           Catch ex5 As Exception
           End Try
         Catch ex As Exception
+          Me.copyerr.Add(ex)
         End Try
       Next
     Catch ex As Exception
+      Me.copyerr.Add(ex)
     End Try
   End Sub
 
@@ -978,10 +984,12 @@ Public Class CVBackup
           Catch ex4 As Exception
           End Try
         Catch ex As Exception
+          Me.copyerr.Add(ex)
         End Try
       Next
 
     Catch ex As Exception
+      Me.copyerr.Add(ex)
     End Try
   End Sub
 
@@ -1086,6 +1094,7 @@ Public Class CVBackup
       Next
 
     Catch ex As Exception
+      Me.copyerr.Add(ex)
     End Try
   End Sub
 
@@ -1182,6 +1191,7 @@ Public Class CVBackup
         End Try
       Next
     Catch ex As Exception
+      Me.copyerr.Add(ex)
     End Try
   End Sub
 

@@ -116,6 +116,40 @@ Namespace SelvoRaTests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub BackupNowWithScheduleOffLeavesScheduleGroupDisabledAfterwards()
+            Using scope As New BackupScope(), form As New CVBackupForm()
+                form.Show()
+                Ctl(Of TextBox)(form, "txtBackupTargetPath").Text = scope.Target
+                Ctl(Of Button)(form, "beginBackupButton").PerformClick()
+
+                ' RestoreBackupForm enables the checkbox again just before it sets the group.
+                Assert.True(PumpUntil(Function() Not FormThread(form, "backupDataThread").IsAlive AndAlso Ctl(Of CheckBox)(form, "scheduleCheckBox").Enabled))
+                Application.DoEvents()
+                Assert.False(Ctl(Of CheckBox)(form, "scheduleCheckBox").Checked)
+                Assert.False(Ctl(Of GroupBox)(form, "scheduleGroupBox").Enabled)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub BackupMutexLeftByAnEndedBackupCountsAsFreeAndIsReleased()
+            Dim ended As New Thread(Sub() Call New Mutex(False, BackupMutexName).WaitOne())
+            ended.Start()
+            ended.Join()
+
+            Assert.False(CVBackup.IsBackupInOtherProcess())
+            Dim takenElsewhere As Boolean = False
+            Dim other As New Thread(Sub()
+                                        Using m As New Mutex(False, BackupMutexName)
+                                            takenElsewhere = m.WaitOne(0)
+                                            If takenElsewhere Then m.ReleaseMutex()
+                                        End Using
+                                    End Sub)
+            other.Start()
+            other.Join()
+            Assert.True(takenElsewhere)
+        End Sub
+
         Private Shared Function RunBackup() As EventArgs
             Dim aborted As EventArgs = Nothing
             Dim backup As New CVBackup()
