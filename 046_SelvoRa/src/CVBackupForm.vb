@@ -249,10 +249,10 @@ Public Class CVBackupForm
                        MsgBoxStyle.Exclamation, "ElvaRia Backup Utility")
 
             Else
-                ' This must be captured before the checkbox is disabled below.
+                ' This records whether scheduling is ticked when the backup starts.
                 ' RestoreBackupForm uses it to decide whether scheduleGroupBox is re-enabled
                 ' when the backup ends.
-                Me.scheduleEnabledBeforeBackupProcess = Me.scheduleCheckBox.Enabled
+                Me.scheduleEnabledBeforeBackupProcess = Me.scheduleCheckBox.Checked
 
                 ' These controls are locked for the whole run. RestoreBackupForm unlocks them
                 ' when the backup finishes or aborts.
