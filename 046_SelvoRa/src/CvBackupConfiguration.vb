@@ -60,6 +60,9 @@ Public Class CvBackupConfiguration
                     ' The flag records whether this process owns the mutex, so Finally releases
                     ' only when owned; releasing a mutex it does not hold throws.
                     hasAcquiredGlobalMutex = globalMutex.WaitOne(ACQUIRE_MUTEX_TIMEOUT)
+                    If Not hasAcquiredGlobalMutex Then
+                        Throw New TimeoutException("Timed out waiting for the configuration lock.")
+                    End If
 
                     Using cfgStreamReader As StreamReader = New StreamReader(configurationFilePath)
                         Dim currentLine As String
@@ -73,9 +76,9 @@ Public Class CvBackupConfiguration
                             End If
 
                             Try
-                                ' Only the first two pieces are used, so a value holding '=' is
-                                ' cut short, e.g. "TargetPath=C:\a=b" gives "C:\a".
-                                keyValuePair = currentLine.Split(New Char() {"="})
+                                ' Splitting into at most two pieces keeps any '=' in the value,
+                                ' e.g. "TargetPath=C:\a=b" gives "C:\a=b".
+                                keyValuePair = currentLine.Split(New Char() {"="}, 2)
                                 key = keyValuePair(0).Trim()
                                 Select Case key
                                     Case "TargetPath"
@@ -148,6 +151,9 @@ Public Class CvBackupConfiguration
                 Dim hasAcquiredGlobalMutex As Boolean = False
                 Try
                     hasAcquiredGlobalMutex = globalMutex.WaitOne(ACQUIRE_MUTEX_TIMEOUT)
+                    If Not hasAcquiredGlobalMutex Then
+                        Throw New TimeoutException("Timed out waiting for the configuration lock.")
+                    End If
                     ' False overwrites the whole file rather than appending.
                     Using cfgStreamWriter As StreamWriter = New StreamWriter(GetConfigurationFilePath(), False)
                         cfgStreamWriter.WriteLine("TargetPath=" & Me.TargetDirPath)
@@ -157,7 +163,7 @@ Public Class CvBackupConfiguration
                         ' A Date set to Nothing equals Date.MinValue, so the key is written only
                         ' after a completion time has been set.
                         If Me.LastCompleteTime <> Nothing Then
-                            cfgStreamWriter.WriteLine("BackupLastCompleted=" & Date.Now.ToString())
+                            cfgStreamWriter.WriteLine("BackupLastCompleted=" & Me.LastCompleteTime.ToString())
                         End If
                     End Using
                 Catch ex As Exception

@@ -150,6 +150,15 @@ Namespace SelvoRaTests
             Assert.True(takenElsewhere)
         End Sub
 
+        <Fact>
+        Public Sub TargetPathWithEqualsSignLoadsWhole()
+            Using scope As New BackupScope()
+                Dim target = Path.Combine(scope.Root, "term=1")
+                scope.WriteConfig(target)
+                Assert.Equal(target, BackupScope.LoadConfig().TargetDirPath)
+            End Using
+        End Sub
+
         Private Shared Function RunBackup() As EventArgs
             Dim aborted As EventArgs = Nothing
             Dim backup As New CVBackup()
