@@ -67,8 +67,9 @@ Public Class Database
     Public Function isDatabaseEmpty() As Boolean
         ' Every failure counts as empty. A missing file, a failed open or a missing
         ' CV_VideoChapters table all return True.
+        Dim connection As OleDbConnection = Nothing
         Try
-            Dim connection As OleDbConnection = GetConnection()
+            connection = GetConnection()
             Dim isEmpty As Boolean = True
             Dim sSQL As String = "SELECT count(*) AS totalChapters FROM CV_VideoChapters;"
             connection.Open()
@@ -96,6 +97,8 @@ Public Class Database
             Return isEmpty
         Catch ex As Exception
             Return True
+        Finally
+            If connection IsNot Nothing Then connection.Dispose()
         End Try
     End Function
 
@@ -109,14 +112,17 @@ Public Class Database
 
         'open a database connection
         OpenDB()
-        'build the cmd object
-        Dim cmd As New OleDbCommand(query, DBCn)
+        Try
+            'build the cmd object
+            Dim cmd As New OleDbCommand(query, DBCn)
 
-        'get data 
-        cmd.CommandTimeout = 30
-        da.SelectCommand = cmd
-        da.Fill(ds, table)
-        CloseDB()
+            'get data 
+            cmd.CommandTimeout = 30
+            da.SelectCommand = cmd
+            da.Fill(ds, table)
+        Finally
+            CloseDB()
+        End Try
         Return ds
     End Function
 

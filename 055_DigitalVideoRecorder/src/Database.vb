@@ -78,10 +78,11 @@ Public Class Database
     ''' Nothing and Open throws.
     ''' </summary>
     Public Function isDatabaseEmpty() As Boolean
+        Dim cn As OleDb.OleDbConnection = Nothing
 
         Try
 
-            Dim cn As OleDb.OleDbConnection = getConnection()
+            cn = getConnection()
 
             Dim isEmpty As Boolean = True
 
@@ -119,25 +120,29 @@ Public Class Database
 
         Catch ex As Exception
             Return True
+        Finally
+            If cn IsNot Nothing Then cn.Dispose()
         End Try
 
     End Function
 
     ''' <summary>
     ''' Runs query as given and fills it into a table with the given name. Exceptions from Fill
-    ''' propagate, and CloseDB is then not reached.
+    ''' propagate after CloseDB has run.
     ''' </summary>
     Public Function GetDataOC(ByVal query As String, ByVal table As String) As DataSet
         Dim ds As New DataSet
         OpenDB()
+        Try
+            Dim com As New OleDbCommand(query, DBCn)
+            com.CommandTimeout = 30
 
-        Dim com As New OleDbCommand(query, DBCn)
-        com.CommandTimeout = 30
-
-        Dim da As New OleDbDataAdapter
-        da.SelectCommand = com
-        da.Fill(ds, table)
-        CloseDB()
+            Dim da As New OleDbDataAdapter
+            da.SelectCommand = com
+            da.Fill(ds, table)
+        Finally
+            CloseDB()
+        End Try
 
         Return ds
     End Function
