@@ -9,7 +9,7 @@ Public Class ManifestFileWriter
         Dim manifest As String
         Dim fileName As String
         Dim bytes() As Byte
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
 
         Try
             ' "C:\Tools\Backup.exe" gives "Backup", which names both the file and the assembly
@@ -61,6 +61,8 @@ Public Class ManifestFileWriter
         Catch e As Exception
             ' Something went wrong. The best thing to do at this point is to just ignore it. The software will still run without the manifest.
             LoggerManager(Of CvLogger).RecordMessage(e, Nothing, "{34DF01F6-DB8E-45E4-A4A1-1B03FA40741F}") ' 003
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Sub
 End Class
