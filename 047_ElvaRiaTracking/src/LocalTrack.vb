@@ -153,7 +153,7 @@ Public MustInherit Class LocalTrack
             Try
                 If trackLock.WaitOne(TRACK_LOCK_WAIT_TIMEOUT, False) Then
                     Try
-                        If _isFromThisAppDomain Then _remote.RemoveThisDomainRef()
+                        If _isFromThisAppDomain AndAlso _remote IsNot Nothing Then _remote.RemoveThisDomainRef()
                         TrackingServices.Unregister(Me)
                         Status = TrackStatus.Disposed
                     Finally
@@ -162,7 +162,7 @@ Public MustInherit Class LocalTrack
                 End If
 
                 Try
-                    If trackLock IsNot Nothing Then
+                    If trackLock IsNot Nothing AndAlso Status = TrackStatus.Disposed Then
                         trackLock.Close()
                         trackLock = Nothing
                     End If
