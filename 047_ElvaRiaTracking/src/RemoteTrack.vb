@@ -150,13 +150,17 @@ Public Class RemoteTrack
         End Get
     End Property
     Public Sub AddThisDomainRef()
-        _thisDomainRefCount += 1
+        Interlocked.Increment(_thisDomainRefCount)
     End Sub
 
     Public Sub RemoveThisDomainRef()
-        If _thisDomainRefCount > 0 Then
-            _thisDomainRefCount -= 1
-        End If
+        Dim current As Integer
+        Do
+            current = _thisDomainRefCount
+            If current <= 0 Then
+                Return
+            End If
+        Loop While Interlocked.CompareExchange(_thisDomainRefCount, current - 1, current) <> current
     End Sub
 
     Public ReadOnly Property DomainIdentifier() As Guid
