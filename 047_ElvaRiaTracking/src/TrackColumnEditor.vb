@@ -114,7 +114,7 @@ End Class
 Public Class TrackListViewEvaluatorConverter
     Inherits TypeListConverter
 
-    Private Shared _types As New ArrayList
+    Private Shared _types As ArrayList = ArrayList.Synchronized(New ArrayList)
 
     ''' <summary>
     ''' Scans assemblies already loaded, then follows later loads so evaluators in assemblies
@@ -130,9 +130,15 @@ Public Class TrackListViewEvaluatorConverter
 
     Private Shared Sub AddTypes(ByVal asm As Assembly)
         Dim t As Type
-        For Each t In asm.GetTypes
+        Dim found As Type()
+        Try
+            found = asm.GetTypes
+        Catch ex As ReflectionTypeLoadException
+            found = ex.Types
+        End Try
+        For Each t In found
             ' GetInterfaces includes inherited interfaces, so indirect implementers match too.
-            If t.IsClass AndAlso Not t.IsAbstract AndAlso Array.IndexOf(t.GetInterfaces, GetType(ITrackListViewEvaluator)) >= 0 Then
+            If Not t Is Nothing AndAlso t.IsClass AndAlso Not t.IsAbstract AndAlso Array.IndexOf(t.GetInterfaces, GetType(ITrackListViewEvaluator)) >= 0 Then
                 _types.Add(t)
             End If
         Next
