@@ -75,6 +75,10 @@ Public Class TrackListView
         End Get
         Set(ByVal Value As ElvaRia.Tracking.TracksSource)
             If Not Object.Equals(_tracksSource, Value) Then
+                If Not (_tracksSource Is Nothing) Then
+                    RemoveHandler _tracksSource.TrackAdded, AddressOf TracksSourceTrackAdded
+                    RemoveHandler _tracksSource.StatusChanged, AddressOf TrackSourceStatusChanged
+                End If
                 _tracksSource = Value
                 ' Setting Nothing hooks no events.
                 If Not (Value Is Nothing) Then
@@ -219,7 +223,7 @@ Public Class TrackListView
         Dim item As ListViewItem = Nothing
         Dim i As Integer
         ' The first column becomes the item text and the rest become subitems, matching the
-        ' indices InvokeTrackChanged uses. With no columns, item stays Nothing.
+        ' indices InvokeTrackChanged uses. With no columns, an item with empty text is used.
         For i = 0 To MyBase.Columns.Count - 1
             If item Is Nothing Then
                 item = New ListViewItem(GetDisplayText(i, track))
@@ -227,6 +231,9 @@ Public Class TrackListView
                 item.SubItems.Add(GetDisplayText(i, track))
             End If
         Next
+        If item Is Nothing Then
+            item = New ListViewItem(String.Empty)
+        End If
 
         ' Add throws on a duplicate id; callers check _idTracks first.
         _idTracks.Add(track.ID, track)

@@ -85,6 +85,24 @@ Namespace ElvaRiaTrackingTests
             End Try
         End Sub
 
+        <Fact>
+        Public Sub ListViewWithoutColumnsStillListsTheTracks()
+            Using host As New TracksHostScope(), manager = TracksManagerAccessor.Default.GetManager(TracksHostScope.Url),
+                  form As New Form(), source As New TracksSource()
+                Dim list As New TrackListView()
+                form.Controls.Add(list)
+                form.Show()
+                Dim upload = CType(manager.CreateProvider("Lecture 1", "Upload", Nothing), TrackProvider)
+                list.TracksSource = source
+                source.Connect(TracksHostScope.Url)
+
+                Assert.Equal(upload.ID, CType(list.Items.Cast(Of ListViewItem)().Single().Tag, ITrackListener).ID)
+                CType(list.Items(0).Tag, ITrackListener).Dispose()
+                source.Disconnect()
+                upload.Dispose()
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
