@@ -83,6 +83,10 @@ Public Class TrackTraceBox
         End Get
         Set(ByVal Value As TracksSource)
             If Not Object.Equals(_tracksSource, Value) Then
+                If _tracksSource IsNot Nothing Then
+                    RemoveHandler _tracksSource.TrackAdded, AddressOf TracksSourceTrackAdded
+                    RemoveHandler _tracksSource.StatusChanged, AddressOf TrackSourceStatusChanged
+                End If
                 _tracksSource = Value
                 If Value IsNot Nothing Then
                     ' Source events may arrive off the UI thread, so the handlers below marshal

@@ -103,6 +103,22 @@ Namespace ElvaRiaTrackingTests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub ViewTakenOffItsSourceNoLongerHandlesThatSource()
+            Using host As New TracksHostScope(), form As New Form(), source As New TracksSource()
+                Dim view As New TrackView()
+                form.Controls.Add(view)
+                form.Show()
+                view.TracksSource = source
+                source.Connect(TracksHostScope.Url)
+                view.TracksSource = Nothing
+
+                ' Its status change reaches neither the list nor the trace box, which now have no source.
+                source.Disconnect()
+                Assert.Equal(TrackStatus.Null, source.Status)
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
