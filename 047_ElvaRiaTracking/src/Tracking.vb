@@ -94,6 +94,7 @@ Public Class TracksSource
   ''' lets listeners read the initial Online or Offline state at once.
   ''' </summary>
   Public Overridable Sub Connect(ByVal url As String)
+    Disconnect()
     _manager = TracksManagerAccessor.Default.GetManager(url)
     AddHandler Manager.TrackAdded, AddressOf ManagerTrackAdded
     AddHandler Manager.StatusChanged, AddressOf ManagerStatusChanged

@@ -85,6 +85,30 @@ Namespace ElvaRiaTrackingTests
         End Sub
 
         <Fact>
+        Public Sub ManagerMadeAfterTheLastTrackWasDisposedStillReconnects()
+            Using host As New TracksHostScope()
+                TracksManagerAccessor.Default.GetManager(TracksHostScope.Url).Dispose()
+                host.StopHost()
+                Using manager = TracksManagerAccessor.Default.GetManager(TracksHostScope.Url)
+                    Assert.Equal(TrackStatus.Offline, manager.Status)
+                    host.StartHost()
+                    Assert.True(TracksHostScope.WaitUntil(Function() manager.Status = TrackStatus.Online))
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ConnectingTheSourceAgainDisposesItsPreviousManager()
+            Using host As New TracksHostScope(), source As New TracksSource()
+                source.Connect(TracksHostScope.Url)
+                Dim previous = source.Manager
+                source.Connect(TracksHostScope.Url)
+                Assert.Equal(TrackStatus.Disposed, previous.Status)
+                Assert.Equal(TrackStatus.Online, source.Status)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub NoServerGivesOfflineAndNoListenersAndDisposedStays()
             TracksHostScope.StopTracking()
             TrackingServices.Stopping = False
