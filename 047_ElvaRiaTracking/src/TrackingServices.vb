@@ -78,6 +78,7 @@ Public Class TrackingServices
                         If _thread IsNot Nothing Then
                             _thread.Abort()
                             _thread = Nothing
+                            Stopping = False
                         End If
                     End If
                 Finally
