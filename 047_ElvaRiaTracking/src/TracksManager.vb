@@ -97,8 +97,9 @@ Public Class TracksManager
   ''' not Online it returns an empty array, never Nothing.
   ''' </summary>
   Public Function GetListeners() As ITrackListener()
-    If Status = TrackStatus.Online Then
-      Dim idarr As Guid() = _remote.GetTrackIDs()
+    Dim remote As RemoteTracksManager = _remote
+    If Status = TrackStatus.Online AndAlso remote IsNot Nothing Then
+      Dim idarr As Guid() = remote.GetTrackIDs()
       Dim list As ITrackListener() = CType(Array.CreateInstance(GetType(ITrackListener), idarr.Length), ITrackListener())
       For i As Integer = 0 To idarr.Length - 1
         list(i) = New TrackListener(Url, idarr(i))
@@ -143,8 +144,9 @@ Public Class TracksManager
   Public Sub Dispose() Implements IDisposable.Dispose
     TrackingServices.Unregister(Me)
     Try
-      If Status = TrackStatus.Online Then
-        _remote.UnregisterHandler(SessionId)
+      Dim remote As RemoteTracksManager = _remote
+      If Status = TrackStatus.Online AndAlso remote IsNot Nothing Then
+        remote.UnregisterHandler(SessionId)
       End If
     Catch ex As Exception When TypeOf ex Is RemotingException OrElse
                                TypeOf ex Is SocketException
@@ -250,9 +252,10 @@ Public Class TrackProvider
       ' failure drops the track to Offline.
       If Not Object.Equals(Me.Properties(propertyName), Value) Then
         Me.Properties(propertyName) = Value
-        If Me.Status = TrackStatus.Online AndAlso Not Me.Remote Is Nothing Then
+        Dim currentRemote As RemoteTrack = Me.Remote
+        If Me.Status = TrackStatus.Online AndAlso Not currentRemote Is Nothing Then
           Try
-            Me.Remote(propertyName) = Value
+            currentRemote(propertyName) = Value
           Catch ex As Exception When TypeOf ex Is RemotingException OrElse
                                      TypeOf ex Is SocketException
             Remote = Nothing
