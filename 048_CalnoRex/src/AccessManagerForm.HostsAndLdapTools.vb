@@ -229,21 +229,22 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
     Private Sub LDAPEnableBtn_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LDAPEnableBtn.Click
         Try
             ' CONTROLS WHETHER THE LDAP MODULE IS ACTIVE (YES NO)
-            Dim regPermissionsCheck As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
-            ' A missing value comes back as Nothing, which equals "" in this comparison, so it is
-            ' written as "0" (disabled). Any value other than "", "0" or "1" is left alone.
-            If regPermissionsCheck.GetValue("LDAPEnabled") = "" Then
-                regPermissionsCheck.SetValue("LDAPEnabled", "0")
-                Me.LDAPEnableBtn.Text = "Enable Access Manager"
-            ElseIf regPermissionsCheck.GetValue("LDAPEnabled") = "1" Then
-                regPermissionsCheck.SetValue("LDAPEnabled", "0")
-                Me.LDAPEnableBtn.Text = "Enable Access Manager"
+            Using regPermissionsCheck As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
+                ' A missing value comes back as Nothing, which equals "" in this comparison, so it is
+                ' written as "0" (disabled). Any value other than "", "0" or "1" is left alone.
+                If regPermissionsCheck.GetValue("LDAPEnabled") = "" Then
+                    regPermissionsCheck.SetValue("LDAPEnabled", "0")
+                    Me.LDAPEnableBtn.Text = "Enable Access Manager"
+                ElseIf regPermissionsCheck.GetValue("LDAPEnabled") = "1" Then
+                    regPermissionsCheck.SetValue("LDAPEnabled", "0")
+                    Me.LDAPEnableBtn.Text = "Enable Access Manager"
 
-            ElseIf regPermissionsCheck.GetValue("LDAPEnabled") = "0" Then
-                regPermissionsCheck.SetValue("LDAPEnabled", "1")
-                Me.LDAPEnableBtn.Text = "Disable Access Manager"
+                ElseIf regPermissionsCheck.GetValue("LDAPEnabled") = "0" Then
+                    regPermissionsCheck.SetValue("LDAPEnabled", "1")
+                    Me.LDAPEnableBtn.Text = "Disable Access Manager"
 
-            End If
+                End If
+            End Using
 
         Catch ex As Exception
             ' Any failure is only logged, and the button text then stays as it was.
@@ -256,8 +257,9 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
             ' The inner Try keeps a failed registry write from stopping the label and profile
             ' update. That failure is only logged.
             Try
-                Dim regPermissionsCheck As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
-                regPermissionsCheck.SetValue("LDAP_Profile", "Active Directory")
+                Using regPermissionsCheck As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
+                    regPermissionsCheck.SetValue("LDAP_Profile", "Active Directory")
+                End Using
             Catch ex As Exception
                 AmLog.RecordMessage(ex, Nothing, "{D6D14109-3724-4C64-87EA-398C2946ED26}")
             End Try
@@ -278,8 +280,9 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
         Try
             ' Same pattern as the Active Directory handler, writing "eDirectory" as the profile.
             Try
-                Dim regPermissionsCheck As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
-                regPermissionsCheck.SetValue("LDAP_Profile", "eDirectory")
+                Using regPermissionsCheck As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
+                    regPermissionsCheck.SetValue("LDAP_Profile", "eDirectory")
+                End Using
             Catch ex As Exception
                 AmLog.RecordMessage(ex, Nothing, "{CD506E8F-9352-42E7-B702-50F244DCE33E}")
             End Try
@@ -353,6 +356,8 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
         Catch ex As Exception
             ' A failed read also returns -1, so callers see the same value as when no bit is free.
             tempAccessValue = -1
+            If reader IsNot Nothing Then reader.Close()
+            connection.Close()
         End Try
         Return tempAccessValue
     End Function
@@ -410,7 +415,7 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
 End Class
 
 ''' <summary>
-''' Orders by ChapterID and returns 0 only when both ChapterID and ParentVideoID match. If a cast
+''' Orders by ChapterID, then by ParentVideoID, and returns 0 only when both match. If a cast
 ''' fails, the exception is traced and the function returns the Integer default, 0.
 ''' </summary>
 Friend Class chapterComparer
@@ -419,6 +424,8 @@ Friend Class chapterComparer
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
         Try
             If CType(x, LibraryObjectChapterNode).ChapterID > CType(y, LibraryObjectChapterNode).ChapterID Then
+                Return 1
+            ElseIf CType(x, LibraryObjectChapterNode).ChapterID = CType(y, LibraryObjectChapterNode).ChapterID And CType(x, LibraryObjectChapterNode).ParentVideoID > CType(y, LibraryObjectChapterNode).ParentVideoID Then
                 Return 1
             ElseIf CType(x, LibraryObjectChapterNode).ChapterID = CType(y, LibraryObjectChapterNode).ChapterID And CType(x, LibraryObjectChapterNode).ParentVideoID = CType(y, LibraryObjectChapterNode).ParentVideoID Then
                 Return 0
@@ -440,6 +447,8 @@ Friend Class resourceComparer
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
         Try
             If CType(x, LibraryObjectResourceNode).ResourceID > CType(y, LibraryObjectResourceNode).ResourceID Then
+                Return 1
+            ElseIf CType(x, LibraryObjectResourceNode).ResourceID = CType(y, LibraryObjectResourceNode).ResourceID And CType(x, LibraryObjectResourceNode).ParentVideoID > CType(y, LibraryObjectResourceNode).ParentVideoID Then
                 Return 1
             ElseIf CType(x, LibraryObjectResourceNode).ResourceID = CType(y, LibraryObjectResourceNode).ResourceID And CType(x, LibraryObjectResourceNode).ParentVideoID = CType(y, LibraryObjectResourceNode).ParentVideoID Then
                 Return 0

@@ -271,11 +271,11 @@ Partial Public Class AccessManagerForm
     Private Sub SetDefaultButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setDefaultButton.Click
         Try
             Try
-                Dim regSubkey As RegistryKey
                 ' OpenSubKey returns Nothing when the key is absent, and opening HKLM for writing
                 ' needs administrator rights. Either failure is only logged.
-                regSubkey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
-                regSubkey.SetValue("LDAP_Profile", profileBox.SelectedItem)
+                Using regSubkey As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
+                    regSubkey.SetValue("LDAP_Profile", profileBox.SelectedItem)
+                End Using
             Catch ex As Exception
                 ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{23B4598C-F143-45AA-85D0-58DE4570A32E}")
             End Try
