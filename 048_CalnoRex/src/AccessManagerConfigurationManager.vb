@@ -25,6 +25,7 @@ Public Class AccessManagerConfigurationManager
             Next
         Catch ex As Exception
             Console.WriteLine(ex.ToString())
+            Throw
         End Try
         Return ldapHostInfos
     End Function
@@ -63,11 +64,8 @@ Public Class AccessManagerConfigurationManager
         Dim dt As DataTable = Nothing
         ds = New DataSet()
         If File.Exists(CvLibraryServerInfo.HostConfigurationFilePath) Then
-            Try
-                ds.ReadXml(CvLibraryServerInfo.HostConfigurationFilePath)
-            Catch
-                recreateTable = True
-            End Try
+            ' An unreadable file is reported to the caller and left as it is.
+            ds.ReadXml(CvLibraryServerInfo.HostConfigurationFilePath)
             If Not ds.Tables.Contains("LDAPHost") Then
                 recreateTable = True
             End If

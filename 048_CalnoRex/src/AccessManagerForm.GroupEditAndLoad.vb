@@ -413,7 +413,13 @@ Partial Public Class AccessManagerForm
         End If
 
 
-        IntialiseHostInfo()
+        ' An unreadable hosts file is reported here, so the rest of the form still loads.
+        Try
+            IntialiseHostInfo()
+        Catch ex As Exception
+            MsgBox("Access Manager encountered an error" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Text)
+            ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{A45FE387-ABEF-45BE-80C5-C886E8432637}")
+        End Try
         RefreshCategoriesTree()
         refreshLessonTreeView()
 

@@ -452,6 +452,8 @@ Partial Public Class AccessManagerForm
                     hostDataSet = New DataSet("LDAPHosts")
                     hostDataSet.ReadXml(CvLibraryServerInfo.HostConfigurationFilePath)
                 Catch ex As Exception
+                    ' A hosts file that exists but cannot be read is reported, not overwritten.
+                    If System.IO.File.Exists(CvLibraryServerInfo.HostConfigurationFilePath) Then Throw
                     ' Create XML
                     hostDataSet.Tables.Add("LDAPHost")
                     '   LDAP Host Table

@@ -63,6 +63,16 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub UnreadableHostsFileIsReportedAndKept()
+            Using scope As New AccessScope()
+                Dim hosts = CvLibraryServerInfo.HostConfigurationFilePath
+                File.WriteAllText(hosts, "<LDAPHosts><LDAPHost>")
+                Assert.ThrowsAny(Of Exception)(Sub() AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = "LDAP://dc2", .UserName = "u", .Password = "p"}))
+                Assert.Equal("<LDAPHosts><LDAPHost>", File.ReadAllText(hosts))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub DiagnoseCountsTheMappedAttributesAndReportsAnUnreachableHost()
             Using scope As New AccessScope(), ldap = SchoolDirectory.Start()
                 Dim deadHost = "LDAP://127.0.0.1:" & ClosedPort() & "/" & SchoolDirectory.BaseDn
