@@ -40,7 +40,7 @@ Partial Public Class AccessManagerForm
         Dim itemBeingDragged As ListViewItem = e.Data.GetData("System.Windows.Forms.ListViewItem")
         ' The effect stays None unless the item comes from the allowed list. A drop back onto its
         ' own list then never raises DragDrop, so no value is changed.
-        If itemBeingDragged.ListView.Name = "lessonAccessAllowedListView" Then
+        If itemBeingDragged IsNot Nothing AndAlso itemBeingDragged.ListView.Name = "lessonAccessAllowedListView" Then
             e.Effect = DragDropEffects.All
         End If
     End Sub
@@ -50,7 +50,7 @@ Partial Public Class AccessManagerForm
         Dim itemBeingDragged As ListViewItem = e.Data.GetData("System.Windows.Forms.ListViewItem")
         ' Only items from the denied list are accepted here, for the same reason as the denied
         ' list's DragOver.
-        If itemBeingDragged.ListView.Name = "lessonAccessDeniedListView" Then
+        If itemBeingDragged IsNot Nothing AndAlso itemBeingDragged.ListView.Name = "lessonAccessDeniedListView" Then
             e.Effect = DragDropEffects.All
         End If
     End Sub
@@ -580,6 +580,7 @@ Partial Public Class AccessManagerForm
             Catch ex As Exception
                 HostResultListView.Items.Add("sAMAccountName attribute : " & ex.Message)
             End Try
+            hostRoot.Dispose()
         Next
 
     End Sub
@@ -607,7 +608,11 @@ Partial Public Class AccessManagerForm
         ' Subtree scope counts matches at every level below the host's base entry.
         Dsearch.SearchScope = SearchScope.Subtree
 
-        Return Dsearch.FindAll.Count
+        Using Dsearch
+            Using results As SearchResultCollection = Dsearch.FindAll
+                Return results.Count
+            End Using
+        End Using
     End Function
 
     Private Function CheckMemberAttribute(ByVal oRoot As DirectoryEntry, ByVal username As String, ByVal password As String) As Integer
@@ -626,7 +631,11 @@ Partial Public Class AccessManagerForm
         Dsearch.Filter = "(" & member_mapped_textbox.Text & "=*)"
         Dsearch.SearchScope = SearchScope.Subtree
 
-        Return Dsearch.FindAll.Count
+        Using Dsearch
+            Using results As SearchResultCollection = Dsearch.FindAll
+                Return results.Count
+            End Using
+        End Using
     End Function
 
     Private Function CheckMemberOfAttribute(ByVal oRoot As DirectoryEntry, ByVal username As String, ByVal password As String) As Integer
@@ -661,7 +670,11 @@ Partial Public Class AccessManagerForm
         Dsearch.Filter = "(" & cn_mapped_textbox.Text & "=*)"
         Dsearch.SearchScope = SearchScope.Subtree
 
-        Return Dsearch.FindAll.Count
+        Using Dsearch
+            Using results As SearchResultCollection = Dsearch.FindAll
+                Return results.Count
+            End Using
+        End Using
 
     End Function
 
@@ -680,7 +693,11 @@ Partial Public Class AccessManagerForm
         Dsearch.Filter = "(" & samAccountName_mapped_textbox.Text & "=*)"
         Dsearch.SearchScope = SearchScope.Subtree
 
-        Return Dsearch.FindAll.Count
+        Using Dsearch
+            Using results As SearchResultCollection = Dsearch.FindAll
+                Return results.Count
+            End Using
+        End Using
 
     End Function
 
