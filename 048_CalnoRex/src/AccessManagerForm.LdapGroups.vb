@@ -61,10 +61,12 @@ Partial Class AccessManagerForm
 
     Private Sub GetLDAPGroups()
         Dim searcher As DirectorySearcher
-        Dim results As SearchResultCollection
+        Dim results As SearchResultCollection = Nothing
         Dim result As SearchResult
         Dim errorMessage As String
+        Dim abortRefresh As Boolean = False
         Try
+            ldapGroupsTreeView.Invoke(New MethodInvoker(Sub()
             ldapGroupsTreeView.Nodes.Clear()
             errorMessage = Nothing
             If userNameTextBox.Text.Equals("") Then
@@ -81,20 +83,23 @@ Partial Class AccessManagerForm
                 EditHostButton.Enabled = True
                 RemoveHostButton.Enabled = True
                 ProgressBar1.Value = 0
-                Return
+                abortRefresh = True
             End If
+            End Sub))
         Catch ex As Exception
             LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{FB32ED39-D7D5-4B9D-BB63-BBAE0D5B9F8E}")
         End Try
+        If abortRefresh Then Return
 
         Try
             Dim hosts As List(Of LdapHostInfo) = AccessManagerConfigurationManager.ReadLDAPHostsListFromXML()
-            ProgressBar1.Maximum = hosts.Count * 100
+            ldapGroupsTreeView.Invoke(New MethodInvoker(Sub() ProgressBar1.Maximum = hosts.Count * 100))
             Dim hostCount As Integer = 0
             For Each host As LdapHostInfo In hosts
                 hostCount += 1
                 Dim hostNode As New TreeNode()
                 hostNode.Text = host.Address
+                If oRoot IsNot Nothing Then oRoot.Dispose()
                 oRoot = New DirectoryEntry(host.Address)
                 oRoot.AuthenticationType = AuthenticationTypes.None
                 oRoot.Username = host.UserName
@@ -151,23 +156,40 @@ Partial Class AccessManagerForm
                     End If
                 Catch ex As Threading.ThreadAbortException
                 Catch ex As Exception
+                    ldapGroupsTreeView.Invoke(New MethodInvoker(Sub()
                     ProgressBar1.Increment(100)
                     ProgressBar1.Text = "testing"
+                    End Sub))
                     MsgBox("Access Manager was unable to retrieve a list of LDAP groups from the server :" & vbCrLf & vbCrLf & host.Address & vbCrLf & vbCrLf & ex.Message & ex.StackTrace, MsgBoxStyle.Critical, Text)
                     LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9958E255-05E1-4F00-B3DF-14BC2751CA6F}")
+                Finally
+                    If results IsNot Nothing Then results.Dispose()
+                    results = Nothing
+                    searcher.Dispose()
                 End Try
                 existingGroups = New ArrayList()
             Next
+            ldapGroupsTreeView.Invoke(New MethodInvoker(Sub()
             ldapGroupsTreeView.Sorted = True
-            HostComboBox.Enabled = True
-            AddHostButton.Enabled = True
-            EditHostButton.Enabled = True
-            RemoveHostButton.Enabled = True
-            refreshButton.Enabled = True
+            EnableHostControls()
             ProgressBar1.Value = 100
+            End Sub))
         Catch ex As Exception
             Trace.WriteLine(ex.Message)
+            Try
+                ldapGroupsTreeView.Invoke(New MethodInvoker(AddressOf EnableHostControls))
+            Catch uiEx As Exception
+                Trace.WriteLine(uiEx.Message)
+            End Try
         End Try
+    End Sub
+
+    Private Sub EnableHostControls()
+        HostComboBox.Enabled = True
+        AddHostButton.Enabled = True
+        EditHostButton.Enabled = True
+        RemoveHostButton.Enabled = True
+        refreshButton.Enabled = True
     End Sub
 
     Private Sub RefreshLDAPGroups(nodes As TreeNode)
@@ -190,13 +212,18 @@ Partial Class AccessManagerForm
             End If
             Trace.WriteLine("Filter is :" & searcher.Filter.ToString())
             searcher.PropertyNamesOnly = True
-            If searcher.FindAll().Count > 0 Then
-                Trace.WriteLine("Group found")
-                Return True
-            End If
+            Using results As SearchResultCollection = searcher.FindAll()
+                If results.Count > 0 Then
+                    Trace.WriteLine("Group found")
+                    Return True
+                End If
+            End Using
         Catch ex As Exception
             MsgBox("Access Manager encountered an error accessing the LDAP server" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Text)
             LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{012EB976-AE2C-44DD-A54A-CEA626BEEFBE}")
+        Finally
+            searcher.Dispose()
+            entry.Dispose()
         End Try
         Return False
     End Function
@@ -211,24 +238,28 @@ Partial Class AccessManagerForm
             searcher.Filter = "(&(objectCategory=Group)(distinguishedName=" & EscapeLdapFilterValue(dn) & "))"
             Trace.WriteLine("Get common name : " & searcher.Filter)
             searcher.PropertiesToLoad.Add(cn_mapped)
-            Dim results As SearchResultCollection = searcher.FindAll()
-            If results.Count > 0 Then
-                For Each result As SearchResult In results
-                    Return CStr(result.Properties(cn_mapped)(0))
-                Next
-            End If
+            Using results As SearchResultCollection = searcher.FindAll()
+                If results.Count > 0 Then
+                    For Each result As SearchResult In results
+                        Return CStr(result.Properties(cn_mapped)(0))
+                    Next
+                End If
+            End Using
             Return Nothing
         Catch ex As Exception
             MsgBox("Access Manager encountered an error accessing the LDAP server" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Text)
             LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{3FA0603F-AACE-49BF-85A0-1B7AF6F60563}")
             Return Nothing
+        Finally
+            searcher.Dispose()
+            entry.Dispose()
         End Try
     End Function
 
     Private Function AddChildrenGroups(dn As String, rootNode As TreeNode, existingGroups2 As ArrayList, ldapAddress As String, username As String, password As String) As TreeNode
         Dim entry As New DirectoryEntry(ldapAddress)
         Dim searcher As New DirectorySearcher(entry)
-        Dim results As SearchResultCollection
+        Dim results As SearchResultCollection = Nothing
         Try
             entry.AuthenticationType = AuthenticationTypes.None
             entry.Username = username
@@ -241,8 +272,8 @@ Partial Class AccessManagerForm
                     If result.Properties.Contains(member_mapped) Then
                         For Each member As Object In result.Properties(member_mapped)
                             Dim childNode As New LDAPGroupNode()
-                            If IsGroup(member.ToString(), ldapAddress, username, password) Then
-                                childNode.Text = GetGroupCommonName(convertDNtoCN(member.ToString()), ldapAddress, username, password)
+                            If Not existingGroups2.Contains(member.ToString()) AndAlso IsGroup(member.ToString(), ldapAddress, username, password) Then
+                                childNode.Text = GetGroupCommonName(member.ToString(), ldapAddress, username, password)
                                 childNode.setCommonName(childNode.Text)
                                 childNode.setDN(convertDNtoCN(member.ToString()))
                                 existingGroups2.Add(member.ToString())
@@ -256,7 +287,11 @@ Partial Class AccessManagerForm
         Catch ex As Exception
             MsgBox("Access Manager encountered an error accessing the LDAP server" & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Text)
             LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{7E67C048-407B-4F14-9CF3-681CA097F6B7}")
-            Return Nothing
+            Return rootNode
+        Finally
+            If results IsNot Nothing Then results.Dispose()
+            searcher.Dispose()
+            entry.Dispose()
         End Try
     End Function
 
