@@ -125,8 +125,8 @@ Partial Public Class AccessManagerForm
 
     Private Sub ElvaRiaGroupsTreeView_AfterLabelEdit(ByVal sender As Object, ByVal e As System.Windows.Forms.NodeLabelEditEventArgs) Handles elvaRiaGroupsTreeView.AfterLabelEdit
         Try
-            ' The name check covers the children of TopNode and skips the node being edited.
-            For Each group As TreeNode In elvaRiaGroupsTreeView.TopNode.Nodes
+            ' The name check covers the siblings of the edited node and skips the node being edited.
+            For Each group As TreeNode In e.Node.Parent.Nodes
                 If Not group.IsEditing = True Then
 
                     ' A Nothing label means the edit was cancelled or left unchanged. An unchanged
@@ -401,6 +401,8 @@ Partial Public Class AccessManagerForm
         Catch ex As Exception
             ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{959F2A67-45F0-4578-91F4-DFE344531E5D}")
         End Try
+        If registryKey IsNot Nothing Then registryKey.Close()
+        registryKey = Nothing
         SetProfileVariables()
 
         '---MACHINE TYPE: LibraryServer only---
@@ -447,7 +449,7 @@ Partial Public Class AccessManagerForm
 
 
         If CvLibraryServerInfo.IsLibraryServer Then
-            If Not registryKey.GetValue("LDAPToolsEnabled") = "1" Then
+            If registryKey Is Nothing OrElse Not registryKey.GetValue("LDAPToolsEnabled") = "1" Then
                 ' This is reached only on a library server, where no tab was removed above. So
                 ' index 4 is the same fifth tab that other machines already lost.
                 tabControl.TabPages.RemoveAt(4)
@@ -455,6 +457,7 @@ Partial Public Class AccessManagerForm
             End If
 
         End If
+        If registryKey IsNot Nothing Then registryKey.Close()
 
         ' The country code is compared as a string: 44 is GB, 64 is New Zealand, 27 is South
         ' Africa. Any other value keeps the list items as designed. Each branch sets six items, so
@@ -555,11 +558,12 @@ Partial Public Class AccessManagerForm
 
         ' A missing or empty LDAP_Profile shows as Active Directory, matching the default written
         ' in Form1_Load.
-        If registryKey.GetValue("LDAP_Profile") Is Nothing Then
+        If registryKey Is Nothing OrElse registryKey.GetValue("LDAP_Profile") Is Nothing Then
             currentProfileUsedLabel.Text = "Active Directory"
         ElseIf registryKey.GetValue("LDAP_Profile").Equals("") Then
             currentProfileUsedLabel.Text = "Active Directory"
         End If
+        If registryKey IsNot Nothing Then registryKey.Close()
 
         ' This reloads the profile file, replacing the dataset Form1_Load built. If the file is
         ' still unreadable, this throws to the caller.
