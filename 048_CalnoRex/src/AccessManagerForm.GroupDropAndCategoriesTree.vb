@@ -174,11 +174,15 @@ Partial Public Class AccessManagerForm
             For Each mySearchResult In mySearchResultColl
 
                 al.Add(mySearchResult.Properties("distinguishedName")(0))
-                ' The result is assigned back to al. An empty list returned by a failed nested
-                ' call therefore replaces what this level had gathered.
-                al = GetParentList(mySearchResult.Properties("distinguishedName")(0), al, ldapAddress, username, password)
+                ' The nested call adds to the same al instance, so a failed nested call does not
+                ' replace what this level had gathered.
+                GetParentList(mySearchResult.Properties("distinguishedName")(0), al, ldapAddress, username, password)
 
             Next
+
+            mySearchResultColl.Dispose()
+            ds.Dispose()
+            myDE.Dispose()
 
             Return al
 
@@ -457,12 +461,14 @@ Partial Public Class AccessManagerForm
             rootNode.ImageIndex = 4
             rootNode.SelectedImageIndex = 4
 
-            ' Node insertion is routed through Invoke so it runs on the UI thread. When the caller
-            ' is already on that thread, the call runs synchronously.
-            Me.Invoke(New addNodeDelegate(AddressOf AddNodeToNodes), elvariaCategoriesView.Nodes, rootNode)
-            AddCategoryNodes(0, rootNode, globalDataset)
-
-            elvariaCategoriesView.EndUpdate()
+            Try
+                ' Node insertion is routed through Invoke so it runs on the UI thread. When the caller
+                ' is already on that thread, the call runs synchronously.
+                Me.Invoke(New addNodeDelegate(AddressOf AddNodeToNodes), elvariaCategoriesView.Nodes, rootNode)
+                AddCategoryNodes(0, rootNode, globalDataset)
+            Finally
+                elvariaCategoriesView.EndUpdate()
+            End Try
 
             rootNode.Expand()
 
