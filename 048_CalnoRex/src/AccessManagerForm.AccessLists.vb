@@ -184,6 +184,7 @@ Partial Public Class AccessManagerForm
 
     Private Sub AccessAllowedListView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles accessAllowedListView.DragDrop
         Me.Cursor = Cursors.WaitCursor
+        Try
         If TypeOf (elvariaCategoriesView.SelectedNode) Is CategoryNode Then
             Dim catNode As CategoryNode = CType(elvariaCategoriesView.SelectedNode, CategoryNode)
             Dim li As New ListViewItem
@@ -226,7 +227,7 @@ Partial Public Class AccessManagerForm
 
             'update registy with the new root permission value
             If catNode.CategoryID = 0 Then
-                Dim elvaria_registry As Microsoft.Win32.RegistryKey
+                Dim elvaria_registry As Microsoft.Win32.RegistryKey = Nothing
                 Try
                     ' OpenSubKey returns Nothing when the key is absent, and writing under
                     ' LocalMachine needs write rights. Either failure is only logged, and the
@@ -241,6 +242,8 @@ Partial Public Class AccessManagerForm
 
                     ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9DECE372-2240-44E3-AE05-9C10737B7709}")
 
+                Finally
+                    If elvaria_registry IsNot Nothing Then elvaria_registry.Close()
                 End Try
 
             End If
@@ -332,6 +335,7 @@ Partial Public Class AccessManagerForm
 
             Catch ex As Exception
                 Trace.WriteLine(ex.Message & ex.StackTrace)
+                Throw
             End Try
 
 
@@ -359,6 +363,10 @@ Partial Public Class AccessManagerForm
             End Using
             resourceNode.PermissionValue = CType(permissionVal + CInt(resourceNode.PermissionValue), String)
         End If
+        Catch ex As Exception
+            MsgBox("Access Manager was unable to update the database " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Text)
+            Trace.WriteLine(ex.Message & ex.StackTrace)
+        End Try
         Try
             ' The tree is rebuilt after any branch has run, so the nodes show the values just
             ' written.
