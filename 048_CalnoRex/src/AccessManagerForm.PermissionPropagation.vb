@@ -18,6 +18,7 @@ Partial Public Class AccessManagerForm
 
         ' TypeOf is False for a node of any other type or for no selection. In that case nothing
         ' is written, but the tree is still refreshed.
+        Try
         If (TypeOf elvariaCategoriesView.SelectedNode Is CategoryNode) Then
             'category 
             Dim catNode As CategoryNode = elvariaCategoriesView.SelectedNode
@@ -149,6 +150,7 @@ Partial Public Class AccessManagerForm
 
             Catch ex As Exception
                 System.Diagnostics.Trace.WriteLine(ex.Message & ex.StackTrace)
+                Throw
             End Try
 
             chapNode.PermissionValue = chapNode.PermissionValue - permissionsum
@@ -180,6 +182,9 @@ Partial Public Class AccessManagerForm
             resNode.PermissionValue = CInt(resNode.PermissionValue) - permissionsum
 
         End If
+        Catch ex As Exception
+            MsgBox("Access Manager was unable to update the database " & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Me.Text)
+        End Try
 
         ' everytime we write to the database we need to refresh the treeview in case our view is out of sync with the db
         Try
