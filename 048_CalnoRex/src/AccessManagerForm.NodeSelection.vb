@@ -92,7 +92,7 @@ Partial Public Class AccessManagerForm
             End Using
 
             'Propagate to objects
-            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BOR PermissionValue WHERE Rating=@Rating", dbConn.DataConnection)
+            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BOR PermissionValue WHERE AudienceRatingID=@Rating", dbConn.DataConnection)
                 cmd.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
                 cmd.Parameters.Add(New OleDbParameter("@Rating", OleDbType.Integer))
                 cmd.Parameters("@PermissionValue").Value = permissionValue
@@ -143,7 +143,7 @@ Partial Public Class AccessManagerForm
             End Using
 
             'Propagate to objects
-            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BAND PermissionValue WHERE Rating=@Rating", dbConn.DataConnection)
+            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BAND PermissionValue WHERE AudienceRatingID=@Rating", dbConn.DataConnection)
                 cmd.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
                 cmd.Parameters.Add(New OleDbParameter("@Rating", OleDbType.Integer))
                 cmd.Parameters("@PermissionValue").Value = permissionValue
@@ -152,6 +152,7 @@ Partial Public Class AccessManagerForm
             End Using
         Catch ex As Exception
             Trace.WriteLine(ex.Message + ex.StackTrace)
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
