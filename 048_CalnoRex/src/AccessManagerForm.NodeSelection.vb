@@ -479,7 +479,7 @@ Partial Public Class AccessManagerForm
     Private Sub SelectLibraryObjectChapterNodes(ByVal currentNode As LibraryObjectPermissionNode, ByVal selectedNodeList As ArrayList)
         If TypeOf currentNode Is LibraryObjectChapterNode Then
             Dim vidNode As LibraryObjectChapterNode = CType(currentNode, LibraryObjectChapterNode)
-            If selectedNodeList.BinarySearch(vidNode, New chapterComparer) = 0 Then
+            If selectedNodeList.BinarySearch(vidNode, New chapterComparer) >= 0 Then
                 Me.elvariaCategoriesView.SelectedNode = currentNode
                 Me.elvariaCategoriesView.SelectedNode.EnsureVisible()
                 Exit Sub

@@ -76,7 +76,7 @@ Partial Public Class AccessManagerForm
     Private Sub SelectLibraryObjectResourceNodes(ByVal currentNode As LibraryObjectPermissionNode, ByVal selectedNodeList As ArrayList)
         If TypeOf currentNode Is LibraryObjectResourceNode Then
             Dim libraryObjectResource As LibraryObjectResourceNode = CType(currentNode, LibraryObjectResourceNode)
-            If selectedNodeList.BinarySearch(libraryObjectResource, New resourceComparer) = 0 Then
+            If selectedNodeList.BinarySearch(libraryObjectResource, New resourceComparer) >= 0 Then
                 ' EnsureVisible expands ancestors and scrolls so the restored selection can be
                 ' seen.
                 elvariaCategoriesView.SelectedNode = currentNode
@@ -103,7 +103,7 @@ Partial Public Class AccessManagerForm
     Private Sub ExpandLibraryObjectResourceNodes(ByVal currentNode As LibraryObjectPermissionNode, ByVal expandedNodeList As ArrayList)
         If TypeOf currentNode Is LibraryObjectResourceNode Then
             Dim libraryObjectResource As LibraryObjectResourceNode = CType(currentNode, LibraryObjectResourceNode)
-            If expandedNodeList.BinarySearch(libraryObjectResource, New resourceComparer) = 0 Then
+            If expandedNodeList.BinarySearch(libraryObjectResource, New resourceComparer) >= 0 Then
                 currentNode.Expand()
             End If
 
