@@ -193,7 +193,7 @@ Public Class AccessManager
             de.Password = password
 
             ' Find all the Groups that have this guy our the Member
-            ds.Filter = "(member=" + dn + ")"
+            ds.Filter = "(member=" + AccessManagerForm.EscapeLdapFilterValue(dn) + ")"
             ' A non-zero PageSize turns on paged results, so result sets above the server's
             ' size limit are still returned in full.
             ds.PageSize = 900
@@ -262,7 +262,7 @@ Public Class AccessManager
 
             ' The profile's group filter is combined with an exact DN match, so only that one
             ' group is returned.
-            dirSearch.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + dn + "))"
+            dirSearch.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + AccessManagerForm.EscapeLdapFilterValue(dn) + "))"
             results = dirSearch.FindAll()
             For Each sr In results
                 If sr.Properties.Contains(mappedInfo.Member) Then
@@ -348,7 +348,7 @@ Public Class AccessManager
             ' This uses the same filter as GetChildrenList. PropertyNamesOnly keeps the reply
             ' small because only the count matters. Search errors are logged and reported as
             ' False.
-            dirSearch.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + dn + "))"
+            dirSearch.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + AccessManagerForm.EscapeLdapFilterValue(dn) + "))"
             dirSearch.PropertyNamesOnly = True
             results = dirSearch.FindAll
             If results.Count > 0 Then

@@ -198,7 +198,7 @@ Partial Public Class AccessManagerForm
     ''' replacements would be escaped again, so * would end up as \5c2a instead of \2a. Nothing is
     ''' passed through unchanged.
     ''' </summary>
-    Private Shared Function EscapeLdapFilterValue(ByVal value As String) As String
+    Friend Shared Function EscapeLdapFilterValue(ByVal value As String) As String
         If value Is Nothing Then
             Return Nothing
         End If

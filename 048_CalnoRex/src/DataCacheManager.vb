@@ -46,21 +46,25 @@ Friend Class DataCacheManager
         Dim result As CacheGroupCollection
         result = New CacheGroupCollection()
 
-        ' Everything runs in one Try. An exception from one host ends the loop, so later hosts
-        ' are skipped. UserList is then returned unsorted with what was gathered so far.
+        ' Each host is read in its own Try, so an exception from one host is logged and the
+        ' remaining hosts are still read before UserList is sorted.
         Try
             Dim lstLdaps As List(Of LdapHostInfo)
             lstLdaps = AccessManagerConfigurationManager.ReadLDAPHostsListFromXML()
 
             For Each ldap As LdapHostInfo In lstLdaps
-                Me.CacheLdapHostInfo(mappedInfo, _
-                                        globalDataset, _
-                                        defaultProfile, _
-                                        groupFilterString, _
-                                        userFilterString, _
-                                        ldapGroupComparer, _
-                                        result, _
-                                        ldap)
+                Try
+                    Me.CacheLdapHostInfo(mappedInfo, _
+                                            globalDataset, _
+                                            defaultProfile, _
+                                            groupFilterString, _
+                                            userFilterString, _
+                                            ldapGroupComparer, _
+                                            result, _
+                                            ldap)
+                Catch ex As Exception
+                    LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{D827AAFF-4C8A-4898-A3A5-71958E5D02DE}")
+                End Try
             Next
 
             ' Sorted with the caller's comparer, presumably so the caller can binary-search
@@ -184,7 +188,7 @@ Friend Class DataCacheManager
 
         ' DataTable.Select takes single-quoted literals, so each quote in a DN is doubled to
         ' keep the expression valid. Example: O'Neil becomes O''Neil.
-        group = group.Replace("'", "''")
+        Dim escapedGroup As String = group.Replace("'", "''")
 
         'cache group relation
         Dim strGroup As String
@@ -195,7 +199,7 @@ Friend Class DataCacheManager
 
         Try
             'Cache group that attach to the user directly
-            Dim relActionRows() As DataRow = globalDataset.Tables("AccessGroupEntity").Select("DNIdentifier='" + group + "'")
+            Dim relActionRows() As DataRow = globalDataset.Tables("AccessGroupEntity").Select("DNIdentifier='" + escapedGroup + "'")
             For Each actionRow As DataRow In relActionRows
                 Dim groupRows() As DataRow = globalDataset.Tables("AccessGroup").Select("ID='" & actionRow("AccessGroupID") & "'")
 
@@ -542,17 +546,17 @@ Friend Class DataCacheManager
                     oRoot.AuthenticationType = AuthenticationTypes.None
                     oRoot.Username = hostObject.UserName
                     oRoot.Password = hostObject.Password
-                    ' memberOf matches direct membership only. groupName goes into the filter
-                    ' as is.
-                    oSearcher.Filter = "(&(" + strUsersPersonFilter + ")(" + strUsersClassFilter + ")(" & mappedInfo.SAMAccountName & "=*)" & "(" & groupAttribName & "=" & groupName & "))"
+                    ' memberOf matches direct membership only. groupName is escaped for the
+                    ' filter.
+                    oSearcher.Filter = "(&(" + strUsersPersonFilter + ")(" + strUsersClassFilter + ")(" & mappedInfo.SAMAccountName & "=*)" & "(" & groupAttribName & "=" & AccessManagerForm.EscapeLdapFilterValue(groupName) & "))"
                     oSearcher.PageSize = 900
                     Using ldapUsersResults As SearchResultCollection = oSearcher.FindAll()
                         userList = New List(Of String)
                         For Each oResult As SearchResult In ldapUsersResults
-                            ' The key is read from sAMAccountName here, whatever attribute
-                            ' mappedInfo names.
-                            If oResult.Properties("sAMAccountName") IsNot Nothing AndAlso oResult.Properties("sAMAccountName")(0) IsNot Nothing Then
-                                userList.Add(oResult.Properties("sAMAccountName")(0).ToString().Trim().ToLower())
+                            ' The key is read from the attribute mappedInfo names, as in the
+                            ' main user pass.
+                            If oResult.Properties(mappedInfo.SAMAccountName) IsNot Nothing AndAlso oResult.Properties(mappedInfo.SAMAccountName)(0) IsNot Nothing Then
+                                userList.Add(oResult.Properties(mappedInfo.SAMAccountName)(0).ToString().Trim().ToLower())
                             End If
                         Next
                     End Using
@@ -612,7 +616,7 @@ Friend Class DataCacheManager
                     oRoot.Password = password
 
                     'Filter for find groups containing the user
-                    oSearcher.Filter = "(member=" + dn + ")"
+                    oSearcher.Filter = "(member=" + AccessManagerForm.EscapeLdapFilterValue(dn) + ")"
                     oSearcher.PageSize = 900
                     ' Only the DN is needed to recurse, so loading just that attribute keeps
                     ' each query small.
@@ -671,7 +675,7 @@ Friend Class DataCacheManager
                     oRoot.Password = Password
 
                     'Filter for find the particular group
-                    oSearcher.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + dn + "))"
+                    oSearcher.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + AccessManagerForm.EscapeLdapFilterValue(dn) + "))"
 
                     'Retrieve the member(s) of the current group
                     Using ldapUsersResults As SearchResultCollection = oSearcher.FindAll()
@@ -728,7 +732,7 @@ Friend Class DataCacheManager
                     oRoot.Password = password
 
                     'Search for object that matches the group filter and dn 
-                    oSearcher.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + dn + "))"
+                    oSearcher.Filter = "(&(" + groupFilterString + ")(distinguishedName=" + AccessManagerForm.EscapeLdapFilterValue(dn) + "))"
 
                     'PropertyNamesOnly - returns faster search result iff true
                     'We do not need to retrieve any property here.

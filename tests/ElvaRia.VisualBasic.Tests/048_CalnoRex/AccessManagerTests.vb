@@ -4,6 +4,7 @@ Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Windows.Forms
 Imports CalnoRex
+Imports LdapDirectory
 Imports Microsoft.Win32
 Imports ElvaRia.VisualBasic.Tests.SelvoRaTests
 Imports Xunit
@@ -123,6 +124,34 @@ Namespace CalnoRexTests
                 Assert.True(isGroup("CN=Years (7*8),CN=Users," & SchoolDirectory.BaseDn))
                 Assert.False(isGroup("CN=Years*,CN=Users," & SchoolDirectory.BaseDn))
                 Assert.Empty(boxes.Texts)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub UsersInheritTheParentGroupPermissionPastAHostThatIsDown()
+            Dim base = SchoolDirectory.BaseDn, person = "CN=Person,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
+            Dim data As New DirectoryData()
+            data.Add(base).Add("objectClass", "domain")
+            data.Add("CN=Reader," & base).Add("objectClass", "user").Add("objectCategory", person).Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+            data.Add("CN=Ann," & base).Add("objectClass", "user").Add("objectCategory", person).Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
+            data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & base).Add("member", "CN=Ann," & base)
+            data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & base).Add("member", "CN=Year 7 (O'Neil)," & base)
+            Using scope As New AccessScope(), ldap As New LdapServer(data)
+                For Each address In {"LDAP://127.0.0.1:" & ClosedPort() & "/" & base, ldap.Url(base)}
+                    AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = address, .UserName = "reader", .Password = "readerpw"})
+                Next
+                ' Staff is given access value 4; Ann is in Year 7 (O'Neil), which is in Staff.
+                Dim access As New DataSet()
+                access.Tables.Add("AccessGroupEntity").Columns.AddRange({New DataColumn("DNIdentifier"), New DataColumn("AccessGroupID")})
+                access.Tables.Add("AccessGroup").Columns.AddRange({New DataColumn("ID"), New DataColumn("AccessValue")})
+                access.Tables("AccessGroupEntity").Rows.Add("CN=Staff," & base, "1")
+                access.Tables("AccessGroup").Rows.Add("1", "4")
+                Dim mapped As New AmMappedInfo With {.Member = "member", .MemberOf = "memberOf", .Cn = "cn", .SAMAccountName = "sAMAccountName"}
+
+                Using cache As New DataCacheManager()
+                    Dim users = cache.GetCacheGroupData(mapped, access, "Active Directory", "objectCategory=Group", "objectClass=user", New GroupComparer(), New UserComparer()).UserList
+                    Assert.Equal(4, users.Cast(Of CachedUserResult)().Single(Function(u) u.UserName = "ann").PermissionValue)
+                End Using
             End Using
         End Sub
 
