@@ -39,12 +39,12 @@ Public Class ManifestFileWriter
                 "</dependentAssembly>" & vbCr & _
             "</dependency>" & vbCr & _
             "</assembly>"
-            Dim fs As New FileStream(Application.StartupPath & "\AccessManager.dll.manifest", FileMode.Create)
+            Using fs As New FileStream(Application.StartupPath & "\AccessManager.dll.manifest", FileMode.Create)
             ' Encoding.ASCII matches this text only while every character is ASCII. Any non-ASCII
             ' character added later would be written as "?".
             Dim Bytes As Byte() = Encoding.ASCII.GetBytes(s)
             fs.Write(Bytes, 0, Bytes.Length)
-            fs.Close()
+            End Using
         Catch ex As Exception
             MsgBox("ClickView could not complete the update process. Error: -2340" & vbCrLf & _
             "Please contact your system administrator.", MsgBoxStyle.Exclamation, "ClickView Publisher")
