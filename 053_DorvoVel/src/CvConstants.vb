@@ -6,10 +6,10 @@ Class CvConstants
     ' Log file
     Friend Const EDITOR_LOG_NAME As String = "DorvoVelLog.txt"
     ''' <summary>
-    ''' "hh" is the 12-hour hour and the format has no AM/PM marker, so morning and evening
-    ''' times print alike.
+    ''' "HH" is the 24-hour hour, so morning and evening times print differently without an
+    ''' AM/PM marker.
     ''' </summary>
-    Friend Const TIME_STAMP_FORMAT As String = "hh:mm:ss.fff"
+    Friend Const TIME_STAMP_FORMAT As String = "HH:mm:ss.fff"
     ''' <summary>
     ''' 1 * 1024 * 1024 = 1,048,576 bytes; CvLog.CleanUpLog deletes the log only when it is
     ''' larger than this.
