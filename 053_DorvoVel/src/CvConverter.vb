@@ -106,14 +106,16 @@ Friend Class CvConverter
 
         Try
             ' Fewer than three parts, or non-numeric parts, throw and end in the handler,
-            ' which returns zero. Numbers are read with the current culture.
+            ' which returns zero. Hours and minutes are read with the current culture; seconds
+            ' use the invariant culture to match ConvertToTimeString.
             Dim strSplitTimes() As String = lpStrTime.Split(":")
             intHr = strSplitTimes(0)
             intMin = strSplitTimes(1)
-            intSec = CType(Math.Floor(CDbl(strSplitTimes(2))), Integer)
+            Dim dblSec As Double = Double.Parse(strSplitTimes(2), System.Globalization.CultureInfo.InvariantCulture)
+            intSec = CType(Math.Floor(dblSec), Integer)
             ' Milliseconds come from the fraction: "03.045" gives 3045 - 3000 = 45. Rounding
             ' to Integer absorbs floating-point error.
-            intMilliSec = CType((strSplitTimes(2) * 1000) - (intSec * 1000), Integer)
+            intMilliSec = CType((dblSec * 1000) - (intSec * 1000), Integer)
 
             ' Hours above 23 carry into days rather than failing.
             tmResult = New TimeSpan(0, intHr, intMin, intSec, intMilliSec)

@@ -52,6 +52,23 @@ Namespace DorvoVelTests
         End Sub
 
         <Fact>
+        Public Sub Load_ReadsTheSameTimesWhereTheCultureGroupsDigitsWithADot()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir)
+            Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Try
+                File.WriteAllText(Path.Combine(dir, "a.srt"), "1" & vbCrLf & "00:00:01,500 --> 00:00:03,250" & vbCrLf & "Hallo" & vbCrLf)
+                Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                Dim fc As FileController = Load(Path.Combine(dir, "a.srt"))
+                Assert.Equal(TimeSpan.FromSeconds(1.5).Ticks, Row(fc, 0).StartTime)
+                Assert.Equal(TimeSpan.FromSeconds(3.25).Ticks, Row(fc, 0).EndTime)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = culture
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub ImportAppendsCuesAndNewFileClearsThem_ABadTimeReadsAsZero()
             Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53_" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(dir)
