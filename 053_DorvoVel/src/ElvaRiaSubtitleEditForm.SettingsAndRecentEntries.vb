@@ -30,7 +30,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
                                                     "Ctrl + Shift + [-]" + ControlChars.CrLf)
             pnlInfo.InformationText &= String.Format("{0}: " + ControlChars.Tab + ControlChars.Tab + ControlChars.Tab + "{1}" + ControlChars.CrLf,
                                                      "Play Next Section",
-                                                     "Ctrl + Shift + [-]" + ControlChars.CrLf)
+                                                     "Ctrl + Shift + [+]" + ControlChars.CrLf)
             pnlInfo.InformationText &= String.Format("{0}: " + ControlChars.Tab + ControlChars.Tab + ControlChars.Tab + "{1}" + ControlChars.CrLf,
                                                      "Toogle Repeat",
                                                      "Ctrl + Shift + R" + ControlChars.CrLf)
