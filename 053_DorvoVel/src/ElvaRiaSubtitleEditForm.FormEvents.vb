@@ -273,13 +273,13 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 
             If ctrlFile IsNot Nothing Then ctrlFile.Dispose()
 
+            ' EndTime is read as ticks of 100 ns, e.g. 600000000 shows as 00:01:00.
+            CvLog.RecordMessage(Nothing, String.Format("endPoint: {0}, [{1}]", lngEndPoint.ToString(), New TimeSpan(lngEndPoint).ToString()), "{9B9A8A31-9B1D-47BD-AFDC-9AB38FB6C79F}")
+
             CvLog.StopLogging()
 
             ' The mutex is closed last, after everything that may wait on it.
             If mutMainProcess IsNot Nothing Then mutMainProcess.Close()
-
-            ' EndTime is read as ticks of 100 ns, e.g. 600000000 shows as 00:01:00.
-            CvLog.RecordMessage(Nothing, String.Format("endPoint: {0}, [{1}]", lngEndPoint.ToString(), New TimeSpan(lngEndPoint).ToString()), "{9B9A8A31-9B1D-47BD-AFDC-9AB38FB6C79F}")
         Catch objExcpt As Exception
             CvLog.RecordMessage(objExcpt, "Error occurred while main form closed.", "{9E6AD254-CC41-4ebe-94EA-CFDE0C96DBA9}")
         End Try
@@ -614,6 +614,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
             Throw objExcpt
         Catch objExcpt As Exception
             CvLog.RecordMessage(objExcpt, "Error occurred while openning a subtitle file.", "{7E770251-0CD4-4468-B1FA-85C95687288A}")
+            blSuspendDataGridUpdate = False
         Finally
             If openDialog IsNot Nothing Then openDialog.Dispose()
         End Try
