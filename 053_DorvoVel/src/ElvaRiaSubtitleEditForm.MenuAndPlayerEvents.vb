@@ -125,11 +125,12 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 
                 ' Turn on flag for suspend data grid data checking.
                 blSuspendDataGridUpdate = True
-
-                ' Start import process.
-                ctrlFile.AppendSubtitleData(dlgOpenFile.FileName)
-
-                blSuspendDataGridUpdate = False
+                Try
+                    ' Start import process.
+                    ctrlFile.AppendSubtitleData(dlgOpenFile.FileName)
+                Finally
+                    blSuspendDataGridUpdate = False
+                End Try
             End If
 
         Catch tex As Threading.ThreadAbortException
@@ -254,7 +255,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
             ' Save data as file.
             SaveCurrentSubtitleData(blCancel)
 
-            Me.Close()
+            If Not blCancel Then Me.Close()
 
         Catch tex As Threading.ThreadAbortException
             Throw tex
@@ -482,7 +483,8 @@ Partial Friend Class ElvaRiaSubtitleEditForm
         Catch tex As Threading.ThreadAbortException
             Throw tex
         Catch ex As Exception
-            System.Console.WriteLine(ex.ToString)
+            blSuspendUiUpdate = False
+            CvLog.RecordMessage(ex, "Error occurred while setting the typed playback speed.", "{4C1F8E27-93B6-4d5a-B0E2-6A7D3F19C845}")
         End Try
     End Sub
 
@@ -536,7 +538,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
                 ' The player is only moved while it is not playing and a start or end time is
                 ' being edited. A position before the source video's start seeking position
                 ' snaps to that start. Otherwise the player follows the track bar.
-                If cntPlayer.CurrentPositionIn100NanoSec < ctrlFile.SourceVideoStartSeekingPostion Then
+                If (trkProgress.Value * 10000L) < ctrlFile.SourceVideoStartSeekingPostion Then
                     cntPlayer.CurrentPositionIn100NanoSec = ctrlFile.SourceVideoStartSeekingPostion
                 Else
                     ' The track bar value is in milliseconds and the player position is in

@@ -90,6 +90,17 @@ Namespace DorvoVelTests
         End Sub
 
         <Fact>
+        Public Sub PlaybackSpeedBox_AfterAWordIsEntered_ShortcutsStillWork()
+            Using ed As New EditorScope(TwoCues)
+                Dim speed As ComboBox = ed.Get(Of ComboBox)("cmbPlaybackSpeed")
+                speed.Text = "fast"
+                ed.Call("cmbPlaybackSpeed_KeyDown", speed, New KeyEventArgs(Keys.Enter))
+                ed.Call("DorvoVel_KeyDown", ed.Form, New KeyEventArgs(Keys.Control Or Keys.P))
+                Assert.Equal(CvPlayer.PlayerState.Playing, ed.Player.State)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Preferences_TreeOpensThePanelsAndTheTypingDelayIsKept()
             Using ed As New EditorScope(TwoCues)
                 ed.Get(Of ToolStripMenuItem)("miFilePreferenceOption").PerformClick()
