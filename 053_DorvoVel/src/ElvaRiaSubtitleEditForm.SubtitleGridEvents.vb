@@ -47,8 +47,11 @@ Private Sub dgvSubtitleItem_CellPainting(ByVal sender As Object, ByVal e As Syst
         ' Header cells have a row index of -1 and are drawn with a vertical gradient and white
         ' text. Setting Handled stops the default painting from drawing over them.
         If e.RowIndex < 0 Then
-            e.Graphics.FillRectangle(New Drawing2D.LinearGradientBrush(e.CellBounds, Color.DodgerBlue, Color.DarkBlue, Drawing2D.LinearGradientMode.Vertical), e.CellBounds)
-            e.Graphics.DrawString(CType(e.FormattedValue, String), e.CellStyle.Font, Brushes.White, CType(e.CellBounds, RectangleF), New StringFormat() With {.LineAlignment = StringAlignment.Center})
+            Using brHeader As New Drawing2D.LinearGradientBrush(e.CellBounds, Color.DodgerBlue, Color.DarkBlue, Drawing2D.LinearGradientMode.Vertical), sfHeader As New StringFormat()
+                sfHeader.LineAlignment = StringAlignment.Center
+                e.Graphics.FillRectangle(brHeader, e.CellBounds)
+                e.Graphics.DrawString(CType(e.FormattedValue, String), e.CellStyle.Font, Brushes.White, CType(e.CellBounds, RectangleF), sfHeader)
+            End Using
             e.Handled = True
         ElseIf (e.RowIndex Mod 2 = 1) AndAlso ((e.State And DataGridViewElementStates.Selected) = 0) AndAlso e.ColumnIndex >= 0 Then
 
@@ -249,6 +252,8 @@ Private Sub cmsSubtitleItem_Opening(ByVal sender As Object, ByVal e As System.Co
         ' A position of -1 means the list has no current row, so only Add is made visible.
         If cmForm.Position = -1 Then
             cmsSubtitleItemAdd.Visible = True
+            cmsSubtitleItemInsert.Visible = False
+            cmsSubtitleItemRemove.Visible = False
 
         ElseIf cmForm.Position > dsSubtitle.CvSubtitleItem.Rows.Count - 1 Then
             cmsSubtitleItemAdd.Visible = True
