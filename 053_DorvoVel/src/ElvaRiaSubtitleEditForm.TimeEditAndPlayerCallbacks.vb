@@ -475,10 +475,9 @@ Partial Friend Class ElvaRiaSubtitleEditForm
         Try
             If cntPlayer IsNot Nothing Then
                 ' Clamps the typed time into the playable range before seeking. Only the first
-                ' failing check applies: a negative value becomes 0 and is not also raised to the
-                ' start seeking position.
+                ' failing check applies: a negative value becomes the start seeking position.
                 If txtCurrentTimeEdit.TimeTicks < 0 Then
-                    txtCurrentTimeEdit.TimeTicks = 0
+                    txtCurrentTimeEdit.TimeTicks = ctrlFile.SourceVideoStartSeekingPostion
                 Else
                     If txtCurrentTimeEdit.TimeTicks > cntPlayer.DurationIn100NanoSec Then
                         txtCurrentTimeEdit.TimeTicks = cntPlayer.DurationIn100NanoSec
@@ -505,7 +504,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
             If cntPlayer IsNot Nothing AndAlso
                intCntEditField = EditField.StartTime Then
                 If txtStartTimeEdit.TimeTicks < 0 Then
-                    txtStartTimeEdit.TimeTicks = 0
+                    txtStartTimeEdit.TimeTicks = ctrlFile.SourceVideoStartSeekingPostion
                 Else
                     If txtStartTimeEdit.TimeTicks > cntPlayer.DurationIn100NanoSec Then
                         txtStartTimeEdit.TimeTicks = cntPlayer.DurationIn100NanoSec
