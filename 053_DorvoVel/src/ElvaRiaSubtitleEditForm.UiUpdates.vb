@@ -794,11 +794,11 @@ Partial Class ElvaRiaSubtitleEditForm
 
             lpCurrencyManager = Me.BindingContext(dsSubtitle, dsSubtitle.CvSubtitleItem.TableName)
 
-            ' Position is -1 for an empty list. It is used directly as an index into Rows, so it
-            ' names the grid's row only while the bound list keeps table order.
-            If lpCurrencyManager.Position >= 0 And lpCurrencyManager.Position < dsSubtitle.CvSubtitleItem.Rows.Count Then
+            ' Position is -1 for an empty list. The row is taken from the bound list's current
+            ' item, so it names the grid's row whatever the list order.
+            If lpCurrencyManager.Position >= 0 And lpCurrencyManager.Position < lpCurrencyManager.Count Then
 
-                lpSubtitleItemRow = CType(dsSubtitle.CvSubtitleItem.Rows(lpCurrencyManager.Position), CvSubtitleSet.CvSubtitleItemRow)
+                lpSubtitleItemRow = CType(CType(lpCurrencyManager.Current, DataRowView).Row, CvSubtitleSet.CvSubtitleItemRow)
 
                 'update selected time info be current
                 UpdateControlText(lblStartTime, lpSubtitleItemRow.StartTimeString)
@@ -873,9 +873,9 @@ Partial Class ElvaRiaSubtitleEditForm
 
                     lpCurrentCurrencyManager = Me.BindingContext(dsSubtitle, dsSubtitle.CvSubtitleItem.TableName)
 
-                    If lpCurrentCurrencyManager.Position >= 0 And lpCurrentCurrencyManager.Position < dsSubtitle.CvSubtitleItem.Rows.Count Then
+                    If lpCurrentCurrencyManager.Position >= 0 And lpCurrentCurrencyManager.Position < lpCurrentCurrencyManager.Count Then
 
-                        lpSubtitleItemRow = CType(dsSubtitle.CvSubtitleItem.Rows(lpCurrentCurrencyManager.Position), CvSubtitleSet.CvSubtitleItemRow)
+                        lpSubtitleItemRow = CType(CType(lpCurrentCurrencyManager.Current, DataRowView).Row, CvSubtitleSet.CvSubtitleItemRow)
 
                         ' Reading the fields of a deleted row throws
                         ' DeletedRowInaccessibleException. Exit Try still runs Finally, which
