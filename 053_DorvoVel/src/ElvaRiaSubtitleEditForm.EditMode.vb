@@ -94,8 +94,8 @@ Partial Class ElvaRiaSubtitleEditForm
                     HindEditingTextBox()
                     ' In Add mode the start time comes from InitiateNewSubtitleItem, as set by
                     ' GetDelayedCurrentPosition.
-                    cntPlayer.CurrentPositionIn100NanoSec = intNxtNewStartTime
                     If intNxtNewStartTime >= 0 Then
+                        cntPlayer.CurrentPositionIn100NanoSec = intNxtNewStartTime
                         txtStartTimeEdit.TimeTicks = intNxtNewStartTime
                         txtStartTimeEdit.Visible = True
                         txtStartTimeEdit.BringToFront()
@@ -193,9 +193,8 @@ Partial Class ElvaRiaSubtitleEditForm
             strTitle = My.Application.Info.Title
             ' Entries 0, 1 and 2 are category, name and chapter. A library or package record gets
             ' a title such as "App - Name - Chapter".
-            arrlstVideoTitle = ctrlFile.GetRecordTitle
-
             If Not ctrlFile Is Nothing Then
+                arrlstVideoTitle = ctrlFile.GetRecordTitle
                 If ctrlFile.RecordFromLibrary = True Or ctrlFile.IsRecordFromCLK = True Then
                     'record is from library
                     'OR
@@ -214,7 +213,7 @@ Partial Class ElvaRiaSubtitleEditForm
 
             Me.Text = strTitle
 
-            If arrlstVideoTitle.Count >= 3 Then
+            If Not arrlstVideoTitle Is Nothing AndAlso arrlstVideoTitle.Count >= 3 Then
                 pnlVideoDetails.VideoCategory = arrlstVideoTitle(0)
                 pnlVideoDetails.VideoName = arrlstVideoTitle(1)
                 pnlVideoDetails.VideoChapter = arrlstVideoTitle(2)
@@ -330,6 +329,7 @@ Partial Class ElvaRiaSubtitleEditForm
                             'Check player position
                             If cntPlayer.CurrentPositionIn100NanoSec >= drCntSubtitleItem.StartTime Then
                                 CurrentEditMode = EditMode.Add
+                                Return True
                             End If
                         End If
                     End If
