@@ -154,7 +154,7 @@ Friend Partial Class ElvaRiaSubtitleEditForm
                             ElseIf blHeadInserted Then
                                 'Appended to the end(bind and take insertAtIndex)
                                 Me.dsSubtitle.CvSubtitleItem.AddCvSubtitleItemRow(newRow)
-                            ElseIf blTailAppended Then
+                            ElseIf blTailAppended And Not blHeadAppended Then
                                 'Appended
                                 Me.dsSubtitle.CvSubtitleItem.AddCvSubtitleItemRow(newRow)
                             ElseIf blHeadAppended Then
@@ -257,6 +257,7 @@ Friend Partial Class ElvaRiaSubtitleEditForm
     Private Sub RemoveSelectedSubtitleItems()
         Dim ctr As Integer = 0
         Dim intPreviousRemovedIndex As Integer = -1
+        Dim intPreviousSelectedCount As Integer = -1
         Try
             ' A nested call does nothing while rows are being removed.
             If Not Me.blUpdatingDataSet Then
@@ -266,14 +267,16 @@ Friend Partial Class ElvaRiaSubtitleEditForm
 
                         Me.blUpdatingDataSet = True
                         ' ctr stays at 0 while removals shrink the selection. If the same
-                        ' index comes back, the selection did not change after the removal and
+                        ' index comes back with the same selection count, the selection did
+                        ' not change after the removal and
                         ' the row now at that index is a different one, so it is skipped and
                         ' ctr moves on. An index of -1 is never removed and is skipped the
                         ' second time it is seen.
                         While ctr < Me.dgvSubtitleItem.SelectedRows.Count
                             Dim removeRowAt As Integer = -1
                             removeRowAt = Me.dgvSubtitleItem.SelectedRows(ctr).Index
-                            If intPreviousRemovedIndex = removeRowAt And Me.dsSubtitle.CvSubtitleItem.Rows.Count >= 1 Then
+                            Dim intSelectedCount As Integer = Me.dgvSubtitleItem.SelectedRows.Count
+                            If intPreviousRemovedIndex = removeRowAt And intPreviousSelectedCount = intSelectedCount And Me.dsSubtitle.CvSubtitleItem.Rows.Count >= 1 Then
                                 'Don't remove the same index.
                                 ctr += 1
                             Else
@@ -284,6 +287,7 @@ Friend Partial Class ElvaRiaSubtitleEditForm
                                 End If
                             End If
                             intPreviousRemovedIndex = removeRowAt
+                            intPreviousSelectedCount = intSelectedCount
                         End While
                         Me.dsSubtitle.CvSubtitleItem.AcceptChanges()
                         Me.dgvSubtitleItem.ClearSelection()
@@ -659,13 +663,14 @@ Friend Partial Class ElvaRiaSubtitleEditForm
                     If msgResult = DialogResult.OK Then
                         'When user click okay:
                         Try
-                            ' Overwrites any file at the chosen path. A failed copy is only
-                            ' logged and the user is not told.
+                            ' Overwrites any file at the chosen path. A failed copy is logged
+                            ' and the user is told where the auto-saved file is.
                             IO.File.Copy(ctrlFile.AutoSavedFilePath, saveAnotherFileDialog.FileName, True)
                         Catch ex As ThreadAbortException
                             Throw
                         Catch ex As Exception
                             CvLog.RecordMessage(ex, "Error occurred while saving the old auto-saved file.", "{7A7E7FBE-F723-4069-88C0-6B1B29B7F862}")
+                            MessageBox.Show(My.Application.Info.Title & " cannot save a copy of the old auto-saved file." & vbCrLf & vbCrLf & ex.Message & vbCrLf & vbCrLf & "Auto-saved file: " & ctrlFile.AutoSavedFilePath, My.Application.Info.Title, MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End Try
 
                     End If

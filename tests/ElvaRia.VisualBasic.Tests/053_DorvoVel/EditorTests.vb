@@ -196,6 +196,37 @@ Namespace DorvoVelTests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub Add_ACueStartingWithAnEarlierOneWhileALaterOneIsCurrent_KeepsTheTimeOrder()
+            Using ed As New EditorScope(TwoCues)
+                ' "two" is current; the new cue starts at 1 s, as "one" does.
+                ed.Get(Of ToolStripMenuItem)("cmsSubtitleItemAdd").PerformClick()
+                ed.Player.CurrentPositionIn100NanoSec = TimeSpan.FromSeconds(1.3).Ticks
+                ed.Call("InitiateNewSubtitleItem")
+                BindingContext(ed, 1)
+                ed.Player.CurrentPositionIn100NanoSec = TimeSpan.FromSeconds(1.8).Ticks
+                ed.Get(Of RichTextBox)("txtSubtitleText").Text = "added"
+                ed.Call("SaveCurrentNewSubtitleItem")
+                Assert.Equal({1.0, 1.0, 3.0}, Enumerable.Range(0, 3).Select(Function(i) TimeSpan.FromTicks(ed.Row(i).StartTime).TotalSeconds).ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub Remove_TwoAdjacentSelectedCues_RemovesBoth()
+            Dim threeCues As String = EditorScope.Cues("00:00:01,000", "00:00:02,000", "one", "00:00:03,000", "00:00:04,000", "two", "00:00:04,500", "00:00:04,800", "three")
+            Using ed As New EditorScope(threeCues)
+                Dim grid As DataGridView = ed.Get(Of DataGridView)("dgvSubtitleItem")
+                grid.Focus()
+                Assert.True(Pump(Function() grid.Focused))
+                grid.ClearSelection()
+                ' "two" first, then "one" above it, as a Ctrl+click upward does.
+                grid.Rows(1).Selected = True
+                grid.Rows(0).Selected = True
+                ed.Get(Of ToolStripMenuItem)("cmsSubtitleItemRemove").PerformClick()
+                Assert.Equal({"three"}, Enumerable.Range(0, ed.Data.Rows.Count).Select(Function(i) ed.Row(i).Content).ToArray())
+            End Using
+        End Sub
+
         Private Shared Sub BindingContext(ed As EditorScope, position As Integer)
             ed.Form.BindingContext(ed.Get(Of CvSubtitleSet)("dsSubtitle"), "CvSubtitleItem").Position = position
         End Sub
