@@ -27,8 +27,8 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 
 			If Not System.IO.File.Exists(lpSrcFilePath) Then
 				MsgBox(My.Application.Info.Title & " could not find the selected video file." & vbCrLf & vbCrLf & lpSrcFilePath, MsgBoxStyle.Exclamation, My.Application.Info.Title)
-				' Caught by the general handler below, which logs it; the caller never receives
-				' it.
+				' Caught by the FileNotFoundException handler below, which logs it; the caller
+				' never receives it.
 				Throw New System.IO.FileNotFoundException(lpSrcFilePath)
 			End If
 
@@ -69,6 +69,9 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 			' Listed before the general handler so a thread abort is passed on instead of being
 			' logged as an error.
 			Throw ex
+
+		Catch ex As System.IO.FileNotFoundException
+			CvLog.RecordMessage(ex, "Error occurred while opening the video file.", "{3A988726-342B-4aca-AC07-D9B4799650CE}")
 
 		Catch ex As Exception
 			MsgBox(My.Application.Info.Title & " detected that the selected video file is not of a video format supported by " & My.Application.Info.Title & ".", MsgBoxStyle.Information, My.Application.Info.Title)
@@ -197,10 +200,9 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 					If IsNumeric(value) Then
 						buf = CLng(value)
 
-						' This tests the player's present position, not the requested one. While
-						' the player is before SourceVideoStartSeekingPostion, the request is
-						' replaced by that position.
-						If cntPlayer.CurrentPositionIn100NanoSec < ctrlFile.SourceVideoStartSeekingPostion Then
+						' This tests the requested position. A request before
+						' SourceVideoStartSeekingPostion is replaced by that position.
+						If buf < ctrlFile.SourceVideoStartSeekingPostion Then
 							buf = ctrlFile.SourceVideoStartSeekingPostion
 						End If
 
@@ -239,7 +241,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 					If cntPlayer.State <> newState Then
 						Select Case newState
 							Case CvPlayer.PlayerState.Playing
-								cntPlayer.Pause()
+								cntPlayer.Play()
 							Case CvPlayer.PlayerState.Paused
 								If cntPlayer.State = CvPlayer.PlayerState.Playing Then
 									cntPlayer.Pause()
@@ -441,7 +443,9 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 		Try
 			RemoveHandler txtCurrentTimeEdit.TimeUpdated, AddressOf OnCurrentTimeChanged
 			RemoveHandler txtStartTimeEdit.TimeUpdated, AddressOf OnStartTimeChanged
+			RemoveHandler txtStartTimeEdit.TimeEditingComplete, AddressOf OnStartTimeEditingComplete
 			RemoveHandler txtEndTimeEdit.TimeUpdated, AddressOf OnEndTimeChanged
+			RemoveHandler txtEndTimeEdit.TimeEditingComplete, AddressOf OnEndTimeEditingComplete
 		Catch ex As System.Threading.ThreadAbortException
 			Throw ex
 
