@@ -163,14 +163,20 @@ Friend Class FileController
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         ' The auto-save file is deleted only on the first explicit Dispose. Stopping the timer and
         ' disposing ctrlTempFile run on every call.
-        If Not blDisposed Then
-            If disposing Then
-                DeleteAutoSaveFile()
-            End If
-        End If
         StopAutoSaveProcess()
+        SyncLock cntAutoSaveState
+            If Not blDisposed Then
+                If disposing Then
+                    DeleteAutoSaveFile()
+                End If
+            End If
+            blDisposed = True
+        End SyncLock
 
         'dispose unmanaged resources
+        If cntAutoSaveSignalHandle IsNot Nothing Then
+            cntAutoSaveSignalHandle.Close()
+        End If
         If ctrlTempFile IsNot Nothing Then
             ' SourceVideoPath can point at a temp file handed out by ctrlTempFile.
             ctrlTempFile.Dispose()
@@ -333,8 +339,8 @@ Friend Class FileController
         Try
             If Not lpDesFilePath Is Nothing AndAlso lpDesFilePath.Length <> 0 Then
                 SaveSubtitleData(cntDsSubtitleData, lpDesFilePath)
-                ' SaveSubtitleData logs its own errors instead of throwing, so this line runs
-                ' after any save attempt. The stamp then matches the data in memory.
+                ' SaveSubtitleData logs its errors and then throws, so this line runs only
+                ' after a successful save. The stamp then matches the data in memory.
                 cntSrcSubtitleDataStamp = GetSubtitleDataStamp(cntDsSubtitleData)
             End If
 
@@ -784,6 +790,7 @@ Friend Class FileController
                 Throw expThreadAbort
             Catch exp As Exception
                 CvLog.RecordMessage(exp, "Error occurred while saving subtitle info to a tmp file", "{5D34B48D-E2F0-4b39-8306-58D5E8538BB9}")
+                Throw
             Finally
                 If ctlTempFileWriter IsNot Nothing Then
                     ctlTempFileWriter.Close()
@@ -824,6 +831,7 @@ Friend Class FileController
             Throw expThreadAbort
         Catch exp As Exception
             CvLog.RecordMessage(exp, "Error occurred while saving subtitle file.", "{614358E9-AAC0-402e-90C9-26DFBAF8CF1B}")
+            Throw
         Finally
             If ctlFileCopier IsNot Nothing Then
                 ctlFileCopier.Dispose()
@@ -880,7 +888,7 @@ Friend Class FileController
                 ctlDsSubtileInfo.EnforceConstraints = False
 
 
-                ctlFileStream = New FileStream(lpSubtitleFilePath, FileMode.Open)
+                ctlFileStream = New FileStream(lpSubtitleFilePath, FileMode.Open, FileAccess.Read)
                 ' StreamReader honours a byte-order mark and otherwise reads UTF-8, which matches
                 ' the UTF-8 that SaveSubtitleData writes.
                 ctlFileReader = New StreamReader(ctlFileStream)
@@ -1190,9 +1198,11 @@ Friend Class FileController
         Try
 
             If blTimeout Then
-                If cntDsSubtitleData IsNot Nothing And cntAutoSavedFilePath.Length > 0 Then
-                    SaveSubtitleData(cntDsSubtitleData, cntAutoSavedFilePath)
-                End If
+                SyncLock cntAutoSaveState
+                    If Not blDisposed AndAlso cntDsSubtitleData IsNot Nothing And cntAutoSavedFilePath.Length > 0 Then
+                        SaveSubtitleData(cntDsSubtitleData, cntAutoSavedFilePath)
+                    End If
+                End SyncLock
             End If
 
         Catch expThreadAbort As ThreadAbortException

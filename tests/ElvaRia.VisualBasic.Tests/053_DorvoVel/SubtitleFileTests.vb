@@ -69,6 +69,22 @@ Namespace DorvoVelTests
         End Sub
 
         <Fact>
+        Public Sub SaveThatFails_LeavesTheDataChanged()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53_" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir)
+            Try
+                File.WriteAllText(Path.Combine(dir, "a.srt"), "1" & vbCrLf & "00:00:01,000 --> 00:00:02,000" & vbCrLf & "A" & vbCrLf)
+                Dim fc As FileController = Load(Path.Combine(dir, "a.srt"))
+                Row(fc, 0).Content = "Changed"
+                ' The destination's folder cannot be made: a file has its name.
+                fc.SaveCurrentSubtitleData(Path.Combine(dir, "a.srt", "b.srt"))
+                Assert.True(fc.SubtitleDataChanged())
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub ImportAppendsCuesAndNewFileClearsThem_ABadTimeReadsAsZero()
             Dim dir As String = Path.Combine(Path.GetTempPath(), "dv53_" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(dir)
