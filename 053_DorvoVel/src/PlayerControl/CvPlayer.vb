@@ -159,7 +159,12 @@ Namespace PlayerControl
                 If (Me.cntPlayer IsNot Nothing) Then
                     ' Handlers and callbacks are detached before Dispose so that no event reaches
                     ' the disposed player.
+                    If (Me.tmrRewinding IsNot Nothing) Then
+                        Me.tmrRewinding.Stop()
+                        Me.tmrRewinding.Dispose()
+                    End If
                     RemoveHandler Me.ctrlPlayback.PlaySpeed.PlaybackRateChanged, AddressOf Me.OnPlaybackRateChanged
+                    RemoveHandler Me.ctrlPlayback.PlaySpeed.PlaybackPitchChanged, AddressOf Me.OnPlaybackPitchChanged
                     RemoveHandler FootpedalEvents.ButtonPress, AddressOf Me.OnFootPedalPressed
                     RemoveHandler FootpedalEvents.ButtonRelease, AddressOf Me.OnFootPedalRelease
                     Me.cntPlayer.CVEditPlayerEventCallback = (Nothing)
@@ -493,7 +498,7 @@ Namespace PlayerControl
 
         Private Sub UnloadPlayer()
             If (Me.cntPlayer IsNot Nothing) Then
-                Me.cntPlayer.Dispose()
+                Me.DisposePlayer()
                 Me.cntPlayer = Nothing
             End If
         End Sub
