@@ -150,7 +150,11 @@ Friend Class SubtitlePreviewController
     End Sub
 
     Private Sub DisconnectFromPlayer() Implements ICvPlayerController.DisconnectFromPlayer
+        Me.mutProcess.WaitOne()
+
         Me.cntPlayer = Nothing
+
+        Me.mutProcess.ReleaseMutex()
     End Sub
 
     Private Sub RegisterMonitorWait()
@@ -175,7 +179,12 @@ Friend Class SubtitlePreviewController
 
     Private Sub UnregisterMonitorWait()
         Try
-            If Me.cntProgRegWaitHandle IsNot Nothing Then Me.cntProgRegWaitHandle.Unregister(Nothing)
+            If Me.cntProgRegWaitHandle IsNot Nothing Then
+                ' Waits for a running callback to finish before the handles it uses are closed.
+                Dim hdlUnregistered As New ManualResetEvent(False)
+                If Me.cntProgRegWaitHandle.Unregister(hdlUnregistered) Then hdlUnregistered.WaitOne()
+                hdlUnregistered.Close()
+            End If
         Catch theError As System.Threading.ThreadAbortException
             Throw theError
         Catch theError As Exception
@@ -216,13 +225,8 @@ Friend Class SubtitlePreviewController
                 Exit Try
             End If
 
-            ' Only elapsed intervals update the caption. A set event, rewinding or fast-forwarding
-            ' leaves the current text shown.
+            ' Only elapsed intervals update the caption.
             If blIsTimeout = False Then
-                Exit Try
-            ElseIf Me.cntPlayer.State = PlayerControl.CvPlayer.PlayerState.Rewinding Then
-                Exit Try
-            ElseIf Me.cntPlayer.State = PlayerControl.CvPlayer.PlayerState.FastForwarding Then
                 Exit Try
             End If
 
@@ -234,6 +238,16 @@ Friend Class SubtitlePreviewController
             End If
 
             Try
+                ' Checked again under the mutex, since the player or data may have been dropped
+                ' since the check above. Rewinding or fast-forwarding leaves the current text shown.
+                If Me.cntPlayer Is Nothing Or Me.cntDsSubtitle Is Nothing Then
+                    Exit Try
+                ElseIf Me.cntPlayer.State = PlayerControl.CvPlayer.PlayerState.Rewinding Then
+                    Exit Try
+                ElseIf Me.cntPlayer.State = PlayerControl.CvPlayer.PlayerState.FastForwarding Then
+                    Exit Try
+                End If
+
                 Dim blIsDisplayed As Boolean = False
                 Dim blIsSearchBefore As Boolean = False
                 Dim blIsSearchAfter As Boolean = False
