@@ -112,7 +112,7 @@ Friend Class TimeSelectionBox
                 ' ms).
                 Me.Time = New TimeSpan(intTime.Ticks + 36000000000)
             ElseIf e.KeyCode = Keys.Up Then
-                Me.Time = New TimeSpan(intTime.Ticks - 36000000000)
+                Me.Time = New TimeSpan(Math.Max(0L, intTime.Ticks - 36000000000))
             End If
         Catch ex As System.Threading.ThreadAbortException
             Throw ex
@@ -153,7 +153,7 @@ Friend Class TimeSelectionBox
                 ' 600000000 ticks is one minute.
                 Me.Time = New TimeSpan(intTime.Ticks + 600000000)
             ElseIf e.KeyCode = Keys.Up Then
-                Me.Time = New TimeSpan(intTime.Ticks - 600000000)
+                Me.Time = New TimeSpan(Math.Max(0L, intTime.Ticks - 600000000))
             End If
         Catch ex As System.Threading.ThreadAbortException
             Throw ex
@@ -190,7 +190,7 @@ Friend Class TimeSelectionBox
                 ' 10000000 ticks is one second.
                 Me.Time = New TimeSpan(intTime.Ticks + 10000000)
             ElseIf e.KeyCode = Keys.Up Then
-                Me.Time = New TimeSpan(intTime.Ticks - 10000000)
+                Me.Time = New TimeSpan(Math.Max(0L, intTime.Ticks - 10000000))
             End If
         Catch ex As System.Threading.ThreadAbortException
             Throw ex
@@ -226,12 +226,12 @@ Friend Class TimeSelectionBox
             ElseIf e.Control And e.KeyCode = Keys.Down Then
                 Me.Time = New TimeSpan(intTime.Ticks + 610000)
             ElseIf e.Control And e.KeyCode = Keys.Up Then
-                Me.Time = New TimeSpan(intTime.Ticks - 610000)
+                Me.Time = New TimeSpan(Math.Max(0L, intTime.Ticks - 610000))
             ElseIf e.KeyCode = Keys.Down Then
                 ' 10000 ticks is one millisecond.
                 Me.Time = New TimeSpan(intTime.Ticks + 10000)
             ElseIf e.KeyCode = Keys.Up Then
-                Me.Time = New TimeSpan(intTime.Ticks - 10000)
+                Me.Time = New TimeSpan(Math.Max(0L, intTime.Ticks - 10000))
             End If
         Catch ex As System.Threading.ThreadAbortException
             Throw ex
@@ -319,7 +319,7 @@ Friend Class TimeSelectionBox
                         evArgs.Exception = New FormatException("Minute should be an integer in between 0 and 59.")
                         RaiseEvent TimeInputInvalid(Me, evArgs)
                     Else
-                        Me.Time = New TimeSpan(intTime.Ticks + (tmpVal - intTime.Minutes) * 600000000)
+                        Me.Time = New TimeSpan(intTime.Ticks + (tmpVal - intTime.Minutes) * 600000000L)
                         RaiseEvent TimeUpdated(Me, evArgs)
                     End If
                 Case SelectedTimeUnit.Second

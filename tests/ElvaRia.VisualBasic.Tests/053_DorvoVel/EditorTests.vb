@@ -227,6 +227,21 @@ Namespace DorvoVelTests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub TimeBox_TypedMinutesAreKept()
+            Using host As New Form()
+                Dim box As New TimeSelectionBox()
+                host.Controls.Add(box)
+                host.Show()
+                Dim minutes As MaskedTextBox = CType(box.Controls.Find("txtMinutes", True)(0), MaskedTextBox)
+                Dim handler = Function(name As String) GetType(TimeSelectionBox).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                handler("txtMinutes_Enter").Invoke(box, {minutes, EventArgs.Empty})
+                minutes.Text = "05"
+                handler("txtMinutes_KeyDown").Invoke(box, {minutes, New KeyEventArgs(Keys.Enter)})
+                Assert.Equal(TimeSpan.FromMinutes(5), box.Time)
+            End Using
+        End Sub
+
         Private Shared Sub BindingContext(ed As EditorScope, position As Integer)
             ed.Form.BindingContext(ed.Get(Of CvSubtitleSet)("dsSubtitle"), "CvSubtitleItem").Position = position
         End Sub
