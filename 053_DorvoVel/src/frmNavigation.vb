@@ -225,7 +225,7 @@ Partial Friend Class frmNavigation
         Dim iValue As Integer = 0
 
         Try
-            If Not blUpdating AndAlso Not cntPlayer Is Nothing AndAlso Integer.TryParse(cmbNaviSpeedScale.Text, iValue) Then
+            If Not blUpdating AndAlso Not cntPlayer Is Nothing AndAlso e.KeyCode = Keys.Return AndAlso Integer.TryParse(cmbNaviSpeedScale.Text, iValue) Then
                 ' Non-integer text leaves the scale unchanged.
                 cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale = iValue
             End If
