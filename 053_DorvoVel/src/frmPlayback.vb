@@ -260,7 +260,8 @@ Friend Class frmPlayback
         Catch ex As Threading.ThreadAbortException
             Throw
         Catch ex As Exception
-
+            CvLog.RecordMessage(ex, "Error occurred while handling playback rate scroll.", "{6F3A2C81-5D47-4B9E-A1C2-7E84D0B93F15}")
+            UpdateSpeedDisplay()
         End Try
     End Sub
 
@@ -287,7 +288,8 @@ Friend Class frmPlayback
         Catch ex As Threading.ThreadAbortException
             Throw
         Catch ex As Exception
-
+            CvLog.RecordMessage(ex, "Error occurred while handling playback rate value change.", "{B27E9D04-8C61-4F3A-9E58-2D1C6A7F40B9}")
+            UpdateSpeedDisplay()
         End Try
     End Sub
 
