@@ -56,6 +56,7 @@ Friend Class pnlInputDelay
     Private Sub ConnectToTextController(ByVal lpNewCtrl As DorvoVel.TextControl.CvTextControl)
         Try
             If lpNewCtrl IsNot Nothing Then
+                DisconnectFromTextController()
                 ctrlText = lpNewCtrl
 
                 ' Keeps this panel in step when the delay is changed from somewhere else. The
