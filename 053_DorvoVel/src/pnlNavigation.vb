@@ -585,6 +585,9 @@ Friend Class pnlNavigation
             'Check whether the UI is updating
             If blUpdating Then Exit Sub
 
+            'Check whether the input is return key
+            If e.KeyCode <> Keys.Return Then Exit Sub
+
             'Check whether the cntPlayer in nothing
             If cntPlayer Is Nothing Then Exit Sub
 
