@@ -244,6 +244,8 @@ Friend Class pnlPlayback
         Catch exp As System.Threading.ThreadAbortException
             Throw exp
         Catch exp As Exception
+            CvLog.RecordMessage(exp, "Error occurred while handling playback rate scroll.", "{6B3E1D52-0F7A-4c1e-9D28-7A4C5E93B1F6}")
+            UpdateSpeedDisplay()
         End Try
     End Sub
 
@@ -275,6 +277,9 @@ Friend Class pnlPlayback
         Catch exp As System.Threading.ThreadAbortException
             Throw exp
         Catch exp As Exception
+            CvLog.RecordMessage(exp, "Error occurred while setting the playback rate from the numeric box.", "{9E47C0A3-52D1-4b8f-A6E2-1F3D8B7C4A90}")
+            UpdateSpeedDisplay()
+            UpdatePitchDisplay()
         End Try
     End Sub
 
