@@ -140,10 +140,10 @@ Public Class ActionQueue
                 TunerActionQueue = read
                 TunerActionQueue.Sort(New DVRTunerScheduleStartTimeComparer)
                 If TunerActionQueue.ItemQueue.Count > 0 Then
-                    ' The next new item gets the ID of the last item after sorting plus one. If
-                    ' that item has ID 12, new IDs start at 13. An empty or unreadable file leaves
+                    ' The next new item gets the highest ID in the queue plus one. If that ID is
+                    ' 12, new IDs start at 13. An empty or unreadable file leaves
                     ' the base at 0.
-                    _ID = TunerActionQueue(TunerActionQueue.ItemQueue.Count - 1).ID
+                    _ID = TunerActionQueue.ItemQueue.Max(Function(p1 As OBLETRA.TunerConfig.Tuner) CInt(p1.ID))
                     Interlocked.Increment(_ID)
                 End If
                 Log("Queue ID base is set to " & ID.ToString)
@@ -477,7 +477,7 @@ Public Class ActionQueue
         'if scheduleItem is the most recent item(comming sooner), it has to have this same tuner.
         Dim nextItem As TunerConfig.Tuner = TunerActionQueue.Find(Function(p1 As OBLETRA.TunerConfig.Tuner) p1.StartTimeValue > Now.AddSeconds(5))
 
-        If Not (IsNothing(nextItem)) AndAlso nextItem.ID = tunerFriendlyID AndAlso nextItem IsNot scheduledItem Then
+        If Not (IsNothing(nextItem)) AndAlso TunerActionQueue.TunerFriendlyID = tunerFriendlyID AndAlso nextItem IsNot scheduledItem Then
             'no other items (most recent in the queue) can run at this time and time-slot.
             Log("Found a more recent item: " & nextItem.ToString & " on T" & tunerFriendlyID.ToString)
 

@@ -52,6 +52,21 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub QueueStart_NumbersNewItemsAboveEveryQueuedItem()
+            Using dvr As New DvrScope()
+                Dim queue As ActionQueue = ActionQueue.Instance(1)
+                queue.FileName = Nothing
+                queue.FileName.Directory.Create()
+                Dim saved As New XmlDVRTunerAction()
+                saved.ItemQueue.Add(New TunerConfig.Tuner With {.ID = 7, .StartTime = CV247Utility.Instance.ToDateTimeString_ISO8601(Date.Today.AddDays(2))})
+                saved.ItemQueue.Add(New TunerConfig.Tuner With {.ID = 3, .StartTime = CV247Utility.Instance.ToDateTimeString_ISO8601(Date.Today.AddDays(3))})
+                CV247Utility.Instance.WriteXmlDVRTunerAction(saved, DVR_STAKEHOLDER.DVR_SERVICE, 1)
+                queue.OnStart()
+                Assert.Equal(8, dvr.Get(Of Integer)("ID", queue))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub RecordNow_QueuesAndSavesACaptureStartOnTheTunersQueue()
             Using dvr As New DvrScope(), host As New Form()
                 CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2"}, DVR_STAKEHOLDER.DVR_SERVICE, 2)
