@@ -64,11 +64,13 @@ Public Class AutoSegmentForm
         End Try
 
         Try
-            ' Both fields at zero would mean no interval, so the minutes default to five (300
-            ' seconds).
-            If splitMin = 0 And splitSec = 0 Then
+            ' A total of zero or less would mean no interval, so the interval defaults to five
+            ' minutes (300 seconds).
+            If splitSec + (60 * splitMin) <= 0 Then
                 Me.autoInsertMinutesTextBox.Text = "05"
                 splitMin = 5
+                Me.autoInsertSecondsTextBox.Text = "00"
+                splitSec = 0
             End If
         Catch ex As Exception
             Me.autoInsertMinutesTextBox.Text = "00"

@@ -381,7 +381,7 @@ Partial Public Class VideoEditFormForDirectShow
 
     End Sub
     ''' <summary>
-    ''' A bad seconds box falls back to 0 and a bad minutes box to 5. Both zero become 5 minutes.
+    ''' A bad seconds box falls back to 0 and a bad minutes box to 5. A total of zero or less becomes 5 minutes.
     ''' For example, 2 and 30 give 150 s.
     ''' </summary>
     Private Sub AutoInsertSplits()
@@ -404,9 +404,11 @@ Partial Public Class VideoEditFormForDirectShow
         End Try
 
         Try
-            If minutes = 0 And seconds = 0 Then
+            If seconds + 60 * minutes <= 0 Then
                 autoInsertMinutesTextBox.Text = "5"
                 minutes = 5
+                autoInsertSecondsTextBox.Text = "00"
+                seconds = 0
             End If
         Catch ex As Exception
             autoInsertMinutesTextBox.Text = "5"

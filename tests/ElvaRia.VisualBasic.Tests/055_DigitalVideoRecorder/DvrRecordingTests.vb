@@ -27,6 +27,15 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub AutoSegmentDialog_TakesFiveMinutesForAnIntervalBelowZero()
+            Using dvr As New DvrScope(), dialog As New AutoSegmentForm(0, 0)
+                dvr.Get(Of TextBox)("autoInsertSecondsTextBox", dialog).Text = "-30"
+                dvr.Call("AutoInsertSplits", {}, dialog)
+                Assert.Equal(300, dialog.SplitEverySeconds)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ChapterEditor_SplitsEveryTwoSecondsAndSavesTheChaptersForOptimising()
             Using dvr As New DvrScope()
                 Dim clip As String = Media.Make(Path.Combine(dvr.Capture, "show.ts"), "-f mpegts")
