@@ -38,7 +38,7 @@ Public Class CDVRExceptionForm
         Me.SuspendLayout()
         errMsgLabel.Location = New Point(96, 24)
         errMsgLabel.Height = CInt(defaultSize.Height)
-        kbLinkLabel.Location = New Point(96, CInt(defaultSize.Height) + 10)
+        kbLinkLabel.Location = New Point(96, errMsgLabel.Location.Y + CInt(defaultSize.Height) + 10)
         Dim textInBetween As String = vbCrLf & vbCrLf & "*************************************************************" & vbCrLf & "Please visit ElvaRia knowledge base articles at:" & vbCrLf
         ' Writes the default back onto the caller's exception, so later readers of HelpLink see it
         ' too.
