@@ -179,7 +179,7 @@ Partial Public Class CDVRMultipleCaptureDevices
                     TunerComboBoxItem.GetPlaceHolderIcon()
                 End If
 
-                If selectedTag.m_tuner.IsExternalItem() Then
+                If selectedTag.m_tuner.IsExternalItem() AndAlso Not IsNothing(tc) Then
                     tc.GetIcon_ListView_ExternalFile()
                 End If
 

@@ -531,7 +531,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             imageList.ImageSize = New Size(36, 36)
         End If
         Dim icon As Image = If(IsNothing(cbi), TunerComboBoxItem.GetPlaceHolderIcon(), cbi.GetIcon_ListView())
-        If captureItem.m_tuner.IsExternalItem Then
+        If captureItem.m_tuner.IsExternalItem AndAlso Not IsNothing(cbi) Then
             icon = cbi.GetIcon_ListView_ExternalFile()
         End If
         Dim resourceName As String = If(IsNothing(cbi), TunerComboBoxItem.GetPlaceHolderIconResource(), cbi.ChannelIconResource)
