@@ -363,7 +363,7 @@ Partial Public Class CDVRMultipleCaptureDevices
         SetActiveTunerIconVisible(tunerFriendlyID, True, False)
         SetActiveTunerIconVisible(tunerFriendlyID, False, True)
 
-        GetTunerIconControl(tunerFriendlyID, True).BringToFront()
+        GetTunerIconControl(tunerFriendlyID, False).BringToFront()
     End Sub
 
     ''' <summary>
