@@ -289,7 +289,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             Dim videoIDsToRemove As New List(Of TunerScheduleItem)
             For Each Item As ListViewItem In Me.step2ListView.SelectedItems
 
-                If MsgBox("Are you sure that you want to delete this recording?" & vbNewLine & vbNewLine & Item.Text & vbNewLine & vbNewLine & "Warning: You will no longer be able to edit or export this recording.", MsgBoxStyle.Critical + MsgBoxStyle.YesNo Or MsgBoxStyle.Question, "ElvaRia Digital Video Recorder") = MsgBoxResult.Yes Then
+                If MsgBox("Are you sure that you want to delete this recording?" & vbNewLine & vbNewLine & Item.Text & vbNewLine & vbNewLine & "Warning: You will no longer be able to edit or export this recording.", MsgBoxStyle.Critical Or MsgBoxStyle.YesNo, "ElvaRia Digital Video Recorder") = MsgBoxResult.Yes Then
                     videoIDsToRemove.Add(CType(Item.Tag, TunerScheduleItem))
                 End If
 
@@ -513,7 +513,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             Me.Cursor = Cursors.WaitCursor
             For Each Item As ListViewItem In Step3ItemsToRemove
                 Try
-                    RemoveStep3Item(Item, Item.Index = Step3ItemsToRemove.Count - 1)
+                    RemoveStep3Item(Item, Item Is Step3ItemsToRemove(Step3ItemsToRemove.Count - 1))
                 Catch ex As Exception
                     LogException(ex)
                 End Try

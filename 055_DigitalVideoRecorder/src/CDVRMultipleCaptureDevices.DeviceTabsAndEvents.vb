@@ -637,7 +637,7 @@ Partial Public Class CDVRMultipleCaptureDevices
                     Me.Cursor = Cursors.WaitCursor
 
                     For Each item As ListViewItem In videolist
-                        RemoveStep3Item(item, item.Index = videolist.Count - 1)
+                        RemoveStep3Item(item, item Is videolist(videolist.Count - 1))
                     Next
 
                     Me.Cursor = Cursors.Default

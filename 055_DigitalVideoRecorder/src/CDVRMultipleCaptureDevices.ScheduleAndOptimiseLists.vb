@@ -89,7 +89,7 @@ Partial Public Class CDVRMultipleCaptureDevices
         Next
 
         For Each optimiseItem As ListViewItem In lviStep3
-            Me.RemoveStep3Item(optimiseItem, optimiseItem.Index = lviStep3.Count - 1)
+            Me.RemoveStep3Item(optimiseItem, optimiseItem Is lviStep3(lviStep3.Count - 1))
         Next
 
         'turn off all regular drawing operations

@@ -403,7 +403,7 @@ Public Class CDVRRecordControl
             MsgBox("The ElvaRia Digital Video Recorder encountered a fatal error whilst starting running." & _
                    vbNewLine + vbNewLine + _
                    "Please restart ElvaRia Digital Video Recorder and try again." & vbNewLine + vbNewLine + ex.ToString, _
-                   MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal Or MsgBoxStyle.Question, _
+                   MsgBoxStyle.Critical Or MsgBoxStyle.SystemModal, _
                    Me.Text)
             MyBase.Dispose()
             Enabled = False
