@@ -92,7 +92,7 @@ Partial Public Class AccessManagerForm
             End Using
 
             'Propagate to objects
-            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BOR PermissionValue WHERE Rating=@Rating", dbConn.DataConnection)
+            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BOR PermissionValue WHERE AudienceRatingID=@Rating", dbConn.DataConnection)
                 cmd.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
                 cmd.Parameters.Add(New OleDbParameter("@Rating", OleDbType.Integer))
                 cmd.Parameters("@PermissionValue").Value = permissionValue
@@ -143,7 +143,7 @@ Partial Public Class AccessManagerForm
             End Using
 
             'Propagate to objects
-            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BAND PermissionValue WHERE Rating=@Rating", dbConn.DataConnection)
+            Using cmd As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue BAND PermissionValue WHERE AudienceRatingID=@Rating", dbConn.DataConnection)
                 cmd.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
                 cmd.Parameters.Add(New OleDbParameter("@Rating", OleDbType.Integer))
                 cmd.Parameters("@PermissionValue").Value = permissionValue
@@ -152,6 +152,7 @@ Partial Public Class AccessManagerForm
             End Using
         Catch ex As Exception
             Trace.WriteLine(ex.Message + ex.StackTrace)
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub
@@ -478,7 +479,7 @@ Partial Public Class AccessManagerForm
     Private Sub SelectLibraryObjectChapterNodes(ByVal currentNode As LibraryObjectPermissionNode, ByVal selectedNodeList As ArrayList)
         If TypeOf currentNode Is LibraryObjectChapterNode Then
             Dim vidNode As LibraryObjectChapterNode = CType(currentNode, LibraryObjectChapterNode)
-            If selectedNodeList.BinarySearch(vidNode, New chapterComparer) = 0 Then
+            If selectedNodeList.BinarySearch(vidNode, New chapterComparer) >= 0 Then
                 Me.elvariaCategoriesView.SelectedNode = currentNode
                 Me.elvariaCategoriesView.SelectedNode.EnsureVisible()
                 Exit Sub

@@ -350,16 +350,20 @@ Namespace ChapterConcatenatorTests
             Assert.True(RecordStepReached(r))
             Assert.Equal(MergeStates.MergeFailure, item.MergeStatus)
             Assert.True(File.Exists(MainForm.DataPath & "Files/1.mp4"), "the stored chapter stays")
+            Assert.False(File.Exists(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ElvaRia", "VideoEditor", "1.ts")), "the transport stream is deleted")
         End Sub
 
         <Fact>
         Public Sub OneChapterIsNotMerged()
             Dim item As CVVideoBinding = Nothing
+            Dim nextVideo As Boolean
             Dim r = FormRun.Run(Sub(run)
                                     item = run.Library(10 * 8379L, {1, ".mp4", 0, ""})
                                     run.Form.StartMergeNewVideo(item)
+                                    nextVideo = CType(GetType(MainForm).GetField("_queueEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(run.Form), ManualResetEvent).WaitOne(0)
                                 End Sub)
             Assert.NotNull(item.errorIcon)
+            Assert.True(nextVideo, "the queue goes on to the next video, also when the video's row is gone")
             Assert.DoesNotContain(r.Messages, Function(m) m.StartsWith("Loading video(s)"))
         End Sub
 
@@ -422,7 +426,7 @@ Namespace ChapterConcatenatorTests
         End Sub
 
         <Fact>
-        Public Sub TakesTheFirstDownloadLinkFrom1080pDown()
+        Public Sub TakesTheLowestResolutionDownloadLink()
             Online(Nothing, New JObject(New JProperty("CheckSum", "c1"), New JProperty("Has1080p", True), New JProperty("Has720p", True), New JProperty("Url720p", "u720"), New JProperty("Has480p", True), New JProperty("Url480p", "u480")),
                    New JObject(New JProperty("CheckSum", "c2"), New JProperty("Has240p", True), New JProperty("Url240p", "u240"), New JProperty("Url360p", "u360")))
             Dim links As Object = Nothing
@@ -430,7 +434,7 @@ Namespace ChapterConcatenatorTests
                             Dim pkg As New ClkPackage() With {.HomeDirectLink = "http://127.0.0.1/?p=TC10"}
                             links = run.Call("GetChapterFileDownloadLinks", pkg, New List(Of String) From {"c1", "c2"})
                         End Sub)
-            Assert.Equal({"u720", "u240"}, CType(links, List(Of String)))
+            Assert.Equal({"u480", "u240"}, CType(links, List(Of String)))
         End Sub
 
         <Fact>

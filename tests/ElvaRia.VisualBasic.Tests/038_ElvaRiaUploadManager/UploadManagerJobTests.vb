@@ -163,6 +163,29 @@ Namespace UploadManager
         End Sub
 
         <Fact>
+        Public Sub PressingAnOptionButtonBeforeAnyIsSelectedSelectsIt()
+            Using panel As New SettingSelectionPanelWithImagesLess()
+                Dim button = panel.Controls.Find("btnScheduling", True).Single()
+                GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(button, {New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)})
+                Click(button)
+                Assert.Equal(PanelSelectionOptions.Scheduling, panel.SelectedOption)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub RecentUploadsStopSearchingWhenTheLibraryCannotBeRead()
+            TempDatabaseFile()
+            Using form As New Form(), panel As New SyncRecordStatePanel()
+                form.Controls.Add(panel)
+                form.Show()
+                panel.LoadContent()
+                Dim table As Object = panel.Controls.Find("tblVideoInfo", True).Single()
+                ' Under Mono the library read stops at Jet.
+                Assert.True(ElvaRiaTrackingTests.TracksHostScope.WaitUntil(Function() table.NoItemsText = "There are no videos recently uploaded."))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ExportRefusesAMissingDatabase()
             CvState.GetCurrentState().DatabaseFilePath = Path.Combine(Path.GetTempPath(), "t038_none", "CVDB.mdb")
             Using exporter As New CVExcelExporter()

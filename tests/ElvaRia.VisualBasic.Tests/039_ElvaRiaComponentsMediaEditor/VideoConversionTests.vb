@@ -99,6 +99,16 @@ Namespace MediaEditorTests
         End Sub
 
         <Fact>
+        Public Sub Mp4ForCamtasia_WithoutAnEncoder_FallsBackToHaali()
+            Dim context As ConversionContext = NewContext(ConversionStrategy.Mp4, Path.Combine(_dir, "screen.avi"), New Long() {}, {True})
+            context.ApplicationSource = ApplicationSource.Camtasia
+
+            Using converter As IVideoConverter = VideoConverterFactory.CreateConverter(context)
+                Assert.Equal(H264Encoder.Haali, DirectCast(converter, SimpleGraphVideoConverter).Graph.H264EncoderInUse)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Factory_WithoutABuilder_ThrowsApplicationException()
             Dim ex As ApplicationException = Assert.Throws(Of ApplicationException)(
                 Function() VideoConverterFactory.CreateConverter(NewContext(ConversionStrategy.Undefined, "rec.ts", New Long() {}, {True})))
@@ -108,6 +118,22 @@ Namespace MediaEditorTests
             Dim named As ConversionContext = NewContext(ConversionStrategy.Mp4, "rec.ts", New Long() {}, {True})
             named.SetValue("Profile", "server.prx")
             Assert.Throws(Of ApplicationException)(Function() VideoConverterFactory.CreateConverter(named))
+        End Sub
+
+        <Theory>
+        <InlineData(ConversionStrategy.Avi, "one.dvr-ms", "mpeg")>
+        <InlineData(ConversionStrategy.MP3, "one.wtv", "wtv")>
+        Public Sub OneChapterRun_ReportsItsInputAndNoAbort(strategy As ConversionStrategy, name As String, format As String)
+            Dim source As String = MakeMedia(name, 1, format)
+            Dim context As ConversionContext = NewContext(strategy, source, New Long() {}, {True})
+            context.Captions = {"one"}
+
+            Using converter As IVideoConverter = VideoConverterFactory.CreateConverter(context)
+                converter.Run(New ServiceContainer())
+
+                Assert.False(converter.Aborted)
+                Assert.Equal(source, converter.InputFile)
+            End Using
         End Sub
 
         <Fact>
@@ -193,6 +219,11 @@ Namespace MediaEditorTests
         End Sub
 
         <Fact>
+        Public Sub MpegIndex_MissingSource_Throws()
+            Assert.Throws(Of RecorderException)(Sub() Call New MpegIndexBuilder(Path.Combine(_dir, "gone.ts"), _dir).Run(New ServiceContainer()))
+        End Sub
+
+        <Fact>
         Public Sub Stop_AbortsARunningConversion()
             Dim source As String = MakeMedia("long.mpg", 30)
             Dim converter As IVideoConverter = VideoConverterFactory.CreateConverter(NewContext(ConversionStrategy.Transcoding, source, New Long() {}, {True}))
@@ -248,6 +279,24 @@ Namespace MediaEditorTests
 
                 Assert.True(converter.HasError)
                 Assert.True(converter.Aborted)
+                Assert.IsType(Of RecorderException)(Assert.Single(errors))
+            End Using
+        End Sub
+
+        <Theory>
+        <InlineData(ConversionStrategy.Avi Or ConversionStrategy.SafeMode, "gone.dvr-ms")>
+        <InlineData(ConversionStrategy.Avi, "gone.dvr-ms")>
+        <InlineData(ConversionStrategy.MP3, "gone.wtv")>
+        Public Sub MultiStepConverter_MissingSource_ReportsTheError(strategy As ConversionStrategy, name As String)
+            Dim context As ConversionContext = NewContext(strategy, Path.Combine(_dir, name), New Long() {}, {True})
+            context.Captions = {"gone"}
+            Dim errors As New List(Of Exception)
+
+            Using converter As IVideoConverter = VideoConverterFactory.CreateConverter(context)
+                AddHandler converter.FatalError, Sub(sender, e) errors.Add(DirectCast(e, EventArgWrapper).ex)
+
+                Assert.Throws(Of RecorderException)(Sub() converter.Run(New ServiceContainer()))
+                Assert.True(converter.HasError)
                 Assert.IsType(Of RecorderException)(Assert.Single(errors))
             End Using
         End Sub

@@ -54,6 +54,32 @@ Namespace UsageReportTests
         End Sub
 
         <Fact>
+        Public Sub NoonWithPmStaysNoon()
+            Dim culture = Thread.CurrentThread.CurrentCulture
+            Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+            Try
+                Using scope As New UsageScope("2|5|DOM\bob@PC1|2021-03-06|12.30 pm")
+                    CvRequestData.Refresh()
+                    Assert.Equal(New TimeSpan(12, 30, 0), Assert.Single(CvRequestData.DetailRequest).RequestTime.TimeOfDay)
+                End Using
+            Finally
+                Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub DownloadsByUserSkipADownloadWithoutClient()
+            Using scope As New UsageScope(RecentLog().Concat({$"1|50.mp4||{UsageScope.Day(1)}|10:05"}).ToArray())
+                scope.LoadLibrary()
+                CvRequestData.Refresh()
+                CvRequestDataAccess.Criteria = New CvReportCriteria("ALL USERS", "ALL DOMAINS", Date.Today.AddMonths(-6), Date.Today)
+
+                Dim users = CvRequestDataAccess.GetRecordBinaryRequestGroupByUser(5)
+                Assert.Equal({"bob|3", "amy|1"}, users.Select(Function(u) u.User.User & "|" & u.RequestInfoList.Count))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub MissingLogIsCreatedEmptyByTheFormAndGivesEmptyLists()
             Using scope As New UsageScope()
                 File.Delete(scope.LogFile)
@@ -159,6 +185,25 @@ Namespace UsageReportTests
                     FormDriver.Ctl(Of ComboBox)(form, "cmbFilterByType").SelectedItem = "Audio"
                     Assert.Equal({"Science"}, tree.Nodes(0).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
                     Assert.Equal({"Physics", "Songs"}, tree.Nodes(0).Nodes(0).Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text))
+                    form.Close()
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ByContentTabCountsTheRecordAgainInTheNewDateRange()
+            Using scope As New UsageScope(RecentLog()), boxes As New MessageBoxAnswerer()
+                scope.LoadLibrary()
+                Using form As New UsageReportForm()
+                    form.Show()
+                    Application.DoEvents()
+                    FormDriver.Ctl(Of TabControl)(form, "tabMain").SelectedIndex = 1
+                    Dim tree = FormDriver.Ctl(Of TreeView)(form, "tvLibraryRecords")
+                    tree.SelectedNode = tree.Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Old news")
+                    Assert.Empty(Rows(form, "lvVideoAccessedLib"))
+
+                    FormDriver.Ctl(Of DateTimePicker)(form, "dtpDateFromLib").Value = Date.Today.AddYears(-1)
+                    Assert.Equal({"DOM\bob|1", "Total|1"}, Rows(form, "lvVideoAccessedLib").Select(Function(r) r.Trim()))
                     form.Close()
                 End Using
             End Using

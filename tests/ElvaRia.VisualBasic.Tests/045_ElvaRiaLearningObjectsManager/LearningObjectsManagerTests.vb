@@ -148,6 +148,25 @@ Namespace LearningObjectsTests
         End Sub
 
         <Fact>
+        Public Sub AZipThatIsGoneFromTheServerIsReportedAsNotFound()
+            Using scope As New ManagerScope()
+                scope.Open()
+                scope.Connect()
+                Dim library = scope.Ctl(Of TreeView)("tvCVCategories")
+                library.SelectedNode = library.Nodes(0)
+                scope.Ctl(Of TreeView)("tvObjects").SelectedNode = ManagerScope.Find(scope.Field(Of CVTreeNode)("loraxNode"), "Volcano explorer")
+                scope.Ctl(Of Button)("AssignButton").PerformClick()
+                scope.Ctl(Of TreeView)("tvObjects").SelectedNode = Nothing
+                scope.Ctl(Of TabControl)("tbcManager").SelectedTab = scope.Ctl(Of TabPage)("tabDownloads")
+                File.Delete(Path.Combine(scope.Zips, "L1001.zip"))
+                scope.Ctl(Of TextBox)("txtRetry").Text = "1"
+                scope.Ctl(Of Button)("btnDownload").PerformClick()
+                Assert.True(FormDriver.PumpUntil(Function() Not scope.Field(Of Boolean)("blDownload")))
+                Assert.EndsWith("|File not found|1", Rows(scope.Ctl(Of ListView)("lvDownloads")).Single())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub LibraryCategoriesAreShownAddedRemovedAndReceiveDroppedObjects()
             Using scope As New ManagerScope()
                 scope.Open()
@@ -169,18 +188,19 @@ Namespace LearningObjectsTests
                 Assert.Equal({"Mathematics", "Science/Geology"}, ManagerScope.Texts(tree.Nodes(0)))
                 Assert.Equal("Volcano explorer", ManagerScope.Find(tree.Nodes(0), "Geology").Nodes(0).Text)
 
-                ' A new folder under Science, named when its label edit ends; Jet refuses it the ID (-1).
+                ' A new folder under Science, named when its label edit ends; Jet refuses it an ID, so it is taken away again.
                 tree.SelectedNode = ManagerScope.Find(tree.Nodes(0), "Science")
                 scope.Field(Of MenuItem)("miNewFolder").PerformClick()
                 Dim folder = CType(tree.SelectedNode, CVTreeNode)
                 scope.CallPrivate("tvCVCategories_AfterEdit", tree, New NodeLabelEditEventArgs(folder, "Rocks"))
-                Assert.Equal(("Rocks", "Rocks", -1), (folder.Text, folder.CVCategory.CategoryName, folder.CVCategory.CategoryID))
+                Assert.Contains("The category folder could not be added.", scope.Boxes.Texts)
+                Assert.Null(ManagerScope.Find(tree.Nodes(0), "Rocks"))
 
                 scope.Boxes.Answer = DialogResult.Yes
-                tree.SelectedNode = folder
+                tree.SelectedNode = ManagerScope.Find(tree.Nodes(0), "Geology")
                 scope.Field(Of MenuItem)("miRemoveFolder").PerformClick()
-                Assert.Contains("Are you sure you want to delete Rocks?", scope.Boxes.Texts)
-                Assert.Null(ManagerScope.Find(tree.Nodes(0), "Rocks"))
+                Assert.Contains("Are you sure you want to delete Geology?", scope.Boxes.Texts)
+                Assert.Null(ManagerScope.Find(tree.Nodes(0), "Geology"))
 
                 ' Dropping a server object on Mathematics files it there and queues its download.
                 Dim maths = ManagerScope.Find(tree.Nodes(0), "Mathematics")

@@ -90,6 +90,17 @@ Namespace DorvoVelTests
         End Sub
 
         <Fact>
+        Public Sub PlaybackSpeedBox_AfterAWordIsEntered_ShortcutsStillWork()
+            Using ed As New EditorScope(TwoCues)
+                Dim speed As ComboBox = ed.Get(Of ComboBox)("cmbPlaybackSpeed")
+                speed.Text = "fast"
+                ed.Call("cmbPlaybackSpeed_KeyDown", speed, New KeyEventArgs(Keys.Enter))
+                ed.Call("DorvoVel_KeyDown", ed.Form, New KeyEventArgs(Keys.Control Or Keys.P))
+                Assert.Equal(CvPlayer.PlayerState.Playing, ed.Player.State)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Preferences_TreeOpensThePanelsAndTheTypingDelayIsKept()
             Using ed As New EditorScope(TwoCues)
                 ed.Get(Of ToolStripMenuItem)("miFilePreferenceOption").PerformClick()
@@ -182,6 +193,52 @@ Namespace DorvoVelTests
                 grid.Rows(0).Selected = True
                 ed.Get(Of ToolStripMenuItem)("cmsSubtitleItemRemove").PerformClick()
                 Assert.Equal({"one", "added", "second"}, Enumerable.Range(0, 3).Select(Function(i) ed.Row(i).Content).ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub Add_ACueStartingWithAnEarlierOneWhileALaterOneIsCurrent_KeepsTheTimeOrder()
+            Using ed As New EditorScope(TwoCues)
+                ' "two" is current; the new cue starts at 1 s, as "one" does.
+                ed.Get(Of ToolStripMenuItem)("cmsSubtitleItemAdd").PerformClick()
+                ed.Player.CurrentPositionIn100NanoSec = TimeSpan.FromSeconds(1.3).Ticks
+                ed.Call("InitiateNewSubtitleItem")
+                BindingContext(ed, 1)
+                ed.Player.CurrentPositionIn100NanoSec = TimeSpan.FromSeconds(1.8).Ticks
+                ed.Get(Of RichTextBox)("txtSubtitleText").Text = "added"
+                ed.Call("SaveCurrentNewSubtitleItem")
+                Assert.Equal({1.0, 1.0, 3.0}, Enumerable.Range(0, 3).Select(Function(i) TimeSpan.FromTicks(ed.Row(i).StartTime).TotalSeconds).ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub Remove_TwoAdjacentSelectedCues_RemovesBoth()
+            Dim threeCues As String = EditorScope.Cues("00:00:01,000", "00:00:02,000", "one", "00:00:03,000", "00:00:04,000", "two", "00:00:04,500", "00:00:04,800", "three")
+            Using ed As New EditorScope(threeCues)
+                Dim grid As DataGridView = ed.Get(Of DataGridView)("dgvSubtitleItem")
+                grid.Focus()
+                Assert.True(Pump(Function() grid.Focused))
+                grid.ClearSelection()
+                ' "two" first, then "one" above it, as a Ctrl+click upward does.
+                grid.Rows(1).Selected = True
+                grid.Rows(0).Selected = True
+                ed.Get(Of ToolStripMenuItem)("cmsSubtitleItemRemove").PerformClick()
+                Assert.Equal({"three"}, Enumerable.Range(0, ed.Data.Rows.Count).Select(Function(i) ed.Row(i).Content).ToArray())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub TimeBox_TypedMinutesAreKept()
+            Using host As New Form()
+                Dim box As New TimeSelectionBox()
+                host.Controls.Add(box)
+                host.Show()
+                Dim minutes As MaskedTextBox = CType(box.Controls.Find("txtMinutes", True)(0), MaskedTextBox)
+                Dim handler = Function(name As String) GetType(TimeSelectionBox).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                handler("txtMinutes_Enter").Invoke(box, {minutes, EventArgs.Empty})
+                minutes.Text = "05"
+                handler("txtMinutes_KeyDown").Invoke(box, {minutes, New KeyEventArgs(Keys.Enter)})
+                Assert.Equal(TimeSpan.FromMinutes(5), box.Time)
             End Using
         End Sub
 
