@@ -77,11 +77,7 @@ Partial Class AccessManagerForm
             End If
             If errorMessage <> "" Then
                 MsgBox(errorMessage, MsgBoxStyle.Exclamation, Text)
-                refreshButton.Enabled = True
-                HostComboBox.Enabled = True
-                AddHostButton.Enabled = True
-                EditHostButton.Enabled = True
-                RemoveHostButton.Enabled = True
+                EnableHostControls()
                 ProgressBar1.Value = 0
                 abortRefresh = True
             End If
