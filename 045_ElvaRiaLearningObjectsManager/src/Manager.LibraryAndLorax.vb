@@ -325,7 +325,7 @@ Partial Public Class Manager
 
     Public Sub startLoraxConnection()
 
-        Dim source As String = CStr(Me.Invoke(New TextGetter(AddressOf GetServerText)))
+        Dim source As String = CStr(Me.Invoke(New Func(Of String)(Function() txtServer.Text)))
         Dim parentNode As CVTreeNode = tvObjects.Nodes(0)
         Dim dtls As New WebAddressDetails(source)
 
@@ -406,12 +406,6 @@ Partial Public Class Manager
         blLoraxConnect = False
         Me.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf ResetConnectButton))
     End Sub
-
-    Private Delegate Function TextGetter() As String
-
-    Private Function GetServerText() As String
-        Return txtServer.Text
-    End Function
 
     Private Sub ResetConnectButton()
         btnLoraxConnect.ImageIndex = 0
