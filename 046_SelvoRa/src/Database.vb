@@ -107,23 +107,13 @@ Public Class Database
     ''' the DataSet is disconnected.
     ''' </summary>
     Public Function GetDataOC(ByVal query As String, ByVal table As String) As DataSet
-        Dim ds As New DataSet
-        Dim da As New OleDbDataAdapter()
-
         'open a database connection
         OpenDB()
         Try
-            'build the cmd object
-            Dim cmd As New OleDbCommand(query, DBCn)
-
-            'get data 
-            cmd.CommandTimeout = 30
-            da.SelectCommand = cmd
-            da.Fill(ds, table)
+            Return GetData(query, table, DBCn)
         Finally
             CloseDB()
         End Try
-        Return ds
     End Function
 
     'execute sql script
