@@ -181,7 +181,6 @@ Friend Class FileController
             ' SourceVideoPath can point at a temp file handed out by ctrlTempFile.
             ctrlTempFile.Dispose()
         End If
-        blDisposed = True
     End Sub
 
     Public Overloads Sub Dispose() Implements System.IDisposable.Dispose
