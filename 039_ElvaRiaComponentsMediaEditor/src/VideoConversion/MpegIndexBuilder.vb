@@ -61,11 +61,8 @@ Namespace VideoConversion
                     End If
                     Thread.Sleep(50)
                 End While
-            Catch ex As Exception
-                Throw
-
             Finally
-                ' Disposed on every path, including after a caught exception.
+                ' Disposed on every path, including after an exception, which reaches the caller.
                 indexer.Dispose()
             End Try
         End Sub
