@@ -254,10 +254,11 @@ Partial Public Class CDVRMultipleCaptureDevices
             End If
 
             Me.step3ListView.SuspendLayout()
+            Dim removedIndex As Integer = lvi.Index
             lvi.Remove()
 
             If updateBackColor Then
-                UpdateListViewBackColor(Me.step3ListView, Me.step3ListView.Items.IndexOf(lvi))
+                UpdateListViewBackColor(Me.step3ListView, removedIndex)
             End If
 
             SetListViewContextMenu(Me.step3ListView, Me.optimiseContextMenu, False)
@@ -276,7 +277,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             End If
 
             ' Get the attributes..
-            addFile.Attributes = addFile.Attributes Or FileAttributes.Normal
+            addFile.Attributes = addFile.Attributes And Not FileAttributes.ReadOnly
 
             ' and try to delete..
             addFile.Delete()
