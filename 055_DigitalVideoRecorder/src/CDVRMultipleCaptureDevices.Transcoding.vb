@@ -541,17 +541,21 @@ Partial Public Class CDVRMultipleCaptureDevices
         Dim duration As Double = 0D
         Try
             ' External items use OutputFile as the full path; tuner recordings are looked up
-            ' under the "DVR_" name in the tuner's capture directory.
-            strf = If(item.m_tuner.IsExternalItem(), item.m_tuner.OutputFile, Path.Combine(DirectShowUtils.Instance().GetTunerCaptureDiretory(item.tunerFriendlyID).FullName, "DVR_" & item.m_tuner.OutputFile))
+            ' under their name in the tuner's capture directory.
+            strf = If(item.m_tuner.IsExternalItem(), item.m_tuner.OutputFile, Path.Combine(DirectShowUtils.Instance().GetTunerCaptureDiretory(item.tunerFriendlyID).FullName, item.m_tuner.OutputFile))
             Logger.AddLogFile(_logWriter)
             Dim player As New CVEditPlayer(strf, False, ApplicationSource.DVRPublisher)
             Dim p As New System.Windows.Forms.Panel()
-            player.Owner = p.Handle.ToInt32()
-            p.Size = New System.Drawing.Size(424, 296)
-            player.Open(strf)
-            player.Play()
-            duration = player.Duration
-            player.Dispose()
+            Try
+                player.Owner = p.Handle.ToInt32()
+                p.Size = New System.Drawing.Size(424, 296)
+                player.Open(strf)
+                player.Play()
+                duration = player.Duration
+            Finally
+                player.Dispose()
+                p.Dispose()
+            End Try
         Catch ex As Exception
             LogException(ex)
         End Try
@@ -635,7 +639,7 @@ Partial Public Class CDVRMultipleCaptureDevices
             ' Tuner recordings store only the file name, which OptimiseVideo resolves against
             ' the capture directory from its second character. External files keep the full
             ' path. SourceType "1" marks external files and "0" marks tuner recordings.
-            Dim xmlFile As New XmlDVROptimise With {.QueueItem = New XmlDVROptimise.QItem With {.ID = suffix, .Filename = If(item.m_tuner.IsExternalItem(), strf, fi.Name), .Title = fi.Name, .SplitPoints = tmpSplitPoints, .SplitRefTimePoints = tmpSplitRefTimePoints, .RequiredChapters = tmpRequiredChapters, .SourceType = If(item.m_tuner.IsExternalItem(), "1", "0"), .ChapterNames = chapterName}}
+            Dim xmlFile As New XmlDVROptimise With {.QueueItem = New XmlDVROptimise.QItem With {.ID = suffix, .Filename = If(item.m_tuner.IsExternalItem(), strf, item.m_tuner.OutputFile), .Title = fi.Name, .SplitPoints = tmpSplitPoints, .SplitRefTimePoints = tmpSplitRefTimePoints, .RequiredChapters = tmpRequiredChapters, .SourceType = If(item.m_tuner.IsExternalItem(), "1", "0"), .ChapterNames = chapterName}}
             OBLETRA.Utility.CV247Utility.Instance().WriteXmlDVROptimise(New FileInfo(Path.Combine(GetDVRCaptureFolder(), suffix & ".add")), xmlFile)
         Catch ex As Exception
             LogException(ex)

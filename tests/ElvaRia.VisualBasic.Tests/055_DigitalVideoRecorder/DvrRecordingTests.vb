@@ -57,6 +57,20 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub AutoChapters_QueueATunerRecordingForOptimisingWithItsLength()
+            Using dvr As New DvrScope()
+                Media.Make(Path.Combine(dvr.Capture, "Tuner1", "T1_show.wtv"), "-f mpegts")
+                Dim handle = dvr.Form.Handle
+                Dim recording As New TunerScheduleItem With {.m_tuner = New OBLETRA.TunerConfig.Tuner With {.Action = OBLETRA.TunerActions.START_CAPTURE_SCHEDULE, .OutputFile = "T1_show.wtv"}, .tunerFriendlyID = 1}
+                dvr.Call("autoChapterEdit", {recording, 1})
+                dvr.Call("populateOptimiseListView", {})
+                Dim queued As TunerOptimiseItem = CType(dvr.Get(Of ListView)("step3ListView").Items.Cast(Of ListViewItem)().Single().Tag, TunerOptimiseItem)
+                Assert.Equal("T1_show.wtv", queued.Item.Filename)
+                Assert.NotEqual("0|0", queued.Item.SplitRefTimePoints)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Publish_MovesTheEncryptedChaptersAndTheirPackageIntoTheSharedFolder()
             Using dvr As New DvrScope()
                 Dim one As String = Media.Make(Path.Combine(dvr.Capture, "one.mp4"), "-c:v mpeg4 -c:a aac", 2)
