@@ -261,6 +261,7 @@ Partial Public Class CDVRMultipleCaptureDevices
         Me.DataPath = DataPath
         Me.DatabasePath = DatabasePath
         Me.isLocalManager = isLocalManager
+        Me.serverIP = serverIP
 
         ' The form starts hidden when built from this constructor.
         Me.Visible = False
