@@ -289,6 +289,7 @@ Public Class CDVRRecordControl
             WMIStopWatcher.Dispose()
             WMIStopWatcher = Nothing
         End If
+        MyBase.OnHandleDestroyed(e)
     End Sub
 
     Private Sub CDVRRecordControl_VisibleChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.VisibleChanged
@@ -331,13 +332,12 @@ Public Class CDVRRecordControl
             CV247Utility.Instance().UpdateComponentCheckBoxChecked(muteSoundCheckBox, IsDVRSoundMuteByDefault())
             ActionQueue.Instance(TunerFriendlyID).OnStart()
 
-            ' Exit Sub inside this Try still runs the Finally below, so the input list is loaded
-            ' and OnTunerActionQueueStarted is raised even when channel info cannot be read. The
-            ' schedule list and every later start-up step are then skipped.
+            ' The Finally below loads the input list and raises OnTunerActionQueueStarted even
+            ' when channel info cannot be read. Start-up then continues without DVB-T channels.
             Try
                 If IsTunerSupportDVBTTV() Then
                     If Not GetDigitalTvChannelInfoList() Then
-                        Exit Sub
+                        Log("No DVB-T channel info is available.")
                     End If
                 End If
             Finally
@@ -752,12 +752,15 @@ Public Class CDVRRecordControl
             End If
         End If
 
-        Dim chImage As Image = schedTunerItem.GetIcon_ListView()
+        Dim iconIndex As Integer = -1
+        If Not IsNothing(schedTunerItem) Then
+            Dim chImage As Image = schedTunerItem.GetIcon_ListView()
 
-        schedImgList.Images.Add(schedTunerItem.ChannelIconResource, chImage)
-        ' IndexOfKey returns the first image with the key, so a channel added again reuses its
-        ' earlier icon index.
-        Dim iconIndex As Integer = schedImgList.Images.IndexOfKey(schedTunerItem.ChannelIconResource)
+            schedImgList.Images.Add(schedTunerItem.ChannelIconResource, chImage)
+            ' IndexOfKey returns the first image with the key, so a channel added again reuses its
+            ' earlier icon index.
+            iconIndex = schedImgList.Images.IndexOfKey(schedTunerItem.ChannelIconResource)
+        End If
         Log("iconIndex: " & iconIndex.ToString)
         guiComponent.LargeImageList = schedImgList
         guiComponent.SmallImageList = schedImgList
@@ -1124,9 +1127,7 @@ Public Class CDVRRecordControl
         Dim sz As New SizeF(previewPanel.Width, 5000)
         g.MeasureString(msg, f, sz)
         g.DrawString(msg, f, sbText, recF)
-        ' Disposes the Graphics it was given as well as its own brush and font. Callers must not
-        ' use g afterwards.
-        g.Dispose()
+        ' Disposes its own brush and font. The Graphics it was given stays with the caller.
         sbText.Dispose()
         f.Dispose()
     End Sub
@@ -1561,10 +1562,10 @@ Public Class CDVRRecordControl
 
                 Log(tunedTuner.ToString)
                 If tunedTuner.IsTunerScheduleCapturingStarted Then
-                    ' TimeSpan.Hours wraps at 24, so a 25-hour schedule shows 01 hours as its
+                    ' Hours come from TotalHours, so a 25-hour schedule shows 25 hours as its
                     ' limit. A length of 1:30:15 shows 01h 30m 15s.
                     Dim tspanLimit As TimeSpan = tunedTuner.StopTimeValue.Subtract(tunedTuner.StartTimeValue)
-                    SetProgressLimitLabel(tspanLimit.Hours, tspanLimit.Minutes, tspanLimit.Seconds)
+                    SetProgressLimitLabel(CInt(Math.Floor(tspanLimit.TotalHours)), tspanLimit.Minutes, tspanLimit.Seconds)
                     UpdateTunerStatusMsg("Recording until " & tunedTuner.StopTimeValue.ToLongTimeString & ", " & tunedTuner.StopTimeValue.ToShortDateString)
                     UpdateComponentEnabled(manualRecordingGroupBox, False)
                     UpdateComponentEnabled(dvbtChannelScanButton, False)
@@ -1676,7 +1677,11 @@ Public Class CDVRRecordControl
             LogLn("SubmitTunerAction DONE.")
         Catch ex As Exception
             LogException(ex)
-            ' tunerItem is still Nothing if the exception came before the Tuner was built.
+            ' If the exception came before the Tuner was built, an item with just the action
+            ' stands in for it.
+            If IsNothing(tunerItem) Then
+                tunerItem = New Tuner With {.Action = m_tunerAction, .SubChannel = String.Empty}
+            End If
             OnActionItemFailed(New TunerScheduleItem() With {.m_tuner = tunerItem, .tunerFriendlyID = TunerFriendlyID}, Nothing)
         End Try
     End Sub
@@ -1742,7 +1747,9 @@ Public Class CDVRRecordControl
         End If
         ' All-zero tuning values mean the composite input.
         If (freq = 0 AndAlso onid = 0 AndAlso tsid = 0 AndAlso sid = 0) Then
-            Return DVBChannelList.Find(Function(p1) p1.VideoInputObj.vi = TunerInput.VideoInputComposite).VideoInputObj
+            Dim compositeItem As ChannelToVideoInputMap = DVBChannelList.Find(Function(p1) p1.VideoInputObj.vi = TunerInput.VideoInputComposite)
+            If IsNothing(compositeItem) Then Return Nothing
+            Return compositeItem.VideoInputObj
         Else
             Dim xmlFile As String = DirectShowUtils.Instance().GetFreeViewXMLFileInfo(CaptureAndConvert.ApplicationSource.DVR, TunerFriendlyID).FullName
             Dim m_dvbService As ICVTunerInput = CV247Utility.Instance().GetDVBServiceByTuningParam(CaptureAndConvert.ApplicationSource.DVR, TunerInput.VideoInputDVBT, freq, onid, tsid, sid, TunerFriendlyID, Nothing, xmlFile, Nothing)
@@ -1801,6 +1808,7 @@ Public Class CDVRRecordControl
     Private Sub ShowTunerInputSwitchIcon()
         Me.DisposeSBERenderGraph()
         Dim tunerInputWrapper As TunerComboBoxItem = GetTunerInputWrapper()
+        If IsNothing(tunerInputWrapper) Then Exit Sub
         Dim transParantPanel1 As New TransparantPanel()
         transParantPanel1.ChannelIconToTune = tunerInputWrapper.GetIcon_ChannelSwitch
         transParantPanel1.ChannelIconKey = tunerInputWrapper.ChannelIconResource
@@ -1867,7 +1875,7 @@ Public Class CDVRRecordControl
                 MsgBox(String.Format("The ElvaRia Digital Video Recorder detected {0} (tuner {1}) does not support {2}.", tunerName, TunerFriendlyID.ToString, "Freeview (DVBT)"),
                   MsgBoxStyle.Exclamation, "Digital Video Recording")
             Else
-                UpdateTunerStatusMsg(String.Format("This TV tuner hardware doesn't support {0}." & "Freeview (DVBT)"))
+                UpdateTunerStatusMsg(String.Format("This TV tuner hardware doesn't support {0}.", "Freeview (DVBT)"))
             End If
             Return False
         End If
@@ -2163,10 +2171,9 @@ Public Class CDVRRecordControl
 
             Dim FailureReason As String = String.Empty
             Dim userMessage As String = String.Empty
-            ' A stop passes through the same schedule and disk-space checks as a new tune. When
-            ' the 24-hour timer calls this and is refused, the timer keeps ticking and retries
-            ' every second.
-            If Not ContinueToTune(False, True, True, FailureReason, userMessage) Then
+            ' A stop is not held back by imminent schedules or low disk space, so none of the
+            ' checks are asked for here.
+            If Not ContinueToTune(False, False, False, FailureReason, userMessage) Then
                 Log(FailureReason)
                 If displayMsg Then
                     MsgBox(userMessage, MsgBoxStyle.Exclamation, "ElvaRia Digital Video Recorder")
@@ -2249,7 +2256,9 @@ Public Class CDVRRecordControl
             Dim recF As New RectangleF(New PointF(30, 110), New SizeF(360, 80))
             ' Text drawn through CreateGraphics is not part of Paint, so the next repaint erases
             ' it. VisibleChanged draws it again.
-            DrawText(previewPanel.CreateGraphics, legacyTuningXmlFileMsg, recF)
+            Using g As Graphics = previewPanel.CreateGraphics
+                DrawText(g, legacyTuningXmlFileMsg, recF)
+            End Using
         End If
     End Sub
 #End Region

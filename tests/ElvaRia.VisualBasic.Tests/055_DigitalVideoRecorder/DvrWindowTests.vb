@@ -83,6 +83,53 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub StopRecording_IsQueuedWhenDiskSpaceRunsLow()
+            Using dvr As New DvrScope(), host As New Form()
+                CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2"}, DVR_STAKEHOLDER.DVR_SERVICE, 3)
+                Dim control As CDVRRecordControl = CDVRRecordControl.Instance(3)
+                Dim queue As ActionQueue = ActionQueue.Instance(3)
+                queue.FileName = Nothing
+                host.Controls.Add(control)
+                host.Show()
+                DvrScope.Pump(Function() False, 1)
+                dvr.Call("startManualRecordButton_Click", {Nothing, EventArgs.Empty}, control)
+                Assert.True(DvrScope.Pump(Function() queue.FileName.Exists AndAlso CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName).ItemQueue.Any(Function(t) t.Action = TunerActions.TunerWork_CaptureStartRequested)))
+                ' 20 seconds recorded, then the disk runs low.
+                control.GetType().GetField("elapsedTimeCounter", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).SetValue(control, 20)
+                dvr.Call("OnLowHDSpaceEvent", {0UL}, control)
+                dvr.Call("stopManualRecordButton_Click", {Nothing, EventArgs.Empty}, control)
+                Assert.True(DvrScope.Pump(Function() CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName).ItemQueue.Any(Function(t) t.Action = TunerActions.TunerWork_CaptureStopRequested)))
+                host.Controls.Remove(control)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub StartUp_ListsTheSchedulesOfAScannedTunerWithoutItsChannelFile()
+            Using dvr As New DvrScope(), host As New Form()
+                Dim start As Date = Date.Today.AddDays(2).AddHours(20)
+                Dim saved As New XmlDVRTunerAction With {.TunerDisplayName = "DVBT_TUNER"}
+                saved.ItemQueue.Add(New TunerConfig.Tuner With {.Action = TunerActions.Record, .SubChannel = "BBC ONE", .Frequency = 506000, .ONID = 9018, .TSID = 4164, .SID = 4287,
+                                                               .StartTime = CV247Utility.Instance.ToDateTimeString_ISO8601(start), .StopTime = CV247Utility.Instance.ToDateTimeString_ISO8601(start.AddHours(1))})
+                CV247Utility.Instance.WriteXmlDVRTunerAction(saved, DVR_STAKEHOLDER.DVR_SERVICE, 4)
+                CaptureAndConvert.Utilities.RegistryEditor.Instance.Write(4, "DTTScanned", "1")
+                Try
+                    Dim control As CDVRRecordControl = CDVRRecordControl.Instance(4)
+                    ActionQueue.Instance(4).FileName = Nothing
+                    host.Controls.Add(control)
+                    host.Show()
+                    DvrScope.Pump(Function() control.IsDisposed OrElse dvr.Get(Of ListView)("scheduledItemListView", control).Items.Count = 1, 5)
+                    Assert.False(control.IsDisposed)
+                    Assert.Single(dvr.Get(Of ListView)("scheduledItemListView", control).Items)
+                    host.Controls.Remove(control)
+                Finally
+                    Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(CaptureAndConvert.Utilities.RegistryEditor.DVR_KEY & "\Source4")
+                        key.DeleteValue("DTTScanned", False)
+                    End Using
+                End Try
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ServiceStart_ReportsThatTheServiceStatusCannotBeRead()
             Using dvr As New DvrScope()
                 Dim controller As New CDVRServiceController("Checking")
