@@ -14,6 +14,8 @@ Public Class DVBWTV2SRT
 
 #Region "Member Variables"
     Private _convertGraph As ConvertGraph
+    Private _conversionFailure As Exception
+    Private ReadOnly _exitLock As New Object()
 #End Region
 
 #Region "Properties"
@@ -93,6 +95,7 @@ Public Class DVBWTV2SRT
     End Sub
 
     Public Sub Start()
+        Dim waited As Boolean = False
         Try
             LnLog("Start...")
             ' GetDirectoryName drops the file name, so a missing output folder is created
@@ -113,10 +116,20 @@ Public Class DVBWTV2SRT
             _convertGraph.Start()
             ' Start does not return until a callback sets exitEvent; the teardown in
             ' BlockAndWait runs before it returns.
+            waited = True
             BlockAndWait()
+            If _conversionFailure IsNot Nothing Then
+                Throw New Exception("Conversion failed.", _conversionFailure)
+            End If
             LogLn("Start done.")
         Catch ex As Exception
             LnLog("Encountered an excpetion in Start." & vbCrLf & ex.ToString())
+            If Not waited Then
+                Logger.Remove247CaptureLogFile()
+                CV247Utility.Instance().Dispose()
+                CV247Utility.CloseLogFileAndRemoveFromTraceListener(CVLogger)
+                CVLogger = Nothing
+            End If
             ' Rethrown after logging so the caller still sees the failure.
             Throw
         End Try
@@ -125,8 +138,10 @@ Public Class DVBWTV2SRT
     Private Sub OnConversionFailure(ByVal ex As Exception)
         Try
             LnLog("OnConversionFailure...")
-            ' Failure releases the wait in the same way as completion, so Start returns
-            ' normally after a conversion failure.
+            Log(ex.ToString())
+            _conversionFailure = ex
+            ' Failure releases the wait in the same way as completion; Start then throws
+            ' with the recorded failure.
             ExitProcess()
             LogLn("OnConversionFailure DONE.")
         Catch threadEx As System.Threading.ThreadAbortException
@@ -153,6 +168,10 @@ Public Class DVBWTV2SRT
     Public Sub BlockAndWait()
         LnLog("BlockAndWait...")
         exitEvent.WaitOne()
+        SyncLock _exitLock
+            exitEvent.Close()
+            exitEvent = Nothing
+        End SyncLock
         LogLn("BlockAndWait DONE.")
 
         ' Runs only after the wait ends, so the shared utility and logger are torn down after
@@ -165,15 +184,15 @@ Public Class DVBWTV2SRT
 
     Protected exitEvent As New System.Threading.ManualResetEvent(False)
     ''' <summary>
-    ''' Set, then Close and clear, so a second call from the other callback finds Nothing and
-    ''' does nothing.
+    ''' Set under a lock; BlockAndWait closes and clears it after the wait, so a later call
+    ''' finds Nothing and does nothing.
     ''' </summary>
     Public Overridable Sub ExitProcess()
-        If Not IsNothing(exitEvent) Then
-            exitEvent.Set()
-            exitEvent.Close()
-            exitEvent = Nothing
-        End If
+        SyncLock _exitLock
+            If Not IsNothing(exitEvent) Then
+                exitEvent.Set()
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>

@@ -143,6 +143,16 @@ Namespace DigitalVideoRecorderTests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub DvbSubtitles_StartReportsTheFailureOfARecordingWithoutSubtitles()
+            Using dvr As New DvrScope()
+                Dim recording As String = Media.Make(Path.Combine(dvr.Dir, "rec.wtv"), "-f matroska")
+                Dim converter As New DVBWTV2SRT With {.InputWTVFileFullPath = recording, .OutputSRTFileFullPath = Path.Combine(dvr.Dir, "out", "rec.srt"), .SplicePoints = {}, .DesiredChapters = {True}}
+                converter.Init()
+                Assert.ThrowsAny(Of Exception)(Sub() converter.Start())
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
