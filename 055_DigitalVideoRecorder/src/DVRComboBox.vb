@@ -214,6 +214,7 @@ Public Class DVRComboBox
             Else
                 e.Graphics.DrawString(Me.Text, e.Font, forColor, e.Bounds.Left, e.Bounds.Top)
             End If
+            forColor.Dispose()
 
         End Try
     End Sub
@@ -227,7 +228,7 @@ Public Class DVRComboBox
     End Sub
 
     Public Shadows Sub LogLn(ByVal msg As String)
-        Me.LogLn(msg)
+        CaptureAndConvert.Utilities.Logger.LogLn(msg)
     End Sub
 
     Private Sub LogException(ByVal ex As Exception)
