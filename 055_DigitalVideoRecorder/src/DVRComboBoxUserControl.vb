@@ -139,7 +139,7 @@ Public Class DVRComboBoxUserControl
     End Sub
 
     Public Shadows Sub LogLn(ByVal msg As String)
-        Me.LogLn(msg)
+        CaptureAndConvert.Utilities.Logger.LogLn(msg)
     End Sub
 
     Private Sub LogException(ByVal ex As Exception)
