@@ -84,6 +84,7 @@ Public Class DVRListView
     ''' 4102 is 0x1006, that is LVM_FIRST + 6.
     ''' </summary>
     Public Const LVM_SETITEM As Integer = 4102
+    Private Const LVM_SETITEMW As Integer = (LVM_FIRST + 76)
     Public Const LVIF_TEXT As Int32 = &H1
     Public Const LVIF_IMAGE As Int32 = &H2
 
@@ -138,7 +139,7 @@ Public Class DVRListView
         lvi.pszText = txt
         lvi.mask = mask
         lvi.iImage = imgIndex
-        SendMessage(lviHandle, LVM_SETITEM, 0, lvi)
+        SendMessage(lviHandle, If(Marshal.SystemDefaultCharSize = 2, LVM_SETITEMW, LVM_SETITEM), 0, lvi)
     End Sub
 
     Public Sub SetButtonColors()
