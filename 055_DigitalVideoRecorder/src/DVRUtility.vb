@@ -19,11 +19,13 @@ Public Class DVRUtility
 #Region "Properties"
     Public Shared ReadOnly Property DVRLogger() As System.Diagnostics.TextWriterTraceListener
             Get
-                If _logWriter Is Nothing Then
-                    CreateLogWriter()
-                End If
+                SyncLock GetType(DVRUtility)
+                    If _logWriter Is Nothing Then
+                        CreateLogWriter()
+                    End If
 
-                Return _logWriter
+                    Return _logWriter
+                End SyncLock
             End Get
         End Property
 #End Region
