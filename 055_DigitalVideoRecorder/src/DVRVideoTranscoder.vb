@@ -131,13 +131,8 @@ Public Class DVRVideoTranscoder
                     'Load the video
                     If videoEditing IsNot Nothing AndAlso videoEditing.LoadMovie(Me._sourceVideoFilePath, sourceType, Nothing) Then
                         ' Show the general editing wizard
-                        Try
-                            ' An exception from the dialog is swallowed; the result stays None and
-                            ' counts as cancelled.
-                            splitWizardResult = videoEditing.ShowDialog()
-
-                        Catch ex As Exception
-                        End Try
+                        ' An exception from the dialog is passed on to the outer handler.
+                        splitWizardResult = videoEditing.ShowDialog()
                         Me._newVideoTitle = videoEditing.VideoTitle
                         Me._pendingTranscodeVideo = videoEditing.CVOptimiseQueue
                         videoEditing.Dispose()
@@ -167,6 +162,10 @@ Public Class DVRVideoTranscoder
                 msg = "The ElvaRia Digital Video Recorder could not start to edit current audio file." + vbCrLf + vbCrLf + ex.Message
             End If
             MsgBox(msg, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "ElvaRia Digital Video Recorder")
+        Finally
+            If videoEditing IsNot Nothing Then
+                videoEditing.Dispose()
+            End If
         End Try
         Return returnValue
     End Function
@@ -499,7 +498,7 @@ Public Class DVRVideoTranscoder
                         Application.DoEvents()
                         System.Threading.Thread.Sleep(500)
                         If Me._progressForm IsNot Nothing Then
-                            Me._progressForm.Close()
+                            Me.CloseProgressForm()
                             Me._progressForm = Nothing
                         End If
                     Else
@@ -616,7 +615,7 @@ Public Class DVRVideoTranscoder
                 Application.DoEvents()
                 System.Threading.Thread.Sleep(500)
                 If Me._progressForm IsNot Nothing Then
-                    Me._progressForm.Close()
+                    Me.CloseProgressForm()
                     Me._progressForm = Nothing
                 End If
             Else
@@ -638,7 +637,7 @@ Public Class DVRVideoTranscoder
             If Me._progressForm IsNot Nothing Then
                 RemoveHandler Me._progressForm.TranscodingCancelled, AddressOf Me.OnCancelTranscoding
                 RemoveHandler Me._progressForm.ImportCompleted, AddressOf Me.OnLibraryImportComplete
-                Me._progressForm.Close()
+                Me.CloseProgressForm()
                 Me._progressForm = Nothing
             End If
             ' This runs after the completion handlers and the acknowledgement wait. It removes the
@@ -720,6 +719,14 @@ Public Class DVRVideoTranscoder
         Catch ex As Exception
             DVRUtility.Log(ex.ToString())
         End Try
+    End Sub
+
+    Private Sub CloseProgressForm()
+        If Me._progressForm.InvokeRequired Then
+            Me._progressForm.Invoke(New MethodInvoker(AddressOf Me._progressForm.Close))
+        Else
+            Me._progressForm.Close()
+        End If
     End Sub
 
     Private Sub OnLibraryImportComplete(ByVal sender As Object, ByVal e As EventArgs)
