@@ -20,9 +20,9 @@ Public Class FileExistsAssertor
     ''' </summary>
     Public Sub Assert(ByVal context As System.Collections.Hashtable, ByVal services As IServiceProvider) Implements IAssertor.Assert
         Dim expression As String = fileExists
-        ' Only the "context:" prefix is dropped; the remainder is used directly as the path.
+        ' With the "context:" prefix, the remainder names the context entry that holds the path.
         If expression.StartsWith("context:") Then
-            expression = expression.Substring("context:".Length)
+            expression = Convert.ToString(context(expression.Substring("context:".Length)))
         End If
 
         ' An empty path, including a bare "context:", fails before the disk is checked.
