@@ -10,6 +10,8 @@ Public Class CDVRWorkingDirectoryForm
 
     Private capturePath As String
 
+    Private relocateFailed As Boolean
+
     Public Sub New()
         MyBase.New()
 
@@ -114,9 +116,10 @@ Public Class CDVRWorkingDirectoryForm
 
 
     Public Sub relocateData(ByVal sourceDVRCaptureDirInfo As IO.DirectoryInfo, ByVal targetFolderPath As IO.DirectoryInfo)
+        relocateFailed = False
         Try
             ' Set the progress bar base on total file(s).
-            fileTransferProgressBar.Maximum = sourceDVRCaptureDirInfo.GetFiles().Length
+            fileTransferProgressBar.Maximum = sourceDVRCaptureDirInfo.GetFiles("*", System.IO.SearchOption.AllDirectories).Length
             fileTransferProgressBar.Value = 0
 
             ' Copy files.
@@ -130,12 +133,12 @@ Public Class CDVRWorkingDirectoryForm
 
             ' Copy directories.
             For Each existingFolder As System.IO.DirectoryInfo In sourceDVRCaptureDirInfo.GetDirectories()
-                ' Copies one level deep: files directly inside each subfolder, not folders nested
-                ' below them.
-                For Each existingFile As System.IO.FileInfo In existingFolder.GetFiles()
+                ' Copies every file below each subfolder, recreating the nested folders in the
+                ' target.
+                For Each existingFile As System.IO.FileInfo In existingFolder.GetFiles("*", System.IO.SearchOption.AllDirectories)
                     Try
                         ' If the sub-folder not existed in target folder, then create it.
-                        Dim targetSubFolder As New System.IO.DirectoryInfo(System.IO.Path.Combine(targetFolderPath.FullName, existingFolder.Name))
+                        Dim targetSubFolder As New System.IO.DirectoryInfo(System.IO.Path.Combine(targetFolderPath.FullName, existingFile.DirectoryName.Substring(sourceDVRCaptureDirInfo.FullName.Length).TrimStart(System.IO.Path.DirectorySeparatorChar)))
                         ' The target subfolder is made on its first file, so empty source
                         ' subfolders are not recreated.
                         If Not targetSubFolder.Exists() Then
@@ -146,11 +149,13 @@ Public Class CDVRWorkingDirectoryForm
                         fileTransferProgressBar.Value += 1
                         Application.DoEvents()
                     Catch ex As Exception
+                        relocateFailed = True
                         LogException(ex)
                     End Try
                 Next
             Next
         Catch ex As Exception
+            relocateFailed = True
             LogException(ex)
         End Try
     End Sub
@@ -202,24 +207,27 @@ Public Class CDVRWorkingDirectoryForm
 
             ' Relocate DVR capture file(s) folder to a new location (If it is required, otherwise skip this step).
             workingFoldTextBox.Text = FolderBrowserDialog1.SelectedPath
-            ' relocateData logs errors rather than throwing, so the success prompt below appears
-            ' either way.
+            ' relocateData logs errors rather than throwing and sets relocateFailed, so the clear
+            ' offer below is skipped when any copy failed.
             relocateData(New IO.DirectoryInfo(capturePath), New IO.DirectoryInfo(FolderBrowserDialog1.SelectedPath))
             ' Optionally remove files in the previous recording folder.
-            If MsgBox("The ElvaRia Digital Video Recorder recording folder is successfully changed to: " & Chr(13) & Chr(10) & FolderBrowserDialog1.SelectedPath & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "Do you wish to clear your previous recording folder: " & Chr(13) & Chr(10) & capturePath & "? ", MsgBoxStyle.Question Or MsgBoxStyle.OkCancel, "ElvaRia Digital Video Recorder") = MsgBoxResult.Ok Then
+            If relocateFailed Then
+                MsgBox("Some recordings could not be copied to: " & Chr(13) & Chr(10) & FolderBrowserDialog1.SelectedPath & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "The previous recording folder has not been cleared: " & Chr(13) & Chr(10) & capturePath, MsgBoxStyle.Exclamation, "ElvaRia Digital Video Recorder")
+            ElseIf MsgBox("The ElvaRia Digital Video Recorder recording folder is successfully changed to: " & Chr(13) & Chr(10) & FolderBrowserDialog1.SelectedPath & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "Do you wish to clear your previous recording folder: " & Chr(13) & Chr(10) & capturePath & "? ", MsgBoxStyle.Question Or MsgBoxStyle.OkCancel, "ElvaRia Digital Video Recorder") = MsgBoxResult.Ok Then
                 clearDirectory(New IO.DirectoryInfo(capturePath))
             End If
 
-            ' Enable the buttons again.
+            ' Enable the buttons again; Apply stays off until another folder is chosen.
             browseButton.Enabled = True
             okBtn.Enabled = True
             cancelBtn.Enabled = True
-            applyBtn.Enabled = True
+            applyBtn.Enabled = False
             Me.Cursor = System.Windows.Forms.Cursors.Default
             Application.DoEvents()
 
             ' The registry value is written only after copying and the optional clear have run.
             RegistryEditor.Instance().WriteCVLibraryRegistryValue(CaptureAndConvert.Constants.REG_CaptureFolder, FolderBrowserDialog1.SelectedPath)
+            capturePath = FolderBrowserDialog1.SelectedPath
 
         End If
     End Sub

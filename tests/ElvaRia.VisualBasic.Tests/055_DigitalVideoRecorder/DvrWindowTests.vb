@@ -160,6 +160,22 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub MoveRecordingFolder_KeepsNestedRecordingsAndOkDoesNotMoveAgain()
+            Using dvr As New DvrScope(), form As New CDVRWorkingDirectoryForm()
+                Dim target As String = Path.Combine(dvr.Dir, "New")
+                Directory.CreateDirectory(Path.Combine(dvr.Capture, "Tuner1", "Week1"))
+                System.IO.File.WriteAllText(Path.Combine(dvr.Capture, "Tuner1", "Week1", "c.wtv"), "c")
+                Directory.CreateDirectory(target)
+                form.Show()
+                dvr.Get(Of FolderBrowserDialog)("FolderBrowserDialog1", form).SelectedPath = target
+                dvr.Call("applyBtn_Click", {Nothing, EventArgs.Empty}, form)
+                dvr.Call("okBtn_Click", {Nothing, EventArgs.Empty}, form)
+                Assert.Equal("c", System.IO.File.ReadAllText(Path.Combine(target, "Tuner1", "Week1", "c.wtv")))
+                Assert.Single(dvr.Boxes, Function(t) t.StartsWith("Are you sure"))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub TunerSettings_SavesTheUncheckedTunerAsDisabledAndReopensTheWindowWithIt()
             Using dvr As New DvrScope(), answer As New Timer() With {.Interval = 50}
                 ElvaRia.Components.Configuration.CConfig.DVR.MaxTunersCount = 2
