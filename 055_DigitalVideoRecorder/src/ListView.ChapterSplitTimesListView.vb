@@ -11,6 +11,7 @@ Public Class ChapterSplitTimesListView
         If m_bIsFromDoubleClick Then
             ice.NewValue = ice.CurrentValue
             m_bIsFromDoubleClick = False
+            boxticked = False
         ElseIf SelectedItems.Count <= 1 Then
             MyBase.OnItemCheck(ice)
         Else
@@ -32,6 +33,7 @@ Public Class ChapterSplitTimesListView
             m_bIsFromDoubleClick = True
         Else
             m_bIsFromDoubleClick = False
+            boxticked = False
             MyBase.OnMouseDown(e)
         End If
     End Sub
