@@ -31,10 +31,32 @@ Public Class SimpleIntComparer
                 Return -1
             End If
         Catch
-            ' Any failure, such as Nothing, a missing ")" or non-numeric text, counts as
-            ' equal.
-            Return 0
+            ' Any failure, such as Nothing, a missing ")" or non-numeric text, sorts
+            ' before numbered entries, and such entries sort among themselves as plain text.
+            Dim n1 As Integer
+            Dim n2 As Integer
+            Dim ok1 As Boolean = TryGetNumber(x, n1)
+            Dim ok2 As Boolean = TryGetNumber(y, n2)
+            If ok1 Then
+                Return 1
+            ElseIf ok2 Then
+                Return -1
+            End If
+            Return String.CompareOrdinal(Convert.ToString(x), Convert.ToString(y))
         End Try
 
+    End Function
+
+    Private Function TryGetNumber(ByVal o As Object, ByRef n As Integer) As Boolean
+        Try
+            Dim s As String = o
+            Dim index As Integer = s.IndexOf("(")
+            Dim last As Integer = s.IndexOf(")")
+            s = s.Substring(index + 1, last - index - 1)
+            n = s
+            Return True
+        Catch
+            Return False
+        End Try
     End Function
 End Class
