@@ -626,8 +626,8 @@ Partial Public Class CDVRMultipleCaptureDevices
                 Else
                     Array.Sort(duplicateAdds, comparer)
                     Dim lastItem As String = duplicateAdds(duplicateAdds.Length - 1)
-                    Dim start As Integer = lastItem.IndexOf("(")
-                    Dim [end] As Integer = lastItem.IndexOf(")")
+                    Dim start As Integer = lastItem.LastIndexOf("(")
+                    Dim [end] As Integer = lastItem.LastIndexOf(")")
                     lastItem = lastItem.Substring(start + 1, [end] - start - 1)
                     suffix = Path.Combine(captureDir, suffix & "(" & (Convert.ToInt32(lastItem) + 1).ToString & ")" & fileSuffix)
                 End If

@@ -4,7 +4,7 @@ Public Class SimpleIntComparer
     Implements IComparer
 
     ''' <summary>
-    ''' Compares the integers between the first "(" and first ")", so "Cam (10)" sorts after
+    ''' Compares the integers between the last "(" and last ")", so "Cam (10)" sorts after
     ''' "Cam (9)" rather than before it as plain text.
     ''' </summary>
     Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
@@ -13,12 +13,12 @@ Public Class SimpleIntComparer
             Dim s2 As String = y
 
             'Trim to get number
-            Dim index As Integer = s1.IndexOf("(")
-            Dim last As Integer = s1.IndexOf(")")
+            Dim index As Integer = s1.LastIndexOf("(")
+            Dim last As Integer = s1.LastIndexOf(")")
             s1 = s1.Substring(index + 1, last - index - 1)
 
-            index = s2.IndexOf("(")
-            last = s2.IndexOf(")")
+            index = s2.LastIndexOf("(")
+            last = s2.LastIndexOf(")")
             s2 = s2.Substring(index + 1, last - index - 1)
             'Then compare
             Dim i1 As Integer = s1
@@ -50,8 +50,8 @@ Public Class SimpleIntComparer
     Private Function TryGetNumber(ByVal o As Object, ByRef n As Integer) As Boolean
         Try
             Dim s As String = o
-            Dim index As Integer = s.IndexOf("(")
-            Dim last As Integer = s.IndexOf(")")
+            Dim index As Integer = s.LastIndexOf("(")
+            Dim last As Integer = s.LastIndexOf(")")
             s = s.Substring(index + 1, last - index - 1)
             n = s
             Return True

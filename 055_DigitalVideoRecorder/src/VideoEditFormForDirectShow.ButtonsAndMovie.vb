@@ -217,8 +217,8 @@ Partial Public Class VideoEditFormForDirectShow
             Else
                 System.Array.Sort(previousCaptureFiles, csc)
                 Dim previousCaptureFilename As String = previousCaptureFiles(previousCaptureFiles.Length - 1)
-                Dim index1 As Integer = previousCaptureFilename.IndexOf("(")
-                Dim index2 As Integer = previousCaptureFilename.IndexOf(")")
+                Dim index1 As Integer = previousCaptureFilename.LastIndexOf("(")
+                Dim index2 As Integer = previousCaptureFilename.LastIndexOf(")")
                 previousCaptureFilename = previousCaptureFilename.Substring(index1 + 1, index2 - index1 - 1)
                 newFilename = defaultFolderFullPath & newFilename & "(" & (CType(previousCaptureFilename, Integer) + 1).ToString & ")" & addExtension
             End If
@@ -404,34 +404,30 @@ Partial Public Class VideoEditFormForDirectShow
     End Sub
 
     Private Function OpenInputFile() As Boolean
-        Try
-            ' The end of the current chapter starts at the full duration until a chapter is
-            ' highlighted.
-            currentChapterEnd = player.DurationInRefTime
+        Do
+            Try
+                ' The end of the current chapter starts at the full duration until a chapter is
+                ' highlighted.
+                currentChapterEnd = player.DurationInRefTime
 
-            Windows.Forms.Application.DoEvents()
-            ResetChapterTimesArray()
-            RemoveSplitLabels()
-            ListViewChapterSplitTimes.Items.Clear()
-            EnableVideoEditButtons()
-            DisplayChapterSplits()
-
-        Catch ex As Exception
-            ' A failure is retried by calling this method again until findFileAttempt reaches
-            ' 20000. The counter is a field and is not reset in this method.
-            If (findFileAttempt < 20000) Then
-                findFileAttempt += 1
-
-                If OpenInputFile() Then
-                    Return True
+                Windows.Forms.Application.DoEvents()
+                ResetChapterTimesArray()
+                RemoveSplitLabels()
+                ListViewChapterSplitTimes.Items.Clear()
+                EnableVideoEditButtons()
+                DisplayChapterSplits()
+                Return True
+            Catch ex As Exception
+                ' A failure is retried in this loop until findFileAttempt reaches
+                ' 20000. The counter is a field and is not reset in this method.
+                If (findFileAttempt < 20000) Then
+                    findFileAttempt += 1
+                Else
+                    DisableVideoEditButtons()
+                    Return False
                 End If
-            End If
-
-            DisableVideoEditButtons()
-            Return False
-        End Try
-
-        Return True
+            End Try
+        Loop
     End Function
 
     Private Sub EnableVideoEditButtons()
@@ -462,12 +458,14 @@ Partial Public Class VideoEditFormForDirectShow
             opf.Filter = "AVI Video Files|*.avi;"
 
             If opf.ShowDialog <> DialogResult.OK Then
+                opf.Dispose()
                 Me.Cursor = Cursors.Default
                 Return False
             End If
 
             filename = opf.FileName
         End If
+        opf.Dispose()
 
         TextBoxInput.Text = filename
         Me.sourceType = sourceType
@@ -487,6 +485,12 @@ Partial Public Class VideoEditFormForDirectShow
 
             ' Owner is set to the panel handle and IndexPath to the capture folder before Open, so
             ' both are in place when the file is opened.
+            If player IsNot Nothing Then
+                updatePlayerPositionTimer.Enabled = False
+                updateSliderPositionTimer.Enabled = False
+                player.Dispose()
+                player = Nothing
+            End If
             player = New CVEditPlayer(filename, False, ApplicationSource.DVR)
 
             Dim isMpegFile As Boolean = MpegHelper.IsMpegFile(filename)
@@ -504,6 +508,10 @@ Partial Public Class VideoEditFormForDirectShow
             ' both use it.
             videofilename = filename
         Catch ex As Exception
+            If player IsNot Nothing Then
+                player.Dispose()
+                player = Nothing
+            End If
             Dim mediaTypeStr As String = "video"
             ' This decides only whether the error message says audio or video.
             If DirectShowUtils.Instance().ContainerHasAudioDataOnly(ApplicationSource.DVR, filename, AudioEncodingType.AudioNotSet) Then
@@ -518,6 +526,7 @@ Partial Public Class VideoEditFormForDirectShow
         End Try
 
 
+        findFileAttempt = 0
         If OpenInputFile() Then
             Dim str() As String = TimeNotationInArray(player.Duration)
             totalHourLabel.Text = str(0)
@@ -663,8 +672,8 @@ Partial Public Class VideoEditFormForDirectShow
         Catch ex As Exception
         End Try
 
-        iminutes = System.Math.Round((tmpseconds - iseconds) / 60 Mod 60)
-        ihours = System.Math.Round(((tmpseconds - iseconds) / 60 - iminutes) / 60)
+        iminutes = System.Math.Floor(System.Math.Round(tmpseconds) / 60) Mod 60
+        ihours = System.Math.Floor(System.Math.Round(tmpseconds) / 3600)
         Dim stimeseconds As String = iseconds.ToString
         Dim stimeminutes As String = iminutes.ToString
         Dim stimehours As String = ihours.ToString

@@ -71,6 +71,29 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub ChapterEditor_NumbersTheAddFileAfterTheHighestOneInAFolderWithParentheses()
+            Using dvr As New DvrScope()
+                Dim folder As String = Path.Combine(dvr.Dir, "Rec (TV)") & Path.DirectorySeparatorChar
+                Dim clip As String = Media.Make(folder & "show.ts", "-f mpegts")
+                For Each name As String In {"show.add", "show(9).add", "show(10).add"}
+                    System.IO.File.WriteAllText(folder & name, "")
+                Next
+                Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Library")
+                    key.SetValue(CaptureAndConvert.Constants.REG_CaptureFolder, folder)
+                End Using
+                Using editor As New VideoEditFormForDirectShow(dvr.Dir & "\", 1, 1)
+                    Assert.True(editor.LoadMovie(clip, 1, Nothing))
+                    editor.Show()
+                    dvr.Get(Of TextBox)("txtTitle", editor).Text = "Show"
+                    Dim rating As ComboBox = dvr.Get(Of ComboBox)("cmbRating", editor)
+                    If rating.Enabled Then rating.SelectedIndex = 1
+                    dvr.Call("ButtonSaveChapters_Click", {Nothing, EventArgs.Empty}, editor)
+                    Assert.Equal("show(11)", editor.CVOptimiseQueue.ID)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Publish_MovesTheEncryptedChaptersAndTheirPackageIntoTheSharedFolder()
             Using dvr As New DvrScope()
                 Dim one As String = Media.Make(Path.Combine(dvr.Capture, "one.mp4"), "-c:v mpeg4 -c:a aac", 2)
