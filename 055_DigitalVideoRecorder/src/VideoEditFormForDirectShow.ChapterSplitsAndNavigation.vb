@@ -551,6 +551,7 @@ Partial Public Class VideoEditFormForDirectShow
 
 
             grpVideoPreview.Controls.Remove(CType(splitMarkers(i), Label))
+            CType(splitMarkers(i), Label).Dispose()
 
             splitMarkers.Remove(splitMarkers(i))
 
@@ -855,6 +856,8 @@ Partial Public Class VideoEditFormForDirectShow
             Dim imageAttrib As New ImageAttributes()
             imageAttrib.SetColorMatrix(transparencyMatrix)
             g.DrawImage(original, New Rectangle(0, 0, original.Width, original.Height), 0, 0, original.Width, original.Height, GraphicsUnit.Pixel, imageAttrib)
+            imageAttrib.Dispose()
+            g.Dispose()
 
             frames(i) = newBitmap
             alpha += 0.1F
