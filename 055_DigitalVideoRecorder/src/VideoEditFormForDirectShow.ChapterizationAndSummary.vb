@@ -195,8 +195,8 @@ Partial Public Class VideoEditFormForDirectShow
                     item.Checked = chapter.Enabled
                 Next
 
-                Me.ListViewChapterSplitTimes.ResumeLayout()
             End If
+            Me.ListViewChapterSplitTimes.ResumeLayout()
         End If
     End Sub
 
