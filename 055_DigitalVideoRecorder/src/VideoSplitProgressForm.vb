@@ -6,16 +6,30 @@ Partial Public Class VideoSplitProgressForm
     Private conversionProgress As Integer = 0
 
     Public Property Maximum() As Integer Implements IProgressMonitor.Maximum
+        Get
+            Return prgProgress.Maximum
+        End Get
+        Set(ByVal newValue As Integer)
+            prgProgress.Maximum = newValue
+        End Set
+    End Property
 
     Public Property Minimum() As Integer Implements IProgressMonitor.Minimum
+        Get
+            Return prgProgress.Minimum
+        End Get
+        Set(ByVal newValue As Integer)
+            prgProgress.Minimum = newValue
+        End Set
+    End Property
 
     Public Property Value() As Integer Implements IProgressMonitor.Value
         Get
             Return conversionProgress
         End Get
         Set(ByVal newValue As Integer)
-            ' Minimum and Maximum only store numbers. The bar keeps its own range, 0 to 100 by
-            ' default, and throws for a value outside it.
+            ' Minimum and Maximum set the bar's range, 0 to 100 by default, and the bar
+            ' throws for a value outside it.
             conversionProgress = newValue
 
             Me.Text = String.Format("ElvaRia Video Splitter - {0}%", conversionProgress)

@@ -11,11 +11,26 @@ Public Class frmDVRVideoTranscodingProgress
     Private conversionProgress As Integer = 0
 
     ''' <summary>
-    ''' Minimum and Maximum are only stored. prgProgress keeps its default 0 to 100 range, so Value
-    ''' must stay within it.
+    ''' Minimum and Maximum set prgProgress's range, 0 to 100 by default, so Value must stay within
+    ''' it.
     ''' </summary>
     Public Property Maximum() As Integer Implements IProgressMonitor.Maximum
+        Get
+            Return prgProgress.Maximum
+        End Get
+        Set(ByVal value As Integer)
+            prgProgress.Maximum = value
+        End Set
+    End Property
+
     Public Property Minimum() As Integer Implements IProgressMonitor.Minimum
+        Get
+            Return prgProgress.Minimum
+        End Get
+        Set(ByVal value As Integer)
+            prgProgress.Minimum = value
+        End Set
+    End Property
 
     Public Property Value() As Integer Implements IProgressMonitor.Value
         Get
