@@ -263,6 +263,7 @@ Public Class addScheduleItemForManagedCPP
             And Me.channelName = String.Empty) Then
                 recordModeComboBox.SelectedIndex = 0
             ElseIf (Me.base.IsTunerSupportDVBTTV = True _
+            And recordModeComboBox.Items.Contains("Freeview (DVBT)") _
             And Me.previewPanelMode = CaptureAndConvert.TunerInput.FreeviewAntenna _
             And Not Me.channelName.Equals(String.Empty)) Then
                 channelComboBox.BeginUpdate()
@@ -310,8 +311,9 @@ Public Class addScheduleItemForManagedCPP
 
             Dim defaultStopTime As DateTime = defaultStartTime.AddMinutes(30)
             defaultStopTime = defaultStopTime.Subtract(New TimeSpan(0, 0, defaultStopTime.Second))
-            ' Only the hour and minute are copied. The date comes from the picker, which was set
-            ' to today above.
+            ' Only the hour and minute are copied. The date comes from the picker, which is set
+            ' to the date of the default start here.
+            Me.startDateTimePicker.Value = defaultStartTime
             Me.scheduledStartHourNumericUpDown.Value = defaultStartTime.Hour
             Me.scheduledStartMinuteNumericUpDown.Value = defaultStartTime.Minute
 
