@@ -71,6 +71,8 @@ Public Class frmDVRVideoTranscodingProgress
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
+        DirectCast(Me, IProgressMonitor).Minimum = 0
+        DirectCast(Me, IProgressMonitor).Maximum = 100
         Me.Text = "ElvaRia Publisher"
         lblVideoTitle.Text = videoTitle
         tlpVideoTitle.SetToolTip(lblVideoTitle, videoTitle)
