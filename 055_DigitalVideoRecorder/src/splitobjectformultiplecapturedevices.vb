@@ -132,11 +132,13 @@ Public Class SplitObjectForMultipleCaptureDevices
                 Dim dbcmd2 = New OleDbCommand(db2sql, sqlConnection)
                 dbcmd2.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
                 dbcmd2.Parameters("@ID").Value = categoryID
-                dbcmd2.Connection = New OleDbConnection(db.getConnectionString)
-                dbcmd2.Connection.Open()
-                ' When no category row matches, ExecuteScalar gives Nothing and this becomes 0.
-                categoryDefaultPermissionValue = Convert.ToInt32(dbcmd2.ExecuteScalar())
-                dbcmd2.Connection.Close()
+                Using permissionConnection As New OleDbConnection(db.getConnectionString)
+                    dbcmd2.Connection = permissionConnection
+                    dbcmd2.Connection.Open()
+                    ' When no category row matches, ExecuteScalar gives Nothing and this becomes 0.
+                    categoryDefaultPermissionValue = Convert.ToInt32(dbcmd2.ExecuteScalar())
+                    dbcmd2.Connection.Close()
+                End Using
                 dbcmd2.Dispose()
 
                 'Checks if the category chosen exists:
@@ -159,10 +161,12 @@ Public Class SplitObjectForMultipleCaptureDevices
 
                 db2sql = "INSERT INTO CV_Videos (CategoryID, VideoTitle, ObjectTypeID, PermissionValue) VALUES (" & categoryID & ", '" & title.Replace("'", "''") & "', 1," & categoryDefaultPermissionValue & ");"
                 Dim dbCmdInsert = New OleDbCommand(db2sql, sqlConnection)
-                dbCmdInsert.Connection = New OleDbConnection(db.getConnectionString)
-                dbCmdInsert.Connection.Open()
-                dbCmdInsert.ExecuteNonQuery()
-                dbCmdInsert.Connection.Close()
+                Using insertConnection As New OleDbConnection(db.getConnectionString)
+                    dbCmdInsert.Connection = insertConnection
+                    dbCmdInsert.Connection.Open()
+                    dbCmdInsert.ExecuteNonQuery()
+                    dbCmdInsert.Connection.Close()
+                End Using
                 dbCmdInsert.Dispose()
 
                 ' The new ID is read back by category, title and type, newest first, so the
@@ -184,7 +188,7 @@ Public Class SplitObjectForMultipleCaptureDevices
                 dbcmd.Dispose()
 
                 ' NULL stays unless the log has a date. That date is written as a #...# literal in
-                ' the current culture's short date format. This follows the same lookup as
+                ' month/day/year form whatever the culture. This follows the same lookup as
                 ' getBroadcastDate, so keep both in step.
                 dtValue = "NULL"
                 Dim xmlFilePath As String = System.IO.Path.ChangeExtension(Me.filename, "edit")
@@ -204,7 +208,7 @@ Public Class SplitObjectForMultipleCaptureDevices
 
                     If (oXmlNode IsNot Nothing AndAlso oXmlNode.InnerText <> String.Empty) Then
                         Dim broadcastDate As DateTime = DateTime.Parse(oXmlNode.InnerText)
-                        dtValue = "#" & broadcastDate.ToString("d") & "#"
+                        dtValue = "#" & broadcastDate.ToString("MM/dd/yyyy", System.Globalization.CultureInfo.InvariantCulture) & "#"
                     End If
                 End If
 
@@ -213,10 +217,12 @@ Public Class SplitObjectForMultipleCaptureDevices
                 ' The UPDATE above sets LocationRef to a random whole number from 1 to 11 times
                 ' 8379 times videoId. For example, 6 × 8379 × 42 = 2111508.
                 Dim dbCmdExtraParameters = New OleDbCommand(videoExtraParameters, sqlConnection)
-                dbCmdExtraParameters.Connection = New OleDbConnection(db.getConnectionString)
-                dbCmdExtraParameters.Connection.Open()
-                dbCmdExtraParameters.ExecuteNonQuery()
-                dbCmdExtraParameters.Connection.Close()
+                Using extraConnection As New OleDbConnection(db.getConnectionString)
+                    dbCmdExtraParameters.Connection = extraConnection
+                    dbCmdExtraParameters.Connection.Open()
+                    dbCmdExtraParameters.ExecuteNonQuery()
+                    dbCmdExtraParameters.Connection.Close()
+                End Using
                 dbCmdExtraParameters.Dispose()
 
             Catch ex As Exception
@@ -322,10 +328,12 @@ Public Class SplitObjectForMultipleCaptureDevices
                             db2sql = "INSERT INTO CV_VideoChapters (VideoID, ChapterTitle, ChapterNumber, ChapterTime, FileExtension, FileSize, PermissionValue) VALUES (" & videoId & ", ?, " & ChapterNumber & ",'" & duration & "','" & ext.Replace("'", "''") & "', " & CInt(fiChapterFile.Length / 1024) & "," & categoryDefaultPermissionValue & ");"
                             Dim dCVChapters = New OleDbCommand(db2sql, sqlConnection)
                             dCVChapters.Parameters.AddWithValue("@ChapterTitle", If(videoChapterName, String.Empty))
-                            dCVChapters.Connection = New OleDbConnection(db.getConnectionString)
-                            dCVChapters.Connection.Open()
-                            dCVChapters.ExecuteNonQuery()
-                            dCVChapters.Connection.Close()
+                            Using chapterConnection As New OleDbConnection(db.getConnectionString)
+                                dCVChapters.Connection = chapterConnection
+                                dCVChapters.Connection.Open()
+                                dCVChapters.ExecuteNonQuery()
+                                dCVChapters.Connection.Close()
+                            End Using
                             dCVChapters.Dispose()
 
                             db2sql = "SELECT ID FROM CV_VideoChapters WHERE VideoID =" & videoId & " AND ChapterNumber = " & ChapterNumber & ";"
@@ -442,7 +450,7 @@ Public Class SplitObjectForMultipleCaptureDevices
                 End Try
             End If
 
-            ' Yes restarts the whole import. No leaves the loop and returns True.
+            ' Yes restarts the whole import. No leaves the loop and returns False.
             If (repeatOperationQuestion = True) Then
                 Dim servicesStillRunningQuestion As MsgBoxResult
                 servicesStillRunningQuestion = MsgBox("The ElvaRia Digital Video Recorder was not able to import the selected video to your ElvaRia Library Server." & vbCrLf & vbCrLf + sqlErrorString + "Please check your connection to the ElvaRia Library Server." & vbCrLf & vbCrLf & "Try again?", (MsgBoxStyle.YesNo + (MsgBoxStyle.Question + MsgBoxStyle.Critical)), "ElvaRia Digital Video Recorder")
@@ -456,9 +464,9 @@ Public Class SplitObjectForMultipleCaptureDevices
 
         End While
 
-        ' Also reached when the user declined a retry, so True does not by itself mean the video
-        ' was imported.
-        Return True
+        ' Also reached when the user declined a retry, and then False is returned because the
+        ' video was not imported.
+        Return Not errorHasHappened
     End Function
 
 End Class

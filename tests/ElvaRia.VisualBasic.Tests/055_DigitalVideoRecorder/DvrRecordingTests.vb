@@ -120,7 +120,7 @@ Namespace DigitalVideoRecorderTests
             Using dvr As New DvrScope()
                 Dim clip As String = Media.Make(Path.Combine(dvr.Dir, "show.ts"), "-f mpegts")
                 Dim import As New SplitObjectForMultipleCaptureDevices("Show", 0, dvr.Dir & "\", Path.Combine(dvr.Dir, "ElvaRia.mdb"), clip, {clip}, {"One"}, "")
-                import.ImportVideo(0)
+                Assert.False(import.ImportVideo(0))
                 Assert.Contains(dvr.Boxes, Function(t) t.StartsWith("The ElvaRia Digital Video Recorder was not able to import the selected video"))
                 Assert.True(System.IO.File.Exists(clip))
                 Assert.False(Directory.Exists(Path.Combine(dvr.Dir, "Files")))
