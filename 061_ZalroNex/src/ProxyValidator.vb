@@ -240,7 +240,9 @@ Public Property ConnectionTimeout As Integer = 5000
                 If ex.Response IsNot Nothing Then
                     ' HTTP error statuses such as 407 or 502 arrive as a WebException that carries
                     ' the response, so the status is read from it.
-                    statusCode = CType(ex.Response, HttpWebResponse).StatusCode
+                    Using errorResponse As WebResponse = ex.Response
+                        statusCode = CType(errorResponse, HttpWebResponse).StatusCode
+                    End Using
                 End If
                 ' The inner exception, when present, names the underlying socket or
                 ' name-resolution failure more precisely.
