@@ -18,6 +18,7 @@ Public Class ZalroNexObject
         Dim proxyHost As String = ""
         Dim proxyUsername As String = ""
         Dim proxyPassword As String = ""
+        Dim elvariaRegistryKey As RegistryKey = Nothing
 
         ' ServicePointManager.Expect100Continue is process-wide, so every builder here
         ' re-reads it on each call. The argument "0" converts to False, which becomes the
@@ -27,11 +28,12 @@ Public Class ZalroNexObject
             ' (https://docs.microsoft.com/en-us/dotnet/framework/configure-apps/file-schema/network/httpwebrequest-element-network-settings)
             ServicePointManager.Expect100Continue = ZalroNexObject.IsExpect100ContinueEnabled("0")
 
-            Dim elvariaRegistryKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
-
             ' This throws when proxyAddress or proxyPort is absent, and also when the key
-            ' itself is missing, because the key opened above is then Nothing.
+            ' itself is missing. It runs before the key is opened here, because closing its own
+            ' handle of the same key ends this one too under Mono.
             ZalroNexObject.CheckLibraryRegistryKeys()
+
+            elvariaRegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
 
             ' Get proxy information from registry
             proxyHost = elvariaRegistryKey.GetValue("proxyAddress", "")
@@ -64,7 +66,7 @@ Public Class ZalroNexObject
             If CStr(elvariaRegistryKey.GetValue("useAutoProxy", "0")).Equals("1") Then
                 ' The address comes from running the PAC script at autoProxyAddress, and
                 ' WinHTTP failures surface here as an exception.
-                myelvariaproxy = GetAutoProxy(CStr(elvariaRegistryKey.GetValue("autoProxyAddress", "")), False)
+                myelvariaproxy = GetAutoProxy(CStr(elvariaRegistryKey.GetValue("autoProxyAddress", "")), bypassOnLocal)
             Else
                 ' Set Proxy
                 myelvariaproxy = New WebProxy(proxyServer, bypassOnLocal)
@@ -81,6 +83,10 @@ Public Class ZalroNexObject
 
         Catch ex As Exception
             Throw ex
+        Finally
+            If Not elvariaRegistryKey Is Nothing Then
+                elvariaRegistryKey.Close()
+            End If
         End Try
 
         Return elvariaWebProxy
@@ -95,9 +101,9 @@ Public Class ZalroNexObject
             Dim proxyServer As String = ""
             Dim proxyHost As String = ""
 
-            Dim elvariaRegistryKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
-
             ZalroNexObject.CheckLibraryRegistryKeys()
+
+            Dim elvariaRegistryKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
 
             ' Get proxy information from registry
             proxyHost = elvariaRegistryKey.GetValue("proxyAddress", "")
@@ -120,6 +126,7 @@ Public Class ZalroNexObject
     Public Shared Function Get247Proxy(ByVal bypassOnLocal As Boolean) As IWebProxy
         Dim my247Proxy As WebProxy
         Dim webProxy247 As IWebProxy
+        Dim vu24seven As RegistryKey = Nothing
         Dim proxyDomain As String = String.Empty
 
         Try
@@ -138,7 +145,7 @@ Public Class ZalroNexObject
             Dim proxyUsername As String
             Dim proxyPassword As String
 
-            Dim vu24seven As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia 24-7")
+            vu24seven = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia 24-7")
             Log("registry key is opened.")
 
             ' Get proxy information from registry
@@ -219,7 +226,7 @@ Public Class ZalroNexObject
 
             ' If auto proxy, get proxy address from pac file URL
             If CStr(vu24seven.GetValue("useAutoProxy", "0")).Equals("1") Then
-                my247Proxy = GetAutoProxy(CStr(vu24seven.GetValue("autoProxyAddress", "")), False)
+                my247Proxy = GetAutoProxy(CStr(vu24seven.GetValue("autoProxyAddress", "")), bypassOnLocal)
                 Log("currentProxy is created from GetAutoProxy")
             Else
                 my247Proxy = New WebProxy(proxyServer, bypassOnLocal)
@@ -240,6 +247,10 @@ Public Class ZalroNexObject
 
         Catch ex As Exception
             Throw ex
+        Finally
+            If Not vu24seven Is Nothing Then
+                vu24seven.Close()
+            End If
         End Try
 
         Return webProxy247
@@ -491,9 +502,9 @@ Public Class ZalroNexObject
         Dim proxyPassword As String = ""
 
         Try
-            Dim ElvaRiaLibrary As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
-
             CheckLibraryRegistryKeys()
+
+            Dim ElvaRiaLibrary As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
 
             proxyUsername = ElvaRiaLibrary.GetValue("proxyUserName", "")
             proxyPassword = ElvaRiaLibrary.GetValue("proxyPassword", "")
@@ -526,8 +537,9 @@ Public Class ZalroNexObject
     ''' A missing key or an unconvertible value returns defaultValue through the catch.
     ''' </summary>
     Public Shared Function IsExpect100ContinueEnabled(ByVal defaultValue As Boolean) As Boolean
+        Dim ElvaRiaLibrary As RegistryKey = Nothing
         Try
-            Dim ElvaRiaLibrary As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
+            ElvaRiaLibrary = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
 
             '=========================================================================
             '        Give a default value if it is not found in the Registry
@@ -550,6 +562,10 @@ Public Class ZalroNexObject
             End If
         Catch ex As Exception
             Return defaultValue
+        Finally
+            If Not ElvaRiaLibrary Is Nothing Then
+                ElvaRiaLibrary.Close()
+            End If
         End Try
     End Function
 
@@ -557,17 +573,14 @@ Public Class ZalroNexObject
         Dim proxyUsername As String = ""
         Dim proxyPassword As String = ""
 
+        Dim ElvaRiaLibrary As RegistryKey = Nothing
         Try
-            Dim ElvaRiaLibrary As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
-
             CheckLibraryRegistryKeys()
+
+            ElvaRiaLibrary = Registry.LocalMachine.OpenSubKey("SOFTWARE\\ElvaRia\\ElvaRia Library")
 
             proxyUsername = ElvaRiaLibrary.GetValue("proxyUserName", "")
             proxyPassword = ElvaRiaLibrary.GetValue("proxyPassword", "")
-
-            ' An empty plaintext proxyUserName means no header: "" is returned before the
-            ' encrypted values are read.
-            If proxyUsername = "" Then Return ""
 
             If Not (ElvaRiaLibrary.GetValue("ProxyUser") Is Nothing) Then
                 proxyUsername = SimpleDecrypt(ElvaRiaLibrary.GetValue("ProxyUser", "")).Trim
@@ -576,11 +589,19 @@ Public Class ZalroNexObject
                 proxyPassword = SimpleDecrypt(ElvaRiaLibrary.GetValue("ProxyPass", "")).Trim
             End If
 
+            ' An empty user name, once the encrypted values are read, means no header: "" is
+            ' returned.
+            If proxyUsername = "" Then Return ""
+
             ' Encoding.ASCII turns any non-ASCII character into "?" before encoding.
             Return "Basic " & Convert.ToBase64String(Encoding.ASCII.GetBytes(proxyUsername & ":" & proxyPassword))
 
         Catch ex As Exception
             Throw ex
+        Finally
+            If Not ElvaRiaLibrary Is Nothing Then
+                ElvaRiaLibrary.Close()
+            End If
         End Try
     End Function
 
@@ -756,6 +777,10 @@ Public Class ZalroNexObject
             End If
         Catch ex As Exception
             Throw New Exception("Cannot access ElvaRia Publisher proxy registry keys : " & ex.Message)
+        Finally
+            If Not ElvaRiaLibrary Is Nothing Then
+                ElvaRiaLibrary.Close()
+            End If
         End Try
     End Sub
 
@@ -776,6 +801,10 @@ Public Class ZalroNexObject
 
         Catch ex As Exception
             Throw New Exception("Cannot access ElvaRia 24-7 proxy registry keys : " & ex.Message)
+        Finally
+            If Not vu24seven Is Nothing Then
+                vu24seven.Close()
+            End If
         End Try
     End Sub
 

@@ -104,6 +104,15 @@ Namespace ZalroNexTests
         End Sub
 
         <Fact>
+        Public Sub AuthorisationHeaderFromSettingsSavedWithoutPlainUserName()
+            Using reg As New RegistryScope()
+                ZalroNexObject.SetElvaRiaLibraryProxySettings("proxy.local", "8080", "jo", "pw", True)
+
+                Assert.Equal("Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("jo:pw")), ZalroNexObject.GetProxyAuthorisationHeader())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ProxyObjectExSettingsReadBack()
             Using reg As New RegistryScope()
                 Dim settings As New ZalroNexObjectEx()
