@@ -192,9 +192,10 @@ Public Class ZalroNexObjectEx
                 Throw New Exception($"Unable to get proxy url from automatic script configuration. {msg} (error code: {err})")
             End If
         Catch ex As Exception
-            ' A lookup failure is only written to the event log and is not rethrown. lpszProxy
-            ' then stays Nothing, and the caller gets a WebProxy with no address.
+            ' A lookup failure is written to the event log and then rethrown, so the caller
+            ' never gets a WebProxy with no address.
             EventLog.WriteEntry("ZalroNex", ex.Message)
+            Throw ex
         Finally
             ' The session handle is closed whether or not the lookup succeeded.
             Win32Api.WinHttpCloseHandle(Proxy)
@@ -487,6 +488,8 @@ Public Class ZalroNexObjectEx
                 oRegKey.SetValue("useProxyServer", 0)
             End If
         Catch ex As Exception
+            Throw ex
+        Finally
             If oRegKey IsNot Nothing Then
                 oRegKey.Close()
             End If
