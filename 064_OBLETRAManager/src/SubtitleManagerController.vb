@@ -63,9 +63,10 @@ Friend Class SubtitleManagerController : Implements IDisposable
             Return Me.blEnabled
         End Get
         Set(ByVal value As Boolean)
-            ' Only the registry value is written. blEnabled keeps the value found at construction,
-            ' so the getter does not reflect this assignment.
+            ' The registry value is written and blEnabled is updated, so the getter reflects this
+            ' assignment.
             SetEditorFileEnableStatus(value)
+            Me.blEnabled = value
         End Set
     End Property
 #End Region
@@ -82,7 +83,16 @@ Friend Class SubtitleManagerController : Implements IDisposable
     End Sub
 
     Protected Sub Dispose(ByVal disposing As Boolean)
-
+        If disposing Then
+            For Each lpProceEditor As Process In Me.cntLstEditorProce
+                lpProceEditor.Dispose()
+            Next
+            Me.cntLstEditorProce.Clear()
+            If Not (Me.m_subtitleEditor Is Nothing) Then
+                Me.m_subtitleEditor.Dispose()
+                Me.m_subtitleEditor = Nothing
+            End If
+        End If
     End Sub
 #End Region
 
@@ -91,12 +101,17 @@ Friend Class SubtitleManagerController : Implements IDisposable
 #Region "Define procedures"
     ''' <summary>
     ''' Lookups run in this order and the first success wins. A registry entry that has Enabled set
-    ''' to 0 still leaves blExist and strEditorFilePath set, and the later lookups can then
-    ''' overwrite the path and mark the editor enabled.
+    ''' to 0 still leaves blExist and strEditorFilePath set, and the later lookups are then
+    ''' skipped so the editor stays disabled.
     ''' </summary>
     Private Sub Initialize()
         Try
             If InitializeFromRegistry() Then
+                Return
+            End If
+
+            ' An editor found through the registry but disabled there stays disabled.
+            If Me.blExist Then
                 Return
             End If
 
@@ -317,6 +332,7 @@ Friend Class SubtitleManagerController : Implements IDisposable
                         lpProceEditor.WaitForExit()
                     End If
                     Me.cntLstEditorProce.Remove(lpProceEditor)
+                    lpProceEditor.Dispose()
                 Catch lpThreadAbortEx As Threading.ThreadAbortException
                     Throw lpThreadAbortEx
                 Catch lpEx As Exception

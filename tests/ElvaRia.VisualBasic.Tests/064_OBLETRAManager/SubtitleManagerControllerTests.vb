@@ -106,12 +106,12 @@ Namespace OBLETRAManagerTests
                 Assert.Equal({"-f", "/tmp/in put.mp4", "-n", "1500", "-s", "/tmp/in put.srt", "-h", "77"}, RecordingExe.RecordedArgs(editor))
                 Assert.True(controller.SubtitleEditorProcess.StartInfo.RedirectStandardOutput)
 
-                Dim listed = EditorScope.Started(controller)
+                Dim listed = EditorScope.Started(controller).Select(Function(p) p.Id).ToList()
                 Assert.Equal(2, listed.Count)
                 controller.StopProcesses()
 
                 Assert.Empty(EditorScope.Started(controller))
-                Assert.True(listed.All(Function(p) p.HasExited))
+                Assert.All(listed, Sub(id) Assert.Throws(Of ArgumentException)(Function() Process.GetProcessById(id)))
                 Assert.False(controller.SubtitleEditorProcess.HasExited)
                 Kill(controller.SubtitleEditorProcess)
             End Using
@@ -151,15 +151,19 @@ Namespace OBLETRAManagerTests
         End Sub
 
         <Fact>
-        Public Sub DisabledRegistryEditorFallsThroughToHighestVersionWithEditorGuid()
+        Public Sub DisabledRegistryEditorStaysDisabledElseHighestVersionWithEditorGuidWins()
             Using scope As New EditorScope()
-                scope.SetValue("Path", RecordingExe.Make(scope.Root, "editor.exe"))
+                Dim disabled = RecordingExe.Make(scope.Root, "editor.exe")
+                scope.SetValue("Path", disabled)
                 scope.SetValue("Enabled", 0)
                 RecordingExe.Make(scope.Root, "sub_a.exe", New Version(1, 2, 0, 0))
                 Dim newest = RecordingExe.Make(scope.Root, "sub_b.exe", New Version(1, 10, 0, 0))
                 RecordingExe.Make(scope.Root, "other.exe", New Version(9, 0, 0, 0), withEditorGuid:=False)
                 File.WriteAllText(Path.Combine(scope.Root, "native.exe"), "MZ not a managed program")
 
+                Assert.Equal("True|False|" & disabled, scope.LookUpFromRoot())
+                scope.SetValue("Path", "")
+                File.Delete(Path.Combine(scope.Root, "lookup.txt"))
                 Assert.Equal("True|True|" & newest, scope.LookUpFromRoot())
             End Using
         End Sub
@@ -181,15 +185,16 @@ Namespace OBLETRAManagerTests
         End Sub
 
         <Fact>
-        Public Sub EnabledSetterWritesDwordAndGetterKeepsFoundValue()
+        Public Sub EnabledSetterWritesDwordAndGetterFollowsIt()
             Using scope As New EditorScope()
                 Dim controller As New SubtitleManagerController()
 
                 controller.Enabled = True
                 Assert.Equal({CObj(1), CObj(RegistryValueKind.DWord)}, {scope.GetValue("Enabled"), CObj(scope.GetKind("Enabled"))})
-                Assert.False(controller.Enabled)
+                Assert.True(controller.Enabled)
                 controller.Enabled = False
                 Assert.Equal(0, scope.GetValue("Enabled"))
+                Assert.False(controller.Enabled)
             End Using
         End Sub
 
