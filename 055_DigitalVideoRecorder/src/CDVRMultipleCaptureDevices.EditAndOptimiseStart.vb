@@ -40,9 +40,11 @@ Partial Public Class CDVRMultipleCaptureDevices
         Dim iret As Integer = -1
         Const MaxTitleLength = 60 'Limit of output mp4
 
+        Dim deviceMutes As List(Of Boolean) = Nothing
+        Dim videoEditForm As VideoEditFormForDirectShow = Nothing
         Try
             'disable RT preview for all devices first
-            Dim deviceMutes As New List(Of Boolean)(deviceControls.Count)
+            deviceMutes = New List(Of Boolean)(deviceControls.Count)
 
             ' Each tuner's current mute state is saved before muting so the state from before
             ' editing can be put back once the editor closes.
@@ -64,8 +66,6 @@ Partial Public Class CDVRMultipleCaptureDevices
             Dim editResult = DialogResult.None
 
             If IO.File.Exists(fullFilename) Then 'Check that video to be edited actually exists
-
-                Dim videoEditForm As VideoEditFormForDirectShow = Nothing
 
                 Select Case useDirectShowEditor
                     Case True
@@ -211,6 +211,16 @@ Partial Public Class CDVRMultipleCaptureDevices
             End If
 
         Catch ex As Exception
+            ' A failure before the editor is disposed, such as LoadMovie throwing, still disposes
+            ' it, and the tuners get their saved mute state back.
+            If videoEditForm IsNot Nothing Then
+                videoEditForm.Dispose()
+            End If
+            If deviceMutes IsNot Nothing Then
+                For i As Integer = 0 To deviceMutes.Count - 1
+                    deviceControls(i).SetTunerMute(deviceMutes(i))
+                Next
+            End If
             MsgBox("The ElvaRia Digital Video Recorder could not start to edit current video file." & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, "ElvaRia Digital Video Recorder")
         End Try
 
