@@ -197,6 +197,17 @@ Partial Public Class CDVRMultipleCaptureDevices
 
             Catch ex As Exception
                 LogException(ex)
+                ' The service state is unknown, so the folder is not changed and the load screen
+                ' is closed.
+                canContinue = False
+                sMsg &= String.Format(" - Stop the {0}.", "ElvaRia DVR Recording Service") & vbNewLine & vbNewLine
+                If Not IsNothing(scm) Then
+                    Try
+                        scm.CloseLoadScreen()
+                    Catch ex2 As Exception
+                        LogException(ex2)
+                    End Try
+                End If
             Finally
                 If Not IsNothing(scm) Then
                     For Each deviceControl As CDVRRecordControl In deviceControls
