@@ -57,6 +57,43 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub AutoChapters_QueueATunerRecordingForOptimisingWithItsLength()
+            Using dvr As New DvrScope()
+                Media.Make(Path.Combine(dvr.Capture, "Tuner1", "T1_show.wtv"), "-f mpegts")
+                Dim handle = dvr.Form.Handle
+                Dim recording As New TunerScheduleItem With {.m_tuner = New OBLETRA.TunerConfig.Tuner With {.Action = OBLETRA.TunerActions.START_CAPTURE_SCHEDULE, .OutputFile = "T1_show.wtv"}, .tunerFriendlyID = 1}
+                dvr.Call("autoChapterEdit", {recording, 1})
+                dvr.Call("populateOptimiseListView", {})
+                Dim queued As TunerOptimiseItem = CType(dvr.Get(Of ListView)("step3ListView").Items.Cast(Of ListViewItem)().Single().Tag, TunerOptimiseItem)
+                Assert.Equal("T1_show.wtv", queued.Item.Filename)
+                Assert.NotEqual("0|0", queued.Item.SplitRefTimePoints)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ChapterEditor_NumbersTheAddFileAfterTheHighestOneInAFolderWithParentheses()
+            Using dvr As New DvrScope()
+                Dim folder As String = Path.Combine(dvr.Dir, "Rec (TV)") & Path.DirectorySeparatorChar
+                Dim clip As String = Media.Make(folder & "show.ts", "-f mpegts")
+                For Each name As String In {"show.add", "show(9).add", "show(10).add"}
+                    System.IO.File.WriteAllText(folder & name, "")
+                Next
+                Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Library")
+                    key.SetValue(CaptureAndConvert.Constants.REG_CaptureFolder, folder)
+                End Using
+                Using editor As New VideoEditFormForDirectShow(dvr.Dir & "\", 1, 1)
+                    Assert.True(editor.LoadMovie(clip, 1, Nothing))
+                    editor.Show()
+                    dvr.Get(Of TextBox)("txtTitle", editor).Text = "Show"
+                    Dim rating As ComboBox = dvr.Get(Of ComboBox)("cmbRating", editor)
+                    If rating.Enabled Then rating.SelectedIndex = 1
+                    dvr.Call("ButtonSaveChapters_Click", {Nothing, EventArgs.Empty}, editor)
+                    Assert.Equal("show(11)", editor.CVOptimiseQueue.ID)
+                End Using
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub Publish_MovesTheEncryptedChaptersAndTheirPackageIntoTheSharedFolder()
             Using dvr As New DvrScope()
                 Dim one As String = Media.Make(Path.Combine(dvr.Capture, "one.mp4"), "-c:v mpeg4 -c:a aac", 2)
@@ -83,7 +120,7 @@ Namespace DigitalVideoRecorderTests
             Using dvr As New DvrScope()
                 Dim clip As String = Media.Make(Path.Combine(dvr.Dir, "show.ts"), "-f mpegts")
                 Dim import As New SplitObjectForMultipleCaptureDevices("Show", 0, dvr.Dir & "\", Path.Combine(dvr.Dir, "ElvaRia.mdb"), clip, {clip}, {"One"}, "")
-                import.ImportVideo(0)
+                Assert.False(import.ImportVideo(0))
                 Assert.Contains(dvr.Boxes, Function(t) t.StartsWith("The ElvaRia Digital Video Recorder was not able to import the selected video"))
                 Assert.True(System.IO.File.Exists(clip))
                 Assert.False(Directory.Exists(Path.Combine(dvr.Dir, "Files")))
@@ -126,6 +163,16 @@ Namespace DigitalVideoRecorderTests
                 converter.Init()
                 converter.Start()
                 Assert.Contains("hello viewers", System.IO.File.ReadAllText(Directory.GetFiles(Path.Combine(dvr.Dir, "out"), "*.srt").Single()))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub DvbSubtitles_StartReportsTheFailureOfARecordingWithoutSubtitles()
+            Using dvr As New DvrScope()
+                Dim recording As String = Media.Make(Path.Combine(dvr.Dir, "rec.wtv"), "-f matroska")
+                Dim converter As New DVBWTV2SRT With {.InputWTVFileFullPath = recording, .OutputSRTFileFullPath = Path.Combine(dvr.Dir, "out", "rec.srt"), .SplicePoints = {}, .DesiredChapters = {True}}
+                converter.Init()
+                Assert.ThrowsAny(Of Exception)(Sub() converter.Start())
             End Using
         End Sub
 
