@@ -67,27 +67,11 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
-        Public Sub RecordNow_QueuesAndSavesACaptureStartOnTheTunersQueue()
+        Public Sub RecordNow_QueuesACaptureStartAndAStopEvenWhenDiskSpaceRunsLow()
             Using dvr As New DvrScope(), host As New Form()
                 CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2"}, DVR_STAKEHOLDER.DVR_SERVICE, 2)
                 Dim control As CDVRRecordControl = CDVRRecordControl.Instance(2)
                 Dim queue As ActionQueue = ActionQueue.Instance(2)
-                queue.FileName = Nothing
-                host.Controls.Add(control)
-                host.Show()
-                DvrScope.Pump(Function() False, 1)
-                dvr.Call("startManualRecordButton_Click", {Nothing, EventArgs.Empty}, control)
-                Assert.True(DvrScope.Pump(Function() queue.FileName.Exists AndAlso CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName).ItemQueue.Any(Function(t) t.Action = TunerActions.TunerWork_CaptureStartRequested)))
-                host.Controls.Remove(control)
-            End Using
-        End Sub
-
-        <Fact>
-        Public Sub StopRecording_IsQueuedWhenDiskSpaceRunsLow()
-            Using dvr As New DvrScope(), host As New Form()
-                CV247Utility.Instance.WriteXmlDVRTunerAction(New XmlDVRTunerAction With {.TunerDisplayName = "Colossus2"}, DVR_STAKEHOLDER.DVR_SERVICE, 3)
-                Dim control As CDVRRecordControl = CDVRRecordControl.Instance(3)
-                Dim queue As ActionQueue = ActionQueue.Instance(3)
                 queue.FileName = Nothing
                 host.Controls.Add(control)
                 host.Show()
