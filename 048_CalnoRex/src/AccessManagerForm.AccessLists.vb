@@ -185,184 +185,184 @@ Partial Public Class AccessManagerForm
     Private Sub AccessAllowedListView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles accessAllowedListView.DragDrop
         Me.Cursor = Cursors.WaitCursor
         Try
-        If TypeOf (elvariaCategoriesView.SelectedNode) Is CategoryNode Then
-            Dim catNode As CategoryNode = CType(elvariaCategoriesView.SelectedNode, CategoryNode)
-            Dim li As New ListViewItem
-            Dim permissionVal As Integer = 0
-            ' Every selected item in the denied list is added, not only the one under the cursor.
-            For Each li In Me.accessDeniedListView.SelectedItems
-                permissionVal += li.Tag
-            Next
-            ' The new value is the old value plus the selected groups' values, which is right only
-            ' while the denied list holds groups absent from the node, as RefreshAccessLists
-            ' builds it. With groups 1, 2 and 4 and a node at 1, dropping 4 stores 5.
-            Using connection As New OleDbCommand("UPDATE CV_Categories SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
-                Try
-                    dbConn.DataConnection.Open()
-                    ' OleDb matches parameters by position, not by name, so they must be added in
-                    ' the order the placeholders appear in the SQL text.
-                    connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
-                    connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
-                    connection.Parameters("@PermissionValue").Value = permissionVal + CDbl(catNode.PermissionValue)
-                    connection.Parameters("@ID").Value = catNode.CategoryID
-                    connection.ExecuteNonQuery()
-                Finally
-                    dbConn.DataConnection.Close()
-                End Try
-            End Using
-            ' The node's text value is updated only after the database write returns, so the
-            ' propagation calls below read the stored value.
-            catNode.PermissionValue = CType(permissionVal + CDbl(catNode.PermissionValue), String)
-
-            ' The propagation runs while the connection is held open, and Finally closes it even
-            ' if one of the calls throws.
-            Try
-                dbConn.DataConnection.Open()
-                'propagate the permission value from root to child categories
-                PropagatePermissionsToChildCategories(catNode.CategoryID, CType(catNode.PermissionValue, Integer))
-                PropagatePermissionsFromCategoryToVideos(catNode.CategoryID, CType(catNode.PermissionValue, Integer))
-            Finally
-                dbConn.DataConnection.Close()
-            End Try
-
-            'update registy with the new root permission value
-            If catNode.CategoryID = 0 Then
-                Dim elvaria_registry As Microsoft.Win32.RegistryKey = Nothing
-                Try
-                    ' OpenSubKey returns Nothing when the key is absent, and writing under
-                    ' LocalMachine needs write rights. Either failure is only logged, and the
-                    ' database change stays in place.
-                    elvaria_registry = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
-
-                    Dim rootPermissionValue As String = catNode.PermissionValue
-
-                    elvaria_registry.SetValue("LDAP_RootPermissionValue", rootPermissionValue)
-
-                Catch ex As Exception
-
-                    ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9DECE372-2240-44E3-AE05-9C10737B7709}")
-
-                Finally
-                    If elvaria_registry IsNot Nothing Then elvaria_registry.Close()
-                End Try
-
-            End If
-        ElseIf TypeOf (elvariaCategoriesView.SelectedNode) Is LibraryObjectNode Then
-            Dim videoNode As LibraryObjectNode = CType(elvariaCategoriesView.SelectedNode, LibraryObjectNode)
-            Dim li As New ListViewItem
-            Dim permissionVal As Integer = 0
-            For Each li In Me.accessDeniedListView.SelectedItems
-                permissionVal += li.Tag
-            Next
-            Using connection As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
-                Try
-                    dbConn.DataConnection.Open()
-                    connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
-                    connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
-                    connection.Parameters("@PermissionValue").Value = permissionVal + CType(videoNode.PermissionValue, Double)
-                    connection.Parameters("@ID").Value = videoNode.VideoID
-
-                    connection.ExecuteNonQuery()
-                Finally
-                    dbConn.DataConnection.Close()
-                End Try
-            End Using
-
-            videoNode.PermissionValue = CType(permissionVal + CDbl(videoNode.PermissionValue), String)
-            Dim db As Database = dbConn
-
-            Try
-                db.DataConnection.Open()
-                ' The chapters and resources receive the video's new combined value, and the
-                ' chapters also receive its object type.
-                PropagatePermissionsFromVideoToChapters(CType(videoNode.VideoID, Integer), CInt(videoNode.PermissionValue), CInt(videoNode.ObjectTypeID))
-                PropagatePermissionsFromVideoToResources(CType(videoNode.VideoID, Integer), CInt(videoNode.PermissionValue))
-            Finally
-                db.DataConnection.Close()
-            End Try
-
-        ElseIf TypeOf (elvariaCategoriesView.SelectedNode) Is LibraryObjectChapterNode Then
-            Dim chapterNode As LibraryObjectChapterNode = CType(elvariaCategoriesView.SelectedNode, LibraryObjectChapterNode)
-            Dim li As New ListViewItem
-            Dim permissionVal As Integer = 0
-            For Each li In Me.accessDeniedListView.SelectedItems
-                permissionVal += li.Tag
-            Next
-
-            Try
-                Dim tableName As String = "CV_VideoChapters"
-                Dim keyName As String = "ID"
-                ' ObjectTypeID is text and is compared with each enum value converted to String,
-                ' so both must use the same text form. Any type not listed keeps the
-                ' CV_VideoChapters table with ID as the key column.
-                Select Case chapterNode.ObjectTypeID
-                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Video, String)
-                        tableName = "CV_VideoChapters"
-                        keyName = "VideoID"
-                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Audio, String)
-                        tableName = "CV_AudioChapters"
-                        keyName = "AudioID"
-                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Image, String)
-                        tableName = "CV_ImageFiles"
-                        keyName = "ImageID"
-                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.LearningObject, String)
-                        tableName = "CV_LearningObjectFiles"
-                        keyName = "LearningObjectID"
-                    Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Podcast, String)
-                        tableName = "CV_PodcastEpisodes"
-                        keyName = "VideoID"
-
-                End Select
-
-                ' tableName and keyName come only from the literals in the Select Case, and the
-                ' values go in as parameters.
-                Using connection As New OleDbCommand("UPDATE " & tableName & " SET PermissionValue = @PermissionValue WHERE " & keyName & " = @VideoID AND ID=@ID", dbConn.DataConnection)
+            If TypeOf (elvariaCategoriesView.SelectedNode) Is CategoryNode Then
+                Dim catNode As CategoryNode = CType(elvariaCategoriesView.SelectedNode, CategoryNode)
+                Dim li As New ListViewItem
+                Dim permissionVal As Integer = 0
+                ' Every selected item in the denied list is added, not only the one under the cursor.
+                For Each li In Me.accessDeniedListView.SelectedItems
+                    permissionVal += li.Tag
+                Next
+                ' The new value is the old value plus the selected groups' values, which is right only
+                ' while the denied list holds groups absent from the node, as RefreshAccessLists
+                ' builds it. With groups 1, 2 and 4 and a node at 1, dropping 4 stores 5.
+                Using connection As New OleDbCommand("UPDATE CV_Categories SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
                     Try
                         dbConn.DataConnection.Open()
-                        ' The three parameters are added in the same order as the placeholders:
-                        ' PermissionValue, VideoID, ID.
+                        ' OleDb matches parameters by position, not by name, so they must be added in
+                        ' the order the placeholders appear in the SQL text.
                         connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
-                        connection.Parameters.Add(New OleDbParameter("@VideoID", OleDbType.Integer))
                         connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
-                        connection.Parameters("@PermissionValue").Value = permissionVal + CType(chapterNode.PermissionValue, Double)
-                        connection.Parameters("@VideoID").Value = chapterNode.ParentVideoID
-                        connection.Parameters("@ID").Value = chapterNode.ChapterID
+                        connection.Parameters("@PermissionValue").Value = permissionVal + CDbl(catNode.PermissionValue)
+                        connection.Parameters("@ID").Value = catNode.CategoryID
+                        connection.ExecuteNonQuery()
+                    Finally
+                        dbConn.DataConnection.Close()
+                    End Try
+                End Using
+                ' The node's text value is updated only after the database write returns, so the
+                ' propagation calls below read the stored value.
+                catNode.PermissionValue = CType(permissionVal + CDbl(catNode.PermissionValue), String)
+
+                ' The propagation runs while the connection is held open, and Finally closes it even
+                ' if one of the calls throws.
+                Try
+                    dbConn.DataConnection.Open()
+                    'propagate the permission value from root to child categories
+                    PropagatePermissionsToChildCategories(catNode.CategoryID, CType(catNode.PermissionValue, Integer))
+                    PropagatePermissionsFromCategoryToVideos(catNode.CategoryID, CType(catNode.PermissionValue, Integer))
+                Finally
+                    dbConn.DataConnection.Close()
+                End Try
+
+                'update registy with the new root permission value
+                If catNode.CategoryID = 0 Then
+                    Dim elvaria_registry As Microsoft.Win32.RegistryKey = Nothing
+                    Try
+                        ' OpenSubKey returns Nothing when the key is absent, and writing under
+                        ' LocalMachine needs write rights. Either failure is only logged, and the
+                        ' database change stays in place.
+                        elvaria_registry = Registry.LocalMachine.OpenSubKey("Software\Elvaria\ElvaRia Library", True)
+
+                        Dim rootPermissionValue As String = catNode.PermissionValue
+
+                        elvaria_registry.SetValue("LDAP_RootPermissionValue", rootPermissionValue)
+
+                    Catch ex As Exception
+
+                        ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9DECE372-2240-44E3-AE05-9C10737B7709}")
+
+                    Finally
+                        If elvaria_registry IsNot Nothing Then elvaria_registry.Close()
+                    End Try
+
+                End If
+            ElseIf TypeOf (elvariaCategoriesView.SelectedNode) Is LibraryObjectNode Then
+                Dim videoNode As LibraryObjectNode = CType(elvariaCategoriesView.SelectedNode, LibraryObjectNode)
+                Dim li As New ListViewItem
+                Dim permissionVal As Integer = 0
+                For Each li In Me.accessDeniedListView.SelectedItems
+                    permissionVal += li.Tag
+                Next
+                Using connection As New OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
+                    Try
+                        dbConn.DataConnection.Open()
+                        connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
+                        connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
+                        connection.Parameters("@PermissionValue").Value = permissionVal + CType(videoNode.PermissionValue, Double)
+                        connection.Parameters("@ID").Value = videoNode.VideoID
+
                         connection.ExecuteNonQuery()
                     Finally
                         dbConn.DataConnection.Close()
                     End Try
                 End Using
 
-            Catch ex As Exception
-                Trace.WriteLine(ex.Message & ex.StackTrace)
-                Throw
-            End Try
+                videoNode.PermissionValue = CType(permissionVal + CDbl(videoNode.PermissionValue), String)
+                Dim db As Database = dbConn
 
-
-            chapterNode.PermissionValue = CType(permissionVal + CDbl(chapterNode.PermissionValue), String)
-        ElseIf TypeOf (elvariaCategoriesView.SelectedNode) Is LibraryObjectResourceNode Then
-            Dim resourceNode As LibraryObjectResourceNode = CType(elvariaCategoriesView.SelectedNode, LibraryObjectResourceNode)
-            Dim li As New ListViewItem
-            Dim permissionVal As Integer = 0
-            For Each li In Me.accessDeniedListView.SelectedItems
-                permissionVal += li.Tag
-            Next
-            Using connection As New OleDbCommand("UPDATE CV_Resources SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
                 Try
-                    dbConn.DataConnection.Open()
-                    connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
-                    connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
-                    ' Resource values are converted with CType to Integer here, not Double, so the
-                    ' stored text must be a whole number.
-                    connection.Parameters("@PermissionValue").Value = permissionVal + CType(resourceNode.PermissionValue, Integer)
-                    connection.Parameters("@ID").Value = CType(resourceNode.ResourceID, Integer)
-                    connection.ExecuteNonQuery()
+                    db.DataConnection.Open()
+                    ' The chapters and resources receive the video's new combined value, and the
+                    ' chapters also receive its object type.
+                    PropagatePermissionsFromVideoToChapters(CType(videoNode.VideoID, Integer), CInt(videoNode.PermissionValue), CInt(videoNode.ObjectTypeID))
+                    PropagatePermissionsFromVideoToResources(CType(videoNode.VideoID, Integer), CInt(videoNode.PermissionValue))
                 Finally
-                    dbConn.DataConnection.Close()
+                    db.DataConnection.Close()
                 End Try
-            End Using
-            resourceNode.PermissionValue = CType(permissionVal + CInt(resourceNode.PermissionValue), String)
-        End If
+
+            ElseIf TypeOf (elvariaCategoriesView.SelectedNode) Is LibraryObjectChapterNode Then
+                Dim chapterNode As LibraryObjectChapterNode = CType(elvariaCategoriesView.SelectedNode, LibraryObjectChapterNode)
+                Dim li As New ListViewItem
+                Dim permissionVal As Integer = 0
+                For Each li In Me.accessDeniedListView.SelectedItems
+                    permissionVal += li.Tag
+                Next
+
+                Try
+                    Dim tableName As String = "CV_VideoChapters"
+                    Dim keyName As String = "ID"
+                    ' ObjectTypeID is text and is compared with each enum value converted to String,
+                    ' so both must use the same text form. Any type not listed keeps the
+                    ' CV_VideoChapters table with ID as the key column.
+                    Select Case chapterNode.ObjectTypeID
+                        Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Video, String)
+                            tableName = "CV_VideoChapters"
+                            keyName = "VideoID"
+                        Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Audio, String)
+                            tableName = "CV_AudioChapters"
+                            keyName = "AudioID"
+                        Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Image, String)
+                            tableName = "CV_ImageFiles"
+                            keyName = "ImageID"
+                        Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.LearningObject, String)
+                            tableName = "CV_LearningObjectFiles"
+                            keyName = "LearningObjectID"
+                        Case CType(ElvaRiaPackageUtil.ClkPackage.ObjectType.Podcast, String)
+                            tableName = "CV_PodcastEpisodes"
+                            keyName = "VideoID"
+
+                    End Select
+
+                    ' tableName and keyName come only from the literals in the Select Case, and the
+                    ' values go in as parameters.
+                    Using connection As New OleDbCommand("UPDATE " & tableName & " SET PermissionValue = @PermissionValue WHERE " & keyName & " = @VideoID AND ID=@ID", dbConn.DataConnection)
+                        Try
+                            dbConn.DataConnection.Open()
+                            ' The three parameters are added in the same order as the placeholders:
+                            ' PermissionValue, VideoID, ID.
+                            connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
+                            connection.Parameters.Add(New OleDbParameter("@VideoID", OleDbType.Integer))
+                            connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
+                            connection.Parameters("@PermissionValue").Value = permissionVal + CType(chapterNode.PermissionValue, Double)
+                            connection.Parameters("@VideoID").Value = chapterNode.ParentVideoID
+                            connection.Parameters("@ID").Value = chapterNode.ChapterID
+                            connection.ExecuteNonQuery()
+                        Finally
+                            dbConn.DataConnection.Close()
+                        End Try
+                    End Using
+
+                Catch ex As Exception
+                    Trace.WriteLine(ex.Message & ex.StackTrace)
+                    Throw
+                End Try
+
+
+                chapterNode.PermissionValue = CType(permissionVal + CDbl(chapterNode.PermissionValue), String)
+            ElseIf TypeOf (elvariaCategoriesView.SelectedNode) Is LibraryObjectResourceNode Then
+                Dim resourceNode As LibraryObjectResourceNode = CType(elvariaCategoriesView.SelectedNode, LibraryObjectResourceNode)
+                Dim li As New ListViewItem
+                Dim permissionVal As Integer = 0
+                For Each li In Me.accessDeniedListView.SelectedItems
+                    permissionVal += li.Tag
+                Next
+                Using connection As New OleDbCommand("UPDATE CV_Resources SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
+                    Try
+                        dbConn.DataConnection.Open()
+                        connection.Parameters.Add(New OleDbParameter("@PermissionValue", OleDbType.Integer))
+                        connection.Parameters.Add(New OleDbParameter("@ID", OleDbType.Integer))
+                        ' Resource values are converted with CType to Integer here, not Double, so the
+                        ' stored text must be a whole number.
+                        connection.Parameters("@PermissionValue").Value = permissionVal + CType(resourceNode.PermissionValue, Integer)
+                        connection.Parameters("@ID").Value = CType(resourceNode.ResourceID, Integer)
+                        connection.ExecuteNonQuery()
+                    Finally
+                        dbConn.DataConnection.Close()
+                    End Try
+                End Using
+                resourceNode.PermissionValue = CType(permissionVal + CInt(resourceNode.PermissionValue), String)
+            End If
         Catch ex As Exception
             MsgBox("Access Manager was unable to update the database " & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Critical, Text)
             Trace.WriteLine(ex.Message & ex.StackTrace)

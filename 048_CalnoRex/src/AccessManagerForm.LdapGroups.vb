@@ -67,20 +67,20 @@ Partial Class AccessManagerForm
         Dim abortRefresh As Boolean = False
         Try
             ldapGroupsTreeView.Invoke(New MethodInvoker(Sub()
-            ldapGroupsTreeView.Nodes.Clear()
-            errorMessage = Nothing
-            If userNameTextBox.Text.Equals("") Then
-                errorMessage = "The username field cannot be empty" & vbCrLf & vbCrLf & "Please enter an username" & vbCrLf & vbCrLf
-            End If
-            If passwordTextBox.Text.Equals("") Then
-                errorMessage &= "The password field cannot be empty" & vbCrLf & vbCrLf & "Please enter a password"
-            End If
-            If errorMessage <> "" Then
-                MsgBox(errorMessage, MsgBoxStyle.Exclamation, Text)
-                EnableHostControls()
-                ProgressBar1.Value = 0
-                abortRefresh = True
-            End If
+                ldapGroupsTreeView.Nodes.Clear()
+                errorMessage = Nothing
+                If userNameTextBox.Text.Equals("") Then
+                    errorMessage = "The username field cannot be empty" & vbCrLf & vbCrLf & "Please enter an username" & vbCrLf & vbCrLf
+                End If
+                If passwordTextBox.Text.Equals("") Then
+                    errorMessage &= "The password field cannot be empty" & vbCrLf & vbCrLf & "Please enter a password"
+                End If
+                If errorMessage <> "" Then
+                    MsgBox(errorMessage, MsgBoxStyle.Exclamation, Text)
+                    EnableHostControls()
+                    ProgressBar1.Value = 0
+                    abortRefresh = True
+                End If
             End Sub))
         Catch ex As Exception
             LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{FB32ED39-D7D5-4B9D-BB63-BBAE0D5B9F8E}")
@@ -153,8 +153,8 @@ Partial Class AccessManagerForm
                 Catch ex As Threading.ThreadAbortException
                 Catch ex As Exception
                     ldapGroupsTreeView.Invoke(New MethodInvoker(Sub()
-                    ProgressBar1.Increment(100)
-                    ProgressBar1.Text = "testing"
+                        ProgressBar1.Increment(100)
+                        ProgressBar1.Text = "testing"
                     End Sub))
                     MsgBox("Access Manager was unable to retrieve a list of LDAP groups from the server :" & vbCrLf & vbCrLf & host.Address & vbCrLf & vbCrLf & ex.Message & ex.StackTrace, MsgBoxStyle.Critical, Text)
                     LoggerManager(Of AccessManagerLogger).RecordMessage(ex, Nothing, "{9958E255-05E1-4F00-B3DF-14BC2751CA6F}")
@@ -166,9 +166,9 @@ Partial Class AccessManagerForm
                 existingGroups = New ArrayList()
             Next
             ldapGroupsTreeView.Invoke(New MethodInvoker(Sub()
-            ldapGroupsTreeView.Sorted = True
-            EnableHostControls()
-            ProgressBar1.Value = 100
+                ldapGroupsTreeView.Sorted = True
+                EnableHostControls()
+                ProgressBar1.Value = 100
             End Sub))
         Catch ex As Exception
             Trace.WriteLine(ex.Message)

@@ -19,127 +19,159 @@ Partial Public Class AccessManagerForm
         ' TypeOf is False for a node of any other type or for no selection. In that case nothing
         ' is written, but the tree is still refreshed.
         Try
-        If (TypeOf elvariaCategoriesView.SelectedNode Is CategoryNode) Then
-            'category 
-            Dim catNode As CategoryNode = elvariaCategoriesView.SelectedNode
+            If (TypeOf elvariaCategoriesView.SelectedNode Is CategoryNode) Then
+                'category 
+                Dim catNode As CategoryNode = elvariaCategoriesView.SelectedNode
 
-            Dim LItem As New ListViewItem
-            Dim permissionsum As Integer = 0
-            For Each LItem In accessAllowedListView.SelectedItems
-                ' Subtracting the sum clears the dragged groups' bits only if each Tag's bits are
-                ' all set in PermissionValue and no two selected Tags share a bit. For example, 13
-                ' (8+4+1) minus the Tags 4 and 1 gives 8. With an empty selection the sum is 0 and
-                ' the same value is written back.
-                permissionsum = permissionsum + LItem.Tag
-            Next
-            Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE CV_Categories SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
-                Try
-                    dbConn.DataConnection.Open()
-                    ' OLE DB binds parameters by position, not by name, so they must be added in
-                    ' the order their placeholders appear in the SQL.
-                    command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
-                    command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
-                    command.Parameters.Item("@PermissionValue").Value = catNode.PermissionValue - permissionsum
-                    command.Parameters.Item("@ID").Value = catNode.CategoryID
-                    command.ExecuteNonQuery()
-                Finally
-                    dbConn.DataConnection.Close()
-                End Try
-            End Using
-            ' The node is changed only after the update has returned, so a failed write leaves the
-            ' in-memory value as it was.
-            catNode.PermissionValue = catNode.PermissionValue - permissionsum
-
-            Try
-                dbConn.DataConnection.Open()
-                ' The new value acts as a mask: descendants are ANDed with it, so bits removed
-                ' here are removed below, and bits a child already lacked stay cleared.
-                PropagatePermissionsToChildCategoriesRemove(catNode.CategoryID, catNode.PermissionValue)
-                PropagatePermissionsFromCategoryToVideosRemove(catNode.CategoryID, catNode.PermissionValue)
-            Finally
-                dbConn.DataConnection.Close()
-            End Try
-
-        ElseIf (TypeOf elvariaCategoriesView.SelectedNode Is LibraryObjectNode) Then
-            Dim vidNode As LibraryObjectNode = elvariaCategoriesView.SelectedNode
-
-            Dim LItem As New ListViewItem
-            Dim permissionsum As Integer = 0
-            For Each LItem In accessAllowedListView.SelectedItems
-                permissionsum = permissionsum + LItem.Tag
-            Next
-            Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
-                Try
-                    dbConn.DataConnection.Open()
-                    command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
-                    command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
-                    command.Parameters.Item("@PermissionValue").Value = vidNode.PermissionValue - permissionsum
-                    command.Parameters.Item("@ID").Value = vidNode.VideoID
-                    command.ExecuteNonQuery()
-                Finally
-                    dbConn.DataConnection.Close()
-                End Try
-            End Using
-            vidNode.PermissionValue = vidNode.PermissionValue - permissionsum
-
-            Try
-                dbConn.DataConnection.Open()
-                ' ObjectTypeID decides which chapter or file table holds this object's children.
-                PropagatePermissionsFromVideoToChaptersRemove(vidNode.VideoID, vidNode.PermissionValue, vidNode.ObjectTypeID)
-                PropagatePermissionsFromVideoToResourcesRemove(vidNode.VideoID, vidNode.PermissionValue)
-            Finally
-                dbConn.DataConnection.Close()
-
-            End Try
-
-        ElseIf (TypeOf elvariaCategoriesView.SelectedNode Is LibraryObjectChapterNode) Then
-            Dim chapNode As LibraryObjectChapterNode = elvariaCategoriesView.SelectedNode
-
-            Dim LItem As New ListViewItem
-            Dim permissionsum As Integer = 0
-            For Each LItem In accessAllowedListView.SelectedItems
-                permissionsum = permissionsum + LItem.Tag
-            Next
-
-            Try
-
-                ' These defaults are used when ObjectTypeID matches none of the cases. Podcast
-                ' episodes are keyed by a VideoID column, like video chapters.
-                Dim strTable As String = "CV_VideoChapters"
-                Dim strID As String = "ID"
-                Select Case chapNode.ObjectTypeID
-                    Case ObjectType.Video
-                        strTable = "CV_VideoChapters"
-                        strID = "VideoID"
-                    Case ObjectType.Audio
-                        strTable = "CV_AudioChapters"
-                        strID = "AudioID"
-                    Case ObjectType.Image
-                        strTable = "CV_ImageFiles"
-                        strID = "ImageID"
-                    Case ObjectType.LearningObject
-                        strTable = "CV_LearningObjectFiles"
-                        strID = "LearningObjectID"
-                    Case ObjectType.PodCast
-                        strTable = "CV_PodcastEpisodes"
-                        strID = "VideoID"
-                End Select
-
-                ' Parameters cannot name a table or column, so those are concatenated in. They
-                ' only ever come from the fixed literals in the Select Case above.
-                Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE " & strTable & " SET PermissionValue = @PermissionValue WHERE " & strID & " = @VideoID AND ID=@ID", dbConn.DataConnection)
+                Dim LItem As New ListViewItem
+                Dim permissionsum As Integer = 0
+                For Each LItem In accessAllowedListView.SelectedItems
+                    ' Subtracting the sum clears the dragged groups' bits only if each Tag's bits are
+                    ' all set in PermissionValue and no two selected Tags share a bit. For example, 13
+                    ' (8+4+1) minus the Tags 4 and 1 gives 8. With an empty selection the sum is 0 and
+                    ' the same value is written back.
+                    permissionsum = permissionsum + LItem.Tag
+                Next
+                Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE CV_Categories SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
                     Try
                         dbConn.DataConnection.Open()
-                        ' The adding order must match the SQL text: value first, then the parent
-                        ' object ID, then the row ID.
+                        ' OLE DB binds parameters by position, not by name, so they must be added in
+                        ' the order their placeholders appear in the SQL.
                         command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
-                        command.Parameters.Add(New OleDb.OleDbParameter("@VideoID", OleDb.OleDbType.Integer))
+                        command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
+                        command.Parameters.Item("@PermissionValue").Value = catNode.PermissionValue - permissionsum
+                        command.Parameters.Item("@ID").Value = catNode.CategoryID
+                        command.ExecuteNonQuery()
+                    Finally
+                        dbConn.DataConnection.Close()
+                    End Try
+                End Using
+                ' The node is changed only after the update has returned, so a failed write leaves the
+                ' in-memory value as it was.
+                catNode.PermissionValue = catNode.PermissionValue - permissionsum
+
+                Try
+                    dbConn.DataConnection.Open()
+                    ' The new value acts as a mask: descendants are ANDed with it, so bits removed
+                    ' here are removed below, and bits a child already lacked stay cleared.
+                    PropagatePermissionsToChildCategoriesRemove(catNode.CategoryID, catNode.PermissionValue)
+                    PropagatePermissionsFromCategoryToVideosRemove(catNode.CategoryID, catNode.PermissionValue)
+                Finally
+                    dbConn.DataConnection.Close()
+                End Try
+
+            ElseIf (TypeOf elvariaCategoriesView.SelectedNode Is LibraryObjectNode) Then
+                Dim vidNode As LibraryObjectNode = elvariaCategoriesView.SelectedNode
+
+                Dim LItem As New ListViewItem
+                Dim permissionsum As Integer = 0
+                For Each LItem In accessAllowedListView.SelectedItems
+                    permissionsum = permissionsum + LItem.Tag
+                Next
+                Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE CV_Videos SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
+                    Try
+                        dbConn.DataConnection.Open()
+                        command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
+                        command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
+                        command.Parameters.Item("@PermissionValue").Value = vidNode.PermissionValue - permissionsum
+                        command.Parameters.Item("@ID").Value = vidNode.VideoID
+                        command.ExecuteNonQuery()
+                    Finally
+                        dbConn.DataConnection.Close()
+                    End Try
+                End Using
+                vidNode.PermissionValue = vidNode.PermissionValue - permissionsum
+
+                Try
+                    dbConn.DataConnection.Open()
+                    ' ObjectTypeID decides which chapter or file table holds this object's children.
+                    PropagatePermissionsFromVideoToChaptersRemove(vidNode.VideoID, vidNode.PermissionValue, vidNode.ObjectTypeID)
+                    PropagatePermissionsFromVideoToResourcesRemove(vidNode.VideoID, vidNode.PermissionValue)
+                Finally
+                    dbConn.DataConnection.Close()
+
+                End Try
+
+            ElseIf (TypeOf elvariaCategoriesView.SelectedNode Is LibraryObjectChapterNode) Then
+                Dim chapNode As LibraryObjectChapterNode = elvariaCategoriesView.SelectedNode
+
+                Dim LItem As New ListViewItem
+                Dim permissionsum As Integer = 0
+                For Each LItem In accessAllowedListView.SelectedItems
+                    permissionsum = permissionsum + LItem.Tag
+                Next
+
+                Try
+
+                    ' These defaults are used when ObjectTypeID matches none of the cases. Podcast
+                    ' episodes are keyed by a VideoID column, like video chapters.
+                    Dim strTable As String = "CV_VideoChapters"
+                    Dim strID As String = "ID"
+                    Select Case chapNode.ObjectTypeID
+                        Case ObjectType.Video
+                            strTable = "CV_VideoChapters"
+                            strID = "VideoID"
+                        Case ObjectType.Audio
+                            strTable = "CV_AudioChapters"
+                            strID = "AudioID"
+                        Case ObjectType.Image
+                            strTable = "CV_ImageFiles"
+                            strID = "ImageID"
+                        Case ObjectType.LearningObject
+                            strTable = "CV_LearningObjectFiles"
+                            strID = "LearningObjectID"
+                        Case ObjectType.PodCast
+                            strTable = "CV_PodcastEpisodes"
+                            strID = "VideoID"
+                    End Select
+
+                    ' Parameters cannot name a table or column, so those are concatenated in. They
+                    ' only ever come from the fixed literals in the Select Case above.
+                    Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE " & strTable & " SET PermissionValue = @PermissionValue WHERE " & strID & " = @VideoID AND ID=@ID", dbConn.DataConnection)
+                        Try
+                            dbConn.DataConnection.Open()
+                            ' The adding order must match the SQL text: value first, then the parent
+                            ' object ID, then the row ID.
+                            command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
+                            command.Parameters.Add(New OleDb.OleDbParameter("@VideoID", OleDb.OleDbType.Integer))
+                            command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
+
+                            command.Parameters.Item("@PermissionValue").Value = chapNode.PermissionValue - permissionsum
+                            ' The row is matched on both its parent object's ID and its own ID.
+                            command.Parameters.Item("@VideoID").Value = chapNode.ParentVideoID
+                            command.Parameters.Item("@ID").Value = chapNode.ChapterID
+
+                            command.ExecuteNonQuery()
+                        Finally
+                            dbConn.DataConnection.Close()
+                        End Try
+                    End Using
+
+
+                Catch ex As Exception
+                    System.Diagnostics.Trace.WriteLine(ex.Message & ex.StackTrace)
+                    Throw
+                End Try
+
+                chapNode.PermissionValue = chapNode.PermissionValue - permissionsum
+
+            ElseIf (TypeOf elvariaCategoriesView.SelectedNode Is LibraryObjectResourceNode) Then
+                Dim resNode As LibraryObjectResourceNode = elvariaCategoriesView.SelectedNode
+
+                Dim LItem As New ListViewItem
+                Dim permissionsum As Integer = 0
+                For Each LItem In accessAllowedListView.SelectedItems
+                    permissionsum = permissionsum + LItem.Tag
+                Next
+
+                Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE CV_Resources SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
+                    Try
+                        dbConn.DataConnection.Open()
+                        command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
                         command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
 
-                        command.Parameters.Item("@PermissionValue").Value = chapNode.PermissionValue - permissionsum
-                        ' The row is matched on both its parent object's ID and its own ID.
-                        command.Parameters.Item("@VideoID").Value = chapNode.ParentVideoID
-                        command.Parameters.Item("@ID").Value = chapNode.ChapterID
+                        command.Parameters.Item("@PermissionValue").Value = CInt(resNode.PermissionValue) - permissionsum
+                        command.Parameters.Item("@ID").Value = CInt(resNode.ResourceID)
 
                         command.ExecuteNonQuery()
                     Finally
@@ -147,41 +179,9 @@ Partial Public Class AccessManagerForm
                     End Try
                 End Using
 
+                resNode.PermissionValue = CInt(resNode.PermissionValue) - permissionsum
 
-            Catch ex As Exception
-                System.Diagnostics.Trace.WriteLine(ex.Message & ex.StackTrace)
-                Throw
-            End Try
-
-            chapNode.PermissionValue = chapNode.PermissionValue - permissionsum
-
-        ElseIf (TypeOf elvariaCategoriesView.SelectedNode Is LibraryObjectResourceNode) Then
-            Dim resNode As LibraryObjectResourceNode = elvariaCategoriesView.SelectedNode
-
-            Dim LItem As New ListViewItem
-            Dim permissionsum As Integer = 0
-            For Each LItem In accessAllowedListView.SelectedItems
-                permissionsum = permissionsum + LItem.Tag
-            Next
-
-            Using command As OleDb.OleDbCommand = New OleDb.OleDbCommand("UPDATE CV_Resources SET PermissionValue = @PermissionValue WHERE ID = @ID", dbConn.DataConnection)
-                Try
-                    dbConn.DataConnection.Open()
-                    command.Parameters.Add(New OleDb.OleDbParameter("@PermissionValue", OleDb.OleDbType.Integer))
-                    command.Parameters.Add(New OleDb.OleDbParameter("@ID", OleDb.OleDbType.Integer))
-
-                    command.Parameters.Item("@PermissionValue").Value = CInt(resNode.PermissionValue) - permissionsum
-                    command.Parameters.Item("@ID").Value = CInt(resNode.ResourceID)
-
-                    command.ExecuteNonQuery()
-                Finally
-                    dbConn.DataConnection.Close()
-                End Try
-            End Using
-
-            resNode.PermissionValue = CInt(resNode.PermissionValue) - permissionsum
-
-        End If
+            End If
         Catch ex As Exception
             MsgBox("Access Manager was unable to update the database " & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try

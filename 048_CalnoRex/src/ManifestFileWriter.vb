@@ -40,10 +40,10 @@ Public Class ManifestFileWriter
             "</dependency>" & vbCr & _
             "</assembly>"
             Using fs As New FileStream(Application.StartupPath & "\AccessManager.dll.manifest", FileMode.Create)
-            ' Encoding.ASCII matches this text only while every character is ASCII. Any non-ASCII
-            ' character added later would be written as "?".
-            Dim Bytes As Byte() = Encoding.ASCII.GetBytes(s)
-            fs.Write(Bytes, 0, Bytes.Length)
+                ' Encoding.ASCII matches this text only while every character is ASCII. Any non-ASCII
+                ' character added later would be written as "?".
+                Dim Bytes As Byte() = Encoding.ASCII.GetBytes(s)
+                fs.Write(Bytes, 0, Bytes.Length)
             End Using
         Catch ex As Exception
             MsgBox("ClickView could not complete the update process. Error: -2340" & vbCrLf & _

@@ -89,60 +89,60 @@ Namespace VideoConversion
             ' Completed is not raised.
             RaiseEvent Start(Me, EventArgs.Empty)
             Try
-            Dim statusBar As IStatusBarService = DirectCast(services.GetService(GetType(IStatusBarService)), IStatusBarService)
-            Dim monitor As IProgressMonitor = DirectCast(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
-            Dim submonitor As MultiTasksProgressMonitor = Nothing
+                Dim statusBar As IStatusBarService = DirectCast(services.GetService(GetType(IStatusBarService)), IStatusBarService)
+                Dim monitor As IProgressMonitor = DirectCast(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
+                Dim submonitor As MultiTasksProgressMonitor = Nothing
 
-            ' The cast needs a dvr-ms source; the builder only creates this converter for .dvr-ms
-            ' files.
-            _dvrmsGraph = DirectCast(GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.Avi, _context.SplitPoints, _context.UseFrame, _context.EnabledSegments, _context.GetFirstSourceFile, _context.TargetDirectory), DVRMS2AVIConvertGraph)
+                ' The cast needs a dvr-ms source; the builder only creates this converter for .dvr-ms
+                ' files.
+                _dvrmsGraph = DirectCast(GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.Avi, _context.SplitPoints, _context.UseFrame, _context.EnabledSegments, _context.GetFirstSourceFile, _context.TargetDirectory), DVRMS2AVIConvertGraph)
 
-            If monitor IsNot Nothing AndAlso _dvrmsGraph.IsOneChapterSplicing = False Then
-                ' The first pass gets 80% of overall progress and the second 20%. This is only set
-                ' up when a second pass will run.
-                submonitor = New MultiTasksProgressMonitor(monitor, New Double() {0.8, 0.2})
-            End If
-            ' A child container lets the progress monitor be overridden without changing the
-            ' caller's provider; other services still come from the parent.
-            Dim services2 As New ServiceContainer(services)
-
-            If submonitor IsNot Nothing Then
-                services2.AddService(GetType(IProgressMonitor), submonitor(0))
-            End If
-
-            If statusBar IsNot Nothing Then
-                statusBar.SetStatus("Transcoding dvr-ms to avi.")
-            End If
-
-            GraphExecutor.RunGraph(_dvrmsGraph, services2)
-
-            ' ServiceContainer refuses a second registration for the same type, so the first
-            ' submonitor must be removed before the second is added.
-            services2.RemoveService(GetType(IProgressMonitor), False)
-
-            If _dvrmsGraph.IsOneChapterSplicing = False Then
+                If monitor IsNot Nothing AndAlso _dvrmsGraph.IsOneChapterSplicing = False Then
+                    ' The first pass gets 80% of overall progress and the second 20%. This is only set
+                    ' up when a second pass will run.
+                    submonitor = New MultiTasksProgressMonitor(monitor, New Double() {0.8, 0.2})
+                End If
+                ' A child container lets the progress monitor be overridden without changing the
+                ' caller's provider; other services still come from the parent.
+                Dim services2 As New ServiceContainer(services)
 
                 If submonitor IsNot Nothing Then
-                    services2.AddService(GetType(IProgressMonitor), submonitor(1))
+                    services2.AddService(GetType(IProgressMonitor), submonitor(0))
                 End If
-
-                ' The second pass reads the intermediate file using the split points and chapter
-                ' flags the first pass computed, with frame mode off.
-                _aviGraph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.Avi, _dvrmsGraph.DvrMsSplitPoints, False, _dvrmsGraph.DvrMsCreateChapters, _dvrmsGraph.OutputFiles(0), _context.TargetDirectory)
-                If _stopRequested Then Return
 
                 If statusBar IsNot Nothing Then
-                    statusBar.SetStatus("Transcoding avi to avi.")
+                    statusBar.SetStatus("Transcoding dvr-ms to avi.")
                 End If
 
-                GraphExecutor.RunGraph(_aviGraph, services2)
-                ' Copied so the result does not follow later changes to the graph's array.
-                _outputFileNames = DirectCast(_aviGraph.OutputFiles.Clone, String())
+                GraphExecutor.RunGraph(_dvrmsGraph, services2)
 
-                File.Delete(_dvrmsGraph.OutputFiles(0))
-            Else
-                _outputFileNames = New String() {_dvrmsGraph.OutputFiles(0)}
-            End If
+                ' ServiceContainer refuses a second registration for the same type, so the first
+                ' submonitor must be removed before the second is added.
+                services2.RemoveService(GetType(IProgressMonitor), False)
+
+                If _dvrmsGraph.IsOneChapterSplicing = False Then
+
+                    If submonitor IsNot Nothing Then
+                        services2.AddService(GetType(IProgressMonitor), submonitor(1))
+                    End If
+
+                    ' The second pass reads the intermediate file using the split points and chapter
+                    ' flags the first pass computed, with frame mode off.
+                    _aviGraph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.Avi, _dvrmsGraph.DvrMsSplitPoints, False, _dvrmsGraph.DvrMsCreateChapters, _dvrmsGraph.OutputFiles(0), _context.TargetDirectory)
+                    If _stopRequested Then Return
+
+                    If statusBar IsNot Nothing Then
+                        statusBar.SetStatus("Transcoding avi to avi.")
+                    End If
+
+                    GraphExecutor.RunGraph(_aviGraph, services2)
+                    ' Copied so the result does not follow later changes to the graph's array.
+                    _outputFileNames = DirectCast(_aviGraph.OutputFiles.Clone, String())
+
+                    File.Delete(_dvrmsGraph.OutputFiles(0))
+                Else
+                    _outputFileNames = New String() {_dvrmsGraph.OutputFiles(0)}
+                End If
             Catch ex As Exception
                 IsError = True
                 RaiseEvent FatalError(Me, New EventArgWrapper(ex))

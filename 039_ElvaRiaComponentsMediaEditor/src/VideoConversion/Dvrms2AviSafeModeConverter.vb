@@ -180,51 +180,51 @@ Namespace VideoConversion
             _stopRequested = False
             Try
 
-            Dim step1Pts As Long()
-            Dim step2Pts As Long()
-            Dim step1Enabled As Boolean()
-            Dim step2Enabled As Boolean()
-            EvalChapters(step1Pts, step1Enabled, step2Pts, step2Enabled)
+                Dim step1Pts As Long()
+                Dim step2Pts As Long()
+                Dim step1Enabled As Boolean()
+                Dim step2Enabled As Boolean()
+                EvalChapters(step1Pts, step1Enabled, step2Pts, step2Enabled)
 
-            Dim statusBar As IStatusBarService = CType(services.GetService(GetType(IStatusBarService)), IStatusBarService)
-            Dim monitor As IProgressMonitor = CType(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
+                Dim statusBar As IStatusBarService = CType(services.GetService(GetType(IStatusBarService)), IStatusBarService)
+                Dim monitor As IProgressMonitor = CType(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
 
-            Dim tok As MultiTasksProgressMonitor = Nothing
-            _dvrmsGraph = CType(GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.MPEG, step1Pts, _context.UseFrame, step1Enabled, _context.GetFirstSourceFile(), _context.TargetDirectory), DVRMS2AVIConvertGraph)
+                Dim tok As MultiTasksProgressMonitor = Nothing
+                _dvrmsGraph = CType(GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.MPEG, step1Pts, _context.UseFrame, step1Enabled, _context.GetFirstSourceFile(), _context.TargetDirectory), DVRMS2AVIConvertGraph)
 
-            If Not monitor Is Nothing Then
-                ' Progress is split evenly between the two transcoding steps.
-                tok = New MultiTasksProgressMonitor(monitor, New Double() {0.5, 0.5})
-            End If
+                If Not monitor Is Nothing Then
+                    ' Progress is split evenly between the two transcoding steps.
+                    tok = New MultiTasksProgressMonitor(monitor, New Double() {0.5, 0.5})
+                End If
 
-            Dim svrContainer = New ServiceContainer(services)
+                Dim svrContainer = New ServiceContainer(services)
 
-            If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(0))
+                If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(0))
 
-            If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding dvr-ms to mpeg.")
+                If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding dvr-ms to mpeg.")
 
-            GraphExecutor.RunGraph(_dvrmsGraph, svrContainer)
+                GraphExecutor.RunGraph(_dvrmsGraph, svrContainer)
 
-            ' Step 1 always has exactly one enabled range, so its single output is the
-            ' intermediate mpeg.
-            Dim mpegFilePath As String = _dvrmsGraph.OutputFiles(0)
+                ' Step 1 always has exactly one enabled range, so its single output is the
+                ' intermediate mpeg.
+                Dim mpegFilePath As String = _dvrmsGraph.OutputFiles(0)
 
-            ' Remove progress monitor
-            svrContainer.RemoveService(GetType(IProgressMonitor), False)
-            ' The step 2 monitor replaces the step 1 monitor before the avi graph runs.
-            If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(1))
+                ' Remove progress monitor
+                svrContainer.RemoveService(GetType(IProgressMonitor), False)
+                ' The step 2 monitor replaces the step 1 monitor before the avi graph runs.
+                If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(1))
 
-            _aviGraph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.AVI, step2Pts, _context.UseFrame, step2Enabled, mpegFilePath, _context.TargetDirectory)
-            If _stopRequested Then Return
+                _aviGraph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.AVI, step2Pts, _context.UseFrame, step2Enabled, mpegFilePath, _context.TargetDirectory)
+                If _stopRequested Then Return
 
-            If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding mpeg to avi.")
-            GraphExecutor.RunGraph(_aviGraph, svrContainer)
+                If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding mpeg to avi.")
+                GraphExecutor.RunGraph(_aviGraph, svrContainer)
 
-            ' The outputs are copied so the result does not share the graph's array.
-            _outputFileNames = CType(_aviGraph.OutputFiles.Clone(), String())
+                ' The outputs are copied so the result does not share the graph's array.
+                _outputFileNames = CType(_aviGraph.OutputFiles.Clone(), String())
 
-            ' remove intermedia file.
-            File.Delete(mpegFilePath)
+                ' remove intermedia file.
+                File.Delete(mpegFilePath)
             Catch ex As Exception
                 IsError = True
                 RaiseEvent FatalError(Me, New EventArgWrapper(ex))

@@ -125,115 +125,115 @@ Namespace VideoConversion
             ' A failure sets HasError, raises FatalError and is rethrown; Completed is not raised.
             Try
 
-            Dim statusBar As IStatusBarService = CType(services.GetService(GetType(IStatusBarService)), IStatusBarService)
-            Dim monitor As IProgressMonitor = CType(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
+                Dim statusBar As IStatusBarService = CType(services.GetService(GetType(IStatusBarService)), IStatusBarService)
+                Dim monitor As IProgressMonitor = CType(services.GetService(GetType(IProgressMonitor)), IProgressMonitor)
 
-            Dim tok As MultiTasksProgressMonitor = Nothing
+                Dim tok As MultiTasksProgressMonitor = Nothing
 
-            wtvtomp3Graph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.MP3, _context.SplitPoints, _context.UseFrame, _context.EnabledSegments, _context.GetFirstSourceFile(), _context.TargetDirectory)
+                wtvtomp3Graph = GraphCreator.CreateConvertGraph(_context.ApplicationSource, VideoContainerType.MP3, _context.SplitPoints, _context.UseFrame, _context.EnabledSegments, _context.GetFirstSourceFile(), _context.TargetDirectory)
 
-            Dim fullPathOutputFileList As New List(Of String)
+                Dim fullPathOutputFileList As New List(Of String)
 
-            ' Captions and EnabledSegments are indexed together, so EnabledSegments must be at
-            ' least as long as Captions. There is one output name per enabled segment.
-            For i As Integer = 0 To _context.Captions.Length - 1 Step 1
-                If _context.EnabledSegments(i) Then
-                    fullPathOutputFileList.Add(Path.Combine(_context.TargetDirectory, _context.Captions(i) + CaptureAndConvert.Constants.FILE_EXTENSION_MP3))
-                End If
-            Next
-
-
-            wtvtomp3Graph.FullPathToOutputFiles = fullPathOutputFileList
-
-            ' Progress is split 97% for transcoding and 3% for joining. With one-chapter splicing
-            ' only transcoding runs, so no split is made.
-            If Not monitor Is Nothing AndAlso Not wtvtomp3Graph.IsOneChapterSplicing Then
-                tok = New MultiTasksProgressMonitor(monitor, New Double() {0.97, 0.03})
-            End If
-
-            ' The child container lets this method swap the progress monitor per step while other
-            ' services fall through to the parent.
-            Dim svrContainer As New ServiceContainer(services)
-
-            If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(0))
-
-            If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding WTV to MP3.")
-            GraphExecutor.RunGraph(wtvtomp3Graph, svrContainer)
-
-            ' The transcoding monitor is removed before the joining monitor is added for the
-            ' concatenation graphs.
-            svrContainer.RemoveService(GetType(IProgressMonitor), False)
-
-            If Not wtvtomp3Graph.IsOneChapterSplicing Then
-                'need to handle the case when virtual chapters are not contiguous          
-
-                Dim mp3FilesToConcatenate As Hashtable = GetMP3FilesToConcatenate()
-                Dim allFilesToConcatenate As New List(Of String)
-                If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(1))
-                ' Hashtable order is not insertion order, so virtual chapters may be joined in any
-                ' order.
-                For Each de As DictionaryEntry In mp3FilesToConcatenate
-                    If stopRequested Then Exit For
-
-                    'get all files to concaternate
-                    Dim outputFiles As New List(Of String)
-                    ' These indices count enabled segments only, matching positions in
-                    ' wtvtomp3Graph.OutputFiles.
-                    For Each index As Integer In CType(de.Value, IList(Of Integer))
-                        outputFiles.Add(wtvtomp3Graph.OutputFiles(index))
-                    Next
-                    allFilesToConcatenate.AddRange(outputFiles)
-
-                    Dim outputFilename As String = Path.Combine(_context.TargetDirectory, de.Key & CaptureAndConvert.Constants.FILE_EXTENSION_MP3)
-
-                    ' No split points and a single enabled segment, so each virtual chapter yields
-                    ' one joined file.
-                    If Not mp3concatenator Is Nothing Then mp3concatenator.Dispose()
-                    mp3concatenator = GraphCreator.CreateConcatenateGraph(_context.ApplicationSource, VideoContainerType.MP3, New Long() {}, False, New Boolean() {True}, outputFiles.ToArray(), _context.TargetDirectory)
-                    mp3concatenator.FullPathToOutputFile = outputFilename
-
-                    If Not statusBar Is Nothing Then statusBar.SetStatus(String.Format("Concatenate {0}.", de.Key))
-                    GraphExecutor.RunGraph(mp3concatenator, svrContainer)
-
-                    'add those output file names into the list 
-                    For Each Str As String In CType(mp3concatenator.OutputFiles.Clone(), IEnumerable)
-                        Dim newPath As String = Path.Combine(Path.GetDirectoryName(Str), Path.GetFileNameWithoutExtension(Str) + Path.GetExtension(Str))
-                        File.Move(Str, newPath)
-                        _outputFileNames.Add(newPath)
-                    Next
-
-                    ' Each chapter adds a floored share of what remains. For example, with 4
-                    ' chapters starting at 0 the value goes to 25, then to 25 + floor(75/4) = 43.
-                    If Not tok Is Nothing Then tok.Value += Math.Floor((100 - tok.Value) / CDbl(mp3FilesToConcatenate.Keys.Count))
-
-                Next
-
-
-                'add those output files whose chapters are contiguous.
-
-                For Each str As String In wtvtomp3Graph.OutputFiles
-                    ' Segment files that belong to no virtual chapter are kept as separate
-                    ' outputs.
-                    If Not allFilesToConcatenate.Contains(str) Then
-                        Dim newPath As String = Path.Combine(Path.GetDirectoryName(str), Path.GetFileNameWithoutExtension(str) + Path.GetExtension(str))
-                        File.Move(str, newPath)
-                        _outputFileNames.Add(newPath)
+                ' Captions and EnabledSegments are indexed together, so EnabledSegments must be at
+                ' least as long as Captions. There is one output name per enabled segment.
+                For i As Integer = 0 To _context.Captions.Length - 1 Step 1
+                    If _context.EnabledSegments(i) Then
+                        fullPathOutputFileList.Add(Path.Combine(_context.TargetDirectory, _context.Captions(i) + CaptureAndConvert.Constants.FILE_EXTENSION_MP3))
                     End If
                 Next
 
-                'delete those output files whose chapters are not contiguous .
-                For Each str As String In allFilesToConcatenate
-                    ' The joined parts are deleted. A failed delete is ignored, so leftover parts
-                    ' do not block completion.
-                    Try
-                        File.Delete(str)
-                    Catch ex As Exception
-                    End Try
-                Next
-            Else
-                'add one mp3 file in only. 
-                _outputFileNames = New List(Of String)(New String() {wtvtomp3Graph.OutputFiles(0)})
-            End If
+
+                wtvtomp3Graph.FullPathToOutputFiles = fullPathOutputFileList
+
+                ' Progress is split 97% for transcoding and 3% for joining. With one-chapter splicing
+                ' only transcoding runs, so no split is made.
+                If Not monitor Is Nothing AndAlso Not wtvtomp3Graph.IsOneChapterSplicing Then
+                    tok = New MultiTasksProgressMonitor(monitor, New Double() {0.97, 0.03})
+                End If
+
+                ' The child container lets this method swap the progress monitor per step while other
+                ' services fall through to the parent.
+                Dim svrContainer As New ServiceContainer(services)
+
+                If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(0))
+
+                If Not statusBar Is Nothing Then statusBar.SetStatus("Transcoding WTV to MP3.")
+                GraphExecutor.RunGraph(wtvtomp3Graph, svrContainer)
+
+                ' The transcoding monitor is removed before the joining monitor is added for the
+                ' concatenation graphs.
+                svrContainer.RemoveService(GetType(IProgressMonitor), False)
+
+                If Not wtvtomp3Graph.IsOneChapterSplicing Then
+                    'need to handle the case when virtual chapters are not contiguous          
+
+                    Dim mp3FilesToConcatenate As Hashtable = GetMP3FilesToConcatenate()
+                    Dim allFilesToConcatenate As New List(Of String)
+                    If Not tok Is Nothing Then svrContainer.AddService(GetType(IProgressMonitor), tok(1))
+                    ' Hashtable order is not insertion order, so virtual chapters may be joined in any
+                    ' order.
+                    For Each de As DictionaryEntry In mp3FilesToConcatenate
+                        If stopRequested Then Exit For
+
+                        'get all files to concaternate
+                        Dim outputFiles As New List(Of String)
+                        ' These indices count enabled segments only, matching positions in
+                        ' wtvtomp3Graph.OutputFiles.
+                        For Each index As Integer In CType(de.Value, IList(Of Integer))
+                            outputFiles.Add(wtvtomp3Graph.OutputFiles(index))
+                        Next
+                        allFilesToConcatenate.AddRange(outputFiles)
+
+                        Dim outputFilename As String = Path.Combine(_context.TargetDirectory, de.Key & CaptureAndConvert.Constants.FILE_EXTENSION_MP3)
+
+                        ' No split points and a single enabled segment, so each virtual chapter yields
+                        ' one joined file.
+                        If Not mp3concatenator Is Nothing Then mp3concatenator.Dispose()
+                        mp3concatenator = GraphCreator.CreateConcatenateGraph(_context.ApplicationSource, VideoContainerType.MP3, New Long() {}, False, New Boolean() {True}, outputFiles.ToArray(), _context.TargetDirectory)
+                        mp3concatenator.FullPathToOutputFile = outputFilename
+
+                        If Not statusBar Is Nothing Then statusBar.SetStatus(String.Format("Concatenate {0}.", de.Key))
+                        GraphExecutor.RunGraph(mp3concatenator, svrContainer)
+
+                        'add those output file names into the list 
+                        For Each Str As String In CType(mp3concatenator.OutputFiles.Clone(), IEnumerable)
+                            Dim newPath As String = Path.Combine(Path.GetDirectoryName(Str), Path.GetFileNameWithoutExtension(Str) + Path.GetExtension(Str))
+                            File.Move(Str, newPath)
+                            _outputFileNames.Add(newPath)
+                        Next
+
+                        ' Each chapter adds a floored share of what remains. For example, with 4
+                        ' chapters starting at 0 the value goes to 25, then to 25 + floor(75/4) = 43.
+                        If Not tok Is Nothing Then tok.Value += Math.Floor((100 - tok.Value) / CDbl(mp3FilesToConcatenate.Keys.Count))
+
+                    Next
+
+
+                    'add those output files whose chapters are contiguous.
+
+                    For Each str As String In wtvtomp3Graph.OutputFiles
+                        ' Segment files that belong to no virtual chapter are kept as separate
+                        ' outputs.
+                        If Not allFilesToConcatenate.Contains(str) Then
+                            Dim newPath As String = Path.Combine(Path.GetDirectoryName(str), Path.GetFileNameWithoutExtension(str) + Path.GetExtension(str))
+                            File.Move(str, newPath)
+                            _outputFileNames.Add(newPath)
+                        End If
+                    Next
+
+                    'delete those output files whose chapters are not contiguous .
+                    For Each str As String In allFilesToConcatenate
+                        ' The joined parts are deleted. A failed delete is ignored, so leftover parts
+                        ' do not block completion.
+                        Try
+                            File.Delete(str)
+                        Catch ex As Exception
+                        End Try
+                    Next
+                Else
+                    'add one mp3 file in only. 
+                    _outputFileNames = New List(Of String)(New String() {wtvtomp3Graph.OutputFiles(0)})
+                End If
             Catch ex As Exception
                 IsError = True
                 RaiseEvent FatalError(Me, New EventArgWrapper(ex))
