@@ -100,7 +100,7 @@ namespace ElvaRia.Upload.Forms
         /// </summary>
         private void UpdateStatusImage()
         {
-            ProcessorContext context = ((IServiceProvider)this).GetService<ProcessorContext>();
+            ProcessorContext context = this.GetService<ProcessorContext>();
 
             if ((context.MainLinkType & LinkType.ElvaRiaWireless
                     ) == LinkType.ElvaRiaWireless)
@@ -156,8 +156,8 @@ namespace ElvaRia.Upload.Forms
         /// </summary>
         public LinkType MainLinkType
         {
-            get { return  ((IServiceProvider)this).GetService<ProcessorContext>().MainLinkType ; }
-            set {  ((IServiceProvider)this).GetService<ProcessorContext>().MainLinkType = value ; }
+            get { return  this.GetService<ProcessorContext>().MainLinkType ; }
+            set {  this.GetService<ProcessorContext>().MainLinkType = value ; }
         }
 
         public bool EnableBinaryDataRemoval
@@ -217,7 +217,7 @@ namespace ElvaRia.Upload.Forms
         {
             try
             {
-                ProcessorContext context = ((IServiceProvider)this).GetService<ProcessorContext>();
+                ProcessorContext context = this.GetService<ProcessorContext>();
 
                 CvCommandAnalyzer analyzer = new CvCommandAnalyzer();
 
@@ -357,7 +357,7 @@ namespace ElvaRia.Upload.Forms
         /// </summary>
         private void ShowLinkStatus()
         {
-            ProcessorContext context = ((IServiceProvider)this).GetService<ProcessorContext>();
+            ProcessorContext context = this.GetService<ProcessorContext>();
 
             try
             {
@@ -459,7 +459,7 @@ namespace ElvaRia.Upload.Forms
         /// </summary>
         private bool IsValidWirelessAccountStatus()
         {
-            ProcessorContext context = ((IServiceProvider)this).GetService<ProcessorContext>();
+            ProcessorContext context = this.GetService<ProcessorContext>();
 
             if ((CvState.HomeUser != null && string.IsNullOrEmpty(CvState.HomeUser.CacheServerAddress) == true && (context.MainLinkType & LinkType.ElvaRiaWireless) == LinkType.ElvaRiaWireless))
             {
@@ -486,9 +486,9 @@ namespace ElvaRia.Upload.Forms
         /// </summary>
         private bool IsValidHomeAccountStatus()
         {
-            ProcessorContext context = ((IServiceProvider)this).GetService<ProcessorContext>();
+            ProcessorContext context = this.GetService<ProcessorContext>();
 
-            CvHomeUser homeUser = ((IServiceProvider)this).GetService<CvHomeUser>();
+            CvHomeUser homeUser = this.GetService<CvHomeUser>();
 
             if ((homeUser.CurrentUserType & ElvaRia.Upload.Components.AccountType.Library) != (ElvaRia.Upload.Components.AccountType.Library)
                     && (context.MainLinkType & LinkType.ElvaRiaOnline) == LinkType.ElvaRiaOnline)
@@ -520,7 +520,7 @@ namespace ElvaRia.Upload.Forms
         /// </summary>
         private void StartInitialzingProcess()
         {
-            ProcessorContext context = ((IServiceProvider)this).GetService<ProcessorContext>();
+            ProcessorContext context = this.GetService<ProcessorContext>();
 
             try
             {

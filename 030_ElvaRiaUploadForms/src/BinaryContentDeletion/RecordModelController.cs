@@ -240,7 +240,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 
         private void processMonitor_ProcessStateChanged(object sender, ProcessMonitorEventArgs e)
         {
-            var state = e.State as LibraryContentDeletionState;
+            var state = e.State;
             var isRunning = false;
             // Only Processing counts as running; every other status takes the not-running path,
             // which also clears the chapter-to-record cache.

@@ -163,7 +163,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Commands
         /// </summary>
         private bool VerifyBackupConfiguration()
         {
-            BM backupManager = ((IServiceProvider)this).GetService<BM>();
+            BM backupManager = this.GetService<BM>();
 
             bool configurationOk = false;
             string errorMessage = null;
@@ -218,8 +218,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Commands
         {
             List<LibraryRecordModel> libraryRecordModels = null;
 
-            IRecordListManager recordListManager = ((IServiceProvider)this).GetService<IRecordListManager>();
-            IRecordListOrganizer recordListOrganizer = ((IServiceProvider)this).GetService<IRecordListOrganizer>();
+            IRecordListManager recordListManager = this.GetService<IRecordListManager>();
+            IRecordListOrganizer recordListOrganizer = this.GetService<IRecordListOrganizer>();
 
             RecordListTypes recordListType = recordListManager.SelectedRecordListType;
             RecordOrganizeTypes recordOrganizeType = recordListOrganizer.GetOrganizeType(
@@ -314,7 +314,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Commands
         private void RemoveSelectedLibraryRecords(
                         List<LibraryRecordModel> libraryRecordModels)
         {
-            ILibraryDataRemover libraryDataRemover = ((IServiceProvider)this).GetService<ILibraryDataRemover>();
+            ILibraryDataRemover libraryDataRemover = this.GetService<ILibraryDataRemover>();
             libraryDataRemover.RemoveBinaryDataAsync(
                 new LibraryDataRemoverParameter()
                 {
@@ -362,7 +362,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Commands
             {
                 LibraryContentDeletionState = libraryContentDeletionState
             };
-            IProcessMonitor processMonitor = ((IServiceProvider)this).GetService<IProcessMonitor>();
+            IProcessMonitor processMonitor = this.GetService<IProcessMonitor>();
             processMonitor.Start(para);
         }
 
@@ -371,7 +371,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Commands
             LibraryContentDeletionState libraryContentDeletionState = e.LibraryContentDeletionState;
             LibraryRecordModel libraryRecordModel = e.LibraryRecordModel;
 
-            IProcessMonitor processMonitor = ((IServiceProvider)this).GetService<IProcessMonitor>();
+            IProcessMonitor processMonitor = this.GetService<IProcessMonitor>();
             processMonitor.Stop();
         }
 
@@ -380,7 +380,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Commands
             LibraryContentDeletionState libraryContentDeletionState = e.LibraryContentDeletionState;
             LibraryRecordModel libraryRecordModel = e.LibraryRecordModel;
 
-            IProcessMonitor processMonitor = ((IServiceProvider)this).GetService<IProcessMonitor>();
+            IProcessMonitor processMonitor = this.GetService<IProcessMonitor>();
             processMonitor.Stop();
         }
 

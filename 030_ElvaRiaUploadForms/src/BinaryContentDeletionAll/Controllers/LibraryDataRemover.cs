@@ -332,7 +332,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
             int chapterId = libraryChapterModel.Id;
             string extension = libraryChapterModel.Extension;
             Uri chapterUri = this.GetBinaryUri(address, chapterId, extension);
-            Upload.Components.UriData uriData = WebRequestUtil.GetUriData((IWebProxy)null, chapterUri, null, null);
+            Upload.Components.UriData uriData = WebRequestUtil.GetUriData(null, chapterUri, null, null);
             // Size changes only when the server reports an existing, non-empty file; otherwise the
             // old value stays.
             if (uriData != null && uriData.Exists == true && uriData.Length > 0L)

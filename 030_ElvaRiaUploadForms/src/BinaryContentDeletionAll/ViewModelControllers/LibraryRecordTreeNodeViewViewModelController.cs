@@ -135,7 +135,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         LibraryRecordTreeNodeViewViewModel CreateViewModel(LibraryRecordTreeNodeViewViewModelController.Parameter para)
         {
-            var recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            var recordListDisplayer = this.GetService<IRecordListDisplayer>();
 
             var recordListType = para.RecordListType;
             var libraryRecordModel = para.LibraryRecordModel;
@@ -251,8 +251,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         void UpdateAfterModelSelected(LibraryRecordModel model)
         {
-            var recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
-            var controller = ((IServiceProvider)this).GetService<LibraryCategoryTreeNodeViewViewModelController>();
+            var recordListDisplayer = this.GetService<IRecordListDisplayer>();
+            var controller = this.GetService<LibraryCategoryTreeNodeViewViewModelController>();
 
             var recordId = model.Id;
 
@@ -286,7 +286,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         void UpdateAfterModelBeingRemoved(LibraryRecordModel model)
         {
-            var recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            var recordListDisplayer = this.GetService<IRecordListDisplayer>();
 
             var recordId = model.Id;
 
@@ -505,7 +505,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         {
             var recordId = model.Id;
 
-            var recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            var recordListDisplayer = this.GetService<IRecordListDisplayer>();
 
             foreach (var kvp in viewModels)
             {
@@ -649,7 +649,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
                 var parentId = model.ParentId;
                 
-                var libraryCategoryTreeNodeViewViewModelController = ((IServiceProvider)this).GetService<LibraryCategoryTreeNodeViewViewModelController>();
+                var libraryCategoryTreeNodeViewViewModelController = this.GetService<LibraryCategoryTreeNodeViewViewModelController>();
                 libraryCategoryTreeNodeViewViewModelController.RefreshIsChecked(recordListType, parentId);
             }
         }
@@ -662,7 +662,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             var recordListType = viewModel.RecordListType;
             var parentId = ((LibraryRecordModel)viewModel.LibraryDataModel).ParentId;
 
-            var libraryCategoryTreeNodeViewViewModelController = ((IServiceProvider)this).GetService<LibraryCategoryTreeNodeViewViewModelController>();
+            var libraryCategoryTreeNodeViewViewModelController = this.GetService<LibraryCategoryTreeNodeViewViewModelController>();
             // The parent category's checkability depends on its records, so it is refreshed after
             // every change here.
             libraryCategoryTreeNodeViewViewModelController.RefreshIsCheckable(recordListType, parentId);
@@ -670,8 +670,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         void UpdateAfterViewModelIsVisible(LibraryRecordTreeNodeViewViewModel viewModel)
         {
-            var libraryCategoryModelController = ((IServiceProvider)this).GetService<LibraryCategoryModelController>();
-            IViewModelController libraryCategoryTreeNodeViewViewModelController = ((IServiceProvider)this).GetService<LibraryCategoryTreeNodeViewViewModelController>();
+            var libraryCategoryModelController = this.GetService<LibraryCategoryModelController>();
+            IViewModelController libraryCategoryTreeNodeViewViewModelController = this.GetService<LibraryCategoryTreeNodeViewViewModelController>();
 
             var recordListType = viewModel.RecordListType;
             var parentId = ((LibraryRecordModel)viewModel.LibraryDataModel).ParentId;

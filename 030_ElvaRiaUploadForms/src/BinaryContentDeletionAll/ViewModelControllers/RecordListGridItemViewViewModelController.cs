@@ -144,7 +144,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
             // Resolved through this controller's own ServiceContainer, which falls back to
             // parentProvider for services it does not hold itself.
-            HostServiceContext context = ((IServiceProvider)this).GetService<HostServiceContext>();
+            HostServiceContext context = this.GetService<HostServiceContext>();
             IDeletionProcessor thumbnailProcessor = context.DeletionProcessorServiceProvider.Value.GetService<IDeletionProcessor>();
             thumbnailProcessor.RecordChapterDeletionStarted += new EventHandler<DeletionProcessEventArgs>(deletionProcessor_RecordChapterDeletionStarted);
             thumbnailProcessor.RecordChapterDeletionCompleted += new EventHandler<DeletionProcessEventArgs>(deletionProcessor_RecordChapterDeletionCompleted);
@@ -159,7 +159,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
                 return Visibility.Collapsed;
             }
 
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
 
             //check expansion
             if (!recordListDisplayer.AreDetailsVisible(recordListType, libraryRecordModel))
@@ -172,7 +172,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private RecordListGridItemViewViewModel CreateViewModel(Parameter para)
         {
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
             RecordListTypes recordListType = para.RecordListType;
             LibraryRecordModel libraryRecordModel = para.LibraryRecordModel;
             String title = libraryRecordModel.Title;
@@ -203,7 +203,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
             // The chapter grid comes from the chapter controller resolved through this container,
             // keyed by the same record and list type as this row.
-            RecordListChapterGridViewViewModel recordListChapterGridViewViewModel = (RecordListChapterGridViewViewModel)((IViewModelController)((IServiceProvider)this).GetService<RecordListChapterGridViewViewModelController>()).CreateViewModel(new RecordListChapterGridViewViewModelController.Parameter()
+            RecordListChapterGridViewViewModel recordListChapterGridViewViewModel = (RecordListChapterGridViewViewModel)((IViewModelController)this.GetService<RecordListChapterGridViewViewModelController>()).CreateViewModel(new RecordListChapterGridViewViewModelController.Parameter()
             {
                 LibraryRecordModel = libraryRecordModel,
                 RecordListType = recordListType
@@ -368,7 +368,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void AddViewModelsToProcessingList(LibraryRecordModel model)
         {
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
             // A record can sit in several list types at once, so each list is checked.
             foreach (var pair1 in viewModels)
             {
@@ -435,7 +435,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void libraryDataRemover_RecordProcessStarted(Object sender, LibraryDataRemoverEventArgs e)
         {
-            RecordListGridViewViewModelController recordListGridViewViewModelViewModelController = ((IServiceProvider)this).GetService<RecordListGridViewViewModelController>();
+            RecordListGridViewViewModelController recordListGridViewViewModelViewModelController = this.GetService<RecordListGridViewViewModelController>();
             LibraryContentDeletionState libraryContentDeletionState = e.LibraryContentDeletionState;
             LibraryRecordModel libraryRecordModel = e.LibraryRecordModel;
 
@@ -465,8 +465,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void libraryDataRemover_RecordProcessCompleted(Object sender, LibraryDataRemoverEventArgs e)
         {
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
-            RecordListGridViewViewModelController recordListGridViewViewModelViewModelController = ((IServiceProvider)this).GetService<RecordListGridViewViewModelController>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
+            RecordListGridViewViewModelController recordListGridViewViewModelViewModelController = this.GetService<RecordListGridViewViewModelController>();
             LibraryContentDeletionState libraryContentDeletionState = e.LibraryContentDeletionState;
             LibraryRecordModel libraryRecordModel = e.LibraryRecordModel;
 
@@ -494,8 +494,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void libraryDataRemover_RecordProcessAborted(Object sender, LibraryDataRemoverEventArgs e)
         {
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
-            RecordListGridViewViewModelController recordListGridViewViewModelViewModelController = ((IServiceProvider)this).GetService<RecordListGridViewViewModelController>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
+            RecordListGridViewViewModelController recordListGridViewViewModelViewModelController = this.GetService<RecordListGridViewViewModelController>();
             LibraryContentDeletionState libraryContentDeletionState = e.LibraryContentDeletionState;
             LibraryRecordModel libraryRecordModel = e.LibraryRecordModel;
 
@@ -568,7 +568,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         {
             Boolean beingRemoved = libraryRecordModel.BeingRemoved;
 
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
             foreach (var pair1 in viewModels)
             {
                 RecordListTypes recordListType = pair1.Key;
@@ -697,7 +697,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void deletionProcessor_RecordChapterDeletionCompleted(object sender, DeletionProcessEventArgs e)
         {
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
 
             Int32 recordId = e.RecordId;
 
@@ -718,7 +718,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void deletionProcessor_RecordChapterDeletionAborted(object sender, DeletionProcessEventArgs e)
         {
-            IRecordListDisplayer recordListDisplayer = ((IServiceProvider)this).GetService<IRecordListDisplayer>();
+            IRecordListDisplayer recordListDisplayer = this.GetService<IRecordListDisplayer>();
             Int32 recordId = e.RecordId;
 
             foreach (RecordListGridItemViewViewModel viewModel in processingViewModels)

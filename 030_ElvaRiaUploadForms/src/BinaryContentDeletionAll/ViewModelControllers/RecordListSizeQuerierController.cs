@@ -264,7 +264,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 				});
 			var totalApproximateSizeInUnit = 0.0;
 			string totalApproximateUnitName = null;
-			TextUtil.ConvertSizeToUnit((long)totalApproximateSize, out totalApproximateSizeInUnit, out totalApproximateUnitName);
+			TextUtil.ConvertSizeToUnit(totalApproximateSize, out totalApproximateSizeInUnit, out totalApproximateUnitName);
 
 			// This check must come after the slow scan and before the write, so a stale recount
 			// never overwrites totals from a newer request.

@@ -140,15 +140,15 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             libraryDataRemover.RecordProcessAborted += libraryDataRemover_RecordProcessAborted;
 
             // Get IRecordListOrganizer instance
-            var recordListOrganizer = (this as IServiceProvider).GetService<IRecordListOrganizer>();
+            var recordListOrganizer = this.GetService<IRecordListOrganizer>();
             recordListOrganizer.RecordOrganizerTypeChanging += recordListOrganizer_RecordOrganizerTypeChanging;
             recordListOrganizer.RecordOrganizerTypeChanged += recordListOrganizer_RecordOrganizerTypeChanged;
 
             // Get IRecordListManager instance
-            var recordListMgr = (this as IServiceProvider).GetService<IRecordListManager>();
+            var recordListMgr = this.GetService<IRecordListManager>();
             recordListMgr.RecordListSelected += recordListMgr_RecordListSelected;
 
-            var recordListSizeQuerier = (this as IServiceProvider).GetService<IRecordListSizeQuerier>();
+            var recordListSizeQuerier = this.GetService<IRecordListSizeQuerier>();
             recordListSizeQuerier.QueryCompleted += recordListSizeQuerier_QueryCompleted;
         }
 
@@ -253,7 +253,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             var recordListViewTitle = string.Format("{0}(0)", GetRecordListViewTitle(recordListType));
 
             // LibraryCategoryTreeNodeViewViewModel
-            var libraryCategoryTreeNodeViewViewModel = (LibraryCategoryTreeNodeViewViewModel)((this as IServiceProvider).GetService<LibraryCategoryTreeNodeViewViewModelController>() as IViewModelController).CreateViewModel(new LibraryCategoryTreeNodeViewViewModelController.Parameter()
+            var libraryCategoryTreeNodeViewViewModel = (LibraryCategoryTreeNodeViewViewModel)(this.GetService<LibraryCategoryTreeNodeViewViewModelController>() as IViewModelController).CreateViewModel(new LibraryCategoryTreeNodeViewViewModelController.Parameter()
             {
                 LibraryCategoryModel = libMod,
                 RecordListType = recordListType,
@@ -278,7 +278,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             };
 
             // RecordListGridViewViewModel
-            var recordListGridViewViewModel = (RecordListGridViewViewModel)((this as IServiceProvider).GetService<RecordListGridViewViewModelController>() as IViewModelController).CreateViewModel(new RecordListGridViewViewModelController.Parameter()
+            var recordListGridViewViewModel = (RecordListGridViewViewModel)(this.GetService<RecordListGridViewViewModelController>() as IViewModelController).CreateViewModel(new RecordListGridViewViewModelController.Parameter()
             {
                 LibraryCategoryModel = libMod,
                 RecordListType = recordListType,
@@ -549,7 +549,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         private void recordListMgr_RecordListSelected(object sender, RecordListManagerEventArgs e)
         {
-            var recordListOrganizer = (this as IServiceProvider).GetService<IRecordListOrganizer>();
+            var recordListOrganizer = this.GetService<IRecordListOrganizer>();
 
             // RecordListType
             var recordListType = e.RecordListType;
@@ -581,7 +581,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
             // The size result arrives later in recordListSizeQuerier_QueryCompleted, which updates
             // the title and the Removed summary.
-            var service = (this as IServiceProvider).GetService<IRecordListSizeQuerier>();
+            var service = this.GetService<IRecordListSizeQuerier>();
             service.QuerySizeAsync(new RecordListSizeQuerierParameter()
             {
                 RecordListType = recordListType,
@@ -661,7 +661,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         private RecordListControlViewViewModel CreateRecordListControlViewViewModel(Parameter para)
         {
             // Library category tree node view view model
-            var libraryCategoryTreeNodeViewViewModelController = (this as IServiceProvider).GetService<LibraryCategoryTreeNodeViewViewModelController>();
+            var libraryCategoryTreeNodeViewViewModelController = this.GetService<LibraryCategoryTreeNodeViewViewModelController>();
             
             var startButtonText = Resources.TextStrings.DeleteSelectedVideosCommandText;
             var defaultMessage = Resources.TextStrings.RecordListControlMessageDefault;
@@ -879,7 +879,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
             // A null selection would throw NullReferenceException here.
             var recordOrganizeType = recordListOrganizeTypeOptionViewViewModel.RecordOrganizeType;
 
-            var recordListOrganizer = (this as IServiceProvider).GetService<IRecordListOrganizer>();
+            var recordListOrganizer = this.GetService<IRecordListOrganizer>();
             recordListOrganizer.SetOrganizeType(new RecordListOrganizerParameter
             {
                 RecordListType = recordListType,
