@@ -26,15 +26,13 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
             var serializer = CreateSerializer(typeof(T));
             using (FileStream stream = new FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
             {
-                var result = serializer.ReadObject(stream);
-                return (T)result;
+                return (T)serializer.ReadObject(stream);
             }
         }
 
         private static XmlObjectSerializer CreateSerializer(Type type)
         {
-            var serializer = new DataContractSerializer(type);
-            return serializer;
+            return new DataContractSerializer(type);
         }
     }
 }

@@ -24,8 +24,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 
             // Throws if the file is corrupt or is being written; callers catch this and treat it
             // as a miss.
-            DatabaseCategoryResult categoryResult = DataManager.Load<DatabaseCategoryResult>(filePath);
-            return categoryResult;
+            return DataManager.Load<DatabaseCategoryResult>(filePath);
         }
 
         /// <summary>

@@ -22,8 +22,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 return null;
             }
 
-            DatabaseChapterResult chapterResult = DataManager.Load<DatabaseChapterResult>(filePath);
-            return chapterResult;
+            return DataManager.Load<DatabaseChapterResult>(filePath);
         }
 
         private void SaveChapterResultToCache(DatabaseChapterResult chapterResult)

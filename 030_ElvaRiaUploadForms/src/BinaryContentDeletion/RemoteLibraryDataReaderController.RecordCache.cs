@@ -22,8 +22,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 return null;
             }
 
-            DatabaseRecordResult recordResult = DataManager.Load<DatabaseRecordResult>(filePath);
-            return recordResult;
+            return DataManager.Load<DatabaseRecordResult>(filePath);
         }
 
         private void SaveRecordResultToCache(DatabaseRecordResult recordResult)

@@ -323,8 +323,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
         private Uri GetBinaryUri(string address, int chapterId, string extension)
         {
             string uriPath = string.Format("{0}/{1}/{2}{3}", address, "binary", chapterId, extension);
-            Uri uri = new Uri(uriPath);
-            return uri;
+            return new Uri(uriPath);
         }
 
         private void UpdateLibraryChapterModelSize(string address, LibraryChapterModel libraryChapterModel)

@@ -82,8 +82,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         ViewModelBase IViewModelController.GetViewModel(object parameter)
         {
             var para = (LibraryRecordTreeNodeViewViewModelController.Parameter)parameter;
-            var viewModel = GetViewModel(para);
-            return viewModel;
+            return GetViewModel(para);
         }
 
         void IViewModelController.RemoveViewModel(object parameter)

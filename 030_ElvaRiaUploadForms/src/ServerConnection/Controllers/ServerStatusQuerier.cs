@@ -381,8 +381,7 @@ namespace ElvaRia.Upload.Forms.ServerConnection.Controllers
             // never cancel this synchronous call, however many background queries have been
             // started.
             long queryId = long.MaxValue;
-            var result = GetServerStatus(queryId, para);
-            return result;
+            return GetServerStatus(queryId, para);
         }
 
         bool IServerStatusQuerier.IsRunning()
