@@ -309,9 +309,9 @@ namespace ElvaRia.Workspace.Components.Controllers {
 		private void SaveAssetInfoToLocal(WorkspaceAsset asset) {
 			if (asset != null) {
 				var assetInfoFilePath = this.GetAssetInfoFilePath(asset.Id);
-				var rootElem = XDocUtil.CreateOrOpenDocument(assetInfoFilePath);
-				this.AddOrSaveAssetInfo(rootElem, asset);
-				XDocUtil.SaveDocument(rootElem, assetInfoFilePath);
+				var doc = XDocUtil.CreateOrOpenDocument(assetInfoFilePath);
+				this.AddOrSaveAssetInfo(doc, asset);
+				XDocUtil.SaveDocument(doc, assetInfoFilePath);
 			}
 		}
 		#endregion
