@@ -61,7 +61,7 @@ namespace ElvaRia.Options
         #region Event Handlers ===================================
 
         #region Window Events
-        private void DvrSettingConfigurationForm_Load(object sender, EventArgs e)
+        private void ConfigurationFormWithLibraryOption_Load(object sender, EventArgs e)
         {
             // In the designer no XML is read and no panel types are resolved.
             if (DesignMode)
@@ -208,15 +208,15 @@ namespace ElvaRia.Options
         {
             // The directory of this assembly, not the working directory, so the file is found
             // however the program is started.
-            string relativePath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), DEFAULT_EXTERNAL_XML_FILE_NAME);
+            string optionXmlFilePath = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), DEFAULT_EXTERNAL_XML_FILE_NAME);
             XmlDocument optionXmlDoc = new XmlDocument();
             // With no resolver, external DTDs and entities referenced by the file are not fetched.
             optionXmlDoc.XmlResolver = null;
-            if (File.Exists(relativePath))
+            if (File.Exists(optionXmlFilePath))
             {
                 // Malformed XML in the external file throws here; the built-in resource is used
                 // only when the file is absent.
-                optionXmlDoc.Load(relativePath);
+                optionXmlDoc.Load(optionXmlFilePath);
             }
             else
             {
@@ -462,7 +462,7 @@ namespace ElvaRia.Options
             this.ClientSize = new System.Drawing.Size(672, 391);
             this.Icon = (global::System.Drawing.Icon)resources.GetObject("$this.Icon");
             this.Name = "ConfigurationFormWithLibraryOption";
-            this.Load += new System.EventHandler(this.DvrSettingConfigurationForm_Load);
+            this.Load += new System.EventHandler(this.ConfigurationFormWithLibraryOption_Load);
 
             this.ResumeLayout(false);
 

@@ -128,7 +128,7 @@ namespace ElvaRia.Options.Controllers
 
         public Boolean GetElecardHaEnableStatus()
         {
-            Object intEnableStatus = null;
+            Object objEnableStatus = null;
             // A missing key, missing value or empty text leaves this at 1, so acceleration reads
             // as enabled.
             int intElecardHaEnableStatus = DEFAULT_ELECARDHA_VALUE;
@@ -143,11 +143,11 @@ namespace ElvaRia.Options.Controllers
 
                 if (dvrRegistrySubKey != null)
                 {
-                    intEnableStatus = dvrRegistrySubKey.GetValue(DvrRegistrySettingController.ELECARDHA_NAME);
+                    objEnableStatus = dvrRegistrySubKey.GetValue(DvrRegistrySettingController.ELECARDHA_NAME);
 
-                    if (intEnableStatus != null)
+                    if (objEnableStatus != null)
                     {
-                        strElecardHaValue = intEnableStatus.ToString();
+                        strElecardHaValue = objEnableStatus.ToString();
 
                         if (strElecardHaValue != null && strElecardHaValue.Length > 0)
                         {
@@ -209,7 +209,7 @@ namespace ElvaRia.Options.Controllers
 
         public Boolean GetElecardCscEnableStatus()
         {
-            Object intEnableStatus = null;
+            Object objEnableStatus = null;
             // A missing key or value leaves 0, so this flag reads as disabled.
             int intElecardCscEnableStatus = DEFAULT_ELECARDCSC_VALUE;
 
@@ -223,11 +223,11 @@ namespace ElvaRia.Options.Controllers
 
                 if (dvrRegistrySubKey != null)
                 {
-                    intEnableStatus = dvrRegistrySubKey.GetValue(DvrRegistrySettingController.ELECARDCSC_NAME);
+                    objEnableStatus = dvrRegistrySubKey.GetValue(DvrRegistrySettingController.ELECARDCSC_NAME);
 
-                    if (intEnableStatus != null)
+                    if (objEnableStatus != null)
                     {
-                        strElecardCscValue = intEnableStatus.ToString();
+                        strElecardCscValue = objEnableStatus.ToString();
 
                         if (strElecardCscValue != null && strElecardCscValue.Length > 0)
                         {
