@@ -187,13 +187,13 @@ namespace ElvaRia.Exchange.Components.Controllers
         /// </summary>
         private string GetAssetInfoDirPath()
         {
-            string filePath = Path.Combine(this.BinaryDirPath, ASSET_DIR_PATH);
-            if (!Directory.Exists(filePath))
+            string dirPath = Path.Combine(this.BinaryDirPath, ASSET_DIR_PATH);
+            if (!Directory.Exists(dirPath))
             {
-                Directory.CreateDirectory(filePath);
+                Directory.CreateDirectory(dirPath);
             }
 
-            return filePath;
+            return dirPath;
         }
 
         private string GetAssetInfoFilePath(string identifier)
@@ -442,13 +442,13 @@ namespace ElvaRia.Exchange.Components.Controllers
 
         private string GetWorkingFolderDirPath()
         {
-            string filePath = Path.Combine(this.BinaryDirPath, WORKING_DIR_PATH);
-            if (!Directory.Exists(filePath))
+            string dirPath = Path.Combine(this.BinaryDirPath, WORKING_DIR_PATH);
+            if (!Directory.Exists(dirPath))
             {
-                Directory.CreateDirectory(filePath);
+                Directory.CreateDirectory(dirPath);
             }
 
-            return filePath;
+            return dirPath;
         }
 
         private string GetWorkingFolderXmlFilePath(string assetId)
@@ -465,7 +465,7 @@ namespace ElvaRia.Exchange.Components.Controllers
         /// </summary>
         private void SaveAssetToLocalShare(ExchangeAsset asset, string filePath, bool encrypted, IServiceProvider parentProvider, string comment)
         {
-            string tvWallBinary = this.BinaryDirPath;
+            string binaryDirPath = this.BinaryDirPath;
 
             using (ClkPackage package = new ClkPackage() { PackageDataEncrypted = encrypted })
             using (ShareDataImporter importer = new ShareDataImporter(parentProvider))
@@ -475,7 +475,7 @@ namespace ElvaRia.Exchange.Components.Controllers
                 ImportContext context = new ImportContext()
                 {
                     BaseName = ShareDataImporter.GetFileName(asset.Id.ToString()),
-                    BinaryDirPath = tvWallBinary,
+                    BinaryDirPath = binaryDirPath,
                     LocalRefFactor = 0x20FB,
                     Package = package,
                     ShareFolderName = ExchangeFolder.Instance.Path,
