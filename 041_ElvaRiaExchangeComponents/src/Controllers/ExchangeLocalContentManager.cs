@@ -454,9 +454,7 @@ namespace ElvaRia.Exchange.Components.Controllers
         private string GetWorkingFolderXmlFilePath(string assetId)
         {
             var workingFolderDir = this.GetWorkingFolderDirPath();
-            var filePath = Path.Combine(workingFolderDir, assetId + ".xml");
-
-            return filePath;
+            return Path.Combine(workingFolderDir, assetId + ".xml");
         }
 
         /// <summary>
