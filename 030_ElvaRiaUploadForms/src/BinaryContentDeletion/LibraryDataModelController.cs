@@ -697,7 +697,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
                 CategoryModelController categoryController = context.GetService<CategoryModelController>();
                 CategoryModel rootCategoryModel = ((IModelController)categoryController).GetModel(new CategoryModelController.ModelParameter
                 {
-                    Id = 0
+                    Id = Constants.ROOT_CATEGORY_ID
                 }) as CategoryModel;
                 UpdateCategoryRecordModels(context, rootCategoryModel);
 

@@ -245,7 +245,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 			MainModel resultModel = new MainModel();
 
 			// create the RootCategoryModel
-			CategoryModel rootCategoryModel = (this.GetService<CategoryModelController>() as IModelController).CreateModel(new CategoryModelController.ModelParameter { Id = 0 }) as CategoryModel;
+			CategoryModel rootCategoryModel = (this.GetService<CategoryModelController>() as IModelController).CreateModel(new CategoryModelController.ModelParameter { Id = Constants.ROOT_CATEGORY_ID }) as CategoryModel;
 
 			// assign it back
 			resultModel.RootCategoryModel = rootCategoryModel;

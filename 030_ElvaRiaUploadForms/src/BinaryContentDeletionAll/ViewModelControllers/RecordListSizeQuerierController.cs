@@ -253,7 +253,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 		private void QueryRecordSize(QueryState queryState)
 		{
 			// Id 0 requests the root category, so every recount walks the whole tree.
-			var rootModel = (LibraryCategoryModel)((IModelController)this.GetService<LibraryCategoryModelController>()).GetModel(new LibraryCategoryModelController.Parameter() { Id = 0 });
+			var rootModel = (LibraryCategoryModel)((IModelController)this.GetService<LibraryCategoryModelController>()).GetModel(new LibraryCategoryModelController.Parameter() { Id = Constants.ROOT_CATEGORY_ID });
 			var recordListType = queryState.para.RecordListType;
 			var libraryRecordModels = this.GetLibraryRecordModels(rootModel, recordListType).ToList();
 
