@@ -170,9 +170,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
             {
                 ViewModelParameter para = parameter as ViewModelParameter;
 
-                RecordListViewViewModel viewModel = GetViewModel(para);
-
-                return viewModel;
+                return GetViewModel(para);
             }
             finally
             {

@@ -98,9 +98,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         ViewModelBase IViewModelController.GetViewModel(object parameter)
         {
             var para = (Parameter)parameter;
-            var viewModel = this.GetViewModel(para);
-
-            return viewModel;
+            return this.GetViewModel(para);
         }
 
         void IViewModelController.RemoveViewModel(object parameter)
@@ -139,9 +137,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
         string GetTitle(LibraryFileStatus libraryFileStatus)
         {
-            var title = libraryFileStatus.ToString();
-
-            return title;
+            return libraryFileStatus.ToString();
         }
 
         RecordListChapterFileStatusGridItemViewViewModel CreateViewModel(Parameter para)
@@ -195,9 +191,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
                 return null;
             }
 
-            var viewModel = viewModelLibraryFileStatusViewModel[libraryFileStatus];
-
-            return viewModel;
+            return viewModelLibraryFileStatusViewModel[libraryFileStatus];
         }
 
         void RegisterViewModel(Parameter para, RecordListChapterFileStatusGridItemViewViewModel viewModel)

@@ -89,9 +89,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         ViewModelBase IViewModelController.GetViewModel(object parameter)
         {
             var para = (Parameter)parameter;
-            var viewModel = this.GetViewModel(para);
-
-            return viewModel;
+            return this.GetViewModel(para);
         }
 
         void IViewModelController.RemoveViewModel(object parameter)
@@ -167,9 +165,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 
             if (viewModelLibraryChapterViewModels.ContainsKey(model))
             {
-                var viewModel = viewModelLibraryChapterViewModels[model];
-
-                return viewModel;
+                return viewModelLibraryChapterViewModels[model];
             }
 
             return null;

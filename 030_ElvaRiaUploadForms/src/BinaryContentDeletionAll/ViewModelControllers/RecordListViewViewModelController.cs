@@ -90,9 +90,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
         {
             var para = (Parameter)parameter;
 
-            var vm = GetViewModel(para);
-
-            return vm;
+            return GetViewModel(para);
         }
 
         void IViewModelController.RemoveViewModel(object parameter)

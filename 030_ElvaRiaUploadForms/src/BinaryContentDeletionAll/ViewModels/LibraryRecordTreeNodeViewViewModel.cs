@@ -99,9 +99,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModels
             int id = this.LibraryDataModel == null ? 0 : this.LibraryDataModel.Id;
             var title = this.Title == null ? string.Empty : this.Title.Trim();
 
-            var sortingTag = string.Format("{0}{1}_{2}", Models.Constants.SORTING_TAG_VIDEO_PREFIX, title, id);
-
-            return sortingTag;
+            return string.Format("{0}{1}_{2}", Models.Constants.SORTING_TAG_VIDEO_PREFIX, title, id);
         }
     }
 }

@@ -111,9 +111,7 @@ namespace ElvaRia.Upload.Forms.ServerConnection.ViewModelControllers
         {
             var para = parameter as Parameter;
 
-            var viewModel = GetViewModel(para);
-
-            return viewModel;
+            return GetViewModel(para);
         }
 
         /// <summary>

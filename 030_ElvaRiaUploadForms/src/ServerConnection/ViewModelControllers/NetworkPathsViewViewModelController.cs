@@ -113,9 +113,7 @@ namespace ElvaRia.Upload.Forms.ServerConnection.ViewModelControllers
         {
             var para = (Parameter)parameter;
 
-            var viewModel = GetViewModel(para);
-
-            return viewModel;
+            return GetViewModel(para);
         }
 
         /// <summary>
