@@ -382,9 +382,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 
 		private void ChildCategoryModels_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
 		{
-			var o = sender as ObservableCollection<CategoryModel>;
+			var changedCollection = sender as ObservableCollection<CategoryModel>;
 			// The indexer throws for a collection that SetViewViewModel never registered.
-			var parentCategoryModel = childCategoryModels[o];
+			var parentCategoryModel = childCategoryModels[changedCollection];
 			var parentCategoryViewViewModel = GetViewModel(parentCategoryModel);
 
 			// Only Add and Remove are mirrored. Replace, Move and Reset leave the view models
@@ -403,8 +403,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletion
 
 		private void ChildRecordModels_CollectionChanged(object sender, NotifyCollectionChangedEventArgs e)
 		{
-			var o = sender as ObservableCollection<RecordModel>;
-			var parentCategoryModel = childRecordModels[o];
+			var changedCollection = sender as ObservableCollection<RecordModel>;
+			var parentCategoryModel = childRecordModels[changedCollection];
 			var parentCategoryViewViewModel = GetViewModel(parentCategoryModel);
 
 			switch (e.Action)

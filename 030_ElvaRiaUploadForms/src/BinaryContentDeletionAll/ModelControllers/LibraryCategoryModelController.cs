@@ -121,13 +121,13 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ModelControllers
         {
             int parentId = para.ParentId;
             int id = para.Id;
-            string str = para.Title;
+            string title = para.Title;
             
             return new LibraryCategoryModel()
             {
                 ParentId = parentId,
                 Id = id,
-                Title = str,
+                Title = title,
             };
         }
 

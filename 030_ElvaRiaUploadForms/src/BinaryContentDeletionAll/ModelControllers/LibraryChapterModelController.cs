@@ -142,7 +142,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ModelControllers
         {
             int parentId = para.ParentId;
             int id = para.Id;
-            string str = para.Title;
+            string title = para.Title;
             string extension = para.Extension;
             long approximateSize = para.ApproximateSize;
             LibraryFileStatus libraryFileStatus = para.LibraryFileStatus;
@@ -156,7 +156,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ModelControllers
                 Extension = extension,
                 ApproximateSize = approximateSize,
                 LibraryFileStatus = libraryFileStatus,
-                Title = str,
+                Title = title,
             };
         }
 

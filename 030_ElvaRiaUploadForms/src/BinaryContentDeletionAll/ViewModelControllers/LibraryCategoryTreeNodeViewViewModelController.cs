@@ -150,9 +150,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 			}
 			LibraryCategoryTreeNodeViewViewModel viewModel = dictionary[categoryId];
 			LibraryCategoryModel model = (LibraryCategoryModel)viewModel.LibraryDataModel;
-			bool? flag = this.GetService<IRecordListDisplayer>().IsCheckable(recordListType, model);
+			bool? isCheckable = this.GetService<IRecordListDisplayer>().IsCheckable(recordListType, model);
 			// An undetermined (null) checkability counts as not checkable.
-			viewModel.IsCheckable = ((flag != null) ? flag.Value : false);
+			viewModel.IsCheckable = ((isCheckable != null) ? isCheckable.Value : false);
 		}
 
 		/// <summary>
@@ -164,9 +164,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 		/// </summary>
 		private void RefreshIsChecked(LibraryCategoryTreeNodeViewViewModel viewModel)
 		{
-			bool? flag = null;
-			bool? flag2 = true;
-			bool? flag3 = true;
+			bool? hasIndeterminateChild = null;
+			bool? allChecked = true;
+			bool? noneChecked = true;
 			foreach (LibraryTreeNodeViewViewModel libraryTreeNodeViewViewModel in viewModel.LibraryTreeNodeViewViewModels)
 			{
 				if (libraryTreeNodeViewViewModel.IsVisible && libraryTreeNodeViewViewModel.IsEnabled)
@@ -174,45 +174,45 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 					bool? isChecked = libraryTreeNodeViewViewModel.IsChecked;
 					if (isChecked == null)
 					{
-						flag = new bool?(true);
+						hasIndeterminateChild = new bool?(true);
 						break;
 					}
-					bool? flag4 = libraryTreeNodeViewViewModel.IsChecked;
-					if (flag4 != null && flag4.Value)
+					bool? childIsChecked = libraryTreeNodeViewViewModel.IsChecked;
+					if (childIsChecked != null && childIsChecked.Value)
 					{
-						flag3 = new bool?(false);
+						noneChecked = new bool?(false);
 						// A checked child was just seen. If an unchecked one was seen earlier the
 						// result is already mixed, so scanning stops.
-						if (flag2 == null || !flag2.Value)
+						if (allChecked == null || !allChecked.Value)
 						{
 							break;
 						}
 					}
 					else
 					{
-						flag2 = new bool?(false);
+						allChecked = new bool?(false);
 						// Mirror case: an unchecked child after a checked one means the result is
 						// mixed.
-						if (flag3 == null || !flag3.Value)
+						if (noneChecked == null || !noneChecked.Value)
 						{
 							break;
 						}
 					}
 				}
 			}
-			if (flag != null && flag.Value)
+			if (hasIndeterminateChild != null && hasIndeterminateChild.Value)
 			{
 				viewModel.IsChecked = null;
 				return;
 			}
 			// All-checked is tested before none-checked, so an empty set of counted children
 			// yields true, not false.
-			if (flag2 != null && flag2.Value)
+			if (allChecked != null && allChecked.Value)
 			{
 				viewModel.IsChecked = new bool?(true);
 				return;
 			}
-			if (flag3 != null && flag3.Value)
+			if (noneChecked != null && noneChecked.Value)
 			{
 				viewModel.IsChecked = new bool?(false);
 				return;
@@ -232,21 +232,21 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 			bool isEnabled = service.IsEnabled(recordListType, libraryCategoryModel);
 			// New category nodes start hidden. They become visible only when a visible child
 			// propagates up through UpdateAfterViewModelIsVisible.
-			bool flag = false;
+			bool isVisible = false;
 			// Only the category with id 0 starts expanded.
 			bool isExpanded = id == 0;
-			bool? flag2 = service.IsCheckable(recordListType, libraryCategoryModel);
+			bool? isCheckable = service.IsCheckable(recordListType, libraryCategoryModel);
 			// Computed from the nullable result, before null is collapsed to false for
 			// IsCheckable.
-			Visibility checkboxVisibility = TextUtil.GetCheckboxVisibility(flag2);
+			Visibility checkboxVisibility = TextUtil.GetCheckboxVisibility(isCheckable);
 			LibraryCategoryTreeNodeViewViewModel libraryCategoryTreeNodeViewViewModel = new LibraryCategoryTreeNodeViewViewModel
 			{
 				CheckboxVisibility = checkboxVisibility,
 				IsChecked = isChecked,
-				IsCheckable = ((flag2 != null) ? flag2.Value : false),
+				IsCheckable = ((isCheckable != null) ? isCheckable.Value : false),
 				IsEnabled = isEnabled,
 				IsExpanded = isExpanded,
-				IsVisible = flag,
+				IsVisible = isVisible,
 				LibraryDataModel = libraryCategoryModel,
 				RecordListType = recordListType,
 				Title = title
@@ -455,19 +455,19 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 			}
 			if (!viewModel.IsVisible)
 			{
-				bool flag = true;
+				bool allChildrenHidden = true;
 				using (IEnumerator<LibraryTreeNodeViewViewModel> enumerator = parentLibraryCategoryTreeNodeViewViewModel.LibraryTreeNodeViewViewModels.GetEnumerator())
 				{
 					while (enumerator.MoveNext())
 					{
 						if (enumerator.Current.IsVisible)
 						{
-							flag = false;
+							allChildrenHidden = false;
 							break;
 						}
 					}
 				}
-				if (flag)
+				if (allChildrenHidden)
 				{
 					parentLibraryCategoryTreeNodeViewViewModel.IsVisible = false;
 				}
@@ -491,8 +491,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 				{
 					LibraryCategoryTreeNodeViewViewModel libraryCategoryTreeNodeViewViewModel = (LibraryCategoryTreeNodeViewViewModel)libraryTreeNodeViewViewModel;
 					LibraryCategoryModel model = (LibraryCategoryModel)libraryCategoryTreeNodeViewViewModel.LibraryDataModel;
-					bool? flag = service.IsCheckable(recordListType, model);
-					if (flag != null && flag.Value)
+					bool? isCheckable = service.IsCheckable(recordListType, model);
+					if (isCheckable != null && isCheckable.Value)
 					{
 						libraryCategoryTreeNodeViewViewModel.IsChecked = viewModel.IsChecked;
 					}
@@ -500,18 +500,18 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 				else if (libraryTreeNodeViewViewModel is LibraryRecordTreeNodeViewViewModel)
 				{
 					LibraryRecordTreeNodeViewViewModel libraryRecordTreeNodeViewViewModel = libraryTreeNodeViewViewModel as LibraryRecordTreeNodeViewViewModel;
-					LibraryRecordModel model2 = (LibraryRecordModel)libraryRecordTreeNodeViewViewModel.LibraryDataModel;
-					bool flag2 = service.IsVisible(recordListType, model2);
-					libraryRecordTreeNodeViewViewModel.IsVisible = flag2;
-					if (flag2)
+					LibraryRecordModel recordModel = (LibraryRecordModel)libraryRecordTreeNodeViewViewModel.LibraryDataModel;
+					bool isVisible = service.IsVisible(recordListType, recordModel);
+					libraryRecordTreeNodeViewViewModel.IsVisible = isVisible;
+					if (isVisible)
 					{
-						bool isEnabled = service.IsEnabled(recordListType, model2);
+						bool isEnabled = service.IsEnabled(recordListType, recordModel);
 						libraryRecordTreeNodeViewViewModel.IsEnabled = isEnabled;
 						if (isEnabled)
 						{
-							bool? flag3 = service.IsCheckable(recordListType, model2);
-							libraryRecordTreeNodeViewViewModel.IsCheckable = ((flag3 != null) ? flag3.Value : false);
-							if (flag3 != null && flag3.Value)
+							bool? isCheckable = service.IsCheckable(recordListType, recordModel);
+							libraryRecordTreeNodeViewViewModel.IsCheckable = ((isCheckable != null) ? isCheckable.Value : false);
+							if (isCheckable != null && isCheckable.Value)
 							{
 								libraryRecordTreeNodeViewViewModel.IsChecked = viewModel.IsChecked;
 							}
@@ -531,8 +531,8 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 			IRecordListDisplayer service = this.GetService<IRecordListDisplayer>();
 			RecordListTypes recordListType = viewModel.RecordListType;
 			LibraryCategoryModel libraryCategoryModel = (LibraryCategoryModel)viewModel.LibraryDataModel;
-			bool? flag = service.IsCheckable(recordListType, libraryCategoryModel);
-			Visibility checkboxVisibility = TextUtil.GetCheckboxVisibility(flag);
+			bool? isCheckable = service.IsCheckable(recordListType, libraryCategoryModel);
+			Visibility checkboxVisibility = TextUtil.GetCheckboxVisibility(isCheckable);
 			viewModel.CheckboxVisibility = checkboxVisibility;
 			LibraryCategoryTreeNodeViewViewModel parentLibraryCategoryTreeNodeViewViewModel = this.GetParentLibraryCategoryTreeNodeViewViewModel(viewModel);
 			if (parentLibraryCategoryTreeNodeViewViewModel == null)
@@ -544,16 +544,16 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 				parentLibraryCategoryTreeNodeViewViewModel.IsCheckable = viewModel.IsCheckable;
 				return;
 			}
-			bool flag2 = true;
+			bool noChildCheckable = true;
 			foreach (LibraryTreeNodeViewViewModel libraryTreeNodeViewViewModel in parentLibraryCategoryTreeNodeViewViewModel.LibraryTreeNodeViewViewModels)
 			{
 				if (libraryTreeNodeViewViewModel.IsCheckable)
 				{
-					flag2 = false;
+					noChildCheckable = false;
 					break;
 				}
 			}
-			if (flag2)
+			if (noChildCheckable)
 			{
 				parentLibraryCategoryTreeNodeViewViewModel.IsCheckable = viewModel.IsCheckable;
 			}
@@ -573,15 +573,15 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 				if (!(libraryTreeNodeViewViewModel is LibraryCategoryTreeNodeViewViewModel) && libraryTreeNodeViewViewModel is LibraryRecordTreeNodeViewViewModel)
 				{
 					IRecordListDisplayer service = this.GetService<IRecordListDisplayer>();
-					IModelController service2 = this.GetService<LibraryCategoryModelController>();
+					IModelController categoryModelController = this.GetService<LibraryCategoryModelController>();
 					LibraryRecordTreeNodeViewViewModel libraryRecordTreeNodeViewViewModel = (LibraryRecordTreeNodeViewViewModel)libraryTreeNodeViewViewModel;
 					LibraryRecordModel model = (LibraryRecordModel)libraryRecordTreeNodeViewViewModel.LibraryDataModel;
 					RecordListTypes recordListType = libraryRecordTreeNodeViewViewModel.RecordListType;
-					bool? flag = service.IsCheckable(recordListType, model);
-					if (flag != null && flag.Value)
+					bool? isCheckable = service.IsCheckable(recordListType, model);
+					if (isCheckable != null && isCheckable.Value)
 					{
 						int parentId = model.ParentId;
-						LibraryCategoryModel libraryCategoryModel = (LibraryCategoryModel)service2.GetModel(new ModelControllerParameter
+						LibraryCategoryModel libraryCategoryModel = (LibraryCategoryModel)categoryModelController.GetModel(new ModelControllerParameter
 						{
 							Id = parentId
 						});
@@ -590,9 +590,9 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 							LibraryCategoryModel = libraryCategoryModel,
 							RecordListType = recordListType
 						});
-						Visibility checkboxVisibility = TextUtil.GetCheckboxVisibility(flag);
+						Visibility checkboxVisibility = TextUtil.GetCheckboxVisibility(isCheckable);
 						viewModel.CheckboxVisibility = checkboxVisibility;
-						viewModel.IsCheckable = ((flag != null) ? flag.Value : false);
+						viewModel.IsCheckable = ((isCheckable != null) ? isCheckable.Value : false);
 					}
 				}
 			}
