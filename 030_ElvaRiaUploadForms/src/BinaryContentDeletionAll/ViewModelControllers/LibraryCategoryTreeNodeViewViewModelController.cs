@@ -234,7 +234,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 			// propagates up through UpdateAfterViewModelIsVisible.
 			bool isVisible = false;
 			// Only the category with id 0 starts expanded.
-			bool isExpanded = id == 0;
+			bool isExpanded = id == Constants.ROOT_CATEGORY_ID;
 			bool? isCheckable = service.IsCheckable(recordListType, libraryCategoryModel);
 			// Computed from the nullable result, before null is collapsed to false for
 			// IsCheckable.
