@@ -237,23 +237,23 @@ namespace ElvaRia.Upload.Forms
 			{
 				// Get the control handle
 				var maxWidth = (int)(lpCtrlTarget.Width * MAX_TEXT_WIDTH_RATIO);
-				int outWidth = 0;
-				int outHeight = 0;
+				int charactersFitted = 0;
+				int linesFilled = 0;
 				var targStringFormat = new StringFormat();
 				using (var graph = Graphics.FromHwnd(lpCtrlTarget.Handle))
 				{
 					// These out values are the characters fitted and the lines filled, not pixel
 					// sizes. For example, a 500 px wide control gives a 309 px limit.
 					graph.MeasureString(lpStrContent, lpCtrlTarget.Font, new Size(maxWidth, MAX_TEXT_HEIGHT),
-						targStringFormat, out outWidth, out outHeight);
+						targStringFormat, out charactersFitted, out linesFilled);
 					// One line or fewer means the text already fits and is returned as is.
-					if (outHeight <= 1)
+					if (linesFilled <= 1)
 						objResult = lpStrContent;
 					else
 					{
 						// Characters per line: 120 characters over 3 lines keeps the first 40,
 						// followed by "...".
-						var newLength = outWidth / outHeight;
+						var newLength = charactersFitted / linesFilled;
 						objResult = $"{lpStrContent.Substring(0, newLength)}...";
 					}
 				}
