@@ -305,7 +305,7 @@ namespace ElvaRia.Upload.Accelerate.Services
             // The progress displayer is never null here; the message goes to its IDisplayer side
             // through the explicit interface.
             if (progressDisplayer != null)
-                ((IDisplayer)progressDisplayer).Message = "Retrieving library server video data...";
+                progressDisplayer.Message = "Retrieving library server video data...";
             // Loads the library data synchronously, so startup waits for this to finish.
             libraryInfoManager.InitializeData();
             services.AddService(typeof (ILibraryInfoManager), libraryInfoManager);

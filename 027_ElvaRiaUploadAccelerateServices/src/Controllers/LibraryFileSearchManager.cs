@@ -84,7 +84,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
             // The first pass runs on the thread pool, so the constructor returns before any file
             // is queued.
-            var progressInfo = ((IServiceProvider)this).GetService<FileSearchProgress>();
+            var progressInfo = this.GetService<FileSearchProgress>();
             this.searchPara = new FileSearchPara() { ProgressInfo = progressInfo };
 
             var para = new EnqueueParameters() { Reindexing = false };
@@ -141,7 +141,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
             try
             {
-                var fileSearcher = ((IServiceProvider)this).GetService<IFileSearcher>();
+                var fileSearcher = this.GetService<IFileSearcher>();
                 var            fileEnumerable = fileSearcher.GetFiles(this.searchPara);
 
                 foreach (var file in fileEnumerable)
@@ -170,7 +170,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
         private Stream GetDataStreamByChecksum(Guid checksum)
         {
-            var              fileSearcher = ((IServiceProvider)this).GetService<IFileSearcher>();
+            var              fileSearcher = this.GetService<IFileSearcher>();
             return fileSearcher.GetDataStream(checksum);
         }
 
@@ -214,7 +214,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
         LibraryOnlineFileInfo IOnlineFileSearcher.GetNextFile()
         {
-            var spaceManager = ((IServiceProvider)this).GetService<ISpaceManager>();
+            var spaceManager = this.GetService<ISpaceManager>();
             bool isEnoughSpace = spaceManager.IsEnoughSpace();
             if (!isEnoughSpace)
             {

@@ -245,7 +245,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             // pattern would be treated as unreferenced and deleted.
             if ((null ==checksums) || checksums.Count <= 0)
             {
-                ILogWriter logWriter = (this as IServiceProvider).GetService<ILogWriter>();
+                ILogWriter logWriter = this.GetService<ILogWriter>();
                 logWriter.WriteError(null, "Unable to get chapter checksums local cache repository free up process stops.", "{6A9B880F-6647-4117-9124-C421F40353E0}");
                 return;
             }
@@ -307,7 +307,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
                     }
                     catch (Exception ex) // prevent exception happens
                     {
-                        ILogWriter logWriter = (this as IServiceProvider).GetService<ILogWriter>();
+                        ILogWriter logWriter = this.GetService<ILogWriter>();
                         logWriter.WriteError(ex, string.Format("Error occurred while deleting not referenced cache file. {0}", fileInfo.FullName), "{8E026C02-2907-4BC0-98BF-2D9BC74E6D95}");
                     }
                 }
@@ -321,8 +321,8 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         private void FreeUpLocalCacheReferencedFiles()
         {
             // get chapters
-            var libraryInfoMgr = (this as IServiceProvider).GetService<ILibraryInfoManager>();
-            var cacheDataMgr = (this as IServiceProvider).GetService<ICacheDataManager>();
+            var libraryInfoMgr = this.GetService<ILibraryInfoManager>();
+            var cacheDataMgr = this.GetService<ICacheDataManager>();
 
             // Checksums here come from the library info manager, not from the database read used
             // by the sweep above.

@@ -200,7 +200,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         Guid IFileDistributionServiceManager.RegisterClient(Guid clientId)
         {
             // The client manager is the instance the constructor added to this container.
-            IClientManager<LibraryNotificationClient, ClientSyncTask> client = (this as IServiceProvider).GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
+            IClientManager<LibraryNotificationClient, ClientSyncTask> client = this.GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
             var resultGuid = client.RegisterClient(clientId);
             return resultGuid;
         }
@@ -211,7 +211,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         /// <param name="clientId">The client Id.</param>
         void IFileDistributionServiceManager.UnregisterClient(Guid clientId)
         { 
-            IClientManager<LibraryNotificationClient, ClientSyncTask> client = (this as IServiceProvider).GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
+            IClientManager<LibraryNotificationClient, ClientSyncTask> client = this.GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
             client.UnregisterClient(clientId);
         }
 
@@ -227,7 +227,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         /// </returns>
         LibraryOnlineFileInfo IFileDistributionServiceManager.GetNextFile(Guid clientId)
         {
-            IClientManager<LibraryNotificationClient, ClientSyncTask> client = (this as IServiceProvider).GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
+            IClientManager<LibraryNotificationClient, ClientSyncTask> client = this.GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
             // An unregistered client is rejected before the file list lock is taken.
             if (!client.IsClientRegistered(clientId))
             {
@@ -261,7 +261,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         /// <returns></returns>
         FileSearchProgress IFileDistributionServiceManager.GetFileSearchProgress(Guid clientId)
         {
-            IClientManager<LibraryNotificationClient, ClientSyncTask> client = (this as IServiceProvider).GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
+            IClientManager<LibraryNotificationClient, ClientSyncTask> client = this.GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
             if (!client.IsClientRegistered(clientId))
             {
                 throw new Exception("client is not registered with service.");
@@ -303,7 +303,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             this.searchPara = new FileSearchPara();
 
             // registers data change monitor
-            var monitor = (this as IServiceProvider).GetService<IDataChangeMonitor>();
+            var monitor = this.GetService<IDataChangeMonitor>();
             // Without a monitor the data stamp never changes after the first search completes, so
             // the timer finds matching stamps and no further search runs.
             if (monitor != null)
@@ -352,7 +352,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         /// <returns>The repository file information class <see cref="RepositoryFileInfo"/></returns>
         private RepositoryFileInfo GetRepositoryFileFromList(Guid clientId)
         {
-            IClientManager<LibraryNotificationClient, ClientSyncTask> client = (this as IServiceProvider).GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
+            IClientManager<LibraryNotificationClient, ClientSyncTask> client = this.GetService<IClientManager<LibraryNotificationClient, ClientSyncTask>>();
             // Count is read once. The loop returns right after its single RemoveAt, so the index
             // never runs past the shrunk list. Callers must hold fileListAccessToken.
             for (int i = this.fileList.Count, j = 0; j < i; ++j)
@@ -393,7 +393,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         {
             // Returns the same FileSearchProgress object that EnqueueRepositoryFiles attaches to
             // the search options, so it reflects the running search.
-            FileSearchProgress progress = (this as IServiceProvider).GetService<FileSearchProgress>();
+            FileSearchProgress progress = this.GetService<FileSearchProgress>();
             return progress;
         }
 
@@ -474,7 +474,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             }
             catch (Exception ex)
             {
-                ILogWriter logWriter = (this as IServiceProvider).GetService<ILogWriter>();
+                ILogWriter logWriter = this.GetService<ILogWriter>();
                 logWriter.WriteError(ex, "Error occurred while auto starting enqueue files.", "{14804182-E1BC-4761-B1E6-020624249B2E}");
             }
             finally
@@ -510,8 +510,8 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             {
                 EnqueueState stampState = (EnqueueState)state;
 
-                FileSearchProgress progress = (this as IServiceProvider).GetService<FileSearchProgress>();
-                IFileSearcher searcher = (this as IServiceProvider).GetService<IFileSearcher>();
+                FileSearchProgress progress = this.GetService<FileSearchProgress>();
+                IFileSearcher searcher = this.GetService<IFileSearcher>();
 
                 // file searcher options
                 FileSearchPara para = this.searchPara;
@@ -540,7 +540,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             }
             catch (Exception ex)
             {
-                ILogWriter logWriter = (this as IServiceProvider).GetService<ILogWriter>();
+                ILogWriter logWriter = this.GetService<ILogWriter>();
                 logWriter.WriteError(ex, "Error occurred while queuing files.", "{00088A0E-1562-4DEB-B0F8-405CF1D79ACF}");
             }
             finally
@@ -557,7 +557,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             }
             catch (Exception ex)
             {
-                ILogWriter logWriter = (this as IServiceProvider).GetService<ILogWriter>();
+                ILogWriter logWriter = this.GetService<ILogWriter>();
                 logWriter.WriteError(ex, "Error occurred while restarting enqueue after finish.", "{482FB2E3-DF41-4644-BB9C-C027081C7AD8}");
             }
         }
@@ -576,7 +576,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             }
 
             // data change monitor
-            var monitor = (this as IServiceProvider).GetService<IDataChangeMonitor>();
+            var monitor = this.GetService<IDataChangeMonitor>();
             if (monitor != null)
             {
                 // A new delegate for the same instance method compares equal, so this removes the
@@ -606,7 +606,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             }
             catch (Exception ex)
             {
-                ILogWriter logWriter = (this as IServiceProvider).GetService<ILogWriter>();
+                ILogWriter logWriter = this.GetService<ILogWriter>();
                 // Logged and not rethrown, so a failure here does not reach the code raising the
                 // event.
                 logWriter.WriteError(ex, null, "{9D1D28E4-42F1-4F28-8F12-A12C43A125B4}");

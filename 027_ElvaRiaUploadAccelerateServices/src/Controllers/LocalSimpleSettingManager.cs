@@ -139,7 +139,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
             // A SimpleSetting service must be reachable through the parent provider. It is looked
             // up on each call, so the current registration is read, and a missing service makes
             // the property access below throw.
-            SimpleSetting setting = (this as IServiceProvider).GetService<SimpleSetting>();
+            SimpleSetting setting = this.GetService<SimpleSetting>();
             // An unset value means disabled.
             return setting.IsSimpleSettingsEnabled.HasValue ? setting.IsSimpleSettingsEnabled.Value : false;
         }
@@ -150,7 +150,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         /// <returns></returns>
         private bool GetOrDefaultVideoUploadEnabledStatus()
         {
-            SimpleSetting setting = (this as IServiceProvider).GetService<SimpleSetting>();
+            SimpleSetting setting = this.GetService<SimpleSetting>();
             // An unset value means enabled, the opposite default to the simple setting flag.
             return setting.IsVideoUploadEnabled.HasValue ? setting.IsVideoUploadEnabled.Value : true;
         }
