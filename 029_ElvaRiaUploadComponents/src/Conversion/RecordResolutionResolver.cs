@@ -106,7 +106,7 @@ namespace ElvaRia.Upload.Components.Conversion
             VideoFileInfoManager infoManager = this.GetService<VideoFileInfoManager>();
 
             if (displayer != null)
-                displayer.Message = string.Format("Detecting '{0}' resolution ...", ((CvdbRecord)package).Title);
+                displayer.Message = string.Format("Detecting '{0}' resolution ...", package.Title);
 
             foreach (ClkPackage.Chapter chapter in package.Chapters)
             {
@@ -156,7 +156,7 @@ namespace ElvaRia.Upload.Components.Conversion
             {
                 if (pkg != null)
                 {
-                    recordID = ((CvdbRecord)pkg).ID;
+                    recordID = pkg.ID;
                     int resolution = GetMaxResolution(pkg);
                     if (resolution > 0)
                     {
@@ -215,7 +215,7 @@ namespace ElvaRia.Upload.Components.Conversion
             {
                 if (pkg != null)
                 {
-                    recordID = ((CvdbRecord)pkg).ID;
+                    recordID = pkg.ID;
 
                     var chapters = from ClkPackage.Chapter c in pkg.Chapters
                                    where c.Extension.ToLower() == ".mp4"

@@ -597,30 +597,30 @@ namespace ElvaRia.Upload.Components.Controller.Database {
           return System.Guid.Empty;
         }
 
-        System.Guid checksum = GetVideoGuid(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).ID);
+        System.Guid checksum = GetVideoGuid(clkPkg.ID);
 
         // Fills in a missing category title from the local database before sending. This replaces
         // clkPkg.Category on the caller's object.
-        if (((ElvaRiaPackageUtil.CvdbRecord)clkPkg).CategoryID > 0) {
+        if (clkPkg.CategoryID > 0) {
           string title = clkPkg.Category?.Title;
           if (string.IsNullOrEmpty(title)) {
             using (ElvaRiaPackageUtil.CvdbReader cvdbReader = new ElvaRiaPackageUtil.CvdbReader(clkPkg.DatabasePath)) {
-              clkPkg.Category = cvdbReader.GetCategoryInfo(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).CategoryID, true);
+              clkPkg.Category = cvdbReader.GetCategoryInfo(clkPkg.CategoryID, true);
             }
           }
         }
 
-        if (((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_VIDEO) {
+        if (clkPkg.Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_VIDEO) {
           // Sending with a blank chapter checksum is avoided. The record is skipped and Guid.Empty
           // is returned. The video check uses IsNullOrEmpty, while the audio check also rejects
           // whitespace.
-          if (clkPkg.Chapters.Any(c => string.IsNullOrEmpty(((ElvaRiaPackageUtil.ClkPackage.AttachedFile)c).Checksum))) {
-            ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(new System.ArgumentException("The video has a chapter that is missing checksum info."), string.Format("The video is skipped for this manual synchronization, but it will be recalculated for the missing chapter checksum and re-synchronized to online during ElvaRia Online Upload Service process. Title: {0}", ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Title), "{FEC72770-91C1-4191-AC7D-F1EF614CEE13}");
+          if (clkPkg.Chapters.Any(c => string.IsNullOrEmpty(c.Checksum))) {
+            ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(new System.ArgumentException("The video has a chapter that is missing checksum info."), string.Format("The video is skipped for this manual synchronization, but it will be recalculated for the missing chapter checksum and re-synchronized to online during ElvaRia Online Upload Service process. Title: {0}", clkPkg.Title), "{FEC72770-91C1-4191-AC7D-F1EF614CEE13}");
             return guid;
           }
-        } else if (((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_AUDIO) {
-          if (clkPkg.Audios.Any(c => string.IsNullOrWhiteSpace(((ElvaRiaPackageUtil.ClkPackage.AttachedFile)c).Checksum))) {
-            ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(new System.ArgumentException("The audio has a chapter that is missing checksum info."), string.Format("The audio is skipped for this manual synchronization, but it will be recalculated for the missing chapter checksum and re-synchronized to online during ElvaRia Online Upload Service process. Title: {0}", ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Title), "{B06067F4-D9D1-430C-A609-00E6E81D8982}");
+        } else if (clkPkg.Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_AUDIO) {
+          if (clkPkg.Audios.Any(c => string.IsNullOrWhiteSpace(c.Checksum))) {
+            ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(new System.ArgumentException("The audio has a chapter that is missing checksum info."), string.Format("The audio is skipped for this manual synchronization, but it will be recalculated for the missing chapter checksum and re-synchronized to online during ElvaRia Online Upload Service process. Title: {0}", clkPkg.Title), "{B06067F4-D9D1-430C-A609-00E6E81D8982}");
             return guid;
           }
         }
@@ -638,13 +638,13 @@ namespace ElvaRia.Upload.Components.Controller.Database {
             // to the caller.
             serviceUpdated = homeService.SyncLybraryServerDbAddVideos(user.UserName, user.Password, vidoes);
           } catch (System.Net.WebException webException) {
-            ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(webException, string.Format("There is network error while synchronizing the video [{0}] to online. Attempting to try again...", ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Title), "{D8FB339A-D654-491E-8C2C-801D82E749C8}");
+            ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(webException, string.Format("There is network error while synchronizing the video [{0}] to online. Attempting to try again...", clkPkg.Title), "{D8FB339A-D654-491E-8C2C-801D82E749C8}");
 
             // try one more times ....
             try {
               serviceUpdated = homeService.SyncLybraryServerDbAddVideos(user.UserName, user.Password, vidoes);
             } catch (System.Net.WebException webException2) {
-              ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(webException2, string.Format("The second attempt to synchronize the video [{0}] to online fails due to the network error. The video is skipped for this manual synchronisation.", ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Title), "{091F26CF-4612-489E-BCD7-4C9944E6505C}");
+              ElvaRiaPackageUtil.Log.LoggerManager<CvLogger>.RecordMessage(webException2, string.Format("The second attempt to synchronize the video [{0}] to online fails due to the network error. The video is skipped for this manual synchronisation.", clkPkg.Title), "{091F26CF-4612-489E-BCD7-4C9944E6505C}");
             }
           }
 
@@ -670,13 +670,13 @@ namespace ElvaRia.Upload.Components.Controller.Database {
       /// </summary>
       public System.Guid SyncRecord(ElvaRiaPackageUtil.ClkPackage clkPkg, bool resync) {
         string metaValue = clkPkg.MetaValue;
-        System.Guid checksum = this.GetVideoGuid(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).ID);
-        if (!resync && this.IsRecordSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).ID, metaValue)) {
+        System.Guid checksum = this.GetVideoGuid(clkPkg.ID);
+        if (!resync && this.IsRecordSync(clkPkg.ID, metaValue)) {
           return checksum;
         }
         System.Guid syncGuid = this.SyncRecordToRemoteDatabase(clkPkg);
         if (syncGuid == checksum) {
-          this.SaveRecordSyncInfo(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).ID, metaValue);
+          this.SaveRecordSyncInfo(clkPkg.ID, metaValue);
           return syncGuid;
         }
 
@@ -764,23 +764,23 @@ namespace ElvaRia.Upload.Components.Controller.Database {
         foreach (ElvaRiaPackageUtil.ClkPackage clkPkg in clkPkgList) {
           try {
             // Discovery Education content is never included in the upload.
-            if (((ElvaRiaPackageUtil.CvdbRecord)clkPkg).IsDiscoveryEducationContent) {
+            if (clkPkg.IsDiscoveryEducationContent) {
               continue;
             }
 
             ElvaRia.Upload.Components.au.com.elvaria.home.Video syncVideoRecord = new ElvaRia.Upload.Components.au.com.elvaria.home.Video();
             System.Collections.Generic.List<ElvaRia.Upload.Components.au.com.elvaria.home.VideoChapter> syncVideoChapterList = new System.Collections.Generic.List<ElvaRia.Upload.Components.au.com.elvaria.home.VideoChapter>();
             System.Collections.Generic.List<ElvaRia.Upload.Components.au.com.elvaria.home.Resource> syncResourceList = new System.Collections.Generic.List<ElvaRia.Upload.Components.au.com.elvaria.home.Resource>(clkPkg.Resources.Count);
-            syncVideoRecord.LocalId = ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).ID;
+            syncVideoRecord.LocalId = clkPkg.ID;
             syncVideoRecord.Attributes = new ElvaRia.Upload.Components.au.com.elvaria.home.VideoAttributes();
-            syncVideoRecord.Attributes.Attributes = ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Attributes.ToString();
+            syncVideoRecord.Attributes.Attributes = clkPkg.Attributes.ToString();
             syncVideoRecord.Attributes.Image = this.GetContentForSync(clkPkg.CoverImage.Title + clkPkg.CoverImage.Extension);
-            syncVideoRecord.Attributes.ObjectType = ((int)((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Package_Type).ToString();
-            syncVideoRecord.Attributes.Permission = ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).PermissionValue.ToString();
-            syncVideoRecord.Attributes.Source = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Source);
-            syncVideoRecord.Attributes.Url = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).SourceUrl);
+            syncVideoRecord.Attributes.ObjectType = ((int)clkPkg.Package_Type).ToString();
+            syncVideoRecord.Attributes.Permission = clkPkg.PermissionValue.ToString();
+            syncVideoRecord.Attributes.Source = this.GetContentForSync(clkPkg.Source);
+            syncVideoRecord.Attributes.Url = this.GetContentForSync(clkPkg.SourceUrl);
             if (clkPkg.Category == null) {
-              syncVideoRecord.Category = CategorySyncManager.TransferToSyncCategory(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).CategoryID);
+              syncVideoRecord.Category = CategorySyncManager.TransferToSyncCategory(clkPkg.CategoryID);
             } else {
               syncVideoRecord.Category = CategorySyncManager.TransferToSyncCategory(clkPkg.Category);
             }
@@ -796,35 +796,35 @@ namespace ElvaRia.Upload.Components.Controller.Database {
             }
 
             // chapters
-            if (((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_VIDEO) {
+            if (clkPkg.Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_VIDEO) {
               foreach (ElvaRiaPackageUtil.ClkPackage.Chapter videoChapter in clkPkg.Chapters) {
                 ElvaRia.Upload.Components.au.com.elvaria.home.VideoChapter syncVideoChapter = new ElvaRia.Upload.Components.au.com.elvaria.home.VideoChapter {
-                  Id = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).ID.ToString(),
-                  Chapter = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).Number,
-                  Checksum = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).Checksum,
-                  FileSize = (int)((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).Size,
-                  FileType = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).Extension,
-                  Permission = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).Permission,
+                  Id = videoChapter.ID.ToString(),
+                  Chapter = videoChapter.Number,
+                  Checksum = videoChapter.Checksum,
+                  FileSize = (int)videoChapter.Size,
+                  FileType = videoChapter.Extension,
+                  Permission = videoChapter.Permission,
                   Status = string.Empty,
                   Thumbnail = string.Empty,
                   Time = videoChapter.Time,
-                  Title = this.GetContentForSync(((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoChapter).Title)
+                  Title = this.GetContentForSync(videoChapter.Title)
                 };
                 syncVideoChapterList.Add(syncVideoChapter);
               }
-            } else if (((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_AUDIO) {
+            } else if (clkPkg.Package_Type == ElvaRiaPackageUtil.ClkPackage.ObjectType.OT_AUDIO) {
               foreach (ElvaRiaPackageUtil.ClkPackage.Audio videoAudio in clkPkg.Audios) {
                 ElvaRia.Upload.Components.au.com.elvaria.home.VideoChapter syncVideoChapter = new ElvaRia.Upload.Components.au.com.elvaria.home.VideoChapter {
-                  Id = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).ID.ToString(),
-                  Chapter = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).Number,
-                  Checksum = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).Checksum,
-                  FileSize = (int)((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).Size,
-                  FileType = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).Extension,
-                  Permission = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).Permission,
+                  Id = videoAudio.ID.ToString(),
+                  Chapter = videoAudio.Number,
+                  Checksum = videoAudio.Checksum,
+                  FileSize = (int)videoAudio.Size,
+                  FileType = videoAudio.Extension,
+                  Permission = videoAudio.Permission,
                   Status = string.Empty,
                   Thumbnail = string.Empty,
                   Time = videoAudio.Time,
-                  Title = this.GetContentForSync(((ElvaRiaPackageUtil.ClkPackage.AttachedFile)videoAudio).Title)
+                  Title = this.GetContentForSync(videoAudio.Title)
                 };
                 syncVideoChapterList.Add(syncVideoChapter);
               }
@@ -833,13 +833,13 @@ namespace ElvaRia.Upload.Components.Controller.Database {
             syncVideoRecord.Checksum = videoGuid;
 
             syncVideoRecord.Production = new ElvaRia.Upload.Components.au.com.elvaria.home.ProductionInfo();
-            syncVideoRecord.Production.Code = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Identifier);
-            syncVideoRecord.Production.Copyright = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).CopyrightNotice);
-            syncVideoRecord.Production.Distributor = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Distributor);
-            syncVideoRecord.Production.Grade = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).GradeLevel);
-            syncVideoRecord.Production.Location = ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).LocationReference.ToString();
-            syncVideoRecord.Production.Publisher = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Publisher);
-            syncVideoRecord.Production.Source = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Source);
+            syncVideoRecord.Production.Code = this.GetContentForSync(clkPkg.Identifier);
+            syncVideoRecord.Production.Copyright = this.GetContentForSync(clkPkg.CopyrightNotice);
+            syncVideoRecord.Production.Distributor = this.GetContentForSync(clkPkg.Distributor);
+            syncVideoRecord.Production.Grade = this.GetContentForSync(clkPkg.GradeLevel);
+            syncVideoRecord.Production.Location = clkPkg.LocationReference.ToString();
+            syncVideoRecord.Production.Publisher = this.GetContentForSync(clkPkg.Publisher);
+            syncVideoRecord.Production.Source = this.GetContentForSync(clkPkg.Source);
 
             syncVideoRecord.Protection = new ElvaRia.Upload.Components.au.com.elvaria.home.ProtectionInfo();
             syncVideoRecord.Protection.License = string.Empty;
@@ -847,28 +847,28 @@ namespace ElvaRia.Upload.Components.Controller.Database {
             syncVideoRecord.Protection.ProtectionKey = ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).ProtectedKey;
 
             syncVideoRecord.Rating = new ElvaRia.Upload.Components.au.com.elvaria.home.RatingInfo();
-            syncVideoRecord.Rating.Audience = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).GradeLevel);
-            syncVideoRecord.Rating.Rating = ((ElvaRiaPackageUtil.CvdbRecord)clkPkg).AudienceRatingID.ToString();
+            syncVideoRecord.Rating.Audience = this.GetContentForSync(clkPkg.GradeLevel);
+            syncVideoRecord.Rating.Rating = clkPkg.AudienceRatingID.ToString();
 
             foreach (ElvaRiaPackageUtil.ClkPackage.Resource clkResource in clkPkg.Resources) {
               ElvaRia.Upload.Components.au.com.elvaria.home.Resource syncResource = new ElvaRia.Upload.Components.au.com.elvaria.home.Resource {
-                Checksum = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)clkResource).Checksum,
-                Filename = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)clkResource).Extension,
-                Filesize = (int)((ElvaRiaPackageUtil.ClkPackage.AttachedFile)clkResource).Size,
+                Checksum = clkResource.Checksum,
+                Filename = clkResource.Extension,
+                Filesize = (int)clkResource.Size,
                 Id = string.Empty,
-                Order = ((ElvaRiaPackageUtil.ClkPackage.AttachedFile)clkResource).Number,
-                Title = this.GetContentForSync(((ElvaRiaPackageUtil.ClkPackage.AttachedFile)clkResource).Title)
+                Order = clkResource.Number,
+                Title = this.GetContentForSync(clkResource.Title)
               };
               syncResourceList.Add(syncResource);
             }
             syncVideoRecord.Resources = syncResourceList.ToArray();
 
             syncVideoRecord.Summary = new ElvaRia.Upload.Components.au.com.elvaria.home.VideoInfo();
-            syncVideoRecord.Summary.Description = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Description);
-            syncVideoRecord.Summary.Duration = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Duration);
-            syncVideoRecord.Summary.Procucer = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Producer);
-            syncVideoRecord.Summary.Title = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Title);
-            syncVideoRecord.Summary.Year = this.GetContentForSync(((ElvaRiaPackageUtil.CvdbRecord)clkPkg).Year);
+            syncVideoRecord.Summary.Description = this.GetContentForSync(clkPkg.Description);
+            syncVideoRecord.Summary.Duration = this.GetContentForSync(clkPkg.Duration);
+            syncVideoRecord.Summary.Procucer = this.GetContentForSync(clkPkg.Producer);
+            syncVideoRecord.Summary.Title = this.GetContentForSync(clkPkg.Title);
+            syncVideoRecord.Summary.Year = this.GetContentForSync(clkPkg.Year);
             if (clkPkg.Series != null && !string.IsNullOrEmpty(clkPkg.Series.Name)) {
               syncVideoRecord.Summary.Series = this.GetContentForSync(clkPkg.Series.Name);
             } else {

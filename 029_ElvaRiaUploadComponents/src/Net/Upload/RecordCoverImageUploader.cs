@@ -59,7 +59,7 @@ namespace ElvaRia.Upload.Components.Net.Upload
             var displayer = this.GetService<IDisplayer>();
             if (displayer == null)
             {
-                services.AddService(typeof(IDisplayer), (IDisplayer)(new EmptyIDisplayer()));
+                services.AddService(typeof(IDisplayer), new EmptyIDisplayer());
             }
         }
 
