@@ -30,7 +30,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                         try {
                             // Logging sits in its own try, so a null or failing log writer cannot
                             // stop the container from being disposed.
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{0840346E-BDC3-4CEC-8A2C-EF5637032F9A}");
                         } catch { }
                     }
@@ -42,7 +42,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                             Abort();
                         } catch { }
                         try {
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{62228C47-4DB4-476F-B9D8-23A7363556F9}");
                         } catch { }
                     }

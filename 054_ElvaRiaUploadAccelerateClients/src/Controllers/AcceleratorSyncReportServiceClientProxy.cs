@@ -30,7 +30,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                         try {
                             // If no log writer is registered or the write fails, the error is
                             // dropped and cleanup goes on to the service container.
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{B465F3D2-2DE0-4AB4-8A6F-3CF1591221A6}");
                         } catch { }
                     }
@@ -42,7 +42,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                             Abort();
                         } catch { }
                         try {
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{754C0D35-6006-4811-9096-D57AA26BF3C9}");
                         } catch { }
                     }

@@ -31,7 +31,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                         {
                             // Both the lookup and the write are guarded, so an absent log writer
                             // does not escape Dispose.
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{6E73E53C-B3F1-45C6-AE4E-F0FA8081274A}");
                         }
                         catch { }
@@ -45,7 +45,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                         } catch { }
                         try
                         {
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{E0BB29B9-A79F-454E-AE6F-B5E37D7ED358}");
                         }
                         catch { }

@@ -30,7 +30,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                         {
                             // A missing log writer or failed write is swallowed; cleanup
                             // continues.
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{2DABD04C-4BDE-475D-AF21-FD5AB91EDFDD}");
                         }
                         catch { }
@@ -44,7 +44,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers {
                         } catch { }
                         try
                         {
-                            ILogWriter log = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter log = this.GetService<ILogWriter>();
                             log.WriteError(ex, null, "{8D563E22-6DCE-4EBF-8AC1-153957305D09}");
                         }
                         catch { }

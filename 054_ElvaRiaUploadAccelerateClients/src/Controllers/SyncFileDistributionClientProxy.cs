@@ -33,7 +33,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                         {
                             // Logging failures are swallowed so shutdown never throws out of
                             // Dispose.
-                            ILogWriter service = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter service = this.GetService<ILogWriter>();
                             service.WriteError(exception, null, "{A772FCE3-D18D-4775-9864-993200EA5439}");
                         }
                         catch
@@ -58,7 +58,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                         }
                         try
                         {
-                            ILogWriter writer2 = (this as IServiceProvider).GetService<ILogWriter>();
+                            ILogWriter writer2 = this.GetService<ILogWriter>();
                             writer2.WriteError(exception2, null, "{885A1E6A-7957-4F57-82E0-0065C3BCC777}");
                         }
                         catch
