@@ -57,7 +57,7 @@ namespace ElvaRia.Upload.Components.IPC {
             this.lngMaxByteTransferred = 0;
             // Fixed 4096-byte working buffer. DataBuffer hands out this same array, so callers
             // share it rather than get a copy.
-            this.arrByteBuffer = new byte[4096];
+            this.arrByteBuffer = new byte[CvConstants.PIPE_DATA_BUFFER_SIZE];
             this.hdlSrcStream = null;
             this.hdlDesStream = null;
             return;

@@ -99,7 +99,7 @@ namespace ElvaRia.Upload.Components.IPC
                 if (GetReadSourceStream() == null)
                 {
                     hdlIoState.SourceStream = new FileStream(hdlTargetPipe.PipeHandle, FileAccess.Read,
-                                                             4096, true);
+                                                             CvConstants.PIPE_DATA_BUFFER_SIZE, true);
                 }
                 else
                 {

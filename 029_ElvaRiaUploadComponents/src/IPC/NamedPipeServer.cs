@@ -57,7 +57,7 @@ namespace ElvaRia.Upload.Components.IPC
             // The initial capacity of 9 is the connection limit: CreateServerAtom only adds while
             // Count < Capacity, so the list never grows past it. Calling TrimExcess or adding
             // atoms anywhere else would change the limit.
-            this.hdlLstSvrAtom = new List<NamedPipeServerAtom>(9);
+            this.hdlLstSvrAtom = new List<NamedPipeServerAtom>(CvConstants.PIPE_SERVER_CAPACITY);
             this.hdlThdProc = null;
             this.hdlCtrlCleaner = null;  
         }
@@ -112,7 +112,7 @@ namespace ElvaRia.Upload.Components.IPC
                 // The callback runs every 60000 ms (60 s) and repeats because executeOnlyOnce is
                 // false. It can run at the same time as the listener, so all list access goes
                 // through the lock on hdlLstSvrAtom.
-                this.hdlCtrlCleaner.RegisteredWaitHandle = ThreadPool.RegisterWaitForSingleObject(this.hdlCtrlCleaner.SignalHandle, new WaitOrTimerCallback(this.hdlCtrlCleaner_WaitOrTimerCallback), this.hdlState, 60000, false);
+                this.hdlCtrlCleaner.RegisteredWaitHandle = ThreadPool.RegisterWaitForSingleObject(this.hdlCtrlCleaner.SignalHandle, new WaitOrTimerCallback(this.hdlCtrlCleaner_WaitOrTimerCallback), this.hdlState, CvConstants.SERVER_CLEAN_INTERVAL, false);
             }
             catch (ThreadAbortException lpHdlExpt)
             {

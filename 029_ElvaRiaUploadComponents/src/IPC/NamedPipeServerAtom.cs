@@ -42,7 +42,7 @@ namespace ElvaRia.Upload.Components.IPC
 				intStatus = PipeStatus.Connecting;
 
 				// Create the Named Pipe for asynchronous read & write.
-				hdlSvrPipe = CreateNamedPipe(strSvrPipeName, (DUPLEX | FILE_FLAG_OVERLAPPED), 0, 1, 4096, 4096, 0, IntPtr.Zero);
+				hdlSvrPipe = CreateNamedPipe(strSvrPipeName, (DUPLEX | FILE_FLAG_OVERLAPPED), 0, CvConstants.MAX_NUM_CONNECTION_TO_PIPE, CvConstants.PIPE_DATA_BUFFER_SIZE, CvConstants.PIPE_DATA_BUFFER_SIZE, 0, IntPtr.Zero);
 				if (hdlSvrPipe.IsInvalid == true) {
 					throw new Exception(System.String.Format(@"Unable to create server pipe. Pipe: {0}", strSvrPipeName));
 				}

@@ -62,7 +62,7 @@ namespace ElvaRia.Upload.Components.IPC
                 if (GetWriteDestinationStream() == null) {
 					// isAsync true matches the overlapped flag the server pipe was created with;
 					// the 4096 buffer matches the pipe buffers.
-					ioState.DestinationStream = new FileStream(hdlTargetPipe.PipeHandle, FileAccess.Write, 4096, true);
+					ioState.DestinationStream = new FileStream(hdlTargetPipe.PipeHandle, FileAccess.Write, CvConstants.PIPE_DATA_BUFFER_SIZE, true);
 				}
 				else {
 					ioState.DestinationStream = GetWriteDestinationStream();
