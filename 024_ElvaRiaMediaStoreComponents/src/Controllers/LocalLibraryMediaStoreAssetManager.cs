@@ -170,8 +170,7 @@ namespace ElvaRia.MediaStore.Components.Controllers
         string GetWorkingFolderXmlFilePath(string assetId)
         {
             string dirPath = this.GetWorkingFolderDirPath();
-            string ret = Path.Combine(dirPath, assetId + ".xml");
-            return ret;
+            return Path.Combine(dirPath, assetId + ".xml");
         }
 
         #region SaveAssetInfo

@@ -14,8 +14,7 @@ namespace ElvaRia.MediaStore.Components.Controllers
 			if (string.IsNullOrEmpty(source) == true)
 				return string.Empty;
 
-			var content = source.Replace("\n", System.Environment.NewLine);
-			return content;
+			return source.Replace("\n", System.Environment.NewLine);
 		}
 
 		/// <summary>
