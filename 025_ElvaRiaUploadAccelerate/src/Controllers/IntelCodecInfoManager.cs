@@ -61,8 +61,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
         {
             get
             {
-                bool isHardwareAccelerationEnabled = IsHardwareAccelerationEnabled();
-                return isHardwareAccelerationEnabled;
+                return IsHardwareAccelerationEnabled();
             }
 
             // Any set throws, because the value only ever comes from the registry.
@@ -121,8 +120,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
                 if (!int.TryParse(regKeyIsHWMfxLib.ToString(), out isHWMfxLib))
                     return null;
 
-                bool result = isHWMfxLib > 0;
-                return result;
+                return isHWMfxLib > 0;
             }
         }
 
@@ -146,8 +144,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
                 if (!int.TryParse(regKeyIsHWMfxLib.ToString(), out isHWMfxLib))
                     return null;
 
-                bool result = isHWMfxLib > 0;
-                return result;
+                return isHWMfxLib > 0;
             }
         }
     }

@@ -58,14 +58,12 @@ namespace ElvaRia.Upload.Accelerate.Controllers
 
         Stream ISampleDataManager.GetAviDataSample()
         {
-            Stream avi = GetResourceStream(aviFileUrl);
-            return avi;
+            return GetResourceStream(aviFileUrl);
         }
 
         Stream ISampleDataManager.GetWmvDataSample()
         {
-            Stream wmv = GetResourceStream(wmvFileUrl);
-            return wmv;
+            return GetResourceStream(wmvFileUrl);
         }
 	    
         #endregion
@@ -92,8 +90,7 @@ namespace ElvaRia.Upload.Accelerate.Controllers
         Stream GetResourceStream(string url)
         {
             Assembly asmb = Assembly.GetExecutingAssembly();
-            Stream strm = asmb.GetManifestResourceStream(url);
-            return strm;
+            return asmb.GetManifestResourceStream(url);
         }
     }
 }
