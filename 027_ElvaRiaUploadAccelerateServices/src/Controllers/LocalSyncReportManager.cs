@@ -247,8 +247,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         {
             List<SyncReport> reports = AccessSharedResources((id) => 
             {
-                List<SyncReport> l = GetReportsFromList(recordId);
-                return l;
+                return GetReportsFromList(recordId);
             }, recordId, ref accessLock);
 
             return reports;
@@ -258,8 +257,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         {
             List<int> records = AccessSharedResources(() =>
             {
-                List<int> l = GetCompletedRecordFromCompletedList();
-                return l;
+                return GetCompletedRecordFromCompletedList();
             }, ref accessLock);
 
             return records;
@@ -272,8 +270,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
         {
             int num = AccessSharedResources(() =>
             {
-                int n = GetNumberOfCompletedRecordFromCompletedList();
-                return n;
+                return GetNumberOfCompletedRecordFromCompletedList();
             }, ref accessLock);
 
             return num;
@@ -409,8 +406,7 @@ namespace ElvaRia.Upload.Accelerate.Services.Controllers
 
         private int GetNumberOfCompletedRecordFromCompletedList()
         {
-            int num = recordCompletedInfoList.Select(p => p.Value).Where(r => r.Sync && r.Archived).Count();
-            return num;
+            return recordCompletedInfoList.Select(p => p.Value).Where(r => r.Sync && r.Archived).Count();
         }
         #endregion
 
