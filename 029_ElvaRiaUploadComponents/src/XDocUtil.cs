@@ -36,8 +36,7 @@ namespace ElvaRia.Upload.Components {
                 // A null resolver stops external entities and DTDs from being fetched while
                 // loading.
                 xtr.XmlResolver = null;
-                XDocument xDoc = XDocument.Load(xtr);
-                return xDoc;
+                return XDocument.Load(xtr);
             }
         }
     }

@@ -567,8 +567,7 @@ namespace ElvaRia.Upload.Components.Controller.Database {
 
       public System.Guid GetVideoGuid(int id) {
         CvHomeCalculator calculator = this.GetService<CvHomeCalculator>();
-        System.Guid guid = calculator.CalculateRecordChecksum(id);
-        return guid;
+        return calculator.CalculateRecordChecksum(id);
       }
 
       public System.Collections.Generic.List<System.Guid> GetVideoGuid(System.Collections.Generic.List<int> ids) {
