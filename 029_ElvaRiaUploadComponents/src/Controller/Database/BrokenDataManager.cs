@@ -294,16 +294,16 @@ namespace ElvaRia.Upload.Components.Controller.Database
                     {
                         if (((double)searcher.Current.Evaluate(evaluator)) > 0)
                         {//found the position
-                            var pos1 = (XmlElement)((IHasXmlNode)searcher.Current).GetNode();
+                            var matchedElement = (XmlElement)((IHasXmlNode)searcher.Current).GetNode();
                             // A matched identifier without a parent leaves insertPos null, which
                             // appends the new entry.
-                            if (pos1.ParentNode == null)
+                            if (matchedElement.ParentNode == null)
                             {
                                 break;
                             }
                             else
                             {
-                                insertPos = pos1.ParentNode;
+                                insertPos = matchedElement.ParentNode;
                                 break;
                             }
                         }
