@@ -33,8 +33,8 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                         {
                             // Logging failures are swallowed so shutdown never throws out of
                             // Dispose.
-                            ILogWriter service = this.GetService<ILogWriter>();
-                            service.WriteError(exception, null, "{A772FCE3-D18D-4775-9864-993200EA5439}");
+                            ILogWriter log = this.GetService<ILogWriter>();
+                            log.WriteError(exception, null, "{A772FCE3-D18D-4775-9864-993200EA5439}");
                         }
                         catch
                         {
@@ -47,7 +47,7 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                     {
                         ((ICommunicationObject)this).Close(base.Endpoint.Binding.CloseTimeout); // Mono's Close() ignores the binding's close timeout
                     }
-                    catch (Exception exception2)
+                    catch (Exception exception)
                     {
                         try
                         {
@@ -58,8 +58,8 @@ namespace ElvaRia.Upload.Accelerate.Clients.Controllers
                         }
                         try
                         {
-                            ILogWriter writer2 = this.GetService<ILogWriter>();
-                            writer2.WriteError(exception2, null, "{885A1E6A-7957-4F57-82E0-0065C3BCC777}");
+                            ILogWriter log = this.GetService<ILogWriter>();
+                            log.WriteError(exception, null, "{885A1E6A-7957-4F57-82E0-0065C3BCC777}");
                         }
                         catch
                         {
