@@ -118,9 +118,9 @@ Public Class ActionQueue
 
     Public Sub SetScheduleItemManagerEvents(ByVal m_tunerFriendlyID As Byte, ByVal enable As Boolean)
         If enable Then
-            AddHandler CType(addScheduleItemForManagedCPP.Instance(m_tunerFriendlyID), addScheduleItemForManagedCPP).AddTunerAction, AddressOf ActionQueue.Instance(m_tunerFriendlyID).OnAddTunerAction
+            AddHandler addScheduleItemForManagedCPP.Instance(m_tunerFriendlyID).AddTunerAction, AddressOf ActionQueue.Instance(m_tunerFriendlyID).OnAddTunerAction
         Else
-            RemoveHandler CType(addScheduleItemForManagedCPP.Instance(m_tunerFriendlyID), addScheduleItemForManagedCPP).AddTunerAction, AddressOf ActionQueue.Instance(m_tunerFriendlyID).OnAddTunerAction
+            RemoveHandler addScheduleItemForManagedCPP.Instance(m_tunerFriendlyID).AddTunerAction, AddressOf ActionQueue.Instance(m_tunerFriendlyID).OnAddTunerAction
         End If
     End Sub
 

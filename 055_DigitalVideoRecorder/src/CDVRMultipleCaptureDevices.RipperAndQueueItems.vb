@@ -167,7 +167,7 @@ Partial Public Class CDVRMultipleCaptureDevices
         Try
             Dim cd As CDRomDevice = device
             Dim sc As New ServiceContainer()
-            Dim statusBarService As New LabelStatusBarService(DirectCast(Me.optimisationStatusLabel, Label))
+            Dim statusBarService As New LabelStatusBarService(Me.optimisationStatusLabel)
             sc.AddService(GetType(IStatusBarService), statusBarService)
             Dim progressMonitor As New ProgressBarMonitor(Me.optimiseProgressBar)
             sc.AddService(GetType(IProgressMonitor), progressMonitor)

@@ -142,9 +142,8 @@ Partial Public Class CDVRMultipleCaptureDevices
 
     Private Sub DisposeConverter()
         If IsNothing(converter) = False Then
-            ' The converter must implement IDisposable or DirectCast throws. Clearing the field
-            ' makes a second call do nothing.
-            DirectCast(converter, IDisposable).Dispose()
+            ' Clearing the field makes a second call do nothing.
+            converter.Dispose()
             converter = Nothing
         End If
     End Sub

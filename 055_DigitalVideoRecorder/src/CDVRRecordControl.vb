@@ -100,7 +100,7 @@ Public Class CDVRRecordControl
             ActionQueue.Instance(tunerFriendlyID).SetDVRControllerEvents(tunerFriendlyID, True)
             ActionQueue.Instance(tunerFriendlyID).Initialize()      'It must execute after the initialiazation of the constructor above, so registery can be written into a file.
         End If
-        Return CType(_instance.Item(tunerFriendlyID - 1), CDVRRecordControl)
+        Return _instance.Item(tunerFriendlyID - 1)
     End Function
 
     Public Sub SetActionQueueEvents(ByVal m_tunerFriendlyID As Byte, ByVal enable As Boolean)

@@ -369,10 +369,10 @@ Partial Public Class VideoEditFormForDirectShow
         Try
             ' A forward skip past the end is clamped to the duration. If the calculation fails,
             ' the player jumps to the end.
-            If Me.player.DurationInRefTime < Me.player.CurrentPositionIn100NanoSec + Convert.ToInt64(CDec(moveNumericUpDown.Value) * ONE_HUNDRED_NANO_SECS) Then
+            If Me.player.DurationInRefTime < Me.player.CurrentPositionIn100NanoSec + Convert.ToInt64(moveNumericUpDown.Value * ONE_HUNDRED_NANO_SECS) Then
                 Me.player.CurrentPositionIn100NanoSec = Me.player.DurationInRefTime
             Else
-                Me.player.CurrentPositionIn100NanoSec += Convert.ToInt64(CDec(moveNumericUpDown.Value) * ONE_HUNDRED_NANO_SECS)
+                Me.player.CurrentPositionIn100NanoSec += Convert.ToInt64(moveNumericUpDown.Value * ONE_HUNDRED_NANO_SECS)
             End If
         Catch ex As Exception
             Me.player.CurrentPositionIn100NanoSec = Me.player.DurationInRefTime
@@ -382,10 +382,10 @@ Partial Public Class VideoEditFormForDirectShow
     Private Sub skipBack5Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles skipBack5Button.Click
         Try
             ' A backward skip before the start is clamped to zero.
-            If Me.player.CurrentPositionIn100NanoSec - Convert.ToInt64(CDec(moveNumericUpDown.Value) * ONE_HUNDRED_NANO_SECS) < 0 Then
+            If Me.player.CurrentPositionIn100NanoSec - Convert.ToInt64(moveNumericUpDown.Value * ONE_HUNDRED_NANO_SECS) < 0 Then
                 Me.player.CurrentPositionIn100NanoSec = 0
             Else
-                Me.player.CurrentPositionIn100NanoSec -= Convert.ToInt64(CDec(moveNumericUpDown.Value) * ONE_HUNDRED_NANO_SECS)
+                Me.player.CurrentPositionIn100NanoSec -= Convert.ToInt64(moveNumericUpDown.Value * ONE_HUNDRED_NANO_SECS)
             End If
         Catch ex As Exception
             Me.player.CurrentPositionIn100NanoSec = 0

@@ -128,7 +128,7 @@ Partial Public Class VideoEditFormForDirectShow
                 ' position, so they follow a chapter when indices shift.
                 custom_name = Convert.ToString(customNamedItems(chapterRefTimes(i)))
             Else
-                custom_name = "Chapter " & CType((i + 1), Integer)
+                custom_name = "Chapter " & (i + 1)
             End If
             ListViewChapterSplitTimes.Items.Add(custom_name)
             ListViewChapterSplitTimes.Items(i).SubItems.Add(chapterRefTimes(i).ToString())
@@ -191,7 +191,7 @@ Partial Public Class VideoEditFormForDirectShow
             If IsCustomNamed(i) = True Then
                 custom_name = Convert.ToString(customNamedItems(chapterRefTimes(i)))
             Else
-                custom_name = "Chapter " & CType((i + 1), Integer)
+                custom_name = "Chapter " & (i + 1)
             End If
             ListViewChapterSplitTimes.Items.Add(custom_name)
             ListViewChapterSplitTimes.Items(i).SubItems.Add(chapterRefTimes(i).ToString())
@@ -709,7 +709,7 @@ Partial Public Class VideoEditFormForDirectShow
         Try
             'update blue bar
             If updateBlueBar Then
-                Dim percentDone = CType(player.CurrentPositionIn100NanoSec / CType(player.DurationInRefTime, Double), Double)
+                Dim percentDone = player.CurrentPositionIn100NanoSec / CType(player.DurationInRefTime, Double)
                 If percentDone > 1.0 Then
                     percentDone = 1.0
                 End If
@@ -729,7 +729,7 @@ Partial Public Class VideoEditFormForDirectShow
 
                 ' A zero-length chapter gives NaN, which the checks miss. The conversion then
                 ' throws, and the exception is logged.
-                Dim percentDoneCurChap = CType((curPos - currentChapterStart) / CType((currentChapterEnd - currentChapterStart), Double), Double)
+                Dim percentDoneCurChap = (curPos - currentChapterStart) / CType((currentChapterEnd - currentChapterStart), Double)
                 If percentDoneCurChap > 1.0 Then
                     percentDoneCurChap = 1.0
                 End If
