@@ -90,7 +90,7 @@ Public Class TunerSchedule
         Dim totalChar As Integer = 25
         Dim _text As String = String.Empty
 
-        _text = CType(TuningService, Object).ToString _
+        _text = TuningService.ToString _
         & ControlChars.NewLine & ("Start Time: ").PadRight(totalChar) _
             & Utility.CV247Utility.Instance.ToLongTimeShortDateString(_RewStart.StartTime) _
         & ControlChars.NewLine & ("Stop Time: ").PadRight(totalChar) _
