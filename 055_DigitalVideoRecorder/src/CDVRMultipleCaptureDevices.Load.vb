@@ -230,7 +230,7 @@ Partial Public Class CDVRMultipleCaptureDevices
 
                 ' The low bound is 200 MiB (209715200 bytes) per enabled tuner; for example 3
                 ' tuners give 629145600 bytes, and no tuners give 0.
-                LowHDSpaceLowBound = Convert.ToUInt64(_NumberOfEnabledTuners * 209715200D)
+                LowHDSpaceLowBound = Convert.ToUInt64(_NumberOfEnabledTuners * CV247Constants.CVDVR_HDSPACE_THRESHHOLD)
 
                 Log("Detected " & _NumberOfEnabledTuners & " enabled tuner cards.")
                 Log("LowHDSpaceUpperBound: " & CV247Utility.Instance().GetFormattedHDSpace(LowHDSpaceUpperBound))

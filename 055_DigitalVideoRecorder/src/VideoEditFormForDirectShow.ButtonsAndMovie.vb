@@ -665,7 +665,7 @@ Partial Public Class VideoEditFormForDirectShow
         Dim ihours As Integer
         ' The parameter is in 100-nanosecond units even though it is named seconds. For example,
         ' 37,230,000,000 becomes 3723 s, which is shown as "01:02:03".
-        Dim tmpseconds As Double = seconds / 10000000
+        Dim tmpseconds As Double = seconds / ONE_HUNDRED_NANO_SECS
 
         Try
             iseconds = System.Math.Round(System.Math.Round(tmpseconds) Mod 60)

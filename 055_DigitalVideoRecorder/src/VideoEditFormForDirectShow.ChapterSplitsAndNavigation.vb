@@ -916,8 +916,8 @@ Partial Public Class VideoEditFormForDirectShow
 
                 'force it to render 1 frame
                 Dim secondsToMove As Double = Convert.ToDouble(IIf(player.CurrentPosition + 0.5 < player.Duration, 0.5, -0.5))
-                LeftFrameNavigate(Convert.ToInt64(secondsToMove * 10000000))
-                LeftFrameNavigate(Convert.ToInt64(-secondsToMove * 10000000))
+                LeftFrameNavigate(Convert.ToInt64(secondsToMove * ONE_HUNDRED_NANO_SECS))
+                LeftFrameNavigate(Convert.ToInt64(-secondsToMove * ONE_HUNDRED_NANO_SECS))
 
 
             Else

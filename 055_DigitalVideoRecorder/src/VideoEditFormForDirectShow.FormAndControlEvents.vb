@@ -401,8 +401,7 @@ Partial Public Class VideoEditFormForDirectShow
          End If
 
          ' Each step key selects its own frame set from navigateFrameList so the overlay
-         ' matches the key. A/L, S/K and F/H step by equal amounts back and forward; J steps
-         ' forward by ONE_HUNDRED_NANO_SECS.
+         ' matches the key. A/L, S/K, D/J and F/H step by equal amounts back and forward.
          Select Case e.KeyCode
             Case Keys.A
                currentFrames = navigateFrameList(0)
@@ -412,7 +411,7 @@ Partial Public Class VideoEditFormForDirectShow
                Me.LeftFrameNavigate(-100000000)
             Case Keys.D
                currentFrames = navigateFrameList(2)
-               Me.LeftFrameNavigate(-10000000)
+               Me.LeftFrameNavigate(-ONE_HUNDRED_NANO_SECS)
             Case Keys.F
                currentFrames = navigateFrameList(3)
                Me.LeftFrameNavigate(-5000000)
@@ -491,7 +490,7 @@ Partial Public Class VideoEditFormForDirectShow
                Me.LeftFrameNavigate(-100000000)
             Case Keys.D
                currentFrames = navigateFrameList(2)
-               Me.LeftFrameNavigate(-10000000)
+               Me.LeftFrameNavigate(-ONE_HUNDRED_NANO_SECS)
             Case Keys.F
                currentFrames = navigateFrameList(3)
                Me.LeftFrameNavigate(-5000000)
