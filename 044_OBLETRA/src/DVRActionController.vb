@@ -388,7 +388,7 @@ Public Class DVRActionController
                 Log("HD space: " & Utility.CV247Utility.Instance.GetFormattedHDSpace(freespace))
 
                 ' 200 MB per enabled tuner
-                Dim minimumspace As ULong = CULng(numberOfEnabledTuners * 209715200D)
+                Dim minimumspace As ULong = CULng(numberOfEnabledTuners * Utility.CV247Constants.CVDVR_HDSPACE_THRESHHOLD)
                 If freespace > minimumspace Then
                     Log("HD space > " & Utility.CV247Utility.Instance.GetFormattedHDSpace(minimumspace) & ". Set signal...")
                     LowHDSpace = False
