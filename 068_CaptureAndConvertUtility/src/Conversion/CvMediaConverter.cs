@@ -95,8 +95,7 @@ namespace CaptureAndConvertUtility.Conversion
                 // NaN or infinity, not an exception.
                 if (this.hdlCntConversionGraph == null)
                 {
-                    double result = (Convert.ToDouble(_value) - Convert.ToDouble(_minimum)) / (Convert.ToDouble(_maximum) - Convert.ToDouble(_minimum));
-                    return result;
+                    return (Convert.ToDouble(_value) - Convert.ToDouble(_minimum)) / (Convert.ToDouble(_maximum) - Convert.ToDouble(_minimum));
                 }
                 else
                 {
