@@ -129,7 +129,7 @@ namespace CaptureAndConvertUtility.Net
 
 			var oHome = new CvHomeAdmin();
 			// 300000 ms = 5 minutes per web service call.
-			oHome.Timeout = 300000;
+			oHome.Timeout = CacConstants.HOME_WEB_SERVICE_TIMEOUT;
 			services.AddService(typeof(CvHomeAdmin), oHome);
 
 			var displayer = new AzureUploadDisplayer { IpcManager = ipcMgr };
@@ -482,7 +482,7 @@ namespace CaptureAndConvertUtility.Net
 					oHome.Proxy = user.Proxy;
 				}
 
-				oHome.Timeout = 300000;
+				oHome.Timeout = CacConstants.HOME_WEB_SERVICE_TIMEOUT;
 
 				string strAdminUserName = string.Empty;
 				string strAdminPassword = string.Empty;
@@ -776,7 +776,7 @@ namespace CaptureAndConvertUtility.Net
 					oHome.Proxy = user.Proxy;
 				}
 
-				oHome.Timeout = 300000;
+				oHome.Timeout = CacConstants.HOME_WEB_SERVICE_TIMEOUT;
 				string strAdminUserName = string.Empty;
 				string strAdminPassword = string.Empty;
 				string strChecksum = strFileChecksum;
