@@ -30,8 +30,8 @@ namespace ElvaRia.Tests.VideoStitcherPart
         private string Clip(string name, int seconds = 2, string size = "160x120", int rate = 44100, string vcodec = "libx264", bool audio = true)
         {
             string path = Path.Combine(dir, name);
-            string a = audio ? $"-f lavfi -i sine=sample_rate={rate} -c:a aac" : "";
-            Run("ffmpeg.exe", $"-y -v error -f lavfi -i testsrc=size={size}:rate=25 {a} -t {seconds} -c:v {vcodec} -pix_fmt yuv420p \"{path}\"");
+            string audioInput = audio ? $"-f lavfi -i sine=sample_rate={rate} -c:a aac" : "";
+            Run("ffmpeg.exe", $"-y -v error -f lavfi -i testsrc=size={size}:rate=25 {audioInput} -t {seconds} -c:v {vcodec} -pix_fmt yuv420p \"{path}\"");
             return path;
         }
 
