@@ -659,13 +659,13 @@ Partial Public Class VideoEditFormForDirectShow
     End Function
 
 
-    Private Function TimeNotation(ByVal seconds As Long) As String
+    Private Function TimeNotation(ByVal refTime As Long) As String
         Dim iseconds As Integer
         Dim iminutes As Integer
         Dim ihours As Integer
-        ' The parameter is in 100-nanosecond units even though it is named seconds. For example,
+        ' The parameter is in 100-nanosecond units. For example,
         ' 37,230,000,000 becomes 3723 s, which is shown as "01:02:03".
-        Dim tmpseconds As Double = seconds / ONE_HUNDRED_NANO_SECS
+        Dim tmpseconds As Double = refTime / ONE_HUNDRED_NANO_SECS
 
         Try
             iseconds = System.Math.Round(System.Math.Round(tmpseconds) Mod 60)
