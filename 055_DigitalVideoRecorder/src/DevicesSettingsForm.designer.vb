@@ -14,7 +14,7 @@ Partial Class DevicesSettingsForm
 
     Friend WithEvents OKBtn As System.Windows.Forms.Button
     Friend WithEvents cancelBtn As System.Windows.Forms.Button
-    Friend WithEvents GroupBox1 As System.Windows.Forms.GroupBox
+    Friend WithEvents tunersGroupBox As System.Windows.Forms.GroupBox
 
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
@@ -24,7 +24,7 @@ Partial Class DevicesSettingsForm
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(DevicesSettingsForm))
         Me.OKBtn = New System.Windows.Forms.Button
         Me.cancelBtn = New System.Windows.Forms.Button
-        Me.GroupBox1 = New System.Windows.Forms.GroupBox
+        Me.tunersGroupBox = New System.Windows.Forms.GroupBox
         Me.SuspendLayout()
         '
         'OKBtn
@@ -47,14 +47,14 @@ Partial Class DevicesSettingsForm
         Me.cancelBtn.TabIndex = 6
         Me.cancelBtn.Text = "Cancel"
         '
-        'GroupBox1
+        'tunersGroupBox
         '
-        Me.GroupBox1.Location = New System.Drawing.Point(12, 8)
-        Me.GroupBox1.Name = "GroupBox1"
-        Me.GroupBox1.Size = New System.Drawing.Size(250, 99)
-        Me.GroupBox1.TabIndex = 0
-        Me.GroupBox1.TabStop = False
-        Me.GroupBox1.Text = "Select Tuners : Maximum {0} Tuner(s)"
+        Me.tunersGroupBox.Location = New System.Drawing.Point(12, 8)
+        Me.tunersGroupBox.Name = "tunersGroupBox"
+        Me.tunersGroupBox.Size = New System.Drawing.Size(250, 99)
+        Me.tunersGroupBox.TabIndex = 0
+        Me.tunersGroupBox.TabStop = False
+        Me.tunersGroupBox.Text = "Select Tuners : Maximum {0} Tuner(s)"
         '
         'DevicesSettingsForm
         '
@@ -64,7 +64,7 @@ Partial Class DevicesSettingsForm
         Me.ClientSize = New System.Drawing.Size(274, 146)
         Me.Controls.Add(Me.OKBtn)
         Me.Controls.Add(Me.cancelBtn)
-        Me.Controls.Add(Me.GroupBox1)
+        Me.Controls.Add(Me.tunersGroupBox)
         Me.Font = New System.Drawing.Font("Segoe UI", 9.0!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.ForeColor = System.Drawing.Color.FromArgb(CType(CType(40, Byte), Integer), CType(CType(40, Byte), Integer), CType(CType(40, Byte), Integer))
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog

@@ -36,7 +36,7 @@ Partial Public Class DevicesSettingsForm
         Me.InitializeComponent()
         Me.TunerCheckBoxList = New List(Of CheckBox)(devices.Count)
         Me.TunerCheckBoxImageList = New List(Of PictureBox)(devices.Count)
-        Me.GroupBox1.Text = String.Format(Me.GroupBox1.Text, CConfig.DVR.MaxTunersCount)
+        Me.tunersGroupBox.Text = String.Format(Me.tunersGroupBox.Text, CConfig.DVR.MaxTunersCount)
         Me.InitializeDevices(devices)
     End Sub
 
@@ -58,7 +58,7 @@ Partial Public Class DevicesSettingsForm
             aCheckBox.Name = "CheckBox" & (index + 1).ToString
             aCheckBox.TabIndex = index
             aCheckBox.Text = DevicesSettingsForm.GetDeviceDisplayName(devices(index))
-            Me.GroupBox1.Controls.Add(aCheckBox)
+            Me.tunersGroupBox.Controls.Add(aCheckBox)
 
             Dim deviceID As String = DevicesSettingsForm.GetDeviceUniqueID(devices(index))
 
@@ -76,7 +76,7 @@ Partial Public Class DevicesSettingsForm
             imageBox.Location = New Point(aCheckBox.Location.X + aCheckBox.Width + 8, 25 + (index * (aCheckBox.Size.Height + 10)))
             ' The icon number is the row position plus one, and only 1 to 6 have images.
             imageBox.Image = GetTunerIcon(CByte(index + 1), aCheckBox.Checked)
-            Me.GroupBox1.Controls.Add(imageBox)
+            Me.tunersGroupBox.Controls.Add(imageBox)
             Me._TunerCheckBoxImageList.Add(imageBox)
 
         Next
@@ -84,12 +84,12 @@ Partial Public Class DevicesSettingsForm
         If devices.Count > 0 Then
             ' With three devices the height is 85 + 20 + 14 = 119 px. The buttons sit 10 px below
             ' the group box and the form ends 10 px below them.
-            Me.GroupBox1.Height = _TunerCheckBoxList(devices.Count - 1).Location.Y + _
+            Me.tunersGroupBox.Height = _TunerCheckBoxList(devices.Count - 1).Location.Y + _
                                   _TunerCheckBoxList(devices.Count - 1).Height + 14
-            Me.OKBtn.Location = New Point(Me.OKBtn.Location.X, Me.GroupBox1.Location.Y + _
-                                          Me.GroupBox1.Height + 10)
-            Me.cancelBtn.Location = New Point(Me.cancelBtn.Location.X, Me.GroupBox1.Location.Y + _
-                                              Me.GroupBox1.Height + 10)
+            Me.OKBtn.Location = New Point(Me.OKBtn.Location.X, Me.tunersGroupBox.Location.Y + _
+                                          Me.tunersGroupBox.Height + 10)
+            Me.cancelBtn.Location = New Point(Me.cancelBtn.Location.X, Me.tunersGroupBox.Location.Y + _
+                                              Me.tunersGroupBox.Height + 10)
 
             ClientSize = New Size(ClientSize.Width, Me.OKBtn.Location.Y + Me.OKBtn.Height + 10)
         End If
