@@ -22,7 +22,7 @@ Partial Class CDVRRecordControl
     Private WithEvents muteLabel As System.Windows.Forms.Label
     Friend WithEvents muteSoundCheckBox As System.Windows.Forms.CheckBox
     Friend WithEvents previewPanel As System.Windows.Forms.Panel
-    Private WithEvents Label12 As System.Windows.Forms.Label
+    Private WithEvents secondLimitUnitLabel As System.Windows.Forms.Label
     Private WithEvents progressHourLabel As System.Windows.Forms.Label
     Private WithEvents progressMinuteLabel As System.Windows.Forms.Label
     Private WithEvents Label13 As System.Windows.Forms.Label
@@ -30,8 +30,8 @@ Partial Class CDVRRecordControl
     Private WithEvents progressSecondLabel As System.Windows.Forms.Label
     Private WithEvents slashLabel As System.Windows.Forms.Label
     Private WithEvents progressSecondLimitLabel As System.Windows.Forms.Label
-    Private WithEvents Label18 As System.Windows.Forms.Label
-    Private WithEvents Label19 As System.Windows.Forms.Label
+    Private WithEvents minuteLimitUnitLabel As System.Windows.Forms.Label
+    Private WithEvents hourLimitUnitLabel As System.Windows.Forms.Label
     Private WithEvents progressMinuteLimitLabel As System.Windows.Forms.Label
     Private WithEvents progressHourLimitLabel As System.Windows.Forms.Label
     Private WithEvents Label11 As System.Windows.Forms.Label
@@ -71,7 +71,7 @@ Partial Class CDVRRecordControl
         Me.muteLabel = New System.Windows.Forms.Label()
         Me.muteSoundCheckBox = New System.Windows.Forms.CheckBox()
         Me.previewPanel = New System.Windows.Forms.Panel()
-        Me.Label12 = New System.Windows.Forms.Label()
+        Me.secondLimitUnitLabel = New System.Windows.Forms.Label()
         Me.progressHourLabel = New System.Windows.Forms.Label()
         Me.progressMinuteLabel = New System.Windows.Forms.Label()
         Me.Label13 = New System.Windows.Forms.Label()
@@ -79,8 +79,8 @@ Partial Class CDVRRecordControl
         Me.progressSecondLabel = New System.Windows.Forms.Label()
         Me.slashLabel = New System.Windows.Forms.Label()
         Me.progressSecondLimitLabel = New System.Windows.Forms.Label()
-        Me.Label18 = New System.Windows.Forms.Label()
-        Me.Label19 = New System.Windows.Forms.Label()
+        Me.minuteLimitUnitLabel = New System.Windows.Forms.Label()
+        Me.hourLimitUnitLabel = New System.Windows.Forms.Label()
         Me.progressMinuteLimitLabel = New System.Windows.Forms.Label()
         Me.progressHourLimitLabel = New System.Windows.Forms.Label()
         Me.Label11 = New System.Windows.Forms.Label()
@@ -216,7 +216,7 @@ Partial Class CDVRRecordControl
         Me.PreviewHost.Controls.Add(Me.muteLabel)
         Me.PreviewHost.Controls.Add(Me.muteSoundCheckBox)
         Me.PreviewHost.Controls.Add(Me.previewPanel)
-        Me.PreviewHost.Controls.Add(Me.Label12)
+        Me.PreviewHost.Controls.Add(Me.secondLimitUnitLabel)
         Me.PreviewHost.Controls.Add(Me.progressHourLabel)
         Me.PreviewHost.Controls.Add(Me.progressMinuteLabel)
         Me.PreviewHost.Controls.Add(Me.Label13)
@@ -224,8 +224,8 @@ Partial Class CDVRRecordControl
         Me.PreviewHost.Controls.Add(Me.progressSecondLabel)
         Me.PreviewHost.Controls.Add(Me.slashLabel)
         Me.PreviewHost.Controls.Add(Me.progressSecondLimitLabel)
-        Me.PreviewHost.Controls.Add(Me.Label18)
-        Me.PreviewHost.Controls.Add(Me.Label19)
+        Me.PreviewHost.Controls.Add(Me.minuteLimitUnitLabel)
+        Me.PreviewHost.Controls.Add(Me.hourLimitUnitLabel)
         Me.PreviewHost.Controls.Add(Me.progressMinuteLimitLabel)
         Me.PreviewHost.Controls.Add(Me.progressHourLimitLabel)
         Me.PreviewHost.Controls.Add(Me.Label11)
@@ -274,16 +274,16 @@ Partial Class CDVRRecordControl
         Me.previewPanel.Size = New System.Drawing.Size(426, 240)
         Me.previewPanel.TabIndex = 85
         '
-        'Label12
+        'secondLimitUnitLabel
         '
-        Me.Label12.BackColor = System.Drawing.Color.Black
-        Me.Label12.ForeColor = System.Drawing.Color.White
-        Me.Label12.Location = New System.Drawing.Point(419, 268)
-        Me.Label12.Name = "Label12"
-        Me.Label12.Size = New System.Drawing.Size(8, 20)
-        Me.Label12.TabIndex = 82
-        Me.Label12.Text = "s"
-        Me.Label12.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        Me.secondLimitUnitLabel.BackColor = System.Drawing.Color.Black
+        Me.secondLimitUnitLabel.ForeColor = System.Drawing.Color.White
+        Me.secondLimitUnitLabel.Location = New System.Drawing.Point(419, 268)
+        Me.secondLimitUnitLabel.Name = "secondLimitUnitLabel"
+        Me.secondLimitUnitLabel.Size = New System.Drawing.Size(8, 20)
+        Me.secondLimitUnitLabel.TabIndex = 82
+        Me.secondLimitUnitLabel.Text = "s"
+        Me.secondLimitUnitLabel.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
         'progressHourLabel
         '
@@ -362,27 +362,27 @@ Partial Class CDVRRecordControl
         Me.progressSecondLimitLabel.Text = "00"
         Me.progressSecondLimitLabel.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
-        'Label18
+        'minuteLimitUnitLabel
         '
-        Me.Label18.BackColor = System.Drawing.Color.Black
-        Me.Label18.ForeColor = System.Drawing.Color.White
-        Me.Label18.Location = New System.Drawing.Point(387, 268)
-        Me.Label18.Name = "Label18"
-        Me.Label18.Size = New System.Drawing.Size(8, 20)
-        Me.Label18.TabIndex = 79
-        Me.Label18.Text = "m"
-        Me.Label18.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        Me.minuteLimitUnitLabel.BackColor = System.Drawing.Color.Black
+        Me.minuteLimitUnitLabel.ForeColor = System.Drawing.Color.White
+        Me.minuteLimitUnitLabel.Location = New System.Drawing.Point(387, 268)
+        Me.minuteLimitUnitLabel.Name = "minuteLimitUnitLabel"
+        Me.minuteLimitUnitLabel.Size = New System.Drawing.Size(8, 20)
+        Me.minuteLimitUnitLabel.TabIndex = 79
+        Me.minuteLimitUnitLabel.Text = "m"
+        Me.minuteLimitUnitLabel.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
-        'Label19
+        'hourLimitUnitLabel
         '
-        Me.Label19.BackColor = System.Drawing.Color.Black
-        Me.Label19.ForeColor = System.Drawing.Color.White
-        Me.Label19.Location = New System.Drawing.Point(355, 268)
-        Me.Label19.Name = "Label19"
-        Me.Label19.Size = New System.Drawing.Size(8, 20)
-        Me.Label19.TabIndex = 78
-        Me.Label19.Text = "h"
-        Me.Label19.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        Me.hourLimitUnitLabel.BackColor = System.Drawing.Color.Black
+        Me.hourLimitUnitLabel.ForeColor = System.Drawing.Color.White
+        Me.hourLimitUnitLabel.Location = New System.Drawing.Point(355, 268)
+        Me.hourLimitUnitLabel.Name = "hourLimitUnitLabel"
+        Me.hourLimitUnitLabel.Size = New System.Drawing.Size(8, 20)
+        Me.hourLimitUnitLabel.TabIndex = 78
+        Me.hourLimitUnitLabel.Text = "h"
+        Me.hourLimitUnitLabel.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
         'progressMinuteLimitLabel
         '

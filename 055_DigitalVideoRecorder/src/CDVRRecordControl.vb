@@ -430,9 +430,9 @@ Public Class CDVRRecordControl
         CV247Utility.Instance().UpdateComponentVisible(progressHourLimitLabel, True)
         CV247Utility.Instance().UpdateComponentVisible(progressMinuteLimitLabel, True)
         CV247Utility.Instance().UpdateComponentVisible(progressSecondLimitLabel, True)
-        CV247Utility.Instance().UpdateComponentVisible(Label18, True)
-        CV247Utility.Instance().UpdateComponentVisible(Label19, True)
-        CV247Utility.Instance().UpdateComponentVisible(Label12, True)
+        CV247Utility.Instance().UpdateComponentVisible(minuteLimitUnitLabel, True)
+        CV247Utility.Instance().UpdateComponentVisible(hourLimitUnitLabel, True)
+        CV247Utility.Instance().UpdateComponentVisible(secondLimitUnitLabel, True)
         CV247Utility.Instance().UpdateComponentVisible(slashLabel, True)
 
         UpdateComponentText(progressSecondLimitLabel, ss.ToString.PadLeft(2, "0"c))
@@ -2134,9 +2134,9 @@ Public Class CDVRRecordControl
             progressHourLimitLabel.Visible = False
             progressMinuteLimitLabel.Visible = False
             progressSecondLimitLabel.Visible = False
-            Label18.Visible = False
-            Label19.Visible = False
-            Label12.Visible = False
+            minuteLimitUnitLabel.Visible = False
+            hourLimitUnitLabel.Visible = False
+            secondLimitUnitLabel.Visible = False
 
             ' A resumed capture (userClicked False) only records the state; a click wakes the
             ' control thread to start it.
