@@ -15,7 +15,7 @@ Partial Class VideoSplitProgressForm
     Private components As System.ComponentModel.IContainer
 
     Private WithEvents lblMessage As System.Windows.Forms.Label
-    Friend WithEvents Timer1 As System.Windows.Forms.Timer
+    Friend WithEvents refreshTimer As System.Windows.Forms.Timer
     Private WithEvents prgProgress As System.Windows.Forms.ProgressBar
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
@@ -24,7 +24,7 @@ Partial Class VideoSplitProgressForm
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container
         Me.lblMessage = New System.Windows.Forms.Label
-        Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
+        Me.refreshTimer = New System.Windows.Forms.Timer(Me.components)
         Me.prgProgress = New System.Windows.Forms.ProgressBar
         Me.SuspendLayout()
 
@@ -39,10 +39,10 @@ Partial Class VideoSplitProgressForm
         Me.lblMessage.Text = "Splitting Video"
         Me.lblMessage.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
         '
-        'Timer1
+        'refreshTimer
         '
-        Me.Timer1.Enabled = True
-        Me.Timer1.Interval = 500
+        Me.refreshTimer.Enabled = True
+        Me.refreshTimer.Interval = 500
         '
         'prgProgress
         '

@@ -57,12 +57,12 @@ Partial Public Class VideoSplitProgressForm
         lblMessage.Text = textValue
     End Sub
 
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
+    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles refreshTimer.Tick
         Refresh()
     End Sub
 
     Private Sub VideoSplitProgressForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Me.Timer1.Start()
+        Me.refreshTimer.Start()
     End Sub
 
     Public Sub UpdateProgress(ByVal val As Double)
