@@ -36,7 +36,7 @@ namespace ElvaRia.Components.WMI
                 // this call throw. Because of the && short-circuit, a disabled adapter's
                 // description is never read.
                 if (enabled && ((string)mo["Description"]).Equals(name))
-                    this.theObj = (ManagementObject)mo;
+                    this.theObj = mo;
             }
         }
 
