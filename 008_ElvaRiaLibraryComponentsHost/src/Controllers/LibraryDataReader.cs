@@ -447,7 +447,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                         while (reader.Read())
                         {
                             // The single selected column is read by position, not by name.
-                            var recordId = ((IDataReader)reader).GetValue<int>(0);
+                            var recordId = reader.GetValue<int>(0);
                             dataSet.Add(recordId);
                         }
                     }

@@ -337,7 +337,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void UpdateCategoryCache(LibraryCategoryData oldCategoryData)
         {
             var categoryId = oldCategoryData.Id;
-            var dataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var dataReader = this.GetService<ILibraryDataReader>();
             var newCategoryData = dataReader.GetCategory(categoryId);
             if (newCategoryData == null)
             {
@@ -360,7 +360,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void UpdateRecordCache(LibraryRecordData oldRecordData)
         {
             var recordId = oldRecordData.Id;
-            var dataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var dataReader = this.GetService<ILibraryDataReader>();
             var newRecordData = dataReader.GetRecord(recordId);
             if (newRecordData == null)
             {
@@ -390,7 +390,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void UpdateChapterCache(LibraryChapterData oldChapterData)
         {
             var chapterId = oldChapterData.Id;
-            var dataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var dataReader = this.GetService<ILibraryDataReader>();
             var newChapterData = dataReader.GetChapter(chapterId);
             if (newChapterData == null)
             {
@@ -402,7 +402,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void UpdateChildCategoriesCache(LibraryCategoryData categoryData)
         {
             var categoryId = categoryData.Id;
-            var dataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var dataReader = this.GetService<ILibraryDataReader>();
             var newChildCategories = dataReader.GetChildCategories(categoryId);
             // The list keeps the source objects as returned, and each child's fields are also
             // merged into its own cache entry. Later single-item refreshes update the cache entry,
@@ -423,7 +423,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void UpdateChildRecordsCache(LibraryCategoryData categoryData)
         {
             var categoryId = categoryData.Id;
-            var dataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var dataReader = this.GetService<ILibraryDataReader>();
             var newChildRecords = dataReader.GetChildRecords(categoryId);
             categoryData.Records = newChildRecords;
             if (newChildRecords != null && newChildRecords.Length > 0)
@@ -441,7 +441,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void UpdateChildChaptersCache(LibraryRecordData recordData)
         {
             var recordId = recordData.Id;
-            var dataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var dataReader = this.GetService<ILibraryDataReader>();
             var newChildChapters = dataReader.GetChildChapters(recordId);
             recordData.Chapters = newChildChapters;
             if (newChildChapters != null && newChildChapters.Length > 0)

@@ -99,7 +99,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         private void DeleteChapterBinaryFile(LibraryChapterData chapter)
         {
             var sourceDirPath = this.binaryDirPath;
-            var libraryDataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var libraryDataReader = this.GetService<ILibraryDataReader>();
             var chapterId = chapter.Id;
             var fileExtension = chapter.FileExtension;
             // For example, "D:\Lib\" + "Files\" + 42 + ".mp4" gives "D:\Lib\Files\42.mp4". This

@@ -118,7 +118,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
 
         #region local methods
         private LibraryFileStatus GetAllFileStatus(){
-            LibraryFileStatus retVal = (LibraryFileStatus)0;
+            LibraryFileStatus retVal = 0;
             var fileStatuses = Enum.GetValues(typeof(LibraryFileStatus)).Cast<LibraryFileStatus>().ToList();
             foreach(var fileStatus in fileStatuses) {
                 retVal |= fileStatus;

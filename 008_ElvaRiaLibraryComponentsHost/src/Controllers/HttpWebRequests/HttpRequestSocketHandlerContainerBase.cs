@@ -93,7 +93,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
         {
             if (state.Handler == null)
             {
-                IRequestSocketHandler thisHandler = (this as IRequestSocketHandler);
+                IRequestSocketHandler thisHandler = this;
                 if (!thisHandler.CanHandle(state))
                 {
                     throw new ArgumentException("Cannot handle request. " + state.InitialData.Instruction);

@@ -73,7 +73,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         {
             // The wrapped reader is resolved again on every call, so whatever reader the parent
             // provider exposes at that moment answers.
-            var libraryDataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var libraryDataReader = this.GetService<ILibraryDataReader>();
             var toReturn = libraryDataReader.GetCategory(categoryId);
             return toReturn;
         }
@@ -92,14 +92,14 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
 
         LibraryRecordData ILibraryDataReader.GetRecord(int recordId)
         {
-            var libraryDataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var libraryDataReader = this.GetService<ILibraryDataReader>();
             var toReturn = libraryDataReader.GetRecord(recordId);
             return toReturn;
         }
 
         LibraryChapterData[] ILibraryDataReader.GetChildChapters(int recordId)
         {
-            var libraryDataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var libraryDataReader = this.GetService<ILibraryDataReader>();
             var chaptersFetched = libraryDataReader.GetChildChapters(recordId);
             var newList = new List<LibraryChapterData>();
             // Chapters with the BinaryMigrated flag set are hidden from this reader's callers. A
@@ -110,14 +110,14 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
 
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId)
         {
-            var libraryDataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var libraryDataReader = this.GetService<ILibraryDataReader>();
             var toReturn = libraryDataReader.GetChapter(chapterId);
             return toReturn;
         }
 
         int[] ILibraryDataReader.GetRecordIdsByLibraryFileStatus(LibraryFileStatus libraryFileStatus)
         {
-            var libraryDataReader = (this as IServiceProvider).GetService<ILibraryDataReader>();
+            var libraryDataReader = this.GetService<ILibraryDataReader>();
             var toReturn = libraryDataReader.GetRecordIdsByLibraryFileStatus(libraryFileStatus);
             return toReturn;
         }
