@@ -58,7 +58,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             {
                 lock (_syncLocker)
                 {
-                    if ((object)_currentProgress != (object)value)
+                    if (_currentProgress != value)
                     {
                         _currentProgress = value;
                     }

@@ -159,7 +159,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
 
             var writer = this.GetService<IWriter>();
-            writer.Write(null, string.Format("The video's highest Online resolution is {0} (Video Title: {1}; Tracking Code: {2})", highestResolution, ((BaseMediaObject)masterVideoAsset).Name, ((MasterVideo)masterVideoAsset).TrackingCode), "{CFCE6928-D3CF-49F9-8B1C-497E7BF9E3AF}");
+            writer.Write(null, string.Format("The video's highest Online resolution is {0} (Video Title: {1}; Tracking Code: {2})", highestResolution, masterVideoAsset.Name, masterVideoAsset.TrackingCode), "{CFCE6928-D3CF-49F9-8B1C-497E7BF9E3AF}");
 
             var chapterSequenceIndex = 1;
             var totalOperationCount = masterVideoAsset.Chapters.Count;
@@ -466,19 +466,19 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
                 // The broadcast date is converted to local time. Its year is used only when no
                 // production year is set.
-                var localBroadCast = (((MasterVideo)masterVideo).DateBroadcast == null) ? (DateTime?)null : (((MasterVideo)masterVideo).DateBroadcast.Value).ToLocalTime();
+                var localBroadCast = (masterVideo.DateBroadcast == null) ? (DateTime?)null : (masterVideo.DateBroadcast.Value).ToLocalTime();
                 // Duration is in milliseconds and is written as H:MM:SS, e.g. 5,025,000 ms gives
                 // "1:23:45".
-                var duration = TimeSpan.FromMilliseconds((double)((MasterVideo)masterVideo).Duration);
+                var duration = TimeSpan.FromMilliseconds((double)masterVideo.Duration);
                 var masterClkPackage = new CVPackage::ElvaRiaPackageUtil.ClkPackage
                 {
-                    Title = ((BaseMediaObject)masterVideo).Name,
+                    Title = masterVideo.Name,
                     SeriesID = 0,
-                    Series = (((MasterVideo)masterVideo).Series == null)
+                    Series = (masterVideo.Series == null)
                                 ? null
                                 : new CVPackage::ElvaRiaPackageUtil.CvSeries
                                 {
-                                    Name = ((BaseMediaObject)((MasterVideo)masterVideo).Series).Name
+                                    Name = masterVideo.Series.Name
                                 },
 
                     CoverImage = string.IsNullOrWhiteSpace(coverImageChecksum) ? null : new CVPackage::ElvaRiaPackageUtil.ClkPackage.AttachedFile
@@ -487,29 +487,29 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                         Size = coverImageSize,
                         Extension = coverImageExtension
                     },
-                    Description = ((MasterVideo)masterVideo).Description,
+                    Description = masterVideo.Description,
                     Duration = string.Format("{0:0}:{1:00}:{2:00}", duration.Hours, duration.Minutes, duration.Seconds),
-                    IntendedAudienceValue = (((MasterVideo)masterVideo).Audiences == null) ? 0 : MapMasterAudiencesToPublisherAudienceValue(((MasterVideo)masterVideo).Audiences.Data, masterVideo.CountryCode),
-                    AudienceRatingID = MapMasterRatingToPublisherRating(((MasterVideo)masterVideo).Rating, masterVideo.CountryCode),
+                    IntendedAudienceValue = (masterVideo.Audiences == null) ? 0 : MapMasterAudiencesToPublisherAudienceValue(masterVideo.Audiences.Data, masterVideo.CountryCode),
+                    AudienceRatingID = MapMasterRatingToPublisherRating(masterVideo.Rating, masterVideo.CountryCode),
 
                     Country = masterVideo.CountryCode,
-                    Distributor = ((BaseMediaObject)((MasterVideo)masterVideo).Distributor)?.Name,
-                    Producer = ((BaseMediaObject)((MasterVideo)masterVideo).Producer)?.Name,
-                    Year = ((MasterVideo)masterVideo).ProductionYear == null ? (localBroadCast != null ? localBroadCast.Value.Year.ToString() : null) : ((MasterVideo)masterVideo).ProductionYear.ToString(),
-                    Source = ((BaseMediaObject)((MasterVideo)masterVideo).Channel)?.Name,
+                    Distributor = masterVideo.Distributor?.Name,
+                    Producer = masterVideo.Producer?.Name,
+                    Year = masterVideo.ProductionYear == null ? (localBroadCast != null ? localBroadCast.Value.Year.ToString() : null) : masterVideo.ProductionYear.ToString(),
+                    Source = masterVideo.Channel?.Name,
                     DateBroadcast = localBroadCast
                 };
 
                 // Blank tag names are skipped; the others are trimmed.
-                if (((MasterVideo)masterVideo).Tags?.Data != null && ((MasterVideo)masterVideo).Tags.Data.Count > 0)
+                if (masterVideo.Tags?.Data != null && masterVideo.Tags.Data.Count > 0)
                 {
-                    foreach (var tag in ((MasterVideo)masterVideo).Tags.Data)
+                    foreach (var tag in masterVideo.Tags.Data)
                     {
-                        if (!string.IsNullOrWhiteSpace(((BaseMediaObject)tag).Name))
+                        if (!string.IsNullOrWhiteSpace(tag.Name))
                         {
                             var masterTag = new CVPackage::ElvaRiaPackageUtil.CvTag
                             {
-                                Name = ((BaseMediaObject)tag).Name.Trim()
+                                Name = tag.Name.Trim()
                             };
                             masterClkPackage.Tags.Add(masterTag);
                         }

@@ -214,7 +214,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 				RecordDetail = record,
 				CurrentProgress =
 				{
-					Status = (ProcessStatus)(ProcessStatus.InProcess | ProcessStatus.Waiting | ProcessStatus.Normal)
+					Status = ProcessStatus.InProcess | ProcessStatus.Waiting | ProcessStatus.Normal
 				}
 			};
 

@@ -120,7 +120,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             // This runs for duplicate ids too, so the id can appear twice in the record manager's
             // list. DeleteDownloadingItem removes every copy, so one removal still clears it.
-            LocalMediaStoreRecordManager recordMgr = (this as IServiceProvider).GetService<IRecordManager>() as LocalMediaStoreRecordManager;
+            LocalMediaStoreRecordManager recordMgr = this.GetService<IRecordManager>() as LocalMediaStoreRecordManager;
             if (recordMgr != null)
                 recordMgr.AddDownloadingItem(record.RemoteId);
         }
@@ -163,7 +163,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (this._stopping)
                 return null;
 
-            return (this as IServiceProvider).GetService<IResourceManager>().GetResourceStream(resourceUri);
+            return this.GetService<IResourceManager>().GetResourceStream(resourceUri);
         }
 
         /// <summary>
@@ -293,7 +293,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                                 lock (this._accessLocker)
                                     this._downloadItemList.Remove(removableTask.RecordDetail.RemoteId);
 
-                                LocalMediaStoreRecordManager recordMgr = (this as IServiceProvider).GetService<IRecordManager>() as LocalMediaStoreRecordManager;
+                                LocalMediaStoreRecordManager recordMgr = this.GetService<IRecordManager>() as LocalMediaStoreRecordManager;
                                 if (recordMgr != null)
                                     recordMgr.DeleteDownloadingItem(removableTask.RecordDetail.RemoteId);
                                 
@@ -409,7 +409,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception e)
             {
-                IWriter debugWriter = (this as IServiceProvider).GetService<IWriter>();
+                IWriter debugWriter = this.GetService<IWriter>();
                 if (debugWriter != null)
                     debugWriter.Write(e, null, "{41B6B422-E85B-43FD-8F25-7EA6F24CE2FB}");
             }
@@ -439,7 +439,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception e)
             {
-                IWriter debugWriter = (this as IServiceProvider).GetService<IWriter>();
+                IWriter debugWriter = this.GetService<IWriter>();
                 if (debugWriter != null)
                     debugWriter.Write(e, null, "{FD42EBB9-6C3D-4B7A-809C-0B64BE9D9265}");
             }
@@ -464,7 +464,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             IWriter debugWriter = null;
             try
             {
-                debugWriter = (this as IServiceProvider).GetService<IWriter>();
+                debugWriter = this.GetService<IWriter>();
 
                 MediaStoreDownloadTask downloadController = (MediaStoreDownloadTask)sender;
                 if (downloadController != null)
@@ -522,7 +522,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception e2)
             {
-                IWriter debugWriter = (this as IServiceProvider).GetService<IWriter>();
+                IWriter debugWriter = this.GetService<IWriter>();
                 if (debugWriter != null)
                     debugWriter.Write(e2, null, "{A28D71F0-7DAE-492C-985D-807CE157A639}");
             }

@@ -93,7 +93,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             try
             {
-                ITransactionManager transactionMgr = (this as IServiceProvider).GetService<ITransactionManager>();
+                ITransactionManager transactionMgr = this.GetService<ITransactionManager>();
                 if (transactionMgr != null)
                 {
                     RecordTransaction txn = transactionMgr.GetTransaction(record.RemoteId);
@@ -101,7 +101,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                         record.Transactions = txn.Transactions;
                 }
 
-                OnlineNotificationManager onlineNotificationMgr = (this as IServiceProvider).GetService<OnlineNotificationManager>();
+                OnlineNotificationManager onlineNotificationMgr = this.GetService<OnlineNotificationManager>();
                 if (onlineNotificationMgr != null)
                     deleted = onlineNotificationMgr.AddNotificationJob(record, PushToAction.Delete, true);
 
@@ -110,7 +110,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception e)
             {
-                (this as IServiceProvider).GetService<IWriter>().Write(e, "Failed to delete a hosted collection Push-To request from remote server.", "{5789C739-E486-4307-9CF6-812800BBD5D0}");
+                this.GetService<IWriter>().Write(e, "Failed to delete a hosted collection Push-To request from remote server.", "{5789C739-E486-4307-9CF6-812800BBD5D0}");
             }
 
             return deleted;
@@ -127,7 +127,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             try
             {
-                var mediaStoreMgr = (this as IServiceProvider).GetService<ElvaRia.MediaStore.Components.IMediaStoreAssetManager>();
+                var mediaStoreMgr = this.GetService<ElvaRia.MediaStore.Components.IMediaStoreAssetManager>();
                 if (mediaStoreMgr != null && mediaStoreMgr.HasAssetExisted(record.RemoteId))
                 {
                     recordStatus.Location = RecordLocation.WorkingFolder;
@@ -145,7 +145,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception e)
             {
-                (this as IServiceProvider).GetService<IWriter>().Write(e, "Failed to get record download status.", "{AB58FFEC-20DA-44B9-8800-856451AA52F6}");
+                this.GetService<IWriter>().Write(e, "Failed to get record download status.", "{AB58FFEC-20DA-44B9-8800-856451AA52F6}");
             }
 
             return recordStatus;
@@ -166,7 +166,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             {
                 RecordContent customRecord = this.GetMediaStoreRecordDetails(record);
 
-                ITransactionManager transactionMgr = (this as IServiceProvider).GetService<ITransactionManager>();
+                ITransactionManager transactionMgr = this.GetService<ITransactionManager>();
                 if (transactionMgr != null)
                 {
                     RecordTransaction txn = transactionMgr.GetTransaction(customRecord.RemoteId);
@@ -174,17 +174,17 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                         customRecord.Transactions = txn.Transactions;
                 }
 
-                OnlineNotificationManager onlineNotificationManager = (this as IServiceProvider).GetService<OnlineNotificationManager>();
+                OnlineNotificationManager onlineNotificationManager = this.GetService<OnlineNotificationManager>();
                 if (onlineNotificationManager != null)
                     onlineNotificationManager.AddNotificationJob(customRecord, PushToAction.Import, true);
             }
             catch (Exception e)
             {
-                (this as IServiceProvider).GetService<IWriter>().Write(e, "Failed to acknowledge download complete status.", "{D94B0082-E70D-4C8F-B7E6-C471BDDAE425}");
+                this.GetService<IWriter>().Write(e, "Failed to acknowledge download complete status.", "{D94B0082-E70D-4C8F-B7E6-C471BDDAE425}");
             }
             finally
             {
-                ITransactionManager transactionMgr = (this as IServiceProvider).GetService<ITransactionManager>();
+                ITransactionManager transactionMgr = this.GetService<ITransactionManager>();
                 if (transactionMgr != null)
                     transactionMgr.RemoveTransaction(record.RemoteId);
             }
@@ -257,8 +257,8 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (string.IsNullOrWhiteSpace(record.RemoteId))
                 return record;
 
-            var debugWriter = (this as IServiceProvider).GetService<IWriter>();
-            var transactionMgr = (this as IServiceProvider).GetService<ITransactionManager>();
+            var debugWriter = this.GetService<IWriter>();
+            var transactionMgr = this.GetService<ITransactionManager>();
 
             WeApi.Models.MasterVideoAsset resourceDetails = transactionMgr.GetAssetDetails<WeApi.Models.MasterVideoAsset>(record.RemoteId);
             if (resourceDetails == null)
@@ -284,7 +284,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             {
                 try
                 {
-                    var thumbApi = (this as IServiceProvider).GetService<ElvaRia.Library.Api.Client.IThumbApiClient>();
+                    var thumbApi = this.GetService<ElvaRia.Library.Api.Client.IThumbApiClient>();
                     if (thumbApi != null)
                     {
                         string cvThumbUriString = thumbApi.GetUrlByTrackingCode(record.TrackingCode);
@@ -335,8 +335,8 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
         /// </summary>
         private IEnumerable<RecordContent> GetNewMediaStoreRecordContents()
         {
-            var transactionMgr = (this as IServiceProvider).GetService<ITransactionManager>();
-            OnlineNotificationManager onlineNotificationMgr = (this as IServiceProvider).GetService<OnlineNotificationManager>();
+            var transactionMgr = this.GetService<ITransactionManager>();
+            OnlineNotificationManager onlineNotificationMgr = this.GetService<OnlineNotificationManager>();
             
             foreach (var transaction in transactionMgr.GetTransactions())
             {
@@ -397,7 +397,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                 if (string.IsNullOrWhiteSpace(itemCode))
                     return null;
 
-                var libDataSrc = (this as IServiceProvider).GetService<ElvaRia.Data.Local.DirectLibraryDataSource>();
+                var libDataSrc = this.GetService<ElvaRia.Data.Local.DirectLibraryDataSource>();
                 int localId = libDataSrc.GetRecordId(itemCode);
                 if (localId > 0)
                 {
@@ -407,7 +407,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception e)
             {
-                var debugWriter = (this as IServiceProvider).GetService<IWriter>();
+                var debugWriter = this.GetService<IWriter>();
                 if (debugWriter != null)
                     debugWriter.Write(e, null, "{72C9E168-B74C-46DE-B531-4938634D7287}");
             }

@@ -93,7 +93,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             // This runs for duplicates too, so the record manager can be told about an id it
             // already tracks.
-            var localManager = ((IServiceProvider)this).GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
+            var localManager = this.GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
             if (localManager != null)
             {
                 localManager.AddDownloadingItem(record.RemoteId);
@@ -142,7 +142,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (_stopping)
                 return null;
 
-            return ((IServiceProvider)this).GetService<IResourceManager>().GetResourceStream(resourceUri);
+            return this.GetService<IResourceManager>().GetResourceStream(resourceUri);
         }
 
         /// <summary>
@@ -269,7 +269,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                                 {
                                     _downloadItemList.Remove(item.RecordDetail.RemoteId);
                                 }
-                                var localManager = ((IServiceProvider)this).GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
+                                var localManager = this.GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
                                 if (localManager != null)
                                 {
                                     localManager.DeleteDownloadingItem(item.RecordDetail.RemoteId);
@@ -329,7 +329,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     return null;
             }
 
-            result = new WorkspaceDownloadTask((IServiceProvider)this)
+            result = new WorkspaceDownloadTask(this)
             {
                 BinaryDirPath = this.BinaryDirPath,
                 RecordDetail = record,
@@ -377,7 +377,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception ex)
             {
-                var writer = ((IServiceProvider)this).GetService<IWriter>();
+                var writer = this.GetService<IWriter>();
                 if (writer != null)
                 {
                     writer.Write(ex, null, "{234FD430-F2BC-4D7C-868F-B3BF138F6AB0}");
@@ -412,7 +412,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception ex)
             {
-                var writer = ((IServiceProvider)this).GetService<IWriter>();
+                var writer = this.GetService<IWriter>();
                 if (writer != null)
                 {
                     writer.Write(ex, null, "{956BC04F-7486-421C-AEE2-003DBDF71511}");
@@ -429,7 +429,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             try
             {
-                writer = ((IServiceProvider)this).GetService<IWriter>();
+                writer = this.GetService<IWriter>();
                 var downloadController = (WorkspaceDownloadTask)sender;
                 if (downloadController != null)
                 {
@@ -492,7 +492,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception ex)
             {
-                var writer = ((IServiceProvider)this).GetService<IWriter>();
+                var writer = this.GetService<IWriter>();
                 if (writer != null)
                 {
                     writer.Write(ex, null, "{557BCD45-FCAE-46DF-855C-77DBC71A1E18}");
