@@ -57,7 +57,7 @@ namespace ElvaRia.Library.DownloadService.Client
                     try
                     {
                         // quit silently
-                        (this as IServiceProvider).GetService<IWriter>().Write(ex, null, "{A3292452-6EE6-4C38-AE8B-C4504F19C2D2}");
+                        this.GetService<IWriter>().Write(ex, null, "{A3292452-6EE6-4C38-AE8B-C4504F19C2D2}");
                     }
                     catch { }
                 }

@@ -310,8 +310,8 @@ namespace ElvaRia.Library.DownloadService.Client
                 // the sequence 1, 0, 1 raises two events.
                 _lastUpdatedHealthStatus = healthStatus;
 
-                IRecordManager client = (this as IServiceProvider).GetService<IRecordManager>();
-                IRecordProgressManager progressManager = (this as IServiceProvider).GetService<IRecordProgressManager>();
+                IRecordManager client = this.GetService<IRecordManager>();
+                IRecordProgressManager progressManager = this.GetService<IRecordProgressManager>();
 
                 // Throws EndpointNotFoundException when the server cannot be reached; that case is
                 // handled in the catch below.
@@ -319,7 +319,7 @@ namespace ElvaRia.Library.DownloadService.Client
                 RecordItemCollection collections = this.itemCollection;
 
                 // Ge model controller
-                RecordItemModelController modelController = (this as IServiceProvider).GetService<RecordItemModelController>();
+                RecordItemModelController modelController = this.GetService<RecordItemModelController>();
 
                 // Raised once, on the first successful fetch after a health fault or an
                 // unreachable endpoint.
@@ -494,7 +494,7 @@ namespace ElvaRia.Library.DownloadService.Client
                     handler(this, e);
                 }
 
-                (this as IServiceProvider).GetService<IWriter>().Write(ex,
+                this.GetService<IWriter>().Write(ex,
                     "Unable to connect to download service in library server.", "{E8C2EFF3-05F1-4567-B69C-7CB56E3F2E2B}");
 
                 // The back-off keeps updatingItems set, so ticks during it are skipped. Dispose
@@ -503,7 +503,7 @@ namespace ElvaRia.Library.DownloadService.Client
             }
             catch (Exception ex)
             {
-                (this as IServiceProvider).GetService<IWriter>().Write(ex, null, "{29867603-A5F3-4EBF-892C-CD90C79AC02D}");
+                this.GetService<IWriter>().Write(ex, null, "{29867603-A5F3-4EBF-892C-CD90C79AC02D}");
             }
             finally
             {

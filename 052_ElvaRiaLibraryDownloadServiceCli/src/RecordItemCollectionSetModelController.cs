@@ -81,7 +81,7 @@ namespace ElvaRia.Library.DownloadService.Client
                     this.itemCollectionSet = new RecordItemCollectionSet();
                     // add collection
                     RecordItemCollectionModelController itemModelController =
-                        (this as IServiceProvider).GetService<RecordItemCollectionModelController>();
+                        this.GetService<RecordItemCollectionModelController>();
 
                     // This is the same collection the poller fills, and this call starts polling
                     // if it has not started yet.
