@@ -126,7 +126,7 @@ namespace ElvaRia.Publisher.LiteDataStore
             using (var db = new LiteDatabase(_connectionString, null))
             {
                 // Returns the inserted count; an empty list inserts nothing and returns zero.
-                return db.GetCollection<ContentSubject>(SubjectCollectionName).Insert((IEnumerable<ContentSubject>)subjects);
+                return db.GetCollection<ContentSubject>(SubjectCollectionName).Insert(subjects);
             }
         }
 
