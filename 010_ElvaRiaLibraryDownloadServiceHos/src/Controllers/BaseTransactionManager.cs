@@ -339,14 +339,14 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     }
 
                     // Standardize Product Id //
-                    Guid temp;
+                    Guid externalGuid;
                     // Workspace ids are rewritten to 32 uppercase hex digits with no hyphens, e.g.
                     // "3f2504e0-4f89-11d3-9a0c-0305e82c3301" becomes
                     // "3F2504E04F8911D39A0C0305E82C3301", so the same video keeps one key.
-                    if (this.GetProductType() == ProductTypes.Worksapce && Guid.TryParse(record.ExternalId, out temp))
+                    if (this.GetProductType() == ProductTypes.Worksapce && Guid.TryParse(record.ExternalId, out externalGuid))
                     {
                         // Standardize Format //
-                        record.ExternalId = temp.ToString("N").ToUpper();
+                        record.ExternalId = externalGuid.ToString("N").ToUpper();
                     }
 
                     yield return record;

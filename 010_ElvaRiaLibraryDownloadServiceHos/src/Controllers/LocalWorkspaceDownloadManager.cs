@@ -115,15 +115,15 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (!IsValidRecord(record))
                 return ProcessProgress.Empty;
 
-            WorkspaceDownloadTask temp;
+            WorkspaceDownloadTask downloadTask;
 
             lock (_accessLocker)
             {
-                _downloadItemList.TryGetValue(record.RemoteId, out temp);
+                _downloadItemList.TryGetValue(record.RemoteId, out downloadTask);
             }
-            if (temp != null)
+            if (downloadTask != null)
             {
-                progress = temp.CurrentProgress;
+                progress = downloadTask.CurrentProgress;
             }
             else
             {
@@ -158,26 +158,26 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (record == null)
                 return result;
 
-            WorkspaceDownloadTask temp;
+            WorkspaceDownloadTask downloadTask;
 
             lock (_accessLocker)
             {
-                _downloadItemList.TryGetValue(record.RemoteId, out temp);
+                _downloadItemList.TryGetValue(record.RemoteId, out downloadTask);
             }
 
-            if (temp != null)
+            if (downloadTask != null)
             {
                // A queued item was never started, so flagging it ended lets the worker loop drop
                // it on its next pass without touching the running count, since ProcessHasStarted
                // is still false.
-               if((temp.CurrentProgress.Status & ProcessStatus.IsQueued) > 0)
+               if((downloadTask.CurrentProgress.Status & ProcessStatus.IsQueued) > 0)
                {
-                    temp.ProcessEnded = true;
+                    downloadTask.ProcessEnded = true;
                }
                // This overwrites the whole status, including the IsQueued flag the worker loop
                // checks before starting an item.
-               temp.CurrentProgress.Status = ProcessStatus.Canceled;//let the main thread know
-               temp.RequestToStop();
+               downloadTask.CurrentProgress.Status = ProcessStatus.Canceled;//let the main thread know
+               downloadTask.RequestToStop();
                result = true;
             }
             else
