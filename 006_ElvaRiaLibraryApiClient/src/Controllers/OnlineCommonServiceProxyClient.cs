@@ -106,14 +106,12 @@ namespace ElvaRia.Library.Api.Client.Controllers
         /// </summary>
         bool IOnlineCommonService.NotifyPusher(List<string> transactionIdList, PushToAction actionType, bool sendEmail)
         {
-            bool result = NotifyPusherByTransactionIds(transactionIdList, (int)actionType, sendEmail);
-            return result;
+            return NotifyPusherByTransactionIds(transactionIdList, (int)actionType, sendEmail);
         }
 
         bool IOnlineCommonService.LogInstall(SoftwareInstall installationInfo)
         {
-            bool result = LogInstallationInfo(installationInfo);
-            return result;
+            return LogInstallationInfo(installationInfo);
         }
 
         /// <summary>
@@ -132,45 +130,38 @@ namespace ElvaRia.Library.Api.Client.Controllers
 
         List<OnlinePushToTransaction> IOnlineCommonService.GetPushToTransactions(string customerId, string productName, long startTimeTick)
         {
-            var result = GetPushToTransactionData(customerId, productName, startTimeTick);
-            return result;
+            return GetPushToTransactionData(customerId, productName, startTimeTick);
         }
 
         MasterObject<MasterVideo> IOnlineCommonService.GetMasterVideo(ulong masterId, string userName)
         {
-            var retValue = GetMasterVideoById(masterId, userName);
-            return retValue;
+            return GetMasterVideoById(masterId, userName);
         }
 
         MasterObject<MasterVideo> IOnlineCommonService.GetMasterLegacyExchangeVideo(int legacyExchangeId, string userName, string countryCode)
         {
-            var retValue = GetMasterVideoByExchangeId(legacyExchangeId, userName, countryCode);
-            return retValue;
+            return GetMasterVideoByExchangeId(legacyExchangeId, userName, countryCode);
         }
 
         List<Subtitle> IOnlineCommonService.GetSubtitles(ulong masterId, string userName)
         {
-            var retValue = GetSubtitlesByMasterId(masterId, userName);
-            return retValue;
+            return GetSubtitlesByMasterId(masterId, userName);
         }
 
         List<Resource> IOnlineCommonService.GetResources(ulong masterId, string userName)
         {
-            var retValue = GetResourcesByMasterId(masterId, userName);
-            return retValue;
+            return GetResourcesByMasterId(masterId, userName);
 
         }
 
         MasterObject<MasterVideo> IOnlineCommonService.GetMasterVideoByTrackingCode(string authToken, string trackingCode)
         {
-            var retValue = GetMasterExchangeVideoByTrackingCode(authToken, trackingCode);
-            return retValue;
+            return GetMasterExchangeVideoByTrackingCode(authToken, trackingCode);
         }
 
         HttpStatusCode IOnlineCommonService.AddNewExchangeVideo(string authToken, LSMasterVideo exchangeVideo)
         {
-            var retValue = AddExchangeVideoToMaster(authToken, exchangeVideo);
-            return retValue;
+            return AddExchangeVideoToMaster(authToken, exchangeVideo);
         }
 
         #endregion
