@@ -57,19 +57,16 @@ namespace ElvaRia.Library.Components.Client.Controllers
         /// </summary>
         bool ILibraryContentDeleter.IsBinaryDeletionEnabled()
         {
-            bool isEnabled = IsBinaryDeletionEnabledFromRemote();
-            return isEnabled;
+            return IsBinaryDeletionEnabledFromRemote();
         }
         bool ILibraryContentDeleter.IsBinaryReadyToDelete(int recordId)
         {
-            bool isReadyToDelete = IsRecordBinaryReadyToDeleteFromRemote(recordId);
-            return isReadyToDelete;
+            return IsRecordBinaryReadyToDeleteFromRemote(recordId);
         }
 
         bool ILibraryContentDeleter.IsBinaryDeleted(int recordId)
         {
-            bool isDeleted = IsRecordBinaryDeletedFromRemote(recordId);
-            return isDeleted;
+            return IsRecordBinaryDeletedFromRemote(recordId);
         }
 
         LibraryContentDeletionState ILibraryContentDeleter.GetState()
@@ -84,14 +81,12 @@ namespace ElvaRia.Library.Components.Client.Controllers
         /// </summary>
         int[] ILibraryContentDeleter.GetProcessedRecordIds(int count)
         {
-            int[] recordIds = GetProcessedRecordIdsFromRemote(count);
-            return recordIds;
+            return GetProcessedRecordIdsFromRemote(count);
         }
 
         LibraryContentDeletionRecordResult ILibraryContentDeleter.GetDeletionResult(int recordId)
         {
-            LibraryContentDeletionRecordResult result = GetBinaryDeletionRecordResultFromRemote(recordId);
-            return result;
+            return GetBinaryDeletionRecordResultFromRemote(recordId);
         }
 
         /// <summary>
@@ -147,36 +142,31 @@ namespace ElvaRia.Library.Components.Client.Controllers
         private bool IsBinaryDeletionEnabledFromRemote()
         {
             var accessor = services.GetService<ILibraryServerService>();
-            bool isEnabled = accessor.IsBinaryDeletionEnabled();
-            return isEnabled;
+            return accessor.IsBinaryDeletionEnabled();
         }
 
         private bool IsRecordBinaryReadyToDeleteFromRemote(int recordId)
         {
             var accessor = services.GetService<ILibraryServerService>();
-            bool isReadyToDelete = accessor.IsRecordBinaryReadyToDelete(recordId);
-            return isReadyToDelete;
+            return accessor.IsRecordBinaryReadyToDelete(recordId);
         }
 
         private bool IsRecordBinaryDeletedFromRemote(int recordId)
         {
             var accessor = services.GetService<ILibraryServerService>();
-            bool isDeleted = accessor.IsRecordBinaryDeleted(recordId);
-            return isDeleted;
+            return accessor.IsRecordBinaryDeleted(recordId);
         }
 
         private LibraryContentDeletionState GetLibraryContentDeletionStateFromRemote()
         {
             var accessor = services.GetService<ILibraryServerService>();
-            LibraryContentDeletionState state = accessor.GetBinaryDeletionStatus();
-            return state;
+            return accessor.GetBinaryDeletionStatus();
         }
 
         private int[] GetProcessedRecordIdsFromRemote(int count)
         {
             var accessor = services.GetService<ILibraryServerService>();
-            int[] recordIds = accessor.GetBinaryDeletionProcessedRecordIds(count);
-            return recordIds;
+            return accessor.GetBinaryDeletionProcessedRecordIds(count);
         }
 
         private void BeginLibraryContentDeletionFromRemote(object state)
@@ -204,8 +194,7 @@ namespace ElvaRia.Library.Components.Client.Controllers
         private LibraryContentDeletionRecordResult GetBinaryDeletionRecordResultFromRemote(int id)
         {
             var accessor = services.GetService<ILibraryServerService>();
-            LibraryContentDeletionRecordResult result = accessor.GetBinaryDeletionRecordResult(id);
-            return result;
+            return accessor.GetBinaryDeletionRecordResult(id);
         }
 
         private void ResetBinaryDeletionChaptersFailedStatusFromRemote()

@@ -58,38 +58,32 @@ namespace ElvaRia.Library.Components.Client.Controllers
         /// </summary>
         LibraryCategoryData ILibraryDataReader.GetCategory(int categoryId)
         {
-            LibraryCategoryData category = GetCategoryFromRemote(categoryId);
-            return category;
+            return GetCategoryFromRemote(categoryId);
         }
 
         LibraryCategoryData[] ILibraryDataReader.GetChildCategories(int categoryId)
         {
-            LibraryCategoryData[] childCategories = GetChildCategoriesFromRemote(categoryId);
-            return childCategories;
+            return GetChildCategoriesFromRemote(categoryId);
         }
 
         LibraryRecordData[] ILibraryDataReader.GetChildRecords(int categoryId)
         {
-            LibraryRecordData[] childRecords = GetChildRecordsFromRemote(categoryId);
-            return childRecords;
+            return GetChildRecordsFromRemote(categoryId);
         }
 
         LibraryRecordData ILibraryDataReader.GetRecord(int recordId)
         {
-            LibraryRecordData record = GetRecordFromRemote(recordId);
-            return record;
+            return GetRecordFromRemote(recordId);
         }
 
         LibraryChapterData[] ILibraryDataReader.GetChildChapters(int recordId)
         {
-            LibraryChapterData[] chapters = GetChildChaptersFromRemote(recordId);
-            return chapters;
+            return GetChildChaptersFromRemote(recordId);
         }
 
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId)
         {
-            LibraryChapterData chapter = GetChapterFromRemote(chapterId);
-            return chapter;
+            return GetChapterFromRemote(chapterId);
         }
 
         /// <summary>

@@ -88,8 +88,7 @@ namespace ElvaRia.Library.Components.Client.Controllers
             }
             try
             {
-                OnlineUrl onlineUrl = this.GetOnlineUrlFromService(trackingCode);
-                return onlineUrl;
+                return this.GetOnlineUrlFromService(trackingCode);
             }
             finally
             {
@@ -178,8 +177,7 @@ namespace ElvaRia.Library.Components.Client.Controllers
             // throws.
             using (Stream resultStream = syncSocket.GetDataStream(endpoint, command, param))
             {
-                SsoUrl ssoUrl = XmlFormatter.Load<SsoUrl>(resultStream);
-                return ssoUrl;
+                return XmlFormatter.Load<SsoUrl>(resultStream);
             }
         }
 
@@ -216,8 +214,7 @@ namespace ElvaRia.Library.Components.Client.Controllers
             string param = string.Format("p={0}", trackingCode);
             using (Stream resultStream = syncSocket.GetDataStream(endpoint, command, param))
             {
-                OnlineUrl onlineUrl = XmlFormatter.Load<OnlineUrl>(resultStream);
-                return onlineUrl;
+                return XmlFormatter.Load<OnlineUrl>(resultStream);
             }
 
         }
