@@ -13,8 +13,7 @@ namespace ElvaRia.Library.Components.Host
 
         public static IOnlineInfoManager CreateLocalManager(IServiceProvider parentProvider)
         {
-            LocalOnlineInfoManager manager = new LocalOnlineInfoManager(parentProvider);
-            return manager;
+            return new LocalOnlineInfoManager(parentProvider);
         }
 
         #endregion

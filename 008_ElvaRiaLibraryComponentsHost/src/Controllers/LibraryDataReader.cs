@@ -57,38 +57,32 @@ namespace ElvaRia.Library.Components.Host.Controllers
 
         LibraryCategoryData ILibraryDataReader.GetCategory(int categoryId)
         {
-            var process = this.GetCategoryFromDatabase(categoryId);
-            return process;
+            return this.GetCategoryFromDatabase(categoryId);
         }
 
         LibraryCategoryData[] ILibraryDataReader.GetChildCategories(int categoryId)
         {
-            var process = this.GetChildCategoriesFromDatabase(categoryId);
-            return process;
+            return this.GetChildCategoriesFromDatabase(categoryId);
         }
 
         LibraryRecordData[] ILibraryDataReader.GetChildRecords(int categoryId)
         {
-            var process = this.GetChildRecordsFromDatabase(categoryId);
-            return process;
+            return this.GetChildRecordsFromDatabase(categoryId);
         }
 
         LibraryRecordData ILibraryDataReader.GetRecord(int recordId)
         {
-            var process = this.GetRecordFromDatabase(recordId);
-            return process;
+            return this.GetRecordFromDatabase(recordId);
         }
 
         LibraryChapterData[] ILibraryDataReader.GetChildChapters(int recordId)
         {
-            var process = this.GetChildChaptersFromDatabase(recordId);
-            return process;
+            return this.GetChildChaptersFromDatabase(recordId);
         }
 
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId)
         {
-            var process = this.GetChaptersFromDatabase(chapterId);
-            return process;
+            return this.GetChaptersFromDatabase(chapterId);
         }
 
         int[] ILibraryDataReader.GetRecordIdsByLibraryFileStatus(LibraryFileStatus libraryFileStatus)
@@ -236,8 +230,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                         // closed the connection.
                         if (reader.Read())
                         {
-                            var dataItem = this.GetCategoryModel(reader);
-                            return dataItem;
+                            return this.GetCategoryModel(reader);
                         }
                     }
                 }
@@ -340,8 +333,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                     {
                         if (reader.Read())
                         {
-                            var dataItem = this.GetRecordModel(reader);
-                            return dataItem;
+                            return this.GetRecordModel(reader);
                         }
                     }
                 }
@@ -408,8 +400,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                     {
                         if (reader.Read())
                         {
-                            var dataItem = this.GetChapterModel(reader);
-                            return dataItem;
+                            return this.GetChapterModel(reader);
                         }
                     }
                 }

@@ -78,8 +78,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                 throw new FileNotFoundException("Couldn't find backup configuration file at " + defaultBackupConfigurationPath);
             }
 
-            BackupConfiguration configuration = GetBackupConfiguration(defaultBackupConfigurationPath);
-            return configuration;
+            return GetBackupConfiguration(defaultBackupConfigurationPath);
         }
 
         #endregion IServiceProvider members
@@ -104,8 +103,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         {
             using (CvNetEx clsCvNetEx = new CvNetEx())
             {
-                String serverDirPath = clsCvNetEx.GetLibraryServerExecutableDirPath();
-                return serverDirPath;
+                return clsCvNetEx.GetLibraryServerExecutableDirPath();
             }
         }
 
@@ -118,8 +116,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
             }
 
             String fileName = DEFAULT_CONFIGURATION_FILE_NAME;
-            String filePath = Path.Combine(serverDirPath, fileName);
-            return filePath;
+            return Path.Combine(serverDirPath, fileName);
         }
 
         /// <summary>
@@ -233,8 +230,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                 throw new Exception("Configuration file is empty: " + filePath);
             }
 
-            BackupConfiguration configuration = ParseBackupConfiguration(lines);
-            return configuration;
+            return ParseBackupConfiguration(lines);
         }
 
 

@@ -113,8 +113,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
             try
             {
                 Dictionary<Guid, TaskItem> scheduledTasks = this.scheduledTasks;
-                Guid scheduleId = AddNewTaskItem(action, state, dueTime, period, scheduledTasks);
-                return scheduleId;
+                return AddNewTaskItem(action, state, dueTime, period, scheduledTasks);
             }
             finally
             {
@@ -199,8 +198,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                 TaskItem scheduledItem = GetTaskItem(scheduledTasks, id);
                 if (scheduledItem != null)
                 {
-                    ScheduledTask task = scheduledItem.task;
-                    return task;
+                    return scheduledItem.task;
                 }
 
                 return null;
@@ -346,8 +344,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
         {
             if (scheduledTasks.ContainsKey(id))
             {
-                TaskItem item = scheduledTasks[id];
-                return item;
+                return scheduledTasks[id];
             }
 
             return null;

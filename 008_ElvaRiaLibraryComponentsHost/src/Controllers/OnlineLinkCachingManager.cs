@@ -170,8 +170,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
                 return null;
             }
 
-            OnlineLink link = linkDictionary[trackingCode];
-            return link;
+            return linkDictionary[trackingCode];
         }
 
         #endregion Private methods

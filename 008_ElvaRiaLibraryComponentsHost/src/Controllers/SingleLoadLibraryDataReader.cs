@@ -76,32 +76,26 @@ namespace ElvaRia.Library.Components.Host.Controllers {
         }
 
         LibraryCategoryData ILibraryDataReader.GetCategory(int categoryId) {
-            var retVal = GetCategoryFromDataSource(categoryId);
-            return retVal;
+            return GetCategoryFromDataSource(categoryId);
         }
         LibraryCategoryData[] ILibraryDataReader.GetChildCategories(int categoryId) {
-            var retVal = GetChildCategoriesDataSource(categoryId);
-            return retVal;
+            return GetChildCategoriesDataSource(categoryId);
         }
 
         LibraryRecordData[] ILibraryDataReader.GetChildRecords(int categoryId) {
-            var retVal = GetChildRecordsFromDataSource(categoryId);
-            return retVal;
+            return GetChildRecordsFromDataSource(categoryId);
         }
 
         LibraryRecordData ILibraryDataReader.GetRecord(int recordId) {
-            var retVal = GetRecordFromDataSource(recordId);
-            return retVal;
+            return GetRecordFromDataSource(recordId);
         }
 
         LibraryChapterData[] ILibraryDataReader.GetChildChapters(int recordId) {
-            var retVal = GetChildChaptersFromDataSource(recordId);
-            return retVal;
+            return GetChildChaptersFromDataSource(recordId);
         }
 
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId) {
-            var retVal = GetChaptersFromDataSource(chapterId);
-            return retVal;
+            return GetChaptersFromDataSource(chapterId);
         }
 
         int[] ILibraryDataReader.GetRecordIdsByLibraryFileStatus(LibraryFileStatus libraryFileStatus) {
@@ -185,8 +179,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
             var rawData = this.datasource.Value.RawData;
             var firstRow = rawData.CV_Categories.FirstOrDefault(cr => cr.ID == categoryId);
             if(firstRow == null) return null;
-            var retVal = GetCategoryModel(firstRow);
-            return retVal;
+            return GetCategoryModel(firstRow);
         }
 
         private LibraryCategoryData[] GetChildCategoriesDataSource(int categoryId) {
@@ -217,8 +210,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
             var rawData = this.datasource.Value.RawData;
             var row = rawData.CV_Videos.FirstOrDefault(rr => (rr.ID == recordId));
             if(row == null) return null;
-            var retVal = GetRecordModel(row);
-            return retVal;
+            return GetRecordModel(row);
         }
         private LibraryChapterData[] GetChildChaptersFromDataSource(int recordId) {
             var rawData = this.datasource.Value.RawData;
@@ -235,8 +227,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
             var rawData = this.datasource.Value.RawData;
             var row = rawData.CV_VideoChapters.FirstOrDefault(cr => (cr.ID == chapterId));
             if(row == null) return null;
-            var retVal = GetChapterModel(row);
-            return retVal;
+            return GetChapterModel(row);
         }
         #endregion local methods
 

@@ -72,8 +72,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 
             if (match.Success)
             {
-                string value = match.Groups["checksum"].Value;
-                return value;
+                return match.Groups["checksum"].Value;
             }
 
             return null;

@@ -52,8 +52,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             var contextMatch = contextRegex.Match(query);
             if (contextMatch.Success)
             {
-                string context = contextMatch.Groups["context"].Value;
-                return context;
+                return contextMatch.Groups["context"].Value;
             }
 
             // Null means the query had no context word; callers compare against the CONTEXT_
@@ -66,8 +65,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             var typeMatch = typeRegex.Match(query);
             if (typeMatch.Success)
             {
-                string type = typeMatch.Groups["type"].Value;
-                return type;
+                return typeMatch.Groups["type"].Value;
             }
 
             return null;

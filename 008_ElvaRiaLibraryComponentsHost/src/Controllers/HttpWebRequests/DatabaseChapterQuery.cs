@@ -36,8 +36,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             var contextMatch = contextRegex.Match(query);
             if (contextMatch.Success)
             {
-                string context = contextMatch.Groups["context"].Value;
-                return context;
+                return contextMatch.Groups["context"].Value;
             }
 
             // Null signals that no context word followed "context=".

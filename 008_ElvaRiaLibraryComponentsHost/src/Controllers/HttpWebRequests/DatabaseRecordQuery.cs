@@ -39,8 +39,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             var contextMatch = contextRegex.Match(query);
             if (contextMatch.Success)
             {
-                string context = contextMatch.Groups["context"].Value;
-                return context;
+                return contextMatch.Groups["context"].Value;
             }
 
             // Null when no word follows "context="; compare results to CONTEXT_CHAPTER.

@@ -22,8 +22,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             if (!HttpWebRequestUtil.IsReferenceUrlInRoute(state, this.routes))
                 return false;
 
-            bool canHandle = base.CanHandleRequest(state);
-            return canHandle;
+            return base.CanHandleRequest(state);
         }
 
 

@@ -425,14 +425,12 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                     streamCreator = () =>
                     {
                         CvDecryptedFileStream decryptedFileStream = new CvDecryptedFileStream(sourceFilePath); // temp use CvDecryptedFileStream to support cached file
-                        ContentMappedStream mappedFileStream = new ContentMappedStream(decryptedFileStream, startPosition, mappedLength);
-                        return mappedFileStream;
+                        return new ContentMappedStream(decryptedFileStream, startPosition, mappedLength);
                     };
                 }
             }
 
-            ResponseData response = new ResponseData { headers = headers, streamLength = streamLength, streamCreator = streamCreator };
-            return response;
+            return new ResponseData { headers = headers, streamLength = streamLength, streamCreator = streamCreator };
         }
 
         /// <summary>

@@ -202,8 +202,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 
         private string GetKey(RequestSocketState state)
         {
-            string key = state.ReferenceUrl;
-            return key;
+            return state.ReferenceUrl;
         }
 
         private ResponseContent GetCachedContent(string key)

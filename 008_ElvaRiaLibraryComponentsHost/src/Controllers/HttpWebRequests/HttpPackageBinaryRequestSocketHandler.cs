@@ -280,8 +280,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                     long seekLength = destChapter.Size;
                     fileName = string.Format("{0}{1}", checksum, destChapter.Extension);
 
-                    PackageChapterInfo fileData = new PackageChapterInfo { chapterFileName = fileName, chapterLength = seekLength, chapterStartPosition = startPosition, packageFilePath = filePath };
-                    return fileData;
+                    return new PackageChapterInfo { chapterFileName = fileName, chapterLength = seekLength, chapterStartPosition = startPosition, packageFilePath = filePath };
                 }
 
                 // This lookup is not limited to filePath, so the result may point into a different
@@ -407,14 +406,12 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                         // bytes 5100 to 5149.
                         FileStream streamReader = new FileStream(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                         ContentMappedStream mappedStreamReader = new ContentMappedStream(streamReader, packageChapter.chapterStartPosition, packageChapter.chapterLength);
-                        ContentMappedStream mappedStreamReader2 = new ContentMappedStream(mappedStreamReader, startPosition, mappedLength);
-                        return mappedStreamReader2;
+                        return new ContentMappedStream(mappedStreamReader, startPosition, mappedLength);
                     };
                 }
             }
 
-            ResponseData response = new ResponseData { headers = headers, streamLength = streamLength, streamCreator = streamCreator };
-            return response;
+            return new ResponseData { headers = headers, streamLength = streamLength, streamCreator = streamCreator };
         }
 
         /// <summary>

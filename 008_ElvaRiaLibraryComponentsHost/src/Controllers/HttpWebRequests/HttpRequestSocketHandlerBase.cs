@@ -75,8 +75,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 		/// <returns>whether this socket can handle the request</returns>
 		bool IRequestSocketHandler.CanHandle (RequestSocketState state)
 		{
-			bool canHandle = CanHandleRequest (state);
-			return canHandle;
+			return CanHandleRequest (state);
 		}
 
 		/// <summary>
@@ -173,8 +172,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 		{
 			// Requests with the same verb, reference URL and instruction map to the same
 			// cache entry. The key has the form "GET : <url>, <instruction>".
-			string key = string.Format ("{0} : {1}, {2}", state.HttpVerb, state.ReferenceUrl, state.InitialData.Instruction);
-			return key;
+			return string.Format ("{0} : {1}, {2}", state.HttpVerb, state.ReferenceUrl, state.InitialData.Instruction);
 		}
 
 		protected virtual TimeSpan GetCacheSlidingExpiryTime ()

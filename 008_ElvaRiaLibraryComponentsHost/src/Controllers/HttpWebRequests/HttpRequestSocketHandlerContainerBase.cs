@@ -85,8 +85,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 
         bool IRequestSocketHandler.CanHandle(RequestSocketState state)
         {
-            bool canHandle = this.CanHandleRequest(state);
-            return canHandle;
+            return this.CanHandleRequest(state);
         }
 
         void IRequestSocketHandler.Handle(RequestSocketState state)
@@ -118,8 +117,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             this.services = new ServiceContainer(parentProvider);
             this.requestSocketHandlers = new Lazy<List<IRequestSocketHandler>>(
                 () => {
-                    List<IRequestSocketHandler> handlers = this.CreateRequestSocketHandlers();
-                    return handlers;
+                    return this.CreateRequestSocketHandlers();
                 },
                 LazyThreadSafetyMode.ExecutionAndPublication);
         }

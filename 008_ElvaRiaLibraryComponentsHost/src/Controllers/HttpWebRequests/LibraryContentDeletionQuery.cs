@@ -84,8 +84,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
         /// </summary>
         public static string BuildCommandQueryValue(string cmd)
         {
-            string value = cmd;
-            return value;
+            return cmd;
         }
 
         #region Parse Methods
@@ -103,8 +102,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             {
                 // The group names equal the key constants, so a renamed key must be renamed in its
                 // pattern too.
-                string value = match.Groups[COMMAND_KEY].Value;
-                return value;
+                return match.Groups[COMMAND_KEY].Value;
             }
 
             return null;

@@ -114,22 +114,19 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         // Determine if binary deletion is enabled.
         bool ILibraryContentDeleter.IsBinaryDeletionEnabled()
         {
-            bool enabled = this.IsBinaryDeletionEnabledInLocal();
-            return enabled;
+            return this.IsBinaryDeletionEnabledInLocal();
         }
 
         // Determine if input recordId is ready for binary deletion.
         bool ILibraryContentDeleter.IsBinaryReadyToDelete(int recordId)
         {
-            bool ready = this.IsRecordBinaryReadyToDelete(recordId);
-            return ready;
+            return this.IsRecordBinaryReadyToDelete(recordId);
         }
 
         // Determine if input recordId is deleted.
         bool ILibraryContentDeleter.IsBinaryDeleted(int recordId)
         {
-            bool ready = this.IsRecordBinaryDeleted(recordId);
-            return ready;
+            return this.IsRecordBinaryDeleted(recordId);
         }
 
         // Request for most recently processed recordIds
@@ -141,8 +138,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
             {
                 // Newest ids come first. A count above the list size returns every id; zero or a
                 // negative count returns an empty array.
-                int[] ids = this.processedRecordIds.Take(count).ToArray();
-                return ids;
+                return this.processedRecordIds.Take(count).ToArray();
             }
         }
 
@@ -157,8 +153,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         {
             var reporter = this.GetService<ILibraryContentDeletionReporter>();
             var recordData = new LibraryRecordData { Id = recordId };
-            var result = reporter.GetRecordResult(recordData);
-            return result;
+            return reporter.GetRecordResult(recordData);
         }
 
         // Start a binary content deletion task.
@@ -335,8 +330,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         {
             using (CvHomeUser cvUser = new CvHomeUser())
             {
-                bool enabled = cvUser.IsBinaryDataRemovalEnabled;
-                return enabled;
+                return cvUser.IsBinaryDataRemovalEnabled;
             }
         }
 

@@ -74,8 +74,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
             // The wrapped reader is resolved again on every call, so whatever reader the parent
             // provider exposes at that moment answers.
             var libraryDataReader = this.GetService<ILibraryDataReader>();
-            var toReturn = libraryDataReader.GetCategory(categoryId);
-            return toReturn;
+            return libraryDataReader.GetCategory(categoryId);
         }
 
         LibraryCategoryData[] ILibraryDataReader.GetChildCategories(int categoryId)
@@ -93,8 +92,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         LibraryRecordData ILibraryDataReader.GetRecord(int recordId)
         {
             var libraryDataReader = this.GetService<ILibraryDataReader>();
-            var toReturn = libraryDataReader.GetRecord(recordId);
-            return toReturn;
+            return libraryDataReader.GetRecord(recordId);
         }
 
         LibraryChapterData[] ILibraryDataReader.GetChildChapters(int recordId)
@@ -111,15 +109,13 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId)
         {
             var libraryDataReader = this.GetService<ILibraryDataReader>();
-            var toReturn = libraryDataReader.GetChapter(chapterId);
-            return toReturn;
+            return libraryDataReader.GetChapter(chapterId);
         }
 
         int[] ILibraryDataReader.GetRecordIdsByLibraryFileStatus(LibraryFileStatus libraryFileStatus)
         {
             var libraryDataReader = this.GetService<ILibraryDataReader>();
-            var toReturn = libraryDataReader.GetRecordIdsByLibraryFileStatus(libraryFileStatus);
-            return toReturn;
+            return libraryDataReader.GetRecordIdsByLibraryFileStatus(libraryFileStatus);
         }
 
         #endregion

@@ -385,8 +385,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
                 REPORT_FILE_EXTENSION
             };
             string fileName = string.Format ("{0}{1}", parameters);
-            string path = Path.Combine (parentDir, fileName);
-            return path;
+            return Path.Combine (parentDir, fileName);
         }
         
         /// <summary>
@@ -415,8 +414,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         private LibraryContentDeletionRecordResult LoadRecordResultFromCache (int recordId)
         {
             var key = GetRecordResultKey (recordId);
-            var recordResult = cachedRecordResults.GetItem (key);
-            return recordResult;
+            return cachedRecordResults.GetItem (key);
         }
         
         private void RemoveRecordResultFromCache (int recordId)
@@ -432,8 +430,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         {
             var binaryFilePath = GetRecordFilePath (recordId);
             if (File.Exists (binaryFilePath)) {
-                var recordResult = LoadResultFromFile<LibraryContentDeletionRecordResult> (binaryFilePath);
-                return recordResult;
+                return LoadResultFromFile<LibraryContentDeletionRecordResult> (binaryFilePath);
             }
             return null;
         }
@@ -483,8 +480,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         private LibraryContentDeletionChapterResult GetChapterResult (LibraryContentDeletionRecordResult recordResult, int chapterId)
         {
             if (recordResult.Chapters != null && recordResult.Chapters.Length > 0) {
-                var chapterResult = recordResult.Chapters.FirstOrDefault (c => c.Id == chapterId);
-                return chapterResult;
+                return recordResult.Chapters.FirstOrDefault (c => c.Id == chapterId);
             }
             return null;
         }
@@ -492,8 +488,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryBinaryDeletion
         private LibraryContentDeletionFileStatusResult GetFileStatusResult (LibraryContentDeletionChapterResult chapterResult, LibraryFileStatus fileStatus)
         {
             if (chapterResult.FileStatusResults != null && chapterResult.FileStatusResults.Length > 0) {
-                var fileStatusResult = chapterResult.FileStatusResults.FirstOrDefault (c => c.ExpectingFileStatus == fileStatus);
-                return fileStatusResult;
+                return chapterResult.FileStatusResults.FirstOrDefault (c => c.ExpectingFileStatus == fileStatus);
             }
             return null;
         }

@@ -256,8 +256,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             int height = videoFileInfo.Height;
             var resolver = services.GetService<RecordResolutionResolver>();
 
-            var resolution = resolver.GetHighestQualityLocation(height, format);
-            return resolution;
+            return resolver.GetHighestQualityLocation(height, format);
         }
 
         private bool DoesDataExistInBinary(LibraryChapterData chapter)
@@ -267,8 +266,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             var chapterId = chapter.Id;
             var extension = chapter.FileExtension;
 
-            var returnValue = LibraryContentValidatorUtil.DoesDataExistInBinary(proxy, localServerUrl, chapterId, extension);
-            return returnValue;
+            return LibraryContentValidatorUtil.DoesDataExistInBinary(proxy, localServerUrl, chapterId, extension);
         }
 
         private FfProbeResult GetBinaryFfProbeResult(LibraryChapterData chapter)
@@ -279,8 +277,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             var chapterId = chapter.Id;
             var extension = chapter.FileExtension;
 
-            var returnValue = LibraryContentValidatorUtil.GetBinaryFfProbeResult(proxy, ffProbeReader, localServerUrl, chapterId, extension);
-            return returnValue;
+            return LibraryContentValidatorUtil.GetBinaryFfProbeResult(proxy, ffProbeReader, localServerUrl, chapterId, extension);
         }
 
         private bool DoesDataExistInAzure(LibraryRecordData record, LibraryChapterData chapter, DataLocations location)
@@ -293,8 +290,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             var checksum = chapter.Checksum;
             var trackingCode = record.TrackingCode;
 
-            var returnValue = LibraryContentValidatorUtil.DoesDataExistInAzure(eduApiClient, proxy, cvhUser, cvhAdmin, chapterId, location, checksum, trackingCode);
-            return returnValue;
+            return LibraryContentValidatorUtil.DoesDataExistInAzure(eduApiClient, proxy, cvhUser, cvhAdmin, chapterId, location, checksum, trackingCode);
         }
 
         private bool DoesDataExistInAzure(LibraryRecordData record, LibraryChapterData chapter)
@@ -310,8 +306,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             var extension = chapter.FileExtension;
             var trackingCode = record.TrackingCode;
 
-            var returnValue = LibraryContentValidatorUtil.DoesDataExistInAzure(eduApiClient, videoFileInfoManager, resolver, proxy, cvhUser, cvhAdmin, chapterId, checksum, extension, trackingCode);
-            return returnValue;
+            return LibraryContentValidatorUtil.DoesDataExistInAzure(eduApiClient, videoFileInfoManager, resolver, proxy, cvhUser, cvhAdmin, chapterId, checksum, extension, trackingCode);
         }
 
         private LocationFfProbeResult GetAzureFfProbeResult(LibraryRecordData record, LibraryChapterData chapter, DataLocations location)
@@ -327,8 +322,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             var checksum = chapter.Checksum;
             var trackingCode = record.TrackingCode;
 
-            var returnValue = LibraryContentValidatorUtil.GetAzureFfProbeResult(eduApiClient, proxy, ffProbeReader, cvhUser, cvhAdmin, chapterId, location, checksum, trackingCode);
-            return returnValue;
+            return LibraryContentValidatorUtil.GetAzureFfProbeResult(eduApiClient, proxy, ffProbeReader, cvhUser, cvhAdmin, chapterId, location, checksum, trackingCode);
             
         }
 
@@ -346,8 +340,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             var extension = chapter.FileExtension;
             var trackingCode = record.TrackingCode;
 
-            var returnValue = LibraryContentValidatorUtil.GetAzureFfProbeResult(eduApiClient, videoFileInfoManager, resolver, proxy, ffProbeReader, cvhUser, cvhAdmin, chapterId, checksum, extension, trackingCode);
-            return returnValue;
+            return LibraryContentValidatorUtil.GetAzureFfProbeResult(eduApiClient, videoFileInfoManager, resolver, proxy, ffProbeReader, cvhUser, cvhAdmin, chapterId, checksum, extension, trackingCode);
 
         }
 

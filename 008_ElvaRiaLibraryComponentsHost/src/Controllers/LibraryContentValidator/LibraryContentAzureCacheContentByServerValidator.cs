@@ -215,8 +215,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator {
             // Masks out every other validator's bits. Example: if FileStatus holds
             // IsCheckedFromAzureStorageLocation and this flag, only this flag is returned. If this
             // bit is absent, the result has no bits set.
-            var result = status & this.savingStatus;
-            return result;
+            return status & this.savingStatus;
         }
 
         private bool DoesLocalCacheExist(LibraryChapterData chapter) {

@@ -142,8 +142,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator {
         /// <returns>검증 결과.</returns>
         private LibraryFileStatus GetSavedFileStatus(LibraryChapterData chapter) {
             var status = chapter.FileStatus;
-            var result = status & this.savingStatus;
-            return result;
+            return status & this.savingStatus;
         }
 
         /// <summary>

@@ -104,8 +104,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 
         bool ILibraryContentValidator.IsValid(LibraryFileStatus fileStatus)
         {
-            bool isValid = this.IsFileStatusValid(fileStatus);
-            return isValid;
+            return this.IsFileStatusValid(fileStatus);
         }
 
         LibraryFileStatus ILibraryContentValidator.Validate(int chapterId)
@@ -224,8 +223,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         {
             // True only when every bit of BinaryBackupContent is set. Other flags in fileStatus do
             // not matter.
-            bool valid = ((fileStatus & LibraryFileStatus.BinaryBackupContent) == LibraryFileStatus.BinaryBackupContent);
-            return valid;
+            return ((fileStatus & LibraryFileStatus.BinaryBackupContent) == LibraryFileStatus.BinaryBackupContent);
         }
 
         private LibraryFileStatus GetSavedFileStatus(LibraryChapterData chapter)
@@ -233,8 +231,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             LibraryFileStatus fileStatus = chapter.FileStatus;
             // Keeps only this validator's bit. A chapter with BinaryBackupContent plus other flags
             // yields just BinaryBackupContent, and one without it yields None.
-            LibraryFileStatus savedFileStatus = fileStatus & this.savingStatus;
-            return savedFileStatus;
+            return fileStatus & this.savingStatus;
         }
 
         private BackupConfiguration GetBackupConfiguration()

@@ -111,8 +111,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 
         bool ILibraryContentValidator.IsValid(LibraryFileStatus fileStatus)
         {
-            bool isValid = this.IsFileStatusValid(fileStatus);
-            return isValid;
+            return this.IsFileStatusValid(fileStatus);
         }
 
         LibraryFileStatus ILibraryContentValidator.Validate(int chapterId)
@@ -273,8 +272,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         {
             // True only when every bit of BinaryCacheContentByServer is set. Other flags in
             // fileStatus do not matter.
-            bool valid = ((fileStatus & LibraryFileStatus.BinaryCacheContentByServer) == LibraryFileStatus.BinaryCacheContentByServer);
-            return valid;
+            return ((fileStatus & LibraryFileStatus.BinaryCacheContentByServer) == LibraryFileStatus.BinaryCacheContentByServer);
         }
 
         private LibraryFileStatus GetSavedFileStatus(LibraryChapterData chapter)
@@ -282,8 +280,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             LibraryFileStatus fileStatus = chapter.FileStatus;
             // Keeps only this validator's bit, so None means this check has not been recorded for
             // the chapter.
-            LibraryFileStatus savedFileStatus = fileStatus & this.savingStatus;
-            return savedFileStatus;
+            return fileStatus & this.savingStatus;
         }
 
         private bool DoesLocalCacheExist(LibraryChapterData chapter)

@@ -457,8 +457,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 
 		bool ILibraryContentValidator.IsValid(LibraryFileStatus fileStatus)
 		{
-			bool isValid = IsFileStatusValid(fileStatus);
-			return isValid;
+			return IsFileStatusValid(fileStatus);
 		}
 
 		/// <summary>

@@ -317,8 +317,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 
 		bool ILibraryContentValidator.IsValid(LibraryFileStatus fileStatus)
 		{
-			bool isValid = IsFileStatusValid(fileStatus);
-			return isValid;
+			return IsFileStatusValid(fileStatus);
 		}
 
 		LibraryFileStatus ILibraryContentValidator.Validate(int chapterId)

@@ -156,8 +156,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
             string url = putInfo.Url;
             Uri urlUri = new Uri(url);
             string noParamUrl = string.Format("{0}{1}{2}{3}", urlUri.Scheme, Uri.SchemeDelimiter, urlUri.Authority, urlUri.AbsolutePath);
-            Uri azureUri = new Uri(noParamUrl);
-            return azureUri;
+            return new Uri(noParamUrl);
         }
 
         /// <summary>
@@ -257,8 +256,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         public static Uri GetBinaryUri(string address, int chapterId, string extension)
         {
             string binaryUrl = string.Format("{0}/{1}/{2}{3}", address, "binary", chapterId, extension);
-            Uri binaryUri = new Uri(binaryUrl);
-            return binaryUri;
+            return new Uri(binaryUrl);
         }
 
         /// <summary>
@@ -268,8 +266,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         {
             string resolution = locationNames[location];
             string mediaUrl = string.Format("{0}/{1}/CV_{2}_mp4_{3}.mp4?route=A46F45F47B37415F9D321F2D34D85642", address, "media", checksum, resolution);
-            Uri mediaUri = new Uri(mediaUrl);
-            return mediaUri;
+            return new Uri(mediaUrl);
         }
 
         /// <summary>
@@ -278,8 +275,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         /// </summary>
         static Uri GetSampleUri(string address)
         {
-            Uri mediaUri = GetLocalCacheUri(address, Guid.Empty.ToUpper(), DataLocations.MP4_240);
-            return mediaUri;
+            return GetLocalCacheUri(address, Guid.Empty.ToUpper(), DataLocations.MP4_240);
         }
 
         /// <summary>
@@ -657,8 +653,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 
             Uri binaryUri = LibraryContentValidatorUtil.GetBinaryUri(address, chapterId, extension);
             var content = FfProbeResultContents.Format;
-            FfProbeResult ffprobeResult = GetFfProbeResult(proxy, ffprobeReader, binaryUri, content);
-            return ffprobeResult;
+            return GetFfProbeResult(proxy, ffprobeReader, binaryUri, content);
         }
 
         /// <summary>
@@ -675,8 +670,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
 
             Uri binaryUri = LibraryContentValidatorUtil.GetBinaryUri(address, chapterId, extension);
             var content = FfProbeResultContents.Streams;
-            FfProbeResult ffprobeResult = GetFfProbeResult(proxy, ffprobeReader, binaryUri, content);
-            return ffprobeResult;
+            return GetFfProbeResult(proxy, ffprobeReader, binaryUri, content);
         }
 
         /// <summary>
@@ -714,8 +708,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
                 return -1;
             }
 
-            int value = streamsResult.width;
-            return value;
+            return streamsResult.width;
         }
 
         public static int GetVideoHeight(FfProbeResult result)
@@ -726,8 +719,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
                 return -1;
             }
 
-            int value = streamsResult.height;
-            return value;
+            return streamsResult.height;
         }
 
         /// <summary>
@@ -865,8 +857,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         {
             if (result.streams != null)
             {
-                var stream = result.streams.Where(s => string.Compare(s.codec_type, "audio", true) == 0).FirstOrDefault();
-                return stream;
+                return result.streams.Where(s => string.Compare(s.codec_type, "audio", true) == 0).FirstOrDefault();
             }
 
             return null;
@@ -880,8 +871,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryContentValidator
         {
             if (result.streams != null)
             {
-                var stream = result.streams.Where(s => string.Compare(s.codec_type, "video", true) == 0).FirstOrDefault();
-                return stream;
+                return result.streams.Where(s => string.Compare(s.codec_type, "video", true) == 0).FirstOrDefault();
             }
 
             return null;

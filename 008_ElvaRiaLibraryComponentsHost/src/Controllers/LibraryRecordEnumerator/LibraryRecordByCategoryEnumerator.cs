@@ -87,8 +87,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
                 ThreadSafeAccessor.AcquireAccess(ref this.itemAccessToken);
                 try
                 {
-                    Int32 recordId = GetCurrentRecordId();
-                    return recordId;
+                    return GetCurrentRecordId();
                 }
                 finally
                 {
@@ -104,8 +103,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
                 ThreadSafeAccessor.AcquireAccess(ref this.itemAccessToken);
                 try
                 {
-                    Int32 recordId = GetCurrentRecordId();
-                    return recordId;
+                    return GetCurrentRecordId();
                 }
                 finally
                 {
@@ -119,8 +117,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
             ThreadSafeAccessor.AcquireAccess(ref this.itemAccessToken);
             try
             {
-                Boolean moved = MoveToNextRecordId();
-                return moved;
+                return MoveToNextRecordId();
             }
             finally
             {
@@ -266,8 +263,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
                 }
             }
 
-            List<Int32> sortedCategoryIds = SortCategories(categories, 0).ToList<Int32>();
-            return sortedCategoryIds;
+            return SortCategories(categories, 0).ToList<Int32>();
         }
 
         protected virtual List<Int32> GetLibraryRecordIds(String databaseFilePath, Int32 categoryId)
@@ -324,8 +320,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.LibraryRecordEnumerator
                 return -1;
             }
 
-            Int32 currentId = currentIds[currentcIndex];
-            return currentId;
+            return currentIds[currentcIndex];
         }
 
         /// <summary>
