@@ -164,14 +164,12 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
         public RecordTransaction GetTransactionByTrackingCode(string trackingCode)
         {
-            RecordTransaction txn = null;
-            return txn;
+            return null;
         }
 
         public T GetAssetDetailsByTrackingCode<T>(string trackingCode)
         {
-            var details = default(T);
-            return details;
+            return default(T);
         }
 
 
