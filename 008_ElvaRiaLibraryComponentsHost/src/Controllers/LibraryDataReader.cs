@@ -82,7 +82,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
 
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId)
         {
-            return this.GetChaptersFromDatabase(chapterId);
+            return this.GetChapterFromDatabase(chapterId);
         }
 
         int[] ILibraryDataReader.GetRecordIdsByLibraryFileStatus(LibraryFileStatus libraryFileStatus)
@@ -381,7 +381,7 @@ namespace ElvaRia.Library.Components.Host.Controllers
             }
         }
 
-        private LibraryChapterData GetChaptersFromDatabase(int chapterId)
+        private LibraryChapterData GetChapterFromDatabase(int chapterId)
         {
             using (var database = new Database() { IsReadOnly = true, DataSource = this.DatabaseFilePath })
             {

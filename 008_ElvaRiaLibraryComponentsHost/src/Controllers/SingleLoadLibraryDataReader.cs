@@ -95,7 +95,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
         }
 
         LibraryChapterData ILibraryDataReader.GetChapter(int chapterId) {
-            return GetChaptersFromDataSource(chapterId);
+            return GetChapterFromDataSource(chapterId);
         }
 
         int[] ILibraryDataReader.GetRecordIdsByLibraryFileStatus(LibraryFileStatus libraryFileStatus) {
@@ -223,7 +223,7 @@ namespace ElvaRia.Library.Components.Host.Controllers {
             }
             return childList.ToArray();
         }
-        private LibraryChapterData GetChaptersFromDataSource(int chapterId) {
+        private LibraryChapterData GetChapterFromDataSource(int chapterId) {
             var rawData = this.datasource.Value.RawData;
             var row = rawData.CV_VideoChapters.FirstOrDefault(cr => (cr.ID == chapterId));
             if(row == null) return null;
