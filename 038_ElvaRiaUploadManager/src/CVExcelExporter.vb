@@ -514,7 +514,7 @@ Public Class CvExcelExporter
             Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, "Error occurred while generating home link list.", "{BF82F354-8FC8-4b6d-9AFE-C3932A30F7E7}")
             Return False
         Finally
-            If cntDatabase IsNot Nothing Then CType(cntDatabase, CvConnection).Dispose()
+            If cntDatabase IsNot Nothing Then cntDatabase.Dispose()
         End Try
     End Function
 
@@ -564,7 +564,7 @@ Public Class CvExcelExporter
             Log.LoggerManager(Of ManagerLogger).RecordMessage(ex, "Error occurred while generating home link list.", "{BF82F354-8FC8-4b6d-9AFE-C3932A30F7E7}")
             Return False
         Finally
-            If cntDatabase IsNot Nothing Then CType(cntDatabase, CvConnection).Dispose()
+            If cntDatabase IsNot Nothing Then cntDatabase.Dispose()
         End Try
     End Function
 

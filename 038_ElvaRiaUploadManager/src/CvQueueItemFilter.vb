@@ -202,7 +202,7 @@ Friend Class CvQueueItemFilter
                 Dim RecordId As Integer = record.ID
                 ' Chapters belong to the record through RecordID. This deferred query rescans the
                 ' whole chapter list for every record.
-                Dim chapterList = From chapter As CvdbVideoChapter(Of CvdbRecordWithChapter) In dataCollection.ChapterList.Values Where DirectCast(chapter, ElvaRiaPackageUtil.ClkPackage.AttachedFile).RecordID = RecordId Select DirectCast(chapter, ElvaRiaPackageUtil.ClkPackage.Chapter)
+                Dim chapterList = From chapter As CvdbVideoChapter(Of CvdbRecordWithChapter) In dataCollection.ChapterList.Values Where chapter.RecordID = RecordId Select DirectCast(chapter, ElvaRiaPackageUtil.ClkPackage.Chapter)
                 If Not cacheManager.RecordCachingProcessFinished(record.HomeStatus, chapterList, libInfo.BinaryDirPath, defaultLocation, libInfo.LocalCacheDirPath) Then
                     cachingQueueRecordIdList.Add(record.ID)
                 End If

@@ -146,7 +146,7 @@ Friend Class CvUiUtil
 
         ' The lookup name comes from the id, e.g. 42 gives "Sync Record: 42".
         Dim syncFormName As String = String.Format("Sync Record: {0}", recordId)
-        Dim syncForm As frmLinkManager = CType(rootForm.GetChildForm(Of frmLinkManager)(syncFormName), frmLinkManager)
+        Dim syncForm As frmLinkManager = rootForm.GetChildForm(Of frmLinkManager)(syncFormName)
 
         ' Only a found form gets the record id and the sync link type.
         If (Not syncForm Is Nothing) Then
