@@ -571,8 +571,8 @@ Partial Class ProcessingRecordStatePanel
     Private Sub RefreshRecordStateInCurrentPanel()
         Dim optionPanelSwitcher As IOptionPanelSwither = Me.GetServiceInType(Of IOptionPanelSwither)()
 
-        ' The panel refreshes only when the selected option has the 8 bit set.
-        If optionPanelSwitcher IsNot Nothing AndAlso (CInt(optionPanelSwitcher.SelectedOption) And 8) > 0 Then
+        ' The panel refreshes only when the selected option has the ConversionQueue bit set.
+        If optionPanelSwitcher IsNot Nothing AndAlso (CInt(optionPanelSwitcher.SelectedOption) And PanelSelectionOptions.ConversionQueue) > 0 Then
             RefreshRecordStateInThread(New UserWorkItemState)
         End If
 
