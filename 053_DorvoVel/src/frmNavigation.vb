@@ -596,7 +596,7 @@ Partial Friend Class frmNavigation
                         iMinSpeed = CLng(10000000 / 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy * trkNavigationSpeed.Minimum)
                         ' The upper bound is fixed at 10 to match the track bar maximum of 10
                         ' seconds. For example, accuracy 3 shows "seconds (0.001 - 10)".
-                        lblNaviSpeedMeasurement.Text = String.Format("{0} ({1} - {2})", strSecunds, CDbl(Math.Round((iMinSpeed / 10000000), iLogFigure)), CDbl(Math.Round(10.0, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)))
+                        lblNaviSpeedMeasurement.Text = String.Format("{0} ({1} - {2})", strSecunds, Math.Round((iMinSpeed / 10000000), iLogFigure), Math.Round(10.0, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy))
                     Catch ex As Exception
                         Throw ex
                     Finally

@@ -239,7 +239,7 @@ Friend Class pnlPlayback
         Try
             If (cntPlayer IsNot Nothing) AndAlso (Not blUpdating) Then
                 ' Slider 125 becomes rate 1.25; pitch is left unchanged here.
-                cntPlayer.PlaybackControl.PlaySpeed.PlaybackRate = CDbl(trkPlaybackRate.Value / 100)
+                cntPlayer.PlaybackControl.PlaySpeed.PlaybackRate = trkPlaybackRate.Value / 100
             End If
         Catch exp As System.Threading.ThreadAbortException
             Throw exp
@@ -272,7 +272,7 @@ Friend Class pnlPlayback
                 Dim val As Double = Convert.ToDouble(numRate.Value / 100)
                 cntPlayer.PlaybackControl.PlaySpeed.PlaybackRate = val
                 'setting the playback pitch to 1/rate will change the playback rate only. This a simple way to dynamically control the playback speed.
-                cntPlayer.PlaybackControl.PlaySpeed.PlaybackPitchRate = CDbl(1 / val)
+                cntPlayer.PlaybackControl.PlaySpeed.PlaybackPitchRate = 1 / val
             End If
         Catch exp As System.Threading.ThreadAbortException
             Throw exp
@@ -287,7 +287,7 @@ Friend Class pnlPlayback
         Try
             If (cntPlayer IsNot Nothing) AndAlso (Not blUpdating) Then
                 ' Only the hidden pitch group reaches this; 80 becomes a pitch rate of 0.8.
-                cntPlayer.PlaybackControl.PlaySpeed.PlaybackPitchRate = CDbl(trkPlaybackPitch.Value / 100)
+                cntPlayer.PlaybackControl.PlaySpeed.PlaybackPitchRate = trkPlaybackPitch.Value / 100
             End If
         Catch exp As System.Threading.ThreadAbortException
             Throw exp
