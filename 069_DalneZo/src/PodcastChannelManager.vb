@@ -256,7 +256,7 @@ Public Class PodcastChannelManager
 
                     ' Me.Invoke runs AddNode on the form's thread and blocks this thread until the
                     ' node is added.
-                    Me.Invoke(New addNodeDelegate(AddressOf AddNode), CType(channelnode, TreeNode))
+                    Me.Invoke(New addNodeDelegate(AddressOf AddNode), channelnode)
 
 
                 Next

@@ -246,7 +246,7 @@ Friend Class PodcastInfoManager : Implements IDisposable
 
 	Public Function GetChildCategoryCount(ByVal categoryID As Integer) As Integer
 		Dim sqlString As String = String.Format("SELECT COUNT(ID) FROM CV_Categories WHERE ParentID={0};", categoryID)
-		Return CInt(Me.dbConn.ExecuteScalar(Of Integer)(sqlString))
+		Return Me.dbConn.ExecuteScalar(Of Integer)(sqlString)
 	End Function
 
 	Public Function GetRootCategoryPermission() As Integer
