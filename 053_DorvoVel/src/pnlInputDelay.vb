@@ -89,10 +89,10 @@ Friend Class pnlInputDelay
         Try
             ' The delay is zero or negative, up to five seconds. Both controls share this range so
             ' a value copied between them always fits.
-            trkInputDelay.Minimum = -5000
-            trkInputDelay.Maximum = 0
-            numInputDelay.Minimum = -5000
-            numInputDelay.Maximum = 0
+            trkInputDelay.Minimum = CvConstants.MIN_INPUT_DELAY
+            trkInputDelay.Maximum = CvConstants.MAX_INPUT_DELAY
+            numInputDelay.Minimum = CvConstants.MIN_INPUT_DELAY
+            numInputDelay.Maximum = CvConstants.MAX_INPUT_DELAY
         Catch exThreadAbort As Threading.ThreadAbortException
             Throw exThreadAbort
         Catch ex As Exception

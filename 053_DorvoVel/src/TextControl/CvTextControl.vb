@@ -25,18 +25,18 @@ Namespace TextControl
         Friend Sub New()
             ' This is set directly, so construction raises no InputDelayChanged. Reset goes
             ' through SetInputDelay and does raise it.
-            dcmInputDelay = (-300D)
+            dcmInputDelay = (CvConstants.NORMAL_INPUT_DELAY)
         End Sub
 
         Friend Sub Reset()
-            SetInputDelay(-300D)
+            SetInputDelay(CvConstants.NORMAL_INPUT_DELAY)
         End Sub
 
         Private Sub SetInputDelay(ByVal dcmNewDelay As Decimal)
             Try
                 ' An out-of-range value such as 100 or -6000 is dropped silently: the old delay
                 ' stays and no event is raised.
-                If (((dcmNewDelay >= -5000D) And (dcmNewDelay <= 0D)) = True) Then
+                If (((dcmNewDelay >= CvConstants.MIN_INPUT_DELAY) And (dcmNewDelay <= CvConstants.MAX_INPUT_DELAY)) = True) Then
                     dcmInputDelay = (dcmNewDelay)
                     RaiseEvent InputDelayChanged(Me, EventArgs.Empty)
                 End If
