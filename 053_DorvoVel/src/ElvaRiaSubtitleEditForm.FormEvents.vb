@@ -336,25 +336,25 @@ Partial Friend Class ElvaRiaSubtitleEditForm
                     ElseIf e.Control And (Not e.Shift) And (Not e.Alt) And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
 
                         If cntPlayer IsNot Nothing Then
-                            ' Ctrl steps one NaviSpeed.d in 100 ns units, and Ctrl+Shift steps
-                            ' that amount times NavigationSpeedScale. For example, d = 10000000
+                            ' Ctrl steps one NaviSpeed.NavigationSpeed in 100 ns units, and Ctrl+Shift steps
+                            ' that amount times NavigationSpeedScale. For example, NavigationSpeed = 10000000
                             ' with a scale of 5 moves 1 s or 5 s.
-                            cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d
+                            cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                         End If
                     ElseIf e.Control And e.Shift And (Not e.Alt) And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
 
                         If cntPlayer IsNot Nothing Then
-                            cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
+                            cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                         End If
                     ElseIf e.Control And (Not e.Shift) And (Not e.Alt) And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
 
                         If cntPlayer IsNot Nothing Then
-                            cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d
+                            cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                         End If
                     ElseIf e.Control And e.Shift And (Not e.Alt) And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
 
                         If cntPlayer IsNot Nothing Then
-                            cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
+                            cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                         End If
                     ElseIf (Not e.Control) And (Not e.Shift) And (Not e.Alt) And e.KeyCode = Keys.Delete Then
                         OnRemoveSelectedSubtitleItems()

@@ -46,7 +46,7 @@ Partial Friend Class ElvaRiaSubtitleEditForm
 			cntPlayer.SourceMovie = lpSrcFilePath
 
 			Dim ns As New CvPlaybackControl.NavigationSpeed
-			ns.d = My.Settings.PlaybackNavigationSpeed
+			ns.NavigationSpeed = My.Settings.PlaybackNavigationSpeed
 			ns.NavigationSpeedScale = My.Settings.PlaybackNavigationSpeedScale
 			ns.NavigationAccuracy = My.Settings.PlaybackNavigationAccuracy
 			cntPlayer.PlaybackControl.NaviSpeed = ns

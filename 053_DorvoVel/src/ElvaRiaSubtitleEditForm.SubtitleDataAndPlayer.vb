@@ -829,7 +829,7 @@ Friend Partial Class ElvaRiaSubtitleEditForm
             Me.ctrlFile.SourceVideoPath = String.Empty
             If Not cntPlayer Is Nothing Then
                 ' Navigation settings are read from the player before it is disposed.
-                My.Settings.PlaybackNavigationSpeed = cntPlayer.PlaybackControl.NaviSpeed.d
+                My.Settings.PlaybackNavigationSpeed = cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                 My.Settings.PlaybackNavigationSpeedScale = cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                 My.Settings.PlaybackNavigationAccuracy = cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy
 

@@ -119,16 +119,16 @@ Partial Friend Class frmNavigation
             If Not cntPlayer Is Nothing Then
                 If e.Control And Not e.Shift And Not e.Alt And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
                     ' KeyPreview is on, so the form sees these keys before the focused control.
-                    ' Ctrl alone moves by d, and Ctrl+Shift moves by d times the scale; Alt
+                    ' Ctrl alone moves by NavigationSpeed, and Ctrl+Shift moves by NavigationSpeed times the scale; Alt
                     ' cancels both.
-                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d
+                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                 ElseIf e.Control And e.Shift And Not e.Alt And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
                     ' With the defaults, 30000000 * 10 = 300000000, a jump of 30 seconds.
-                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
+                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                 ElseIf e.Control And Not e.Shift And Not e.Alt And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
-                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d
+                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                 ElseIf e.Control And e.Shift And Not e.Alt And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
-                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
+                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                 End If
             End If
         Catch ex As Exception
@@ -154,7 +154,7 @@ Partial Friend Class frmNavigation
                 ' The ^ binds tighter than / and *, so this is (10000000 / 10 ^ accuracy) * Value.
                 ' One track bar tick is 10 ^ -accuracy seconds in 100-nanosecond units, e.g.
                 ' accuracy 3, Value 3000 gives 10000 * 3000 = 30000000 (3 seconds).
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 / 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy * trkNavigationSpeed.Value
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 / 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy * trkNavigationSpeed.Value
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while changing the navigation speed.", "{612E733B-65A9-419a-BDFF-2962754D95CD}")
@@ -200,9 +200,9 @@ Partial Friend Class frmNavigation
 
         Try
             If Not blUpdating AndAlso e.KeyCode = Keys.Return AndAlso Double.TryParse(cmbNaviSpeed.Text, iValue) Then
-                ' The text is in seconds and d is in 100-nanosecond units, e.g. "2.5" gives
+                ' The text is in seconds and NavigationSpeed is in 100-nanosecond units, e.g. "2.5" gives
                 ' 25000000. The text is parsed with the current culture.
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 * iValue
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 * iValue
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while handling navigation speed combobox key down event.", "{A40EE3ED-AEE7-4d3f-8CE2-E2DF2C8EE616}")
@@ -214,7 +214,7 @@ Partial Friend Class frmNavigation
 
         Try
             If Not blUpdating AndAlso Double.TryParse(cmbNaviSpeed.Text, iValue) Then
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 * iValue
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 * iValue
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while handling navigation speed combobox selected index changed event.", "{8BD901ED-0B1F-444c-9D70-F9608D05B325}")
@@ -267,7 +267,7 @@ Partial Friend Class frmNavigation
             cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy = CvConstants.NORMAL_NAVIGATION_SPEED_ACCURACY
             ' 30000000 units of 100 nanoseconds is 3 seconds; accuracy 3 is 1/1000 second and the
             ' scale is 10 times.
-            cntPlayer.PlaybackControl.NaviSpeed.d = CvConstants.NORMAL_NAVIGATION_SPEED
+            cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = CvConstants.NORMAL_NAVIGATION_SPEED
             cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale = CvConstants.NORMAL_NAVIGATION_SPEED_SCALE
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while reset navigation speed.", "{32F88ECD-7451-428e-9D46-0BFE25DEE8E1}")
@@ -545,10 +545,10 @@ Partial Friend Class frmNavigation
                     Try
                         blUpdating = True
 
-                        ' This is the inverse of the Scroll formula, giving ticks: d 30000000 at
+                        ' This is the inverse of the Scroll formula, giving ticks: NavigationSpeed 30000000 at
                         ' accuracy 3 gives 3 * 1000 = 3000. The Double is rounded when it is
                         ' stored in the Integer.
-                        iAccuracy = cntPlayer.PlaybackControl.NaviSpeed.d / 10000000 * 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy
+                        iAccuracy = cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000 * 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy
                         ' TrackBar.Value throws when set outside Minimum..Maximum, so out-of-range
                         ' speeds are pinned to the nearest limit and the player value is left as
                         ' it is.
@@ -560,8 +560,8 @@ Partial Friend Class frmNavigation
                             trkNavigationSpeed.Value = iAccuracy
                         End If
 
-                        ' Rounded to the accuracy, e.g. d 12345678 at accuracy 2 shows 1.23.
-                        dblSpeed = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.d / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                        ' Rounded to the accuracy, e.g. NavigationSpeed 12345678 at accuracy 2 shows 1.23.
+                        dblSpeed = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
                         cmbNaviSpeed.Text = dblSpeed
 
                         ' Values of 1 and below, including fractions such as 0.5, use the
@@ -662,7 +662,7 @@ Partial Friend Class frmNavigation
                 Try
                     blUpdating = True
 
-                    iSpeedValue = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.d / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                    iSpeedValue = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
                     ' The Shift jump in seconds, e.g. 3 * 10 = 30.
                     iSpeedScaleValue = iSpeedValue * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
 

@@ -229,7 +229,7 @@ Friend Class pnlNavigation
 
                     ' Same scale as the track: 5000000 at accuracy 2 is 0.5 s, which is position
                     ' 50.
-                    myPosition = cntPlayer.PlaybackControl.NaviSpeed.d / 10000000 * (10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                    myPosition = cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000 * (10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
 
                     ' Assigning a Value outside Minimum to Maximum throws, so an out-of-range
                     ' speed is pinned to an end of the track.
@@ -242,7 +242,7 @@ Friend Class pnlNavigation
                     End If
 
                     ' Math.Round takes only 0 to 15 digits. 1234567 at accuracy 2 shows 0.12.
-                    mySpeed = Math.Round(cntPlayer.PlaybackControl.NaviSpeed.d / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                    mySpeed = Math.Round(cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
                     cmbNaviSpeed.Text = mySpeed
 
                     ' Only values above 1 take the plural, so 1 and 0.5 both read "second".
@@ -356,7 +356,7 @@ Friend Class pnlNavigation
                     'Set the flag to true
                     blUpdating = True
 
-                    mySpeed = Math.Round(cntPlayer.PlaybackControl.NaviSpeed.d / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                    mySpeed = Math.Round(cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
                     ' Built from the rounded speed, so the text can differ from the Ctrl+Shift
                     ' move, which uses the unrounded value. 1234567 at accuracy 2 and scale 10
                     ' reads 1.2 seconds but moves 12345670 units.
@@ -418,25 +418,25 @@ Friend Class pnlNavigation
                 'If the ctrl is pressed
 
                 'Do speed forward
-                cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d
+                cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
 
             ElseIf e.Control And e.Shift And (Not e.Alt) And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
                 'If the ctrl and shift is pressed
 
                 'Do scale speed forward
-                cntPlayer.CurrentPositionIn100NanoSec += (cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale)
+                cntPlayer.CurrentPositionIn100NanoSec += (cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale)
 
             ElseIf e.Control And (Not e.Shift And Not e.Alt) And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
                 'If the ctrl is pressed
 
                 'Do speed backward
-                cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d
+                cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
 
             ElseIf e.Control And e.Shift And (Not e.Alt) And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
                 'If the ctrl and shift is pressed
 
                 'Do scale speed backward
-                cntPlayer.CurrentPositionIn100NanoSec -= (cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale)
+                cntPlayer.CurrentPositionIn100NanoSec -= (cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale)
 
             End If
         Catch ex As Exception
@@ -496,7 +496,7 @@ Friend Class pnlNavigation
             ' Value 150 at accuracy 2 gives 10000000 / 100 * 150 = 15000000, that is 1.5 s.
             If blUpdating Then Exit Sub
 
-            cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 / (10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy) * trkNavigationSpeed.Value
+            cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 / (10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy) * trkNavigationSpeed.Value
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while changing the navigation speed.", "{612E733B-65A9-419a-BDFF-2962754D95CD}")
         End Try
@@ -557,7 +557,7 @@ Friend Class pnlNavigation
             If Double.TryParse(cmbNaviSpeed.Text, myNewSpeed) Then
                 ' Double.TryParse follows the current culture's decimal separator; 1.5 becomes
                 ' 15000000. Modifier keys are not excluded here, unlike in the accuracy box.
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 * myNewSpeed
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 * myNewSpeed
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while handling navigation speed combobox key down event.", "{A40EE3ED-AEE7-4d3f-8CE2-E2DF2C8EE616}")
@@ -572,7 +572,7 @@ Friend Class pnlNavigation
 
             'Try to parse the input value 
             If Double.TryParse(cmbNaviSpeed.Text, myNewSpeed) Then
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 * myNewSpeed
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 * myNewSpeed
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while handling navigation speed combobox selected index changed event.", "{8BD901ED-0B1F-444c-9D70-F9608D05B325}")

@@ -44,7 +44,7 @@ Friend Class CvPlaybackControl
             ' Set directly, so no PlaybackNavigationAccuracyChanged is raised during construction.
             intNaviAccuracy = CvConstants.NORMAL_NAVIGATION_SPEED_ACCURACY
         End Sub
-        Friend Overloads Property d() As Long
+        Friend Overloads Property NavigationSpeed() As Long
             Get
                 Return lngNavigationSpeed
             End Get
