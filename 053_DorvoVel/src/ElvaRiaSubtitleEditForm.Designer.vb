@@ -98,7 +98,7 @@ Partial Class ElvaRiaSubtitleEditForm
         Me.chkRepeatPlaybackSelectedSection = New System.Windows.Forms.CheckBox()
         Me.btnPreConflict = New System.Windows.Forms.Button()
         Me.lblNumOfConflicts = New System.Windows.Forms.Label()
-        Me.pnlPlayer = New DorvoVel.SuibianPanel()
+        Me.pnlPlayer = New DorvoVel.DoubleBufferedPanel()
         Me.btnStopPlayingSelectedSection = New System.Windows.Forms.Button()
         Me.txtCurrentTimeEdit = New DorvoVel.TimeSelectionBox()
         Me.imgEditMode = New System.Windows.Forms.ImageList(Me.components)

@@ -1,7 +1,7 @@
 Partial Class ElvaRiaSubtitleEditForm
 	Inherits System.Windows.Forms.Form
 	
-	Private WithEvents pnlPlayer As SuibianPanel
+	Private WithEvents pnlPlayer As DoubleBufferedPanel
     Private WithEvents dsSubtitle As CvSubtitleSet
     Private WithEvents trkProgress As System.Windows.Forms.TrackBar
     Private WithEvents btnPlayOrPause As System.Windows.Forms.Button

@@ -2,7 +2,7 @@ Imports System.Windows.Forms.Design
 
 Imports System.Windows.Forms
 
-Public Class SuibianPanel
+Public Class DoubleBufferedPanel
     Inherits Panel
 
     ''' <summary>
