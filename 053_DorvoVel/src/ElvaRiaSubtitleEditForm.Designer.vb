@@ -88,7 +88,7 @@ Partial Class ElvaRiaSubtitleEditForm
         Me.grbPlayerAndData = New System.Windows.Forms.GroupBox()
         Me.btnRefresh = New System.Windows.Forms.Button()
         Me.lblDuration = New System.Windows.Forms.Label()
-        Me.Label1 = New System.Windows.Forms.Label()
+        Me.lblTimeSeparator = New System.Windows.Forms.Label()
         Me.lblPlayerPanelTitle = New ElvaRia.CvControls.GradientLabel()
         Me.lblPlayerPanelTopMargin = New System.Windows.Forms.Label()
         Me.lblPlaybackSpeedPercentageSign = New System.Windows.Forms.Label()
@@ -711,7 +711,7 @@ Partial Class ElvaRiaSubtitleEditForm
         Me.grbPlayerAndData.BackColor = System.Drawing.Color.White
         Me.grbPlayerAndData.Controls.Add(Me.btnRefresh)
         Me.grbPlayerAndData.Controls.Add(Me.lblDuration)
-        Me.grbPlayerAndData.Controls.Add(Me.Label1)
+        Me.grbPlayerAndData.Controls.Add(Me.lblTimeSeparator)
         Me.grbPlayerAndData.Controls.Add(Me.trkProgress)
         Me.grbPlayerAndData.Controls.Add(Me.txtSubtitlePreview)
         Me.grbPlayerAndData.Controls.Add(Me.lblPlayerPanelTitle)
@@ -753,13 +753,13 @@ Partial Class ElvaRiaSubtitleEditForm
         Me.lblDuration.TabIndex = 19
         Me.lblDuration.Text = "00:00:00.000"
         '
-        'Label1
+        'lblTimeSeparator
         '
-        Me.Label1.Location = New System.Drawing.Point(76, 398)
-        Me.Label1.Name = "Label1"
-        Me.Label1.Size = New System.Drawing.Size(10, 16)
-        Me.Label1.TabIndex = 18
-        Me.Label1.Text = "/"
+        Me.lblTimeSeparator.Location = New System.Drawing.Point(76, 398)
+        Me.lblTimeSeparator.Name = "lblTimeSeparator"
+        Me.lblTimeSeparator.Size = New System.Drawing.Size(10, 16)
+        Me.lblTimeSeparator.TabIndex = 18
+        Me.lblTimeSeparator.Text = "/"
         '
         'lblPlayerPanelTitle
         '

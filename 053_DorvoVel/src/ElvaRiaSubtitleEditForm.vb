@@ -213,6 +213,6 @@ Partial Friend Class ElvaRiaSubtitleEditForm
     Friend WithEvents dgvSubtitleColSubtitleText As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents dgvSubtitleColItemState As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents lblDuration As System.Windows.Forms.Label
-    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents lblTimeSeparator As System.Windows.Forms.Label
 
 End Class
