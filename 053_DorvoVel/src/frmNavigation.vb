@@ -468,7 +468,7 @@ Partial Friend Class frmNavigation
             cmbNaviAccuracy.Items.Clear()
             ' Accuracy is the number of decimals of a second, from 0 (whole seconds) to 5
             ' (1/100000 second).
-            For i As Integer = 0 To 5
+            For i As Integer = CvConstants.MIN_NAVIGATION_SPEED_ACCURACY To CvConstants.MAX_NAVIGATION_SPEED_ACCURACY
                 cmbNaviAccuracy.Items.Add(i)
             Next
 

@@ -136,7 +136,7 @@ Friend Class pnlNavigation
             cmbNaviAccuracy.Items.Clear()
 
             ' Accuracy choices are 0 to 5 decimal places. At 5 the track maximum is 1000000.
-            For myIndex As Integer = 0 To 5
+            For myIndex As Integer = CvConstants.MIN_NAVIGATION_SPEED_ACCURACY To CvConstants.MAX_NAVIGATION_SPEED_ACCURACY
                 cmbNaviAccuracy.Items.Add(myIndex)
             Next
 
