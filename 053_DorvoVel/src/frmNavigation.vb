@@ -461,7 +461,7 @@ Partial Friend Class frmNavigation
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub InitializeComboBox()
-        Dim dblSpeed As Long = 0
+        Dim lngSpeed As Long = 0
         Try
             'To add the item in cmbNavigationSpeed.
             'it will show from 1 to 10 according to the current accuracy value
@@ -473,12 +473,12 @@ Partial Friend Class frmNavigation
             Next
 
             cmbNaviSpeed.Items.Clear()
-            dblSpeed = 10000000
-            While dblSpeed <= 100000000
+            lngSpeed = 10000000
+            While lngSpeed <= 100000000
                 ' The list holds whole seconds from 1 to 10; the Long counter steps by 10000000 (1
                 ' second).
-                cmbNaviSpeed.Items.Add(System.Math.Round(dblSpeed / 10000000, 3))
-                dblSpeed = dblSpeed + 10000000.0
+                cmbNaviSpeed.Items.Add(System.Math.Round(lngSpeed / 10000000, 3))
+                lngSpeed = lngSpeed + 10000000.0
             End While
 
             cmbNaviSpeedScale.Items.Clear()

@@ -130,7 +130,7 @@ Friend Class pnlNavigation
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub InitializeComboBox()
-        Dim myIndex4 As Long = 0
+        Dim lngSpeed As Long = 0
         Try
             'Add the accuracy list to combobox
             cmbNaviAccuracy.Items.Clear()
@@ -143,18 +143,18 @@ Friend Class pnlNavigation
             'Add the speed list to combobox
             cmbNaviSpeed.Items.Clear()
 
-            For myIndex4 = 10000000 To 100000000 Step 10000000
+            For lngSpeed = 10000000 To 100000000 Step 10000000
                 ' Yields whole seconds 1 to 10, counted in the same 10000000 units per second that
                 ' the speed handlers use.
-                cmbNaviSpeed.Items.Add(Math.Round(myIndex4 / 10000000, 3))
+                cmbNaviSpeed.Items.Add(Math.Round(lngSpeed / 10000000, 3))
             Next
 
             'Add the scale list to combo box
             cmbNaviSpeedScale.Items.Clear()
 
-            For myIndex3 As Integer = 1 To 10
+            For myIndex As Integer = 1 To 10
                 ' Scale choices are 10 to 100; other whole numbers can be typed.
-                cmbNaviSpeedScale.Items.Add(10 * myIndex3)
+                cmbNaviSpeedScale.Items.Add(10 * myIndex)
             Next
         Catch ex As Threading.ThreadAbortException
             Throw ex
