@@ -17,55 +17,55 @@ Partial Public Class TrackView
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
     'Do not modify it using the code editor.
-    Friend WithEvents ListView1 As TrackListView
-    Friend WithEvents Splitter1 As System.Windows.Forms.Splitter
-    Friend WithEvents TextBox1 As TrackTraceBox
+    Friend WithEvents TrackList As TrackListView
+    Friend WithEvents TrackSplitter As System.Windows.Forms.Splitter
+    Friend WithEvents TraceBox As TrackTraceBox
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
-        Me.ListView1 = New ElvaRia.Tracking.TrackListView
-        Me.Splitter1 = New System.Windows.Forms.Splitter
-        Me.TextBox1 = New ElvaRia.Tracking.TrackTraceBox
+        Me.TrackList = New ElvaRia.Tracking.TrackListView
+        Me.TrackSplitter = New System.Windows.Forms.Splitter
+        Me.TraceBox = New ElvaRia.Tracking.TrackTraceBox
         Me.SuspendLayout()
         '
-        'ListView1
+        'TrackList
         '
-        Me.ListView1.CommandType = Nothing
-        Me.ListView1.Dock = System.Windows.Forms.DockStyle.Top
-        Me.ListView1.FullRowSelect = True
-        Me.ListView1.HideSelection = False
-        Me.ListView1.Location = New System.Drawing.Point(0, 0)
-        Me.ListView1.MultiSelect = False
-        Me.ListView1.Name = "ListView1"
-        Me.ListView1.Size = New System.Drawing.Size(776, 312)
-        Me.ListView1.TabIndex = 11
-        Me.ListView1.View = System.Windows.Forms.View.Details
+        Me.TrackList.CommandType = Nothing
+        Me.TrackList.Dock = System.Windows.Forms.DockStyle.Top
+        Me.TrackList.FullRowSelect = True
+        Me.TrackList.HideSelection = False
+        Me.TrackList.Location = New System.Drawing.Point(0, 0)
+        Me.TrackList.MultiSelect = False
+        Me.TrackList.Name = "TrackList"
+        Me.TrackList.Size = New System.Drawing.Size(776, 312)
+        Me.TrackList.TabIndex = 11
+        Me.TrackList.View = System.Windows.Forms.View.Details
         '
-        'Splitter1
+        'TrackSplitter
         '
-        Me.Splitter1.Dock = System.Windows.Forms.DockStyle.Top
-        Me.Splitter1.Location = New System.Drawing.Point(0, 312)
-        Me.Splitter1.Name = "Splitter1"
-        Me.Splitter1.Size = New System.Drawing.Size(776, 3)
-        Me.Splitter1.TabIndex = 12
-        Me.Splitter1.TabStop = False
+        Me.TrackSplitter.Dock = System.Windows.Forms.DockStyle.Top
+        Me.TrackSplitter.Location = New System.Drawing.Point(0, 312)
+        Me.TrackSplitter.Name = "TrackSplitter"
+        Me.TrackSplitter.Size = New System.Drawing.Size(776, 3)
+        Me.TrackSplitter.TabIndex = 12
+        Me.TrackSplitter.TabStop = False
         '
-        'TextBox1
+        'TraceBox
         '
-        Me.TextBox1.BackColor = System.Drawing.SystemColors.Info
-        Me.TextBox1.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.TextBox1.Location = New System.Drawing.Point(0, 315)
-        Me.TextBox1.Multiline = True
-        Me.TextBox1.Name = "TextBox1"
-        Me.TextBox1.ReadOnly = True
-        Me.TextBox1.ScrollBars = System.Windows.Forms.RichTextBoxScrollBars.Both
-        Me.TextBox1.Size = New System.Drawing.Size(776, 317)
-        Me.TextBox1.TabIndex = 13
-        Me.TextBox1.Text = ""
+        Me.TraceBox.BackColor = System.Drawing.SystemColors.Info
+        Me.TraceBox.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.TraceBox.Location = New System.Drawing.Point(0, 315)
+        Me.TraceBox.Multiline = True
+        Me.TraceBox.Name = "TraceBox"
+        Me.TraceBox.ReadOnly = True
+        Me.TraceBox.ScrollBars = System.Windows.Forms.RichTextBoxScrollBars.Both
+        Me.TraceBox.Size = New System.Drawing.Size(776, 317)
+        Me.TraceBox.TabIndex = 13
+        Me.TraceBox.Text = ""
         '
         'TrackView
         '
-        Me.Controls.Add(Me.TextBox1)
-        Me.Controls.Add(Me.Splitter1)
-        Me.Controls.Add(Me.ListView1)
+        Me.Controls.Add(Me.TraceBox)
+        Me.Controls.Add(Me.TrackSplitter)
+        Me.Controls.Add(Me.TrackList)
         Me.Name = "TrackView"
         Me.Size = New System.Drawing.Size(776, 632)
         Me.ResumeLayout(False)

@@ -17,7 +17,7 @@ Partial Public Class TrackView
     <Editor(GetType(TrackColumnHeaderCollectionEditor), GetType(System.Drawing.Design.UITypeEditor)), DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Content)> _
     Public ReadOnly Property Columns() As System.Windows.Forms.ListView.ColumnHeaderCollection
         Get
-            Return ListView1.Columns
+            Return TrackList.Columns
         End Get
     End Property
 #End Region
@@ -34,8 +34,8 @@ Partial Public Class TrackView
             ' changes.
             If Not Object.Equals(_maxCount, Value) Then
                 _maxCount = Value
-                ListView1.MaxCount = Value
-                TextBox1.MaxCount = Value
+                TrackList.MaxCount = Value
+                TraceBox.MaxCount = Value
             End If
 
         End Set
@@ -54,22 +54,22 @@ Partial Public Class TrackView
             ' Both children get the same source and subscribe to it separately.
             If Not Object.Equals(_tracksSource, Value) Then
                 _tracksSource = Value
-                ListView1.TracksSource = Value
-                TextBox1.TracksSource = Value
+                TrackList.TracksSource = Value
+                TraceBox.TracksSource = Value
             End If
         End Set
     End Property
 #End Region
 
 #Region "Events Handlers"
-    Private Sub ListView1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ListView1.SelectedIndexChanged
+    Private Sub ListView1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TrackList.SelectedIndexChanged
         Dim id As Guid = Guid.Empty
-        If ListView1.SelectedIndices.Count > 0 Then
+        If TrackList.SelectedIndices.Count > 0 Then
             ' Each item's Tag holds its ITrackListener. With no selection the ID stays Guid.Empty,
             ' which clears the trace box.
-            id = CType(ListView1.SelectedItems(0).Tag, ITrackListener).ID
+            id = CType(TrackList.SelectedItems(0).Tag, ITrackListener).ID
         End If
-        TextBox1.SelectedId = id
+        TraceBox.SelectedId = id
     End Sub
 #End Region
 
@@ -85,11 +85,11 @@ Partial Public Class TrackView
             End If
             Dim listViewNode As Xml.XmlElement = CType(element.SelectSingleNode("listView"), Xml.XmlElement)
             If listViewNode IsNot Nothing Then
-                ListView1.Configure(listViewNode)
+                TrackList.Configure(listViewNode)
             End If
             Dim textBoxNode As Xml.XmlElement = CType(element.SelectSingleNode("traceBox"), Xml.XmlElement)
             If textBoxNode IsNot Nothing Then
-                TextBox1.Configure(textBoxNode)
+                TraceBox.Configure(textBoxNode)
             End If
         End If
     End Sub
