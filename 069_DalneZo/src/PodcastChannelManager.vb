@@ -19,7 +19,7 @@ Public Class PodcastChannelManager
     ''' ignored.
     ''' </summary>
     Private loadingForm As Boolean = True
-    Private ToolTip1 As New ToolTip
+    Private descriptionToolTip As New ToolTip
 
     ''' <summary>
     ''' Shared by the MouseMove handlers of both trees. Moving between trees always counts as a
@@ -1095,12 +1095,12 @@ Public Class PodcastChannelManager
             If hovered IsNot HoveredNode Then
                 HoveredNode = hovered
                 If HoveredNode Is Nothing Then
-                    ToolTip1.SetToolTip(channelTreeView, "")
+                    descriptionToolTip.SetToolTip(channelTreeView, "")
                 Else
                     If TypeOf HoveredNode Is PodcastChannelNode Then
-                        ToolTip1.SetToolTip(channelTreeView, WordWrap(CType(HoveredNode, PodcastChannelNode).Description, 80))
+                        descriptionToolTip.SetToolTip(channelTreeView, WordWrap(CType(HoveredNode, PodcastChannelNode).Description, 80))
                     Else
-                        ToolTip1.SetToolTip(channelTreeView, WordWrap(CType(HoveredNode, PodcastEpisodeNode).Description, 80))
+                        descriptionToolTip.SetToolTip(channelTreeView, WordWrap(CType(HoveredNode, PodcastEpisodeNode).Description, 80))
                     End If
                 End If
             End If
@@ -1115,12 +1115,12 @@ Public Class PodcastChannelManager
             If hovered IsNot HoveredNode Then
                 HoveredNode = hovered
                 If HoveredNode Is Nothing Then
-                    ToolTip1.SetToolTip(elvariaCategoriesView, "")
+                    descriptionToolTip.SetToolTip(elvariaCategoriesView, "")
                 Else
                     If TypeOf HoveredNode Is AssignedPodcastChannelNode Then
-                        ToolTip1.SetToolTip(elvariaCategoriesView, WordWrap(CType(HoveredNode, AssignedPodcastChannelNode).Description, 80))
+                        descriptionToolTip.SetToolTip(elvariaCategoriesView, WordWrap(CType(HoveredNode, AssignedPodcastChannelNode).Description, 80))
                     ElseIf TypeOf HoveredNode Is AssignedPodcastEpisodeNode Then
-                        ToolTip1.SetToolTip(elvariaCategoriesView, WordWrap(CType(HoveredNode, AssignedPodcastEpisodeNode).Description, 80))
+                        descriptionToolTip.SetToolTip(elvariaCategoriesView, WordWrap(CType(HoveredNode, AssignedPodcastEpisodeNode).Description, 80))
                     End If
                 End If
             End If
