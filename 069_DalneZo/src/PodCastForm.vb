@@ -1745,8 +1745,7 @@ Partial Public Class PodCastForm
             Catch ex2 As Exception
                 episodeView.Items.Clear()
                 refreshEpisodeDoc = Nothing
-                Dim TempItem2 As New ListViewItem("Unable to download episode info : " & ex2.Message)
-                episodeView.Items.Add(TempItem2)
+                episodeView.Items.Add(New ListViewItem("Unable to download episode info : " & ex2.Message))
                 Log.WriteInfo("refreshEpisodeView" & ex2.ToString())
                 Return
             End Try
@@ -1890,16 +1889,14 @@ Partial Public Class PodCastForm
                 refreshDownloadedEpisodeList()
 
                 If (episodeView.Items.Count = 0) Then
-                    Dim tempitem6 As New ListViewItem("No episodes found")
-                    episodeView.Items.Add(tempitem6)
+                    episodeView.Items.Add(New ListViewItem("No episodes found"))
                 End If
 
             Catch ex2 As Exception
                 episodeView.Items.Clear()
                 refreshEpisodeDoc = Nothing
 
-                Dim TempItem2 As New ListViewItem("Unable to download episode info")
-                episodeView.Items.Add(TempItem2)
+                episodeView.Items.Add(New ListViewItem("Unable to download episode info"))
                 Log.WriteInfo(ex2.ToString())
             End Try
         Catch ex3 As Exception
