@@ -1349,9 +1349,9 @@ Partial Public Class PodCastForm
                     Dim downloadingItem As ListViewItem
                     Dim startQueue As Boolean = True
                     Dim itemsToRemove As New ArrayList
-                    Dim itemsToRemove2 As New ArrayList
+                    Dim episodeQueueItemsToRemove As New ArrayList
                     Dim i As Integer
-                    Dim downloadingItem2 As ListViewItem
+                    Dim episodeQueueItem As ListViewItem
 
                     'Checks if the currently selected item is the one in the queue
                     For i = 0 To queueView.Items.Count - 1
@@ -1361,14 +1361,14 @@ Partial Public Class PodCastForm
                                 startQueue = False
                             End If
                             itemsToRemove.Add(downloadingItem)
-                            downloadingItem2 = episodeQueue.Item(i)
-                            itemsToRemove2.Add(downloadingItem2)
+                            episodeQueueItem = episodeQueue.Item(i)
+                            episodeQueueItemsToRemove.Add(episodeQueueItem)
                         End If
                     Next
 
                     'Removes the selected items from the episodeQueue
-                    For i = 0 To itemsToRemove2.Count - 1
-                        episodeQueue.Remove(itemsToRemove2(i))
+                    For i = 0 To episodeQueueItemsToRemove.Count - 1
+                        episodeQueue.Remove(episodeQueueItemsToRemove(i))
                     Next
 
                     'Removes the selected items from the queue
@@ -1447,9 +1447,9 @@ Partial Public Class PodCastForm
                     ' the selected ones.
                     Dim startQueue As Boolean = True
                     Dim itemsToRemove As New ArrayList
-                    Dim itemsToRemove2 As New ArrayList
+                    Dim episodeQueueItemsToRemove As New ArrayList
                     Dim i As Integer
-                    Dim downloadingItem2 As ListViewItem
+                    Dim episodeQueueItem As ListViewItem
 
                     'Checks if the currently selected item is the one in the queue
                     For i = 0 To queueView.Items.Count - 1
@@ -1463,14 +1463,14 @@ Partial Public Class PodCastForm
                             ' the clone of episodeQueue(i), so one index reaches both. The items
                             ' are collected first and removed afterwards, so removing one does not
                             ' shift the index of the next.
-                            downloadingItem2 = episodeQueue.Item(i)
-                            itemsToRemove2.Add(downloadingItem2)
+                            episodeQueueItem = episodeQueue.Item(i)
+                            episodeQueueItemsToRemove.Add(episodeQueueItem)
                         End If
                     Next
 
                     'Removes the selected items from the episodeQueue
-                    For i = 0 To itemsToRemove2.Count - 1
-                        episodeQueue.Remove(itemsToRemove2(i))
+                    For i = 0 To episodeQueueItemsToRemove.Count - 1
+                        episodeQueue.Remove(episodeQueueItemsToRemove(i))
                     Next
 
                     'Removes the selected items from the queue
