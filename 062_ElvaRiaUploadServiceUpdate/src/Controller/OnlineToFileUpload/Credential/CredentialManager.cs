@@ -77,8 +77,7 @@ namespace ElvaRia.Upload.Service.Update.Controller.OnlineToFileUpload.Credential
                     XmlElement passwordElem = (XmlElement)configElement.SelectSingleNode(String.Format("cv:{0}", PASSWORD_ELEMENT), nsMgr);
                     if (passwordElem != null && !String.IsNullOrEmpty(passwordElem.InnerText))
                     {
-                        AccountInfo info = new AccountInfo() { UserName = userNameElem.InnerText, Password = crypto.Decrypt64BaseString(passwordElem.InnerText) };
-                        return info;
+                        return new AccountInfo() { UserName = userNameElem.InnerText, Password = crypto.Decrypt64BaseString(passwordElem.InnerText) };
                     }
                 }
             }
@@ -91,8 +90,7 @@ namespace ElvaRia.Upload.Service.Update.Controller.OnlineToFileUpload.Credential
             ILibraryInfo binaryInfo = this.GetServiceInType<ILibraryInfo>();
             // BinaryDirPath is joined to the relative path with no separator added, so it must
             // already end with a backslash.
-            string filePath = String.Format("{0}{1}", binaryInfo.BinaryDirPath, CONFIGURE_FILE_PATH);
-            return filePath;
+            return String.Format("{0}{1}", binaryInfo.BinaryDirPath, CONFIGURE_FILE_PATH);
         }
         #endregion
 
@@ -150,8 +148,7 @@ namespace ElvaRia.Upload.Service.Update.Controller.OnlineToFileUpload.Credential
                     XmlElement passwordElem = (XmlElement)configElement.SelectSingleNode(String.Format("cv:{0}", PASSWORD_ELEMENT), nsMgr);
                     if (passwordElem != null && !String.IsNullOrEmpty(passwordElem.InnerText))
                     {
-                        AccountInfo info = new AccountInfo() { UserName = userNameElem.InnerText, Password = crypto.Decrypt64BaseString(passwordElem.InnerText) };
-                        return info;
+                        return new AccountInfo() { UserName = userNameElem.InnerText, Password = crypto.Decrypt64BaseString(passwordElem.InnerText) };
                     }
                 }
             }
@@ -212,8 +209,7 @@ namespace ElvaRia.Upload.Service.Update.Controller.OnlineToFileUpload.Credential
         private string GetCredentialFilePath()
         {
             ILibraryInfo binaryInfo = this.GetServiceInType<ILibraryInfo>();
-            string filePath = String.Format("{0}{1}", binaryInfo.BinaryDirPath, CONFIGURE_FILE_PATH);
-            return filePath;
+            return String.Format("{0}{1}", binaryInfo.BinaryDirPath, CONFIGURE_FILE_PATH);
         }
 
         private XmlElement CreateCredentialElement(XmlDocument xmlDoc, XmlNamespaceManager nsMgr, AccountInfo credential)

@@ -49,8 +49,7 @@ namespace ElvaRia.Upload.Service.Update.Controller.OnlineToFileUpload.ScheduleCo
         /// </summary>
         static DateTime GetStartTimeValue(int startTimeXmlValue)
         {
-            DateTime dt = DateTime.Today.AddMinutes(startTimeXmlValue);
-            return dt;
+            return DateTime.Today.AddMinutes(startTimeXmlValue);
         }
 
         /// <summary>

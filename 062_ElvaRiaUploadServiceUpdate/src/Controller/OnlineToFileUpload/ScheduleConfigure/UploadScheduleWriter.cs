@@ -85,8 +85,7 @@ namespace ElvaRia.Upload.Service.Update.Controller.OnlineToFileUpload.ScheduleCo
         /// </summary>
         static int GetStartTimeXmlValue(DateTime startTime)
         {
-            int val = (startTime.Hour * 60 + startTime.Minute);
-            return val;
+            return startTime.Hour * 60 + startTime.Minute;
         }
 
         /// <summary>
