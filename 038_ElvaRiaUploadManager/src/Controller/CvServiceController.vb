@@ -19,9 +19,7 @@ Namespace Controller
         ' the status is queried.
         Dim servStatus As ServiceControllerStatus = ConvertParameter(Of ServiceControllerStatus)(parameter)
 
-        Dim sscaea As New CvServiceStatusChangingEventArgs() With {.IntendedServiveStatus = servStatus}
-
-        Me.OnProcedureStarted(sscaea)
+        Me.OnProcedureStarted(New CvServiceStatusChangingEventArgs() With {.IntendedServiveStatus = servStatus})
 
         Dim currentStatus As ServiceControllerStatus = 0
         If servStatus = ServiceControllerStatus.Running Then
@@ -32,9 +30,7 @@ Namespace Controller
           currentStatus = GetServiceStatus()
         End If
 
-        Dim sscaea1 As New CvServiceStatusChangedEventArgs() With {.CurrentServiceStatus = currentStatus}
-
-        Me.OnProcedureFinished(sscaea1)
+        Me.OnProcedureFinished(New CvServiceStatusChangedEventArgs() With {.CurrentServiceStatus = currentStatus})
 
       Catch ex As System.Exception
         Me.OnProcedureAborted(New CvEventArgs() With {.Exception = ex})
