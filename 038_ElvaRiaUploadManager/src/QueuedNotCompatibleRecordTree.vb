@@ -335,15 +335,15 @@ Friend Class QueuedNotCompatibleRecordTree
 
                     ' The path lists the parent record before the chapter. The availability check
                     ' above covers only the record.
-                    Dim objectList2 As New List(Of LibraryObjectDetails)
-                    objectList2.AddRange(objectList)
+                    Dim chapterObjectList As New List(Of LibraryObjectDetails)
+                    chapterObjectList.AddRange(objectList)
 
-                    objectList2.Add(New LibraryObjectDetails With {
+                    chapterObjectList.Add(New LibraryObjectDetails With {
                     .ObjectType = LibraryObjectTypes.Chapter,
                     .ObjectId = chapter.ID
                     })
 
-                    libraryMainTree.SelectLibraryItem(objectList2)
+                    libraryMainTree.SelectLibraryItem(chapterObjectList)
                 End If
             End If
         Catch ex As Exception

@@ -171,8 +171,8 @@ Friend Class ScheduleSettingPanel
 
     End Sub
     Private Sub ScheduleSettingController_ProcedureAborted(ByVal sender As Object, ByVal e As EventArgs)
-        Dim x As ElvaRiaPackageUtil.CvEventArgs = e
-        Dim ex As Exception = x.Exception
+        Dim cvArgs As ElvaRiaPackageUtil.CvEventArgs = e
+        Dim ex As Exception = cvArgs.Exception
         LoggerManager(Of ManagerLogger).RecordMessage(ex, Nothing, "{EA9EBC0B-D760-4799-8386-D6093CF1A9E2}")
         ' Thread aborts and cancellations are logged but not shown to the user.
         If ex IsNot Nothing AndAlso Not TypeOf ex Is Threading.ThreadAbortException AndAlso Not TypeOf ex Is OperationCanceledException Then
@@ -187,8 +187,8 @@ Friend Class ScheduleSettingPanel
     ''' against.
     ''' </summary>
     Private Sub ScheduleSettingController_ProcedureFinished(ByVal sender As Object, ByVal e As EventArgs)
-        Dim x As CvScheduleSettingChangedEventArgs = e
-        LoadScheduleSettings(x.CurrentScheduleSetting)
+        Dim changedArgs As CvScheduleSettingChangedEventArgs = e
+        LoadScheduleSettings(changedArgs.CurrentScheduleSetting)
         LoadComboboxOptions()
         Me.UpdateApplyButtonStatus()
     End Sub
