@@ -37,20 +37,20 @@ Partial Class frmNavigation
         Me.lblNaviSpeedScale = New System.Windows.Forms.Label()
         Me.cmbNaviSpeedScale = New System.Windows.Forms.ComboBox()
         Me.lblNaviSpeedMeasurement = New System.Windows.Forms.Label()
-        Me.GroupBox1 = New System.Windows.Forms.GroupBox()
-        Me.GroupBox2 = New System.Windows.Forms.GroupBox()
-        Me.TrackBar1 = New System.Windows.Forms.TrackBar()
-        Me.Label1 = New System.Windows.Forms.Label()
-        Me.Label2 = New System.Windows.Forms.Label()
-        Me.ComboBox1 = New System.Windows.Forms.ComboBox()
-        Me.GroupBox3 = New System.Windows.Forms.GroupBox()
-        Me.Label3 = New System.Windows.Forms.Label()
-        Me.TextBox1 = New System.Windows.Forms.TextBox()
-        Me.Label4 = New System.Windows.Forms.Label()
-        Me.ComboBox2 = New System.Windows.Forms.ComboBox()
-        Me.Label5 = New System.Windows.Forms.Label()
-        Me.ComboBox3 = New System.Windows.Forms.ComboBox()
-        Me.Label6 = New System.Windows.Forms.Label()
+        Me.grbNavigationSpeedCopy = New System.Windows.Forms.GroupBox()
+        Me.grbNaviBasicSpeedCopy = New System.Windows.Forms.GroupBox()
+        Me.trkNavigationSpeedCopy = New System.Windows.Forms.TrackBar()
+        Me.lblNaviAccuracyMeasurementCopy = New System.Windows.Forms.Label()
+        Me.lblNaviSpeedAccuracyCopy = New System.Windows.Forms.Label()
+        Me.cmbNaviAccuracyCopy = New System.Windows.Forms.ComboBox()
+        Me.grbNaviDetailsCopy = New System.Windows.Forms.GroupBox()
+        Me.lblNaviSpeedCopy = New System.Windows.Forms.Label()
+        Me.txtNavigationSpeedDescriptionCopy = New System.Windows.Forms.TextBox()
+        Me.lblNaviSpeedScaleMeasurementCopy = New System.Windows.Forms.Label()
+        Me.cmbNaviSpeedCopy = New System.Windows.Forms.ComboBox()
+        Me.lblNaviSpeedScaleCopy = New System.Windows.Forms.Label()
+        Me.cmbNaviSpeedScaleCopy = New System.Windows.Forms.ComboBox()
+        Me.lblNaviSpeedMeasurementCopy = New System.Windows.Forms.Label()
         Me.btnPlayOrPause = New System.Windows.Forms.Button()
         Me.btnReset = New System.Windows.Forms.Button()
         Me.btnClose = New System.Windows.Forms.Button()
@@ -58,10 +58,10 @@ Partial Class frmNavigation
         Me.grbNaviBasicSpeed.SuspendLayout()
         CType(Me.trkNavigationSpeed, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.grbNaviDetails.SuspendLayout()
-        Me.GroupBox1.SuspendLayout()
-        Me.GroupBox2.SuspendLayout()
-        CType(Me.TrackBar1, System.ComponentModel.ISupportInitialize).BeginInit()
-        Me.GroupBox3.SuspendLayout()
+        Me.grbNavigationSpeedCopy.SuspendLayout()
+        Me.grbNaviBasicSpeedCopy.SuspendLayout()
+        CType(Me.trkNavigationSpeedCopy, System.ComponentModel.ISupportInitialize).BeginInit()
+        Me.grbNaviDetailsCopy.SuspendLayout()
         Me.SuspendLayout()
         '
         'grbNavigationSpeed
@@ -71,7 +71,7 @@ Partial Class frmNavigation
             Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
         Me.grbNavigationSpeed.Controls.Add(Me.grbNaviBasicSpeed)
         Me.grbNavigationSpeed.Controls.Add(Me.grbNaviDetails)
-        Me.grbNavigationSpeed.Controls.Add(Me.GroupBox1)
+        Me.grbNavigationSpeed.Controls.Add(Me.grbNavigationSpeedCopy)
         Me.grbNavigationSpeed.Location = New System.Drawing.Point(12, 12)
         Me.grbNavigationSpeed.Name = "grbNavigationSpeed"
         Me.grbNavigationSpeed.Size = New System.Drawing.Size(401, 331)
@@ -210,151 +210,151 @@ Partial Class frmNavigation
         Me.lblNaviSpeedMeasurement.TabIndex = 4
         Me.lblNaviSpeedMeasurement.Text = "seconds"
         '
-        'GroupBox1
+        'grbNavigationSpeedCopy
         '
-        Me.GroupBox1.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.grbNavigationSpeedCopy.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right, System.Windows.Forms.AnchorStyles)
-        Me.GroupBox1.Controls.Add(Me.GroupBox2)
-        Me.GroupBox1.Controls.Add(Me.GroupBox3)
-        Me.GroupBox1.Location = New System.Drawing.Point(0, 0)
-        Me.GroupBox1.Name = "GroupBox1"
-        Me.GroupBox1.Size = New System.Drawing.Size(401, 331)
-        Me.GroupBox1.TabIndex = 0
-        Me.GroupBox1.TabStop = False
-        Me.GroupBox1.Text = "Navigation Speed"
-        Me.GroupBox1.Visible = False
+        Me.grbNavigationSpeedCopy.Controls.Add(Me.grbNaviBasicSpeedCopy)
+        Me.grbNavigationSpeedCopy.Controls.Add(Me.grbNaviDetailsCopy)
+        Me.grbNavigationSpeedCopy.Location = New System.Drawing.Point(0, 0)
+        Me.grbNavigationSpeedCopy.Name = "grbNavigationSpeedCopy"
+        Me.grbNavigationSpeedCopy.Size = New System.Drawing.Size(401, 331)
+        Me.grbNavigationSpeedCopy.TabIndex = 0
+        Me.grbNavigationSpeedCopy.TabStop = False
+        Me.grbNavigationSpeedCopy.Text = "Navigation Speed"
+        Me.grbNavigationSpeedCopy.Visible = False
         '
-        'GroupBox2
+        'grbNaviBasicSpeedCopy
         '
-        Me.GroupBox2.Controls.Add(Me.TrackBar1)
-        Me.GroupBox2.Controls.Add(Me.Label1)
-        Me.GroupBox2.Controls.Add(Me.Label2)
-        Me.GroupBox2.Controls.Add(Me.ComboBox1)
-        Me.GroupBox2.Location = New System.Drawing.Point(6, 19)
-        Me.GroupBox2.Name = "GroupBox2"
-        Me.GroupBox2.Size = New System.Drawing.Size(389, 96)
-        Me.GroupBox2.TabIndex = 13
-        Me.GroupBox2.TabStop = False
-        Me.GroupBox2.Text = "Basic Speed"
+        Me.grbNaviBasicSpeedCopy.Controls.Add(Me.trkNavigationSpeedCopy)
+        Me.grbNaviBasicSpeedCopy.Controls.Add(Me.lblNaviAccuracyMeasurementCopy)
+        Me.grbNaviBasicSpeedCopy.Controls.Add(Me.lblNaviSpeedAccuracyCopy)
+        Me.grbNaviBasicSpeedCopy.Controls.Add(Me.cmbNaviAccuracyCopy)
+        Me.grbNaviBasicSpeedCopy.Location = New System.Drawing.Point(6, 19)
+        Me.grbNaviBasicSpeedCopy.Name = "grbNaviBasicSpeedCopy"
+        Me.grbNaviBasicSpeedCopy.Size = New System.Drawing.Size(389, 96)
+        Me.grbNaviBasicSpeedCopy.TabIndex = 13
+        Me.grbNaviBasicSpeedCopy.TabStop = False
+        Me.grbNaviBasicSpeedCopy.Text = "Basic Speed"
         '
-        'TrackBar1
+        'trkNavigationSpeedCopy
         '
-        Me.TrackBar1.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
+        Me.trkNavigationSpeedCopy.Anchor = CType(((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.TrackBar1.Location = New System.Drawing.Point(6, 19)
-        Me.TrackBar1.Name = "TrackBar1"
-        Me.TrackBar1.Size = New System.Drawing.Size(377, 45)
-        Me.TrackBar1.TabIndex = 0
+        Me.trkNavigationSpeedCopy.Location = New System.Drawing.Point(6, 19)
+        Me.trkNavigationSpeedCopy.Name = "trkNavigationSpeedCopy"
+        Me.trkNavigationSpeedCopy.Size = New System.Drawing.Size(377, 45)
+        Me.trkNavigationSpeedCopy.TabIndex = 0
         '
-        'Label1
+        'lblNaviAccuracyMeasurementCopy
         '
-        Me.Label1.AutoSize = True
-        Me.Label1.Location = New System.Drawing.Point(231, 67)
-        Me.Label1.Name = "Label1"
-        Me.Label1.Size = New System.Drawing.Size(80, 13)
-        Me.Label1.TabIndex = 12
-        Me.Label1.Text = "(1/100 second)"
+        Me.lblNaviAccuracyMeasurementCopy.AutoSize = True
+        Me.lblNaviAccuracyMeasurementCopy.Location = New System.Drawing.Point(231, 67)
+        Me.lblNaviAccuracyMeasurementCopy.Name = "lblNaviAccuracyMeasurementCopy"
+        Me.lblNaviAccuracyMeasurementCopy.Size = New System.Drawing.Size(80, 13)
+        Me.lblNaviAccuracyMeasurementCopy.TabIndex = 12
+        Me.lblNaviAccuracyMeasurementCopy.Text = "(1/100 second)"
         '
-        'Label2
+        'lblNaviSpeedAccuracyCopy
         '
-        Me.Label2.AutoSize = True
-        Me.Label2.Location = New System.Drawing.Point(46, 67)
-        Me.Label2.Name = "Label2"
-        Me.Label2.Size = New System.Drawing.Size(52, 13)
-        Me.Label2.TabIndex = 10
-        Me.Label2.Text = "Accuracy"
+        Me.lblNaviSpeedAccuracyCopy.AutoSize = True
+        Me.lblNaviSpeedAccuracyCopy.Location = New System.Drawing.Point(46, 67)
+        Me.lblNaviSpeedAccuracyCopy.Name = "lblNaviSpeedAccuracyCopy"
+        Me.lblNaviSpeedAccuracyCopy.Size = New System.Drawing.Size(52, 13)
+        Me.lblNaviSpeedAccuracyCopy.TabIndex = 10
+        Me.lblNaviSpeedAccuracyCopy.Text = "Accuracy"
         '
-        'ComboBox1
+        'cmbNaviAccuracyCopy
         '
-        Me.ComboBox1.FormattingEnabled = True
-        Me.ComboBox1.Location = New System.Drawing.Point(104, 64)
-        Me.ComboBox1.Name = "ComboBox1"
-        Me.ComboBox1.Size = New System.Drawing.Size(121, 21)
-        Me.ComboBox1.TabIndex = 11
+        Me.cmbNaviAccuracyCopy.FormattingEnabled = True
+        Me.cmbNaviAccuracyCopy.Location = New System.Drawing.Point(104, 64)
+        Me.cmbNaviAccuracyCopy.Name = "cmbNaviAccuracyCopy"
+        Me.cmbNaviAccuracyCopy.Size = New System.Drawing.Size(121, 21)
+        Me.cmbNaviAccuracyCopy.TabIndex = 11
         '
-        'GroupBox3
+        'grbNaviDetailsCopy
         '
-        Me.GroupBox3.Controls.Add(Me.Label3)
-        Me.GroupBox3.Controls.Add(Me.TextBox1)
-        Me.GroupBox3.Controls.Add(Me.Label4)
-        Me.GroupBox3.Controls.Add(Me.ComboBox2)
-        Me.GroupBox3.Controls.Add(Me.Label5)
-        Me.GroupBox3.Controls.Add(Me.ComboBox3)
-        Me.GroupBox3.Controls.Add(Me.Label6)
-        Me.GroupBox3.Location = New System.Drawing.Point(6, 121)
-        Me.GroupBox3.Name = "GroupBox3"
-        Me.GroupBox3.Size = New System.Drawing.Size(389, 204)
-        Me.GroupBox3.TabIndex = 14
-        Me.GroupBox3.TabStop = False
-        Me.GroupBox3.Text = "Details"
+        Me.grbNaviDetailsCopy.Controls.Add(Me.lblNaviSpeedCopy)
+        Me.grbNaviDetailsCopy.Controls.Add(Me.txtNavigationSpeedDescriptionCopy)
+        Me.grbNaviDetailsCopy.Controls.Add(Me.lblNaviSpeedScaleMeasurementCopy)
+        Me.grbNaviDetailsCopy.Controls.Add(Me.cmbNaviSpeedCopy)
+        Me.grbNaviDetailsCopy.Controls.Add(Me.lblNaviSpeedScaleCopy)
+        Me.grbNaviDetailsCopy.Controls.Add(Me.cmbNaviSpeedScaleCopy)
+        Me.grbNaviDetailsCopy.Controls.Add(Me.lblNaviSpeedMeasurementCopy)
+        Me.grbNaviDetailsCopy.Location = New System.Drawing.Point(6, 121)
+        Me.grbNaviDetailsCopy.Name = "grbNaviDetailsCopy"
+        Me.grbNaviDetailsCopy.Size = New System.Drawing.Size(389, 204)
+        Me.grbNaviDetailsCopy.TabIndex = 14
+        Me.grbNaviDetailsCopy.TabStop = False
+        Me.grbNaviDetailsCopy.Text = "Details"
         '
-        'Label3
+        'lblNaviSpeedCopy
         '
-        Me.Label3.AutoSize = True
-        Me.Label3.Location = New System.Drawing.Point(6, 22)
-        Me.Label3.Name = "Label3"
-        Me.Label3.Size = New System.Drawing.Size(92, 13)
-        Me.Label3.TabIndex = 1
-        Me.Label3.Text = "Navigation Speed"
+        Me.lblNaviSpeedCopy.AutoSize = True
+        Me.lblNaviSpeedCopy.Location = New System.Drawing.Point(6, 22)
+        Me.lblNaviSpeedCopy.Name = "lblNaviSpeedCopy"
+        Me.lblNaviSpeedCopy.Size = New System.Drawing.Size(92, 13)
+        Me.lblNaviSpeedCopy.TabIndex = 1
+        Me.lblNaviSpeedCopy.Text = "Navigation Speed"
         '
-        'TextBox1
+        'txtNavigationSpeedDescriptionCopy
         '
-        Me.TextBox1.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.txtNavigationSpeedDescriptionCopy.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
             Or System.Windows.Forms.AnchorStyles.Left) _
             Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.TextBox1.BackColor = System.Drawing.SystemColors.Control
-        Me.TextBox1.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.TextBox1.Location = New System.Drawing.Point(9, 73)
-        Me.TextBox1.Multiline = True
-        Me.TextBox1.Name = "TextBox1"
-        Me.TextBox1.ReadOnly = True
-        Me.TextBox1.Size = New System.Drawing.Size(374, 125)
-        Me.TextBox1.TabIndex = 6
+        Me.txtNavigationSpeedDescriptionCopy.BackColor = System.Drawing.SystemColors.Control
+        Me.txtNavigationSpeedDescriptionCopy.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
+        Me.txtNavigationSpeedDescriptionCopy.Location = New System.Drawing.Point(9, 73)
+        Me.txtNavigationSpeedDescriptionCopy.Multiline = True
+        Me.txtNavigationSpeedDescriptionCopy.Name = "txtNavigationSpeedDescriptionCopy"
+        Me.txtNavigationSpeedDescriptionCopy.ReadOnly = True
+        Me.txtNavigationSpeedDescriptionCopy.Size = New System.Drawing.Size(374, 125)
+        Me.txtNavigationSpeedDescriptionCopy.TabIndex = 6
         '
-        'Label4
+        'lblNaviSpeedScaleMeasurementCopy
         '
-        Me.Label4.AutoSize = True
-        Me.Label4.Location = New System.Drawing.Point(230, 49)
-        Me.Label4.Name = "Label4"
-        Me.Label4.Size = New System.Drawing.Size(31, 13)
-        Me.Label4.TabIndex = 9
-        Me.Label4.Text = "times"
+        Me.lblNaviSpeedScaleMeasurementCopy.AutoSize = True
+        Me.lblNaviSpeedScaleMeasurementCopy.Location = New System.Drawing.Point(230, 49)
+        Me.lblNaviSpeedScaleMeasurementCopy.Name = "lblNaviSpeedScaleMeasurementCopy"
+        Me.lblNaviSpeedScaleMeasurementCopy.Size = New System.Drawing.Size(31, 13)
+        Me.lblNaviSpeedScaleMeasurementCopy.TabIndex = 9
+        Me.lblNaviSpeedScaleMeasurementCopy.Text = "times"
         '
-        'ComboBox2
+        'cmbNaviSpeedCopy
         '
-        Me.ComboBox2.FormattingEnabled = True
-        Me.ComboBox2.Location = New System.Drawing.Point(104, 19)
-        Me.ComboBox2.Name = "ComboBox2"
-        Me.ComboBox2.Size = New System.Drawing.Size(120, 21)
-        Me.ComboBox2.TabIndex = 5
-        Me.ComboBox2.Text = "5"
+        Me.cmbNaviSpeedCopy.FormattingEnabled = True
+        Me.cmbNaviSpeedCopy.Location = New System.Drawing.Point(104, 19)
+        Me.cmbNaviSpeedCopy.Name = "cmbNaviSpeedCopy"
+        Me.cmbNaviSpeedCopy.Size = New System.Drawing.Size(120, 21)
+        Me.cmbNaviSpeedCopy.TabIndex = 5
+        Me.cmbNaviSpeedCopy.Text = "5"
         '
-        'Label5
+        'lblNaviSpeedScaleCopy
         '
-        Me.Label5.AutoSize = True
-        Me.Label5.Location = New System.Drawing.Point(6, 49)
-        Me.Label5.Name = "Label5"
-        Me.Label5.Size = New System.Drawing.Size(93, 13)
-        Me.Label5.TabIndex = 7
-        Me.Label5.Text = "Acceleration Fator"
+        Me.lblNaviSpeedScaleCopy.AutoSize = True
+        Me.lblNaviSpeedScaleCopy.Location = New System.Drawing.Point(6, 49)
+        Me.lblNaviSpeedScaleCopy.Name = "lblNaviSpeedScaleCopy"
+        Me.lblNaviSpeedScaleCopy.Size = New System.Drawing.Size(93, 13)
+        Me.lblNaviSpeedScaleCopy.TabIndex = 7
+        Me.lblNaviSpeedScaleCopy.Text = "Acceleration Fator"
         '
-        'ComboBox3
+        'cmbNaviSpeedScaleCopy
         '
-        Me.ComboBox3.FormattingEnabled = True
-        Me.ComboBox3.Location = New System.Drawing.Point(103, 46)
-        Me.ComboBox3.Name = "ComboBox3"
-        Me.ComboBox3.Size = New System.Drawing.Size(121, 21)
-        Me.ComboBox3.TabIndex = 8
+        Me.cmbNaviSpeedScaleCopy.FormattingEnabled = True
+        Me.cmbNaviSpeedScaleCopy.Location = New System.Drawing.Point(103, 46)
+        Me.cmbNaviSpeedScaleCopy.Name = "cmbNaviSpeedScaleCopy"
+        Me.cmbNaviSpeedScaleCopy.Size = New System.Drawing.Size(121, 21)
+        Me.cmbNaviSpeedScaleCopy.TabIndex = 8
         '
-        'Label6
+        'lblNaviSpeedMeasurementCopy
         '
-        Me.Label6.AutoSize = True
-        Me.Label6.Location = New System.Drawing.Point(230, 22)
-        Me.Label6.Name = "Label6"
-        Me.Label6.Size = New System.Drawing.Size(47, 13)
-        Me.Label6.TabIndex = 4
-        Me.Label6.Text = "seconds"
+        Me.lblNaviSpeedMeasurementCopy.AutoSize = True
+        Me.lblNaviSpeedMeasurementCopy.Location = New System.Drawing.Point(230, 22)
+        Me.lblNaviSpeedMeasurementCopy.Name = "lblNaviSpeedMeasurementCopy"
+        Me.lblNaviSpeedMeasurementCopy.Size = New System.Drawing.Size(47, 13)
+        Me.lblNaviSpeedMeasurementCopy.TabIndex = 4
+        Me.lblNaviSpeedMeasurementCopy.Text = "seconds"
         '
         'btnPlayOrPause
         '
@@ -409,12 +409,12 @@ Partial Class frmNavigation
         CType(Me.trkNavigationSpeed, System.ComponentModel.ISupportInitialize).EndInit()
         Me.grbNaviDetails.ResumeLayout(False)
         Me.grbNaviDetails.PerformLayout()
-        Me.GroupBox1.ResumeLayout(False)
-        Me.GroupBox2.ResumeLayout(False)
-        Me.GroupBox2.PerformLayout()
-        CType(Me.TrackBar1, System.ComponentModel.ISupportInitialize).EndInit()
-        Me.GroupBox3.ResumeLayout(False)
-        Me.GroupBox3.PerformLayout()
+        Me.grbNavigationSpeedCopy.ResumeLayout(False)
+        Me.grbNaviBasicSpeedCopy.ResumeLayout(False)
+        Me.grbNaviBasicSpeedCopy.PerformLayout()
+        CType(Me.trkNavigationSpeedCopy, System.ComponentModel.ISupportInitialize).EndInit()
+        Me.grbNaviDetailsCopy.ResumeLayout(False)
+        Me.grbNaviDetailsCopy.PerformLayout()
         Me.ResumeLayout(False)
 
     End Sub
@@ -435,18 +435,18 @@ Partial Class frmNavigation
     Private WithEvents lblNaviAccuracyMeasurement As System.Windows.Forms.Label
     Private WithEvents cmbNaviAccuracy As System.Windows.Forms.ComboBox
     Private WithEvents grbNaviDetails As System.Windows.Forms.GroupBox
-    Private WithEvents GroupBox1 As System.Windows.Forms.GroupBox
-    Private WithEvents GroupBox2 As System.Windows.Forms.GroupBox
-    Private WithEvents TrackBar1 As System.Windows.Forms.TrackBar
-    Private WithEvents Label1 As System.Windows.Forms.Label
-    Private WithEvents Label2 As System.Windows.Forms.Label
-    Private WithEvents ComboBox1 As System.Windows.Forms.ComboBox
-    Private WithEvents GroupBox3 As System.Windows.Forms.GroupBox
-    Private WithEvents Label3 As System.Windows.Forms.Label
-    Private WithEvents TextBox1 As System.Windows.Forms.TextBox
-    Private WithEvents Label4 As System.Windows.Forms.Label
-    Private WithEvents ComboBox2 As System.Windows.Forms.ComboBox
-    Private WithEvents Label5 As System.Windows.Forms.Label
-    Private WithEvents ComboBox3 As System.Windows.Forms.ComboBox
-    Private WithEvents Label6 As System.Windows.Forms.Label
+    Private WithEvents grbNavigationSpeedCopy As System.Windows.Forms.GroupBox
+    Private WithEvents grbNaviBasicSpeedCopy As System.Windows.Forms.GroupBox
+    Private WithEvents trkNavigationSpeedCopy As System.Windows.Forms.TrackBar
+    Private WithEvents lblNaviAccuracyMeasurementCopy As System.Windows.Forms.Label
+    Private WithEvents lblNaviSpeedAccuracyCopy As System.Windows.Forms.Label
+    Private WithEvents cmbNaviAccuracyCopy As System.Windows.Forms.ComboBox
+    Private WithEvents grbNaviDetailsCopy As System.Windows.Forms.GroupBox
+    Private WithEvents lblNaviSpeedCopy As System.Windows.Forms.Label
+    Private WithEvents txtNavigationSpeedDescriptionCopy As System.Windows.Forms.TextBox
+    Private WithEvents lblNaviSpeedScaleMeasurementCopy As System.Windows.Forms.Label
+    Private WithEvents cmbNaviSpeedCopy As System.Windows.Forms.ComboBox
+    Private WithEvents lblNaviSpeedScaleCopy As System.Windows.Forms.Label
+    Private WithEvents cmbNaviSpeedScaleCopy As System.Windows.Forms.ComboBox
+    Private WithEvents lblNaviSpeedMeasurementCopy As System.Windows.Forms.Label
 End Class

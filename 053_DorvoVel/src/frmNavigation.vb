@@ -148,7 +148,7 @@ Partial Friend Class frmNavigation
 
     #Region " User controls events "
 
-    Private Sub trkNavigationSpeed_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles trkNavigationSpeed.Scroll, TrackBar1.Scroll
+    Private Sub trkNavigationSpeed_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles trkNavigationSpeed.Scroll, trkNavigationSpeedCopy.Scroll
         Try
             If Not cntPlayer Is Nothing AndAlso Not blUpdating Then
                 ' The ^ binds tighter than / and *, so this is (10000000 / 10 ^ accuracy) * Value.
@@ -161,7 +161,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNaviAccuracy_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviAccuracy.KeyDown, ComboBox1.KeyDown
+    Private Sub cmbNaviAccuracy_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviAccuracy.KeyDown, cmbNaviAccuracyCopy.KeyDown
         Dim iValue As Integer = 0
 
         Try
@@ -182,7 +182,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNaviAccuracy_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviAccuracy.SelectedIndexChanged, ComboBox1.SelectedIndexChanged
+    Private Sub cmbNaviAccuracy_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviAccuracy.SelectedIndexChanged, cmbNaviAccuracyCopy.SelectedIndexChanged
         Dim iValue As Integer = 0
 
         Try
@@ -195,7 +195,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNavigationSpeed_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeed.KeyDown, ComboBox2.KeyDown
+    Private Sub cmbNavigationSpeed_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeed.KeyDown, cmbNaviSpeedCopy.KeyDown
         Dim iValue As Double = 0
 
         Try
@@ -209,7 +209,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNavigationSpeed_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeed.SelectedIndexChanged, ComboBox2.SelectedIndexChanged
+    Private Sub cmbNavigationSpeed_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeed.SelectedIndexChanged, cmbNaviSpeedCopy.SelectedIndexChanged
         Dim iValue As Double = 0
 
         Try
@@ -221,7 +221,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNaviSpeedScale_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeedScale.KeyDown, ComboBox3.KeyDown
+    Private Sub cmbNaviSpeedScale_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeedScale.KeyDown, cmbNaviSpeedScaleCopy.KeyDown
         Dim iValue As Integer = 0
 
         Try
@@ -234,7 +234,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNaviSpeedScale_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeedScale.SelectedIndexChanged, ComboBox3.SelectedIndexChanged
+    Private Sub cmbNaviSpeedScale_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeedScale.SelectedIndexChanged, cmbNaviSpeedScaleCopy.SelectedIndexChanged
         Dim iValue As Integer = 0
 
         Try
