@@ -37,7 +37,7 @@ Partial Public Class PodCastForm
         Me.URLLabel = New System.Windows.Forms.Label
         Me.channelView = New System.Windows.Forms.ListView
         Me.episodeView = New System.Windows.Forms.ListView
-        Me.TabControl1 = New System.Windows.Forms.TabControl
+        Me.mainTabControl = New System.Windows.Forms.TabControl
         Me.podCastPage = New System.Windows.Forms.TabPage
         Me.lblAvailableEpisodes = New ElvaRia.CvControls.GradientLabel
         Me.lblChannelList = New ElvaRia.CvControls.GradientLabel
@@ -54,7 +54,7 @@ Partial Public Class PodCastForm
         Me.treeviewIconList = New System.Windows.Forms.ImageList(Me.components)
         Me.channelTreeView = New TreeViewMS.TreeViewMS
         Me.addFeedButton = New System.Windows.Forms.Button
-        Me.TabControl1.SuspendLayout()
+        Me.mainTabControl.SuspendLayout()
         Me.podCastPage.SuspendLayout()
         Me.downloadManagement.SuspendLayout()
         Me.podcastManagement.SuspendLayout()
@@ -108,19 +108,19 @@ Partial Public Class PodCastForm
         Me.episodeView.UseCompatibleStateImageBehavior = False
         Me.episodeView.View = System.Windows.Forms.View.Details
         '
-        'TabControl1
+        'mainTabControl
         '
-        Me.TabControl1.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.mainTabControl.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
                     Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.TabControl1.Controls.Add(Me.podCastPage)
-        Me.TabControl1.Controls.Add(Me.downloadManagement)
-        Me.TabControl1.Controls.Add(Me.podcastManagement)
-        Me.TabControl1.Location = New System.Drawing.Point(0, 40)
-        Me.TabControl1.Name = "TabControl1"
-        Me.TabControl1.SelectedIndex = 0
-        Me.TabControl1.Size = New System.Drawing.Size(952, 583)
-        Me.TabControl1.TabIndex = 7
+        Me.mainTabControl.Controls.Add(Me.podCastPage)
+        Me.mainTabControl.Controls.Add(Me.downloadManagement)
+        Me.mainTabControl.Controls.Add(Me.podcastManagement)
+        Me.mainTabControl.Location = New System.Drawing.Point(0, 40)
+        Me.mainTabControl.Name = "mainTabControl"
+        Me.mainTabControl.SelectedIndex = 0
+        Me.mainTabControl.Size = New System.Drawing.Size(952, 583)
+        Me.mainTabControl.TabIndex = 7
         '
         'podCastPage
         '
@@ -343,7 +343,7 @@ Partial Public Class PodCastForm
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(952, 626)
-        Me.Controls.Add(Me.TabControl1)
+        Me.Controls.Add(Me.mainTabControl)
         Me.Controls.Add(Me.URLLabel)
         Me.Controls.Add(Me.txtFeedUrl)
         Me.Controls.Add(Me.addFeedButton)
@@ -352,7 +352,7 @@ Partial Public Class PodCastForm
         Me.Name = "PodCastForm"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "ElvaRia Podcast Download Manager"
-        Me.TabControl1.ResumeLayout(False)
+        Me.mainTabControl.ResumeLayout(False)
         Me.podCastPage.ResumeLayout(False)
         Me.downloadManagement.ResumeLayout(False)
         Me.podcastManagement.ResumeLayout(False)
@@ -365,7 +365,7 @@ Partial Public Class PodCastForm
     Private WithEvents episodeView As System.Windows.Forms.ListView
     Private WithEvents txtFeedUrl As System.Windows.Forms.TextBox
     Private WithEvents URLLabel As System.Windows.Forms.Label
-    Private WithEvents TabControl1 As System.Windows.Forms.TabControl
+    Private WithEvents mainTabControl As System.Windows.Forms.TabControl
     Private WithEvents podCastPage As System.Windows.Forms.TabPage
     Private WithEvents queueView As DalneZo.ListViewDoubleBuffered
     Private WithEvents podcastManagement As System.Windows.Forms.TabPage
