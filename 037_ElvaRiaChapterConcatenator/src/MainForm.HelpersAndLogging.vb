@@ -339,7 +339,7 @@ Partial Public Class MainForm
     Private Sub SelectAllDataGridViewItems(ByVal selectAll As Boolean)
         ' Column 0 is the check box column. Every row is written, including rows with no bound
         ' item.
-        Module1.Iterate(Of DataGridViewRow)((From r As DataGridViewRow In dgvVideos.Rows), Sub(s) s.Cells(0).Value = selectAll)
+        EnumerableHelpers.Iterate(Of DataGridViewRow)((From r As DataGridViewRow In dgvVideos.Rows), Sub(s) s.Cells(0).Value = selectAll)
     End Sub
 
     ''' <summary>
@@ -350,7 +350,7 @@ Partial Public Class MainForm
     Private Sub SyncDataGridViewItemsCheckedState()
         ' This copies each bound CVVideoBinding.Selected into the check box, so the grid follows
         ' the data objects, not the reverse.
-        Module1.Iterate(Of DataGridViewRow)((From r As DataGridViewRow In dgvVideos.Rows),
+        EnumerableHelpers.Iterate(Of DataGridViewRow)((From r As DataGridViewRow In dgvVideos.Rows),
                                   Sub(s) s.Cells(0).Value = CType(s.DataBoundItem, CVVideoBinding).Selected)
 
     End Sub

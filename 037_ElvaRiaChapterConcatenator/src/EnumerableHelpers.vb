@@ -1,4 +1,4 @@
-Friend Module Module1
+Friend Module EnumerableHelpers
     Public Sub Iterate(Of T)(enumerable As IEnumerable(Of T), callback As Action(Of T))
         If enumerable Is Nothing Then Throw New ArgumentNullException("enumerable")
         ' The index is still counted by the helper but is dropped before reaching the caller.
