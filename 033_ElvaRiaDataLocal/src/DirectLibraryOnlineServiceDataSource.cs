@@ -385,7 +385,7 @@ namespace ElvaRia.Data.Local
                     if (parentId > 0)
                         category.Parent = this.LinkToParentCategory<T>(ctg, libraryCategoryHash, childParentPair);
                     else
-                        category.Parent = ctg as ICvCategory;
+                        category.Parent = ctg;
                 }
             }
 
@@ -617,22 +617,22 @@ namespace ElvaRia.Data.Local
         /// </summary>
         public Dictionary<int, CvdbRecord> GetSyncVideoList()
         {
-            return this.GetRecordList().Where(r => r.Value.Synchronized).ToDictionary(r => r.Key, r => (CvdbRecord)r.Value);
+            return this.GetRecordList().Where(r => r.Value.Synchronized).ToDictionary(r => r.Key, r => r.Value);
         }
 
         public Dictionary<int, CvdbRecord> GetSyncUploadedVideoList()
         {
-            return this.GetSyncVideoList().Where(r => r.Value.Uploaded).ToDictionary(r => r.Key, r => (CvdbRecord)r.Value);
+            return this.GetSyncVideoList().Where(r => r.Value.Uploaded).ToDictionary(r => r.Key, r => r.Value);
         }
 
         public Dictionary<int, CvdbRecord> GetSyncUploadedVideoOnlyList()
         {
-            return this.GetSyncVideoList().Where(r => r.Value.Uploaded && r.Value.Package_Type == ClkPackage.ObjectType.ScreenMedia).ToDictionary(r => r.Key, r => (CvdbRecord)r.Value);
+            return this.GetSyncVideoList().Where(r => r.Value.Uploaded && r.Value.Package_Type == ClkPackage.ObjectType.ScreenMedia).ToDictionary(r => r.Key, r => r.Value);
         }
 
         public Dictionary<int, CvdbRecord> GetUnsyncUploadedVideoList()
         {
-            return this.GetRecordList().Where(r => !r.Value.Synchronized && r.Value.Uploaded).ToDictionary(r => r.Key, r => (CvdbRecord)r.Value);
+            return this.GetRecordList().Where(r => !r.Value.Synchronized && r.Value.Uploaded).ToDictionary(r => r.Key, r => r.Value);
         }
 
         public Dictionary<int, CvdbRecord> GetLicensedUnsyncVideoList()
@@ -667,7 +667,7 @@ namespace ElvaRia.Data.Local
 
         public Dictionary<int, CvdbRecord> GetCompletedVideoList()
         {
-            return this.GetSyncVideoList().Where(r => r.Value.Uploaded && r.Value.CacheCreated).ToDictionary(r => r.Key, r => (CvdbRecord)r.Value);
+            return this.GetSyncVideoList().Where(r => r.Value.Uploaded && r.Value.CacheCreated).ToDictionary(r => r.Key, r => r.Value);
         }
 
         #endregion
@@ -984,7 +984,7 @@ namespace ElvaRia.Data.Local
                     Permission = r.PermissionValue,
                     SourceUrl = r.SourceURL,
                     BroadcastDateTime = r.IsBroadcastDateTimeNull()
-                        ? (DateTime?)null
+                        ? null
                         : r.BroadcastDateTime,
                     CopyrightNotice = r.CopyrightNotice,
                     Exportable = r.Exportable,

@@ -68,7 +68,7 @@ namespace ElvaRia.Data.Local
             where T : ICvCategory, new()
         {
             var foundRow = dsLib.CV_Categories.FirstOrDefault(c => c.ID == categoryId);
-            var category = CvdbReader.TransformCategoryInfo<T>(foundRow, (Dictionary<int, List<int>>)null, childParentPair);
+            var category = CvdbReader.TransformCategoryInfo<T>(foundRow, null, childParentPair);
             return category;
         }
 
