@@ -218,7 +218,7 @@ Partial Public Class MainForm
 
                 listChapter = New List(Of Chapter)
                 For Each obj In chapterList
-                    listChapter.Add(CType(obj, Chapter))
+                    listChapter.Add(obj)
                 Next
             End If
         Catch ex As Exception
@@ -522,7 +522,7 @@ Partial Public Class MainForm
     Private Function LoadClkPackageData(recordId As Integer) As ClkPackage
         Dim clkPkg As ClkPackage = Nothing
         Try
-            Dim dataSource As DirectLibraryDataSource = CType(Me, IServiceProvider).GetService(Of DirectLibraryDataSource)()
+            Dim dataSource As DirectLibraryDataSource = Me.GetService(Of DirectLibraryDataSource)()
 
             ' The package is created before it is read, so a failed ReadLibraryRecord still
             ' returns a non-Nothing package. A non-Nothing result does not prove the record was

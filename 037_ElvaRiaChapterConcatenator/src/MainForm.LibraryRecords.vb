@@ -111,7 +111,7 @@ Partial Public Class MainForm
             ' must be a ClkPackage.AttachedFile. First throws on an empty list and the outer
             ' handler only logs it, so nothing is recorded. The merged chapter takes over the
             ' number of the first selected chapter.
-            newChapterNumber = DirectCast(selectedChaptersForMerging.First, ClkPackage.AttachedFile).Number
+            newChapterNumber = selectedChaptersForMerging.First.Number
             permission = newVideoClkPkg.PermissionValue
             newChapterChecksum = clkCalculator.MD5CalcFile(mergedVideo.FullFilePath)
 
@@ -168,7 +168,7 @@ Partial Public Class MainForm
                 If oldVideoClkPkg IsNot Nothing AndAlso oldVideoClkPkg.Chapters IsNot Nothing Then
                     'Find all chapters that have attachment file number higher than the 1st merged chapter
                     Dim subsequentChapters = From c As ClkPackage.Chapter In oldVideoClkPkg.Chapters _
-                                                Where DirectCast(c, ClkPackage.AttachedFile).Number > newChapterNumber _
+                                                Where c.Number > newChapterNumber _
                                                       AndAlso _
                                                       Not DirectCast(selectedChaptersForMerging, ICollection(Of ClkPackage.Chapter)).Contains(c)
 

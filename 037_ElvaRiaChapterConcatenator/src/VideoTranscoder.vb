@@ -42,7 +42,7 @@ Public Class VideoTranscoder
     ''' Creates a transcoder that reports progress to the given form.
     ''' </summary>
     Sub New(ByVal progressForm As MainForm)
-        MyBase.New(CType(progressForm, Control))
+        MyBase.New(progressForm)
         _progressForm = progressForm
         AddHandler _progressForm.EventUserAbortMerge, AddressOf Me.OnUserAbortMerge
 
