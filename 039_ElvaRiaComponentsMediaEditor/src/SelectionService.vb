@@ -42,7 +42,7 @@ Public Class SelectionService
             End If
         Next
 
-        If Not CType(before, ICollection).Cast(Of Object)().SequenceEqual(_selected.Cast(Of Object)()) Then
+        If Not before.Cast(Of Object)().SequenceEqual(_selected.Cast(Of Object)()) Then
             RaiseEvent SelectionChanged(Me, EventArgs.Empty)
         End If
     End Sub
