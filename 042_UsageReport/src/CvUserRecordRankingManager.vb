@@ -126,23 +126,23 @@ Public Class CvUserRecordRankingManager
             ' files leave id at 0.
             If command = 25 Then
                 If CvLibraryData.AudioChapterList.ContainsKey(fileId) Then
-                    id = CType(CvLibraryData.AudioChapterList(fileId), ElvaRiaPackageUtil.ClkPackage.AttachedFile).RecordID
+                    id = CvLibraryData.AudioChapterList(fileId).RecordID
                 End If
             ElseIf command = 26 Then
                 If CvLibraryData.ImageFileList.ContainsKey(fileId) Then
-                    id = CType(CvLibraryData.ImageFileList(fileId), ElvaRiaPackageUtil.ClkPackage.AttachedFile).RecordID
+                    id = CvLibraryData.ImageFileList(fileId).RecordID
                 End If
             ElseIf command = 27 Then
                 If CvLibraryData.LearningObjectList.ContainsKey(fileId) Then
-                    id = CType(CvLibraryData.LearningObjectList(fileId), ElvaRiaPackageUtil.ClkPackage.AttachedFile).RecordID
+                    id = CvLibraryData.LearningObjectList(fileId).RecordID
                 End If
             ElseIf command = 3 Then
                 If CvLibraryData.ResourceList.ContainsKey(fileId) Then
-                    id = CType(CvLibraryData.ResourceList(fileId), ElvaRiaPackageUtil.ClkPackage.AttachedFile).RecordID
+                    id = CvLibraryData.ResourceList(fileId).RecordID
                 End If
             ElseIf command = 1 Then
                 If CvLibraryData.VideoChapterList.ContainsKey(fileId) Then
-                    id = CType(CvLibraryData.VideoChapterList(fileId), ElvaRiaPackageUtil.ClkPackage.AttachedFile).RecordID
+                    id = CvLibraryData.VideoChapterList(fileId).RecordID
                 End If
             End If
 

@@ -208,7 +208,7 @@ Module LibraryDataSourceExtension
 
       resourceFile.Path = String.Format("{0}{1}{2}{3}", datasource.BinaryDirPath, "Resources\", resourceFile.ID, resourceFile.Extension)
 
-      returnList.Add(resourceFile.ID, DirectCast(resourceFile, TCvdbResource))
+      returnList.Add(resourceFile.ID, resourceFile)
     Next
     '------------------------------
 

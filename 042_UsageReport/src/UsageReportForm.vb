@@ -817,8 +817,8 @@ Public Class UsageReportForm
         Dim recordWithResoureAccessIdList As IEnumerable(Of Integer) = From resourcePair As KeyValuePair(Of Integer, ClkPackage.Resource) In CvLibraryData.ResourceList _
                                                                         Join resourceID In resourceIdList _
                                                                         On resourcePair.Key Equals resourceID _
-                                                                        Order By DirectCast(resourcePair.Value, ClkPackage.AttachedFile).RecordID _
-                                                                        Select DirectCast(resourcePair.Value, ClkPackage.AttachedFile).RecordID _
+                                                                        Order By resourcePair.Value.RecordID _
+                                                                        Select resourcePair.Value.RecordID _
                                                                         Distinct
 
         Return recordWithResoureAccessIdList.ToList
