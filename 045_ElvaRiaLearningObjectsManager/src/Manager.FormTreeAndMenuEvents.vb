@@ -233,7 +233,7 @@ Partial Public Class Manager
                                 ' The destination gets a new node built from the download item,
                                 ' and the dragged node stays in the source tree. This matches the
                                 ' Copy effect used by the drag.
-                                cvNode = New CVTreeNode(CType(itemDown, ObjectItem))
+                                cvNode = New CVTreeNode(itemDown)
                                 nodeDest.Nodes.Add(cvNode)
                                 nodeDest.Expand()
                                 ' A local folder source (index 1) is written to the database at
@@ -269,7 +269,7 @@ Partial Public Class Manager
                     itemDown.StatusDirectory = nodeFrom.CVObject.StatusDirectory
                     itemDown.Load(False)
 
-                    nodeFrom = New CVTreeNode(CType(itemDown, ObjectItem))
+                    nodeFrom = New CVTreeNode(itemDown)
                     nodeDest.Nodes.Add(nodeFrom)
                     nodeDest.Expand()
                     If sourceComboBox.SelectedIndex = 1 Then

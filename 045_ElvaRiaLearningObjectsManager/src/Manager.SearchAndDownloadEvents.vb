@@ -123,7 +123,7 @@ Partial Public Class Manager
 
                     ' The object ID is the zip's file name without its extension. A zip whose ID
                     ' is already in the local list is skipped without being opened.
-                    If DirectCast(cblObject, ObjectList).GetObject(strObjectID) Is Nothing Then
+                    If cblObject.GetObject(strObjectID) Is Nothing Then
                         blValidLORAZip = False
 
                         c1zResponse = New C1ZipFile()
@@ -264,7 +264,7 @@ Partial Public Class Manager
     Private Sub tvObjects_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tvObjects.DoubleClick
         Dim cvnCurrentNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
         Try
-            loadDetails(DirectCast(cvnCurrentNode.CVObject, ObjectItem))
+            loadDetails(cvnCurrentNode.CVObject)
             tbcManager.SelectedTab = tabDetails
         Catch ex As System.Exception
 
@@ -552,7 +552,7 @@ Partial Public Class Manager
             Dim ctnNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
 
             If ctnNode IsNot Nothing AndAlso ctnNode.GetNodeType = CVNodeType.CVObject Then
-                loadDetails(DirectCast(ctnNode.CVObject, ObjectItem))
+                loadDetails(ctnNode.CVObject)
             End If
         End If
     End Sub
@@ -727,7 +727,7 @@ Partial Public Class Manager
 
         If cvnCurrentNode.GetNodeType = CVNodeType.CVObject Then
             tbcManager.SelectedTab = tabDetails
-            loadDetails(DirectCast(cvnCurrentNode.CVObject, ObjectItem))
+            loadDetails(cvnCurrentNode.CVObject)
         End If
     End Sub
 
@@ -738,7 +738,7 @@ Partial Public Class Manager
             ' loadDetails must run before download, because download reads txtLoraxID. If the node
             ' is not a video, the ID already shown is used.
             tbcManager.SelectedTab = tabDetails
-            loadDetails(DirectCast(cvnCurrentNode.CVObject, ObjectItem))
+            loadDetails(cvnCurrentNode.CVObject)
         End If
         download()
     End Sub
