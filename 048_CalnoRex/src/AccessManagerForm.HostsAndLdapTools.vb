@@ -186,18 +186,18 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
     Private Sub elvaRiaGroupsTreeView_MouseMove(ByVal sender As Object, _
   ByVal e As System.Windows.Forms.MouseEventArgs) _
   Handles elvaRiaGroupsTreeView.MouseMove
-        Dim node As TreeNode = DirectCast(elvaRiaGroupsTreeView, TreeView).GetNodeAt(e.X, e.Y)
+        Dim node As TreeNode = elvaRiaGroupsTreeView.GetNodeAt(e.X, e.Y)
         Try
-            Dim item As TreeNode = DirectCast(elvaRiaGroupsTreeView, TreeView).GetNodeAt(e.X, e.Y)
+            Dim item As TreeNode = elvaRiaGroupsTreeView.GetNodeAt(e.X, e.Y)
             ' The tooltip is reassigned only when the node under the pointer changes, so moving
             ' within one node does not reset it. The node's Tag supplies the text, and an empty
             ' string clears it over blank space.
             If item IsNot HoveredItem Then
                 HoveredItem = item
                 If item Is Nothing Then
-                    Me.tooltip2.SetToolTip(DirectCast(elvaRiaGroupsTreeView, TreeView), "")
+                    Me.tooltip2.SetToolTip(elvaRiaGroupsTreeView, "")
                 Else
-                    Me.tooltip2.SetToolTip(DirectCast(elvaRiaGroupsTreeView, TreeView), node.Tag)
+                    Me.tooltip2.SetToolTip(elvaRiaGroupsTreeView, node.Tag)
                 End If
             End If
         Catch ex As Exception
