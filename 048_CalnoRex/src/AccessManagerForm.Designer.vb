@@ -42,9 +42,9 @@ Partial Class AccessManagerForm
     Private WithEvents LDAPEnableBtn As System.Windows.Forms.Button
     Private WithEvents eDirectoryRadioBtn As System.Windows.Forms.RadioButton
     Private WithEvents ActiveDirectoryRadioBtn As System.Windows.Forms.RadioButton
-    Private WithEvents TextBox1 As System.Windows.Forms.TextBox
-    Private WithEvents TextBox2 As System.Windows.Forms.TextBox
-    Private WithEvents Button1 As System.Windows.Forms.Button
+    Private WithEvents checkUserNameTextBox As System.Windows.Forms.TextBox
+    Private WithEvents checkPermissionValueTextBox As System.Windows.Forms.TextBox
+    Private WithEvents checkPermissionButton As System.Windows.Forms.Button
     Private WithEvents UKRatingIconList As System.Windows.Forms.ImageList
     Private WithEvents NZRatingIconList As System.Windows.Forms.ImageList
 

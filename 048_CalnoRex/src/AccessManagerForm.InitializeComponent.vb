@@ -94,11 +94,11 @@ Partial Public Class AccessManagerForm
         Me.GradientLabel3 = New ElvaRia.CvControls.GradientLabel
         Me.LDAPTools = New System.Windows.Forms.TabPage
         Me.diagnosticsBox = New System.Windows.Forms.GroupBox
-        Me.TextBox2 = New System.Windows.Forms.TextBox
-        Me.TextBox1 = New System.Windows.Forms.TextBox
+        Me.checkPermissionValueTextBox = New System.Windows.Forms.TextBox
+        Me.checkUserNameTextBox = New System.Windows.Forms.TextBox
         Me.HostResultListView = New System.Windows.Forms.ListView
         Me.ColumnHeader2 = New System.Windows.Forms.ColumnHeader
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.checkPermissionButton = New System.Windows.Forms.Button
         Me.diagnoseButton = New System.Windows.Forms.Button
         Me.sAMAccountNameAttributeResult = New System.Windows.Forms.Label
         Me.cnAttributeResult = New System.Windows.Forms.Label
@@ -874,10 +874,10 @@ Partial Public Class AccessManagerForm
         '
         'diagnosticsBox
         '
-        Me.diagnosticsBox.Controls.Add(Me.TextBox2)
-        Me.diagnosticsBox.Controls.Add(Me.TextBox1)
+        Me.diagnosticsBox.Controls.Add(Me.checkPermissionValueTextBox)
+        Me.diagnosticsBox.Controls.Add(Me.checkUserNameTextBox)
         Me.diagnosticsBox.Controls.Add(Me.HostResultListView)
-        Me.diagnosticsBox.Controls.Add(Me.Button1)
+        Me.diagnosticsBox.Controls.Add(Me.checkPermissionButton)
         Me.diagnosticsBox.Controls.Add(Me.diagnoseButton)
         Me.diagnosticsBox.Controls.Add(Me.sAMAccountNameAttributeResult)
         Me.diagnosticsBox.Controls.Add(Me.cnAttributeResult)
@@ -897,21 +897,21 @@ Partial Public Class AccessManagerForm
         Me.diagnosticsBox.TabStop = False
         Me.diagnosticsBox.Text = "Test Results"
         '
-        'TextBox2
+        'checkPermissionValueTextBox
         '
-        Me.TextBox2.Location = New System.Drawing.Point(192, 192)
-        Me.TextBox2.Name = "TextBox2"
-        Me.TextBox2.Size = New System.Drawing.Size(48, 20)
-        Me.TextBox2.TabIndex = 21
-        Me.TextBox2.Visible = False
+        Me.checkPermissionValueTextBox.Location = New System.Drawing.Point(192, 192)
+        Me.checkPermissionValueTextBox.Name = "checkPermissionValueTextBox"
+        Me.checkPermissionValueTextBox.Size = New System.Drawing.Size(48, 20)
+        Me.checkPermissionValueTextBox.TabIndex = 21
+        Me.checkPermissionValueTextBox.Visible = False
         '
-        'TextBox1
+        'checkUserNameTextBox
         '
-        Me.TextBox1.Location = New System.Drawing.Point(24, 192)
-        Me.TextBox1.Name = "TextBox1"
-        Me.TextBox1.Size = New System.Drawing.Size(152, 20)
-        Me.TextBox1.TabIndex = 20
-        Me.TextBox1.Visible = False
+        Me.checkUserNameTextBox.Location = New System.Drawing.Point(24, 192)
+        Me.checkUserNameTextBox.Name = "checkUserNameTextBox"
+        Me.checkUserNameTextBox.Size = New System.Drawing.Size(152, 20)
+        Me.checkUserNameTextBox.TabIndex = 20
+        Me.checkUserNameTextBox.Visible = False
         '
         'HostResultListView
         '
@@ -928,14 +928,14 @@ Partial Public Class AccessManagerForm
         '
         Me.ColumnHeader2.Width = 600
         '
-        'Button1
+        'checkPermissionButton
         '
-        Me.Button1.Location = New System.Drawing.Point(256, 192)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(136, 23)
-        Me.Button1.TabIndex = 17
-        Me.Button1.Text = "Check Permission"
-        Me.Button1.Visible = False
+        Me.checkPermissionButton.Location = New System.Drawing.Point(256, 192)
+        Me.checkPermissionButton.Name = "checkPermissionButton"
+        Me.checkPermissionButton.Size = New System.Drawing.Size(136, 23)
+        Me.checkPermissionButton.TabIndex = 17
+        Me.checkPermissionButton.Text = "Check Permission"
+        Me.checkPermissionButton.Visible = False
         '
         'diagnoseButton
         '

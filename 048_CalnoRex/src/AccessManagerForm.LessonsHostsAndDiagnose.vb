@@ -701,15 +701,15 @@ Partial Public Class AccessManagerForm
 
     End Function
 
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub checkPermissionButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles checkPermissionButton.Click
         ' A new manager is built on each click and is set up with profiles, the dataset and cached
         ' groups before the permission check.
         Dim manager As AccessManager = New AccessManager(dbConn.DataConnection)
         manager.InitialiseProfiles()
         manager.RefreshDataset()
         manager.CacheAllGroups()
-        ' Integer.Parse throws a FormatException when TextBox2 does not hold a whole number.
-        MsgBox("User has access ?: " & manager.DoesUserHavePermission(Me.TextBox1.Text, Integer.Parse(Me.TextBox2.Text)))
+        ' Integer.Parse throws a FormatException when checkPermissionValueTextBox does not hold a whole number.
+        MsgBox("User has access ?: " & manager.DoesUserHavePermission(Me.checkUserNameTextBox.Text, Integer.Parse(Me.checkPermissionValueTextBox.Text)))
     End Sub
 
 #End Region
