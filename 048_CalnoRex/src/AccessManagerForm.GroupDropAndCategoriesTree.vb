@@ -277,7 +277,7 @@ Partial Public Class AccessManagerForm
     ''' time.
     ''' </summary>
     Private Sub userNameTextBox_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles userNameTextBox.MouseHover
-        With tooltip1
+        With balloonToolTip
 
             .Style = CBalloonToolTip.ttStyleEnum.TTBalloon
             .Icon = CBalloonToolTip.ttIconType.TTIconInfo
@@ -292,7 +292,7 @@ Partial Public Class AccessManagerForm
 
     End Sub
     Private Sub ldapServerText_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs)
-        tooltip1.Destroy()
+        balloonToolTip.Destroy()
     End Sub
     Private Sub userNameTextBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles userNameTextBox.TextChanged
         ' The Save button is enabled only when the text differs from the stored snapshot. Typing
@@ -302,7 +302,7 @@ Partial Public Class AccessManagerForm
         End If
     End Sub
     Private Sub userNameTextBox_MouseLeave(ByVal sender As Object, ByVal e As EventArgs) Handles userNameTextBox.MouseLeave
-        tooltip1.Destroy()
+        balloonToolTip.Destroy()
     End Sub
 
     Private Sub accessAllowedListView_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles accessAllowedListView.KeyDown

@@ -149,19 +149,19 @@ Partial Public Class AccessManagerForm
                         ' balloon at the cursor says so and the edit restarts without saving.
                         If group.Text = e.Label.Trim() And Not e.Node.IsEditing Then
 
-                            tooltip1.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
-                            tooltip1.Icon = CBalloonToolTip.ttIconType.TTIconInfo
-                            tooltip1.Title = "ElvaRia Groups"
-                            tooltip1.TipText = "An Access Group of that name already exists"
-                            tooltip1.PopupOnDemand = True
-                            tooltip1.CreateToolTip(elvaRiaGroupsTreeView.Handle.ToInt32)
+                            balloonToolTip.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
+                            balloonToolTip.Icon = CBalloonToolTip.ttIconType.TTIconInfo
+                            balloonToolTip.Title = "ElvaRia Groups"
+                            balloonToolTip.TipText = "An Access Group of that name already exists"
+                            balloonToolTip.PopupOnDemand = True
+                            balloonToolTip.CreateToolTip(elvaRiaGroupsTreeView.Handle.ToInt32)
 
                             Dim pos As System.Drawing.Point
                             pos = e.Node.TreeView.PointToClient( _
                                        New System.Drawing.Point( _
                                                System.Windows.Forms.Cursor.Position.X, _
                                                System.Windows.Forms.Cursor.Position.Y))
-                            tooltip1.Show(pos.X, pos.Y, elvaRiaGroupsTreeView.Handle.ToInt32)
+                            balloonToolTip.Show(pos.X, pos.Y, elvaRiaGroupsTreeView.Handle.ToInt32)
 
                             elvaRiaGroupsTreeView.LabelEdit = True
                             e.Node.BeginEdit()
@@ -266,7 +266,7 @@ Partial Public Class AccessManagerForm
             elvaRiaGroupsTreeView.LabelEdit = False
 
 
-            tooltip1.Destroy()
+            balloonToolTip.Destroy()
             Try
                 ' The node moves in front of the first sibling whose text sorts after it; if none
                 ' does, it stays where it is. Errors here are swallowed because the database write

@@ -74,18 +74,18 @@ Partial Public Class AccessManagerForm
     ''' </summary>
     Private Sub HostComboBox_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles HostComboBox.MouseEnter
         If Me.HostComboBox.DropDownStyle = ComboBoxStyle.Simple Then
-            Me.tooltip1.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
-            Me.tooltip1.Icon = CBalloonToolTip.ttIconType.TTIconInfo
-            Me.tooltip1.Title = "LDAP Host"
-            Me.tooltip1.TipText = "Eg. LDAP://intranet.school.edu.au:389/DC=schoolname,DC=edu."
-            Me.tooltip1.PopupOnDemand = True
-            Me.tooltip1.CreateToolTip(Me.HostComboBox.Handle.ToInt32)
-            Me.tooltip1.Show(Me.HostComboBox.Width - 5, Me.HostComboBox.Height - 1, Me.HostComboBox.Handle.ToInt32)
+            Me.balloonToolTip.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
+            Me.balloonToolTip.Icon = CBalloonToolTip.ttIconType.TTIconInfo
+            Me.balloonToolTip.Title = "LDAP Host"
+            Me.balloonToolTip.TipText = "Eg. LDAP://intranet.school.edu.au:389/DC=schoolname,DC=edu."
+            Me.balloonToolTip.PopupOnDemand = True
+            Me.balloonToolTip.CreateToolTip(Me.HostComboBox.Handle.ToInt32)
+            Me.balloonToolTip.Show(Me.HostComboBox.Width - 5, Me.HostComboBox.Height - 1, Me.HostComboBox.Handle.ToInt32)
         End If
     End Sub
 
     Private Sub HostComboBox_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles HostComboBox.MouseLeave
-        Me.tooltip1.Destroy()
+        Me.balloonToolTip.Destroy()
     End Sub
 
 #End Region
@@ -178,7 +178,7 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
     End Sub
 
     Private Sub elvaRiaGroupsTreeView_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles elvaRiaGroupsTreeView.MouseLeave
-        Me.tooltip1.Destroy()
+        Me.balloonToolTip.Destroy()
     End Sub
 
     Private HoveredItem As TreeNode
@@ -195,9 +195,9 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
             If item IsNot HoveredItem Then
                 HoveredItem = item
                 If item Is Nothing Then
-                    Me.tooltip2.SetToolTip(elvaRiaGroupsTreeView, "")
+                    Me.groupsTreeToolTip.SetToolTip(elvaRiaGroupsTreeView, "")
                 Else
-                    Me.tooltip2.SetToolTip(elvaRiaGroupsTreeView, node.Tag)
+                    Me.groupsTreeToolTip.SetToolTip(elvaRiaGroupsTreeView, node.Tag)
                 End If
             End If
         Catch ex As Exception

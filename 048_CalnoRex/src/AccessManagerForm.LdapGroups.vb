@@ -16,14 +16,14 @@ Partial Class AccessManagerForm
     Private existingGroups As ArrayList
     Private member_mapped As String
     Private cn_mapped As String
-    Private tooltip1 As New CBalloonToolTip()
+    Private balloonToolTip As New CBalloonToolTip()
     Private editExisting As Boolean
     Private editExistingLabel As String
     Private groupFilter As String
     Private m_CurrentSelectedHostComboxIndex As Integer = 0
     Private m_CurrentLdapHostInfo As LdapHostInfo = Nothing
     Private _countryCode As String = "61"
-    Private tooltip2 As New System.Windows.Forms.ToolTip()
+    Private groupsTreeToolTip As New System.Windows.Forms.ToolTip()
 
     Private WithEvents refreshButton As System.Windows.Forms.Button
     Private WithEvents elvaRiaGroupsTreeView As TreeViewMS.TreeViewMS
