@@ -47,7 +47,7 @@ Partial Class Manager
     Private WithEvents lvElvaRiaCategories As System.Windows.Forms.ListView
     Private WithEvents categoryid As System.Windows.Forms.ColumnHeader
     Private WithEvents categoryname As System.Windows.Forms.ColumnHeader
-    Private WithEvents LinkLabel1 As System.Windows.Forms.LinkLabel
+    Private WithEvents lnkRefreshTreeView As System.Windows.Forms.LinkLabel
     Private WithEvents lblTags As System.Windows.Forms.Label
     Private WithEvents Panel3 As System.Windows.Forms.Panel
     Private WithEvents lblVersionDate As System.Windows.Forms.Label

@@ -57,7 +57,7 @@ Partial Public Class Manager
         Me.AssignButton = New System.Windows.Forms.Button
         Me.glLearningObjects = New ElvaRia.CvControls.GradientLabel
         Me.tvObjects = New System.Windows.Forms.TreeView
-        Me.LinkLabel1 = New System.Windows.Forms.LinkLabel
+        Me.lnkRefreshTreeView = New System.Windows.Forms.LinkLabel
         Me.tabSearch = New System.Windows.Forms.TabPage
         Me.GroupBox2 = New System.Windows.Forms.GroupBox
         Me.chkAllSources = New System.Windows.Forms.CheckBox
@@ -609,7 +609,7 @@ Partial Public Class Manager
         Me.ggpbxLOManage.Controls.Add(Me.AssignButton)
         Me.ggpbxLOManage.Controls.Add(Me.glLearningObjects)
         Me.ggpbxLOManage.Controls.Add(Me.tvObjects)
-        Me.ggpbxLOManage.Controls.Add(Me.LinkLabel1)
+        Me.ggpbxLOManage.Controls.Add(Me.lnkRefreshTreeView)
         Me.ggpbxLOManage.FlatStyle = System.Windows.Forms.FlatStyle.System
         Me.ggpbxLOManage.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.0!)
         Me.ggpbxLOManage.Location = New System.Drawing.Point(8, 8)
@@ -688,16 +688,16 @@ Partial Public Class Manager
         Me.tvObjects.Sorted = True
         Me.tvObjects.TabIndex = 30
         '
-        'LinkLabel1
+        'lnkRefreshTreeView
         '
-        Me.LinkLabel1.BackColor = System.Drawing.Color.Transparent
-        Me.LinkLabel1.Location = New System.Drawing.Point(784, 8)
-        Me.LinkLabel1.Name = "LinkLabel1"
-        Me.LinkLabel1.Size = New System.Drawing.Size(104, 23)
-        Me.LinkLabel1.TabIndex = 33
-        Me.LinkLabel1.TabStop = True
-        Me.LinkLabel1.Text = "refresh treeview"
-        Me.LinkLabel1.Visible = False
+        Me.lnkRefreshTreeView.BackColor = System.Drawing.Color.Transparent
+        Me.lnkRefreshTreeView.Location = New System.Drawing.Point(784, 8)
+        Me.lnkRefreshTreeView.Name = "lnkRefreshTreeView"
+        Me.lnkRefreshTreeView.Size = New System.Drawing.Size(104, 23)
+        Me.lnkRefreshTreeView.TabIndex = 33
+        Me.lnkRefreshTreeView.TabStop = True
+        Me.lnkRefreshTreeView.Text = "refresh treeview"
+        Me.lnkRefreshTreeView.Visible = False
         '
         'tabSearch
         '

@@ -765,7 +765,7 @@ Partial Public Class Manager
         End If
     End Sub
 
-    Private Sub LinkLabel1_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles LinkLabel1.LinkClicked
+    Private Sub lnkRefreshTreeView_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkRefreshTreeView.LinkClicked
         loadDataset()
         refreshCVCategories()
     End Sub

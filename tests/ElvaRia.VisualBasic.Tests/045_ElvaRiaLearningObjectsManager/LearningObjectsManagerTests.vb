@@ -182,7 +182,7 @@ Namespace LearningObjectsTests
                 objects.Columns.Add("CategoryID", GetType(Integer)) : objects.Columns.Add("Name") : objects.Columns.Add("LoraxID")
                 objects.Rows.Add(3, "Volcano explorer", "L1001")
                 scope.Field(Of DataSet)("globalDataset").Tables.AddRange({categories, objects})
-                scope.CallPrivate("LinkLabel1_LinkClicked", scope.Form, New LinkLabelLinkClickedEventArgs(Nothing))
+                scope.CallPrivate("lnkRefreshTreeView_LinkClicked", scope.Form, New LinkLabelLinkClickedEventArgs(Nothing))
 
                 Dim tree = scope.Ctl(Of TreeView)("tvCVCategories")
                 Assert.Equal({"Mathematics", "Science/Geology"}, ManagerScope.Texts(tree.Nodes(0)))
