@@ -205,7 +205,7 @@ Partial Public Class AccessManagerForm
         Return value.Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29").Replace(vbNullChar, "\00")
     End Function
 
-    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub AccessManagerForm_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         Try
             ' The LDAP loading thread is aborted so the form can close while a directory lookup is
             ' still running. Failures here are only traced, so closing is never blocked.

@@ -291,7 +291,7 @@ Partial Public Class AccessManagerForm
 
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub AccessManagerForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
             ' The connection is opened only to prove the database is reachable. Finally still
@@ -557,7 +557,7 @@ Partial Public Class AccessManagerForm
         End Try
 
         ' A missing or empty LDAP_Profile shows as Active Directory, matching the default written
-        ' in Form1_Load.
+        ' in AccessManagerForm_Load.
         If registryKey Is Nothing OrElse registryKey.GetValue("LDAP_Profile") Is Nothing Then
             currentProfileUsedLabel.Text = "Active Directory"
         ElseIf registryKey.GetValue("LDAP_Profile").Equals("") Then
@@ -565,7 +565,7 @@ Partial Public Class AccessManagerForm
         End If
         If registryKey IsNot Nothing Then registryKey.Close()
 
-        ' This reloads the profile file, replacing the dataset Form1_Load built. If the file is
+        ' This reloads the profile file, replacing the dataset AccessManagerForm_Load built. If the file is
         ' still unreadable, this throws to the caller.
         mappingDataset = New DataSet("Mappings")
         mappingDataset.ReadXml(CvLibraryServerInfo.ProfileConfigurationFilePath)

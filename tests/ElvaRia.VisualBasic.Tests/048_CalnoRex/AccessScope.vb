@@ -41,7 +41,7 @@ Namespace CalnoRexTests
             End Get
         End Property
 
-        ''' <summary>The profile file as Form1_Load writes it when there is none: one Active Directory profile.</summary>
+        ''' <summary>The profile file as AccessManagerForm_Load writes it when there is none: one Active Directory profile.</summary>
         Public Sub WriteDefaultProfiles()
             Dim ds As New DataSet("Mappings")
             Dim t = ds.Tables.Add("Mapping")
