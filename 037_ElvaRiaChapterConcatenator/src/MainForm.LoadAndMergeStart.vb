@@ -30,7 +30,7 @@ Partial Public Class MainForm
     ''' Startup runs only on a library server. It reads the paths and flags from the registry,
     ''' connects to the database, fills the grid and ticks every row.
     ''' </summary>
-    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         If Not String.IsNullOrEmpty(My.Settings.KbArticle) Then
             _kbArticle = My.Settings.KbArticle
         End If
@@ -276,7 +276,7 @@ Partial Public Class MainForm
         SelectAllDataGridViewItems(True)
     End Sub
 
-    Public Sub dataGridView1_CurrentCellDirtyStateChanged(ByVal sender As Object, ByVal e As EventArgs) Handles dgvVideos.CurrentCellDirtyStateChanged
+    Public Sub dgvVideos_CurrentCellDirtyStateChanged(ByVal sender As Object, ByVal e As EventArgs) Handles dgvVideos.CurrentCellDirtyStateChanged
         ' Committing right away makes CellValueChanged fire as soon as a checkbox is clicked, not
         ' when the cell loses focus.
         If dgvVideos.IsCurrentCellDirty Then
@@ -284,7 +284,7 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Public Sub dataGridView1_CellValueChanged(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles dgvVideos.CellValueChanged
+    Public Sub dgvVideos_CellValueChanged(ByVal sender As Object, ByVal e As DataGridViewCellEventArgs) Handles dgvVideos.CellValueChanged
         Try
             ' A RowIndex of -1 is the header row, which has no bound item.
             If (e.RowIndex >= 0) Then
@@ -330,7 +330,7 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' Returns False when DataPath is missing or its subfolders or the temp folder cannot be
-    ''' created. Form1_Load exits the application on False.
+    ''' created. MainForm_Load exits the application on False.
     ''' </summary>
     Private Function CheckPath() As Boolean
         Try
@@ -346,7 +346,7 @@ Partial Public Class MainForm
         End Try
 
         Try
-            ' DataPath always ends with a backslash, set in Form1_Load, which is why the later
+            ' DataPath always ends with a backslash, set in MainForm_Load, which is why the later
             ' entries append folder names directly.
             CvTempFileController.CreateDirectoryIfNotExists(DataPath + "\Resources\")
             CvTempFileController.CreateDirectoryIfNotExists(DataPath + "\Files\")

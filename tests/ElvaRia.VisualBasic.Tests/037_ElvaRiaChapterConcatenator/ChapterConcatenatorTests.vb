@@ -204,7 +204,7 @@ Namespace ChapterConcatenatorTests
                 home.SetValue("LocalCacheEnabled", 0)
             End Using
             Try
-                Dim ex = Assert.ThrowsAny(Of Exception)(Sub() FormRun.Run(Sub(r) r.Call("Form1_Load", r.Form, EventArgs.Empty)))
+                Dim ex = Assert.ThrowsAny(Of Exception)(Sub() FormRun.Run(Sub(r) r.Call("MainForm_Load", r.Form, EventArgs.Empty)))
                 Assert.IsType(Of NotImplementedException)(ex.InnerException.InnerException)
                 Assert.True(MainForm.isLocalManager)
                 Assert.Equal(dir & "Data\", MainForm.DataPath)
@@ -223,7 +223,7 @@ Namespace ChapterConcatenatorTests
         Public Sub ExitsOffTheLibraryServer()
             SetLibrary(New Dictionary(Of String, Object) From {{"DatabasePath", "/nonexistent/CVDB.mdb"}, {"DataPath", FormRun.Folder()}})
             Try
-                Dim r = FormRun.Run(Sub(run) run.Call("Form1_Load", run.Form, EventArgs.Empty))
+                Dim r = FormRun.Run(Sub(run) run.Call("MainForm_Load", run.Form, EventArgs.Empty))
                 Assert.False(MainForm.isLocalManager)
                 Assert.Contains(r.Boxes, Function(b) b.Contains("ElvaRia Publisher Service PC"))
             Finally
