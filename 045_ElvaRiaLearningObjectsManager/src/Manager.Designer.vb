@@ -22,8 +22,8 @@ Partial Class Manager
     Private WithEvents lblNodeSelection As System.Windows.Forms.Label
     Private WithEvents GroupBox1 As System.Windows.Forms.GroupBox
     Private WithEvents cmnuTvObjects As System.Windows.Forms.ContextMenu
-    Private WithEvents MenuItem1 As System.Windows.Forms.MenuItem
-    Private WithEvents MenuItem2 As System.Windows.Forms.MenuItem
+    Private WithEvents miObjectDetails As System.Windows.Forms.MenuItem
+    Private WithEvents miObjectDownload As System.Windows.Forms.MenuItem
     Private WithEvents lvCompleted As System.Windows.Forms.ListView
     Private WithEvents ColumnHeader12 As System.Windows.Forms.ColumnHeader
     Private WithEvents ColumnHeader13 As System.Windows.Forms.ColumnHeader

@@ -152,8 +152,8 @@ Partial Public Class Manager
         Me.prgDownload = New System.Windows.Forms.ProgressBar
         Me.lblDownloadStatus = New System.Windows.Forms.Label
         Me.cmnuTvObjects = New System.Windows.Forms.ContextMenu
-        Me.MenuItem1 = New System.Windows.Forms.MenuItem
-        Me.MenuItem2 = New System.Windows.Forms.MenuItem
+        Me.miObjectDetails = New System.Windows.Forms.MenuItem
+        Me.miObjectDownload = New System.Windows.Forms.MenuItem
         Me.cmnuDownloadList = New System.Windows.Forms.ContextMenu
         Me.miRetry = New System.Windows.Forms.MenuItem
         Me.miPause = New System.Windows.Forms.MenuItem
@@ -1608,17 +1608,17 @@ Partial Public Class Manager
         '
         'cmnuTvObjects
         '
-        Me.cmnuTvObjects.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem1, Me.MenuItem2})
+        Me.cmnuTvObjects.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.miObjectDetails, Me.miObjectDownload})
         '
-        'MenuItem1
+        'miObjectDetails
         '
-        Me.MenuItem1.Index = 0
-        Me.MenuItem1.Text = "Details"
+        Me.miObjectDetails.Index = 0
+        Me.miObjectDetails.Text = "Details"
         '
-        'MenuItem2
+        'miObjectDownload
         '
-        Me.MenuItem2.Index = 1
-        Me.MenuItem2.Text = "Download"
+        Me.miObjectDownload.Index = 1
+        Me.miObjectDownload.Text = "Download"
         '
         'cmnuDownloadList
         '

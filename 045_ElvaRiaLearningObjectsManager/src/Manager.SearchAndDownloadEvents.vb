@@ -722,7 +722,7 @@ Partial Public Class Manager
         btnSearch.Text = "Search"
     End Sub
 
-    Private Sub MenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem1.Click
+    Private Sub miObjectDetails_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles miObjectDetails.Click
         Dim cvnCurrentNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
 
         If cvnCurrentNode.GetNodeType = CVNodeType.CVObject Then
@@ -731,7 +731,7 @@ Partial Public Class Manager
         End If
     End Sub
 
-    Private Sub MenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem2.Click
+    Private Sub miObjectDownload_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles miObjectDownload.Click
         Dim cvnCurrentNode As CVTreeNode = DirectCast(tvObjects.SelectedNode, CVTreeNode)
 
         If cvnCurrentNode.GetNodeType = CVNodeType.CVObject Then
