@@ -574,8 +574,7 @@ namespace ElvaRia.Data.Local {
                 return ElvaRiaPackageUtil.ClkPackage.ObjectType.Background;
             }
             try {
-                ElvaRiaPackageUtil.ClkPackage.ObjectType objectType = ((ElvaRiaPackageUtil.ClkPackage.ObjectType)(recordRow.ObjectTypeID));
-                return objectType;
+                return ((ElvaRiaPackageUtil.ClkPackage.ObjectType)(recordRow.ObjectTypeID));
             }
             catch {
                 return ElvaRiaPackageUtil.ClkPackage.ObjectType.Background;

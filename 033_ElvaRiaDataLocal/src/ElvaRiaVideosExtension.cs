@@ -68,8 +68,7 @@ namespace ElvaRia.Data.Local
             where T : ICvCategory, new()
         {
             var foundRow = dsLib.CV_Categories.FirstOrDefault(c => c.ID == categoryId);
-            var category = CvdbReader.TransformCategoryInfo<T>(foundRow, null, childParentPair);
-            return category;
+            return CvdbReader.TransformCategoryInfo<T>(foundRow, null, childParentPair);
         }
 
         #endregion
