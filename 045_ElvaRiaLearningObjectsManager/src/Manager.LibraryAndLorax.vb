@@ -42,8 +42,6 @@ Partial Public Class Manager
             ' are then added in a single pass.
             While objList.IsDownloaded = False
                 Thread.Sleep(10)
-                Dim objLCount As Integer = objList.LoadedCount
-                Dim ic As Integer = objLCount
             End While
 
             loadFromSource(objList, 0, objList.LoadedCount - 1, True, False)
