@@ -744,7 +744,7 @@ Public Class AccessManager
                                     Next 'ouAccessGroupEntityRow
                                 Next 'Identifier
                                 ' Fix for GROUP bug reported on 19 Feb 2011
-                                Dim d As String = Nothing
+                                Dim primaryGroupPath As String = Nothing
                                 Dim fileSettingRecord As DirectoryEntry = Nothing
                                 Dim searchSettingRecord As DirectorySearcher = Nothing
                                 Dim resultsSettingRecord As SearchResultCollection = Nothing
@@ -753,16 +753,16 @@ Public Class AccessManager
                                     ' user with no memberOf attribute never reaches it, so
                                     ' their primary group adds nothing.
                                     If defaultProfile = "Active Directory" Then
-                                        d = ldapHost.Address.Substring(0, ldapHost.Address.LastIndexOf("/") + 1)
-                                        d += "<SID={0}>"
+                                        primaryGroupPath = ldapHost.Address.Substring(0, ldapHost.Address.LastIndexOf("/") + 1)
+                                        primaryGroupPath += "<SID={0}>"
                                         ' Active Directory leaves a user's primary group out
                                         ' of memberOf. This builds the primary group's SID
                                         ' from the user's objectSid with its last four bytes
                                         ' replaced by primaryGroupID, then binds to it with
                                         ' the <SID=hex> form. The primary group's access rows
                                         ' are then added like any other group's.
-                                        d = String.Format(d, BuildOctetString(CreatePrimaryGroupSID(result.Properties("objectSid")(0), result.Properties("primaryGroupID")(0))))
-                                        fileSettingRecord = New DirectoryEntry(d)
+                                        primaryGroupPath = String.Format(primaryGroupPath, BuildOctetString(CreatePrimaryGroupSID(result.Properties("objectSid")(0), result.Properties("primaryGroupID")(0))))
+                                        fileSettingRecord = New DirectoryEntry(primaryGroupPath)
                                         fileSettingRecord.AuthenticationType = AuthenticationTypes.None
                                         fileSettingRecord.Username = ldapHost.UserName
                                         fileSettingRecord.Password = ldapHost.Password
@@ -789,7 +789,7 @@ Public Class AccessManager
                                         Next
                                     End If
                                 Catch ex As Exception
-                                    Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, String.Format("Error while setting primary group at LDAP Server: {0}", d), "{ED890764-0B0D-4C44-A995-E26C116D0659}")
+                                    Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, String.Format("Error while setting primary group at LDAP Server: {0}", primaryGroupPath), "{ED890764-0B0D-4C44-A995-E26C116D0659}")
                                 Finally
                                     If resultsSettingRecord IsNot Nothing Then
                                         Try
