@@ -743,7 +743,7 @@ Public Class AccessManager
                                         Next 'accessGroupRow
                                     Next 'ouAccessGroupEntityRow
                                 Next 'Identifier
-                                ' Fix for GROUP bug reported on 19 Feb 2011
+                                ' The user's primary group is matched as well.
                                 Dim primaryGroupPath As String = Nothing
                                 Dim fileSettingRecord As DirectoryEntry = Nothing
                                 Dim searchSettingRecord As DirectorySearcher = Nothing
