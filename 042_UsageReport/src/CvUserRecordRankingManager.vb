@@ -124,23 +124,23 @@ Public Class CvUserRecordRankingManager
 
             ' Each command selects the library list that matches it. Unknown commands and unlisted
             ' files leave id at 0.
-            If command = 25 Then
+            If command = BinaryRequests.AudioChapter Then
                 If CvLibraryData.AudioChapterList.ContainsKey(fileId) Then
                     id = CvLibraryData.AudioChapterList(fileId).RecordID
                 End If
-            ElseIf command = 26 Then
+            ElseIf command = BinaryRequests.ImageFile Then
                 If CvLibraryData.ImageFileList.ContainsKey(fileId) Then
                     id = CvLibraryData.ImageFileList(fileId).RecordID
                 End If
-            ElseIf command = 27 Then
+            ElseIf command = BinaryRequests.LearningObjectFile Then
                 If CvLibraryData.LearningObjectList.ContainsKey(fileId) Then
                     id = CvLibraryData.LearningObjectList(fileId).RecordID
                 End If
-            ElseIf command = 3 Then
+            ElseIf command = BinaryRequests.ResourceFile Then
                 If CvLibraryData.ResourceList.ContainsKey(fileId) Then
                     id = CvLibraryData.ResourceList(fileId).RecordID
                 End If
-            ElseIf command = 1 Then
+            ElseIf command = BinaryRequests.VideoChapter Then
                 If CvLibraryData.VideoChapterList.ContainsKey(fileId) Then
                     id = CvLibraryData.VideoChapterList(fileId).RecordID
                 End If
