@@ -206,7 +206,7 @@ namespace ElvaRia.Data.Local {
             System.Collections.Generic.Dictionary<int, int> childParentPairList = new System.Collections.Generic.Dictionary<int, int>();
             System.Collections.Generic.Dictionary<int, T> libraryCategoryHash = new System.Collections.Generic.Dictionary<int, T>();
             T rootCategory = new T();
-            libraryCategoryHash.Add(0, rootCategory);
+            libraryCategoryHash.Add(ROOT_CATEGORY_ID, rootCategory);
             foreach (ElvaRiaPackageUtil.ElvaRiaVideo.CV_CategoriesRow categoryRow in (from categoryRow in this.dsLib.CV_Categories
                         orderby categoryRow.CategoryTitle, categoryRow.ID
                         select categoryRow)) {
@@ -258,9 +258,9 @@ namespace ElvaRia.Data.Local {
                 if (parentChildList[parentId].Contains(circularRefererId)) {
                     parentChildList[parentId].Remove(circularRefererId);
                 }
-                childParentPairList[circularRefererId] = 0;
-                if (!parentChildList[0].Contains(circularRefererId)) {
-                    parentChildList[0].Add(circularRefererId);
+                childParentPairList[circularRefererId] = ROOT_CATEGORY_ID;
+                if (!parentChildList[ROOT_CATEGORY_ID].Contains(circularRefererId)) {
+                    parentChildList[ROOT_CATEGORY_ID].Add(circularRefererId);
                 }
             }
         }

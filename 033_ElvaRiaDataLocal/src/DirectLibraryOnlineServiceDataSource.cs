@@ -262,7 +262,7 @@ namespace ElvaRia.Data.Local
             var libraryCategoryHash = new Dictionary<int, T> { };
 
             T categoryRoot = new T();
-            libraryCategoryHash.Add(0, categoryRoot);
+            libraryCategoryHash.Add(ROOT_CATEGORY_ID, categoryRoot);
 
             var lib = this.dsLib;
             foreach (var category in lib.CV_Categories.OrderBy((categoryRow) => categoryRow.CategoryTitle).ThenBy((categoryRow) => categoryRow.ID))
@@ -333,10 +333,10 @@ namespace ElvaRia.Data.Local
                     parentChildList[parentId].Remove(id);
 
                 // After this line the category is treated as top-level in both maps.
-                childParentPairList[id] = 0;
+                childParentPairList[id] = ROOT_CATEGORY_ID;
 
-                if (!parentChildList[0].Contains(id))
-                    parentChildList[0].Add(id);
+                if (!parentChildList[ROOT_CATEGORY_ID].Contains(id))
+                    parentChildList[ROOT_CATEGORY_ID].Add(id);
             }
         }
 
@@ -429,10 +429,10 @@ namespace ElvaRia.Data.Local
             Dictionary<int, TCvCategory> categoryHash = this.GetLibraryCategoryList<TCvCategory>();
 
             // Fallback: without a root, records are returned unsorted in dictionary order.
-            if (categoryHash.ContainsKey(0) == false)
+            if (categoryHash.ContainsKey(ROOT_CATEGORY_ID) == false)
                 return recordHash.Values.ToList();
 
-            var rootCategory = categoryHash[0];
+            var rootCategory = categoryHash[ROOT_CATEGORY_ID];
 
             List<TCvdbRecord> destRecordList = new List<TCvdbRecord>();
 
