@@ -22,11 +22,11 @@ namespace ElvaRia.Data.Local.Controllers.DataChangeMonitor
         /// <summary>
         /// Provide thread-safe when access public methods.
         /// </summary>
-        private int methodAccessToken = 0;
+        private int methodAccessToken = ThreadSafeAccessor.IDEL;
         /// <summary>
         /// Provide thread-safe when the sync-records changed event is handled.
         /// </summary>
-        private int dataAccessToken = 0;
+        private int dataAccessToken = ThreadSafeAccessor.IDEL;
 
         /// <summary>
         /// Start and Stop create or tear down the inner monitor only when this flag changes, so
@@ -83,8 +83,8 @@ namespace ElvaRia.Data.Local.Controllers.DataChangeMonitor
 
             disposing = false;
 
-            methodAccessToken = 0;
-            dataAccessToken = 0;
+            methodAccessToken = ThreadSafeAccessor.IDEL;
+            dataAccessToken = ThreadSafeAccessor.IDEL;
             monitoringStarted = false;
 
             databaseMonitor = null;
