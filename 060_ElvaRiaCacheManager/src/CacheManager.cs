@@ -1280,9 +1280,9 @@ namespace ElvaRia.Cache.Manager
             // 
             // lblHomeServiceVersion
             // 
-            this.lblHomeServiceVersion.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right)));
+            this.lblHomeServiceVersion.Anchor = (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right);
             this.lblHomeServiceVersion.BackColor = System.Drawing.Color.Transparent;
-            this.lblHomeServiceVersion.Font = new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
+            this.lblHomeServiceVersion.Font = new System.Drawing.Font("Microsoft Sans Serif", 8.25F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, 0);
             this.lblHomeServiceVersion.ForeColor = System.Drawing.Color.Black;
             this.lblHomeServiceVersion.Location = new System.Drawing.Point(440, 44);
             this.lblHomeServiceVersion.Name = "lblHomeServiceVersion";

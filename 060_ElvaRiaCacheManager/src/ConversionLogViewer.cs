@@ -428,8 +428,8 @@ namespace ElvaRia.Cache.Manager
             // 
             // m_rtbConversionLog
             // 
-            this.m_rtbConversionLog.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left)
-                        | System.Windows.Forms.AnchorStyles.Right)));
+            this.m_rtbConversionLog.Anchor = ((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left)
+                        | System.Windows.Forms.AnchorStyles.Right);
             this.m_rtbConversionLog.Location = new System.Drawing.Point(16, 24);
             this.m_rtbConversionLog.Name = "m_rtbConversionLog";
             this.m_rtbConversionLog.ReadOnly = true;
@@ -455,7 +455,7 @@ namespace ElvaRia.Cache.Manager
             // 
             // m_pbgConversionProgress
             // 
-            this.m_pbgConversionProgress.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left)));
+            this.m_pbgConversionProgress.Anchor = (System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left);
             this.m_pbgConversionProgress.Location = new System.Drawing.Point(16, 170);
             this.m_pbgConversionProgress.Name = "m_pbgConversionProgress";
             this.m_pbgConversionProgress.Size = new System.Drawing.Size(456, 20);
@@ -464,7 +464,7 @@ namespace ElvaRia.Cache.Manager
             // 
             // lblProgress
             // 
-            this.lblProgress.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left)));
+            this.lblProgress.Anchor = (System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left);
             this.lblProgress.Location = new System.Drawing.Point(16, 154);
             this.lblProgress.Name = "lblProgress";
             this.lblProgress.Size = new System.Drawing.Size(456, 13);

@@ -53,8 +53,8 @@ namespace ElvaRia.Cache.Manager
             // label1
             // 
             this.label1.FlatStyle = System.Windows.Forms.FlatStyle.System;
-            this.label1.Font = new System.Drawing.Font("Microsoft Sans Serif", 14.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, ((System.Byte)(0)));
-            this.label1.ForeColor = System.Drawing.Color.FromArgb(((System.Byte)(26)), ((System.Byte)(38)), ((System.Byte)(52)));
+            this.label1.Font = new System.Drawing.Font("Microsoft Sans Serif", 14.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, 0);
+            this.label1.ForeColor = System.Drawing.Color.FromArgb(26, 38, 52);
             this.label1.Location = new System.Drawing.Point(12, 16);
             this.label1.Name = "label1";
             this.label1.Size = new System.Drawing.Size(232, 24);
@@ -63,7 +63,7 @@ namespace ElvaRia.Cache.Manager
             // 
             // label2
             // 
-            this.label2.BackColor = System.Drawing.Color.FromArgb(((System.Byte)(26)), ((System.Byte)(38)), ((System.Byte)(52)));
+            this.label2.BackColor = System.Drawing.Color.FromArgb(26, 38, 52);
             this.label2.Location = new System.Drawing.Point(12, 44);
             this.label2.Name = "label2";
             this.label2.Size = new System.Drawing.Size(500, 1);

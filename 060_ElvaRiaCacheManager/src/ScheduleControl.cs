@@ -796,7 +796,7 @@ namespace ElvaRia.Cache.Manager
             // 
             // chkWirelessEnabled
             // 
-            this.chkWirelessEnabled.Font = new System.Drawing.Font("Microsoft Sans Serif", 6.75F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
+            this.chkWirelessEnabled.Font = new System.Drawing.Font("Microsoft Sans Serif", 6.75F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, 0);
             this.chkWirelessEnabled.Location = new System.Drawing.Point(105, 53);
             this.chkWirelessEnabled.Name = "chkWirelessEnabled";
             this.chkWirelessEnabled.Size = new System.Drawing.Size(153, 17);

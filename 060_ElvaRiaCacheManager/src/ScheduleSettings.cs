@@ -93,10 +93,10 @@ namespace ElvaRia.Cache.Manager
                 hdlMachineCacheCookieKey = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\ElvaRia\ElvaRia Home");
                 // LocalCacheEnabled is 0 only for NeverRun and 1 for every other schedule.
                 if (m_csdSchedule == ConversionSchedule.NeverRun) {
-                    hdlMachineCacheCookieKey.SetValue("LocalCacheEnabled", (int)0);
+                    hdlMachineCacheCookieKey.SetValue("LocalCacheEnabled", 0);
                 }
                 else {
-                    hdlMachineCacheCookieKey.SetValue("LocalCacheEnabled", (int)1);
+                    hdlMachineCacheCookieKey.SetValue("LocalCacheEnabled", 1);
                 }
 
                 return true;
