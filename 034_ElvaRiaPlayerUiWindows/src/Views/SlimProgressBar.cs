@@ -352,7 +352,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
             // 
             // picForeground
             // 
-            this.picForeground.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom)));
+            this.picForeground.Anchor = (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom);
             this.picForeground.Location = new System.Drawing.Point(0, 0);
             this.picForeground.Name = "picForeground";
             this.picForeground.Size = new System.Drawing.Size(211, 130);

@@ -222,8 +222,8 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels
             // 
             // lblPortraitName
             // 
-            this.lblPortraitName.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) | System.Windows.Forms.AnchorStyles.Right)));
-            this.lblPortraitName.Font = new System.Drawing.Font("Segoe UI", 9.75F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
+            this.lblPortraitName.Anchor = ((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) | System.Windows.Forms.AnchorStyles.Right);
+            this.lblPortraitName.Font = new System.Drawing.Font("Segoe UI", 9.75F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, 0);
             this.lblPortraitName.ForeColor = System.Drawing.Color.OrangeRed;
             this.lblPortraitName.Location = new System.Drawing.Point(3, 507);
             this.lblPortraitName.Name = "lblPortraitName";
@@ -234,7 +234,7 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels
             // 
             // picPortrait
             // 
-            this.picPortrait.Anchor = ((System.Windows.Forms.AnchorStyles)((((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom) | System.Windows.Forms.AnchorStyles.Left) | System.Windows.Forms.AnchorStyles.Right)));
+            this.picPortrait.Anchor = (((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom) | System.Windows.Forms.AnchorStyles.Left) | System.Windows.Forms.AnchorStyles.Right);
             this.picPortrait.BackgroundImageLayout = System.Windows.Forms.ImageLayout.Zoom;
             this.picPortrait.Location = new System.Drawing.Point(0, 0);
             this.picPortrait.Name = "picPortrait";
@@ -245,8 +245,8 @@ namespace ElvaRia.Player.Ui.Windows.Views.FrontPagePanels
             // lnkPortraitName
             // 
             this.lnkPortraitName.ActiveLinkColor = System.Drawing.SystemColors.ControlDarkDark;
-            this.lnkPortraitName.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) | System.Windows.Forms.AnchorStyles.Right)));
-            this.lnkPortraitName.Font = new System.Drawing.Font("Segoe UI", 9.75F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, ((byte)(0)));
+            this.lnkPortraitName.Anchor = ((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) | System.Windows.Forms.AnchorStyles.Right);
+            this.lnkPortraitName.Font = new System.Drawing.Font("Segoe UI", 9.75F, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, 0);
             this.lnkPortraitName.ForeColor = System.Drawing.SystemColors.ControlDarkDark;
             this.lnkPortraitName.LinkBehavior = System.Windows.Forms.LinkBehavior.HoverUnderline;
             this.lnkPortraitName.LinkColor = System.Drawing.SystemColors.ControlDarkDark;
