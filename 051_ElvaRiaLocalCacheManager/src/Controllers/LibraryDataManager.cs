@@ -173,7 +173,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
         private LibraryCategory CreateSingleLibraryCategory(CategoryData categoryData)
         {
-            return (LibraryCategory)((IModelController)((IServiceProvider)this).GetService<LibraryCategoryController>()).CreateModel(new LibraryCategoryController.Parameter()
+            return (LibraryCategory)((IModelController)this.GetService<LibraryCategoryController>()).CreateModel(new LibraryCategoryController.Parameter()
             {
                 Id = categoryData.Id,
                 ParentId = categoryData.ParentId,
@@ -183,7 +183,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
         private LibraryVideo CreateLibraryVideo(VideoData videoData, LibraryCategory category)
         {
-            return (LibraryVideo)((IModelController)((IServiceProvider)this).GetService<LibraryVideoController>()).CreateModel(new LibraryVideoController.Parameter()
+            return (LibraryVideo)((IModelController)this.GetService<LibraryVideoController>()).CreateModel(new LibraryVideoController.Parameter()
             {
                 ParentId = videoData.ParentId,
                 Id = videoData.Id,
@@ -196,7 +196,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
         private LibraryChapter CreateLibraryChapter(ChapterData chapterData, LibraryVideo video)
         {
-            return (LibraryChapter)((IModelController)((IServiceProvider)this).GetService<LibraryChapterController>()).CreateModel(new LibraryChapterController.Parameter()
+            return (LibraryChapter)((IModelController)this.GetService<LibraryChapterController>()).CreateModel(new LibraryChapterController.Parameter()
             {
                 Id = chapterData.Id,
                 ParentId = video.Id,
@@ -209,7 +209,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
         private void LoadCategories(LibraryCategory category)
         {
-            var childCategories = ((IServiceProvider)this).GetService<ICvdbDataReader>().GetChildCategories(category.Id);
+            var childCategories = this.GetService<ICvdbDataReader>().GetChildCategories(category.Id);
             foreach (var childCategory in childCategories)
             {
                 var childLibraryCategory = CreateSingleLibraryCategory(childCategory);
@@ -223,7 +223,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
         private void LoadChapters(LibraryVideo video)
         {
-            ICvdbDataReader reader = ((IServiceProvider)this).GetService<ICvdbDataReader>();
+            ICvdbDataReader reader = this.GetService<ICvdbDataReader>();
             ChapterData[] chapterDataArray = null;
             // Any ObjectType other than 1 reads audio chapters.
             if (video.IsVideoObject)
@@ -245,7 +245,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
 
         private void LoadVideos(LibraryCategory category)
         {
-            var childVideos = ((IServiceProvider)this).GetService<ICvdbDataReader>().GetChildVideos(category.Id);
+            var childVideos = this.GetService<ICvdbDataReader>().GetChildVideos(category.Id);
             foreach (var childVideo in childVideos)
             {
                 var libraryVideo = CreateLibraryVideo(childVideo, category);
@@ -280,7 +280,7 @@ namespace ElvaRia.LocalCache.Manager.Controllers
             {
                 OnProcessStarted(e);
 
-                ICvdbDataReader reader = ((IServiceProvider)this).GetService<ICvdbDataReader>();
+                ICvdbDataReader reader = this.GetService<ICvdbDataReader>();
 
                 LibraryCategory rootCategory = para.RootLibraryCategoryModel;
 

@@ -129,7 +129,7 @@ namespace ElvaRia.LocalCache.Manager.ModelControllers
         private LibraryCategory GetModel(Parameter para)
         {
             if (_categories.ContainsKey(para.Id))
-                return _categories[para.Id] as LibraryCategory;
+                return _categories[para.Id];
             return null;
         }
 

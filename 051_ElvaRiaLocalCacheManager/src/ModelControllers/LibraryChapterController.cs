@@ -138,7 +138,7 @@ namespace ElvaRia.LocalCache.Manager.ModelControllers
         private LibraryChapter GetModel(Parameter para)
         {
             if (models.ContainsKey(para.Id))
-                return models[para.Id] as LibraryChapter;
+                return models[para.Id];
 
             return null;
         }
@@ -150,7 +150,7 @@ namespace ElvaRia.LocalCache.Manager.ModelControllers
 
         private void Unregister(Parameter para)
         {
-            var model = models[para.Id] as LibraryChapter;
+            var model = models[para.Id];
             models.Remove(para.Id);
         }
 
