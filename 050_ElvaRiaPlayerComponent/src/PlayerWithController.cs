@@ -755,9 +755,9 @@ namespace ElvaRia.PlayerComponent
             // 
             // pnlPlayerRender
             // 
-            this.pnlPlayerRender.Anchor = ((System.Windows.Forms.AnchorStyles)((((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom) 
+            this.pnlPlayerRender.Anchor = (((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Bottom) 
                         | System.Windows.Forms.AnchorStyles.Left) 
-                        | System.Windows.Forms.AnchorStyles.Right)));
+                        | System.Windows.Forms.AnchorStyles.Right);
             this.pnlPlayerRender.Location = new System.Drawing.Point(0, 0);
             this.pnlPlayerRender.Name = "pnlPlayerRender";
             this.pnlPlayerRender.Size = new System.Drawing.Size(424, 228);
@@ -766,8 +766,8 @@ namespace ElvaRia.PlayerComponent
             // 
             // pnlPlaybackControl
             // 
-            this.pnlPlaybackControl.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) 
-                        | System.Windows.Forms.AnchorStyles.Right)));
+            this.pnlPlaybackControl.Anchor = ((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) 
+                        | System.Windows.Forms.AnchorStyles.Right);
             this.pnlPlaybackControl.Controls.Add(this.btnNextClip);
             this.pnlPlaybackControl.Controls.Add(this.btnPreviousClip);
             this.pnlPlaybackControl.Controls.Add(this.ctrlVolumeIndicator);
@@ -809,7 +809,7 @@ namespace ElvaRia.PlayerComponent
             // 
             // ctrlVolumeIndicator
             // 
-            this.ctrlVolumeIndicator.Anchor = ((System.Windows.Forms.AnchorStyles)((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right)));
+            this.ctrlVolumeIndicator.Anchor = (System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Right);
             this.ctrlVolumeIndicator.Location = new System.Drawing.Point(337, 2);
             this.ctrlVolumeIndicator.Name = "ctrlVolumeIndicator";
             this.ctrlVolumeIndicator.Size = new System.Drawing.Size(84, 29);
@@ -854,8 +854,8 @@ namespace ElvaRia.PlayerComponent
             // 
             // skbVideoProgress
             // 
-            this.skbVideoProgress.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) 
-                        | System.Windows.Forms.AnchorStyles.Right)));
+            this.skbVideoProgress.Anchor = ((System.Windows.Forms.AnchorStyles.Bottom | System.Windows.Forms.AnchorStyles.Left) 
+                        | System.Windows.Forms.AnchorStyles.Right);
             this.skbVideoProgress.Location = new System.Drawing.Point(0, 228);
             this.skbVideoProgress.Name = "skbVideoProgress";
             this.skbVideoProgress.Size = new System.Drawing.Size(424, 13);

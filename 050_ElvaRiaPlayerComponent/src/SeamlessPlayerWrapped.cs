@@ -395,13 +395,13 @@ namespace ElvaRia.PlayerComponent
         {
             switch (eventCode)
             {
-                case (int)32780:
+                case 32780:
                     OnClipBoundaryInSeekingEvent();
                     break;
-                case (int)1:
+                case 1:
                     OnEndOfVideoEvent();
                     break;
-                case (int)32779:
+                case 32779:
                     OnStartOfVideoInSeekingEvent();
                     break;
             }

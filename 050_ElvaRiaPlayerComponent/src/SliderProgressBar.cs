@@ -138,7 +138,7 @@ namespace ElvaRia.PlayerComponent {
             this.sldProgress.ButtonAccentColor = Color.SkyBlue;
             this.sldProgress.ButtonBorderColor = Color.Azure;
             this.sldProgress.ButtonColor = Color.RoyalBlue;
-            this.sldProgress.ButtonCornerRadius = ((uint)(4u));
+            this.sldProgress.ButtonCornerRadius = 4u;
             this.sldProgress.ButtonSize = new Size(10, 16);
             this.sldProgress.ButtonStyle = MediaSlider.ButtonType.RoundedRectOverlap;
             this.sldProgress.ContextMenuStrip = null;
