@@ -97,10 +97,10 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
 
             bool toShow = false;
 
-            int currentProgress = (int)e.CurrentProgress;
-            int totalProgress = (int)e.TotalProgress;
+            int currentProgress = e.CurrentProgress;
+            int totalProgress = e.TotalProgress;
 
-            // Both counts are truncated to int first. A total of zero or less gives 0 instead of
+            // A total of zero or less gives 0 instead of
             // dividing by zero. 3 of 8 gives 37, since the result is truncated.
             int percentage = totalProgress <= 0 ? 0 : (int)(currentProgress * 100.0 / totalProgress);
 
