@@ -233,8 +233,7 @@ namespace ElvaRia.Player.Ui.Windows.Views
 
         private int GetMarqueeWidth()
         {
-            int marqueeWidth = (int)(this.Width * MARQUEE_WIDTH_SCALE);
-            return marqueeWidth;
+            return (int)(this.Width * MARQUEE_WIDTH_SCALE);
         }
 
 

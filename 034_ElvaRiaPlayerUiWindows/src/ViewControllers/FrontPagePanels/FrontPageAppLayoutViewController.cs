@@ -193,8 +193,7 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels
             int targetWidth = (int)Math.Floor(corePanelArea.Width * this.descriptionWidthScale),
                 targetHeight = (int)Math.Floor(corePanelArea.Height * this.descriptionHeightScale);
 
-            Rectangle descriptionArea = new Rectangle(targetPositionX, targetPositionY, targetWidth, targetHeight);
-            return descriptionArea;
+            return new Rectangle(targetPositionX, targetPositionY, targetWidth, targetHeight);
         }
 
         private Rectangle GetPlateArea(Rectangle corePanelArea, int widthOffset, int heightOffset)
@@ -205,8 +204,7 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels
             int targetWidth = (int)Math.Floor(corePanelArea.Width * this.plateWidthScale),
                 targetHeight = (int)Math.Floor(corePanelArea.Height * this.plateHeightScale);
 
-            Rectangle plateArea = new Rectangle(targetPositionX, targetPositionY, targetWidth, targetHeight);
-            return plateArea;
+            return new Rectangle(targetPositionX, targetPositionY, targetWidth, targetHeight);
         }
         private void UpdateDescriptionPanelInfo(PanelInfo mainPanelInfo)
         {

@@ -23,8 +23,7 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels {
             int width = area.Width - padding.Left - padding.Right;
             int height = area.Height - padding.Top - padding.Bottom;
 
-            Rectangle rect = new Rectangle(left, top, width, height);
-            return rect;
+            return new Rectangle(left, top, width, height);
         }
 
         /// <summary>
@@ -48,8 +47,7 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels {
                 height += (actualArea.Height - y) / 2;
             }
 
-            Rectangle rect = new Rectangle(width, height, x, y);
-            return rect;
+            return new Rectangle(width, height, x, y);
         }
 
         public static Rectangle GetScaledOffsetArea(Rectangle actualArea, int widthOffset, int heightOffset, double widthToAreaScale, double heightToArea) {
@@ -59,8 +57,7 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels {
             int width = (int)Math.Floor(actualArea.Width * widthToAreaScale);
             int height = (int)Math.Floor(actualArea.Height * heightToArea);
 
-            Rectangle rectangle = new Rectangle(x, y, width, height);
-            return rectangle;
+            return new Rectangle(x, y, width, height);
         }
 
         public static void UpdatePanelDimension(Control panel, PanelInfo panelInfo) {

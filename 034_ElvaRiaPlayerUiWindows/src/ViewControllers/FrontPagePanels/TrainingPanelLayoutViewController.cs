@@ -260,8 +260,7 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels
         {
             // The constructor always fills the dictionary with portraitCount entries, so this
             // returns a PanelInfo, not null.
-            PanelInfo firstPortrait = this.portraitLayouts.FirstOrDefault().Value;
-            return firstPortrait;
+            return this.portraitLayouts.FirstOrDefault().Value;
         }
 
         private void SetPanelInfo(PanelInfo panelInfo, int left, int top, int width, int height)
