@@ -112,8 +112,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
         {
             Parameter para = (Parameter)parameter;
             // The parameter is ignored; this returns null until CreateViewModel has run.
-            LibraryContentViewModel viewModel = GetViewModel(para);
-            return viewModel;
+            return GetViewModel(para);
         }
 
         void IViewModelController.RemoveViewModel(object parameter)

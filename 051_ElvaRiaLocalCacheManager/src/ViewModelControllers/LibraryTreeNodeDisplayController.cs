@@ -82,8 +82,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
         /// <returns></returns>
         bool ILibraryTreeNodeDisplayController.IsEnabled(LibraryBaseData model)
         {
-            bool isEnabled = IsLibraryDataEnabled(model);
-            return isEnabled;
+            return IsLibraryDataEnabled(model);
         }
 
         /// <summary>
@@ -93,8 +92,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
         /// <returns></returns>
         bool ILibraryTreeNodeDisplayController.IsVisible(LibraryBaseData model)
         {
-            bool isVisible = IsLibraryDataVisible(model);
-            return isVisible;
+            return IsLibraryDataVisible(model);
         }
 
         /// <summary>
