@@ -33,21 +33,21 @@ namespace ElvaRia.Player.Ui.Windows.ViewControllers.FrontPagePanels {
         public static Rectangle GetScaledArea(Rectangle actualArea, double originalScale) {
             double maxScale = PanelInfo.GetScale(actualArea.Width, actualArea.Height);
 
-            int width = actualArea.X;
-            int height = actualArea.Y;
-            int x = actualArea.Width;
-            int y = actualArea.Height;
+            int x = actualArea.X;
+            int y = actualArea.Y;
+            int width = actualArea.Width;
+            int height = actualArea.Height;
 
             if (maxScale > originalScale) {
-                x = (int)Math.Floor(y * originalScale);
-                width += (actualArea.Width - x) / 2;
+                width = (int)Math.Floor(height * originalScale);
+                x += (actualArea.Width - width) / 2;
 
             } else if (maxScale < originalScale) {
-                y = (int)Math.Floor(x / originalScale);
-                height += (actualArea.Height - y) / 2;
+                height = (int)Math.Floor(width / originalScale);
+                y += (actualArea.Height - height) / 2;
             }
 
-            return new Rectangle(width, height, x, y);
+            return new Rectangle(x, y, width, height);
         }
 
         public static Rectangle GetScaledOffsetArea(Rectangle actualArea, int widthOffset, int heightOffset, double widthToAreaScale, double heightToArea) {
