@@ -13,12 +13,12 @@ namespace ElvaRia.Cache.Manager
         /// <summary>
         /// Heading for the detected home user.
         /// </summary>
-        private System.Windows.Forms.Label label1;
+        private System.Windows.Forms.Label lblTitle;
         /// <summary>
         /// One pixel high with the heading's colour, so it shows as an underline and its text never
         /// appears.
         /// </summary>
-        private System.Windows.Forms.Label label2;
+        private System.Windows.Forms.Label lblTitleUnderline;
         private System.ComponentModel.Container components = null;
 
         public HomeUserControl()
@@ -46,34 +46,34 @@ namespace ElvaRia.Cache.Manager
 
         private void InitializeComponent()
         {
-            this.label1 = new System.Windows.Forms.Label();
-            this.label2 = new System.Windows.Forms.Label();
+            this.lblTitle = new System.Windows.Forms.Label();
+            this.lblTitleUnderline = new System.Windows.Forms.Label();
             this.SuspendLayout();
             // 
-            // label1
+            // lblTitle
             // 
-            this.label1.FlatStyle = System.Windows.Forms.FlatStyle.System;
-            this.label1.Font = new System.Drawing.Font("Microsoft Sans Serif", 14.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, 0);
-            this.label1.ForeColor = System.Drawing.Color.FromArgb(26, 38, 52);
-            this.label1.Location = new System.Drawing.Point(12, 16);
-            this.label1.Name = "label1";
-            this.label1.Size = new System.Drawing.Size(232, 24);
-            this.label1.TabIndex = 0;
-            this.label1.Text = "Home User Detected";
+            this.lblTitle.FlatStyle = System.Windows.Forms.FlatStyle.System;
+            this.lblTitle.Font = new System.Drawing.Font("Microsoft Sans Serif", 14.25F, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, 0);
+            this.lblTitle.ForeColor = System.Drawing.Color.FromArgb(26, 38, 52);
+            this.lblTitle.Location = new System.Drawing.Point(12, 16);
+            this.lblTitle.Name = "lblTitle";
+            this.lblTitle.Size = new System.Drawing.Size(232, 24);
+            this.lblTitle.TabIndex = 0;
+            this.lblTitle.Text = "Home User Detected";
             // 
-            // label2
+            // lblTitleUnderline
             // 
-            this.label2.BackColor = System.Drawing.Color.FromArgb(26, 38, 52);
-            this.label2.Location = new System.Drawing.Point(12, 44);
-            this.label2.Name = "label2";
-            this.label2.Size = new System.Drawing.Size(500, 1);
-            this.label2.TabIndex = 1;
-            this.label2.Text = "label2";
+            this.lblTitleUnderline.BackColor = System.Drawing.Color.FromArgb(26, 38, 52);
+            this.lblTitleUnderline.Location = new System.Drawing.Point(12, 44);
+            this.lblTitleUnderline.Name = "lblTitleUnderline";
+            this.lblTitleUnderline.Size = new System.Drawing.Size(500, 1);
+            this.lblTitleUnderline.TabIndex = 1;
+            this.lblTitleUnderline.Text = "label2";
             // 
             // HomeUserControl
             // 
-            this.Controls.Add(this.label2);
-            this.Controls.Add(this.label1);
+            this.Controls.Add(this.lblTitleUnderline);
+            this.Controls.Add(this.lblTitle);
             this.Name = "HomeUserControl";
             this.Size = new System.Drawing.Size(522, 448);
             this.ResumeLayout(false);
