@@ -25,7 +25,7 @@ namespace ElvaRia.Wizard.Library.Proxy
         private System.Windows.Forms.CheckBox chkBypassLocal;
         private System.Windows.Forms.RadioButton rdoAutoProxyConfigure;
         private System.Windows.Forms.CheckBox chkRequireAuthenticate;
-        private System.Windows.Forms.Label label2;
+        private System.Windows.Forms.Label lblConfirmPassword;
         private System.Windows.Forms.TextBox confirmPasswordTextBox;
         private System.Windows.Forms.Button NextButton;
         private System.Windows.Forms.Button PreviousButton;
@@ -68,7 +68,7 @@ namespace ElvaRia.Wizard.Library.Proxy
             this.chkBypassLocal = new System.Windows.Forms.CheckBox();
             this.rdoAutoProxyConfigure = new System.Windows.Forms.RadioButton();
             this.grpAuthentication = new System.Windows.Forms.GroupBox();
-            this.label2 = new System.Windows.Forms.Label();
+            this.lblConfirmPassword = new System.Windows.Forms.Label();
             this.confirmPasswordTextBox = new System.Windows.Forms.TextBox();
             this.lblAuthenticateUserName = new System.Windows.Forms.Label();
             this.lblAuthenticatePassword = new System.Windows.Forms.Label();
@@ -252,7 +252,7 @@ namespace ElvaRia.Wizard.Library.Proxy
             // 
             this.grpAuthentication.Anchor = ((System.Windows.Forms.AnchorStyles)(((System.Windows.Forms.AnchorStyles.Top | System.Windows.Forms.AnchorStyles.Left) 
             | System.Windows.Forms.AnchorStyles.Right)));
-            this.grpAuthentication.Controls.Add(this.label2);
+            this.grpAuthentication.Controls.Add(this.lblConfirmPassword);
             this.grpAuthentication.Controls.Add(this.confirmPasswordTextBox);
             this.grpAuthentication.Controls.Add(this.lblAuthenticateUserName);
             this.grpAuthentication.Controls.Add(this.lblAuthenticatePassword);
@@ -264,15 +264,15 @@ namespace ElvaRia.Wizard.Library.Proxy
             this.grpAuthentication.TabIndex = 2;
             this.grpAuthentication.TabStop = false;
             // 
-            // label2
+            // lblConfirmPassword
             // 
-            this.label2.AutoSize = true;
-            this.label2.ForeColor = System.Drawing.Color.FromArgb(((int)(((byte)(119)))), ((int)(((byte)(119)))), ((int)(((byte)(119)))));
-            this.label2.Location = new System.Drawing.Point(5, 69);
-            this.label2.Name = "label2";
-            this.label2.Size = new System.Drawing.Size(126, 14);
-            this.label2.TabIndex = 4;
-            this.label2.Text = "Confirm Password:";
+            this.lblConfirmPassword.AutoSize = true;
+            this.lblConfirmPassword.ForeColor = System.Drawing.Color.FromArgb(((int)(((byte)(119)))), ((int)(((byte)(119)))), ((int)(((byte)(119)))));
+            this.lblConfirmPassword.Location = new System.Drawing.Point(5, 69);
+            this.lblConfirmPassword.Name = "lblConfirmPassword";
+            this.lblConfirmPassword.Size = new System.Drawing.Size(126, 14);
+            this.lblConfirmPassword.TabIndex = 4;
+            this.lblConfirmPassword.Text = "Confirm Password:";
             // 
             // confirmPasswordTextBox
             // 
