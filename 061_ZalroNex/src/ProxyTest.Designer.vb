@@ -17,39 +17,39 @@ Partial Class ProxyTest
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.  
     'Do not modify it using the code editor.
-    Friend WithEvents Button1 As System.Windows.Forms.Button
+    Friend WithEvents testProxyButton As System.Windows.Forms.Button
     Friend WithEvents destinationURLTextBox As System.Windows.Forms.TextBox
     Friend WithEvents resultTextBox As System.Windows.Forms.TextBox
     Friend WithEvents autoProxyAddressLabel As System.Windows.Forms.Label
     Friend WithEvents autoProxyAddressTextBox As System.Windows.Forms.TextBox
-    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
+    Friend WithEvents testProgressBar As System.Windows.Forms.ProgressBar
     Friend WithEvents destinationURLRadioBtn As System.Windows.Forms.RadioButton
     Friend WithEvents licenceRadioBtn As System.Windows.Forms.RadioButton
-    Friend WithEvents Button2 As System.Windows.Forms.Button
+    Friend WithEvents quickTestButton As System.Windows.Forms.Button
     Friend WithEvents Button3 As System.Windows.Forms.Button
-    Friend WithEvents RadioButton1 As System.Windows.Forms.RadioButton
+    Friend WithEvents exchangePostRadioBtn As System.Windows.Forms.RadioButton
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(ProxyTest))
-        Me.Button1 = New System.Windows.Forms.Button
+        Me.testProxyButton = New System.Windows.Forms.Button
         Me.destinationURLTextBox = New System.Windows.Forms.TextBox
         Me.resultTextBox = New System.Windows.Forms.TextBox
         Me.autoProxyAddressLabel = New System.Windows.Forms.Label
         Me.autoProxyAddressTextBox = New System.Windows.Forms.TextBox
-        Me.ProgressBar1 = New System.Windows.Forms.ProgressBar
+        Me.testProgressBar = New System.Windows.Forms.ProgressBar
         Me.licenceRadioBtn = New System.Windows.Forms.RadioButton
         Me.destinationURLRadioBtn = New System.Windows.Forms.RadioButton
-        Me.Button2 = New System.Windows.Forms.Button
+        Me.quickTestButton = New System.Windows.Forms.Button
         Me.Button3 = New System.Windows.Forms.Button
-        Me.RadioButton1 = New System.Windows.Forms.RadioButton
+        Me.exchangePostRadioBtn = New System.Windows.Forms.RadioButton
         Me.SuspendLayout()
         '
-        'Button1
+        'testProxyButton
         '
-        Me.Button1.Location = New System.Drawing.Point(352, 72)
-        Me.Button1.Name = "Button1"
-        Me.Button1.Size = New System.Drawing.Size(75, 20)
-        Me.Button1.TabIndex = 17
-        Me.Button1.Text = "Test Proxy"
+        Me.testProxyButton.Location = New System.Drawing.Point(352, 72)
+        Me.testProxyButton.Name = "testProxyButton"
+        Me.testProxyButton.Size = New System.Drawing.Size(75, 20)
+        Me.testProxyButton.TabIndex = 17
+        Me.testProxyButton.Text = "Test Proxy"
         '
         'destinationURLTextBox
         '
@@ -85,12 +85,12 @@ Partial Class ProxyTest
         Me.autoProxyAddressTextBox.TabIndex = 10
         Me.autoProxyAddressTextBox.Visible = False
         '
-        'ProgressBar1
+        'testProgressBar
         '
-        Me.ProgressBar1.Location = New System.Drawing.Point(8, 352)
-        Me.ProgressBar1.Name = "ProgressBar1"
-        Me.ProgressBar1.Size = New System.Drawing.Size(432, 16)
-        Me.ProgressBar1.TabIndex = 12
+        Me.testProgressBar.Location = New System.Drawing.Point(8, 352)
+        Me.testProgressBar.Name = "testProgressBar"
+        Me.testProgressBar.Size = New System.Drawing.Size(432, 16)
+        Me.testProgressBar.TabIndex = 12
         '
         'licenceRadioBtn
         '
@@ -110,14 +110,14 @@ Partial Class ProxyTest
         Me.destinationURLRadioBtn.TabStop = True
         Me.destinationURLRadioBtn.Text = "Target URL"
         '
-        'Button2
+        'quickTestButton
         '
-        Me.Button2.Location = New System.Drawing.Point(168, 8)
-        Me.Button2.Name = "Button2"
-        Me.Button2.Size = New System.Drawing.Size(75, 20)
-        Me.Button2.TabIndex = 15
-        Me.Button2.Text = "Quick Test"
-        Me.Button2.Visible = False
+        Me.quickTestButton.Location = New System.Drawing.Point(168, 8)
+        Me.quickTestButton.Name = "quickTestButton"
+        Me.quickTestButton.Size = New System.Drawing.Size(75, 20)
+        Me.quickTestButton.TabIndex = 15
+        Me.quickTestButton.Text = "Quick Test"
+        Me.quickTestButton.Visible = False
         '
         'Button3
         '
@@ -128,29 +128,29 @@ Partial Class ProxyTest
         Me.Button3.Text = "Quick Test"
         Me.Button3.Visible = False
         '
-        'RadioButton1
+        'exchangePostRadioBtn
         '
-        Me.RadioButton1.Location = New System.Drawing.Point(8, 72)
-        Me.RadioButton1.Name = "RadioButton1"
-        Me.RadioButton1.Size = New System.Drawing.Size(200, 16)
-        Me.RadioButton1.TabIndex = 16
-        Me.RadioButton1.Text = "POST request to Exchange Server"
+        Me.exchangePostRadioBtn.Location = New System.Drawing.Point(8, 72)
+        Me.exchangePostRadioBtn.Name = "exchangePostRadioBtn"
+        Me.exchangePostRadioBtn.Size = New System.Drawing.Size(200, 16)
+        Me.exchangePostRadioBtn.TabIndex = 16
+        Me.exchangePostRadioBtn.Text = "POST request to Exchange Server"
         '
         'ProxyTest
         '
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(448, 372)
-        Me.Controls.Add(Me.RadioButton1)
+        Me.Controls.Add(Me.exchangePostRadioBtn)
         Me.Controls.Add(Me.Button3)
-        Me.Controls.Add(Me.Button2)
+        Me.Controls.Add(Me.quickTestButton)
         Me.Controls.Add(Me.destinationURLRadioBtn)
         Me.Controls.Add(Me.licenceRadioBtn)
-        Me.Controls.Add(Me.ProgressBar1)
+        Me.Controls.Add(Me.testProgressBar)
         Me.Controls.Add(Me.resultTextBox)
         Me.Controls.Add(Me.autoProxyAddressTextBox)
         Me.Controls.Add(Me.autoProxyAddressLabel)
         Me.Controls.Add(Me.destinationURLTextBox)
-        Me.Controls.Add(Me.Button1)
+        Me.Controls.Add(Me.testProxyButton)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.Name = "ProxyTest"
         Me.Text = "Proxy Test"

@@ -17,7 +17,7 @@ Public Class ProxyTest
     ''' Runs the chosen test. The licence and target URL modes try the configured proxy, Internet
     ''' Explorer's settings and a direct connection in turn, each writing its own result lines.
     ''' </summary>
-    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+    Private Sub testProxyButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles testProxyButton.Click
 
         Dim licenceUrl As String
         Dim rName As String
@@ -31,10 +31,10 @@ Public Class ProxyTest
 
         rName = ""
         rKey = ""
-        ProgressBar1.Value = 0
+        testProgressBar.Value = 0
         ' The three steps are configured proxy, Internet Explorer settings and no proxy. The
         ' exchange test also increments three times, once per server.
-        ProgressBar1.Maximum = 3
+        testProgressBar.Maximum = 3
 
         resultTextBox.Clear()
 
@@ -53,15 +53,15 @@ Public Class ProxyTest
         Else
             resultTextBox.Text = ""
             testPost("http://exchange-au.videolibrary.example")
-            ProgressBar1.Increment(1)
+            testProgressBar.Increment(1)
             ' Everything runs on the UI thread, so DoEvents lets the progress bar and results
             ' repaint between the blocking requests.
             Application.DoEvents()
             testPost("http://exchange-uk.videolibrary.example")
-            ProgressBar1.Increment(1)
+            testProgressBar.Increment(1)
             Application.DoEvents()
             testPost("http://exchange-nz.videolibrary.example")
-            ProgressBar1.Increment(1)
+            testProgressBar.Increment(1)
             Application.DoEvents()
             ' The exchange test reports its own results, so the three settings tests below are
             ' skipped.
@@ -197,7 +197,7 @@ Public Class ProxyTest
             resultTextBox.Text += "ElvaRia Publisher proxy settings are currently not enabled" & Environment.NewLine
         End If
         resultTextBox.Text += Environment.NewLine
-        ProgressBar1.Increment(1)
+        testProgressBar.Increment(1)
 
         'test using Internet Exploer settings 
         Try
@@ -228,7 +228,7 @@ Public Class ProxyTest
                 Console.WriteLine(ex.ToString())
             End Try
             resultTextBox.Text += Environment.NewLine
-            ProgressBar1.Increment(1)
+            testProgressBar.Increment(1)
 
             ' test using no proxy
 
@@ -260,7 +260,7 @@ Public Class ProxyTest
             Console.WriteLine(ex.ToString())
         End Try
 
-        ProgressBar1.Increment(1)
+        testProgressBar.Increment(1)
     End Sub
 
     ''' <summary>
@@ -354,10 +354,10 @@ Public Class ProxyTest
     ''' <summary>
     ''' Makes a single request through the configured proxy only, with a 30-second timeout.
     ''' </summary>
-    Private Sub Button2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button2.Click
+    Private Sub quickTestButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles quickTestButton.Click
 
-        Button2.Enabled = False
-        Button1.Enabled = False
+        quickTestButton.Enabled = False
+        testProxyButton.Enabled = False
 
         Dim rUrl, testUrl As String
 
@@ -413,8 +413,8 @@ Public Class ProxyTest
         End Try
 
 
-        Button2.Enabled = True
-        Button1.Enabled = True
+        quickTestButton.Enabled = True
+        testProxyButton.Enabled = True
 
     End Sub
 
@@ -428,8 +428,8 @@ Public Class ProxyTest
     Private Sub testPost(Optional ByVal targetURL As String = "http://exchange-au.videolibrary.example")
         ' The buttons stay disabled while the request blocks. They are always re-enabled at the
         ' end, because every exception is caught above.
-        Button2.Enabled = False
-        Button1.Enabled = False
+        quickTestButton.Enabled = False
+        testProxyButton.Enabled = False
         Button3.Enabled = False
 
         Dim request As System.Net.WebRequest = Nothing
@@ -501,8 +501,8 @@ Public Class ProxyTest
             Console.WriteLine(ex.ToString())
         End Try
 
-        Button1.Enabled = True
-        Button2.Enabled = True
+        testProxyButton.Enabled = True
+        quickTestButton.Enabled = True
         Button3.Enabled = True
         ' A blank line separates one server's results from the next.
         resultTextBox.Text += vbCrLf

@@ -31,7 +31,7 @@ Namespace ZalroNexTests
                 Dim oldDefaultProxy = WebRequest.DefaultWebProxy
                 WebRequest.DefaultWebProxy = New WebProxy(proxy.Address)
                 Try
-                    Dim lines = Run(Sub(f) f.Controls("destinationURLTextBox").Text = "http://www.target.example/", "Button1").Split({Environment.NewLine}, StringSplitOptions.None)
+                    Dim lines = Run(Sub(f) f.Controls("destinationURLTextBox").Text = "http://www.target.example/", "testProxyButton").Split({Environment.NewLine}, StringSplitOptions.None)
 
                     Assert.Equal("Manual Proxy setting detected", lines(1))
                     Assert.Equal("Successfully contacted proxy server : http://127.0.0.1:" & proxy.Port, lines(2))
@@ -57,7 +57,7 @@ Namespace ZalroNexTests
                 reg.SetLibrary("proxyUserName", "jo")
                 reg.SetLibrary("proxyPassword", "pw")
 
-                Dim text = Run(Sub(f) f.Controls("destinationURLTextBox").Text = "http://www.target.example/", "Button2")
+                Dim text = Run(Sub(f) f.Controls("destinationURLTextBox").Text = "http://www.target.example/", "quickTestButton")
 
                 Assert.Equal("Using proxy server to connect to http://www.target.example/" & Environment.NewLine &
                              "Target URL was successfully contacted, returned Content-type: text/plain" & Environment.NewLine, text)
@@ -75,7 +75,7 @@ Namespace ZalroNexTests
                 reg.SetLibrary("proxyAddress", "127.0.0.1")
                 reg.SetLibrary("proxyPort", proxy.Port.ToString())
 
-                Dim lines = Run(Sub(f) CType(f.Controls("RadioButton1"), RadioButton).Checked = True, "Button1").Split({vbCrLf, Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+                Dim lines = Run(Sub(f) CType(f.Controls("exchangePostRadioBtn"), RadioButton).Checked = True, "testProxyButton").Split({vbCrLf, Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
 
                 Assert.Equal({"Using proxy server to connect to http://exchange-au.videolibrary.example",
                               "Target URL was successfully contacted, returned Content-type: text/plain",
