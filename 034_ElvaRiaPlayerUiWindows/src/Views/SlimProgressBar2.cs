@@ -280,15 +280,15 @@ namespace ElvaRia.Player.Ui.Windows.Views
             {
                 // The block is partly off the left edge, so only its visible part is drawn. With
                 // width 76 and start -30, 46 pixels are filled.
-                int r = progressWidth - (-startPositionX);
-                graphics.FillRectangle(foregroundBrush, 0, 0, r, clientHeight);
+                int visibleWidth = progressWidth - (-startPositionX);
+                graphics.FillRectangle(foregroundBrush, 0, 0, visibleWidth, clientHeight);
             }
 
             //paint the remaining background until its the end
-            int f = startPositionX + progressWidth;
-            if (f < clientWidth)
+            int foregroundEnd = startPositionX + progressWidth;
+            if (foregroundEnd < clientWidth)
             {
-                graphics.FillRectangle(backgroundBrush, f, 0, clientWidth - (f), clientHeight);
+                graphics.FillRectangle(backgroundBrush, foregroundEnd, 0, clientWidth - (foregroundEnd), clientHeight);
             }
         }
 
