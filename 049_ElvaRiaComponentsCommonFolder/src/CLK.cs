@@ -674,14 +674,14 @@ namespace ElvaRia.Components.CommonFolder
         {
             using (ElvaRiaPackageUtil.CvCalculator cvu = new ElvaRiaPackageUtil.CvCalculator())
             {
-                string v1 = CreateMetadataString(false);
-                string v2 = CreateMetadataString(true);
-                string c = cvu.Md5CalcStr(v1);
-                string c2 = cvu.Md5CalcStr(v2);
+                string metadata = CreateMetadataString(false);
+                string metadataV2 = CreateMetadataString(true);
+                string checksum = cvu.Md5CalcStr(metadata);
+                string checksumV2 = cvu.Md5CalcStr(metadataV2);
                 CLKMetaData m = new CLKMetaData 
                 {
-                    Checksum = c,
-                    ChecksumV2 = c2
+                    Checksum = checksum,
+                    ChecksumV2 = checksumV2
                 };
                 return m;
             }
