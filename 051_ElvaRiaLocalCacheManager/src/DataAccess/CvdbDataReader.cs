@@ -244,8 +244,7 @@ namespace ElvaRia.LocalCache.Manager.DataAccess
             var children = new List<CategoryData>();
             foreach (var cr in categoryRows)
             {
-                var d = GetCategoryData(cr);
-                children.Add(d);
+                children.Add(GetCategoryData(cr));
             }
             return children.ToArray();
         }
@@ -261,8 +260,7 @@ namespace ElvaRia.LocalCache.Manager.DataAccess
             var children = new List<VideoData>();
             foreach (var vr in videoRows)
             {
-                var v = GetVideoData(vr);
-                children.Add(v);
+                children.Add(GetVideoData(vr));
             }
             return children.ToArray();
         }
@@ -283,8 +281,7 @@ namespace ElvaRia.LocalCache.Manager.DataAccess
             var children = new List<ChapterData>();
             foreach (var cr in chapterRows)
             {
-                var d = GetChapterData(cr);
-                children.Add(d);
+                children.Add(GetChapterData(cr));
             }
 
             return children.ToArray();
@@ -297,8 +294,7 @@ namespace ElvaRia.LocalCache.Manager.DataAccess
             var children = new List<ChapterData>();
             foreach (var cr in audioChapterRows)
             {
-                var d = GetChapterData(cr);
-                children.Add(d);
+                children.Add(GetChapterData(cr));
             }
 
             return children.ToArray();
