@@ -246,15 +246,15 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
             var recordIds = libraryInfoManager.GetRecordIds();
             var chapters = libraryInfoManager.GetChapters();
 
-            var q = from r in recordIds where r >= recordId join chapter in chapters on r equals chapter.Value.Record.Id
+            var recordChapters = from r in recordIds where r >= recordId join chapter in chapters on r equals chapter.Value.Record.Id
                     select new { ChapterId = chapter.Key, chapter.Value.Size, RecordId = r };
 
-            var q1 = from chapterByRecord in q join touchedChapterId in this.chapterTimeSpentList on chapterByRecord.ChapterId equals touchedChapterId.Key where touchedChapterId.Value != null && touchedChapterId.Value.EndTime.HasValue select new { chapterByRecord, touchedChapterId };
+            var finishedChapterSpans = from chapterByRecord in recordChapters join touchedChapterId in this.chapterTimeSpentList on chapterByRecord.ChapterId equals touchedChapterId.Key where touchedChapterId.Value != null && touchedChapterId.Value.EndTime.HasValue select new { chapterByRecord, touchedChapterId };
 
-            var q2 = from c in q1 select new { c.chapterByRecord.ChapterId, c.chapterByRecord.Size };
+            var finishedChapters = from c in finishedChapterSpans select new { c.chapterByRecord.ChapterId, c.chapterByRecord.Size };
             
-            // q is enumerated twice. An empty query sums to 0.
-            return q.Sum(c => c.Size) - q2.Sum(c => c.Size);
+            // recordChapters is enumerated twice. An empty query sums to 0.
+            return recordChapters.Sum(c => c.Size) - finishedChapters.Sum(c => c.Size);
         }
 
         /// <summary>
@@ -271,11 +271,11 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
 
             // StartTime is set on every entry created in UpdateChapterTimeSpent, so .Value is safe
             // here. The comparison is strict, so exactly 10 s is excluded.
-            var q = from chapterTimeSpent in this.chapterTimeSpentList where chapterTimeSpent.Value != null && chapterTimeSpent.Value.EndTime.HasValue && (chapterTimeSpent.Value.EndTime.Value - chapterTimeSpent.Value.StartTime.Value) > this.minimumTimeSpent select new { Id = chapterTimeSpent.Key, TimeSpent = chapterTimeSpent.Value.EndTime.Value - chapterTimeSpent.Value.StartTime.Value };
+            var finishedTimeSpans = from chapterTimeSpent in this.chapterTimeSpentList where chapterTimeSpent.Value != null && chapterTimeSpent.Value.EndTime.HasValue && (chapterTimeSpent.Value.EndTime.Value - chapterTimeSpent.Value.StartTime.Value) > this.minimumTimeSpent select new { Id = chapterTimeSpent.Key, TimeSpent = chapterTimeSpent.Value.EndTime.Value - chapterTimeSpent.Value.StartTime.Value };
 
-            var q1 = from chapterTimeSpent in q join chapterInfo in chapters on chapterTimeSpent.Id equals chapterInfo.Key select new { chapterInfo.Key, chapterInfo.Value.Size };
+            var finishedChapterSizes = from chapterTimeSpent in finishedTimeSpans join chapterInfo in chapters on chapterTimeSpent.Id equals chapterInfo.Key select new { chapterInfo.Key, chapterInfo.Value.Size };
 
-            var sumSize = q1.Sum(c => c.Size);
+            var sumSize = finishedChapterSizes.Sum(c => c.Size);
 
             // No chapter has finished above the minimum yet, so the estimate shown is zero.
             if (sumSize <= 0) {
@@ -283,7 +283,7 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers {
             }
 
             // Integer division truncates toward zero.
-            long divideResult = q.Sum(t => t.TimeSpent.Ticks) / sumSize;
+            long divideResult = finishedTimeSpans.Sum(t => t.TimeSpent.Ticks) / sumSize;
 
             return new TimeSpan(divideResult);
         }
