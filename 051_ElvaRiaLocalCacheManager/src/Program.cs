@@ -27,7 +27,7 @@ namespace ElvaRia.LocalCache.Manager
                 var services = BasicServiceProvider.Services;
 
                 var root = (LibraryCategory)((IModelController)services.GetService<LibraryCategoryController>()).CreateModel(
-                    new LibraryCategoryController.Parameter { Id = Constants.ROOT_CATEGORY_ID, ParentId = -1, Title = "Library" });
+                    new LibraryCategoryController.Parameter { Id = Constants.ROOT_CATEGORY_ID, ParentId = Constants.ROOT_CATEGORY_PARENT_ID, Title = "Library" });
                 services.GetService<ILibraryDataManager>().LoadLibraryData(new LibraryDataManagerParameter { RootLibraryCategoryModel = root });
 
                 var viewModel = ((IViewModelController)services.GetService<MainViewViewModelController>()).CreateViewModel(

@@ -231,7 +231,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
             var isChecked = false;
             var isEnabled = cntrl.IsEnabled(category);
             var isVisible = false;
-            var isExpanded = (category.Id == 0);
+            var isExpanded = (category.Id == Constants.ROOT_CATEGORY_ID);
             var isCheckable = cntrl.IsCheckable(category);
             var checkboxVisibility = TextUtil.GetCheckboxVisibility(isCheckable);
             var viewModel = new LibraryCategoryNodeViewModel()

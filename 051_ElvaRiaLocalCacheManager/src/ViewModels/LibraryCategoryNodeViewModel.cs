@@ -80,7 +80,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModels
         {
             int id = LibraryTreeNodeBaseData == null ? 0 : LibraryTreeNodeBaseData.Id;
             string title = Title == null ? string.Empty : Title.Trim();
-            return string.Format("{0}{1}_{2}", "1_", title, id);
+            return string.Format("{0}{1}_{2}", Constants.SORTING_TAG_CATEGORY_PREFIX, title, id);
         }
         #endregion LibraryTreeNodeViewModel
 
