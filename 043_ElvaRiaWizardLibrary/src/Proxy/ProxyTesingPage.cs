@@ -205,7 +205,7 @@ namespace ElvaRia.Wizard.Library.Proxy
         /// </summary>
         private void TestWebSites()
         {
-            var ns = (XNamespace)"urn:schema-elvaria-com-au:wizards";
+            var ns = (XNamespace)Consts.WizardNamespace;
             var logger = Services.GetService<ILogger>();
             var theads = new List<Thread>();
             try
