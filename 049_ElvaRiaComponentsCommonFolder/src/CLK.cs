@@ -13,7 +13,7 @@ using ElvaRiaPackageUtil;
 
 namespace ElvaRia.Components.CommonFolder
 {
-    [XSerializable("clk", NamespaceUri = "urn:schema-elvaria-com-au:common-folder")]
+    [XSerializable("clk", NamespaceUri = Consts.Namespace)]
     public class CLK: NotifyPropertyChangedObject, System.ComponentModel.IDataErrorInfo
     {
         public enum CLKObjectType

@@ -3,7 +3,7 @@ using ElvaRia.XSerialization;
 
 namespace ElvaRia.Components.CommonFolder
 {
-    [XSerializable("chapter", NamespaceUri = "urn:schema-elvaria-com-au:common-folder")]
+    [XSerializable("chapter", NamespaceUri = Consts.Namespace)]
     public class CLKChapter : CLKFileItem
     {
         private int _duration;

@@ -3,7 +3,7 @@ using ElvaRia.XSerialization;
 
 namespace ElvaRia.Components.CommonFolder
 {
-    [XSerializable("item", NamespaceUri = "urn:schema-elvaria-com-au:common-folder")]
+    [XSerializable("item", NamespaceUri = Consts.Namespace)]
     public class CLKFileItem : ElvaRia.ComponentModel.NotifyPropertyChangedObject
     {
         [XAttribute("title")]

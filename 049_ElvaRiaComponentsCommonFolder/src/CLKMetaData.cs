@@ -3,7 +3,7 @@ using ElvaRia.XSerialization;
 
 namespace ElvaRia.Components.CommonFolder
 {
-    [XSerializable("metadata", NamespaceUri = "urn:schema-elvaria-com-au:common-folder")]
+    [XSerializable("metadata", NamespaceUri = Consts.Namespace)]
     public class CLKMetaData : ElvaRia.ComponentModel.NotifyPropertyChangedObject
     {
         [XAttribute("checksum")]
