@@ -49,12 +49,12 @@ namespace ElvaRia.Wizard
         {
             // The "@skip" and "@previous" tokens passed to OnClosed choose where the wizard goes
             // next.
-            OnClosed("@skip");
+            OnClosed(WellknownPages.Skip);
         }
         
         void PreviousButton_Click(object sender, EventArgs e)
         {
-            OnClosed("@previous");
+            OnClosed(WellknownPages.Previous);
         }
     }
 }
