@@ -68,7 +68,7 @@ namespace ElvaRia.Wizard.Library.Proxy
      
         private void PreviousButton_Click(object sender, EventArgs e)
         {
-            OnClosed("@previous");
+            OnClosed(WellknownPages.Previous);
         }
 
         private void NextButton_Click(object sender, EventArgs e)
@@ -79,7 +79,7 @@ namespace ElvaRia.Wizard.Library.Proxy
                 UpdateData();
                 _model.Save();
                
-                OnClosed("@previous");
+                OnClosed(WellknownPages.Previous);
             }
             else
             {
@@ -217,7 +217,7 @@ namespace ElvaRia.Wizard.Library.Proxy
 
         private void SkipButton_Click(object sender, EventArgs e)
         {
-            OnClosed("@skip");
+            OnClosed(WellknownPages.Skip);
         }
 
         /// <summary>

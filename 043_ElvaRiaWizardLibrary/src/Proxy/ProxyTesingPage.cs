@@ -88,7 +88,7 @@ namespace ElvaRia.Wizard.Library.Proxy
             }
             else
             {
-                OnClosed("Cancelled");
+                OnClosed(WellknownPages.Cancelled);
             }
         }
 
@@ -368,19 +368,19 @@ namespace ElvaRia.Wizard.Library.Proxy
             // Tells the following step whether to show the proxy settings screen. ProxyButton
             // moves forward with this set to true.
             _model.ShowProxySettings = false;
-            OnClosed("@next");
+            OnClosed(WellknownPages.Next);
         }
 
         private void BackButton_Click(object sender, EventArgs e)
         {
             _model.ShowProxySettings = false;
-            OnClosed("@previous");
+            OnClosed(WellknownPages.Previous);
         }
 
         private void ProxyButton_Click(object sender, EventArgs e)
         {
             _model.ShowProxySettings = true;
-            OnClosed("@next");
+            OnClosed(WellknownPages.Next);
         }
     }
 }
