@@ -60,7 +60,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
             // sizes of 1 or less.
             unitName = sizeInUnit > 1 ? "bytes" : "byte";
 
-            if (sizeInUnit < 1024)
+            if (sizeInUnit < MAX_SIZE_INT_UNIT)
                 return;
             // Example: 1,500,000 bytes becomes 1464.84 KB, which is still 1024 or more, then 1.43
             // MB.
@@ -71,7 +71,7 @@ namespace ElvaRia.LocalCache.Manager.ViewModelControllers
                 unitName = unitNames[i];
                 // Rounding keeps about three significant digits: 512.3 becomes 512, 15.36 becomes
                 // 15.4, and 1.434 becomes 1.43.
-                if (sizeInUnit < 1024)
+                if (sizeInUnit < MAX_SIZE_INT_UNIT)
                 {
                     //Control the decimal point
                     if (sizeInUnit >= 100)
