@@ -678,12 +678,11 @@ namespace ElvaRia.Components.CommonFolder
                 string metadataV2 = CreateMetadataString(true);
                 string checksum = cvu.Md5CalcStr(metadata);
                 string checksumV2 = cvu.Md5CalcStr(metadataV2);
-                CLKMetaData m = new CLKMetaData 
+                return new CLKMetaData 
                 {
                     Checksum = checksum,
                     ChecksumV2 = checksumV2
                 };
-                return m;
             }
         }
 
