@@ -1,10 +1,14 @@
 namespace ElvaRia.LocalCache.Web.Models
 {
     /// <summary>
+    /// View model for the proxy settings page.
     /// AddConainer starts as true unless it is set otherwise.
     /// </summary>
     public class ProxyViewModel
     {
+        /// <summary>
+        /// True unless the page sets it otherwise.
+        /// </summary>
         public bool AddConainer { get; set; } = true;
     }
 }

@@ -1,5 +1,9 @@
 namespace ElvaRia.LocalCache.Web.Models.Responses
 {
+    /// <summary>
+    /// The overall result follows the HTTP test; Http must be set before Success is read, or it
+    /// throws.
+    /// </summary>
     public class ProxyTestResponse
     {
         /// <summary>
@@ -10,6 +14,9 @@ namespace ElvaRia.LocalCache.Web.Models.Responses
         public ProxyTestResult Http { get; set; }
     }
 
+    /// <summary>
+    /// Outcome and message of one proxy test.
+    /// </summary>
     public class ProxyTestResult
     {
         public bool Success { get; }
