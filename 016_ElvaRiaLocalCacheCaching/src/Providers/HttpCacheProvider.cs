@@ -53,7 +53,7 @@ namespace ElvaRia.LocalCache.Caching.Providers
                     Proxy = _proxyProvider.GetHttpProxy(),
                     DefaultHeaders = new HttpClient().DefaultRequestHeaders
                 };
-                config.DefaultHeaders.Range = new RangeHeaderValue(offset, length == null ? (long?)null : offset + length.Value - 1);
+                config.DefaultHeaders.Range = new RangeHeaderValue(offset, length == null ? null : offset + length.Value - 1);
                 client = _webClientFactory.GetClient(config);
             }
 

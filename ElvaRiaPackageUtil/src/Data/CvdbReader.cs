@@ -99,7 +99,7 @@ namespace ElvaRiaPackageUtil
             record.HomeStatus = row.HomeStatus;
             record.HomeDirectLink = row.HomeURL;
             record.HomeHtmlLink = row.HomeEmbeddedLink;
-            record.DateBroadcast = row.IsBroadcastDateTimeNull() ? (DateTime?)null : row.BroadcastDateTime;
+            record.DateBroadcast = row.IsBroadcastDateTimeNull() ? null : row.BroadcastDateTime;
         }
 
         /// <summary>

@@ -267,7 +267,7 @@ namespace ElvaRiaPackageUtil
             if (!string.IsNullOrEmpty(file.Checksum) || string.IsNullOrEmpty(file.Path) || !File.Exists(file.Path))
                 return;
             bool media = file is ClkPackage.Chapter || file is ClkPackage.Audio;
-            using (Stream stream = media ? (Stream)new CvDecryptedFileStream(file.Path) : File.OpenRead(file.Path))
+            using (Stream stream = media ? new CvDecryptedFileStream(file.Path) : File.OpenRead(file.Path))
             using (MD5 md5 = MD5.Create())
             {
                 file.Checksum = BitConverter.ToString(md5.ComputeHash(stream)).Replace("-", string.Empty);

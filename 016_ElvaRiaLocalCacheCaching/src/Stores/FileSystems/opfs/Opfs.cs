@@ -288,7 +288,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs
         /// </summary>
         public FileSystemStats GetStats()
         {
-            var capacity = (long)TotalBlocks * BlockSize;
+            var capacity = TotalBlocks * BlockSize;
             return new FileSystemStats
             {
                 BytesUsed = (long)_root.UsedBytes,

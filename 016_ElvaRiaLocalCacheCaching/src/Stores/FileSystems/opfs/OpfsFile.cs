@@ -41,7 +41,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs
         /// </summary>
         internal IEnumerable<uint> Blocks => _blockMap.Values;
 
-        private IExtentPage LastExtentPage => _extentPages.Count == 0 ? (IExtentPage)_header : _extentPages[_extentPages.Count - 1];
+        private IExtentPage LastExtentPage => _extentPages.Count == 0 ? _header : _extentPages[_extentPages.Count - 1];
 
         private OpfsFile(Opfs fs, OpfsDataHeader header, List<OpfsExtentPage> extentPages, Dictionary<uint, uint> blockMap,
             List<uint> dataBlocks, FileClosedDelegate<OpfsFile> onClosed)
