@@ -154,7 +154,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs
             // through its block id.
             if (page.PageType == typeof(OpfsDataHeader))
             {
-                return store.WriteAsync(0, page.Bytes, 0, 4096);
+                return store.WriteAsync(0, page.Bytes, 0, Constants.DataHeaderPageSize);
             }
 
             return store.WriteBlockAsync(page.PageId, page.Bytes, 0);

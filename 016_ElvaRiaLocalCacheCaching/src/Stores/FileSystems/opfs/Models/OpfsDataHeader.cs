@@ -13,7 +13,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models
     /// </summary>
     public class OpfsDataHeader : OpfsBasePage, IExtentPage
     {
-        public override int PageSize => 4096;
+        public override int PageSize => Constants.DataHeaderPageSize;
         /// <summary>
         /// The fields written before the extents take 32 bytes (4+4+8+4+4+2+4+2). The gap up to 76
         /// is left as zero padding.
@@ -108,11 +108,11 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models
         
         public override byte[] GetBytes()
         {
-            var bytes = new byte[4096];
+            var bytes = new byte[Constants.DataHeaderPageSize];
             var writer = new ByteWriter(bytes);
             
             // Type tag at offset 0, checked by Create.
-            writer.Write(0x6F706664u);
+            writer.Write(Constants.MagicNumbers.OpfsDataHeader);
             writer.Write(FileId);
             writer.Write(Length);
             
@@ -138,7 +138,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models
             
             var type = reader.ReadUInt32();
             
-            if (type != 0x6F706664u)
+            if (type != Constants.MagicNumbers.OpfsDataHeader)
                 throw new OpfsException("Invalid Block Header in OpfsDataHeader");
 
             var header = new OpfsDataHeader

@@ -58,7 +58,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models
             var bytes = new byte[PageSize];
             var writer = new ByteWriter(bytes);
             
-            writer.Write(0x6F706673u);
+            writer.Write(Constants.MagicNumbers.OpfsHeader);
             writer.Write(DataBlockSize);
             writer.Write(UsedBytes);
             writer.Write(MaxSize);
@@ -80,7 +80,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models
             
             var type = reader.ReadUInt32();
             
-            if (type != 0x6F706673u)
+            if (type != Constants.MagicNumbers.OpfsHeader)
                 throw new OpfsException("Invalid Block Header in OpfsHeader");
             
             var header = new OpfsHeader

@@ -47,7 +47,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
             var writer = new ByteWriter(bytes);
 
             // Header is tag, index, pageId, left and right: 22 bytes, padded to HeaderLength.
-            writer.Write(0x6F706662u);
+            writer.Write(Constants.MagicNumbers.OpfsBitmapPage);
             writer.Write(Index);
             writer.Write(PageId);
             writer.Write(Left.GetBytes());
@@ -65,7 +65,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
             var reader = new ByteReader(bytes);
             var type = reader.ReadUInt32();
             
-            if (type != 0x6F706662u)
+            if (type != Constants.MagicNumbers.OpfsBitmapPage)
                 throw new OpfsException("Invalid Block Header in OpfsBitmapPage");
             
             // Constructor arguments are evaluated before the initializer assignments, so the reads

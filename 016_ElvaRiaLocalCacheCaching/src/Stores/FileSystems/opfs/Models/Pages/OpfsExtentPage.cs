@@ -48,7 +48,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
             
             // Header is tag, index, pageId, left, right and extent count: 24 bytes, padded to
             // HeaderLength.
-            writer.Write(0x6F706665u);
+            writer.Write(Constants.MagicNumbers.OpfsExtentPage);
             writer.Write(Index);
             writer.Write(PageId);
             
@@ -67,7 +67,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
             var reader = new ByteReader(bytes);
             var type = reader.ReadUInt32();
             
-            if (type != 0x6F706665u)
+            if (type != Constants.MagicNumbers.OpfsExtentPage)
                 throw new OpfsException("Invalid Block Header in OpfsExtentPage");
             
             // Constructor arguments are read before the Left and Right initializers, so the read

@@ -70,7 +70,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
             var bytes = new byte[PageSize];
             var writer = new ByteWriter(bytes);
             
-            writer.Write(0x6F706666u);
+            writer.Write(Constants.MagicNumbers.OpfsIndexFilePage);
             writer.Write(Index);
             writer.Write(PageId);
             
@@ -97,7 +97,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
         {
             var reader = new ByteReader(bytes);
             var type = reader.ReadUInt32();
-            if (type != 0x6F706666u)
+            if (type != Constants.MagicNumbers.OpfsIndexFilePage)
                 throw new OpfsException("Invalid Block Header in OpfsIndexFilePage");
 
             // Reads run index, pageId, left, right, count, matching the write order.

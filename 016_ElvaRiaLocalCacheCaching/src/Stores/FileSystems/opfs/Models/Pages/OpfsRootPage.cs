@@ -7,7 +7,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models.Pages
     /// </summary>
     public abstract class OpfsRootPage : OpfsBasePage
     {
-        public override int PageSize => 4096;
+        public override int PageSize => Constants.RootPageSize;
 
         protected OpfsRootPage(uint pageId) : base(pageId)
         {
