@@ -323,13 +323,13 @@ namespace ElvaRia.LocalCache
 
         internal static string GetWithoutPath(string url)
         {
-            var url1 = new Uri(url);
+            var uri = new Uri(url);
 
-            var final = url1.Scheme + "://" + url1.Host;
+            var final = uri.Scheme + "://" + uri.Host;
 
-            if(url1.Port != 80 && url1.Port != 443)
+            if(uri.Port != 80 && uri.Port != 443)
             {
-                final += ":" + url1.Port.ToString();
+                final += ":" + uri.Port.ToString();
             }
 
             return final;

@@ -12,10 +12,10 @@ namespace ElvaRia.LocalCache.Common.Hashing.Generators
         /// </summary>
         public string Hash(string input)
         {
-            using (var md5 = SHA256.Create())
+            using (var sha256 = SHA256.Create())
             {
                 var bytes = Encoding.UTF8.GetBytes(input);
-                return Parse(md5.ComputeHash(bytes));
+                return Parse(sha256.ComputeHash(bytes));
             }
         }
         
@@ -24,9 +24,9 @@ namespace ElvaRia.LocalCache.Common.Hashing.Generators
         /// </summary>
         public string Hash(Stream inputStream)
         {
-            using (var md5 = SHA256.Create())
+            using (var sha256 = SHA256.Create())
             {
-                return Parse(md5.ComputeHash(inputStream));
+                return Parse(sha256.ComputeHash(inputStream));
             }
         }
 
