@@ -173,8 +173,7 @@ namespace ElvaRia.LocalCache.Sockets.Implementations
             }
 
             // The reply is expected to be VersionBuild JSON in text form.
-            var versionBuild = JsonConvert.DeserializeObject<VersionBuild>(response.Result.ToString());
-            return versionBuild;
+            return JsonConvert.DeserializeObject<VersionBuild>(response.Result.ToString());
         }
 
         public Task<bool> SendDownloadStatus(ulong downloadId, DownloadStatus status, DateTimeOffset expireOn)

@@ -20,10 +20,9 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
             {
                 if(commandTable.TryGetValue(into.FirstOrDefault(), out var commandMethod))
                 {
-                    var out1 = into
+                    extra = into
                        .Skip(1)
                        .ToArray();
-                    extra = out1;
                     return commandMethod;
                 }
             }
