@@ -15,12 +15,12 @@ namespace ElvaRia.LocalCache.Sockets.Implementations.Commands
         {
             // Only "\r\n" splits lines, so a message using bare "\n" stays one line and does not
             // match a multi-line command.
-            var into = str?.Trim().Split(new[] { "\r\n" },StringSplitOptions.None);      // split by lines
-            if(into != null && into.Any())
+            var lines = str?.Trim().Split(new[] { "\r\n" },StringSplitOptions.None);      // split by lines
+            if(lines != null && lines.Any())
             {
-                if(commandTable.TryGetValue(into.FirstOrDefault(), out var commandMethod))
+                if(commandTable.TryGetValue(lines.FirstOrDefault(), out var commandMethod))
                 {
-                    extra = into
+                    extra = lines
                        .Skip(1)
                        .ToArray();
                     return commandMethod;
