@@ -11,6 +11,7 @@ using ElvaRia.LocalCache.Caching.Exceptions.FileSystem;
 using ElvaRia.LocalCache.Caching.Models;
 using ElvaRia.LocalCache.Caching.Stores.ItemStore;
 using ElvaRia.LocalCache.Caching.Utils;
+using ElvaRia.LocalCache.Common;
 using ElvaRia.LocalCache.Common.Events;
 using ElvaRia.LocalCache.Common.Events.File;
 using ElvaRia.LocalCache.Common.Initializer;
@@ -554,7 +555,7 @@ namespace ElvaRia.LocalCache.Caching.Stores
                 }
                 catch (FileNotFoundException e)
                 {
-                    _logger.LogWarning(new EventId(2002), e, "Failed to delete file from file system");
+                    _logger.LogWarning(new EventId(LoggingEvents.FailedToDeleteFile), e, "Failed to delete file from file system");
                 }
             }
 
@@ -671,7 +672,7 @@ namespace ElvaRia.LocalCache.Caching.Stores
                 }
                 catch (Exception e)
                 {
-                    _logger.LogError(new EventId(2000), e, "Failed to load repository {Id} at {Path}", repo.Id, repo.Path);
+                    _logger.LogError(new EventId(LoggingEvents.FailedToLoadRepository), e, "Failed to load repository {Id} at {Path}", repo.Id, repo.Path);
                 }
                 _fileSystems.TryAdd(repo.Id, new FileSystemKeyValue(repo, fs, evictor));
 

@@ -207,7 +207,7 @@ namespace ElvaRia.LocalCache.Common.Updater.Tasks
                 catch (Exception e)
                 {
                     _logger.LogError(
-                        new EventId(2001),
+                        new EventId(LoggingEvents.FailedToDeletePhysicalFile),
                         e,
                         "Failed to remove partially installed new update at {FilePath}",
                         target);
