@@ -109,7 +109,7 @@ namespace ElvaRia.LocalCache
         {
             // Only Error and above go to the remote service; 25 is passed through to the sink
             // unchanged.
-            _loggerConfiguration.WriteTo.RemoteLogging(apiClient, deviceStore, LogEventLevel.Error, 25);
+            _loggerConfiguration.WriteTo.RemoteLogging(apiClient, deviceStore, LogEventLevel.Error, RemoteLoggingSink.DefaultBatchPostingLimit);
         }
 
         /// <summary>
