@@ -51,9 +51,9 @@ namespace ElvaRia.Upload.Components.DataStore
             }
             catch (LiteDB.LiteException e)
             {
-                // Error code 110 is treated here as a duplicate key; all other store errors are
-                // rethrown unchanged.
-                if (e.ErrorCode == 110)
+                // A duplicate key is reported as such; all other store errors are rethrown
+                // unchanged.
+                if (e.ErrorCode == LiteDB.LiteException.INDEX_DUPLICATE_KEY)
                 {
                     throw new DuplicateKeyException(key, e);
                 }
