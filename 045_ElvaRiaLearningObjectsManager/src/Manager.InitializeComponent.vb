@@ -57,7 +57,7 @@ Partial Public Class Manager
         Me.AssignButton = New System.Windows.Forms.Button
         Me.glLearningObjects = New ElvaRia.CvControls.GradientLabel
         Me.tvObjects = New System.Windows.Forms.TreeView
-        Me.LinkLabel1 = New System.Windows.Forms.LinkLabel
+        Me.lnkRefreshTreeView = New System.Windows.Forms.LinkLabel
         Me.tabSearch = New System.Windows.Forms.TabPage
         Me.GroupBox2 = New System.Windows.Forms.GroupBox
         Me.chkAllSources = New System.Windows.Forms.CheckBox
@@ -152,8 +152,8 @@ Partial Public Class Manager
         Me.prgDownload = New System.Windows.Forms.ProgressBar
         Me.lblDownloadStatus = New System.Windows.Forms.Label
         Me.cmnuTvObjects = New System.Windows.Forms.ContextMenu
-        Me.MenuItem1 = New System.Windows.Forms.MenuItem
-        Me.MenuItem2 = New System.Windows.Forms.MenuItem
+        Me.miObjectDetails = New System.Windows.Forms.MenuItem
+        Me.miObjectDownload = New System.Windows.Forms.MenuItem
         Me.cmnuDownloadList = New System.Windows.Forms.ContextMenu
         Me.miRetry = New System.Windows.Forms.MenuItem
         Me.miPause = New System.Windows.Forms.MenuItem
@@ -609,7 +609,7 @@ Partial Public Class Manager
         Me.ggpbxLOManage.Controls.Add(Me.AssignButton)
         Me.ggpbxLOManage.Controls.Add(Me.glLearningObjects)
         Me.ggpbxLOManage.Controls.Add(Me.tvObjects)
-        Me.ggpbxLOManage.Controls.Add(Me.LinkLabel1)
+        Me.ggpbxLOManage.Controls.Add(Me.lnkRefreshTreeView)
         Me.ggpbxLOManage.FlatStyle = System.Windows.Forms.FlatStyle.System
         Me.ggpbxLOManage.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.0!)
         Me.ggpbxLOManage.Location = New System.Drawing.Point(8, 8)
@@ -688,16 +688,16 @@ Partial Public Class Manager
         Me.tvObjects.Sorted = True
         Me.tvObjects.TabIndex = 30
         '
-        'LinkLabel1
+        'lnkRefreshTreeView
         '
-        Me.LinkLabel1.BackColor = System.Drawing.Color.Transparent
-        Me.LinkLabel1.Location = New System.Drawing.Point(784, 8)
-        Me.LinkLabel1.Name = "LinkLabel1"
-        Me.LinkLabel1.Size = New System.Drawing.Size(104, 23)
-        Me.LinkLabel1.TabIndex = 33
-        Me.LinkLabel1.TabStop = True
-        Me.LinkLabel1.Text = "refresh treeview"
-        Me.LinkLabel1.Visible = False
+        Me.lnkRefreshTreeView.BackColor = System.Drawing.Color.Transparent
+        Me.lnkRefreshTreeView.Location = New System.Drawing.Point(784, 8)
+        Me.lnkRefreshTreeView.Name = "lnkRefreshTreeView"
+        Me.lnkRefreshTreeView.Size = New System.Drawing.Size(104, 23)
+        Me.lnkRefreshTreeView.TabIndex = 33
+        Me.lnkRefreshTreeView.TabStop = True
+        Me.lnkRefreshTreeView.Text = "refresh treeview"
+        Me.lnkRefreshTreeView.Visible = False
         '
         'tabSearch
         '
@@ -1608,17 +1608,17 @@ Partial Public Class Manager
         '
         'cmnuTvObjects
         '
-        Me.cmnuTvObjects.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem1, Me.MenuItem2})
+        Me.cmnuTvObjects.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.miObjectDetails, Me.miObjectDownload})
         '
-        'MenuItem1
+        'miObjectDetails
         '
-        Me.MenuItem1.Index = 0
-        Me.MenuItem1.Text = "Details"
+        Me.miObjectDetails.Index = 0
+        Me.miObjectDetails.Text = "Details"
         '
-        'MenuItem2
+        'miObjectDownload
         '
-        Me.MenuItem2.Index = 1
-        Me.MenuItem2.Text = "Download"
+        Me.miObjectDownload.Index = 1
+        Me.miObjectDownload.Text = "Download"
         '
         'cmnuDownloadList
         '

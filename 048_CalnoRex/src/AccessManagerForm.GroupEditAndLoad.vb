@@ -149,19 +149,19 @@ Partial Public Class AccessManagerForm
                         ' balloon at the cursor says so and the edit restarts without saving.
                         If group.Text = e.Label.Trim() And Not e.Node.IsEditing Then
 
-                            tooltip1.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
-                            tooltip1.Icon = CBalloonToolTip.ttIconType.TTIconInfo
-                            tooltip1.Title = "ElvaRia Groups"
-                            tooltip1.TipText = "An Access Group of that name already exists"
-                            tooltip1.PopupOnDemand = True
-                            tooltip1.CreateToolTip(elvaRiaGroupsTreeView.Handle.ToInt32)
+                            balloonToolTip.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
+                            balloonToolTip.Icon = CBalloonToolTip.ttIconType.TTIconInfo
+                            balloonToolTip.Title = "ElvaRia Groups"
+                            balloonToolTip.TipText = "An Access Group of that name already exists"
+                            balloonToolTip.PopupOnDemand = True
+                            balloonToolTip.CreateToolTip(elvaRiaGroupsTreeView.Handle.ToInt32)
 
                             Dim pos As System.Drawing.Point
                             pos = e.Node.TreeView.PointToClient( _
                                        New System.Drawing.Point( _
                                                System.Windows.Forms.Cursor.Position.X, _
                                                System.Windows.Forms.Cursor.Position.Y))
-                            tooltip1.Show(pos.X, pos.Y, elvaRiaGroupsTreeView.Handle.ToInt32)
+                            balloonToolTip.Show(pos.X, pos.Y, elvaRiaGroupsTreeView.Handle.ToInt32)
 
                             elvaRiaGroupsTreeView.LabelEdit = True
                             e.Node.BeginEdit()
@@ -266,7 +266,7 @@ Partial Public Class AccessManagerForm
             elvaRiaGroupsTreeView.LabelEdit = False
 
 
-            tooltip1.Destroy()
+            balloonToolTip.Destroy()
             Try
                 ' The node moves in front of the first sibling whose text sorts after it; if none
                 ' does, it stays where it is. Errors here are swallowed because the database write
@@ -291,7 +291,7 @@ Partial Public Class AccessManagerForm
 
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub AccessManagerForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
             ' The connection is opened only to prove the database is reachable. Finally still
@@ -557,7 +557,7 @@ Partial Public Class AccessManagerForm
         End Try
 
         ' A missing or empty LDAP_Profile shows as Active Directory, matching the default written
-        ' in Form1_Load.
+        ' in AccessManagerForm_Load.
         If registryKey Is Nothing OrElse registryKey.GetValue("LDAP_Profile") Is Nothing Then
             currentProfileUsedLabel.Text = "Active Directory"
         ElseIf registryKey.GetValue("LDAP_Profile").Equals("") Then
@@ -565,7 +565,7 @@ Partial Public Class AccessManagerForm
         End If
         If registryKey IsNot Nothing Then registryKey.Close()
 
-        ' This reloads the profile file, replacing the dataset Form1_Load built. If the file is
+        ' This reloads the profile file, replacing the dataset AccessManagerForm_Load built. If the file is
         ' still unreadable, this throws to the caller.
         mappingDataset = New DataSet("Mappings")
         mappingDataset.ReadXml(CvLibraryServerInfo.ProfileConfigurationFilePath)

@@ -74,18 +74,18 @@ Partial Public Class AccessManagerForm
     ''' </summary>
     Private Sub HostComboBox_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles HostComboBox.MouseEnter
         If Me.HostComboBox.DropDownStyle = ComboBoxStyle.Simple Then
-            Me.tooltip1.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
-            Me.tooltip1.Icon = CBalloonToolTip.ttIconType.TTIconInfo
-            Me.tooltip1.Title = "LDAP Host"
-            Me.tooltip1.TipText = "Eg. LDAP://intranet.school.edu.au:389/DC=schoolname,DC=edu."
-            Me.tooltip1.PopupOnDemand = True
-            Me.tooltip1.CreateToolTip(Me.HostComboBox.Handle.ToInt32)
-            Me.tooltip1.Show(Me.HostComboBox.Width - 5, Me.HostComboBox.Height - 1, Me.HostComboBox.Handle.ToInt32)
+            Me.balloonToolTip.Style = CBalloonToolTip.ttStyleEnum.TTBalloon
+            Me.balloonToolTip.Icon = CBalloonToolTip.ttIconType.TTIconInfo
+            Me.balloonToolTip.Title = "LDAP Host"
+            Me.balloonToolTip.TipText = "Eg. LDAP://intranet.school.edu.au:389/DC=schoolname,DC=edu."
+            Me.balloonToolTip.PopupOnDemand = True
+            Me.balloonToolTip.CreateToolTip(Me.HostComboBox.Handle.ToInt32)
+            Me.balloonToolTip.Show(Me.HostComboBox.Width - 5, Me.HostComboBox.Height - 1, Me.HostComboBox.Handle.ToInt32)
         End If
     End Sub
 
     Private Sub HostComboBox_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles HostComboBox.MouseLeave
-        Me.tooltip1.Destroy()
+        Me.balloonToolTip.Destroy()
     End Sub
 
 #End Region
@@ -178,7 +178,7 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
     End Sub
 
     Private Sub elvaRiaGroupsTreeView_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles elvaRiaGroupsTreeView.MouseLeave
-        Me.tooltip1.Destroy()
+        Me.balloonToolTip.Destroy()
     End Sub
 
     Private HoveredItem As TreeNode
@@ -186,18 +186,18 @@ ByVal e As System.Windows.Forms.TreeViewEventArgs) Handles elvaRiaGroupsTreeView
     Private Sub elvaRiaGroupsTreeView_MouseMove(ByVal sender As Object, _
   ByVal e As System.Windows.Forms.MouseEventArgs) _
   Handles elvaRiaGroupsTreeView.MouseMove
-        Dim node As TreeNode = DirectCast(elvaRiaGroupsTreeView, TreeView).GetNodeAt(e.X, e.Y)
+        Dim node As TreeNode = elvaRiaGroupsTreeView.GetNodeAt(e.X, e.Y)
         Try
-            Dim item As TreeNode = DirectCast(elvaRiaGroupsTreeView, TreeView).GetNodeAt(e.X, e.Y)
+            Dim item As TreeNode = elvaRiaGroupsTreeView.GetNodeAt(e.X, e.Y)
             ' The tooltip is reassigned only when the node under the pointer changes, so moving
             ' within one node does not reset it. The node's Tag supplies the text, and an empty
             ' string clears it over blank space.
             If item IsNot HoveredItem Then
                 HoveredItem = item
                 If item Is Nothing Then
-                    Me.tooltip2.SetToolTip(DirectCast(elvaRiaGroupsTreeView, TreeView), "")
+                    Me.groupsTreeToolTip.SetToolTip(elvaRiaGroupsTreeView, "")
                 Else
-                    Me.tooltip2.SetToolTip(DirectCast(elvaRiaGroupsTreeView, TreeView), node.Tag)
+                    Me.groupsTreeToolTip.SetToolTip(elvaRiaGroupsTreeView, node.Tag)
                 End If
             End If
         Catch ex As Exception

@@ -119,16 +119,16 @@ Partial Friend Class frmNavigation
             If Not cntPlayer Is Nothing Then
                 If e.Control And Not e.Shift And Not e.Alt And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
                     ' KeyPreview is on, so the form sees these keys before the focused control.
-                    ' Ctrl alone moves by d, and Ctrl+Shift moves by d times the scale; Alt
+                    ' Ctrl alone moves by NavigationSpeed, and Ctrl+Shift moves by NavigationSpeed times the scale; Alt
                     ' cancels both.
-                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d
+                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                 ElseIf e.Control And e.Shift And Not e.Alt And (e.KeyCode = Keys.Right Or e.KeyCode = Keys.OemPeriod Or e.KeyCode = Keys.C) Then
                     ' With the defaults, 30000000 * 10 = 300000000, a jump of 30 seconds.
-                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
+                    cntPlayer.CurrentPositionIn100NanoSec += cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                 ElseIf e.Control And Not e.Shift And Not e.Alt And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
-                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d
+                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed
                 ElseIf e.Control And e.Shift And Not e.Alt And (e.KeyCode = Keys.Left Or e.KeyCode = Keys.Oemcomma Or e.KeyCode = Keys.X) Then
-                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.d * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
+                    cntPlayer.CurrentPositionIn100NanoSec -= cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
                 End If
             End If
         Catch ex As Exception
@@ -148,20 +148,20 @@ Partial Friend Class frmNavigation
 
     #Region " User controls events "
 
-    Private Sub trkNavigationSpeed_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles trkNavigationSpeed.Scroll, TrackBar1.Scroll
+    Private Sub trkNavigationSpeed_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles trkNavigationSpeed.Scroll, trkNavigationSpeedCopy.Scroll
         Try
             If Not cntPlayer Is Nothing AndAlso Not blUpdating Then
                 ' The ^ binds tighter than / and *, so this is (10000000 / 10 ^ accuracy) * Value.
                 ' One track bar tick is 10 ^ -accuracy seconds in 100-nanosecond units, e.g.
                 ' accuracy 3, Value 3000 gives 10000 * 3000 = 30000000 (3 seconds).
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 / 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy * trkNavigationSpeed.Value
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 / 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy * trkNavigationSpeed.Value
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while changing the navigation speed.", "{612E733B-65A9-419a-BDFF-2962754D95CD}")
         End Try
     End Sub
 
-    Private Sub cmbNaviAccuracy_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviAccuracy.KeyDown, ComboBox1.KeyDown
+    Private Sub cmbNaviAccuracy_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviAccuracy.KeyDown, cmbNaviAccuracyCopy.KeyDown
         Dim iValue As Integer = 0
 
         Try
@@ -182,7 +182,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNaviAccuracy_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviAccuracy.SelectedIndexChanged, ComboBox1.SelectedIndexChanged
+    Private Sub cmbNaviAccuracy_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviAccuracy.SelectedIndexChanged, cmbNaviAccuracyCopy.SelectedIndexChanged
         Dim iValue As Integer = 0
 
         Try
@@ -195,33 +195,33 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNavigationSpeed_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeed.KeyDown, ComboBox2.KeyDown
+    Private Sub cmbNavigationSpeed_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeed.KeyDown, cmbNaviSpeedCopy.KeyDown
         Dim iValue As Double = 0
 
         Try
             If Not blUpdating AndAlso e.KeyCode = Keys.Return AndAlso Double.TryParse(cmbNaviSpeed.Text, iValue) Then
-                ' The text is in seconds and d is in 100-nanosecond units, e.g. "2.5" gives
+                ' The text is in seconds and NavigationSpeed is in 100-nanosecond units, e.g. "2.5" gives
                 ' 25000000. The text is parsed with the current culture.
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 * iValue
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 * iValue
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while handling navigation speed combobox key down event.", "{A40EE3ED-AEE7-4d3f-8CE2-E2DF2C8EE616}")
         End Try
     End Sub
 
-    Private Sub cmbNavigationSpeed_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeed.SelectedIndexChanged, ComboBox2.SelectedIndexChanged
+    Private Sub cmbNavigationSpeed_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeed.SelectedIndexChanged, cmbNaviSpeedCopy.SelectedIndexChanged
         Dim iValue As Double = 0
 
         Try
             If Not blUpdating AndAlso Double.TryParse(cmbNaviSpeed.Text, iValue) Then
-                cntPlayer.PlaybackControl.NaviSpeed.d = 10000000 * iValue
+                cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = 10000000 * iValue
             End If
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while handling navigation speed combobox selected index changed event.", "{8BD901ED-0B1F-444c-9D70-F9608D05B325}")
         End Try
     End Sub
 
-    Private Sub cmbNaviSpeedScale_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeedScale.KeyDown, ComboBox3.KeyDown
+    Private Sub cmbNaviSpeedScale_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles cmbNaviSpeedScale.KeyDown, cmbNaviSpeedScaleCopy.KeyDown
         Dim iValue As Integer = 0
 
         Try
@@ -234,7 +234,7 @@ Partial Friend Class frmNavigation
         End Try
     End Sub
 
-    Private Sub cmbNaviSpeedScale_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeedScale.SelectedIndexChanged, ComboBox3.SelectedIndexChanged
+    Private Sub cmbNaviSpeedScale_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbNaviSpeedScale.SelectedIndexChanged, cmbNaviSpeedScaleCopy.SelectedIndexChanged
         Dim iValue As Integer = 0
 
         Try
@@ -267,7 +267,7 @@ Partial Friend Class frmNavigation
             cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy = CvConstants.NORMAL_NAVIGATION_SPEED_ACCURACY
             ' 30000000 units of 100 nanoseconds is 3 seconds; accuracy 3 is 1/1000 second and the
             ' scale is 10 times.
-            cntPlayer.PlaybackControl.NaviSpeed.d = CvConstants.NORMAL_NAVIGATION_SPEED
+            cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed = CvConstants.NORMAL_NAVIGATION_SPEED
             cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale = CvConstants.NORMAL_NAVIGATION_SPEED_SCALE
         Catch ex As Exception
             CvLog.RecordMessage(ex, "Error occurred while reset navigation speed.", "{32F88ECD-7451-428e-9D46-0BFE25DEE8E1}")
@@ -461,24 +461,24 @@ Partial Friend Class frmNavigation
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub InitializeComboBox()
-        Dim dblSpeed As Long = 0
+        Dim lngSpeed As Long = 0
         Try
             'To add the item in cmbNavigationSpeed.
             'it will show from 1 to 10 according to the current accuracy value
             cmbNaviAccuracy.Items.Clear()
             ' Accuracy is the number of decimals of a second, from 0 (whole seconds) to 5
             ' (1/100000 second).
-            For i As Integer = 0 To 5
+            For i As Integer = CvConstants.MIN_NAVIGATION_SPEED_ACCURACY To CvConstants.MAX_NAVIGATION_SPEED_ACCURACY
                 cmbNaviAccuracy.Items.Add(i)
             Next
 
             cmbNaviSpeed.Items.Clear()
-            dblSpeed = 10000000
-            While dblSpeed <= 100000000
+            lngSpeed = 10000000
+            While lngSpeed <= 100000000
                 ' The list holds whole seconds from 1 to 10; the Long counter steps by 10000000 (1
                 ' second).
-                cmbNaviSpeed.Items.Add(System.Math.Round(dblSpeed / 10000000, 3))
-                dblSpeed = dblSpeed + 10000000.0
+                cmbNaviSpeed.Items.Add(System.Math.Round(lngSpeed / 10000000, 3))
+                lngSpeed = lngSpeed + 10000000.0
             End While
 
             cmbNaviSpeedScale.Items.Clear()
@@ -545,10 +545,10 @@ Partial Friend Class frmNavigation
                     Try
                         blUpdating = True
 
-                        ' This is the inverse of the Scroll formula, giving ticks: d 30000000 at
+                        ' This is the inverse of the Scroll formula, giving ticks: NavigationSpeed 30000000 at
                         ' accuracy 3 gives 3 * 1000 = 3000. The Double is rounded when it is
                         ' stored in the Integer.
-                        iAccuracy = cntPlayer.PlaybackControl.NaviSpeed.d / 10000000 * 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy
+                        iAccuracy = cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000 * 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy
                         ' TrackBar.Value throws when set outside Minimum..Maximum, so out-of-range
                         ' speeds are pinned to the nearest limit and the player value is left as
                         ' it is.
@@ -560,8 +560,8 @@ Partial Friend Class frmNavigation
                             trkNavigationSpeed.Value = iAccuracy
                         End If
 
-                        ' Rounded to the accuracy, e.g. d 12345678 at accuracy 2 shows 1.23.
-                        dblSpeed = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.d / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                        ' Rounded to the accuracy, e.g. NavigationSpeed 12345678 at accuracy 2 shows 1.23.
+                        dblSpeed = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
                         cmbNaviSpeed.Text = dblSpeed
 
                         ' Values of 1 and below, including fractions such as 0.5, use the
@@ -596,7 +596,7 @@ Partial Friend Class frmNavigation
                         iMinSpeed = CLng(10000000 / 10 ^ cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy * trkNavigationSpeed.Minimum)
                         ' The upper bound is fixed at 10 to match the track bar maximum of 10
                         ' seconds. For example, accuracy 3 shows "seconds (0.001 - 10)".
-                        lblNaviSpeedMeasurement.Text = String.Format("{0} ({1} - {2})", strSecunds, CDbl(Math.Round((iMinSpeed / 10000000), iLogFigure)), CDbl(Math.Round(10.0, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)))
+                        lblNaviSpeedMeasurement.Text = String.Format("{0} ({1} - {2})", strSecunds, Math.Round((iMinSpeed / 10000000), iLogFigure), Math.Round(10.0, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy))
                     Catch ex As Exception
                         Throw ex
                     Finally
@@ -662,7 +662,7 @@ Partial Friend Class frmNavigation
                 Try
                     blUpdating = True
 
-                    iSpeedValue = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.d / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
+                    iSpeedValue = System.Math.Round(cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeed / 10000000, cntPlayer.PlaybackControl.NaviSpeed.NavigationAccuracy)
                     ' The Shift jump in seconds, e.g. 3 * 10 = 30.
                     iSpeedScaleValue = iSpeedValue * cntPlayer.PlaybackControl.NaviSpeed.NavigationSpeedScale
 

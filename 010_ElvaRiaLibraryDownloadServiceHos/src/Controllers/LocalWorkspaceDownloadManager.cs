@@ -93,7 +93,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             // This runs for duplicates too, so the record manager can be told about an id it
             // already tracks.
-            var localManager = ((IServiceProvider)this).GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
+            var localManager = this.GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
             if (localManager != null)
             {
                 localManager.AddDownloadingItem(record.RemoteId);
@@ -115,15 +115,15 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (!IsValidRecord(record))
                 return ProcessProgress.Empty;
 
-            WorkspaceDownloadTask temp;
+            WorkspaceDownloadTask downloadTask;
 
             lock (_accessLocker)
             {
-                _downloadItemList.TryGetValue(record.RemoteId, out temp);
+                _downloadItemList.TryGetValue(record.RemoteId, out downloadTask);
             }
-            if (temp != null)
+            if (downloadTask != null)
             {
-                progress = temp.CurrentProgress;
+                progress = downloadTask.CurrentProgress;
             }
             else
             {
@@ -142,7 +142,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (_stopping)
                 return null;
 
-            return ((IServiceProvider)this).GetService<IResourceManager>().GetResourceStream(resourceUri);
+            return this.GetService<IResourceManager>().GetResourceStream(resourceUri);
         }
 
         /// <summary>
@@ -158,26 +158,26 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             if (record == null)
                 return result;
 
-            WorkspaceDownloadTask temp;
+            WorkspaceDownloadTask downloadTask;
 
             lock (_accessLocker)
             {
-                _downloadItemList.TryGetValue(record.RemoteId, out temp);
+                _downloadItemList.TryGetValue(record.RemoteId, out downloadTask);
             }
 
-            if (temp != null)
+            if (downloadTask != null)
             {
                // A queued item was never started, so flagging it ended lets the worker loop drop
                // it on its next pass without touching the running count, since ProcessHasStarted
                // is still false.
-               if((temp.CurrentProgress.Status & ProcessStatus.IsQueued) > 0)
+               if((downloadTask.CurrentProgress.Status & ProcessStatus.IsQueued) > 0)
                {
-                    temp.ProcessEnded = true;
+                    downloadTask.ProcessEnded = true;
                }
                // This overwrites the whole status, including the IsQueued flag the worker loop
                // checks before starting an item.
-               temp.CurrentProgress.Status = ProcessStatus.Canceled;//let the main thread know
-               temp.RequestToStop();
+               downloadTask.CurrentProgress.Status = ProcessStatus.Canceled;//let the main thread know
+               downloadTask.RequestToStop();
                result = true;
             }
             else
@@ -269,7 +269,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                                 {
                                     _downloadItemList.Remove(item.RecordDetail.RemoteId);
                                 }
-                                var localManager = ((IServiceProvider)this).GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
+                                var localManager = this.GetService<IRecordManager>() as LocalWorkspaceRecordManager; 
                                 if (localManager != null)
                                 {
                                     localManager.DeleteDownloadingItem(item.RecordDetail.RemoteId);
@@ -329,7 +329,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
                     return null;
             }
 
-            result = new WorkspaceDownloadTask((IServiceProvider)this)
+            result = new WorkspaceDownloadTask(this)
             {
                 BinaryDirPath = this.BinaryDirPath,
                 RecordDetail = record,
@@ -377,7 +377,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception ex)
             {
-                var writer = ((IServiceProvider)this).GetService<IWriter>();
+                var writer = this.GetService<IWriter>();
                 if (writer != null)
                 {
                     writer.Write(ex, null, "{234FD430-F2BC-4D7C-868F-B3BF138F6AB0}");
@@ -412,7 +412,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception ex)
             {
-                var writer = ((IServiceProvider)this).GetService<IWriter>();
+                var writer = this.GetService<IWriter>();
                 if (writer != null)
                 {
                     writer.Write(ex, null, "{956BC04F-7486-421C-AEE2-003DBDF71511}");
@@ -429,7 +429,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
 
             try
             {
-                writer = ((IServiceProvider)this).GetService<IWriter>();
+                writer = this.GetService<IWriter>();
                 var downloadController = (WorkspaceDownloadTask)sender;
                 if (downloadController != null)
                 {
@@ -492,7 +492,7 @@ namespace ElvaRia.Library.DownloadService.Host.Controllers
             }
             catch (Exception ex)
             {
-                var writer = ((IServiceProvider)this).GetService<IWriter>();
+                var writer = this.GetService<IWriter>();
                 if (writer != null)
                 {
                     writer.Write(ex, null, "{557BCD45-FCAE-46DF-855C-77DBC71A1E18}");

@@ -88,7 +88,7 @@ namespace ElvaRia.Wizard.Library.Proxy
             }
             else
             {
-                OnClosed("Cancelled");
+                OnClosed(WellknownPages.Cancelled);
             }
         }
 
@@ -205,7 +205,7 @@ namespace ElvaRia.Wizard.Library.Proxy
         /// </summary>
         private void TestWebSites()
         {
-            var ns = (XNamespace)"urn:schema-elvaria-com-au:wizards";
+            var ns = (XNamespace)Consts.WizardNamespace;
             var logger = Services.GetService<ILogger>();
             var theads = new List<Thread>();
             try
@@ -368,19 +368,19 @@ namespace ElvaRia.Wizard.Library.Proxy
             // Tells the following step whether to show the proxy settings screen. ProxyButton
             // moves forward with this set to true.
             _model.ShowProxySettings = false;
-            OnClosed("@next");
+            OnClosed(WellknownPages.Next);
         }
 
         private void BackButton_Click(object sender, EventArgs e)
         {
             _model.ShowProxySettings = false;
-            OnClosed("@previous");
+            OnClosed(WellknownPages.Previous);
         }
 
         private void ProxyButton_Click(object sender, EventArgs e)
         {
             _model.ShowProxySettings = true;
-            OnClosed("@next");
+            OnClosed(WellknownPages.Next);
         }
     }
 }

@@ -85,15 +85,14 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 
         bool IRequestSocketHandler.CanHandle(RequestSocketState state)
         {
-            bool canHandle = this.CanHandleRequest(state);
-            return canHandle;
+            return this.CanHandleRequest(state);
         }
 
         void IRequestSocketHandler.Handle(RequestSocketState state)
         {
             if (state.Handler == null)
             {
-                IRequestSocketHandler thisHandler = (this as IRequestSocketHandler);
+                IRequestSocketHandler thisHandler = this;
                 if (!thisHandler.CanHandle(state))
                 {
                     throw new ArgumentException("Cannot handle request. " + state.InitialData.Instruction);
@@ -118,8 +117,7 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
             this.services = new ServiceContainer(parentProvider);
             this.requestSocketHandlers = new Lazy<List<IRequestSocketHandler>>(
                 () => {
-                    List<IRequestSocketHandler> handlers = this.CreateRequestSocketHandlers();
-                    return handlers;
+                    return this.CreateRequestSocketHandlers();
                 },
                 LazyThreadSafetyMode.ExecutionAndPublication);
         }

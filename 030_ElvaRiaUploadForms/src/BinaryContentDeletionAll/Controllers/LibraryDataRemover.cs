@@ -323,8 +323,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
         private Uri GetBinaryUri(string address, int chapterId, string extension)
         {
             string uriPath = string.Format("{0}/{1}/{2}{3}", address, "binary", chapterId, extension);
-            Uri uri = new Uri(uriPath);
-            return uri;
+            return new Uri(uriPath);
         }
 
         private void UpdateLibraryChapterModelSize(string address, LibraryChapterModel libraryChapterModel)
@@ -332,7 +331,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.Controllers
             int chapterId = libraryChapterModel.Id;
             string extension = libraryChapterModel.Extension;
             Uri chapterUri = this.GetBinaryUri(address, chapterId, extension);
-            Upload.Components.UriData uriData = WebRequestUtil.GetUriData((IWebProxy)null, chapterUri, null, null);
+            Upload.Components.UriData uriData = WebRequestUtil.GetUriData(null, chapterUri, null, null);
             // Size changes only when the server reports an existing, non-empty file; otherwise the
             // old value stays.
             if (uriData != null && uriData.Exists == true && uriData.Length > 0L)

@@ -253,7 +253,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 		private void QueryRecordSize(QueryState queryState)
 		{
 			// Id 0 requests the root category, so every recount walks the whole tree.
-			var rootModel = (LibraryCategoryModel)((IModelController)this.GetService<LibraryCategoryModelController>()).GetModel(new LibraryCategoryModelController.Parameter() { Id = 0 });
+			var rootModel = (LibraryCategoryModel)((IModelController)this.GetService<LibraryCategoryModelController>()).GetModel(new LibraryCategoryModelController.Parameter() { Id = Constants.ROOT_CATEGORY_ID });
 			var recordListType = queryState.para.RecordListType;
 			var libraryRecordModels = this.GetLibraryRecordModels(rootModel, recordListType).ToList();
 
@@ -264,7 +264,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 				});
 			var totalApproximateSizeInUnit = 0.0;
 			string totalApproximateUnitName = null;
-			TextUtil.ConvertSizeToUnit((long)totalApproximateSize, out totalApproximateSizeInUnit, out totalApproximateUnitName);
+			TextUtil.ConvertSizeToUnit(totalApproximateSize, out totalApproximateSizeInUnit, out totalApproximateUnitName);
 
 			// This check must come after the slow scan and before the write, so a stale recount
 			// never overwrites totals from a newer request.
