@@ -80,7 +80,7 @@ namespace ElvaRia.MediaStore.Components.Controllers
         {
             // The cast is required because GetService is implemented explicitly.
             ElvaRia.Upload.Components.IActivationDataManager activationDataManager =
-                this.GetService<ElvaRia.Upload.Components.IActivationDataManager>();
+                ((IServiceProvider) this).GetService<ElvaRia.Upload.Components.IActivationDataManager>();
 
             var appId = "YOUR-APP-ID";
             var activationKey = activationDataManager.GetActivationKey();
