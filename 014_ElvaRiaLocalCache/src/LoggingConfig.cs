@@ -107,8 +107,8 @@ namespace ElvaRia.LocalCache
 
         public void ConfigureRemoteLog(ILocalCacheApiClient apiClient, IDeviceStore deviceStore)
         {
-            // Only Error and above go to the remote service; 25 is passed through to the sink
-            // unchanged.
+            // Only Error and above go to the remote service; the sink's default batch limit is
+            // passed through unchanged.
             _loggerConfiguration.WriteTo.RemoteLogging(apiClient, deviceStore, LogEventLevel.Error, RemoteLoggingSink.DefaultBatchPostingLimit);
         }
 
