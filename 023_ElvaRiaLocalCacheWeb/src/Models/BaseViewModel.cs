@@ -2,7 +2,7 @@ namespace ElvaRia.LocalCache.Web.Models
 {
     /// <summary>
     /// Shared by all page view models, giving the page title and whether the logo links anywhere.
-    /// Shared page fields. LogoClickable is false on setup pages and true on admin pages.
+    /// LogoClickable is false on setup pages and true on admin pages.
     /// </summary>
     public class BaseViewModel
     {

@@ -6,9 +6,6 @@ namespace ElvaRia.LocalCache.Web.Models
     /// </summary>
     public class ProxyViewModel
     {
-        /// <summary>
-        /// True unless the page sets it otherwise.
-        /// </summary>
         public bool AddConainer { get; set; } = true;
     }
 }

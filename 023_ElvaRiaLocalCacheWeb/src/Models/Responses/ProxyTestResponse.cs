@@ -1,13 +1,10 @@
 namespace ElvaRia.LocalCache.Web.Models.Responses
 {
-    /// <summary>
-    /// The overall result follows the HTTP test; Http must be set before Success is read, or it
-    /// throws.
-    /// </summary>
     public class ProxyTestResponse
     {
         /// <summary>
-        /// The overall result mirrors the HTTP test alone. Http must be set before Success is read.
+        /// The overall result mirrors the HTTP test alone. Http must be set before Success is read,
+        /// or it throws.
         /// </summary>
         public bool Success => Http.Success;
         
