@@ -62,7 +62,7 @@ Partial Public Class TrackView
 #End Region
 
 #Region "Events Handlers"
-    Private Sub ListView1_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TrackList.SelectedIndexChanged
+    Private Sub TrackList_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles TrackList.SelectedIndexChanged
         Dim id As Guid = Guid.Empty
         If TrackList.SelectedIndices.Count > 0 Then
             ' Each item's Tag holds its ITrackListener. With no selection the ID stays Guid.Empty,
