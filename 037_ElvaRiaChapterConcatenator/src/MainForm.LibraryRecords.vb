@@ -107,10 +107,9 @@ Partial Public Class MainForm
         Dim newChapterID As Integer = 0
 
         Try
-            ' selectedChaptersForMerging must hold at least one chapter, and its first entry
-            ' must be a ClkPackage.AttachedFile. First throws on an empty list and the outer
-            ' handler only logs it, so nothing is recorded. The merged chapter takes over the
-            ' number of the first selected chapter.
+            ' selectedChaptersForMerging must hold at least one chapter. First throws on an
+            ' empty list and the outer handler only logs it, so nothing is recorded. The merged
+            ' chapter takes over the number of the first selected chapter.
             newChapterNumber = selectedChaptersForMerging.First.Number
             permission = newVideoClkPkg.PermissionValue
             newChapterChecksum = clkCalculator.MD5CalcFile(mergedVideo.FullFilePath)
