@@ -57,7 +57,7 @@ Partial Public Class VideoSplitProgressForm
         lblMessage.Text = textValue
     End Sub
 
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles refreshTimer.Tick
+    Private Sub refreshTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles refreshTimer.Tick
         Refresh()
     End Sub
 
