@@ -100,8 +100,8 @@ namespace ElvaRia.Upload.Accelerate.Wpf.ViewModelControllers
             int currentProgress = e.CurrentProgress;
             int totalProgress = e.TotalProgress;
 
-            // A total of zero or less gives 0 instead of
-            // dividing by zero. 3 of 8 gives 37, since the result is truncated.
+            // A total of zero or less gives 0 instead of dividing by zero. 3 of 8 gives 37, since
+            // the result is truncated.
             int percentage = totalProgress <= 0 ? 0 : (int)(currentProgress * 100.0 / totalProgress);
 
             string msg = null;
