@@ -1,8 +1,7 @@
 namespace ElvaRia.LocalCache.Web.Models
 {
     /// <summary>
-    /// Shared by all page view models, giving the page title and whether the logo links anywhere.
-    /// LogoClickable is false on setup pages and true on admin pages.
+    /// Shared page fields. LogoClickable is false on setup pages and true on admin pages.
     /// </summary>
     public class BaseViewModel
     {

@@ -1,7 +1,6 @@
 namespace ElvaRia.LocalCache.Web.Models
 {
     /// <summary>
-    /// View model for the proxy settings page.
     /// AddConainer starts as true unless it is set otherwise.
     /// </summary>
     public class ProxyViewModel

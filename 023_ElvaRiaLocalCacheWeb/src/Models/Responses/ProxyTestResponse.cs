@@ -3,17 +3,13 @@ namespace ElvaRia.LocalCache.Web.Models.Responses
     public class ProxyTestResponse
     {
         /// <summary>
-        /// The overall result mirrors the HTTP test alone. Http must be set before Success is read,
-        /// or it throws.
+        /// The overall result mirrors the HTTP test alone. Http must be set before Success is read.
         /// </summary>
         public bool Success => Http.Success;
         
         public ProxyTestResult Http { get; set; }
     }
 
-    /// <summary>
-    /// Outcome and message of one proxy test.
-    /// </summary>
     public class ProxyTestResult
     {
         public bool Success { get; }
