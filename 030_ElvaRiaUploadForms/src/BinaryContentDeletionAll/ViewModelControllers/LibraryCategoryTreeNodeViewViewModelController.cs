@@ -177,8 +177,7 @@ namespace ElvaRia.Upload.Forms.BinaryContentDeletionAll.ViewModelControllers
 						hasIndeterminateChild = new bool?(true);
 						break;
 					}
-					bool? childIsChecked = libraryTreeNodeViewViewModel.IsChecked;
-					if (childIsChecked != null && childIsChecked.Value)
+					if (isChecked.Value)
 					{
 						noneChecked = new bool?(false);
 						// A checked child was just seen. If an unchecked one was seen earlier the
