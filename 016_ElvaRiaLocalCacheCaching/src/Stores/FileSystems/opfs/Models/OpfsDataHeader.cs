@@ -108,7 +108,7 @@ namespace ElvaRia.LocalCache.Caching.Stores.FileSystems.opfs.Models
         
         public override byte[] GetBytes()
         {
-            var bytes = new byte[Constants.DataHeaderPageSize];
+            var bytes = new byte[PageSize];
             var writer = new ByteWriter(bytes);
             
             // Type tag at offset 0, checked by Create.
