@@ -302,8 +302,7 @@ namespace ElvaRia.Upload.Accelerate.Services
             ILibraryInfoManager libraryInfoManager = LibraryInfoMangerFactory.CreateLocalLibraryInfoManager(services,
                                                                                                             databaseFilePath,
                                                                                                             binaryDirPath);
-            // The progress displayer is never null here; the message goes to its IDisplayer side
-            // through the explicit interface.
+            // The progress displayer is never null here; the message goes to its IDisplayer side.
             if (progressDisplayer != null)
                 progressDisplayer.Message = "Retrieving library server video data...";
             // Loads the library data synchronously, so startup waits for this to finish.
