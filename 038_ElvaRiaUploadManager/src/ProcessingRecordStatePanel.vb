@@ -572,7 +572,7 @@ Partial Class ProcessingRecordStatePanel
         Dim optionPanelSwitcher As IOptionPanelSwither = Me.GetServiceInType(Of IOptionPanelSwither)()
 
         ' The panel refreshes only when the selected option has the ConversionQueue bit set.
-        If optionPanelSwitcher IsNot Nothing AndAlso (CInt(optionPanelSwitcher.SelectedOption) And PanelSelectionOptions.ConversionQueue) > 0 Then
+        If optionPanelSwitcher IsNot Nothing AndAlso (optionPanelSwitcher.SelectedOption And PanelSelectionOptions.ConversionQueue) > 0 Then
             RefreshRecordStateInThread(New UserWorkItemState)
         End If
 
