@@ -722,11 +722,7 @@ Public Class DVRVideoTranscoder
     End Sub
 
     Private Sub CloseProgressForm()
-        If Me._progressForm.InvokeRequired Then
-            Me._progressForm.Invoke(New MethodInvoker(AddressOf Me._progressForm.Close))
-        Else
-            Me._progressForm.Close()
-        End If
+        OBLETRA.Utility.CV247Utility.Instance().UIThreadInvoke(Me._progressForm, New Action(AddressOf Me._progressForm.Close))
     End Sub
 
     Private Sub OnLibraryImportComplete(ByVal sender As Object, ByVal e As EventArgs)
