@@ -10,8 +10,6 @@ Public Class CDVRWorkingDirectoryForm
 
     Private capturePath As String
 
-    Private relocateFailed As Boolean
-
     Public Sub New()
         MyBase.New()
 
@@ -115,8 +113,8 @@ Public Class CDVRWorkingDirectoryForm
     End Sub
 
 
-    Public Sub relocateData(ByVal sourceDVRCaptureDirInfo As IO.DirectoryInfo, ByVal targetFolderPath As IO.DirectoryInfo)
-        relocateFailed = False
+    Public Function relocateData(ByVal sourceDVRCaptureDirInfo As IO.DirectoryInfo, ByVal targetFolderPath As IO.DirectoryInfo) As Boolean
+        Dim relocateFailed As Boolean = False
         Try
             ' Set the progress bar base on total file(s).
             fileTransferProgressBar.Maximum = sourceDVRCaptureDirInfo.GetFiles("*", System.IO.SearchOption.AllDirectories).Length
@@ -158,7 +156,8 @@ Public Class CDVRWorkingDirectoryForm
             relocateFailed = True
             LogException(ex)
         End Try
-    End Sub
+        Return Not relocateFailed
+    End Function
 
     Public Function isDiskSpaceAvailable(ByVal capturePath As String) As Boolean
         Try
@@ -207,11 +206,11 @@ Public Class CDVRWorkingDirectoryForm
 
             ' Relocate DVR capture file(s) folder to a new location (If it is required, otherwise skip this step).
             workingFoldTextBox.Text = FolderBrowserDialog1.SelectedPath
-            ' relocateData logs errors rather than throwing and sets relocateFailed, so the clear
-            ' offer below is skipped when any copy failed.
-            relocateData(New IO.DirectoryInfo(capturePath), New IO.DirectoryInfo(FolderBrowserDialog1.SelectedPath))
+            ' relocateData logs errors rather than throwing and returns False when any copy failed,
+            ' so the clear offer below is skipped then.
+            Dim relocated As Boolean = relocateData(New IO.DirectoryInfo(capturePath), New IO.DirectoryInfo(FolderBrowserDialog1.SelectedPath))
             ' Optionally remove files in the previous recording folder.
-            If relocateFailed Then
+            If Not relocated Then
                 MsgBox("Some recordings could not be copied to: " & Chr(13) & Chr(10) & FolderBrowserDialog1.SelectedPath & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "The previous recording folder has not been cleared: " & Chr(13) & Chr(10) & capturePath, MsgBoxStyle.Exclamation, "ElvaRia Digital Video Recorder")
             ElseIf MsgBox("The ElvaRia Digital Video Recorder recording folder is successfully changed to: " & Chr(13) & Chr(10) & FolderBrowserDialog1.SelectedPath & Chr(13) & Chr(10) & Chr(13) & Chr(10) & "Do you wish to clear your previous recording folder: " & Chr(13) & Chr(10) & capturePath & "? ", MsgBoxStyle.Question Or MsgBoxStyle.OkCancel, "ElvaRia Digital Video Recorder") = MsgBoxResult.Ok Then
                 clearDirectory(New IO.DirectoryInfo(capturePath))
