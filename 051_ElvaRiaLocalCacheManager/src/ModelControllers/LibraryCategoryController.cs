@@ -85,7 +85,7 @@ namespace ElvaRia.LocalCache.Manager.ModelControllers
         {
             Parameter para = (Parameter)parameter;
 
-            return GetModel(para);
+            return ((IModelController)this).CreateModel(para);
         }
 
         /// <summary>

@@ -108,6 +108,15 @@ namespace ElvaRia.Tests.LocalCacheManager
         }
 
         [Fact]
+        public void GetModelCreatesAMissingCategory()
+        {
+            IModelController controller = new LibraryCategoryController(null);
+            var category = (LibraryCategory)controller.GetModel(new LibraryCategoryController.Parameter { Id = 7 });
+            Assert.Equal(7, category.Id);
+            Assert.Same(category, controller.CreateModel(new LibraryCategoryController.Parameter { Id = 7 }));
+        }
+
+        [Fact]
         public void SizeTextUsesTheLargestUnitBelow1024()
         {
             TextUtil.ConvertSizeToUnit(1500000, out double size, out string unit);
