@@ -218,7 +218,7 @@ namespace ElvaRia.Heartbeat
 
 						case PredefinedScheduleOptions.Always:
 							nextSyncUTC = now;
-							return;
+							break;
 
 						case PredefinedScheduleOptions.AfterHours:
 							nextSyncUTC = new DateTime(now.Year, now.Month, now.Day, 18, 0, 0);

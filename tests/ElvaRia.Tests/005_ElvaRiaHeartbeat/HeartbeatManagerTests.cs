@@ -118,6 +118,12 @@ namespace ElvaRia.Tests.Heartbeat
         [Fact]
         public void Next_sync_follows_the_schedule_option()
         {
+            // Continuous: now, in UTC like the other options.
+            Schedule(PredefinedScheduleOptions.Always);
+            DateTime always = NextSync().Value;
+            Assert.Equal(DateTimeKind.Utc, always.Kind);
+            Assert.InRange(always, DateTime.UtcNow.AddMinutes(-1), DateTime.UtcNow);
+
             Schedule(PredefinedScheduleOptions.AfterHours);
             DateTime now = DateTime.Now;
             // Before 18:00 today at 18:00, later tomorrow at 18:00.
