@@ -75,5 +75,17 @@ namespace ElvaRia.Tests.LibraryClient
             Assert.Null(client.GetSsoUrl());
             Assert.Throws<System.Net.WebException>(() => client.GetOnlineUrl("AB12"));
         }
+
+        [Fact]
+        public void A_first_sso_lookup_without_server_or_stored_url_is_tried_again()
+        {
+            IOnlineInfoManager client = Client();
+            Assert.Null(client.GetSsoUrl());
+            using (var server = LibraryServerHost.Start(9053))
+            {
+                Assert.StartsWith("http://127.0.0.1/sso?user=", client.GetSsoUrl().Url);
+                Assert.StartsWith("38|", server.Requests[0]);
+            }
+        }
     }
 }

@@ -43,8 +43,9 @@ namespace ElvaRia.Library.Components.Client.Controllers
 
         /// <summary>
         /// Double-checked caching: the flag is read without the token, then read again after the
-        /// token is acquired, so only one thread fetches. Once the flag is set, the cached value is
-        /// returned forever, even if it is null.
+        /// token is acquired, so only one thread fetches. The flag is set only when a value was
+        /// found, and from then on the cached value is returned forever; after a null a later call
+        /// tries the fetch again.
         /// </summary>
         SsoUrl IOnlineInfoManager.GetSsoUrl()
         {
@@ -64,7 +65,7 @@ namespace ElvaRia.Library.Components.Client.Controllers
                 if (!ssoUrlRetrieved)
                 {
                     ssoUrl = this.GetSsoUrlFromStorageOrService();
-                    ssoUrlRetrieved = true;
+                    ssoUrlRetrieved = ssoUrl != null;
                 }
                 return ssoUrl;
             }
