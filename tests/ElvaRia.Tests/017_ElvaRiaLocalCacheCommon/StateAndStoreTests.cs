@@ -7,6 +7,7 @@ using ElvaRia.LocalCache.Common.Auth.Local;
 using ElvaRia.LocalCache.Common.Config.User;
 using ElvaRia.LocalCache.Common.Data;
 using ElvaRia.LocalCache.Common.Device;
+using ElvaRia.LocalCache.Common.Hashing;
 using ElvaRia.LocalCache.Common.Initializer;
 using ElvaRia.LocalCache.Common.Proxy;
 using Microsoft.Extensions.DependencyInjection;
@@ -152,6 +153,28 @@ namespace ElvaRia.Tests.LocalCacheCommon
                 Assert.True(auth.CheckPassword("admin", "secret"));
                 Assert.False(auth.CheckPassword("admin", "Secret"));
                 Assert.False(auth.CheckPassword("root", "secret"));
+            }
+        }
+
+        [Fact]
+        public async Task LocalAuthServiceStoresSaltedHashAndStillChecksStoredSha256()
+        {
+            using (var temp = new TempFolder())
+            using (var provider = await Start(temp.Path))
+            {
+                var auth = provider.GetRequiredService<ILocalAuthService>();
+                var store = provider.GetRequiredService<IObjectStore>();
+                auth.SetUser("admin", "secret");
+                var first = store.Get<LocalUser>("localuser").HashedPassword;
+                auth.SetUser("admin", "secret");
+                Assert.NotEqual(first, store.Get<LocalUser>("localuser").HashedPassword);
+                Assert.NotEqual(HashGenerators.Sha256.Hash("secret"), first);
+                Assert.True(auth.CheckPassword("admin", "secret"));
+
+                // A user stored by the earlier form (unsalted SHA-256) still logs in.
+                store.Set("localuser", new LocalUser { Username = "admin", HashedPassword = HashGenerators.Sha256.Hash("secret") });
+                Assert.True(auth.CheckPassword("admin", "secret"));
+                Assert.False(auth.CheckPassword("admin", "Secret"));
             }
         }
     }
