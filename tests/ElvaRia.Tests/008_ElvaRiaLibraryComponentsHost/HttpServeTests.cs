@@ -1,6 +1,8 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Net;
+using System.Net.Sockets;
 using System.Security.Cryptography;
 using System.Text;
 using ElvaRia.Library.Components;
@@ -109,6 +111,35 @@ namespace ElvaRia.Tests.LibraryHost
 
             Assert.Equal("404 Not Found", host.Request("GET " + url.Replace("_720", "_480") + " HTTP/1.1").Status);
             Assert.Equal("", host.Request("GET " + url.Split('?')[0] + " HTTP/1.1").Status);    // no route key: no handler
+        }
+
+        [Theory]
+        [InlineData("/media/CV_{0}_mp4_720.mp4?route=A46F45F47B37415F9D321F2D34D85642", "Cache/Cache/Home/Media/CV_{1}_MP4_720.cache")]
+        [InlineData("/binary/{0}.mp4", "Data/Files/{0}.mp4")]
+        public void A_file_cut_short_while_it_is_sent_ends_the_answer(string url, string file)
+        {
+            string name = Guid.NewGuid().ToString("N");
+            string path = Path.Combine(host.Dir, string.Format(file, name, name.ToUpper()));
+            File.WriteAllBytes(path, new byte[16 << 20]);
+            using (var client = new TcpClient { ReceiveBufferSize = 4096, ReceiveTimeout = 20000 })
+            {
+                client.Connect(IPAddress.Loopback, new Uri(host.Address).Port);
+                var stream = client.GetStream();
+                byte[] request = Encoding.ASCII.GetBytes("GET " + string.Format(url, name) + " HTTP/1.1\r\n\r\n");
+                stream.Write(request, 0, request.Length);
+                var all = new MemoryStream();
+                byte[] buffer = new byte[4096];
+                int read;
+                while (all.Length < 100000 && (read = stream.Read(buffer, 0, buffer.Length)) > 0)
+                    all.Write(buffer, 0, read);     // the body has begun: the server has the file open
+                // The file is rewritten shorter (as a cache refresh does) while the server still sends it.
+                using (var shorter = new FileStream(path, FileMode.Open, FileAccess.Write, FileShare.ReadWrite))
+                    shorter.SetLength(1000);
+                stream.CopyTo(all);
+                Response cut = new Response(all.ToArray());
+                Assert.Equal((16 << 20).ToString(), cut.Headers["Content-Length"]);
+                Assert.True(cut.Body.Length < 16 << 20);
+            }
         }
     }
 }

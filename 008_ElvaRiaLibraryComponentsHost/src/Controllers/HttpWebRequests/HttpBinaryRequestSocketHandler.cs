@@ -379,6 +379,10 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                         } else {
                             readBytes = stream.Read(buffer, 0, BUFFER_SIZE);
                         }
+                        // A file cut short while it is sent ends the body here, and the connection is closed.
+                        if (readBytes <= 0) {
+                            break;
+                        }
                         restStreamBytes -= readBytes;
 
                         sender.Send(buffer, 0, readBytes, SocketFlags.Partial);

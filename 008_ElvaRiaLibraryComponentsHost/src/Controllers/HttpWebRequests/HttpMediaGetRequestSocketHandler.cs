@@ -464,6 +464,12 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
                             readed = stream.Read(buffer, 0, BUFFER_SIZE);
                         }
 
+                        // A file cut short while it is sent ends the body here, and the connection is closed.
+                        if (readed <= 0)
+                        {
+                            break;
+                        }
+
                         readOutstanding -= readed;
                         responseSocket.Send(buffer, 0, readed, SocketFlags.Partial);
                     }
