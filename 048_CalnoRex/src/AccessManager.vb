@@ -202,7 +202,7 @@ Public Class AccessManager
             results = ds.FindAll
 
             For Each sr In results
-                If Not al.Contains(dn) Then
+                If Not al.Contains(sr.Properties("distinguishedName")(0)) Then
                     al.Add(sr.Properties("distinguishedName")(0))
                     al = GetParentList(sr.Properties("distinguishedName")(0), al, ldapAddress, username, password, IgnoreList)
                 End If
@@ -271,7 +271,7 @@ Public Class AccessManager
                         ' match the profile's group filter are followed, so users are skipped.
                         If Me.IsGroup(a, LdapAddress, Username, Password) Then
                             ' Group and not user
-                            If Not al.Contains(dn) Then
+                            If Not al.Contains(a.ToString) Then
                                 al.Add(a.ToString)
                                 al = GetChildrenList(a.ToString, al, LdapAddress, Username, Password, IgnoreList)
                             End If

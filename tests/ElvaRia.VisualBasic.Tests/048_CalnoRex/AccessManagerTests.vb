@@ -156,6 +156,24 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub GroupParentsAndChildrenAreCollectedThroughEveryLevelOfNesting()
+            Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
+            Dim data As New DirectoryData()
+            data.Add(base).Add("objectClass", "domain")
+            data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+            data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Teachers," & base)
+            data.Add("CN=Teachers," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7," & base)
+            data.Add("CN=Year 7," & base).Add("objectClass", "group").Add("objectCategory", category)
+            Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
+                manager.InitialiseProfiles()
+                Dim parents = manager.GetParentList("CN=Year 7," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
+                Dim children = manager.GetChildrenList("CN=Staff," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
+                Assert.Equal({"CN=Teachers," & base, "CN=Staff," & base}, parents.Cast(Of String)())
+                Assert.Equal({"CN=Teachers," & base, "CN=Year 7," & base}, children.Cast(Of String)())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub NextAccessValueIsTheFirstFreeBitUpTo2Pow29()
             Assert.Equal(8L, NextAccessValue({1, 2, 4}))
             Assert.Equal(4L, NextAccessValue({1, 2, 8}))
