@@ -87,7 +87,7 @@ Public Class AccessManagerConfigurationManager
     Private Shared Function SimpleCrypt(ByVal Text As String) As String
         Dim strPass As String = Nothing
         For i As Integer = 1 To Len(Text)
-            Dim iVal As Integer = AscW(Mid(Text, i, 1))
+            Dim iVal As Integer = Asc(Mid(Text, i, 1))
             If iVal < 128 Then
                 strPass = CStr(iVal + 128)
             ElseIf iVal > 128 Then

@@ -64,6 +64,20 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub HostPasswordsReadBackUnderACyrillicCodePage()
+            Dim culture = Thread.CurrentThread.CurrentCulture
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU")
+            Try
+                Using scope As New AccessScope()
+                    AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = "LDAP://dc1", .UserName = "reader", .Password = "readerpw"})
+                    Assert.Equal("readerpw", AccessManagerConfigurationManager.ReadLDAPHostsListFromXML().Single().Password)
+                End Using
+            Finally
+                Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub UnreadableHostsFileIsReportedAndKept()
             Using scope As New AccessScope()
                 Dim hosts = CvLibraryServerInfo.HostConfigurationFilePath
