@@ -420,16 +420,16 @@ Public Class XmlConfigUtility
     End Function
 
     ''' <summary>
-    ''' When tuners of several kinds are configured, DVB-S wins over DVB-T, and DVB-T over DAB.
-    ''' With no matching tuner, the default TunerInput value is returned.
+    ''' The kind of the tuner whose ID is tunerFriendlyID: DVB-S, DVB-T or DAB. With no such
+    ''' tuner, or one of another kind, the default TunerInput value is returned.
     ''' </summary>
     Public Function GetTunerSource(ByVal tunerFriendlyID As Byte) As TunerInput
         Dim m_tunerSource As TunerInput = Nothing
-        If Not IsNothing(Me.Tuners.Find(Function(p1) p1.SupportDVBS)) Then
+        If Not IsNothing(Me.Tuners.Find(Function(p1) p1.ID = tunerFriendlyID AndAlso p1.SupportDVBS)) Then
             m_tunerSource = TunerInput.DVBS
-        ElseIf Not IsNothing(Me.Tuners.Find(Function(p1) p1.SupportDVBT)) Then
+        ElseIf Not IsNothing(Me.Tuners.Find(Function(p1) p1.ID = tunerFriendlyID AndAlso p1.SupportDVBT)) Then
             m_tunerSource = TunerInput.DVBT
-        ElseIf Not IsNothing(Me.Tuners.Find(Function(p1) p1.SupportDABT)) Then
+        ElseIf Not IsNothing(Me.Tuners.Find(Function(p1) p1.ID = tunerFriendlyID AndAlso p1.SupportDABT)) Then
             m_tunerSource = TunerInput.DAB
         End If
         Return m_tunerSource

@@ -86,6 +86,20 @@ Namespace OBLETRATests
             End Using
         End Sub
 
+        <Fact>
+        Public Sub TunerSourceIsTheKindOfTheRequestedTuner()
+            Using New Scope247()
+                Dim config As New XmlConfigUtility()
+                config.Tuners.Add(New TunerConfig.Tuner With {.ID = 1, .VideoSource = TunerInput.DVBS})
+                config.Tuners.Add(New TunerConfig.Tuner With {.ID = 2, .VideoSource = TunerInput.DABT})
+                config.Tuners.Add(New TunerConfig.Tuner With {.ID = 3, .VideoSource = TunerInput.DVBT})
+
+                Assert.Equal(TunerInput.DVBS, config.GetTunerSource(1))
+                Assert.Equal(TunerInput.DAB, config.GetTunerSource(2))
+                Assert.Equal(TunerInput.DVBT, config.GetTunerSource(3))
+            End Using
+        End Sub
+
         Public Class EPGQueueSectionHandler
             Inherits XmlSerializerConfigurationSectionHandler
             Public Overrides ReadOnly Property ConfigurationType As Type
