@@ -422,16 +422,17 @@ Partial Public Class CDVRMultipleCaptureDevices
     End Sub
 
     ''' <summary>
-    ''' One work item per handle waits for that handle and sets its slot in waitResults. After the
-    ''' timed wait the slots are read as they stand, so a handle not yet signalled counts as
-    ''' failure. An empty array returns True.
+    ''' One work item per handle waits for that handle and sets its slot in waitResults; the last
+    ''' one to finish ends the wait. After the timed wait the slots are read as they stand, so a
+    ''' handle not yet signalled counts as failure. An empty array returns True at once.
     ''' </summary>
     Private Function WaitAll(ByVal waitHandles As WaitHandle(), ByVal millisecondsTimeout As Integer, ByVal exitContext As Boolean) As Boolean
         LnLog("WaitAll...")
         Log("waitHandles size: " & waitHandles.Length.ToString())
 
         Dim allSucceeded As Boolean = True
-        Dim AllFinished As New ManualResetEvent(False)
+        Dim AllFinished As New ManualResetEvent(waitHandles.Length = 0)
+        Dim remaining As Integer = waitHandles.Length
         Dim waitResults As New List(Of Boolean)(waitHandles.Length)
 
         For i As Integer = 0 To waitHandles.Length - 1
@@ -450,6 +451,7 @@ Partial Public Class CDVRMultipleCaptureDevices
                         waitResults(idx) = waitHandles(idx).WaitOne()
                     Catch ex As Exception
                     End Try
+                    If Interlocked.Decrement(remaining) = 0 Then AllFinished.Set()
 
                     ' If we have been set to exit, this thread will be cleaned up for us.
                     If (exitContext) Then

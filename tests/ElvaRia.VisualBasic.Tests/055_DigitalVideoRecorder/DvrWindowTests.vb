@@ -114,6 +114,17 @@ Namespace DigitalVideoRecorderTests
         End Sub
 
         <Fact>
+        Public Sub StartUp_WaitForTunersEndsOnceEveryTunerHasSignalled()
+            Using dvr As New DvrScope()
+                Dim watch As Stopwatch = Stopwatch.StartNew()
+                Dim tuners As Threading.WaitHandle() = {New Threading.ManualResetEvent(True), New Threading.ManualResetEvent(True)}
+                Assert.True(CBool(dvr.Call("WaitAll", {tuners, 10000, True})))
+                Assert.True(CBool(dvr.Call("WaitAll", {New Threading.WaitHandle() {}, 10000, True})))
+                Assert.True(watch.Elapsed.TotalSeconds < 5, watch.Elapsed.ToString())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub ServiceStart_ReportsThatTheServiceStatusCannotBeRead()
             Using dvr As New DvrScope()
                 Dim controller As New CDVRServiceController("Checking")
