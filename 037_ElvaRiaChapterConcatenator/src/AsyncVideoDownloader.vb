@@ -7,7 +7,7 @@ Imports System.Threading
 ''' raises DownloadCompleted with the local paths (or DownloadError with the first failure).
 ''' </summary>
 Public Class AsyncVideoDownloader
-    Public Event DownloadError(ByVal ex As Exception)
+    Public Event DownloadError(ByVal item As CVVideoBinding, ByVal ex As Exception)
     Public Event DownloadCompleted(ByVal item As CVVideoBinding, ByVal pkg As ElvaRiaPackageUtil.ClkPackage, ByVal loadedFilePaths As List(Of String), ByVal chapterIds As List(Of Integer), ByVal progressForm As MainForm)
 
     Private ReadOnly _item As CVVideoBinding
@@ -48,7 +48,7 @@ Public Class AsyncVideoDownloader
                 Next
             End Using
         Catch ex As Exception
-            RaiseEvent DownloadError(ex)
+            RaiseEvent DownloadError(_item, ex)
             Return
         End Try
         RaiseEvent DownloadCompleted(_item, _pkg, paths, _chapterIds, _form)

@@ -208,12 +208,33 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Handle the events when video download operation encounter error situation.
     ''' </summary>
+    ''' <param name="item"></param>
     ''' <param name="videoDownloadErr"></param>
     ''' <remarks></remarks>
-    Private Sub HandleVideoDownloadError(ByVal videoDownloadErr As Exception)
+    Private Sub HandleVideoDownloadError(ByVal item As CVVideoBinding, ByVal videoDownloadErr As Exception)
         Me.UpdateMessage("Failed to download the video.")
         ' The error is both shown in the status label and logged with its exception.
         LoggerManager(Of GeneralLogger).RecordMessage(videoDownloadErr, "Video download is aborted during video merging/editing operation.", "{EA273A4D-0361-4CCE-86EC-21784CD7101C}")
+
+        Try
+            ' StartMergeNewVideo leaves a started download to its handlers: as after a failed
+            ' merge, the video is marked failed and the control thread is woken unless stopped.
+            If (Not Me.isStopped AndAlso Not IsNothing(item)) Then
+                item.NumbreOfFailures += 1
+                item.MergeStatus = MergeStates.MergeFailure
+                item.errorIcon = My.Resources.Exclamation
+                Dim failedRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is item).FirstOrDefault()
+                If (Not IsNothing(failedRow)) Then
+                    CV247Utility.Instance().UpdateDataGridViewCellItem(failedRow.Cells(2), My.Resources.Exclamation)
+                End If
+            End If
+
+            If (Me.isStopped = False) Then
+                Me._queueEvent.Set()
+            End If
+        Catch ex As Exception
+            Me.LogException(ex)
+        End Try
     End Sub
 
     ''' <summary>

@@ -531,13 +531,15 @@ Partial Public Class MainForm
                         downloader = New AsyncVideoDownloader(item, pkg, fileList, selectedChapterIds, CurrentProxy, Me)
                         ' The download runs asynchronously. The merge continues in
                         ' HandleVideoDownloadCompleteForVideoMerging, and this method returns
-                        ' without waiting for it.
+                        ' without waiting for it. The download's handlers record a failure and
+                        ' wake the control thread, so forceStop is set to skip the Finally's.
                         AddHandler downloader.DownloadError, AddressOf HandleVideoDownloadError
                         AddHandler downloader.DownloadCompleted, AddressOf HandleVideoDownloadCompleteForVideoMerging
 
                         'Download chapters to local cache repository.
                         UpdateMessage("Downloading video(s) from cloud...", Nothing)
                         downloader.StartDownloading(videoMergerFolder)
+                        forceStop = True
                     Else
                         'Failed to retrieve chapter info for video downloading
                         Dim errMsg As String = Nothing

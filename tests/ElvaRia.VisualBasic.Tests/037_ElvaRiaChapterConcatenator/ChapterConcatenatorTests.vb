@@ -408,14 +408,34 @@ Namespace ChapterConcatenatorTests
             FormRun.Stored(MainForm.LocalCachePath & "Cache/Home/Media/CV_c1_MP4_360.cache")
             Online(files, New JObject(New JProperty("CheckSum", "c1"), New JProperty("Has360p", True), New JProperty("Url360p", FormRun.Online.BaseUri & "files/c1.mp4")),
                                 New JObject(New JProperty("CheckSum", "c2"), New JProperty("Has360p", True), New JProperty("Url360p", FormRun.Online.BaseUri & "files/c2.mp4")))
+            Dim item As CVVideoBinding = Nothing
             Dim r = FormRun.Run(Sub(run)
-                                    run.Form.StartMergeNewVideo(HomeLinked(run, {1, ".mp4", 16, "c1"}, {2, ".mp4", 16, "c2"}))
+                                    item = HomeLinked(run, {1, ".mp4", 16, "c1"}, {2, ".mp4", 16, "c2"})
+                                    run.Form.StartMergeNewVideo(item)
                                     run.WaitFor(Function() run.Messages.Contains("Video chapters failed to be merged."))
                                 End Sub)
             MainForm.LocalCachePath = Nothing
             Assert.Contains("One of chapters has missing cache file in local repository. Download from ElvaRia Online...", r.Messages)
             Assert.Contains("Videos are successfully downloaded.", r.Messages)
             Assert.True(RecordStepReached(r))
+            Assert.Equal(1, item.NumbreOfFailures)
+        End Sub
+
+        <Fact>
+        Public Sub AFailedDownloadMarksTheVideoFailedAndGoesOnToTheNext()
+            Online(Nothing, New JObject(New JProperty("CheckSum", "c1"), New JProperty("Has360p", True), New JProperty("Url360p", "http://127.0.0.1:1/c1.mp4")),
+                            New JObject(New JProperty("CheckSum", "c2"), New JProperty("Has360p", True), New JProperty("Url360p", "http://127.0.0.1:1/c2.mp4")))
+            Dim item As CVVideoBinding = Nothing
+            Dim nextVideo As Boolean
+            Dim r = FormRun.Run(Sub(run)
+                                    item = HomeLinked(run, {1, ".mp4", 16, "c1"}, {2, ".mp4", 16, "c2"})
+                                    run.Form.StartMergeNewVideo(item)
+                                    Dim queue = CType(GetType(MainForm).GetField("_queueEvent", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(run.Form), ManualResetEvent)
+                                    run.WaitFor(Function() run.Messages.Contains("Failed to download the video.") AndAlso queue.WaitOne(0))
+                                    nextVideo = queue.WaitOne(0)
+                                End Sub)
+            Assert.True(nextVideo, "the queue goes on to the next video")
+            Assert.Equal((MergeStates.MergeFailure, 1), (item.MergeStatus, item.NumbreOfFailures))
         End Sub
 
         <Fact>
