@@ -243,7 +243,7 @@ Module LibraryDataSourceExtension
       '================================================
       'Update File Path
 
-      videoChapter.Path = String.Format("{0}{1}{2}{3}", datasource.BinaryDirPath, "LearningObjects\", videoChapter.ID, videoChapter.Extension)
+      videoChapter.Path = String.Format("{0}{1}{2}{3}", datasource.BinaryDirPath, "Files\", videoChapter.ID, videoChapter.Extension)
 
       '================================================
       'Subtitle

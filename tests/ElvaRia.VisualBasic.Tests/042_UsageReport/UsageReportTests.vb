@@ -112,6 +112,7 @@ Namespace UsageReportTests
                 Assert.Equal({"Discovery page", "Old news"}, CvLibraryDataAccessor.GetRecordList(0, ClkPackage.ObjectType.Video).Select(Function(r) r.Title))
                 Assert.Equal({"Songs"}, CvLibraryDataAccessor.GetRecordList(1, ClkPackage.ObjectType.Audio).Select(Function(r) r.Title))
                 Assert.Equal({50, 51, 70}, CvLibraryData.VideoChapterList.Keys.OrderBy(Function(k) k))
+                Assert.Equal(CvLibraryServerInfo.BinaryDataPath & "Files\50.mp4", CvLibraryData.VideoChapterList(50).Path)
                 Assert.Equal("Atoms", CvLibraryDataAccessor.GetRecordByChapterID(ClkPackage.ObjectType.Video, 51).Title)
                 Assert.Equal("Lesson A", CvLibraryData.LessonList(3).Name)
                 Assert.Equal({8}, CvLibraryData.DiscoveryLibrary.RecordList.Keys)
