@@ -108,6 +108,9 @@ Friend Class ObjectList
 
     Friend Sub Load(ByVal download As Boolean, Optional ByVal blThreaded As Boolean = False)
         Me.Abort()
+        ' Wait for an earlier threaded load or save to see the flag and end, so that no two
+        ' threads fill the list and the index at once.
+        If Me.th IsNot Nothing Then Me.th.Join()
 
         ' Set flag to say we are currently downloading
         Me.isDownloading = True
@@ -125,6 +128,9 @@ Friend Class ObjectList
 
     Friend Sub Save(ByVal download As Boolean, Optional ByVal blThreaded As Boolean = False)
         Me.Abort()
+        ' Wait for an earlier threaded load or save to see the flag and end, so that no two
+        ' threads fill the list and the index at once.
+        If Me.th IsNot Nothing Then Me.th.Join()
 
         ' Set flag to say we are currently downloading
         Me.isDownloading = True

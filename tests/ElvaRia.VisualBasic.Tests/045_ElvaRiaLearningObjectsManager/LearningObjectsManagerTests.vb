@@ -2,6 +2,7 @@ Imports System.Data
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports System.Windows.Forms
 Imports ElvaRia.LearningObjects.Manager
 Imports ElvaRia.VisualBasic.Tests.SelvoRaTests
@@ -27,6 +28,29 @@ Namespace LearningObjectsTests
                 Assert.Equal(("L1001", "lava, earth", "3", "Le@rning Federation", 2048L), (volcano.CVObject.ID, volcano.CVObject.Tags, volcano.CVObject.VersionID, volcano.CVObject.Producer, volcano.CVObject.FileSize))
                 Assert.Contains("L1001.xml", scope.Server.Requests)
                 Assert.Empty(scope.Escaped)
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub ASecondSaveOfAServerListWaitsForTheFirstAndListsEachObjectOnce()
+            Using scope As New ManagerScope()
+                ' The server's list as a connect keeps it, and the list object that each connect to it saves again.
+                Directory.CreateDirectory(scope.LoDir)
+                Using web As New WebClient()
+                    web.DownloadFile("http://" & scope.Server.Address & "/summary.asp", Path.Combine(scope.LoDir, scope.Server.Address & ".resp"))
+                End Using
+                Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+                Dim listType = GetType(Manager).Assembly.GetType("ElvaRia.LearningObjects.Manager.ObjectList")
+                Dim list = Activator.CreateInstance(listType, flags, Nothing, {scope.LoDir, scope.Server.Address & ".resp"}, Nothing)
+                listType.GetProperty("ServerName", flags).SetValue(list, scope.Server.Address)
+                listType.GetProperty("WebAddressDetails", flags).SetValue(list, New WebAddressDetails(scope.Server.Address))
+                Dim save = listType.GetMethod("Save", flags)
+                save.Invoke(list, {True, True})
+                Dim first = CType(listType.GetField("th", flags).GetValue(list), Threading.Thread)
+                save.Invoke(list, {True, True})
+                Assert.False(first.IsAlive, "the first save still runs beside the second")
+                Assert.True(FormDriver.PumpUntil(Function() CBool(listType.GetProperty("IsDownloaded", flags).GetValue(list))))
+                Assert.Equal(2, CInt(listType.GetProperty("NumberOfObjectItems", flags).GetValue(list)))
             End Using
         End Sub
 
