@@ -64,6 +64,20 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub HostPasswordsReadBackUnderACyrillicCodePage()
+            Dim culture = Thread.CurrentThread.CurrentCulture
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU")
+            Try
+                Using scope As New AccessScope()
+                    AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = "LDAP://dc1", .UserName = "reader", .Password = "readerpw"})
+                    Assert.Equal("readerpw", AccessManagerConfigurationManager.ReadLDAPHostsListFromXML().Single().Password)
+                End Using
+            Finally
+                Thread.CurrentThread.CurrentCulture = culture
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub UnreadableHostsFileIsReportedAndKept()
             Using scope As New AccessScope()
                 Dim hosts = CvLibraryServerInfo.HostConfigurationFilePath
@@ -152,6 +166,24 @@ Namespace CalnoRexTests
                     Dim users = cache.GetCacheGroupData(mapped, access, "Active Directory", "objectCategory=Group", "objectClass=user", New GroupComparer(), New UserComparer()).UserList
                     Assert.Equal(4, users.Cast(Of CachedUserResult)().Single(Function(u) u.UserName = "ann").PermissionValue)
                 End Using
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub GroupParentsAndChildrenAreCollectedThroughEveryLevelOfNesting()
+            Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
+            Dim data As New DirectoryData()
+            data.Add(base).Add("objectClass", "domain")
+            data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+            data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Teachers," & base)
+            data.Add("CN=Teachers," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7," & base)
+            data.Add("CN=Year 7," & base).Add("objectClass", "group").Add("objectCategory", category)
+            Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
+                manager.InitialiseProfiles()
+                Dim parents = manager.GetParentList("CN=Year 7," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
+                Dim children = manager.GetChildrenList("CN=Staff," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
+                Assert.Equal({"CN=Teachers," & base, "CN=Staff," & base}, parents.Cast(Of String)())
+                Assert.Equal({"CN=Teachers," & base, "CN=Year 7," & base}, children.Cast(Of String)())
             End Using
         End Sub
 
