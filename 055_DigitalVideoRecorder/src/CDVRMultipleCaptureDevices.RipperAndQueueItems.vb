@@ -445,7 +445,7 @@ Partial Public Class CDVRMultipleCaptureDevices
         End If
 
         ' Add default icon(s) in case the external channel is removed.
-        imageList.Images.Add(TunerComboBoxItem.GetIconResourceError(), TunerComboBoxItem.GetIconInformation())
+        imageList.Images.Add(TunerComboBoxItem.GetIconResourceError(), TunerComboBoxItem.GetIconError())
         Dim errorIconIndex As Integer = imageList.Images.IndexOfKey(TunerComboBoxItem.GetIconResourceError())
         Log("errorIconIndex: " + errorIconIndex.ToString())
 

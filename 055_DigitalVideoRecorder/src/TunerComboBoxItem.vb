@@ -119,6 +119,10 @@ Public Class TunerComboBoxItem
         Return "Plain" & LIST_SUFFIX
     End Function
 
+    Public Shared Function GetIconError() As Image
+        Return GetImage(GetIconResourceError())
+    End Function
+
     Public Shared Function GetIconInformation() As Image
         Return GetImage(GetIconResourceInformation())
     End Function
