@@ -89,9 +89,9 @@ Public Class SplitObjectForMultipleCaptureDevices
 
     ''' <summary>
     ''' Two stages: database records first, then chapter rows with file copies. Any exception in
-    ''' either stage asks the user to retry, and a retry starts again from the duration scan and
-    ''' inserts another video row. Duration or copy failures return False at once with no retry
-    ''' offered.
+    ''' either stage asks the user to retry. A retry inserts no second video row, skips the first
+    ''' stage once it has finished, and goes on with the file that failed. Duration or copy
+    ''' failures return False at once with no retry offered.
     ''' </summary>
     Public Function ImportVideo(ByRef videoId As Integer) As Boolean
         Dim repeatOperationQuestion As Boolean = True
@@ -99,6 +99,10 @@ Public Class SplitObjectForMultipleCaptureDevices
         Dim categoryDefaultPermissionValue As Integer = 0
         Dim maxRedoCount As Integer = 3
         Dim currentRedoCount As Integer = 0
+        Dim videoRowInserted As Boolean = False
+        Dim videoRowWritten As Boolean = False
+        Dim fileCounter As Integer = 0
+        Dim chapterRowInserted As Boolean = False
 
         While repeatOperationQuestion = True
             errorHasHappened = False
@@ -107,6 +111,9 @@ Public Class SplitObjectForMultipleCaptureDevices
             Dim sqlConnection As OleDbConnection = Nothing
 
             Try
+                ' The source files of chapters already imported are gone, so a retry after this
+                ' stage has finished goes straight on to the chapters.
+                If videoRowWritten Then Exit Try
 
                 Dim totalDuration As TimeSpan
                 Dim db2sql As String, dbcmd As OleDbCommand
@@ -164,7 +171,9 @@ Public Class SplitObjectForMultipleCaptureDevices
                 Using insertConnection As New OleDbConnection(db.getConnectionString)
                     dbCmdInsert.Connection = insertConnection
                     dbCmdInsert.Connection.Open()
-                    dbCmdInsert.ExecuteNonQuery()
+                    ' A retry reads back the row that the earlier pass inserted.
+                    If Not videoRowInserted Then dbCmdInsert.ExecuteNonQuery()
+                    videoRowInserted = True
                     dbCmdInsert.Connection.Close()
                 End Using
                 dbCmdInsert.Dispose()
@@ -224,6 +233,7 @@ Public Class SplitObjectForMultipleCaptureDevices
                     dbCmdExtraParameters.Connection.Close()
                 End Using
                 dbCmdExtraParameters.Dispose()
+                videoRowWritten = True
 
             Catch ex As Exception
                 errorHasHappened = True
@@ -260,7 +270,6 @@ Public Class SplitObjectForMultipleCaptureDevices
                     sqlConnection = db.getConnection()
 
 
-                    Dim fileCounter As Integer = 0
                     If (Not IsNothing(Me.fileNames)) Then
                         While (fileCounter < Me.fileNames.Length)
                             ' Keeps the window responsive between long copies.
@@ -295,6 +304,8 @@ Public Class SplitObjectForMultipleCaptureDevices
                                 ChapterNumber = 1
                             End Try
 
+                            ' A retry of this file reuses the chapter row that the earlier pass inserted.
+                            If chapterRowInserted Then ChapterNumber = ChapterNumber - 1
                             fullscreen2.Dispose()
                             ds4.Dispose()
                             da2.Dispose()
@@ -331,7 +342,8 @@ Public Class SplitObjectForMultipleCaptureDevices
                             Using chapterConnection As New OleDbConnection(db.getConnectionString)
                                 dCVChapters.Connection = chapterConnection
                                 dCVChapters.Connection.Open()
-                                dCVChapters.ExecuteNonQuery()
+                                If Not chapterRowInserted Then dCVChapters.ExecuteNonQuery()
+                                chapterRowInserted = True
                                 dCVChapters.Connection.Close()
                             End Using
                             dCVChapters.Dispose()
@@ -412,6 +424,7 @@ Public Class SplitObjectForMultipleCaptureDevices
                             End If
 
                             fileCounter = fileCounter + 1
+                            chapterRowInserted = False
 
 
                             System.Windows.Forms.Application.DoEvents()
