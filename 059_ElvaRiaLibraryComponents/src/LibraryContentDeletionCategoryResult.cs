@@ -56,7 +56,7 @@ namespace ElvaRia.Library.Components
         }
 
         [DataMember(Name = "categories")]
-        public LibraryContentDeletionCategoryResult Categories { get; set; }
+        public LibraryContentDeletionCategoryResult[] Categories { get; set; }
 
         [DataMember(Name = "records")]
         public LibraryContentDeletionRecordResult[] Records { get; set; }

@@ -63,6 +63,15 @@ namespace ElvaRia.Tests.LibraryComponents
         }
 
         [Fact]
+        public void DeletionCategory_KeepsEveryChildCategory()
+        {
+            var category = FromJson<LibraryContentDeletionCategoryResult>("{\"id\":1,\"title\":\"Science\",\"categories\":[{\"id\":2,\"title\":\"Physics\"},{\"id\":3,\"title\":\"Biology\"}]}");
+            string json = ToJson(category);
+            Assert.Contains("\"id\":2", json);
+            Assert.Contains("\"id\":3", json);
+        }
+
+        [Fact]
         public void FinishedDeletionMask_CatchesOnlyTheFinishedStates()
         {
             var mask = ProcessStatus.BinaryDeletionCompleted | ProcessStatus.BinaryDeletionFailed | ProcessStatus.BinaryDeletionCanceling | ProcessStatus.BinaryDeletionCanceled;
