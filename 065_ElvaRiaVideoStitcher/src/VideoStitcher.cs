@@ -285,10 +285,12 @@ namespace ElvaRia.VideoStitcher
 					throw new FFMpegProcessLoadException("FFProbe process failed to start for unknown reason! Possible reason: Dependencies missing.");
 				}
 
-				// Both streams are read to the end before waiting. With -v quiet the XML arrives
-				// on standard output, so standard error is normally empty.
-				string xmlString = ffprobeProcess.StandardError.ReadToEnd(); // ffprobe prints the output as standard error?
-				xmlString += ffprobeProcess.StandardOutput.ReadToEnd();
+				// Both streams are read to the end before waiting; standard error is read alongside,
+				// so neither pipe can fill up and stall ffprobe. With -v quiet the XML arrives on
+				// standard output, so standard error is normally empty.
+				var errorText = ffprobeProcess.StandardError.ReadToEndAsync(); // ffprobe prints the output as standard error?
+				string xmlString = ffprobeProcess.StandardOutput.ReadToEnd();
+				xmlString = errorText.Result + xmlString;
 
 				// The wait can only time out after both streams have closed. A process still alive
 				// after 3000 ms is killed.

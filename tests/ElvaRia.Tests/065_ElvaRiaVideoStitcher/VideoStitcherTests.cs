@@ -3,7 +3,9 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Threading;
+using System.Threading.Tasks;
 using ElvaRia.VideoStitcher;
 using Xunit;
 using Stitcher = ElvaRia.VideoStitcher.VideoStitcher;
@@ -80,6 +82,19 @@ namespace ElvaRia.Tests.VideoStitcherPart
 
             Assert.Equal(100, Finish(stitcher));
             Assert.InRange(Duration(output), 3.8, 4.4);
+        }
+
+        [Fact]
+        public void StitchProbesAClipWhoseStreamListIsLargerThanThePipe()
+        {
+            // 80 audio streams: ffprobe's XML (about 75 KB) does not fit the 64 KB pipe buffer.
+            string path = Path.Combine(dir, "many.mp4");
+            string maps = string.Concat(Enumerable.Repeat(" -map 1:a", 80));
+            Run("ffmpeg.exe", $"-y -v error -f lavfi -i testsrc=size=160x120:rate=25 -f lavfi -i sine -t 2 -map 0:v{maps} -c:v libx264 -pix_fmt yuv420p -c:a aac \"{path}\"");
+
+            var stitcher = new Stitcher();
+            Assert.True(Task.Run(() => stitcher.Stitch(new List<string> { path }, Path.Combine(dir, "out.mp4"))).Wait(60000), "the probe did not end");
+            Assert.Equal(100, Finish(stitcher));
         }
 
         [Theory]
