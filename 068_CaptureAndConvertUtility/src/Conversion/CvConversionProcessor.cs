@@ -363,8 +363,8 @@ namespace CaptureAndConvertUtility.Conversion
             OnProcedureAborted(e);
             try
             {
-                CvLogger.RecordMessage(null, string.Format(string.Format("Conversion failed on file: {0}",
-                              strSrcFilePath)), "{A29C5206-1185-472c-AEB1-4993E14178AF}");
+                CvLogger.RecordMessage(null, string.Format("Conversion failed on file: {0}",
+                              strSrcFilePath), "{A29C5206-1185-472c-AEB1-4993E14178AF}");
 
 
                 //Parset the error message.

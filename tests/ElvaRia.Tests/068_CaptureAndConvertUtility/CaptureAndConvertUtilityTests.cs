@@ -75,6 +75,18 @@ namespace ElvaRia.Tests.ConversionHelper
         }
 
         [Fact]
+        public void Failed_conversion_of_a_source_whose_path_has_a_brace_is_logged_with_that_path()
+        {
+            Directory.CreateDirectory(dir.File("a{1}"));
+            string src = Path.Combine(dir.File("a{1}"), "text.avi");
+            File.WriteAllText(src, "no video");
+            Assert.NotEqual(0, Helper.Run(Helper.Exe, "-cmd video -src \"" + src + "\" -des \"" + dir.File("bad.wmv") + "\""));
+
+            string logs = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs", "CaptureAndConvert");
+            Assert.Contains(Directory.GetFiles(logs), f => File.ReadAllText(f).Contains("Conversion failed on file: " + src));
+        }
+
+        [Fact]
         public void Image_command_calls_the_named_image_converter_method()
         {
             using (var bmp = new Bitmap(320, 240))
