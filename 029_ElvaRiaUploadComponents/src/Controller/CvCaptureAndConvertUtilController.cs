@@ -74,7 +74,10 @@ namespace ElvaRia.Upload.Components.Controller
             }
         }
 
-        public void UploadFile(string lpStrFilePath, string lpStrChecksum)
+        /// <summary>
+        /// True only when the utility ran and exited with 0, the code it gives a finished upload.
+        /// </summary>
+        public bool UploadFile(string lpStrFilePath, string lpStrChecksum)
         {
             string para = null;
 
@@ -83,6 +86,7 @@ namespace ElvaRia.Upload.Components.Controller
                 para = string.Format(@"-cmd upload -src {0} -checksum {1}", GetQuotedParameter(lpStrFilePath), GetQuotedParameter(lpStrChecksum));
                 StartProcess(para);
                 WaitForProcessFinishes();
+                return hdlProc != null && hdlProc.ExitCode == 0;
             }
             catch (ThreadAbortException eT)
             {
@@ -91,6 +95,7 @@ namespace ElvaRia.Upload.Components.Controller
             catch (Exception e)
             {
                 CvLogger.RecordMessage(e, null, "{1DD9DAA2-11F0-409e-8D19-3C069F6A3547}");
+                return false;
             }
         }
 

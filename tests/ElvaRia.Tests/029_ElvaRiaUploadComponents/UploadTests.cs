@@ -3,6 +3,7 @@ using System.ComponentModel.Design;
 using System.IO;
 using System.Linq;
 using ElvaRia.Upload.Components;
+using ElvaRia.Upload.Components.Controller;
 using ElvaRia.Upload.Components.Controller.Database;
 using ElvaRia.Upload.Components.Controller.Files;
 using ElvaRia.Upload.Components.Conversion;
@@ -109,6 +110,23 @@ namespace ElvaRia.Tests.UploadComponents
                 Assert.Equal(Convert.ToBase64String(File.ReadAllBytes(dir.File("notes.pdf"))), fx.StandIn.Attachments[key]);
                 // The second run finds the resource online and sends nothing.
                 Assert.Equal(run == 0 ? uploads + 1 : uploads, fx.StandIn.Calls.Count(c => c == "SyncLybraryServerUploadResource"));
+            }
+        }
+
+        [Fact]
+        public void The_utility_controller_tells_whether_the_upload_succeeded()
+        {
+            using (var home = new RegistryValues(@"SOFTWARE\ElvaRia\ElvaRia Home", "HomeAccountName", "HomeAccountPassword"))
+            using (var library = new RegistryValues(@"SOFTWARE\ElvaRia\ElvaRia Library", "DataPath"))
+            using (var controller = new CvCaptureAndConvertUtilController { ExecutableDirPath = AppDomain.CurrentDomain.BaseDirectory })
+            {
+                home.Set("HomeAccountName", WsAdminFixture.User);
+                home.Set("HomeAccountPassword", new CvCrypto().EncryptTo64BaseString(WsAdminFixture.Password));
+                library.Set("DataPath", dir.Path);
+
+                Assert.True(controller.UploadFile(dir.File("clip.mp4"), "up34"));
+                Assert.Equal(content, fx.StandIn.Blobs.Single(b => b.Key.Contains("CV_up34")).Value);
+                Assert.False(controller.UploadFile(dir.File("gone.mp4"), "up35"));
             }
         }
     }
