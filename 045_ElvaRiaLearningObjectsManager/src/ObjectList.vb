@@ -286,7 +286,8 @@ Friend Class ObjectList
                 If i = 0 Then
                     i = i + 1
                 Else
-                    'no results
+                    'no results: no writer, so the list is read without updating the index
+                    objindexWriter = Nothing
                     Exit Do
                 End If
             End Try
@@ -398,7 +399,7 @@ Friend Class ObjectList
                 i = obj.Load(Me.getDownload)
                 If i > 0 Then Add(obj)
                 'If the object is populated successfully, add a document in the index.
-                If i = 1 Then
+                If i = 1 AndAlso objindexWriter IsNot Nothing Then
                     AddDocument(obj)
                 End If
             End If
@@ -407,8 +408,10 @@ Friend Class ObjectList
             Me.strStatus = Me.loadedIndex & "|" & xmlNodes.Count
         Next
 
-        objindexWriter.ForceMerge(1)
-        objindexWriter.Dispose()
+        If objindexWriter IsNot Nothing Then
+            objindexWriter.ForceMerge(1)
+            objindexWriter.Dispose()
+        End If
 
         'merge the files into the orginal directory so the next time the program starts it has an up to date list.
 

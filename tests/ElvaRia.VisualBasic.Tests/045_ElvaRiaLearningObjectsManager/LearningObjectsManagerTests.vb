@@ -34,16 +34,9 @@ Namespace LearningObjectsTests
         <Fact>
         Public Sub ASecondSaveOfAServerListWaitsForTheFirstAndListsEachObjectOnce()
             Using scope As New ManagerScope()
-                ' The server's list as a connect keeps it, and the list object that each connect to it saves again.
-                Directory.CreateDirectory(scope.LoDir)
-                Using web As New WebClient()
-                    web.DownloadFile("http://" & scope.Server.Address & "/summary.asp", Path.Combine(scope.LoDir, scope.Server.Address & ".resp"))
-                End Using
+                Dim list = ServerList(scope)
                 Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
-                Dim listType = GetType(Manager).Assembly.GetType("ElvaRia.LearningObjects.Manager.ObjectList")
-                Dim list = Activator.CreateInstance(listType, flags, Nothing, {scope.LoDir, scope.Server.Address & ".resp"}, Nothing)
-                listType.GetProperty("ServerName", flags).SetValue(list, scope.Server.Address)
-                listType.GetProperty("WebAddressDetails", flags).SetValue(list, New WebAddressDetails(scope.Server.Address))
+                Dim listType = list.GetType()
                 Dim save = listType.GetMethod("Save", flags)
                 save.Invoke(list, {True, True})
                 Dim first = CType(listType.GetField("th", flags).GetValue(list), Threading.Thread)
@@ -51,6 +44,20 @@ Namespace LearningObjectsTests
                 Assert.False(first.IsAlive, "the first save still runs beside the second")
                 Assert.True(FormDriver.PumpUntil(Function() CBool(listType.GetProperty("IsDownloaded", flags).GetValue(list))))
                 Assert.Equal(2, CInt(listType.GetProperty("NumberOfObjectItems", flags).GetValue(list)))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub AServerListIsStillListedWhenItsIndexCannotBeOpened()
+            Using scope As New ManagerScope()
+                ' An index folder left incomplete: its segments file is cut short, so no index writer opens on it.
+                Directory.CreateDirectory(Path.Combine(scope.LoDir, scope.Server.Address))
+                File.WriteAllText(Path.Combine(scope.LoDir, scope.Server.Address, "segments_1"), "cut")
+                Dim list = ServerList(scope)
+                Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+                list.GetType().GetMethod("Save", flags).Invoke(list, {True, False})
+                Assert.True(CBool(list.GetType().GetProperty("IsDownloaded", flags).GetValue(list)))
+                Assert.Equal(2, CInt(list.GetType().GetProperty("NumberOfObjectItems", flags).GetValue(list)))
             End Using
         End Sub
 
@@ -235,6 +242,20 @@ Namespace LearningObjectsTests
                 Assert.Equal("Mathematics", Rows(scope.Ctl(Of ListView)("lvDownloads")).Single().Split("|"c)(3))
             End Using
         End Sub
+
+        ''' <summary>The server's list as a connect keeps it, and the list object that each connect to it saves again.</summary>
+        Private Shared Function ServerList(scope As ManagerScope) As Object
+            Directory.CreateDirectory(scope.LoDir)
+            Using web As New WebClient()
+                web.DownloadFile("http://" & scope.Server.Address & "/summary.asp", Path.Combine(scope.LoDir, scope.Server.Address & ".resp"))
+            End Using
+            Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+            Dim listType = GetType(Manager).Assembly.GetType("ElvaRia.LearningObjects.Manager.ObjectList")
+            Dim list = Activator.CreateInstance(listType, flags, Nothing, {scope.LoDir, scope.Server.Address & ".resp"}, Nothing)
+            listType.GetProperty("ServerName", flags).SetValue(list, scope.Server.Address)
+            listType.GetProperty("WebAddressDetails", flags).SetValue(list, New WebAddressDetails(scope.Server.Address))
+            Return list
+        End Function
 
         Private Shared Sub ScanLocal(scope As ManagerScope)
             scope.Ctl(Of ComboBox)("sourceComboBox").SelectedIndex = 1
