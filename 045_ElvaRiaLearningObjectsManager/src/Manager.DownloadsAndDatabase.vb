@@ -445,14 +445,14 @@ Partial Public Class Manager
             'Check for errors
             '*****************************************************************************************
             fileSizeOriginal = objWReq.ContentLength
-            ' A negative ContentLength reports a failure: -1 maps to no file and -2 to no
-            ' permission.
+            ' A negative ContentLength reports a failure: -1 maps to no file, and -2 and -4 (the
+            ' server's 403 answer) to no permission.
             If fileSizeOriginal = -1 Then
                 objItem.Status = ObjectItemDownload.statusCode.cvNoFileError
                 updateDownloadList(objItem, index)
                 objItem.SaveStatus()
                 Return success
-            ElseIf fileSizeOriginal = -2 Then
+            ElseIf fileSizeOriginal = -2 OrElse fileSizeOriginal = -4 Then
                 objItem.Status = ObjectItemDownload.statusCode.cvNoFilepermissions
                 updateDownloadList(objItem, index)
                 objItem.SaveStatus()

@@ -181,19 +181,14 @@ Namespace LearningObjectsTests
         <Fact>
         Public Sub AZipThatIsGoneFromTheServerIsReportedAsNotFound()
             Using scope As New ManagerScope()
-                scope.Open()
-                scope.Connect()
-                Dim library = scope.Ctl(Of TreeView)("tvCVCategories")
-                library.SelectedNode = library.Nodes(0)
-                scope.Ctl(Of TreeView)("tvObjects").SelectedNode = ManagerScope.Find(scope.Field(Of CVTreeNode)("loraxNode"), "Volcano explorer")
-                scope.Ctl(Of Button)("AssignButton").PerformClick()
-                scope.Ctl(Of TreeView)("tvObjects").SelectedNode = Nothing
-                scope.Ctl(Of TabControl)("tbcManager").SelectedTab = scope.Ctl(Of TabPage)("tabDownloads")
-                File.Delete(Path.Combine(scope.Zips, "L1001.zip"))
-                scope.Ctl(Of TextBox)("txtRetry").Text = "1"
-                scope.Ctl(Of Button)("btnDownload").PerformClick()
-                Assert.True(FormDriver.PumpUntil(Function() Not scope.Field(Of Boolean)("blDownload")))
-                Assert.EndsWith("|File not found|1", Rows(scope.Ctl(Of ListView)("lvDownloads")).Single())
+                Assert.EndsWith("|File not found|1", DownloadVolcano(scope, Sub() File.Delete(Path.Combine(scope.Zips, "L1001.zip"))))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub AZipThatTheServerForbidsIsReportedAsNoPermission()
+            Using scope As New ManagerScope()
+                Assert.EndsWith("|No permission|1", DownloadVolcano(scope, Sub() scope.Server.AllowedAddresses.Clear()))
             End Using
         End Sub
 
@@ -255,6 +250,23 @@ Namespace LearningObjectsTests
             listType.GetProperty("ServerName", flags).SetValue(list, scope.Server.Address)
             listType.GetProperty("WebAddressDetails", flags).SetValue(list, New WebAddressDetails(scope.Server.Address))
             Return list
+        End Function
+
+        ''' <summary>Queues Volcano explorer for the library, runs beforeDownload, downloads with one try and gives the download row.</summary>
+        Private Shared Function DownloadVolcano(scope As ManagerScope, beforeDownload As Action) As String
+            scope.Open()
+            scope.Connect()
+            Dim library = scope.Ctl(Of TreeView)("tvCVCategories")
+            library.SelectedNode = library.Nodes(0)
+            scope.Ctl(Of TreeView)("tvObjects").SelectedNode = ManagerScope.Find(scope.Field(Of CVTreeNode)("loraxNode"), "Volcano explorer")
+            scope.Ctl(Of Button)("AssignButton").PerformClick()
+            scope.Ctl(Of TreeView)("tvObjects").SelectedNode = Nothing
+            scope.Ctl(Of TabControl)("tbcManager").SelectedTab = scope.Ctl(Of TabPage)("tabDownloads")
+            beforeDownload()
+            scope.Ctl(Of TextBox)("txtRetry").Text = "1"
+            scope.Ctl(Of Button)("btnDownload").PerformClick()
+            Assert.True(FormDriver.PumpUntil(Function() Not scope.Field(Of Boolean)("blDownload")))
+            Return Rows(scope.Ctl(Of ListView)("lvDownloads")).Single()
         End Function
 
         Private Shared Sub ScanLocal(scope As ManagerScope)
