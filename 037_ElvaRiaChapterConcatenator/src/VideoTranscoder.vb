@@ -53,6 +53,7 @@ Public Class VideoTranscoder
 
     Public Function TranscodeVideo(ByVal pendingTranscodeVideoFile As String, ByVal fullPathTotranscodeLog As String, ByRef outputFile As String, ByRef errorMsg As String) As Boolean
         Dim result As Boolean = False
+        Dim logListener As TextWriterTraceListener = Nothing
         Try
             ' The ByRef results are cleared first, so a failing call never returns stale
             ' values.
@@ -61,7 +62,8 @@ Public Class VideoTranscoder
             userAbortsTranscoding = False
 
             ' add a file logger for the duration of the conversion
-            Logger.AddLogFile(New TextWriterTraceListener(fullPathTotranscodeLog))
+            logListener = New TextWriterTraceListener(fullPathTotranscodeLog)
+            Logger.AddLogFile(logListener)
 
             ' setup parameters for Transcode
             Dim context As New ElvaRia.Components.MediaEditor.VideoConversion.ConversionContext()
@@ -145,6 +147,8 @@ Public Class VideoTranscoder
                 ' Clearing the field makes a later stop click do nothing.
                 _converter = Nothing
             End If
+            ' The conversion's log file is closed and written to no more.
+            Logger.CloseLogFileAndRemoveFromTraceListener(logListener)
         End Try
     End Function
 

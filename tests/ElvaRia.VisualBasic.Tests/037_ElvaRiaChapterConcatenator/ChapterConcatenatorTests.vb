@@ -467,6 +467,9 @@ Namespace ChapterConcatenatorTests
             Assert.Equal(".mp4", Path.GetExtension(output))
             Assert.True(New FileInfo(output).Length > 0)
             File.Delete(output)
+            ' The conversion's log file is closed with it: later log lines go elsewhere.
+            CaptureAndConvert.Utilities.Logger.Log("after the conversion")
+            Assert.DoesNotContain("after the conversion", File.ReadAllText(dir & "transcode.txt"))
         End Sub
 
         <Fact>
