@@ -132,28 +132,34 @@ Partial Public Class MainForm
                 Else
                     Throw New IOException("Cannot copy file to ElvaRia: " & newChapterDestPath)
                 End If
+                ' A failed copy or encryption is shown and ends here, so the video is not marked merged.
             Catch ex As UnauthorizedAccessException
                 ShowMessageBox(String.Format("The current user account does not have permission to write to ElvaRia video folder:{0}{0}{1}Files\{0}{0}" &
                                       "Please ensure that the current user can read and write to this folder and then try again.", _
                            vbNewLine, DataPath), vbExclamation, Me.Text)
+                Return
             Catch ex As DirectoryNotFoundException
                 ShowMessageBox("ElvaRia binary data directory could not be located at the following path:" + vbCrLf + vbCrLf + _
                        DataPath + "Files\" + vbCrLf + vbCrLf + _
                        "Please ensure that this folder can be accessed and then try again.", _
                    vbExclamation, Me.Text)
+                Return
             Catch ex As FileNotFoundException
                 ShowMessageBox(String.Format("An error has occurred whilst trying to locate the following video file:{0}{0}{1}",
                                       vbNewLine, ex.FileName), vbExclamation, Me.Text)
+                Return
             Catch ex As IOException
                 ShowMessageBox("An I/O error has occurred whilst transferring the compressed video to ElvaRia file system. Error: -1511" & _
                         String.Format("{0}{0}Please try again.{0}{0}For more information please visit http://{1}/support/", _
                         vbCr, ElvaRia.Resources.LocalWebSite), _
                         MsgBoxStyle.Critical, Me.Text)
+                Return
             Catch ex As Exception
                 ShowMessageBox("An error has occurred whilst copying the video chapter to your file system. Error: -1511" & _
                         String.Format("{0}{0}Please restart {1} and try again.{0}{0}For more information please visit http://{2}",
                                       vbCr, "ElvaRia Chapter Concatenator", ElvaRia.Resources.LocalWebSite), _
                         MsgBoxStyle.Critical, Me.Text)
+                Return
             Finally
                 ' Pending window messages are pumped after each copy attempt so the form keeps
                 ' repainting during long file operations.
