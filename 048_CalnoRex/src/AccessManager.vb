@@ -672,14 +672,14 @@ Public Class AccessManager
                             ' Single quotes are doubled because the name goes inside a quoted
                             ' DataTable.Select literal. An unescaped quote would break the
                             ' filter expression.
-                            group = group.Replace("'", "''")
+                            Dim escapedGroup As String = group.Replace("'", "''")
                             Dim ouAccessGroupEntityRow As DataRow
 
                             Dim ouAccessGroupEntityRows() As DataRow
                             Dim accessGroupRows() As DataRow
                             Dim accessGroupRow As DataRow
                             Try
-                                ouAccessGroupEntityRows = globalDataset.Tables("AccessGroupEntity").Select("DNIdentifier='" & group & "'")
+                                ouAccessGroupEntityRows = globalDataset.Tables("AccessGroupEntity").Select("DNIdentifier='" & escapedGroup & "'")
                                 For Each ouAccessGroupEntityRow In ouAccessGroupEntityRows
                                     accessGroupRows = globalDataset.Tables("AccessGroup").Select("ID='" & ouAccessGroupEntityRow("AccessGroupID") & "'")
                                     For Each accessGroupRow In accessGroupRows
