@@ -706,6 +706,8 @@ Public Class AccessManager
                             ouRowValue = unerLyingGroups.ParentList.BinarySearch(New LdapGroupInfo(group, New ArrayList), ldapGroupComparer)
                             If ouRowValue >= 0 Then
                                 parentList = unerLyingGroups.ParentList(ouRowValue).ChildList
+                            Else
+                                parentList = New ArrayList
                             End If
                             Dim DNIdentifier As String = Nothing
                             Try
@@ -727,6 +729,8 @@ Public Class AccessManager
                                 ouRowValue = unerLyingGroups.ChildList.BinarySearch(New LdapGroupInfo(group, New ArrayList), ldapGroupComparer)
                                 If ouRowValue >= 0 Then
                                     childList = unerLyingGroups.ChildList(ouRowValue).ChildList
+                                Else
+                                    childList = New ArrayList
                                 End If
                                 For Each Identifier In childList
                                     DNIdentifier = Identifier

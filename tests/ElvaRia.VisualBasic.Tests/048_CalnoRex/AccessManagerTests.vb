@@ -176,23 +176,29 @@ Namespace CalnoRexTests
             data.Add(base).Add("objectClass", "domain")
             data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
             data.Add("CN=Ann," & base).Add("objectClass", "user").Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
-            data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Ann," & base)
+            ' Bob's only group lies outside the host's base DN, so the cache has no entry for it.
+            data.Add("CN=Bob," & base).Add("objectClass", "user").Add("sAMAccountName", "bob").Add("memberOf", "CN=Guests,DC=district,DC=edu")
+            data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Ann," & base).Add("member", "CN=Helpers," & base)
             data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7 (O'Neil)," & base)
+            data.Add("CN=Helpers," & base).Add("objectClass", "group").Add("objectCategory", category)
             Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
                 AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = ldap.Url(base), .UserName = "reader", .Password = "readerpw"})
-                ' Staff is given access value 4; Ann is in Year 7 (O'Neil), which is in Staff. Jet is not here, so the
-                ' access tables that RefreshDataset would read are put in place.
+                ' Staff is given access value 4 and Helpers 2; Ann is in Year 7 (O'Neil), which is in Staff and holds Helpers.
+                ' Jet is not here, so the access tables that RefreshDataset would read are put in place.
                 Dim access As New DataSet()
                 access.Tables.Add("AccessGroupEntity").Columns.AddRange({New DataColumn("DNIdentifier"), New DataColumn("AccessGroupID")})
                 access.Tables.Add("AccessGroup").Columns.AddRange({New DataColumn("ID"), New DataColumn("AccessValue")})
                 access.Tables("AccessGroupEntity").Rows.Add("CN=Staff," & base, "1")
+                access.Tables("AccessGroupEntity").Rows.Add("CN=Helpers," & base, "2")
                 access.Tables("AccessGroup").Rows.Add("1", "4")
+                access.Tables("AccessGroup").Rows.Add("2", "2")
                 GetType(AccessManager).GetField("globalDataset", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(manager, access)
                 manager.InitialiseProfiles()
 
                 manager.CacheAllGroups()
 
-                Assert.True(manager.DoesUserHavePermission("ann", 4))
+                Assert.Equal(6, manager.GetUserPermission("ann"))
+                Assert.Equal(0, manager.GetUserPermission("bob"))
             End Using
         End Sub
 
