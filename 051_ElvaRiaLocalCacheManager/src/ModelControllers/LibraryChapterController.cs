@@ -74,7 +74,7 @@ namespace ElvaRia.LocalCache.Manager.ModelControllers
         ModelBase IModelController.GetModel(object parameter)
         {
             Parameter para = (Parameter)parameter;
-            return GetModel(para);
+            return ((IModelController)this).CreateModel(para);
         }
 
         /// <summary>

@@ -117,6 +117,19 @@ namespace ElvaRia.Tests.LocalCacheManager
         }
 
         [Fact]
+        public void GetModelCreatesAMissingChapterOrVideo()
+        {
+            IModelController chapters = new LibraryChapterController(null);
+            var chapter = (LibraryChapter)chapters.GetModel(new LibraryChapterController.Parameter { Id = 8, ParentId = 3 });
+            Assert.Equal(8, chapter.Id);
+            Assert.Same(chapter, chapters.CreateModel(new LibraryChapterController.Parameter { Id = 8 }));
+            IModelController videos = new LibraryVideoController(null);
+            var video = (LibraryVideo)videos.GetModel(new LibraryVideoController.Parameter { Id = 9, ParentId = 2 });
+            Assert.Equal(9, video.Id);
+            Assert.Same(video, videos.CreateModel(new LibraryVideoController.Parameter { Id = 9 }));
+        }
+
+        [Fact]
         public void SizeTextUsesTheLargestUnitBelow1024()
         {
             TextUtil.ConvertSizeToUnit(1500000, out double size, out string unit);
