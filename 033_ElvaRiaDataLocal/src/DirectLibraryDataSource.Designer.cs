@@ -9,6 +9,8 @@ namespace ElvaRia.Data.Local {
             if (homeStatus > 0)
             {
                 sql = string.Format("UPDATE CV_Categories SET HomeStatus = {0} WHERE ID={1};", homeStatus, categoryId);
+                // A category met again through a circular parent chain is not walked twice.
+                if (sqlList.Contains(sql)) return;
                 sqlList.Add(sql);
 
                 var subCategories = from c in dsLib.CV_Categories
@@ -109,11 +111,14 @@ namespace ElvaRia.Data.Local {
             }
         }
 
-        private void UpdateCategoriesPermission(int categoryId, int permission)
+        private void UpdateCategoriesPermission(int categoryId, int permission, System.Collections.Generic.List<int> walked = null)
         {
             var c = dsLib.CV_Categories.FirstOrDefault(cat => cat.ID == categoryId);
-            if (c != null)
+            // A category met again through a circular parent chain is not walked twice.
+            walked = walked ?? new System.Collections.Generic.List<int>();
+            if (c != null && !walked.Contains(categoryId))
             {
+                walked.Add(categoryId);
                 c.PermissionValue = permission;
                 c.AcceptChanges();
                 var items = from cat in dsLib.CV_Categories
@@ -123,7 +128,7 @@ namespace ElvaRia.Data.Local {
                 foreach (var item in items)
                 {
                     int subCategoryId = item.ID;
-                    UpdateCategoriesPermission(subCategoryId, permission);
+                    UpdateCategoriesPermission(subCategoryId, permission, walked);
                 }
                 UpdateCategoryRecordsPermission(categoryId, permission);
             }

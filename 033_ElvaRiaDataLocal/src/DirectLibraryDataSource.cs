@@ -1022,8 +1022,10 @@ namespace ElvaRia.Data.Local
         {
             string updateSql = null;
 
-            // Update the category
-            updateSql = string.Format("UPDATE CV_Categories SET PermissionValue={0} WHERE ID={1};", permission, categoryId); sqlList.Add(updateSql);
+            // Update the category; one met again through a circular parent chain is not walked twice
+            updateSql = string.Format("UPDATE CV_Categories SET PermissionValue={0} WHERE ID={1};", permission, categoryId);
+            if (sqlList.Contains(updateSql)) return;
+            sqlList.Add(updateSql);
 
             // Recursively iterate the sub-categories
             var categoryRows = from c in dsLib.CV_Categories where c.ParentID.Equals(categoryId) select c;

@@ -143,6 +143,21 @@ namespace ElvaRia.Tests.DataLocal
         }
 
         [Fact]
+        public void CategoryOnACircularParentChainIsMovedAndMerged()
+        {
+            // MoveCategory's Jet batch for 5 (on the loop 5-7), built before the cache is rewired.
+            var sql = new System.Collections.Generic.List<string>();
+            Call(typeof(DirectLibraryDataSource), source, "GeneratePermissionUpdateQueryForCategories", sql, 5, 6);
+            Call(typeof(DirectLibraryDataSource), source, "GenerateHomeStatusUpdateQueryForCategories", sql, 5, 1);
+            Assert.Equal(3 * 8 + 3 * 2, sql.Count);
+
+            // The cache step that follows MergeCategories' Jet batch, merging 5 into 4.
+            Call(typeof(DirectLibraryDataSource), source, "MergeCategoriesInCache", 5, 4, 6);
+            Assert.All(ds.CV_Categories.Where(c => c.ID == 3 || c.ID == 7), c => Assert.Equal(new[] { 4, 6 }, new[] { c.ParentID, c.PermissionValue }));
+            Assert.DoesNotContain(ds.CV_Categories, c => c.ID == 5);
+        }
+
+        [Fact]
         public void MovedRecordTakesThePermissionAndTheSyncFlagOnce()
         {
             // The cache step that follows MoveRecordContent's Jet batch, run twice.
