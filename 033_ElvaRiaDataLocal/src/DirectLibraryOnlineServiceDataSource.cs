@@ -1423,9 +1423,9 @@ namespace ElvaRia.Data.Local
 
 
         /// <summary>
-        /// Quotes in the checksum are doubled, so the value stays inside the string literal. This
-        /// clears the cached chapter table and refills it with the grouped rows, so afterwards the
-        /// cache holds only these results and not full chapter data.
+        /// Quotes in the checksum are doubled, so the value stays inside the string literal. The
+        /// grouped rows are read into a dataset of their own, so the cached chapter table keeps its
+        /// full chapter data.
         /// </summary>
         private List<int> GetRecordIdsByVideoChapterChecksum(OleDbConnection conn, string chapterChecksum)
         {
@@ -1434,10 +1434,10 @@ namespace ElvaRia.Data.Local
             @"SELECT VideoID FROM CV_VideoChapters WHERE Checksum='{0}' GROUP BY VideoID;",
                 (chapterChecksum ?? string.Empty).Replace("'", "''"));
 
-            dsLib.CV_VideoChapters.Clear();
-            conn.Fill(dsLib, dsLib.CV_VideoChapters.TableName, sql);
+            var found = new ElvaRiaVideo { EnforceConstraints = false };
+            conn.Fill(found, found.CV_VideoChapters.TableName, sql);
             
-            return dsLib.CV_VideoChapters.Select<ElvaRiaVideo.CV_VideoChaptersRow, int>(c => c.VideoID).ToList();
+            return found.CV_VideoChapters.Select<ElvaRiaVideo.CV_VideoChaptersRow, int>(c => c.VideoID).ToList();
         }
 
         #endregion

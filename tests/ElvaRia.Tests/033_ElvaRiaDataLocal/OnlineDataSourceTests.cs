@@ -95,6 +95,14 @@ namespace ElvaRia.Tests.DataLocal
         }
 
         [Fact]
+        public void ChecksumLookupLeavesTheCachedChaptersAlone()
+        {
+            // GetVideoIdsWithInvalidChapterChecksum's lookup; Jet does not run here, so it stops at its read.
+            Assert.ThrowsAny<Exception>(() => Call(typeof(DirectLibraryOnlineServiceDataSource), service, "GetRecordIdsByVideoChapterChecksum", null, "c0"));
+            Assert.Equal(new[] { 200, 201 }, service.RawData.CV_VideoChapters.Select(c => c.ID));
+        }
+
+        [Fact]
         public void ManagerCascadesAFlagOverCategoriesAndTheirVideos()
         {
             using (var manager = new DirectLibraryOnlineManagerDataSource(null))
