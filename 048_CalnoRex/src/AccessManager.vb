@@ -672,14 +672,14 @@ Public Class AccessManager
                             ' Single quotes are doubled because the name goes inside a quoted
                             ' DataTable.Select literal. An unescaped quote would break the
                             ' filter expression.
-                            group = group.Replace("'", "''")
+                            Dim escapedGroup As String = group.Replace("'", "''")
                             Dim ouAccessGroupEntityRow As DataRow
 
                             Dim ouAccessGroupEntityRows() As DataRow
                             Dim accessGroupRows() As DataRow
                             Dim accessGroupRow As DataRow
                             Try
-                                ouAccessGroupEntityRows = globalDataset.Tables("AccessGroupEntity").Select("DNIdentifier='" & group & "'")
+                                ouAccessGroupEntityRows = globalDataset.Tables("AccessGroupEntity").Select("DNIdentifier='" & escapedGroup & "'")
                                 For Each ouAccessGroupEntityRow In ouAccessGroupEntityRows
                                     accessGroupRows = globalDataset.Tables("AccessGroup").Select("ID='" & ouAccessGroupEntityRow("AccessGroupID") & "'")
                                     For Each accessGroupRow In accessGroupRows
@@ -706,6 +706,8 @@ Public Class AccessManager
                             ouRowValue = unerLyingGroups.ParentList.BinarySearch(New LdapGroupInfo(group, New ArrayList), ldapGroupComparer)
                             If ouRowValue >= 0 Then
                                 parentList = unerLyingGroups.ParentList(ouRowValue).ChildList
+                            Else
+                                parentList = New ArrayList
                             End If
                             Dim DNIdentifier As String = Nothing
                             Try
@@ -727,6 +729,8 @@ Public Class AccessManager
                                 ouRowValue = unerLyingGroups.ChildList.BinarySearch(New LdapGroupInfo(group, New ArrayList), ldapGroupComparer)
                                 If ouRowValue >= 0 Then
                                     childList = unerLyingGroups.ChildList(ouRowValue).ChildList
+                                Else
+                                    childList = New ArrayList
                                 End If
                                 For Each Identifier In childList
                                     DNIdentifier = Identifier
