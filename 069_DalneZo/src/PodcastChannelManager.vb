@@ -107,7 +107,8 @@ Public Class PodcastChannelManager
     ''' Rebuilds the left tree from the channel list file: clears it, reads every row of the
     ''' "Channels" table, downloads each feed in turn and adds one channel node with its episodes.
     ''' From Load, Refresh and Add Channel it runs on a thread-pool thread. Each finished channel is
-    ''' handed to the form thread by Me.Invoke, so channels appear one at a time.
+    ''' handed to the form thread by Me.Invoke, so channels appear one at a time; the clearing, the
+    ''' header text and the Refresh link are changed there by Me.Invoke as well.
     ''' </summary>
     Private Sub RefreshChannelTree()
         Dim doc As New XmlDocument()
@@ -125,7 +126,7 @@ Public Class PodcastChannelManager
         Dim dt As New DataTable
         ' Perform thread-safe access to the treeview control
         Try
-            channelTreeView.Nodes.Clear()
+            Me.Invoke(New MethodInvoker(AddressOf channelTreeView.Nodes.Clear))
         Catch e As Exception
             Log.WriteInfo("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list." + vbNewLine + vbNewLine + e.Message)
         End Try
@@ -152,7 +153,7 @@ Public Class PodcastChannelManager
 
                     ' Progress text in the header, e.g. " Podcast Channel List - Loading Channel :
                     ' 2/5" for the second of five rows. It is reset at the end of the method.
-                    podcastLibraryLabel.Text = " Podcast Channel List" & " - Loading Channel : " & channelCount & "/" & dt.Rows.Count
+                    Me.Invoke(New MethodInvoker(Sub() podcastLibraryLabel.Text = " Podcast Channel List" & " - Loading Channel : " & channelCount & "/" & dt.Rows.Count))
 
                     ' The node is built from the stored row before any download, so every listed
                     ' channel gets a node even when its feed cannot be reached.
@@ -273,9 +274,9 @@ Public Class PodcastChannelManager
 
         ' Re-enables the Refresh link, which was disabled when the refresh started, whether or not
         ' loading succeeded.
-        refreshChannelButton.Enabled = True
+        Me.Invoke(New MethodInvoker(Sub() refreshChannelButton.Enabled = True))
 
-        podcastLibraryLabel.Text = " Podcast Channel List"
+        Me.Invoke(New MethodInvoker(Sub() podcastLibraryLabel.Text = " Podcast Channel List"))
     End Sub
 
     Private Delegate Sub addNodeDelegate(ByVal insertNode As TreeNode)

@@ -121,9 +121,30 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub ChannelListLoadedInTheBackgroundChangesTheWindowOnlyOnItsOwnThread()
+            Using scope As New PodcastScope(), channels = ChannelManager(scope)
+                SaveChannels("School Radio", scope.Site.Url("/feed.xml"))
+                Dim tree = Member(Of TreeView)(channels, "channelTreeView")
+                Dim refreshLink = Member(Of Control)(channels, "refreshChannelButton")
+                channels.Show()
+                Assert.True(PumpUntil(Function() tree.Nodes.Count = 1 AndAlso Member(Of Label)(channels, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Control.CheckForIllegalCrossThreadCalls = True
+                Try
+                    CallPrivate(channels, "refreshChannelButton_LinkClicked", channels, Nothing)
+                    Assert.True(PumpUntil(Function() scope.Site.HitCount("/feed.xml") = 2 AndAlso refreshLink.Enabled AndAlso Member(Of Label)(channels, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Finally
+                    Control.CheckForIllegalCrossThreadCalls = False
+                End Try
+                Assert.Equal("School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
+                Assert.DoesNotContain(scope.Boxes.Texts, Function(t) t.Contains("-5733"))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UnreadableChannelListIsRewrittenEmpty()
             Using scope As New PodcastScope(), form As New PodcastChannelManager(scope.DatabaseFile, scope.Root)
                 File.WriteAllText(CvPodcastInfo.PcmFilePath, "<Channels><broken")
+                Dim handle = form.Handle
                 CallPrivate(form, "RefreshChannelTree")
                 Dim channels As New DataSet()
                 channels.ReadXml(CvPodcastInfo.PcmFilePath)
@@ -165,6 +186,16 @@ Namespace DalneZoTests
         Private Shared Function ChannelManager(scope As PodcastScope) As PodcastChannelManager
             Return New PodcastChannelManager(scope.DatabaseFile, scope.Root)
         End Function
+
+        ''' <summary>Writes the channel manager's list file, a Title and URL row for each pair given, as Add Channel stores them.</summary>
+        Private Shared Sub SaveChannels(ParamArray titlesAndUrls() As String)
+            Dim channels As New DataSet("Channels")
+            channels.Tables.Add("Channels").Columns.AddRange({New DataColumn("Title"), New DataColumn("URL")})
+            For i = 0 To titlesAndUrls.Length - 1 Step 2
+                channels.Tables("Channels").Rows.Add(titlesAndUrls(i), titlesAndUrls(i + 1))
+            Next
+            channels.WriteXml(CvPodcastInfo.PcmFilePath)
+        End Sub
 
         Private Shared Function AddFeed(scope As PodcastScope, form As PodCastForm) As ListViewItem
             Member(Of TextBox)(form, "txtFeedUrl").Text = scope.Site.Url("/feed.xml")
