@@ -31,6 +31,7 @@ Public Class PodcastChannelManager
     Private removeEpisodeMenu As MenuItem
     Private removeChannelMenu As MenuItem
     Private refreshChannelMenu As MenuItem
+    Private refreshChannelTreeLock As New Object
 
 #End Region
 
@@ -78,7 +79,6 @@ Public Class PodcastChannelManager
             ElseIf Not DoesChannelExist(url) Then
                 AddChannelToXML(url)
                 txtFeedUrl.Text = String.Empty
-                RefreshChannelTree()
                 ThreadPool.QueueUserWorkItem(Sub() RefreshChannelTree())
             Else
                 MessageBox.Show(Me, String.Format("{0} already exists in the channel list.", url), _
@@ -124,6 +124,9 @@ Public Class PodcastChannelManager
         Dim channelCount As Integer = 0
         Dim dataset As New DataSet()
         Dim dt As New DataTable
+        ' One refresh at a time: one started from Add Channel or Refresh while another still runs
+        ' waits here, so it cannot clear the tree in the middle of the other and list channels twice.
+        Monitor.Enter(refreshChannelTreeLock)
         ' Perform thread-safe access to the treeview control
         Try
             Me.Invoke(New MethodInvoker(AddressOf channelTreeView.Nodes.Clear))
@@ -277,6 +280,7 @@ Public Class PodcastChannelManager
         Me.Invoke(New MethodInvoker(Sub() refreshChannelButton.Enabled = True))
 
         Me.Invoke(New MethodInvoker(Sub() podcastLibraryLabel.Text = " Podcast Channel List"))
+        Monitor.Exit(refreshChannelTreeLock)
     End Sub
 
     Private Delegate Sub addNodeDelegate(ByVal insertNode As TreeNode)

@@ -103,7 +103,7 @@ Namespace DalneZoTests
                 Dim handle = form.Handle
                 Member(Of TextBox)(form, "txtFeedUrl").Text = scope.Site.Url("/feed.xml")
                 Click(form, "AddFeedButton_Click")
-                Assert.True(PumpUntil(Function() scope.Site.HitCount("/feed.xml") = 3 AndAlso tree.Nodes.Count = 1 AndAlso Member(Of Label)(form, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/feed.xml") = 2 AndAlso tree.Nodes.Count = 1 AndAlso Member(Of Label)(form, "podcastLibraryLabel").Text = " Podcast Channel List"))
 
                 Assert.Equal("School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
                 Dim channels As New DataSet()
@@ -137,6 +137,25 @@ Namespace DalneZoTests
                 End Try
                 Assert.Equal("School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
                 Assert.DoesNotContain(scope.Boxes.Texts, Function(t) t.Contains("-5733"))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub FeedAddedWhileTheListLoadsIsFetchedOffTheFormThreadAndEachChannelListedOnce()
+            Using scope As New PodcastScope(), channels = ChannelManager(scope)
+                scope.Site.Put("/slow.xml", FeedServer.Rss("Slow Radio", FeedServer.Item("Ep9", "Tue, 05 Oct 2010 12:00:00 GMT", scope.Site.Url("/ep9.mp3"))))
+                scope.Site.Delays("/slow.xml") = 3000
+                SaveChannels("Slow Radio", scope.Site.Url("/slow.xml"))
+                Dim tree = Member(Of TreeView)(channels, "channelTreeView")
+                channels.Show()
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/slow.xml") = 1))
+
+                Member(Of TextBox)(channels, "txtFeedUrl").Text = scope.Site.Url("/feed.xml")
+                Dim clock = Stopwatch.StartNew()
+                Click(channels, "AddFeedButton_Click")
+                Assert.InRange(clock.ElapsedMilliseconds, 0, 2000)
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/slow.xml") = 2 AndAlso tree.Nodes.Count = 2 AndAlso Member(Of Label)(channels, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Assert.Equal("Slow Radio(Ep9()), School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
             End Using
         End Sub
 

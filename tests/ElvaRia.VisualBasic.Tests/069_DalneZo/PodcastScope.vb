@@ -9,13 +9,15 @@ Namespace DalneZoTests
 
     ''' <summary>
     ''' A podcast site on 127.0.0.1: its feed and episode files, answered from what the test puts in Files
-    ''' (path, body and whether a Content-Length goes with it); it counts the requests for each path.
+    ''' (path, body and whether a Content-Length goes with it); it counts the requests for each path and
+    ''' holds the answer to a path in Delays for that many milliseconds.
     ''' </summary>
     Public NotInheritable Class FeedServer
         Implements IDisposable
 
         Public ReadOnly Files As New Dictionary(Of String, Tuple(Of Byte(), Boolean))
         Public ReadOnly Hits As New Dictionary(Of String, Integer)
+        Public ReadOnly Delays As New Dictionary(Of String, Integer)
         Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
 
         Public Sub New()
@@ -63,10 +65,13 @@ Namespace DalneZoTests
                     End While
                     Dim path = head.ToString().Split(" "c)(1)
                     Dim file As Tuple(Of Byte(), Boolean) = Nothing
+                    Dim delay As Integer
                     SyncLock Files
                         Hits(path) = If(Hits.ContainsKey(path), Hits(path), 0) + 1
                         Files.TryGetValue(path, file)
+                        Delays.TryGetValue(path, delay)
                     End SyncLock
+                    Thread.Sleep(delay)
                     Dim answer = If(file Is Nothing, New Byte() {}, file.Item1)
                     Dim header = If(file Is Nothing, "HTTP/1.1 404 Not Found", "HTTP/1.1 200 OK") & vbCrLf & "Connection: close" & vbCrLf &
                                  If(file Is Nothing OrElse file.Item2, "Content-Length: " & answer.Length & vbCrLf, "") & vbCrLf
