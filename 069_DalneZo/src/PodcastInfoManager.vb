@@ -120,6 +120,10 @@ Friend Class PodcastInfoManager : Implements IDisposable
 
 		Dim formats As String() = New String() {"ddd, %d MMM yyyy HH:mm:ss zzzz", "F", "ddd, %d MMM yyyy HH:mm:ss"}
 
+		' A feed item without a pubDate gives Nothing, which Parse would reject with an
+		' ArgumentNullException rather than the FormatException caught below.
+		If strDate Is Nothing Then Return retVal
+
 		Try
 			retVal = System.DateTime.Parse(strDate)
 		Catch exc As FormatException

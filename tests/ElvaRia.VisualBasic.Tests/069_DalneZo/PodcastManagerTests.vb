@@ -179,6 +179,16 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub FeedEpisodeWithoutAPublishDateIsDatedMinValue()
+            Using scope As New PodcastScope(), manager As New PodcastInfoManager(scope.DatabaseFile)
+                scope.Site.Put("/nodate.xml", FeedServer.Rss("School Radio", "<item><title>Ep5</title><enclosure url=""" & scope.Site.Url("/ep5.mp3") & """ /></item>"))
+                Dim episode = manager.GetChannelEpisodeList(Of CvEpisodeInfo)(New ElvaRiaVideo(), 10, 0, New CvChannelInfo With {.URL = scope.Site.Url("/nodate.xml")}).Single()
+
+                Assert.Equal(DateTime.MinValue, PodcastInfoManager.ParseDataString(episode.PublishedDate))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub FeedEpisodesMatchStoredOnesByUrlAndChannelsCountOnlyInTheirOwnFolder()
             Using scope As New PodcastScope(), manager As New PodcastInfoManager(scope.DatabaseFile)
                 Dim library As New ElvaRiaVideo() With {.EnforceConstraints = False}
