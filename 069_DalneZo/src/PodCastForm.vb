@@ -1270,7 +1270,7 @@ Partial Public Class PodCastForm
         Try
             ' queueView row 0 is always the episode being downloaded, because downloadQueue always
             ' takes episodeQueue(0).
-            queueView.Items(0).SubItems(4).Text = "Requesting file " + md5EncryptedfileName
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).SubItems(4).Text = "Requesting file " + md5EncryptedfileName))
             dlWebRequest = CType(HttpWebRequest.Create(episodeURL), HttpWebRequest)
             dlWebRequest.Timeout = 10000
             dlWebRequest.AllowAutoRedirect = True
@@ -1278,7 +1278,7 @@ Partial Public Class PodCastForm
         Catch exr As Exception
             Log.WriteInfo("downloadPodcast : " & exr.ToString())
             MsgBox("Podcast Manager encountered a problem while creating a web request. Error Code : -5751. " & vbNewLine & vbNewLine & exr.Message, MsgBoxStyle.Critical, Me.Text)
-            queueView.Items(0).Selected = True
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).Selected = True))
             continueDownload = False
             Throw New Exception()
         End Try
@@ -1302,8 +1302,10 @@ Partial Public Class PodCastForm
             Log.WriteInfo("Download Podcast exception : " & exw.ToString())
             ' A failed response removes the item from both lists before throwing, so this episode
             ' is not tried again. downloadQueue still counts the throw as a failed attempt.
-            queueView.Items.RemoveAt(0)
-            episodeQueue.RemoveAt(0)
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub()
+                queueView.Items.RemoveAt(0)
+                episodeQueue.RemoveAt(0)
+            End Sub))
             Throw New Exception()
         End Try
 
@@ -1315,7 +1317,7 @@ Partial Public Class PodCastForm
             ' retry starts from zero bytes.
             cacheFileStream = New FileStream(cacheDirectory & "\" & md5EncryptedfileName, FileMode.Create)
             inputStream = dlWebResponse.GetResponseStream()
-            retrieveEpisodeItem.SubItems(4).Text = "Downloading.. "
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() retrieveEpisodeItem.SubItems(4).Text = "Downloading.. "))
             refreshEpisodeView()
         Catch ex5 As Exception
             MsgBox(ex5.Message, MsgBoxStyle.Critical, Me.Text)
@@ -1342,7 +1344,7 @@ Partial Public Class PodCastForm
                 ' attempts.
                 cacheFileStream.Close()
                 dlWebResponse.Close()
-                queueView.Items(0).SubItems(4).Text = "Content Header is missing, Retrying.. (" + CStr(retryCount) + ")"
+                Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).SubItems(4).Text = "Content Header is missing, Retrying.. (" + CStr(retryCount) + ")"))
                 ' A cancel made while this item waited is handled here the same way as in the read
                 ' loop below. Otherwise it would be lost when the retry starts.
                 If Not continueDownload Then
@@ -1368,12 +1370,12 @@ Partial Public Class PodCastForm
 
                     'Removes the selected items from the episodeQueue
                     For i = 0 To episodeQueueItemsToRemove.Count - 1
-                        episodeQueue.Remove(episodeQueueItemsToRemove(i))
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() episodeQueue.Remove(episodeQueueItemsToRemove(i))))
                     Next
 
                     'Removes the selected items from the queue
                     For i = 0 To itemsToRemove.Count - 1
-                        queueView.Items.Remove(itemsToRemove(i))
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items.Remove(itemsToRemove(i))))
                     Next
 
                     If Not startQueue Then
@@ -1381,7 +1383,7 @@ Partial Public Class PodCastForm
                         dlWebRequest.abort()
                         System.IO.File.Delete(cacheDirectory & "\" & md5EncryptedfileName)
                         transferTimer.Stop()
-                        lblTransferQueue.Text = " Transfer Queue"
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() lblTransferQueue.Text = " Transfer Queue"))
                         continueDownload = True
                         Throw New Exception()
                     Else
@@ -1419,17 +1421,17 @@ Partial Public Class PodCastForm
                     ' instead.
                     ithPercentage = CInt(Format((totalBytesRead / Convert.ToInt32(contentLength)) * 100, "0"))
                     If (ithPercentage > percentage) Then
-                        queueView.Items(0).SubItems(4).Text = "Downloading.. " & Format((totalBytesRead / Convert.ToInt32(contentLength)) * 100, "0") & "%"
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).SubItems(4).Text = "Downloading.. " & Format((totalBytesRead / Convert.ToInt32(contentLength)) * 100, "0") & "%"))
                         percentage = CInt(Format((totalBytesRead / Convert.ToInt32(contentLength)) * 100, "0"))
                     End If
                 Catch indtf As Exception
                     If (queueView.Items(0).SubItems(4).Text = "Downloading... ") Then
-                        queueView.Items(0).SubItems(4).Text = "Downloading.... "
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).SubItems(4).Text = "Downloading.... "))
                     Else
                         If (queueView.Items(0).SubItems(4).Text = "Downloading.... ") Then
-                            queueView.Items(0).SubItems(4).Text = "Downloading..... "
+                            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).SubItems(4).Text = "Downloading..... "))
                         Else
-                            queueView.Items(0).SubItems(4).Text = "Downloading... "
+                            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items(0).SubItems(4).Text = "Downloading... "))
                         End If
                     End If
                 End Try
@@ -1470,12 +1472,12 @@ Partial Public Class PodCastForm
 
                     'Removes the selected items from the episodeQueue
                     For i = 0 To episodeQueueItemsToRemove.Count - 1
-                        episodeQueue.Remove(episodeQueueItemsToRemove(i))
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() episodeQueue.Remove(episodeQueueItemsToRemove(i))))
                     Next
 
                     'Removes the selected items from the queue
                     For i = 0 To itemsToRemove.Count - 1
-                        queueView.Items.Remove(itemsToRemove(i))
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() queueView.Items.Remove(itemsToRemove(i))))
                     Next
 
                     ' The running episode was among the cancelled rows. Its partial cache file is
@@ -1491,7 +1493,7 @@ Partial Public Class PodCastForm
                         End Try
                         System.IO.File.Delete(cacheDirectory & "\" & md5EncryptedfileName)
                         transferTimer.Stop()
-                        lblTransferQueue.Text = " Transfer Queue"
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() lblTransferQueue.Text = " Transfer Queue"))
                         continueDownload = True
                         Throw New Exception()
                     Else
@@ -1502,8 +1504,8 @@ Partial Public Class PodCastForm
 
                 End If
             Loop While Not amountRead = 0
-            retrieveEpisodeItem.SubItems(4).Text = "Downloaded"
-            lblTransferQueue.Text = " Transfer Queue"
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() retrieveEpisodeItem.SubItems(4).Text = "Downloaded"))
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() lblTransferQueue.Text = " Transfer Queue"))
 
         Catch ex4 As Exception
             Log.WriteInfo("Download podcast : " & ex4.ToString())
@@ -1512,7 +1514,7 @@ Partial Public Class PodCastForm
             ' This runs on success, cancel and error alike, so the timer always stops and the rate
             ' text always resets.
             transferTimer.Enabled = False
-            lblTransferQueue.Text = " Transfer Queue"
+            Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() lblTransferQueue.Text = " Transfer Queue"))
             cacheFileStream.Close()
         End Try
 
@@ -1533,7 +1535,7 @@ Partial Public Class PodCastForm
         ' over all ticks. Example: ticks of 100 KB and 60 KB give 160 / 2 = 80.0 KB/s.
         lastTransferRate += Format((totalBytesRead - lastBytesRead) / 1024, "0.0")
         secondsPassed += 1
-        lblTransferQueue.Text = " Transfer Queue : " & Format(lastTransferRate / secondsPassed, "0.0") & " KB/s"
+        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() lblTransferQueue.Text = " Transfer Queue : " & Format(lastTransferRate / secondsPassed, "0.0") & " KB/s"))
         Dim i As ListViewItem = queueView.Items(0)
 
         ' This must come after the sum, because it sets the baseline for the next tick.
@@ -2432,7 +2434,7 @@ Partial Public Class PodCastForm
                     'Gets the list view item with the podcast info
                     Dim ithEpisodeObj As ListViewItem = episodeQueue(0)
                     ' Sets the start time ( for leftover time calculations)
-                    ithEpisodeObj.SubItems(4).Text = "Downloading...."
+                    Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub() ithEpisodeObj.SubItems(4).Text = "Downloading...."))
 
                     'Downloads the podcast
 
@@ -2446,9 +2448,12 @@ Partial Public Class PodCastForm
                             MsgBox("Podcast Manager was unable to download the selected podcast after three attempts. The requested podcast may be invalid or the site may be down", MsgBoxStyle.Critical, Me.Text)
                         End If
 
-                        'Removes the item from both the list and the queue
-                        queueView.Items(0).Remove()
-                        episodeQueue.RemoveAt(0)
+                        'Removes the item from both the list and the queue, on the UI thread, where
+                        'download_Click adds to both, so the two lists only ever change there
+                        Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub()
+                            queueView.Items(0).Remove()
+                            episodeQueue.RemoveAt(0)
+                        End Sub))
 
                         'Adds to the downloadedEpisodePodcast list only if its less than two
                         If retryCount < 2 Then

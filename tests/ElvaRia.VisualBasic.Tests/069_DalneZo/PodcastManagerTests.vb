@@ -81,6 +81,29 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub EpisodeQueuedDuringADownloadFollowsItWithTheQueueChangedOnlyOnTheFormThread()
+            Using scope As New PodcastScope(), form = DownloadManager(scope)
+                Dim episodes = ListEpisodes(form, AddFeed(scope, form))
+                Dim queue As New ThreadNotingList()
+                form.GetType().GetField("episodeQueue", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, queue)
+                scope.Site.Put("/ep4.mp3", New String("b"c, 1000))
+                SyncLock scope.Site.Files
+                    scope.Site.Delays("/ep1.mp3") = 1500
+                End SyncLock
+                episodes(0).Selected = True
+                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/ep1.mp3") = 1))
+                episodes(0).Selected = False
+                episodes(1).Selected = True
+                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+
+                Assert.True(PumpUntil(Function() queue.Count = 0 AndAlso Member(Of ListView)(form, "queueView").Items.Count = 0 AndAlso Member(Of ListView)(form, "downloadedEpisodeView").Items.Count = 2))
+                Assert.Equal({scope.Site.Url("/ep1.mp3"), scope.Site.Url("/ep4.mp3")}, Downloaded(scope))
+                Assert.Equal(Enumerable.Repeat(Thread.CurrentThread.ManagedThreadId, 4), queue.Threads)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub LibraryTreeListsFoldersByTitleThenChannelsWithNewestEpisodesFirst()
             Dim library As New ElvaRiaVideo() With {.EnforceConstraints = False}
             AddCategory(library, 2, 0, "Science")
@@ -251,6 +274,34 @@ Namespace DalneZoTests
             If Not ds.Tables.Contains("downloadedEpisodes") Then Return New List(Of String)
             Return ds.Tables("downloadedEpisodes").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Link"))).ToList()
         End Function
+
+        ''' <summary>An episode queue that notes the thread of each change made to it.</summary>
+        Private NotInheritable Class ThreadNotingList
+            Inherits ArrayList
+
+            Public ReadOnly Threads As New List(Of Integer)
+
+            Public Overrides Function Add(value As Object) As Integer
+                Note()
+                Return MyBase.Add(value)
+            End Function
+
+            Public Overrides Sub Remove(obj As Object)
+                Note()
+                MyBase.Remove(obj)
+            End Sub
+
+            Public Overrides Sub RemoveAt(index As Integer)
+                Note()
+                MyBase.RemoveAt(index)
+            End Sub
+
+            Private Sub Note()
+                SyncLock Threads
+                    Threads.Add(Thread.CurrentThread.ManagedThreadId)
+                End SyncLock
+            End Sub
+        End Class
 
         Private Shared Function Describe(nodes As TreeNodeCollection) As String
             Return String.Join(", ", nodes.Cast(Of TreeNode)().Select(Function(n) n.Text & "(" & Describe(n.Nodes) & ")"))
