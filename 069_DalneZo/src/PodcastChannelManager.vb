@@ -31,6 +31,7 @@ Public Class PodcastChannelManager
     Private removeEpisodeMenu As MenuItem
     Private removeChannelMenu As MenuItem
     Private refreshChannelMenu As MenuItem
+    Private refreshChannelTreeLock As New Object
 
 #End Region
 
@@ -78,7 +79,6 @@ Public Class PodcastChannelManager
             ElseIf Not DoesChannelExist(url) Then
                 AddChannelToXML(url)
                 txtFeedUrl.Text = String.Empty
-                RefreshChannelTree()
                 ThreadPool.QueueUserWorkItem(Sub() RefreshChannelTree())
             Else
                 MessageBox.Show(Me, String.Format("{0} already exists in the channel list.", url), _
@@ -107,7 +107,8 @@ Public Class PodcastChannelManager
     ''' Rebuilds the left tree from the channel list file: clears it, reads every row of the
     ''' "Channels" table, downloads each feed in turn and adds one channel node with its episodes.
     ''' From Load, Refresh and Add Channel it runs on a thread-pool thread. Each finished channel is
-    ''' handed to the form thread by Me.Invoke, so channels appear one at a time.
+    ''' handed to the form thread by Me.Invoke, so channels appear one at a time; the clearing, the
+    ''' header text and the Refresh link are changed there by Me.Invoke as well.
     ''' </summary>
     Private Sub RefreshChannelTree()
         Dim doc As New XmlDocument()
@@ -123,9 +124,12 @@ Public Class PodcastChannelManager
         Dim channelCount As Integer = 0
         Dim dataset As New DataSet()
         Dim dt As New DataTable
+        ' One refresh at a time: one started from Add Channel or Refresh while another still runs
+        ' waits here, so it cannot clear the tree in the middle of the other and list channels twice.
+        Monitor.Enter(refreshChannelTreeLock)
         ' Perform thread-safe access to the treeview control
         Try
-            channelTreeView.Nodes.Clear()
+            Me.Invoke(New MethodInvoker(AddressOf channelTreeView.Nodes.Clear))
         Catch e As Exception
             Log.WriteInfo("Podcast Manager could not parse the channel list, it may have been corrupted. Creating new channel list." + vbNewLine + vbNewLine + e.Message)
         End Try
@@ -152,7 +156,7 @@ Public Class PodcastChannelManager
 
                     ' Progress text in the header, e.g. " Podcast Channel List - Loading Channel :
                     ' 2/5" for the second of five rows. It is reset at the end of the method.
-                    podcastLibraryLabel.Text = " Podcast Channel List" & " - Loading Channel : " & channelCount & "/" & dt.Rows.Count
+                    Me.Invoke(New MethodInvoker(Sub() podcastLibraryLabel.Text = " Podcast Channel List" & " - Loading Channel : " & channelCount & "/" & dt.Rows.Count))
 
                     ' The node is built from the stored row before any download, so every listed
                     ' channel gets a node even when its feed cannot be reached.
@@ -273,9 +277,10 @@ Public Class PodcastChannelManager
 
         ' Re-enables the Refresh link, which was disabled when the refresh started, whether or not
         ' loading succeeded.
-        refreshChannelButton.Enabled = True
+        Me.Invoke(New MethodInvoker(Sub() refreshChannelButton.Enabled = True))
 
-        podcastLibraryLabel.Text = " Podcast Channel List"
+        Me.Invoke(New MethodInvoker(Sub() podcastLibraryLabel.Text = " Podcast Channel List"))
+        Monitor.Exit(refreshChannelTreeLock)
     End Sub
 
     Private Delegate Sub addNodeDelegate(ByVal insertNode As TreeNode)

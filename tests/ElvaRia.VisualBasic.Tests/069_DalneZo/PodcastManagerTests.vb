@@ -81,6 +81,29 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub EpisodeQueuedDuringADownloadFollowsItWithTheQueueChangedOnlyOnTheFormThread()
+            Using scope As New PodcastScope(), form = DownloadManager(scope)
+                Dim episodes = ListEpisodes(form, AddFeed(scope, form))
+                Dim queue As New ThreadNotingList()
+                form.GetType().GetField("episodeQueue", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, queue)
+                scope.Site.Put("/ep4.mp3", New String("b"c, 1000))
+                SyncLock scope.Site.Files
+                    scope.Site.Delays("/ep1.mp3") = 1500
+                End SyncLock
+                episodes(0).Selected = True
+                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/ep1.mp3") = 1))
+                episodes(0).Selected = False
+                episodes(1).Selected = True
+                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+
+                Assert.True(PumpUntil(Function() queue.Count = 0 AndAlso Member(Of ListView)(form, "queueView").Items.Count = 0 AndAlso Member(Of ListView)(form, "downloadedEpisodeView").Items.Count = 2))
+                Assert.Equal({scope.Site.Url("/ep1.mp3"), scope.Site.Url("/ep4.mp3")}, Downloaded(scope))
+                Assert.Equal(Enumerable.Repeat(Thread.CurrentThread.ManagedThreadId, 4), queue.Threads)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub LibraryTreeListsFoldersByTitleThenChannelsWithNewestEpisodesFirst()
             Dim library As New ElvaRiaVideo() With {.EnforceConstraints = False}
             AddCategory(library, 2, 0, "Science")
@@ -103,7 +126,7 @@ Namespace DalneZoTests
                 Dim handle = form.Handle
                 Member(Of TextBox)(form, "txtFeedUrl").Text = scope.Site.Url("/feed.xml")
                 Click(form, "AddFeedButton_Click")
-                Assert.True(PumpUntil(Function() scope.Site.HitCount("/feed.xml") = 3 AndAlso tree.Nodes.Count = 1 AndAlso Member(Of Label)(form, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/feed.xml") = 2 AndAlso tree.Nodes.Count = 1 AndAlso Member(Of Label)(form, "podcastLibraryLabel").Text = " Podcast Channel List"))
 
                 Assert.Equal("School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
                 Dim channels As New DataSet()
@@ -121,9 +144,49 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub ChannelListLoadedInTheBackgroundChangesTheWindowOnlyOnItsOwnThread()
+            Using scope As New PodcastScope(), channels = ChannelManager(scope)
+                SaveChannels("School Radio", scope.Site.Url("/feed.xml"))
+                Dim tree = Member(Of TreeView)(channels, "channelTreeView")
+                Dim refreshLink = Member(Of Control)(channels, "refreshChannelButton")
+                channels.Show()
+                Assert.True(PumpUntil(Function() tree.Nodes.Count = 1 AndAlso Member(Of Label)(channels, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Control.CheckForIllegalCrossThreadCalls = True
+                Try
+                    CallPrivate(channels, "refreshChannelButton_LinkClicked", channels, Nothing)
+                    Assert.True(PumpUntil(Function() scope.Site.HitCount("/feed.xml") = 2 AndAlso refreshLink.Enabled AndAlso Member(Of Label)(channels, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Finally
+                    Control.CheckForIllegalCrossThreadCalls = False
+                End Try
+                Assert.Equal("School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
+                Assert.DoesNotContain(scope.Boxes.Texts, Function(t) t.Contains("-5733"))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub FeedAddedWhileTheListLoadsIsFetchedOffTheFormThreadAndEachChannelListedOnce()
+            Using scope As New PodcastScope(), channels = ChannelManager(scope)
+                scope.Site.Put("/slow.xml", FeedServer.Rss("Slow Radio", FeedServer.Item("Ep9", "Tue, 05 Oct 2010 12:00:00 GMT", scope.Site.Url("/ep9.mp3"))))
+                scope.Site.Delays("/slow.xml") = 3000
+                SaveChannels("Slow Radio", scope.Site.Url("/slow.xml"))
+                Dim tree = Member(Of TreeView)(channels, "channelTreeView")
+                channels.Show()
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/slow.xml") = 1))
+
+                Member(Of TextBox)(channels, "txtFeedUrl").Text = scope.Site.Url("/feed.xml")
+                Dim clock = Stopwatch.StartNew()
+                Click(channels, "AddFeedButton_Click")
+                Assert.InRange(clock.ElapsedMilliseconds, 0, 2000)
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/slow.xml") = 2 AndAlso tree.Nodes.Count = 2 AndAlso Member(Of Label)(channels, "podcastLibraryLabel").Text = " Podcast Channel List"))
+                Assert.Equal("Slow Radio(Ep9()), School Radio(Ep1(), Ep2(), Ep4())", Describe(tree.Nodes))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UnreadableChannelListIsRewrittenEmpty()
             Using scope As New PodcastScope(), form As New PodcastChannelManager(scope.DatabaseFile, scope.Root)
                 File.WriteAllText(CvPodcastInfo.PcmFilePath, "<Channels><broken")
+                Dim handle = form.Handle
                 CallPrivate(form, "RefreshChannelTree")
                 Dim channels As New DataSet()
                 channels.ReadXml(CvPodcastInfo.PcmFilePath)
@@ -136,6 +199,16 @@ Namespace DalneZoTests
         Public Sub PublishDatesAreStoredAsDaysAndUnreadableOnesAsMinValue()
             Assert.Equal("2010-10-05", PodcastInfoManager.GetPublishDateString(PodcastInfoManager.ParseDataString("Tue, 05 Oct 2010 12:00:00 +0000")))
             Assert.Equal(DateTime.MinValue, PodcastInfoManager.ParseDataString("next Tuesday"))
+        End Sub
+
+        <Fact>
+        Public Sub FeedEpisodeWithoutAPublishDateIsDatedMinValue()
+            Using scope As New PodcastScope(), manager As New PodcastInfoManager(scope.DatabaseFile)
+                scope.Site.Put("/nodate.xml", FeedServer.Rss("School Radio", "<item><title>Ep5</title><enclosure url=""" & scope.Site.Url("/ep5.mp3") & """ /></item>"))
+                Dim episode = manager.GetChannelEpisodeList(Of CvEpisodeInfo)(New ElvaRiaVideo(), 10, 0, New CvChannelInfo With {.URL = scope.Site.Url("/nodate.xml")}).Single()
+
+                Assert.Equal(DateTime.MinValue, PodcastInfoManager.ParseDataString(episode.PublishedDate))
+            End Using
         End Sub
 
         <Fact>
@@ -166,6 +239,16 @@ Namespace DalneZoTests
             Return New PodcastChannelManager(scope.DatabaseFile, scope.Root)
         End Function
 
+        ''' <summary>Writes the channel manager's list file, a Title and URL row for each pair given, as Add Channel stores them.</summary>
+        Private Shared Sub SaveChannels(ParamArray titlesAndUrls() As String)
+            Dim channels As New DataSet("Channels")
+            channels.Tables.Add("Channels").Columns.AddRange({New DataColumn("Title"), New DataColumn("URL")})
+            For i = 0 To titlesAndUrls.Length - 1 Step 2
+                channels.Tables("Channels").Rows.Add(titlesAndUrls(i), titlesAndUrls(i + 1))
+            Next
+            channels.WriteXml(CvPodcastInfo.PcmFilePath)
+        End Sub
+
         Private Shared Function AddFeed(scope As PodcastScope, form As PodCastForm) As ListViewItem
             Member(Of TextBox)(form, "txtFeedUrl").Text = scope.Site.Url("/feed.xml")
             Click(form, "addFeed_Click")
@@ -191,6 +274,34 @@ Namespace DalneZoTests
             If Not ds.Tables.Contains("downloadedEpisodes") Then Return New List(Of String)
             Return ds.Tables("downloadedEpisodes").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("Link"))).ToList()
         End Function
+
+        ''' <summary>An episode queue that notes the thread of each change made to it.</summary>
+        Private NotInheritable Class ThreadNotingList
+            Inherits ArrayList
+
+            Public ReadOnly Threads As New List(Of Integer)
+
+            Public Overrides Function Add(value As Object) As Integer
+                Note()
+                Return MyBase.Add(value)
+            End Function
+
+            Public Overrides Sub Remove(obj As Object)
+                Note()
+                MyBase.Remove(obj)
+            End Sub
+
+            Public Overrides Sub RemoveAt(index As Integer)
+                Note()
+                MyBase.RemoveAt(index)
+            End Sub
+
+            Private Sub Note()
+                SyncLock Threads
+                    Threads.Add(Thread.CurrentThread.ManagedThreadId)
+                End SyncLock
+            End Sub
+        End Class
 
         Private Shared Function Describe(nodes As TreeNodeCollection) As String
             Return String.Join(", ", nodes.Cast(Of TreeNode)().Select(Function(n) n.Text & "(" & Describe(n.Nodes) & ")"))
