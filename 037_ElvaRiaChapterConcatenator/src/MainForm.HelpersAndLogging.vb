@@ -206,6 +206,27 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
+    ''' Counts a failure for the video and shows the exclamation mark on it and in its row's status
+    ''' cell, which is returned (Nothing when the video has no row).
+    ''' </summary>
+    Private Function MarkVideoMergeFailed(ByVal item As CVVideoBinding) As DataGridViewCell
+        'Update the status of a VideoBinding object
+        item.NumbreOfFailures += 1
+        item.MergeStatus = MergeStates.MergeFailure
+        item.errorIcon = My.Resources.Exclamation
+
+        ' The row is matched by reference to the bound object (Is), not by equal
+        ' values. Column 2 is the status cell.
+        Dim mergedChapterRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is item).FirstOrDefault()
+        Dim statusCell As DataGridViewCell = If(mergedChapterRow Is Nothing, Nothing, mergedChapterRow.Cells(2))
+
+        If (Not IsNothing(statusCell)) Then
+            CV247Utility.Instance().UpdateDataGridViewCellItem(statusCell, My.Resources.Exclamation)
+        End If
+        Return statusCell
+    End Function
+
+    ''' <summary>
     ''' Handle the events when video download operation encounter error situation.
     ''' </summary>
     ''' <param name="item"></param>
@@ -220,13 +241,7 @@ Partial Public Class MainForm
             ' StartMergeNewVideo leaves a started download to its handlers: as after a failed
             ' merge, the video is marked failed and the control thread is woken unless stopped.
             If (Not Me.isStopped AndAlso Not IsNothing(item)) Then
-                item.NumbreOfFailures += 1
-                item.MergeStatus = MergeStates.MergeFailure
-                item.errorIcon = My.Resources.Exclamation
-                Dim failedRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is item).FirstOrDefault()
-                If (Not IsNothing(failedRow)) Then
-                    CV247Utility.Instance().UpdateDataGridViewCellItem(failedRow.Cells(2), My.Resources.Exclamation)
-                End If
+                Me.MarkVideoMergeFailed(item)
             End If
 
             If (Me.isStopped = False) Then
@@ -261,21 +276,9 @@ Partial Public Class MainForm
 
                 ' A stopped run is not counted as a failure and leaves the row's status unchanged.
                 If (Not Me.isStopped AndAlso Not IsNothing(item)) Then
-                    'Update the status of a VideoBinding object
-                    item.NumbreOfFailures += 1
-                    item.MergeStatus = MergeStates.MergeFailure
-
-                    'Find the cell that display the video status
-                    Dim lvhItem As CVVideoBinding = item
-
-                    lvhItem.errorIcon = My.Resources.Exclamation
-                    ' The row is matched by reference to the bound object (Is), not by equal
-                    ' values. Column 2 is the status cell.
-                    Dim mergedChapterRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is lvhItem).FirstOrDefault()
-                    Dim mergedChapterStatusDataGridViewCell As DataGridViewCell = If(mergedChapterRow Is Nothing, Nothing, mergedChapterRow.Cells(2))
+                    Dim mergedChapterStatusDataGridViewCell As DataGridViewCell = Me.MarkVideoMergeFailed(item)
 
                     If (Not IsNothing(mergedChapterStatusDataGridViewCell)) Then
-                        CV247Utility.Instance().UpdateDataGridViewCellItem(mergedChapterStatusDataGridViewCell, My.Resources.Exclamation)
                         CV247Utility.Instance().UpdateDataGridViewCellItemTooltip(mergedChapterStatusDataGridViewCell, "Click to open the conversion log file.")
                     End If
                 End If
