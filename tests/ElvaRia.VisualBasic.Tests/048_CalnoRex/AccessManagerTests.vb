@@ -155,11 +155,7 @@ Namespace CalnoRexTests
                     AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = address, .UserName = "reader", .Password = "readerpw"})
                 Next
                 ' Staff is given access value 4; Ann is in Year 7 (O'Neil), which is in Staff.
-                Dim access As New DataSet()
-                access.Tables.Add("AccessGroupEntity").Columns.AddRange({New DataColumn("DNIdentifier"), New DataColumn("AccessGroupID")})
-                access.Tables.Add("AccessGroup").Columns.AddRange({New DataColumn("ID"), New DataColumn("AccessValue")})
-                access.Tables("AccessGroupEntity").Rows.Add("CN=Staff," & base, "1")
-                access.Tables("AccessGroup").Rows.Add("1", "4")
+                Dim access = AccessTables(("CN=Staff," & base, "4"))
                 Dim mapped As New AmMappedInfo With {.Member = "member", .MemberOf = "memberOf", .Cn = "cn", .SAMAccountName = "sAMAccountName"}
 
                 Using cache As New DataCacheManager()
@@ -185,13 +181,7 @@ Namespace CalnoRexTests
                 AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = ldap.Url(base), .UserName = "reader", .Password = "readerpw"})
                 ' Staff is given access value 4 and Helpers 2; Ann is in Year 7 (O'Neil), which is in Staff and holds Helpers.
                 ' Jet is not here, so the access tables that RefreshDataset would read are put in place.
-                Dim access As New DataSet()
-                access.Tables.Add("AccessGroupEntity").Columns.AddRange({New DataColumn("DNIdentifier"), New DataColumn("AccessGroupID")})
-                access.Tables.Add("AccessGroup").Columns.AddRange({New DataColumn("ID"), New DataColumn("AccessValue")})
-                access.Tables("AccessGroupEntity").Rows.Add("CN=Staff," & base, "1")
-                access.Tables("AccessGroupEntity").Rows.Add("CN=Helpers," & base, "2")
-                access.Tables("AccessGroup").Rows.Add("1", "4")
-                access.Tables("AccessGroup").Rows.Add("2", "2")
+                Dim access = AccessTables(("CN=Staff," & base, "4"), ("CN=Helpers," & base, "2"))
                 GetType(AccessManager).GetField("globalDataset", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(manager, access)
                 manager.InitialiseProfiles()
 
@@ -290,6 +280,20 @@ Namespace CalnoRexTests
                 Assert.StartsWith("Access Manager was unable to stop the service", boxes.Texts.Distinct().Single())
             End Using
         End Sub
+
+        ''' <summary>
+        ''' The access tables that RefreshDataset would read from Jet: group i (from 1) has the DN and access value given.
+        ''' </summary>
+        Private Shared Function AccessTables(ParamArray groups As (Dn As String, AccessValue As String)()) As DataSet
+            Dim access As New DataSet()
+            access.Tables.Add("AccessGroupEntity").Columns.AddRange({New DataColumn("DNIdentifier"), New DataColumn("AccessGroupID")})
+            access.Tables.Add("AccessGroup").Columns.AddRange({New DataColumn("ID"), New DataColumn("AccessValue")})
+            For i = 0 To groups.Length - 1
+                access.Tables("AccessGroupEntity").Rows.Add(groups(i).Dn, CStr(i + 1))
+                access.Tables("AccessGroup").Rows.Add(CStr(i + 1), groups(i).AccessValue)
+            Next
+            Return access
+        End Function
 
         Private Shared Function NextAccessValue(taken As Integer()) As Long
             Dim table As New DataTable()
