@@ -143,71 +143,80 @@ Namespace CalnoRexTests
 
         <Fact>
         Public Sub UsersInheritTheParentGroupPermissionPastAHostThatIsDown()
-            Dim base = SchoolDirectory.BaseDn, person = "CN=Person,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
-            Dim data As New DirectoryData()
-            data.Add(base).Add("objectClass", "domain")
-            data.Add("CN=Reader," & base).Add("objectClass", "user").Add("objectCategory", person).Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
-            data.Add("CN=Ann," & base).Add("objectClass", "user").Add("objectCategory", person).Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
-            data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & base).Add("member", "CN=Ann," & base)
-            data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & base).Add("member", "CN=Year 7 (O'Neil)," & base)
-            Using scope As New AccessScope(), ldap As New LdapServer(data)
-                For Each address In {"LDAP://127.0.0.1:" & ClosedPort() & "/" & base, ldap.Url(base)}
-                    AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = address, .UserName = "reader", .Password = "readerpw"})
-                Next
-                ' Staff is given access value 4; Ann is in Year 7 (O'Neil), which is in Staff.
-                Dim access = AccessTables(("CN=Staff," & base, "4"))
-                Dim mapped As New AmMappedInfo With {.Member = "member", .MemberOf = "memberOf", .Cn = "cn", .SAMAccountName = "sAMAccountName"}
+            PastMonoLdapRace(
+                Sub()
+                    Dim base = SchoolDirectory.BaseDn, person = "CN=Person,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
+                    Dim data As New DirectoryData()
+                    data.Add(base).Add("objectClass", "domain")
+                    data.Add("CN=Reader," & base).Add("objectClass", "user").Add("objectCategory", person).Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+                    data.Add("CN=Ann," & base).Add("objectClass", "user").Add("objectCategory", person).Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
+                    data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & base).Add("member", "CN=Ann," & base)
+                    data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & base).Add("member", "CN=Year 7 (O'Neil)," & base)
+                    Using scope As New AccessScope(), ldap As New LdapServer(data)
+                        For Each address In {"LDAP://127.0.0.1:" & ClosedPort() & "/" & base, ldap.Url(base)}
+                            AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = address, .UserName = "reader", .Password = "readerpw"})
+                        Next
+                        ' Staff is given access value 4; Ann is in Year 7 (O'Neil), which is in Staff.
+                        Dim access = AccessTables(("CN=Staff," & base, "4"))
+                        Dim mapped As New AmMappedInfo With {.Member = "member", .MemberOf = "memberOf", .Cn = "cn", .SAMAccountName = "sAMAccountName"}
 
-                Using cache As New DataCacheManager()
-                    Dim users = cache.GetCacheGroupData(mapped, access, "Active Directory", "objectCategory=Group", "objectClass=user", New GroupComparer(), New UserComparer()).UserList
-                    Assert.Equal(4, users.Cast(Of CachedUserResult)().Single(Function(u) u.UserName = "ann").PermissionValue)
-                End Using
-            End Using
+                        Using cache As New DataCacheManager()
+                            Dim users = cache.GetCacheGroupData(mapped, access, "Active Directory", "objectCategory=Group", "objectClass=user", New GroupComparer(), New UserComparer()).UserList
+                            Assert.Equal(4, users.Cast(Of CachedUserResult)().Single(Function(u) u.UserName = "ann").PermissionValue)
+                        End Using
+                    End Using
+                End Sub)
         End Sub
 
         <Fact>
         Public Sub CheckPermissionCacheGivesUsersTheParentGroupPermissionOfTheirOwnGroups()
-            Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
-            Dim data As New DirectoryData()
-            data.Add(base).Add("objectClass", "domain")
-            data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
-            data.Add("CN=Ann," & base).Add("objectClass", "user").Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
-            ' Bob's only group lies outside the host's base DN, so the cache has no entry for it.
-            data.Add("CN=Bob," & base).Add("objectClass", "user").Add("sAMAccountName", "bob").Add("memberOf", "CN=Guests,DC=district,DC=edu")
-            data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Ann," & base).Add("member", "CN=Helpers," & base)
-            data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7 (O'Neil)," & base)
-            data.Add("CN=Helpers," & base).Add("objectClass", "group").Add("objectCategory", category)
-            Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
-                AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = ldap.Url(base), .UserName = "reader", .Password = "readerpw"})
-                ' Staff is given access value 4 and Helpers 2; Ann is in Year 7 (O'Neil), which is in Staff and holds Helpers.
-                ' Jet is not here, so the access tables that RefreshDataset would read are put in place.
-                Dim access = AccessTables(("CN=Staff," & base, "4"), ("CN=Helpers," & base, "2"))
-                GetType(AccessManager).GetField("globalDataset", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(manager, access)
-                manager.InitialiseProfiles()
+            PastMonoLdapRace(
+                Sub()
+                    Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
+                    Dim data As New DirectoryData()
+                    data.Add(base).Add("objectClass", "domain")
+                    data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+                    data.Add("CN=Ann," & base).Add("objectClass", "user").Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
+                    ' Bob's only group lies outside the host's base DN, so the cache has no entry for it.
+                    data.Add("CN=Bob," & base).Add("objectClass", "user").Add("sAMAccountName", "bob").Add("memberOf", "CN=Guests,DC=district,DC=edu")
+                    data.Add("CN=Year 7 (O'Neil)," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Ann," & base).Add("member", "CN=Helpers," & base)
+                    data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7 (O'Neil)," & base)
+                    data.Add("CN=Helpers," & base).Add("objectClass", "group").Add("objectCategory", category)
+                    Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
+                        AccessManagerConfigurationManager.AddLdapHostToXml(New LdapHostInfo With {.Address = ldap.Url(base), .UserName = "reader", .Password = "readerpw"})
+                        ' Staff is given access value 4 and Helpers 2; Ann is in Year 7 (O'Neil), which is in Staff and holds Helpers.
+                        ' Jet is not here, so the access tables that RefreshDataset would read are put in place.
+                        Dim access = AccessTables(("CN=Staff," & base, "4"), ("CN=Helpers," & base, "2"))
+                        GetType(AccessManager).GetField("globalDataset", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(manager, access)
+                        manager.InitialiseProfiles()
 
-                manager.CacheAllGroups()
+                        manager.CacheAllGroups()
 
-                Assert.Equal(6, manager.GetUserPermission("ann"))
-                Assert.Equal(0, manager.GetUserPermission("bob"))
-            End Using
+                        Assert.Equal(6, manager.GetUserPermission("ann"))
+                        Assert.Equal(0, manager.GetUserPermission("bob"))
+                    End Using
+                End Sub)
         End Sub
 
         <Fact>
         Public Sub GroupParentsAndChildrenAreCollectedThroughEveryLevelOfNesting()
-            Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
-            Dim data As New DirectoryData()
-            data.Add(base).Add("objectClass", "domain")
-            data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
-            data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Teachers," & base)
-            data.Add("CN=Teachers," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7," & base)
-            data.Add("CN=Year 7," & base).Add("objectClass", "group").Add("objectCategory", category)
-            Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
-                manager.InitialiseProfiles()
-                Dim parents = manager.GetParentList("CN=Year 7," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
-                Dim children = manager.GetChildrenList("CN=Staff," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
-                Assert.Equal({"CN=Teachers," & base, "CN=Staff," & base}, parents.Cast(Of String)())
-                Assert.Equal({"CN=Teachers," & base, "CN=Year 7," & base}, children.Cast(Of String)())
-            End Using
+            PastMonoLdapRace(
+                Sub()
+                    Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
+                    Dim data As New DirectoryData()
+                    data.Add(base).Add("objectClass", "domain")
+                    data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+                    data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Teachers," & base)
+                    data.Add("CN=Teachers," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7," & base)
+                    data.Add("CN=Year 7," & base).Add("objectClass", "group").Add("objectCategory", category)
+                    Using scope As New AccessScope(), ldap As New LdapServer(data), manager As New AccessManager(Nothing)
+                        manager.InitialiseProfiles()
+                        Dim parents = manager.GetParentList("CN=Year 7," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
+                        Dim children = manager.GetChildrenList("CN=Staff," & base, New ArrayList(), ldap.Url(base), "reader", "readerpw", "")
+                        Assert.Equal({"CN=Teachers," & base, "CN=Staff," & base}, parents.Cast(Of String)())
+                        Assert.Equal({"CN=Teachers," & base, "CN=Year 7," & base}, children.Cast(Of String)())
+                    End Using
+                End Sub)
         End Sub
 
         <Fact>
@@ -293,6 +302,31 @@ Namespace CalnoRexTests
                 access.Tables("AccessGroup").Rows.Add(CStr(i + 1), groups(i).AccessValue)
             Next
             Return access
+        End Function
+
+        ''' <summary>
+        ''' Runs a test that walks the groups over many LDAP connections, once more when it fails while Mono's LDAP client
+        ''' lost a lookup to its own race: disposing a searcher can throw NullReferenceException in
+        ''' Novell.Directory.Ldap.Connection.shutdown when the connection's reader thread ends first. The Access Manager
+        ''' logs that and goes on without the lookup. A failure with no such race in the log fails at once.
+        ''' </summary>
+        Private Shared Sub PastMonoLdapRace(test As Action)
+            For attempt = 1 To 3
+                Dim before = LdapRacesLogged()
+                Try
+                    test()
+                    Return
+                Catch ex As Exception When attempt < 3 AndAlso LdapRacesLogged() > before
+                End Try
+            Next
+        End Sub
+
+        Private Shared Function LdapRacesLogged() As Integer
+            Dim logger = ElvaRiaPackageUtil.Log.LoggerManager(Of AccessManagerLogger).Logger
+            If logger Is Nothing OrElse Not File.Exists(logger.LogFilePath) Then Return 0
+            Using reader As New StreamReader(New FileStream(logger.LogFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete))
+                Return Text.RegularExpressions.Regex.Matches(reader.ReadToEnd(), "Novell\.Directory\.Ldap\.Connection\.shutdown").Count
+            End Using
         End Function
 
         Private Shared Function NextAccessValue(taken As Integer()) As Long
