@@ -206,25 +206,41 @@ Partial Public Class MainForm
     End Sub
 
     ''' <summary>
-    ''' Counts a failure for the video and shows the exclamation mark on it and in its row's status
-    ''' cell, which is returned (Nothing when the video has no row).
+    ''' After a failed download or merge: unless the run is stopped, counts a failure for the video and shows
+    ''' the exclamation mark on it and in its row's status cell, with the tooltip given; then wakes the control
+    ''' thread for the next video.
     ''' </summary>
-    Private Function MarkVideoMergeFailed(ByVal item As CVVideoBinding) As DataGridViewCell
-        'Update the status of a VideoBinding object
-        item.NumbreOfFailures += 1
-        item.MergeStatus = MergeStates.MergeFailure
-        item.errorIcon = My.Resources.Exclamation
+    Private Sub MarkVideoMergeFailed(ByVal item As CVVideoBinding, Optional ByVal statusTooltip As String = Nothing)
+        Try
+            ' A stopped run is not counted as a failure and leaves the row's status unchanged.
+            If (Not Me.isStopped AndAlso Not IsNothing(item)) Then
+                'Update the status of a VideoBinding object
+                item.NumbreOfFailures += 1
+                item.MergeStatus = MergeStates.MergeFailure
+                item.errorIcon = My.Resources.Exclamation
 
-        ' The row is matched by reference to the bound object (Is), not by equal
-        ' values. Column 2 is the status cell.
-        Dim mergedChapterRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is item).FirstOrDefault()
-        Dim statusCell As DataGridViewCell = If(mergedChapterRow Is Nothing, Nothing, mergedChapterRow.Cells(2))
+                ' The row is matched by reference to the bound object (Is), not by equal
+                ' values. Column 2 is the status cell.
+                Dim mergedChapterRow As DataGridViewRow = (From r As DataGridViewRow In dgvVideos.Rows Where CType(r.DataBoundItem, CVVideoBinding) Is item).FirstOrDefault()
+                Dim statusCell As DataGridViewCell = If(mergedChapterRow Is Nothing, Nothing, mergedChapterRow.Cells(2))
 
-        If (Not IsNothing(statusCell)) Then
-            CV247Utility.Instance().UpdateDataGridViewCellItem(statusCell, My.Resources.Exclamation)
-        End If
-        Return statusCell
-    End Function
+                If (Not IsNothing(statusCell)) Then
+                    CV247Utility.Instance().UpdateDataGridViewCellItem(statusCell, My.Resources.Exclamation)
+                    If (Not IsNothing(statusTooltip)) Then
+                        CV247Utility.Instance().UpdateDataGridViewCellItemTooltip(statusCell, statusTooltip)
+                    End If
+                End If
+            End If
+
+            ' Setting the ManualResetEvent releases any thread waiting on _queueEvent. When
+            ' stopped it is left unset.
+            If (Me.isStopped = False) Then
+                Me._queueEvent.Set()
+            End If
+        Catch ex As Exception
+            Me.LogException(ex)
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Handle the events when video download operation encounter error situation.
@@ -237,19 +253,9 @@ Partial Public Class MainForm
         ' The error is both shown in the status label and logged with its exception.
         LoggerManager(Of GeneralLogger).RecordMessage(videoDownloadErr, "Video download is aborted during video merging/editing operation.", "{EA273A4D-0361-4CCE-86EC-21784CD7101C}")
 
-        Try
-            ' StartMergeNewVideo leaves a started download to its handlers: as after a failed
-            ' merge, the video is marked failed and the control thread is woken unless stopped.
-            If (Not Me.isStopped AndAlso Not IsNothing(item)) Then
-                Me.MarkVideoMergeFailed(item)
-            End If
-
-            If (Me.isStopped = False) Then
-                Me._queueEvent.Set()
-            End If
-        Catch ex As Exception
-            Me.LogException(ex)
-        End Try
+        ' StartMergeNewVideo leaves a started download to its handlers: as after a failed
+        ' merge, the video is marked failed and the control thread is woken unless stopped.
+        Me.MarkVideoMergeFailed(item)
     End Sub
 
     ''' <summary>
@@ -271,27 +277,7 @@ Partial Public Class MainForm
             Me.UpdateMessage("Video chapters are merged successfully.")
         Else
             Me.UpdateMessage("Video chapters failed to be merged.")
-
-            Try
-
-                ' A stopped run is not counted as a failure and leaves the row's status unchanged.
-                If (Not Me.isStopped AndAlso Not IsNothing(item)) Then
-                    Dim mergedChapterStatusDataGridViewCell As DataGridViewCell = Me.MarkVideoMergeFailed(item)
-
-                    If (Not IsNothing(mergedChapterStatusDataGridViewCell)) Then
-                        CV247Utility.Instance().UpdateDataGridViewCellItemTooltip(mergedChapterStatusDataGridViewCell, "Click to open the conversion log file.")
-                    End If
-                End If
-
-                ' Setting the ManualResetEvent releases any thread waiting on _queueEvent. When
-                ' stopped it is left unset.
-                If (Me.isStopped = False) Then
-                    Me._queueEvent.Set()
-                End If
-            Catch ex As Exception
-                Me.LogException(ex)
-            End Try
-
+            Me.MarkVideoMergeFailed(item, "Click to open the conversion log file.")
         End If
     End Sub
 
