@@ -77,6 +77,11 @@ namespace ElvaRia.Tests.LibraryHost
                 writer.Write(one);
                 writer.Write(two);
             }
+            // Chapters with the same bytes, in one package or in two (written before the first request: the host lists
+            // the package folder once).
+            byte[] same = Data(1500, 5), other = Data(1200, 6), third = Data(900, 7);
+            WritePackage("twins.clk", same, same, other);
+            WritePackage("copy.clk", same, third);
 
             Response byHeader = host.Request("GET /binary/package/a.mp4?fileName=pack.clk&checksum=abc123 HTTP/1.1", "Range: bytes=100-3050");
             Assert.Equal("206 Partial Content", byHeader.Status);
@@ -89,6 +94,30 @@ namespace ElvaRia.Tests.LibraryHost
 
             Assert.Equal("404 Not Found", host.Request("GET /binary/package/c.mp4?fileName=pack.clk&checksum=" + Md5(one) + "00 HTTP/1.1").Status);
             Assert.Equal("404 Not Found", host.Request("GET /binary/package/c.mp4?fileName=other.clk&checksum=abc123 HTTP/1.1").Status);
+
+            Response twins = host.Request("GET /binary/package/t.mp4?fileName=twins.clk&checksum=" + Md5(other) + " HTTP/1.1");
+            Assert.Equal("200 OK", twins.Status);
+            Assert.Equal(other, twins.Body);
+            Response copy = host.Request("GET /binary/package/c.mp4?fileName=copy.clk&checksum=" + Md5(third) + " HTTP/1.1");
+            Assert.Equal("200 OK", copy.Status);
+            Assert.Equal(third, copy.Body);
+        }
+
+        /// <summary>A .clk package of the given chapters, without header checksums (they are found by hashing).</summary>
+        private void WritePackage(string name, params byte[][] chapters)
+        {
+            Func<long, string> xml = start => "<ClkPackage Title=\"Pack\">" + string.Concat(chapters.Select((c, i) => string.Format(
+                "<Chapter Number=\"{0}\" Extension=\".mp4\" Location=\"{1:D10}\" Size=\"{2}\"/>", i + 1, start + chapters.Take(i).Sum(p => p.Length), c.Length))) + "</ClkPackage>";
+            long first = 8 + Encoding.UTF8.GetByteCount(xml(0));
+            byte[] header = Encoding.UTF8.GetBytes(xml(first));
+            using (var writer = new BinaryWriter(File.Create(Path.Combine(host.Dir, "Data", name))))
+            {
+                writer.Write(Encoding.ASCII.GetBytes("CLK1"));
+                writer.Write(header.Length);
+                writer.Write(header);
+                foreach (byte[] chapter in chapters)
+                    writer.Write(chapter);
+            }
         }
 
         [Fact]

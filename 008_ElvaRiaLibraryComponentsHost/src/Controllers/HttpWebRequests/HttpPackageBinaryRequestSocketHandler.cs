@@ -321,9 +321,9 @@ namespace ElvaRia.Library.Components.Host.Controllers.HttpWebRequests
 
                             // Initialize File data.
                             PackageChapterInfo fileInfo = new PackageChapterInfo { chapterChecksum = chapterCheckSumString, chapterFileName = string.Format("{0}{1}", chapterCheckSumString, chapter.Extension), chapterLength = chapter.Size, chapterStartPosition = chapter.Location, packageFilePath = filePath };
-                            // Dictionary.Add throws if the key already exists, for example when
-                            // two chapters have identical content.
-                            this.cachedPackageChapterInfos.Add(chapterCheckSumString, fileInfo);
+                            // Two chapters with identical content, in this package or another,
+                            // share a checksum: the one hashed last is kept under it.
+                            this.cachedPackageChapterInfos[chapterCheckSumString] = fileInfo;
                             this.cachedPackageChapterInfos2.Add(chapterHash, fileInfo);
 
                             // Returning on the first match leaves later chapters unhashed until
