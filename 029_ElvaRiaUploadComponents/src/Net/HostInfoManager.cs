@@ -16,10 +16,9 @@ namespace ElvaRia.Upload.Components.Net
 
         public static string GetDefaultLocalHostUrl()
         {
-            // Takes the first IPv4 address. If the host has none, FirstOrDefault returns null and
-            // ToString throws NullReferenceException.
-            var ipv4Address = Dns.GetHostEntry(Dns.GetHostName()).AddressList.
-                    FirstOrDefault(a => a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork).ToString();
+            // Takes the first IPv4 address, or the loopback address if the host has none.
+            var ipv4Address = (Dns.GetHostEntry(Dns.GetHostName()).AddressList.
+                    FirstOrDefault(a => a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork) ?? IPAddress.Loopback).ToString();
             const int ipv4HostPort = 9053;
             return GetHostUrl(ipv4Address, ipv4HostPort);
         }
