@@ -476,7 +476,7 @@ namespace ElvaRia.Components.WMI
             return InvokeMethod("SetDefaultTTL", inParams);
         }
 
-        public UInt32 SetDNSDomain(UInt16 DNSDomain)
+        public UInt32 SetDNSDomain(string DNSDomain)
         {
             // Get an input parameters object for this method
             ManagementBaseObject inParams = this.theObj.GetMethodParameters("SetDNSDomain");
