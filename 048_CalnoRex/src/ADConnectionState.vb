@@ -68,4 +68,9 @@ Friend Class ADConnectionState
         End Set
     End Property
 
+    ''' <summary>
+    ''' Connected - True once the bind and search of the attempt have succeeded
+    ''' </summary>
+    Public Property Connected As Boolean
+
 End Class

@@ -384,7 +384,7 @@ Public Class AccessManager
 
     ''' <summary>
     ''' This runs on a thread pool thread, and its errors are only logged. Its result reaches
-    ''' IsConnected only through adState.Signaller.
+    ''' IsConnected through adState.Connected, set before adState.Signaller.
     ''' </summary>
     Private Sub AttemptConnection(ByVal state As Object)
         Dim dirEntry As DirectoryEntry = Nothing
@@ -407,6 +407,7 @@ Public Class AccessManager
             dirSearch.SearchScope = SearchScope.Subtree
 
             dirSearch.FindOne()
+            adState.Connected = True
         Catch ex As Exception
             Log.LoggerManager(Of AccessManagerLogger).RecordMessage(ex, String.Format("Username: {0}; Server Address: {1}; sAMAccoutName: {2}", adState.UserName, adState.LdapAddress, mappedInfo.SAMAccountName), "{65AF8F68-585E-40F1-B094-14544ED7977D}")
         Finally
@@ -444,10 +445,10 @@ Public Class AccessManager
                     Dim adState As New ADConnectionState With {.LdapAddress = ldapHost.Address, .UserName = ldapHost.UserName, .Password = ldapHost.Password, .Signaller = timeOutHandle}
                     ThreadPool.QueueUserWorkItem(AddressOf AttemptConnection, adState)
                     ' Each host gets 10 seconds, and the first host that does not finish in
-                    ' time returns False. The worker signals from its Finally even when the
-                    ' bind fails, so this only checks that the attempt completed. An empty
-                    ' host list returns True.
-                    If Not timeOutHandle.WaitOne(10000) Then
+                    ' time, or whose bind or search failed, returns False. The worker signals
+                    ' from its Finally even when the bind fails, so Connected tells the two
+                    ' apart. An empty host list returns True.
+                    If Not timeOutHandle.WaitOne(10000) OrElse Not adState.Connected Then
                         Return False
                     End If
                 End Using

@@ -142,6 +142,21 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub ConnectionCheckFailsWhenTheBindOrTheConnectionIsRefused()
+            Using scope As New AccessScope(), ldap = SchoolDirectory.Start(), manager As New AccessManager(Nothing)
+                Dim good As New LdapHostInfo With {.Address = ldap.Url(SchoolDirectory.BaseDn), .UserName = "reader", .Password = "readerpw"}
+                Dim badPassword As New LdapHostInfo With {.Address = good.Address, .UserName = "reader", .Password = "wrong"}
+                Dim deadHost As New LdapHostInfo With {.Address = "LDAP://127.0.0.1:" & ClosedPort() & "/" & SchoolDirectory.BaseDn, .UserName = "reader", .Password = "readerpw"}
+                AccessManagerConfigurationManager.AddLdapHostToXml(good)
+                Assert.True(manager.IsConnected())
+                AccessManagerConfigurationManager.UpdateLdapHostFromXml(good, badPassword)
+                Assert.False(manager.IsConnected())
+                AccessManagerConfigurationManager.UpdateLdapHostFromXml(badPassword, deadHost)
+                Assert.False(manager.IsConnected())
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UsersInheritTheParentGroupPermissionPastAHostThatIsDown()
             PastMonoLdapRace(
                 Sub()
