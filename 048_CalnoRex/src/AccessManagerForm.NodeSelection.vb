@@ -79,8 +79,8 @@ Partial Public Class AccessManagerForm
                 ratingID = 0
         End Select
 
-        ' Failures are only traced and the caller is not told. If the chapter update succeeds and
-        ' the video update fails, nothing rolls the chapter change back.
+        ' Failures are traced and shown to the user. If the chapter update succeeds and the video
+        ' update fails, nothing rolls the chapter change back.
         Try
             'Propagate to chapters
             Using cmd As New OleDbCommand("UPDATE CV_VideoChapters,CV_Videos SET CV_VideoChapters.PermissionValue = @PermissionValue BOR CV_VideoChapters.PermissionValue WHERE CV_Videos.ID=CV_VideoChapters.VideoID AND CV_Videos.AudienceRatingID=@Rating", dbConn.DataConnection)
@@ -101,6 +101,7 @@ Partial Public Class AccessManagerForm
             End Using
         Catch ex As Exception
             Trace.WriteLine(ex.Message + ex.StackTrace)
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub

@@ -390,7 +390,7 @@ Partial Public Class AccessManagerForm
 
     Private Sub SaveRatingPermissions(ByVal xmlpath As String, ByVal ratingPermissionsDataset As DataSet)
         ' The Try wraps the whole loop, so one failing update skips the ratings after it. The
-        ' failure only reaches the trace output.
+        ' failure is shown to the user.
         Try
             For Each item As ListViewItem In ratingListView.Items
                 Dim rating As String = item.Text.Trim
@@ -425,6 +425,7 @@ Partial Public Class AccessManagerForm
 
         Catch ex As Exception
             Trace.WriteLine(ex.Message + ex.StackTrace)
+            MsgBox("Access Manager was unable to update the database " & vbCrLf & vbCrLf & ex.Message, MsgBoxStyle.Critical, Me.Text)
         End Try
     End Sub
 

@@ -157,6 +157,18 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub RatingPermissionUpdatesThatFailAreReported()
+            Using scope As New AccessScope(), boxes As New MessageBoxAnswerer()
+                ' Jet is not here, so each update of a rating permission fails as on a broken database.
+                CallPrivate(scope.Form, "SaveRatingPermissions", scope.Root, New DataSet())
+                Assert.StartsWith("Access Manager was unable to update the database", boxes.Texts.Single())
+                CallPrivate(scope.Form, "PropagateRatingPermission", "PG", 4)
+                CallPrivate(scope.Form, "PropagateRatingPermissionRemove", "PG", 3)
+                Assert.Equal({"OleDb is not implemented.", "OleDb is not implemented."}, boxes.Texts.Skip(1))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UsersInheritTheParentGroupPermissionPastAHostThatIsDown()
             PastMonoLdapRace(
                 Sub()
