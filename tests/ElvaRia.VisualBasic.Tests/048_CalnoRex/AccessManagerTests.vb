@@ -142,6 +142,33 @@ Namespace CalnoRexTests
         End Sub
 
         <Fact>
+        Public Sub ConnectionCheckFailsWhenTheBindOrTheConnectionIsRefused()
+            Using scope As New AccessScope(), ldap = SchoolDirectory.Start(), manager As New AccessManager(Nothing)
+                Dim good As New LdapHostInfo With {.Address = ldap.Url(SchoolDirectory.BaseDn), .UserName = "reader", .Password = "readerpw"}
+                Dim badPassword As New LdapHostInfo With {.Address = good.Address, .UserName = "reader", .Password = "wrong"}
+                Dim deadHost As New LdapHostInfo With {.Address = "LDAP://127.0.0.1:" & ClosedPort() & "/" & SchoolDirectory.BaseDn, .UserName = "reader", .Password = "readerpw"}
+                AccessManagerConfigurationManager.AddLdapHostToXml(good)
+                Assert.True(manager.IsConnected())
+                AccessManagerConfigurationManager.UpdateLdapHostFromXml(good, badPassword)
+                Assert.False(manager.IsConnected())
+                AccessManagerConfigurationManager.UpdateLdapHostFromXml(badPassword, deadHost)
+                Assert.False(manager.IsConnected())
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub RatingPermissionUpdatesThatFailAreReported()
+            Using scope As New AccessScope(), boxes As New MessageBoxAnswerer()
+                ' Jet is not here, so each update of a rating permission fails as on a broken database.
+                CallPrivate(scope.Form, "SaveRatingPermissions", scope.Root, New DataSet())
+                Assert.StartsWith("Access Manager was unable to update the database", boxes.Texts.Single())
+                CallPrivate(scope.Form, "PropagateRatingPermission", "PG", 4)
+                CallPrivate(scope.Form, "PropagateRatingPermissionRemove", "PG", 3)
+                Assert.Equal({"OleDb is not implemented.", "OleDb is not implemented."}, boxes.Texts.Skip(1))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub UsersInheritTheParentGroupPermissionPastAHostThatIsDown()
             PastMonoLdapRace(
                 Sub()
