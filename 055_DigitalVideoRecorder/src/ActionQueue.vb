@@ -198,10 +198,10 @@ Public Class ActionQueue
         SyncLock itemAddSyncLock
             Dim hasNewItem As Boolean = False
             AssertNotNull(value, "value")
-            ' CByte throws OverflowException once the ID counter passes 255, so at most 256 IDs
-            ' can be handed out before the counter is reset. This also overwrites the ID of an
-            ' item that is already queued, before the Contains check runs.
-            value.ID = CByte(ID)
+            ' Tuner IDs are bytes, so the counter wraps: the item after ID 255 gets ID 0. This
+            ' also overwrites the ID of an item that is already queued, before the Contains check
+            ' runs.
+            value.ID = CByte(ID Mod 256)
 
             If Contains(value) Then
                 LnLog("A old item. ID: " + vbNewLine + value.ToString)

@@ -63,6 +63,13 @@ Namespace DigitalVideoRecorderTests
                 CV247Utility.Instance.WriteXmlDVRTunerAction(saved, DVR_STAKEHOLDER.DVR_SERVICE, 1)
                 queue.OnStart()
                 Assert.Equal(8, dvr.Get(Of Integer)("ID", queue))
+                ' A queue that has handed out ID 255 numbers the next new item 0.
+                saved.ItemQueue.Add(New TunerConfig.Tuner With {.ID = 255, .StartTime = CV247Utility.Instance.ToDateTimeString_ISO8601(Date.Today.AddDays(4))})
+                CV247Utility.Instance.WriteXmlDVRTunerAction(saved, DVR_STAKEHOLDER.DVR_SERVICE, 1)
+                queue.OnStart()
+                Dim added As New TunerConfig.Tuner With {.Action = TunerActions.Record, .StartTime = CV247Utility.Instance.ToDateTimeString_ISO8601(Date.Today.AddDays(5))}
+                dvr.Call("OnAddTunerAction", {New TunerScheduleItem With {.m_tuner = added, .tunerFriendlyID = 1}, EventArgs.Empty}, queue)
+                Assert.Equal(New Byte() {7, 3, 255, 0}, CV247Utility.Instance.ReadXmlDVRTunerAction(queue.FileName).ItemQueue.Select(Function(t) t.ID))
             End Using
         End Sub
 
