@@ -629,7 +629,11 @@ Partial Public Class CDVRMultipleCaptureDevices
                     Dim start As Integer = lastItem.LastIndexOf("(")
                     Dim [end] As Integer = lastItem.LastIndexOf(")")
                     lastItem = lastItem.Substring(start + 1, [end] - start - 1)
-                    suffix = Path.Combine(captureDir, suffix & "(" & (Convert.ToInt32(lastItem) + 1).ToString & ")" & fileSuffix)
+                    ' Another video's name such as "rec(Late)" matches too; its text counts as 0,
+                    ' as the comparer sorts it before every numbered name.
+                    Dim lastNumber As Integer
+                    Integer.TryParse(lastItem, lastNumber)
+                    suffix = Path.Combine(captureDir, suffix & "(" & (lastNumber + 1).ToString & ")" & fileSuffix)
                 End If
             End If
             ' Only the bare name remains; it serves as the queue ID and as the .add file name.

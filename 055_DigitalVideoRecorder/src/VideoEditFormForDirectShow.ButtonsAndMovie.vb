@@ -220,7 +220,11 @@ Partial Public Class VideoEditFormForDirectShow
                 Dim index1 As Integer = previousCaptureFilename.LastIndexOf("(")
                 Dim index2 As Integer = previousCaptureFilename.LastIndexOf(")")
                 previousCaptureFilename = previousCaptureFilename.Substring(index1 + 1, index2 - index1 - 1)
-                newFilename = defaultFolderFullPath & newFilename & "(" & (CType(previousCaptureFilename, Integer) + 1).ToString & ")" & addExtension
+                ' Another video's name such as "News(Late)" matches too; its text counts as 0, as
+                ' the comparer sorts it before every numbered name.
+                Dim previousNumber As Integer
+                Integer.TryParse(previousCaptureFilename, previousNumber)
+                newFilename = defaultFolderFullPath & newFilename & "(" & (previousNumber + 1).ToString & ")" & addExtension
             End If
         End If
 

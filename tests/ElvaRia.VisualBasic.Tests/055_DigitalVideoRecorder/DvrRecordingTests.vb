@@ -60,12 +60,17 @@ Namespace DigitalVideoRecorderTests
         Public Sub AutoChapters_QueueATunerRecordingForOptimisingWithItsLength()
             Using dvr As New DvrScope()
                 Media.Make(Path.Combine(dvr.Capture, "Tuner1", "T1_show.wtv"), "-f mpegts")
+                ' Another video's name that begins "T1_show(" gives no number to follow.
+                For Each name As String In {"T1_show.add", "T1_show(Late).add"}
+                    System.IO.File.WriteAllText(Path.Combine(dvr.Capture, name), "")
+                Next
                 Dim handle = dvr.Form.Handle
                 Dim recording As New TunerScheduleItem With {.m_tuner = New OBLETRA.TunerConfig.Tuner With {.Action = OBLETRA.TunerActions.START_CAPTURE_SCHEDULE, .OutputFile = "T1_show.wtv"}, .tunerFriendlyID = 1}
                 dvr.Call("autoChapterEdit", {recording, 1})
                 dvr.Call("populateOptimiseListView", {})
                 Dim queued As TunerOptimiseItem = CType(dvr.Get(Of ListView)("step3ListView").Items.Cast(Of ListViewItem)().Single().Tag, TunerOptimiseItem)
                 Assert.Equal("T1_show.wtv", queued.Item.Filename)
+                Assert.Equal("T1_show(1)", queued.Item.ID)
                 Assert.NotEqual("0|0", queued.Item.SplitRefTimePoints)
             End Using
         End Sub
@@ -75,21 +80,24 @@ Namespace DigitalVideoRecorderTests
             Using dvr As New DvrScope()
                 Dim folder As String = Path.Combine(dvr.Dir, "Rec (TV)") & Path.DirectorySeparatorChar
                 Dim clip As String = Media.Make(folder & "show.ts", "-f mpegts")
-                For Each name As String In {"show.add", "show(9).add", "show(10).add"}
-                    System.IO.File.WriteAllText(folder & name, "")
-                Next
                 Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\ElvaRia\ElvaRia Library")
                     key.SetValue(CaptureAndConvert.Constants.REG_CaptureFolder, folder)
                 End Using
-                Using editor As New VideoEditFormForDirectShow(dvr.Dir & "\", 1, 1)
-                    Assert.True(editor.LoadMovie(clip, 1, Nothing))
-                    editor.Show()
-                    dvr.Get(Of TextBox)("txtTitle", editor).Text = "Show"
-                    Dim rating As ComboBox = dvr.Get(Of ComboBox)("cmbRating", editor)
-                    If rating.Enabled Then rating.SelectedIndex = 1
-                    dvr.Call("ButtonSaveChapters_Click", {Nothing, EventArgs.Empty}, editor)
-                    Assert.Equal("show(11)", editor.CVOptimiseQueue.ID)
-                End Using
+                ' Another video's "show(Late).add" alone gives no number to follow; then "show(10)" is the highest.
+                For Each round In {({"show.add", "show(Late).add"}, "show(1)"), ({"show(9).add", "show(10).add"}, "show(11)")}
+                    For Each name As String In round.Item1
+                        System.IO.File.WriteAllText(folder & name, "")
+                    Next
+                    Using editor As New VideoEditFormForDirectShow(dvr.Dir & "\", 1, 1)
+                        Assert.True(editor.LoadMovie(clip, 1, Nothing))
+                        editor.Show()
+                        dvr.Get(Of TextBox)("txtTitle", editor).Text = "Show"
+                        Dim rating As ComboBox = dvr.Get(Of ComboBox)("cmbRating", editor)
+                        If rating.Enabled Then rating.SelectedIndex = 1
+                        dvr.Call("ButtonSaveChapters_Click", {Nothing, EventArgs.Empty}, editor)
+                        Assert.Equal(round.Item2, editor.CVOptimiseQueue.ID)
+                    End Using
+                Next
             End Using
         End Sub
 
