@@ -115,7 +115,7 @@ Public Class MultiTasksProgressMonitor
 #Region "Constructors"
 
     ''' <summary>
-    ''' subLengths are fractions of the whole job and must add up to exactly 1.0.
+    ''' subLengths are fractions of the whole job and must add up to 1.0.
     ''' </summary>
     Public Sub New(ByVal monitor As IProgressMonitor, ByVal subLengths() As Double)
         Initialize(monitor, subLengths, True)
@@ -135,9 +135,8 @@ Public Class MultiTasksProgressMonitor
             pos += subLengths(i)
         Next
 
-        ' This is an exact floating-point comparison, so the fractions must add up to 1.0 with no
-        ' rounding error.
-        If (checking AndAlso pos <> 1.0) Then
+        ' The sum may miss 1.0 by floating-point rounding alone, as 0.6 + 0.3 + 0.1 does.
+        If (checking AndAlso Math.Abs(pos - 1.0) > 0.000000001) Then
             Throw New ArgumentException("Summary of subLengths must equal 1.", "subLengths")
         End If
 

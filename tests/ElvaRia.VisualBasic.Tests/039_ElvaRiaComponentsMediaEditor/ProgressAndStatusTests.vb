@@ -28,6 +28,11 @@ Namespace MediaEditorTests
             Assert.Equal(100, owner.Value)         ' a child clamps to its own range
 
             Assert.Throws(Of ArgumentException)(Function() New MultiTasksProgressMonitor(owner, New Double() {0.5, 0.4}))
+            ' Fractions whose floating sum misses 1.0 only by rounding are whole.
+            Assert.Equal(3, New MultiTasksProgressMonitor(owner, New Double() {0.6, 0.3, 0.1}).Count)
+            Dim tenths As New MultiTasksProgressMonitor(owner, 10)
+            tenths(9).Value = 100
+            Assert.Equal(100, owner.Value)
         End Sub
 
         <Fact>
