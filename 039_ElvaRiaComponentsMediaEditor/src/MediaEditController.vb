@@ -462,11 +462,12 @@ Public Class MediaEditController
     End Function
 
     ''' <summary>
-    ''' Has a side effect. Unselected chapters between the first and last selected positions are
-    ''' disabled. If every chapter is selected, it returns True before the virtual check and changes
-    ''' nothing. If any selected chapter is virtual, it returns False.
+    ''' With disableUnselected, unselected chapters between the first and last selected positions
+    ''' are disabled; a plain check changes nothing. If every chapter is selected, it returns True
+    ''' before the virtual check and changes nothing. If any selected chapter is virtual, it returns
+    ''' False.
     ''' </summary>
-    Protected Function CanMergeChaptersNonContinuous(ByVal chapters As MediaChapter(), ByRef indexes As List(Of Integer)) As Boolean
+    Protected Function CanMergeChaptersNonContinuous(ByVal chapters As MediaChapter(), ByRef indexes As List(Of Integer), ByVal disableUnselected As Boolean) As Boolean
         Dim firstContigIndex As Integer = -1
         Dim lastContigIndex As Integer = -1
 
@@ -490,7 +491,7 @@ Public Class MediaEditController
 
         For i As Integer = firstContigIndex To lastContigIndex
             Dim mediaChapterContains = chapters.Contains(Me.Media.Chapters.Item(i))
-            If mediaChapterContains = False Then Me.Media.Chapters.Item(i).Enabled = False
+            If disableUnselected AndAlso mediaChapterContains = False Then Me.Media.Chapters.Item(i).Enabled = False
         Next
         Return True
     End Function
@@ -505,7 +506,7 @@ Public Class MediaEditController
     ''' then 5-9 is continuous, and 0-5 then 6-9 is not. The result depends on
     ''' MergingNonContinuousChapters, not on continuousChapters.
     ''' </summary>
-    Public Function CanMergeSelectedChapters(ByRef selectedIndexes As List(Of Integer), ByRef continuousChapters As Boolean) As Boolean
+    Public Function CanMergeSelectedChapters(ByRef selectedIndexes As List(Of Integer), ByRef continuousChapters As Boolean, Optional ByVal disableUnselected As Boolean = False) As Boolean
         continuousChapters = True
         Dim startTime As New TimeSpan(-1), endTime As New TimeSpan(-1)
 
@@ -533,7 +534,7 @@ Public Class MediaEditController
         chapterList.CopyTo(chapters)
 
         If MergingNonContinuousChapters Then
-            Return CanMergeChaptersNonContinuous(chapters, selectedIndexes)
+            Return CanMergeChaptersNonContinuous(chapters, selectedIndexes, disableUnselected)
         Else
             Return CanMergeChapters(chapters, selectedIndexes)
         End If
@@ -571,7 +572,7 @@ Public Class MediaEditController
     Public Sub MergeSelectedChapters()
         Dim indexes As New List(Of Integer)
         Dim continuousChapters As Boolean
-        If Me.CanMergeSelectedChapters(indexes, continuousChapters) Then
+        If Me.CanMergeSelectedChapters(indexes, continuousChapters, True) Then
             Me.MergeChapters(indexes(0), indexes(indexes.Count - 1))
         End If
     End Sub

@@ -94,6 +94,23 @@ Namespace MediaEditorTests
             Assert.Contains("removed", listener.Events)
         End Sub
 
+        <Fact>
+        Public Sub Controller_NonContinuousMergeCheckLeavesTheChaptersAsTheyAre()
+            Dim controller As New MediaEditController() With {.MergingNonContinuousChapters = True}
+            controller.Load(New MediaInfo("talk.mpg", TimeSpan.FromMinutes(10)) With {.EndTime = TimeSpan.FromMinutes(10)})
+            controller.SliceChapter(0, TimeSpan.FromMinutes(4))
+            controller.SliceChapter(1, TimeSpan.FromMinutes(7))
+            controller.Selection.SetSelectedComponents({controller.Media.Chapters(0), controller.Media.Chapters(2)}, SelectionTypes.Replace)
+
+            Assert.True(controller.CanMergeSelectedChapters())
+            Assert.True(controller.Media.Chapters(1).Enabled)
+            Assert.Equal({"Chapter 1", "Chapter 2", "Chapter 3"}, controller.Media.Chapters.Cast(Of MediaChapter).Select(Function(c) c.Name))
+
+            controller.MergeSelectedChapters()
+            Assert.Equal(1, controller.Media.Chapters.Count)
+            Assert.Equal(TimeSpan.FromMinutes(10), controller.Media.Chapters(0).EndTime)
+        End Sub
+
         Private Class DraggableSlider
             Inherits SeperatedSliderBar
             Public Sub Drag(fromX As Integer, toX As Integer)
