@@ -689,10 +689,10 @@ namespace ElvaRia.Components.CommonFolder
         public void Save(string path)
         {
             XElement ele = Save();
+            ele.Save(path);
+
             BaseUrl = path;
             IsDirty = false;
-
-            ele.Save(path);
         }
 
         public XElement Save()

@@ -149,6 +149,10 @@ namespace ElvaRia.Tests.CommonFolder
             clk.Chapters.Add(new CLKChapter { Path = @"a\1.mp4", Checksum = "1", Duration = 4 });
             clk.Save(path);
             Assert.False(clk.IsDirty);
+            clk.Title = "Unsaved";
+            Assert.ThrowsAny<IOException>(() => clk.Save(Path.Combine(_dir, "missing", "b.xml")));
+            Assert.True(clk.IsDirty);
+            Assert.Equal(path, clk.BaseUrl);
             CLK loaded = CLK.LoadXml(path);
             Assert.Equal(new DateTime(2020, 1, 2), loaded.BroadcastDate);
             Assert.Equal(4, loaded.Chapters.Single().Duration);
