@@ -290,7 +290,8 @@ namespace CaptureAndConvertUtility.Conversion
             catch (Exception z)
             {
                 CvLogger.RecordMessage(z, null, "{8AD0F57B-E3DB-47eb-BC68-E1844CEF2943}");
-                OnProcedureAborted(new CvEventArgs(null, z));
+                // Reported as the converter's own abort is: to the callers and over the named pipe.
+                hdlConverter_ProcedureAborted(this, new CvEventArgs(null, z));
             }
         }
 

@@ -87,6 +87,19 @@ namespace ElvaRia.Tests.ConversionHelper
         }
 
         [Fact]
+        public void Missing_source_is_reported_as_a_failed_conversion_on_the_pipe()
+        {
+            string src = dir.File("gone.avi");
+            string pipe = Guid.NewGuid().ToString();
+            Assert.NotEqual(0, Helper.Run(Helper.Exe, "-cmd video -src \"" + src + "\" -des \"" + dir.File("bad.wmv") + "\" -pipe \"\\\\.\\pipe\\" + pipe + "\""));
+
+            // No server listens here, so the program records the pipe that it wrote the message to.
+            string[] logs = Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logs", "CaptureAndConvert"));
+            Assert.Contains(logs, f => File.ReadAllText(f).Contains("Conversion failed on file: " + src));
+            Assert.Contains(logs, f => File.ReadAllText(f).Contains(pipe));
+        }
+
+        [Fact]
         public void Image_command_calls_the_named_image_converter_method()
         {
             using (var bmp = new Bitmap(320, 240))
