@@ -2455,9 +2455,9 @@ Partial Public Class PodCastForm
                             episodeQueue.RemoveAt(0)
                         End Sub))
 
-                        'Adds to the downloadedEpisodePodcast list only if its less than two
-                        If retryCount < 2 Then
-                            ' The episode is recorded only when retryCount is 0 or 1. An item
+                        'Adds to the downloadedEpisodePodcast list only if its less than three
+                        If retryCount < 3 Then
+                            ' The episode is recorded only when retryCount is 0, 1 or 2. An item
                             ' given up after three failures never reaches Downloadedepisodes.xml.
                             Dim md5Filename As String = Encryption.MD5Encrypt(ithEpisodeObj.SubItems(2).Text) & ".mp3"
                             ' hasBeenDownloaded keeps a re-downloaded episode from getting a

@@ -81,6 +81,23 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub DownloadThatSucceedsOnItsThirdTryIsListedAsDownloaded()
+            Using scope As New PodcastScope(), form = DownloadManager(scope)
+                Dim episode = ListEpisodes(form, AddFeed(scope, form))(1)
+                Dim url = scope.Site.Url("/ep4.mp3")
+                episode.Selected = True
+                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+
+                ' The site sends the Content-Length from the third request on.
+                Assert.True(PumpUntil(Function() scope.Site.HitCount("/ep4.mp3") = 2))
+                scope.Site.Put("/ep4.mp3", New String("b"c, 1000))
+                Assert.True(PumpUntil(Function() Downloaded(scope).Contains(url)))
+                Assert.Equal(3, scope.Site.HitCount("/ep4.mp3"))
+                Assert.Equal(1000, New FileInfo(Path.Combine(scope.CacheDir, Encryption.MD5Encrypt(url) & ".mp3")).Length)
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub EpisodeQueuedDuringADownloadFollowsItWithTheQueueChangedOnlyOnTheFormThread()
             Using scope As New PodcastScope(), form = DownloadManager(scope)
                 Dim episodes = ListEpisodes(form, AddFeed(scope, form))
