@@ -2044,6 +2044,8 @@ Partial Public Class PodCastForm
             'Checks if the reader is empty
             If (OleDB_DR.HasRows()) Then
                 While OleDB_DR.Read()
+                    OleDB_DR.Close()
+                    OleDB_cx.Close()
                     Return True
                 End While
             End If
