@@ -1301,7 +1301,7 @@ Partial Public Class PodCastForm
             MsgBox("Podcast Manager encountered a problem while waiting for a response from the server. Error Code : -5752. " & vbNewLine & vbNewLine & exw.Message, MsgBoxStyle.Exclamation, Me.Text)
             Log.WriteInfo("Download Podcast exception : " & exw.ToString())
             ' A failed response removes the item from both lists before throwing, so this episode
-            ' is not tried again. downloadQueue still counts the throw as a failed attempt.
+            ' is not tried again, and downloadQueue starts the next item's count from zero.
             Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub()
                 queueView.Items.RemoveAt(0)
                 episodeQueue.RemoveAt(0)
@@ -2472,7 +2472,13 @@ Partial Public Class PodCastForm
                         retryCount = 0
 
                     Catch exdw As Exception
-                        retryCount += 1
+                        ' An item that downloadPodCast already took off the queue (a failed response
+                        ' or a cancel) leaves the next item to start its own count.
+                        If episodeQueue.Count > 0 AndAlso episodeQueue(0) Is ithEpisodeObj Then
+                            retryCount += 1
+                        Else
+                            retryCount = 0
+                        End If
                         Log.WriteInfo("Download Queue : " & exdw.ToString())
                     End Try
 

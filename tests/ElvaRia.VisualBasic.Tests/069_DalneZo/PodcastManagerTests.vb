@@ -98,6 +98,25 @@ Namespace DalneZoTests
         End Sub
 
         <Fact>
+        Public Sub EpisodeQueuedAfterThreeThatAreGoneFromTheSiteIsStillDownloaded()
+            Using scope As New PodcastScope(), form = DownloadManager(scope)
+                scope.Site.Put("/feed.xml", FeedServer.Rss("School Radio",
+                    FeedServer.Item("Old1", "Mon, 01 Oct 2010 12:00:00 GMT", scope.Site.Url("/old1.mp3"), "100"),
+                    FeedServer.Item("Old2", "Mon, 02 Oct 2010 12:00:00 GMT", scope.Site.Url("/old2.mp3"), "100"),
+                    FeedServer.Item("Old3", "Mon, 03 Oct 2010 12:00:00 GMT", scope.Site.Url("/old3.mp3"), "100"),
+                    FeedServer.Item("Ep1", "Tue, 05 Oct 2010 12:00:00 GMT", scope.Site.Url("/ep1.mp3"), "3000")))
+                For Each episode In ListEpisodes(form, AddFeed(scope, form))
+                    episode.Selected = True
+                Next
+                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+
+                Assert.True(PumpUntil(Function() Downloaded(scope).Contains(scope.Site.Url("/ep1.mp3"))))
+                Assert.Equal(3, scope.Boxes.Texts.Where(Function(t) t.Contains("Error Code : -5752")).Count())
+                Assert.DoesNotContain(scope.Boxes.Texts, Function(t) t.Contains("after three attempts"))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub EpisodeQueuedDuringADownloadFollowsItWithTheQueueChangedOnlyOnTheFormThread()
             Using scope As New PodcastScope(), form = DownloadManager(scope)
                 Dim episodes = ListEpisodes(form, AddFeed(scope, form))
