@@ -1301,7 +1301,7 @@ Partial Public Class PodCastForm
             MsgBox("Podcast Manager encountered a problem while waiting for a response from the server. Error Code : -5752. " & vbNewLine & vbNewLine & exw.Message, MsgBoxStyle.Exclamation, Me.Text)
             Log.WriteInfo("Download Podcast exception : " & exw.ToString())
             ' A failed response removes the item from both lists before throwing, so this episode
-            ' is not tried again. downloadQueue still counts the throw as a failed attempt.
+            ' is not tried again, and downloadQueue starts the next item's count from zero.
             Me.Invoke(New System.Windows.Forms.MethodInvoker(Sub()
                 queueView.Items.RemoveAt(0)
                 episodeQueue.RemoveAt(0)
@@ -2044,6 +2044,8 @@ Partial Public Class PodCastForm
             'Checks if the reader is empty
             If (OleDB_DR.HasRows()) Then
                 While OleDB_DR.Read()
+                    OleDB_DR.Close()
+                    OleDB_cx.Close()
                     Return True
                 End While
             End If
@@ -2455,9 +2457,9 @@ Partial Public Class PodCastForm
                             episodeQueue.RemoveAt(0)
                         End Sub))
 
-                        'Adds to the downloadedEpisodePodcast list only if its less than two
-                        If retryCount < 2 Then
-                            ' The episode is recorded only when retryCount is 0 or 1. An item
+                        'Adds to the downloadedEpisodePodcast list only if its less than three
+                        If retryCount < 3 Then
+                            ' The episode is recorded only when retryCount is 0, 1 or 2. An item
                             ' given up after three failures never reaches Downloadedepisodes.xml.
                             Dim md5Filename As String = Encryption.MD5Encrypt(ithEpisodeObj.SubItems(2).Text) & ".mp3"
                             ' hasBeenDownloaded keeps a re-downloaded episode from getting a
@@ -2470,7 +2472,13 @@ Partial Public Class PodCastForm
                         retryCount = 0
 
                     Catch exdw As Exception
-                        retryCount += 1
+                        ' An item that downloadPodCast already took off the queue (a failed response
+                        ' or a cancel) leaves the next item to start its own count.
+                        If episodeQueue.Count > 0 AndAlso episodeQueue(0) Is ithEpisodeObj Then
+                            retryCount += 1
+                        Else
+                            retryCount = 0
+                        End If
                         Log.WriteInfo("Download Queue : " & exdw.ToString())
                     End Try
 
