@@ -1362,6 +1362,7 @@ SANITY_CHECK:
                     _captureProcessID = -1
 
                     Log("Close and dispose log file...")
+                    CloseLog()
                 End If
             End If
             ' disposedValue is set even when disposing is False, so a later Dispose(True)

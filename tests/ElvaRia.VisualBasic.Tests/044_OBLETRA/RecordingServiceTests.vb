@@ -262,6 +262,20 @@ Namespace DVRServiceTests
         End Sub
 
         <Fact>
+        Public Sub DisposedWorkerClosesItsJobLog()
+            Using scope As New OBLETRATests.Scope247()
+                Dim worker As New DVRWorkThread(New XmlDVREvent.QItem With {.TunerFriendlyID = 6, .Action = TunerActions.START_CAPTURE_MANUAL})
+                worker.Start()
+                Dim logDir = CV247Utility.Instance.GetDVRServiceLogDirectoryInfo()
+                WaitFor(Function() logDir.Exists AndAlso logDir.GetFiles("T6_*_action.txt").Any(), 10, "the job log")
+                worker.Stop()
+                worker.Dispose()
+                Trace.WriteLine("Written after the job.")
+                Assert.DoesNotContain("Written after the job.", File.ReadAllText(logDir.GetFiles("T6_*_action.txt").Single().FullName))
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub NoCommandIsSentBeforeTheRecorderAnnouncedItself()
             Dim received As New List(Of String)
             Using scope As New OBLETRATests.Scope247(), recorder As New CVPipeManager("CVDVR_RecordingCMD_T8")
