@@ -21,6 +21,7 @@ Friend Class FileController
     Dim cntAutoSaveState As Object
     Dim cntAutoSaveSignalHandle As AutoResetEvent
     Dim cntAutoSaveRegWaitHandle As RegisteredWaitHandle
+    Dim cntAutoSaveContext As SynchronizationContext
 
 
     Dim cntDsSubtitleData As CvSubtitleSet
@@ -1123,6 +1124,8 @@ Friend Class FileController
             ' Unregisters any earlier wait first, so calling this twice does not leave two timers
             ' saving the same file.
             StopAutoSaveProcess()
+            ' The form edits the subtitle set on this thread, so each save is sent back to it.
+            cntAutoSaveContext = If(SynchronizationContext.Current, New SynchronizationContext())
             ' Runs WaitForAutoSaveSignalOrTimeout on a thread-pool thread each time the 60000 ms
             ' wait (one minute) times out, and keeps doing so because executeOnlyOnce is False.
             ' The callback only saves on a timeout, so a signal on cntAutoSaveSignalHandle starts
@@ -1188,20 +1191,22 @@ Friend Class FileController
     End Sub
 
     ''' <summary>
-    ''' Runs on a thread-pool thread, not the UI thread, so it reads cntDsSubtitleData while the
-    ''' form may be editing it. It leaves cntSrcSubtitleDataStamp alone, so an auto-save never makes
-    ''' SubtitleDataChanged report False. SaveSubtitleData calls AcceptChanges on the shared set,
-    ''' which clears the row states.
+    ''' Runs on a thread-pool thread, and saves on the thread that started the auto-save (the form's),
+    ''' so it never reads cntDsSubtitleData while the form is editing it. It leaves
+    ''' cntSrcSubtitleDataStamp alone, so an auto-save never makes SubtitleDataChanged report False.
+    ''' SaveSubtitleData calls AcceptChanges on the shared set, which clears the row states.
     ''' </summary>
     Private Sub WaitForAutoSaveSignalOrTimeout(ByVal lpState As Object, ByVal blTimeout As Boolean)
         Try
 
             If blTimeout Then
-                SyncLock cntAutoSaveState
-                    If Not blDisposed AndAlso cntDsSubtitleData IsNot Nothing And cntAutoSavedFilePath.Length > 0 Then
-                        SaveSubtitleData(cntDsSubtitleData, cntAutoSavedFilePath)
-                    End If
-                End SyncLock
+                cntAutoSaveContext.Send(Sub(state)
+                                            SyncLock cntAutoSaveState
+                                                If Not blDisposed AndAlso cntDsSubtitleData IsNot Nothing And cntAutoSavedFilePath.Length > 0 Then
+                                                    SaveSubtitleData(cntDsSubtitleData, cntAutoSavedFilePath)
+                                                End If
+                                            End SyncLock
+                                        End Sub, Nothing)
             End If
 
         Catch expThreadAbort As ThreadAbortException

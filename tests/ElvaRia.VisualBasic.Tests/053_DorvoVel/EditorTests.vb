@@ -280,9 +280,21 @@ Namespace DorvoVelTests
                 ' The minute's timeout writes the data to the auto-save file.
                 ed.Row(2).Content = "typed since"
                 Dim files As FileController = ed.Files
-                GetType(FileController).GetMethod("WaitForAutoSaveSignalOrTimeout", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(files, {Nothing, True})
+                Dim timeout As Reflection.MethodInfo = GetType(FileController).GetMethod("WaitForAutoSaveSignalOrTimeout", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                timeout.Invoke(files, {Nothing, True})
                 Dim autoSavePath As String = Path.Combine(ed.Dir, EditorScope.AutoSaveName)
                 Assert.Contains("typed since", System.IO.File.ReadAllText(autoSavePath))
+
+                ' The timer's thread-pool thread fires while a cell edit is open: the edit is the user's to cancel.
+                ed.Row(0).BeginEdit()
+                ed.Row(0).Content = "not kept"
+                Dim timer As New Threading.Thread(Sub() timeout.Invoke(files, {Nothing, True}))
+                timer.Start()
+                timer.Join(1000)
+                ed.Row(0).CancelEdit()
+                Assert.True(Pump(Function() Not timer.IsAlive))
+                Assert.Equal("kept", ed.Row(0).Content)
+                Assert.DoesNotContain("not kept", System.IO.File.ReadAllText(autoSavePath))
                 Assert.NotNull(GetType(FileController).GetField("cntAutoSaveRegWaitHandle", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(files))
 
                 ed.Answer = DialogResult.No
