@@ -200,9 +200,7 @@ Namespace CalnoRexTests
             PastMonoLdapRace(
                 Sub()
                     Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
-                    Dim data As New DirectoryData()
-                    data.Add(base).Add("objectClass", "domain")
-                    data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+                    Dim data = SchoolDirectory.ReaderOnly()
                     data.Add("CN=Ann," & base).Add("objectClass", "user").Add("sAMAccountName", "ann").Add("memberOf", "CN=Year 7 (O'Neil)," & base)
                     ' Bob's only group lies outside the host's base DN, so the cache has no entry for it.
                     data.Add("CN=Bob," & base).Add("objectClass", "user").Add("sAMAccountName", "bob").Add("memberOf", "CN=Guests,DC=district,DC=edu")
@@ -230,9 +228,7 @@ Namespace CalnoRexTests
             PastMonoLdapRace(
                 Sub()
                     Dim base = SchoolDirectory.BaseDn, category = "CN=Group,CN=Schema,CN=Configuration," & SchoolDirectory.BaseDn
-                    Dim data As New DirectoryData()
-                    data.Add(base).Add("objectClass", "domain")
-                    data.Add("CN=Reader," & base).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+                    Dim data = SchoolDirectory.ReaderOnly()
                     data.Add("CN=Staff," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Teachers," & base)
                     data.Add("CN=Teachers," & base).Add("objectClass", "group").Add("objectCategory", category).Add("member", "CN=Year 7," & base)
                     data.Add("CN=Year 7," & base).Add("objectClass", "group").Add("objectCategory", category)

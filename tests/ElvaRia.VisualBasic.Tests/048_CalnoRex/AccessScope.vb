@@ -87,6 +87,14 @@ Namespace CalnoRexTests
             data.Add("CN=Years (7*8),CN=Users," & BaseDn).Add("objectClass", "group").Add("objectCategory", "CN=Group,CN=Schema,CN=Configuration," & BaseDn).Add("cn", "Years (7*8)")
             Return New LdapServer(data)
         End Function
+
+        ''' <summary>The base entry and the reader account alone, for a test that adds its own users and groups.</summary>
+        Public Function ReaderOnly() As DirectoryData
+            Dim data As New DirectoryData()
+            data.Add(BaseDn).Add("objectClass", "domain")
+            data.Add("CN=Reader," & BaseDn).Add("objectClass", "user").Add("sAMAccountName", "reader").Add("userPassword", "readerpw")
+            Return data
+        End Function
     End Module
 
     ''' <summary>The form's own handlers and fields, which are Private, reached by name.</summary>

@@ -49,7 +49,7 @@ Namespace DalneZoTests
                 Dim episode = ListEpisodes(form, AddFeed(scope, form))(0)
                 Dim url = scope.Site.Url("/ep1.mp3")
                 episode.Selected = True
-                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Click(form, "download_Click")
 
                 Dim channelTree = Member(Of TreeViewMS.TreeViewMS)(form, "channelTreeView")
                 Assert.True(PumpUntil(Function() Downloaded(scope).Contains(url) AndAlso channelTree.Nodes(0).Nodes.Count = 1))
@@ -72,7 +72,7 @@ Namespace DalneZoTests
             Using scope As New PodcastScope(), form = DownloadManager(scope)
                 Dim episode = ListEpisodes(form, AddFeed(scope, form))(1)
                 episode.Selected = True
-                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Click(form, "download_Click")
 
                 Assert.True(PumpUntil(Function() scope.Boxes.Texts.Any(Function(t) t.Contains("after three attempts"))))
                 Assert.Equal(3, scope.Site.HitCount("/ep4.mp3"))
@@ -86,7 +86,7 @@ Namespace DalneZoTests
                 Dim episode = ListEpisodes(form, AddFeed(scope, form))(1)
                 Dim url = scope.Site.Url("/ep4.mp3")
                 episode.Selected = True
-                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Click(form, "download_Click")
 
                 ' The site sends the Content-Length from the third request on.
                 Assert.True(PumpUntil(Function() scope.Site.HitCount("/ep4.mp3") = 2))
@@ -108,7 +108,7 @@ Namespace DalneZoTests
                 For Each episode In ListEpisodes(form, AddFeed(scope, form))
                     episode.Selected = True
                 Next
-                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Click(form, "download_Click")
 
                 Assert.True(PumpUntil(Function() Downloaded(scope).Contains(scope.Site.Url("/ep1.mp3"))))
                 Assert.Equal(3, scope.Boxes.Texts.Where(Function(t) t.Contains("Error Code : -5752")).Count())
@@ -127,11 +127,11 @@ Namespace DalneZoTests
                     scope.Site.Delays("/ep1.mp3") = 1500
                 End SyncLock
                 episodes(0).Selected = True
-                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Click(form, "download_Click")
                 Assert.True(PumpUntil(Function() scope.Site.HitCount("/ep1.mp3") = 1))
                 episodes(0).Selected = False
                 episodes(1).Selected = True
-                CallPrivate(form, "download_Click", form, EventArgs.Empty)
+                Click(form, "download_Click")
 
                 Assert.True(PumpUntil(Function() queue.Count = 0 AndAlso Member(Of ListView)(form, "queueView").Items.Count = 0 AndAlso Member(Of ListView)(form, "downloadedEpisodeView").Items.Count = 2))
                 Assert.Equal({scope.Site.Url("/ep1.mp3"), scope.Site.Url("/ep4.mp3")}, Downloaded(scope))
