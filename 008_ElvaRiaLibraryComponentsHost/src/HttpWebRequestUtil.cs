@@ -493,8 +493,7 @@ namespace ElvaRia.Library.Components.Host {
 		private static System.Uri GetDefaultBaseUri () {
 			// request ipv4 address; a host without one takes the loopback address (only the paths of
 			// URLs resolved against this base are used).
-			var defaultIpv4 = System.Net.Dns.GetHostEntry(System.Net.Dns.GetHostName()).AddressList.FirstOrDefault(a => a.AddressFamily == System.Net.Sockets.AddressFamily.InterNetwork);
-			string baseUriString = string.Format("{0}{1}{2}:{3}", System.Uri.UriSchemeHttp, System.Uri.SchemeDelimiter, (defaultIpv4 ?? System.Net.IPAddress.Loopback).ToString(), 9053);
+			string baseUriString = ElvaRia.Upload.Components.Net.HostInfoManager.GetDefaultLocalHostUrl();
 
 			var baseUriObj = new System.Uri(baseUriString);
 
