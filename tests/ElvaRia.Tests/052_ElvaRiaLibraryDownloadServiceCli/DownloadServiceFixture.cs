@@ -56,10 +56,13 @@ namespace ElvaRia.Tests.LibraryDownloadServiceClient
             };
         }
 
-        /// <summary>Waits up to 30 s for the condition (the pollers' pool threads come late on a loaded machine).</summary>
+        /// <summary>
+        /// Waits up to 90 s for the condition: the pollers' pool threads come late on a loaded machine, and a
+        /// connection that Mono's net.tcp listener misses holds a call up to WCF's one-minute timeout.
+        /// </summary>
         public static bool WaitFor(Func<bool> condition)
         {
-            DateTime end = DateTime.UtcNow.AddSeconds(30);
+            DateTime end = DateTime.UtcNow.AddSeconds(90);
             while (!condition())
             {
                 if (DateTime.UtcNow > end)
