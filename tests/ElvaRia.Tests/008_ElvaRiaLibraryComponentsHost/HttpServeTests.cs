@@ -64,24 +64,12 @@ namespace ElvaRia.Tests.LibraryHost
         public void Package_chapter_is_found_by_header_checksum_or_by_hashing_its_bytes()
         {
             byte[] one = Data(3000, 2), two = Data(2000, 3);
-            Func<long, long, string> xml = (a, b) => string.Format(
-                "<ClkPackage Title=\"Pack\"><Chapter Number=\"1\" Extension=\".mp4\" Checksum=\"ABC123\" Location=\"{0:D10}\" Size=\"{2}\"/>" +
-                "<Chapter Number=\"2\" Extension=\".mp4\" Location=\"{1:D10}\" Size=\"{3}\"/></ClkPackage>", a, b, one.Length, two.Length);
-            long start = 8 + Encoding.UTF8.GetByteCount(xml(0, 0));
-            byte[] header = Encoding.UTF8.GetBytes(xml(start, start + one.Length));
-            using (var writer = new BinaryWriter(File.Create(Path.Combine(host.Dir, "Data", "pack.clk"))))
-            {
-                writer.Write(Encoding.ASCII.GetBytes("CLK1"));
-                writer.Write(header.Length);
-                writer.Write(header);
-                writer.Write(one);
-                writer.Write(two);
-            }
+            WritePackage("pack.clk", "ABC123", one, two);
             // Chapters with the same bytes, in one package or in two (written before the first request: the host lists
             // the package folder once).
             byte[] same = Data(1500, 5), other = Data(1200, 6), third = Data(900, 7);
-            WritePackage("twins.clk", same, same, other);
-            WritePackage("copy.clk", same, third);
+            WritePackage("twins.clk", null, same, same, other);
+            WritePackage("copy.clk", null, same, third);
 
             Response byHeader = host.Request("GET /binary/package/a.mp4?fileName=pack.clk&checksum=abc123 HTTP/1.1", "Range: bytes=100-3050");
             Assert.Equal("206 Partial Content", byHeader.Status);
@@ -103,11 +91,15 @@ namespace ElvaRia.Tests.LibraryHost
             Assert.Equal(third, copy.Body);
         }
 
-        /// <summary>A .clk package of the given chapters, without header checksums (they are found by hashing).</summary>
-        private void WritePackage(string name, params byte[][] chapters)
+        /// <summary>
+        /// A .clk package of the given chapters. Only the first chapter may have a header checksum; the others are found
+        /// by hashing their bytes.
+        /// </summary>
+        private void WritePackage(string name, string firstChecksum, params byte[][] chapters)
         {
             Func<long, string> xml = start => "<ClkPackage Title=\"Pack\">" + string.Concat(chapters.Select((c, i) => string.Format(
-                "<Chapter Number=\"{0}\" Extension=\".mp4\" Location=\"{1:D10}\" Size=\"{2}\"/>", i + 1, start + chapters.Take(i).Sum(p => p.Length), c.Length))) + "</ClkPackage>";
+                "<Chapter Number=\"{0}\" Extension=\".mp4\"{3} Location=\"{1:D10}\" Size=\"{2}\"/>", i + 1, start + chapters.Take(i).Sum(p => p.Length), c.Length,
+                i == 0 && firstChecksum != null ? " Checksum=\"" + firstChecksum + "\"" : ""))) + "</ClkPackage>";
             long first = 8 + Encoding.UTF8.GetByteCount(xml(0));
             byte[] header = Encoding.UTF8.GetBytes(xml(first));
             using (var writer = new BinaryWriter(File.Create(Path.Combine(host.Dir, "Data", name))))
